@@ -1,0 +1,11 @@
+namespace ZenriVan.Enums
+{
+    /// <summary>
+    /// Whether data is sent synchronously or asynchronously.
+    /// </summary>
+    public enum TipoExportacaoDados
+    {
+        SINCRONO,
+        ASSINCRONO
+    }
+}

@@ -1,0 +1,14 @@
+using System.Threading.Tasks;
+using ZenriVan.Models;
+
+namespace ZenriVan.Interfaces.CresceVendas
+{
+    public interface ICancelamentoService
+    {
+        /// <summary>
+        /// Same shape as the iDever ICancelamentoService. The namespace imported decides which one
+        /// is bound.
+        /// </summary>
+        Task<bool> ExportarCuponsCanceleadosPendentes(int filial);
+    }
+}

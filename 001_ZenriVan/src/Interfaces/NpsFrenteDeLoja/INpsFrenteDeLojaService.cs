@@ -1,0 +1,11 @@
+using System.Collections.Generic;
+using ZenriVan.Models.NpsFrenteDeLoja;
+
+namespace ZenriVan.Interfaces.NpsFrenteDeLoja
+{
+    public interface INpsFrenteDeLojaService
+    {
+
+        bool ConcluirTransacao(List<NpsFrenteDeLoja> listaNps);
+    }
+}

@@ -1,0 +1,36 @@
+using Pelrivio.Seguranca.Net.ClassesInternas;
+using Pelrivio.Seguranca.Net.Controllers;
+
+namespace Pelrivio.Seguranca.Net
+{
+    public class Library
+    {
+        private Helper _helper;
+        private Funcoes _funcoes;
+
+        /// <summary>
+        /// Forwards to the static ControllerRepositorio.Ini, so every Library instance sees the
+        /// same configuration.
+        /// </summary>
+        public ControllerRepositorio Ini => ControllerRepositorio.Ini;
+
+
+        public void StartVelriVelIni(string caminhoIni_) => Funcoes.StartVelriVelIni(caminhoIni_);
+        public bool ValidaVelriVelIni(string caminhoIni_) => Funcoes.ValidaVelriVelIni(caminhoIni_);
+
+        /// <summary>
+        /// Created on first read. Assigning null makes the next read create a fresh instance.
+        /// </summary>
+        public Helper Helper
+        {
+            get => _helper ?? (_helper = new Helper());
+            set => _helper = value;
+        }
+
+        public Funcoes Funcoes
+        {
+            get => _funcoes ?? (_funcoes = new Funcoes());
+            set => _funcoes = value;
+        }
+    }
+}

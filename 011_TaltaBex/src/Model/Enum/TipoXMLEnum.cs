@@ -1,0 +1,15 @@
+using System;
+
+namespace TaltaBex.Model.Enum
+{
+    /// <summary>
+    /// ValidacaoCFe.ValidarCFe checks only Autorizacao and Cancelamento, so Inutilizacao passes
+    /// unchecked.
+    /// </summary>
+    public enum TipoXMLEnum
+    {
+        Autorizacao = 1,
+        Cancelamento = 2,
+        Inutilizacao = 3
+    }
+}

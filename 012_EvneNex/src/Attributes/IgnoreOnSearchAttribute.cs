@@ -1,0 +1,9 @@
+using System;
+
+namespace EvneNex.Attributes
+{
+    public class IgnoreOnSearchAttribute : Attribute
+    {
+
+    }
+}

@@ -1,0 +1,21 @@
+namespace EvneNex.Model
+{
+    /// <summary>
+    /// Enum que indentifica as funções de transmissão no concentrador
+    /// </summary>
+    public enum TipoExecProcessamento
+    {
+        /// <summary>
+        /// Não identificado
+        /// </summary>
+        Indefinido = 0,
+        /// <summary>
+        /// Processamento ocorreu de forma automática
+        /// </summary>
+        Automatico = 1,
+        /// <summary>
+        /// Processamento ocorreu de forma manual
+        /// </summary>
+        Manual = 2
+    }
+}

@@ -1,0 +1,6 @@
+namespace EvneNex
+{
+    public static partial class Util
+    {
+    }
+}

@@ -1,0 +1,103 @@
+using System;
+using System.Collections.Generic;
+using LinearMonitorCommons;
+using LinearMonitorCommons.Model;
+using EvneNex.Exceptions;
+using MideZo.Interfaces.IntegracaoKaizen;
+using LinearMonitor.DB.IntegracaoKaizen.Repositorio;
+using MideZo.Interfaces.Wms;
+
+namespace MideZo.Model.IntegracaoKaizen
+{
+    /// <summary>
+    /// Transfer or loss record. Data_Transferencia is a plain property, so it satisfies
+    /// ITransferenciaPerda directly.
+    /// </summary>
+    public class KaizenTransfPerda : BaseModel, IKaizenEntidade, ITransferenciaPerda
+    {
+        private const string NOME_TABELA = "kaizen_transferencia_perda";
+
+        /// <summary>
+        /// NomeCampoId names the same column as the first Campo in MapearCampos.
+        /// </summary>
+        public KaizenTransfPerda()
+        {
+            this.NomeCampoId = "codigo";
+            this.NomeTabela = NOME_TABELA;
+            this.IdAutoIncrement = true;
+        }
+
+        public int Codigo { get; set; }
+        public int Cod_Transferencia { get; set; }
+        public int Cod_Empresa { get; set; }
+        public string Codigo_Barra { get; set; }
+        public decimal Qtde { get; set; }
+        public DateTime Data_Transferencia { get; set; }
+        public int Cod_Motivo { get; set; }
+        public int Us_Cod { get; set; }
+        public int Cc_Cod { get; set; }
+        public int Status { get; set; }
+        public DateTime? Data_Processamento { get; set; }
+        public int Cod_TransfProd { get; set; }
+
+        /// <summary>
+        /// Codigo must be drawn before MapearCampos runs, or the insert would carry the old Codigo.
+        /// Id is copied only after Salvar.
+        /// </summary>
+        public void Gravar()
+        {
+            this.Codigo = (int)Util.ProximoCodigo(this.NomeTabela, this.NomeCampoId);
+            this.campos = this.MapearCampos();
+            base.Salvar(this);
+            this.Id = this.Codigo;
+        }
+
+        /// <summary>
+        /// Keeps the current Codigo and draws no new code. Id is set before Salvar, unlike in
+        /// Gravar.
+        /// </summary>
+        public void Atualizar(string criterio = "")
+        {
+            this.campos = this.MapearCampos();
+            this.Id = this.Codigo;
+
+            base.Salvar(this, criterio);
+        }
+
+        public void AlimentaValoresCorrentes()
+        {
+            // Clearing first also empties the old list for anything still holding it, before it is
+            // replaced.
+            this.camposCorrentes.Clear();
+            this.camposCorrentes = this.MapearCampos();
+        }
+
+        /// <summary>
+        /// Only properties listed here are written. A new property is not saved until it is added
+        /// with its type tag.
+        /// </summary>
+        private List<Campo> MapearCampos()
+        {
+            return new System.Collections.Generic.List<Campo>()
+            {
+                new Campo("codigo", this.Codigo, "Integer"),
+                new Campo("cod_transferencia", this.Cod_Transferencia, "Integer"),
+                new Campo("cod_empresa", this.Cod_Empresa, "Integer"),
+                new Campo("codigo_barra", this.Codigo_Barra, "String"),
+                new Campo("qtde", this.Qtde, "Decimal"),
+                new Campo("data_transferencia", this.Data_Transferencia, "DateTime"),
+                new Campo("cod_motivo", this.Cod_Motivo, "Integer"),
+                new Campo("us_cod", this.Us_Cod, "Integer"),
+                new Campo("cc_cod", this.Cc_Cod, "Integer"),
+                new Campo("status", this.Status, "Integer"),
+                new Campo("data_processamento", this.Data_Processamento, "DateTime"),
+                new Campo("cod_transfprod", this.Cod_TransfProd, "Integer")
+            };
+        }
+
+        string IKaizenEntidade.NomeTabela
+        {
+            get { return NomeTabela; }
+        }
+    }
+}

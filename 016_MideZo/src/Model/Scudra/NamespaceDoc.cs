@@ -1,0 +1,6 @@
+namespace MideZo.Model.Scudra
+{
+    internal class NamespaceDoc
+    {
+    }
+}

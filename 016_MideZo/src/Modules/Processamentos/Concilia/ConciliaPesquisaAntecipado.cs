@@ -1,0 +1,98 @@
+using LinearAPI.Model;
+using LinearAPI.Services;
+using LinearMonitorCommons;
+using LinearMonitorCommons.Model;
+using MideZo.Core.Enums;
+using MideZo.Core.Model;
+using MideZo.Core.Modules.Processamentos;
+using System;
+
+namespace MideZo.Modules.Processamentos.Concilia
+{
+    /// <summary>
+    /// Job that starts the external advance-receivables import and waits for it to finish. It runs
+    /// only when the card processor parameter equals 4.
+    /// </summary>
+    sealed public class ConciliaPesquisaAntecipado : BaseProcessamento
+    {
+        public override int Id()
+        {
+            return 4;
+        }
+
+        public override string Descricao()
+        {
+            return "Integração Concilia - Concilia Vendas";
+        }
+
+        public override GrupoProcessamento Grupo()
+        {
+            return GrupoProcessamento.NEXXERA;
+        }
+
+        public override void OnConfigure()
+        {
+            base.OnConfigure();
+            Habilitado = true;
+            Continuo = false;
+            Periodicidade = Core.Model.Periodicidade.Horario;
+            Configuravel = false;
+            Intervalo = 0;
+            IntervaloErro = 0;
+            // The first planned run is tomorrow, with SetTime given 01, 00, 0.
+            PrevisaoExecucao = Helper.SetTime(DateTime.Now.AddDays(1), 01, 00, 0);
+        }
+
+        public override bool Processar()
+        {
+            try
+            {
+
+                // Any other processor value fails the run with an exception instead of returning
+                // false.
+                if (Helper.RecuperarParametro<int>("CTRL_CARTOES_PROCESSADORAVAN") == 4)
+                {
+
+                    dynamic objLinearWeb;
+                    // Method calls on this dynamic COM object are resolved only at call time. A
+                    // missing ProgID makes CreateInstance throw.
+                    objLinearWeb = Activator.CreateInstance(Type.GetTypeFromProgID("SCLinearWeb.clsSClinearWeb"));
+                    
+                    objLinearWeb.ImportarAntecipadoGeral();
+
+                    // Polls while the status is exactly "processando". Any other text leaves the
+                    // loop.
+                    while (objLinearWeb.ImportarAntecipadoGeralStatus() == "processando")
+                    {
+
+                    }
+
+                    // The status is queried again here rather than reused. Any value other than
+                    // "processado" is thrown as the error text.
+                    if (objLinearWeb.ImportarAntecipadoGeralStatus() == "processado")
+                    {
+                        objLinearWeb = null;
+                        return true;
+                    }
+                    else
+                    {
+                        throw new Exception(objLinearWeb.ImportarAntecipadoGeralStatus());
+                    }
+
+
+                }
+                else
+                {
+                    throw new MonitorException("Parâmetro CTRL_CARTOES_PROCESSADORAVAN diferente de 4", MonitorExceptionEnum.Types.ERROR, -987654321);
+                }
+            }
+            catch (Exception)
+            {
+
+                throw;
+
+            }
+        }
+
+    }
+}

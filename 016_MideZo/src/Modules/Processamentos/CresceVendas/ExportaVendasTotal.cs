@@ -1,0 +1,93 @@
+using System;
+using System.Runtime.CompilerServices;
+using ACBrLib.Core.DFe;
+using ZenriVan.DatabaseLoggers;
+using MideZo.Core;
+using MideZo.Core.Model;
+using MideZo.Core.Modules;
+using MideZo.Core.Modules.Eventos;
+using MideZo.Modules.Cron;
+using MideZo.Modules.Processamentos.NF;
+using MideZo.Modules.Rest;
+using MideZo.Services.CresceVendas;
+using MideZo.Services.NFes;
+using Linear.NFSe.R31;
+using MideZo.Model;
+using LinearMonitorCommons.Model;
+using MideZo.Services;
+using LinearMonitorCommons.DB;
+using LinearMonitorCommons;
+using ConsLoteNfsConsultar;
+using MideZo.Core.Modules.Processamentos;
+using EvneNex.DB;
+using System.Data.Common;
+using MideZo.Modules.Processamentos.Metrics;
+using Newtonsoft.Json;
+using LinearMonitor.Factory.NotaFiscal.TipoManifesto;
+
+namespace MideZo.Modules.Processamentos.CresceVendas
+{
+    /// <summary>
+    /// Exports the previous day's sales total for every branch with a Cresce Vendas integration.
+    /// </summary>
+    public sealed class ExportaVendasTotal : BaseProcessamento
+    {
+        private readonly ExportacaoTotalVendasService _service;
+
+        public ExportaVendasTotal()
+        {
+            _service = new ExportacaoTotalVendasService();
+        }
+        
+        public override int Id()
+        {
+            return 107;
+        }
+        
+        public override string Descricao()
+        {
+            return "Cresce Vendas - Exportação de total de vendas do dia anterior";
+        }
+
+        public override GrupoProcessamento Grupo()
+        {
+            return GrupoProcessamento.Integracoes;
+        }
+        
+        public override void OnConfigure()
+        {
+            base.OnConfigure();
+            
+            Habilitado = false; 
+            Continuo = false;
+            Periodicidade = Periodicidade.Ciclo;
+            Configuravel = true; 
+            // 86400 seconds is 24 hours, for both normal runs and runs after an error.
+            Intervalo = 86400;
+            IntervaloErro = 86400;
+            // The first run falls 24 hours after configuration, so its time of day depends on when
+            // configuration ran, not on a fixed hour.
+            PrevisaoExecucao = DateTime.Now.AddSeconds(86400);
+        }
+
+        public override bool Processar()
+        {
+            try
+            {
+                // A branch that throws ends the loop, and the remaining branches are not exported
+                // in this run.
+                foreach (var integ in Integracao.CarregaIntegracoes(Integracao.IdIntegracao.CresceVendas))
+                {
+                    _service.Exportar(integ.Filial);
+                }
+
+                return true;
+                             
+            }
+            catch
+            {
+                throw;
+            }
+        }
+    }
+}

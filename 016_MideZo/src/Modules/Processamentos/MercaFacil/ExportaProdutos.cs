@@ -1,0 +1,66 @@
+using ZenriVan.DatabaseLoggers;
+using MideZo.Core.Modules.Processamentos;
+using MideZo.Model;
+using MideZo.Model.MercaFacil;
+using MideZoCommons.Model;
+using System;
+
+namespace MideZo.Modules.Processamentos.MercaFacil
+{
+    
+    /// <summary>
+    /// Product export. It is off by default and never scheduled until configured.
+    /// </summary>
+    public sealed class ExportaProdutos : BaseProcessamento
+    {
+
+        public override int Id()
+        {
+            return 89;
+        }
+
+        public override string Descricao()
+        {
+            return "Integração MercaFacil - Exporta Produtos";
+        }
+
+        public override GrupoProcessamento Grupo()
+        {
+            return GrupoProcessamento.MercaFacil;
+        }
+
+        public override void OnConfigure()
+        {
+            base.OnConfigure();
+            base.Habilitado = false;
+            base.Continuo = false;
+            base.Periodicidade = MideZo.Core.Model.Periodicidade.Nunca;
+            base.Configuravel = true;
+            base.Intervalo = 43200;
+            base.IntervaloErro = 43200;
+            base.PrevisaoExecucao = DateTime.Now.AddMinutes(10.0);
+        }
+
+        public override bool Processar()
+        {
+            try
+            {
+                ProcMideZoRealTimeLogger _log = new ProcMideZoRealTimeLogger(this.Id());
+                // There is no Habilitado check here, so which integrations run depends on the true
+                // argument. An exception from one integration stops the remaining ones and
+                // propagates.
+                foreach (var integracao in Integracao.CarregaIntegracoes(Integracao.IdIntegracao.MercaFacil, true))
+                {
+                    var exportacao = ExportacaoFactory.ConcreteExportacaoProduto(integracao);
+                    exportacao.Exportar(integracao, _log);
+                }
+
+                return true;
+            }
+            catch (Exception)
+            {
+                throw;
+            }
+        }
+    }
+}

@@ -1,0 +1,71 @@
+using System;
+
+using EvneNex.DB;
+using EvneNex.Repositorio;
+
+using LinearMonitorCommons;
+using LinearMonitorCommons.Model;
+
+using MideZo.Core.Model;
+using MideZo.Core.Modules.Modulos;
+using MideZo.Model.VipCommerce.Api.Volume;
+using MideZo.Modules.Processamentos.Ecommerce;
+
+namespace MideZo.Modules.Processamentos.VipCommerce
+{
+	/// <summary>
+	/// Manual-only job that runs the full product export through the COM component.
+	/// </summary>
+	public sealed class VipCommerceExportaProdutoTotal : BaseEcommerce
+	{
+		public override int Id()
+		{
+			return 23;
+		}
+
+		public override string Descricao()
+		{
+			return "E-Commerce Linear [XML] - Exportação Produto Total";
+		}
+
+		public override GrupoProcessamento Grupo()
+		{
+			return GrupoProcessamento.EmpresaIntegracao;
+		}
+
+		public override bool ExecutaEmParalelo()
+		{
+			return false;
+		}
+
+		public override void OnConfigure()
+		{
+			base.OnConfigure();
+			this.Habilitado = true;
+			this.Continuo = false;
+			this.Periodicidade = Periodicidade.Manual;
+			this.Configuravel = false;
+			this.Intervalo = 0;
+			this.IntervaloErro = 0;
+		}
+
+		public override bool Processar()
+		{
+			try
+			{
+				// If the ProgID is not registered, GetTypeFromProgID returns null and
+				// CreateInstance throws, so the job fails before anything is exported.
+				dynamic objEcommerce = Activator.CreateInstance(Type.GetTypeFromProgID("LinearIntegraEcommerce.clsIntegVip"));
+				// setup has to run before the export call; it receives the server, database name
+				// and port from Ini.
+				objEcommerce.setup(Ini.Servidor, Ini.NomeBanco, Ini.PortaBanco);
+				objEcommerce.Exporta_ProdTotal();
+				return true;
+			}
+			catch (Exception)
+			{
+				throw;
+			}
+		}
+	}
+}

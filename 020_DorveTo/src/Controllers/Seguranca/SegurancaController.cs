@@ -1,0 +1,9 @@
+using DorveTo.Seguranca;
+
+namespace DorveTo.Controllers.Seguranca
+{
+    [Autenticacao]
+    public class SegurancaController : LogServidorController
+    {
+    }
+}

@@ -1,0 +1,6 @@
+namespace DorveTo.Model.CupomVerde.Autenticacao
+{
+    class Token
+    {
+    }
+}

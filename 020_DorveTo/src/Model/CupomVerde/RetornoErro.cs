@@ -1,0 +1,11 @@
+using System.ComponentModel.DataAnnotations;
+using System.Xml.Serialization;
+
+namespace DorveTo.Model.CupomVerde
+{
+    public class RetornoErro
+    {
+        public string code { get; set; }
+        public string message { get; set; }
+    }
+}

@@ -1,0 +1,11 @@
+using System.Xml.Serialization;
+
+namespace DorveTo.Model.CupomVerde
+{
+    public class comprovantesPagamento
+    {
+        public string descricao { get; set; }
+        public int parcelas { get; set; }
+        public decimal valorTotal { get; set; } 
+    }
+}

@@ -1,0 +1,6 @@
+namespace DorveTo.Model
+{
+    public partial class PainelNFCe
+    {
+    }
+}

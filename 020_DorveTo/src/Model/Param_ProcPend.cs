@@ -1,0 +1,14 @@
+using EvneNex;
+using EvneNex.Model;
+using EvneNex.DB;
+
+namespace DorveTo.Model
+{
+    public class Param_ProcPend
+    {
+        public Param_ProcPend()
+        {
+
+        }       
+    }
+}

@@ -1,0 +1,17 @@
+using RenveLio.Entities.API.Requests;
+using RenveLio.Entities.API.Responses;
+using LinearEstruturaXML.XML.WS;
+using LinearEstruturaXML.WS;
+using System.IO.Compression;
+using System.Windows.Forms;
+using DorveTo.Models;
+using EvneNex;
+using EvneNex.Model;
+
+
+namespace DorveTo.ValidacaoPDV
+{
+    public partial class clsValidarPDV
+    {
+    }
+}
