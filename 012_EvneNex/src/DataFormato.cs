@@ -1,4 +1,3 @@
-using LinearEstruturaXML.Xsd.Distribuicao.DistribuicaoDFe;
 using System.Windows.Forms;
 
 namespace EvneNex

@@ -45,13 +45,13 @@ namespace EvneNex
             set { _ini = value; }
         }
 
-        private static Object _linearSeguranca;
+        private static dynamic _linearSeguranca;
         /// <summary>
         /// Loads the security library once and caches it. On failure it shows a warning dialog and
         /// returns null, so callers must check for null. A failed load is not cached, so each later
         /// read retries and can show the dialog again.
         /// </summary>
-        public static Object LinearSeguranca
+        public static dynamic LinearSeguranca
         {
             get
             {

@@ -4,7 +4,7 @@ using EvneNex.Model;
 
 namespace EvneNex
 {
-    public static class Util
+    public static partial class Util
     {
         private static WSRow RetornarWSRowObj_Autorizacao(Int32 _loja, Int32 _caixa, dynamic _obj, String _strRetXML, XmlDocument _xmlDoc)
         {

@@ -13,15 +13,13 @@ using LinearEstruturaXML.NFE.BaseNF.Servicos.RecepcaoEvento;
 using LinearEstruturaXML.NFE.Utils;
 using VelleTo;
 using EvneNex.Model;
-using EvneNex.Model.Enums;
+using static EvneNex.Model.Enums;
 using EvneNex.DB;
 
 namespace EvneNex
 {
     public static partial class Util
     {
-        [DllImport("mscoree.dll", SetLastError = false, CharSet = CharSet.Unicode)]
-        private static extern int GetFileVersion(String path, StringBuilder buffer, Int32 buflen, out Int32 written);
 
         /// <summary>
         /// Moves the previous day's log of every TipoLog into a LogCompactado folder, zips it next

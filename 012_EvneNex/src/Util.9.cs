@@ -610,7 +610,7 @@ namespace EvneNex
             {
                 // This runs on success and on failure. Substring(9, 14) needs xmlNome of at least
                 // 23 characters; a shorter name throws here and replaces any exception from above.
-                CriarLog("Arquivo " + TipoArquivo + " / Erro: " + "XML: " + xmlNome + " não processado, devido está sendo processado na empresa errada. Loja: " + xmlLoja + " - Empresa Atual: " + empProcessar + " / Empresa XML:" + xmlNome.Substring(9, 14), "TransportadorController", "Upload", false, true, false, false, Model.TipoLog.CydeRo);
+                CriarLog("Arquivo " + TipoArquivo + " / Erro: " + "XML: " + xmlNome + " não processado, devido está sendo processado na empresa errada. Loja: " + xmlLoja + " - Empresa Atual: " + empProcessar + " / Empresa XML:" + xmlNome.Substring(9, 14), "TransportadorController", "Upload", false, true, false, false, Model.TipoLog.WSlinear);
             }
 
         }

@@ -693,17 +693,17 @@ namespace EvneNex
         {
             try
             {
-                GalnoNor.Models.TipoLog tipoLog = TipoLog;
+                GalnoNor.Models.TipoLog tipoLog = (GalnoNor.Models.TipoLog)TipoLog;
 
                 GalnoNor.Services.StructuredLogger.CriarLog(
                     texto,
-                    classe: Classe,
-                    metodo: Metodo,
-                    principal: Principal,
-                    trataErro: TrataErro,
-                    rejeicao: Rejeicao,
-                    logSG: LogSG,
-                    tipolog: tipoLog);
+                    Classe: Classe,
+                    Metodo: Metodo,
+                    Principal: Principal,
+                    TrataErro: TrataErro,
+                    Rejeicao: Rejeicao,
+                    LogSG: LogSG,
+                    TipoLog: tipoLog);
 
             }
             catch (Exception)

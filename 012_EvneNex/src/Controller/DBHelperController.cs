@@ -1,4 +1,3 @@
-using GalnoNor.Model;
 using MySql.Data.MySqlClient;
 using EvneNex.Data;
 using EvneNex.DB;

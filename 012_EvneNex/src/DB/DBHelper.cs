@@ -52,7 +52,7 @@ namespace EvneNex.DB
             => _databaseManager.LerParametro(c_chave, Zero, nEmpresa);
         public static long RecordCountReader(IDataReader reader)
             => _databaseManager.RecordCountReader(reader);
-        public static object RecuperaCampoReader(IDataReader dr_, string nomeCampo_)
+        public static dynamic RecuperaCampoReader(IDataReader dr_, string nomeCampo_)
             => _databaseManager.RecuperaCampoReader(dr_, nomeCampo_);
         public static string RecuperaCnpj()
             => _databaseManager.RecuperaCnpj();

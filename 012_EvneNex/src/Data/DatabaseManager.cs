@@ -7,7 +7,6 @@ using System.Runtime.CompilerServices;
 using System.Reflection;
 using MySql.Data.MySqlClient;
 using EvneNex.DB;
-using GalnoNor.Hermes;
 using System.Globalization;
 using RenveLio;
 using System.Threading.Tasks;

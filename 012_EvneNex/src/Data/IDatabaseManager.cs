@@ -1,4 +1,3 @@
-using GalnoNor.Classes;
 using MideZo.Models.ConcentradorNet;
 using RenveLio.Entities;
 using System.Data;

@@ -1,4 +1,3 @@
-using RenveLio.Interfaces;
 using System;
 using System.Text;
 

@@ -1,4 +1,3 @@
-using GalnoNor.Classes;
 using System.Collections.Generic;
 using System.Data;
 using System.Reflection;

@@ -1,5 +1,5 @@
 using EvneNex.Data;
-using EvneNex.Data.Map;
+using static EvneNex.Data.Map;
 
 namespace EvneNex.Interface
 {

@@ -1,11 +1,10 @@
 using System;
 using System.Reflection;
 using EvneNex.DB;
-using LinearCorporacao.Model;
 
 namespace EvneNex.Model
 {
-    public class ConfiguracaoCydeRo : BaseModel
+    public class ConfiguracaoWSLinear : BaseModel
     {
         private static ArquivoIni INIFile;
 
@@ -21,7 +20,7 @@ namespace EvneNex.Model
         public int ProcessarCONTPEND { set; get; }
 
 
-        public ConfiguracaoCydeRo()
+        public ConfiguracaoWSLinear()
         {
             try
             {

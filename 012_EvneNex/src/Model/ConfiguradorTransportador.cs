@@ -53,7 +53,7 @@ namespace EvneNex.Model
             catch (Exception ex)
             {
                 // Any exception is logged and reported as false instead of being thrown.
-                Util.CriarLog("Erro ao salvar configurações do Linear Transportador: " + ex.Message, "ConfiguracoesTransportador", "Salvar", false, true, false, false, TipoLog.CydeRo);
+                Util.CriarLog("Erro ao salvar configurações do Linear Transportador: " + ex.Message, "ConfiguracoesTransportador", "Salvar", false, true, false, false, TipoLog.WSlinear);
                 return false;
             }
         }

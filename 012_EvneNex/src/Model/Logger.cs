@@ -34,13 +34,13 @@ namespace EvneNex.Model
         /// Non-sequential logger: each CriarLog call goes straight to Util.CriarLog, and
         /// GravarArquivo and Dispose write nothing.
         /// </summary>
-        public Logger(TipoLog tipoLog = TipoLog.CydeRo)
+        public Logger(TipoLog tipoLog = TipoLog.WSlinear)
         {
             _tipoLog = tipoLog;
             _naoSequencial = true;
         }
 
-        public Logger(string tituloRotina, TipoLog tipoLog = TipoLog.CydeRo)
+        public Logger(string tituloRotina, TipoLog tipoLog = TipoLog.WSlinear)
         {
             _tipoLog = tipoLog;
 

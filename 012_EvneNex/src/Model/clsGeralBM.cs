@@ -27,7 +27,7 @@ namespace EvneNex.Model
         /// <summary>
         /// Variavel de Configuração referente ao uso do dll (CydeRo.Net, WSRelatorio, WSNFe, WSGed)
         /// </summary>
-        public static ConfiguracaoCydeRo configWS = new ConfiguracaoCydeRo();
+        public static ConfiguracaoWSLinear configWS = new ConfiguracaoWSLinear();
 
         #endregion PROPERTIES
 
@@ -261,7 +261,7 @@ namespace EvneNex.Model
             catch (Exception ex)
             {
                 Util.CriarLog("Erro: " + ex.Message + " / " + ex.StackTrace,
-                    "MonitorNFCe", "BuscaRejeicao_ConsumoIndevido", false, true, false, false, TipoLog.CydeRo);
+                    "MonitorNFCe", "BuscaRejeicao_ConsumoIndevido", false, true, false, false, TipoLog.WSlinear);
                 return null;
             }
         }

@@ -148,14 +148,14 @@ namespace EvneNex.Model
                         strErros = ((dynamic)objRetorno).xMotivo;
                         if (bMSG == true)
                             MessageBox.Show(strErros);
-                        Util.CriarLog("RV: " + sRV + " / NF: " + sNF + " não criado - " + strErros, "clsRecriar", "RecriarXMLMYSQL", false, false, false, false, TipoLog.CydeRo);
+                        Util.CriarLog("RV: " + sRV + " / NF: " + sNF + " não criado - " + strErros, "clsRecriar", "RecriarXMLMYSQL", false, false, false, false, TipoLog.WSlinear);
                         return false;
                     }
 
                     string sCaminho = clsGeralBM.RetornaDiretorioBase();
-                    Filtros_CydeRoArqs(sLoja, sCaixa, sSerie, sNF, sRV, sDataInicio, sDataFinal, ID, out msql, out strCSQLLogVenda);
+                    Filtros_WSLinearArqs(sLoja, sCaixa, sSerie, sNF, sRV, sDataInicio, sDataFinal, ID, out msql, out strCSQLLogVenda);
 
-                    Util.CriarLog("RV: " + sRV + " / NF: " + sNF + " iniciando recriação csql = " + msql, "clsRecriar", "RecriarXMLMYSQL", false, false, false, false, TipoLog.CydeRo);
+                    Util.CriarLog("RV: " + sRV + " / NF: " + sNF + " iniciando recriação csql = " + msql, "clsRecriar", "RecriarXMLMYSQL", false, false, false, false, TipoLog.WSlinear);
 
                     objdtVendas = BaseModel.ExecutaQueryDT(msql);
                     mEmpresa = Empresa.LocalizarPorCodigo(Convert.ToInt32(sLoja));
@@ -171,7 +171,7 @@ namespace EvneNex.Model
                         }
                         if (bMSG == true)
                             MessageBox.Show(strErros);
-                        Util.CriarLog("RV: " + sRV + " / NF: " + sNF + " não criado - " + strErros, "clsRecriar", "RecriarXMLMYSQL", false, false, false, false, TipoLog.CydeRo);
+                        Util.CriarLog("RV: " + sRV + " / NF: " + sNF + " não criado - " + strErros, "clsRecriar", "RecriarXMLMYSQL", false, false, false, false, TipoLog.WSlinear);
                         return false;
                     }
 
@@ -182,7 +182,7 @@ namespace EvneNex.Model
                         strErros = ((dynamic)objRetorno).xMotivo;
                         if (bMSG == true)
                             MessageBox.Show(strErros);
-                        Util.CriarLog("RV: " + sRV + " / NF: " + sNF + " não criado - " + strErros, "clsRecriar", "RecriarXMLMYSQL", false, false, false, false, TipoLog.CydeRo);
+                        Util.CriarLog("RV: " + sRV + " / NF: " + sNF + " não criado - " + strErros, "clsRecriar", "RecriarXMLMYSQL", false, false, false, false, TipoLog.WSlinear);
                         return false;
                     }
 
@@ -205,7 +205,7 @@ namespace EvneNex.Model
                             {
                                 Util.ValidaPath(System.IO.Path.GetDirectoryName(PathFile));
                                 Util.SalvarXML(xmlNFCe, PathFile);
-                                Util.CriarLog("RV: " + sRV + " / NF: " + sNF + " xml banco: " + xmlNFCe, "clsRecriar", "RecriarXMLMYSQL", false, false, false, false, TipoLog.CydeRo);
+                                Util.CriarLog("RV: " + sRV + " / NF: " + sNF + " xml banco: " + xmlNFCe, "clsRecriar", "RecriarXMLMYSQL", false, false, false, false, TipoLog.WSlinear);
                                 objdtVendas.Dispose();
                                 // The first sale row with a valid stored copy ends the whole call,
                                 // and any later rows are not processed.
@@ -244,7 +244,7 @@ namespace EvneNex.Model
                             // With visualizarExportar the row carries on despite the divergence,
                             // so the XML can still be rebuilt for viewing or export.
                             autorizadora = false;
-                            Util.CriarLog("RV: " + sRV + " / NF: " + sNF + " não criada - " + strErros + ", csql = " + msql, "clsRecriar", "RecriarXMLMYSQL", false, false, false, false, TipoLog.CydeRo);
+                            Util.CriarLog("RV: " + sRV + " / NF: " + sNF + " não criada - " + strErros + ", csql = " + msql, "clsRecriar", "RecriarXMLMYSQL", false, false, false, false, TipoLog.WSlinear);
                             // 30/08/2021 - inclui opção de reenviar XML na tabela logvenda/logfin
                             if (!visualizarExportar)
                                 return false;
@@ -267,7 +267,7 @@ namespace EvneNex.Model
                             if (bMSG == true)
                                 MessageBox.Show(strErros);
                             autorizadora = false;
-                            Util.CriarLog("RV: " + sRV + " / NF: " + sNF + " não criada - " + strErros + ", csql = " + msql, "clsRecriar", "RecriarXMLMYSQL", false, false, false, false, TipoLog.CydeRo);
+                            Util.CriarLog("RV: " + sRV + " / NF: " + sNF + " não criada - " + strErros + ", csql = " + msql, "clsRecriar", "RecriarXMLMYSQL", false, false, false, false, TipoLog.WSlinear);
                             // 30/08/2021 - inclui opção de reenviar XML na tabela logvenda/logfin
                             if (!visualizarExportar)
                                 return false;
@@ -307,7 +307,7 @@ namespace EvneNex.Model
 
                             chv_nfce = rowVendas["chaveNFe"].ToString();
 
-                            Util.CriarLog("Teste => chv_nfce : " + chv_nfce, "clsRecriar", "RecriarXMLMYSQL", false, false, false, false, TipoLog.CydeRo);
+                            Util.CriarLog("Teste => chv_nfce : " + chv_nfce, "clsRecriar", "RecriarXMLMYSQL", false, false, false, false, TipoLog.WSlinear);
 
                             // VerificarChaveAcesso may replace the key, the output path and msql
                             // through its ref arguments. Everything written after this uses the
@@ -382,13 +382,13 @@ namespace EvneNex.Model
                             BaseModel.ExecutaQuery(msql);
                             Thread.Sleep(1000);
 
-                            Util.CriarLog("RV: " + sRV + " / NF: " + sNF + " inserindo registro de produtos csql = " + msql, "clsRecriar", "RecriarXMLMYSQL", false, false, false, false, TipoLog.CydeRo);
+                            Util.CriarLog("RV: " + sRV + " / NF: " + sNF + " inserindo registro de produtos csql = " + msql, "clsRecriar", "RecriarXMLMYSQL", false, false, false, false, TipoLog.WSlinear);
                             msql = "select * from " + strCSQL2;
                             objItens = BaseModel.ExecutaQueryDT(msql);
                             //Itens da nota fiscal
                             if (objItens != null && objItens.Rows.Count > 0)
                             {
-                                Util.CriarLog("RV: " + sRV + " / NF: " + sNF + " quantidade de itens: " + objItens.Rows.Count.ToString(), "clsRecriar", "RecriarXMLMYSQL", false, false, false, false, TipoLog.CydeRo);
+                                Util.CriarLog("RV: " + sRV + " / NF: " + sNF + " quantidade de itens: " + objItens.Rows.Count.ToString(), "clsRecriar", "RecriarXMLMYSQL", false, false, false, false, TipoLog.WSlinear);
                                 foreach (DataRow rowItens in objItens.Rows)
                                 {
                                     int iICMSST = 0;
@@ -516,7 +516,7 @@ namespace EvneNex.Model
                                     System.IO.File.Delete(sNomeArqTemp);
                                 }
 
-                                Util.CriarLog("RV: " + sRV + " / NF: " + sNF + " não criada - " + strErros, "clsRecriar", "RecriarXMLMYSQL", false, false, false, false, TipoLog.CydeRo);
+                                Util.CriarLog("RV: " + sRV + " / NF: " + sNF + " não criada - " + strErros, "clsRecriar", "RecriarXMLMYSQL", false, false, false, false, TipoLog.WSlinear);
 
                                 return false;
                             }
@@ -553,7 +553,7 @@ namespace EvneNex.Model
                             if (nRecTotAbs > 0.02m)
                                 nRecTot = 0;
 
-                            Util.CriarLog("RV: " + sRV + " / NF: " + sNF + " inserindo registro de pagamento. csql = " + msql, "clsRecriar", "RecriarXMLMYSQL", false, false, false, false, TipoLog.CydeRo);
+                            Util.CriarLog("RV: " + sRV + " / NF: " + sNF + " inserindo registro de pagamento. csql = " + msql, "clsRecriar", "RecriarXMLMYSQL", false, false, false, false, TipoLog.WSlinear);
 
                             deLiqFinais = 0;
                             deCCreditoTotal = 0;
@@ -588,7 +588,7 @@ namespace EvneNex.Model
                                 if (bMSG == true)
                                     MessageBox.Show(strErros);
 
-                                Util.CriarLog("RV: " + sRV + " / NF: " + sNF + " não criada - " + strErros, "clsRecriar", "RecriarXMLMYSQL", false, false, false, false, TipoLog.CydeRo);
+                                Util.CriarLog("RV: " + sRV + " / NF: " + sNF + " não criada - " + strErros, "clsRecriar", "RecriarXMLMYSQL", false, false, false, false, TipoLog.WSlinear);
 
                                 if (xmlFile != null)
                                 {
@@ -651,7 +651,7 @@ namespace EvneNex.Model
                             }
 
                             ProtocolarAssinarXML(sLoja, sVersaoLayout, PathFile, Str_xmlProt, XMLDoc, mEmpresa, sNomeArqTemp, ref sPISST);
-                            Util.CriarLog("RV: " + sRV + " / NF: " + sNF + " recriado com sucesso, arquivo: " + PathFile + " xml: " + XMLDoc.InnerXml, "clsRecriar", "RecriarXMLMYSQL", false, false, false, false, TipoLog.CydeRo);
+                            Util.CriarLog("RV: " + sRV + " / NF: " + sNF + " recriado com sucesso, arquivo: " + PathFile + " xml: " + XMLDoc.InnerXml, "clsRecriar", "RecriarXMLMYSQL", false, false, false, false, TipoLog.WSlinear);
                         }
                     }
                     if (objdtVendas != null)
@@ -677,7 +677,7 @@ namespace EvneNex.Model
                 }
                 catch (Exception ex)
                 {
-                    Util.CriarLog("Falha ao recriar XML: " + ex.Message + " / " + ex.StackTrace, "clsRecriar", "RecriarXMLMYSQL", false, true, false, false, TipoLog.CydeRo);
+                    Util.CriarLog("Falha ao recriar XML: " + ex.Message + " / " + ex.StackTrace, "clsRecriar", "RecriarXMLMYSQL", false, true, false, false, TipoLog.WSlinear);
                     // A message set before the exception is kept, and the exception text is used
                     // only when none was set. Either one ends up inside the 9999 xMotivo.
                     if (string.IsNullOrEmpty(strErros))

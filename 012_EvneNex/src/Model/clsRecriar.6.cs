@@ -11,7 +11,7 @@ using EvneNex.DB;
 using EvneNex.Model;
 using EvneNex.Model.NFCe_XML;
 using EvneNex.Services;
-using EvneNex.Util;
+using static EvneNex.Util;
 namespace EvneNex.Model
 {
     public partial class clsRecriar
@@ -120,7 +120,7 @@ namespace EvneNex.Model
                     // Filtros_LogCFe returns the selection query plus a second string. That string
                     // is later overwritten as the payment code.
                     Filtros_LogCFe(sLoja, sCaixa, sSerie, sNF, sRV, sDataInicio, sDataFinal, ID, out csql, out sDadosGTIN);
-                    Util.CriarLog("RV: " + sRV + " / NF: " + sNF + " iniciando recriação csql = " + csql, "clsRecriar", "RecriarXMLMYSQL", false, false, false, false, TipoLog.CydeRo);
+                    Util.CriarLog("RV: " + sRV + " / NF: " + sNF + " iniciando recriação csql = " + csql, "clsRecriar", "RecriarXMLMYSQL", false, false, false, false, TipoLog.WSlinear);
                     dtTeste = BaseModel.ExecutaQueryDT(csql);
                     emp = Empresa.LocalizarPorCodigo(Convert.ToInt32(sLoja));
                     // The UF list only gates the desoneration tests; emp is checked for null
@@ -140,7 +140,7 @@ namespace EvneNex.Model
                         {
                             MessageBox.Show(strErros);
                         }
-                        Util.CriarLog("RV: " + sRV + " / NF: " + sNF + " não criado - " + strErros, "clsRecriar", "RecriarXMLMYSQL", false, false, false, false, TipoLog.CydeRo);
+                        Util.CriarLog("RV: " + sRV + " / NF: " + sNF + " não criado - " + strErros, "clsRecriar", "RecriarXMLMYSQL", false, false, false, false, TipoLog.WSlinear);
                         return false;
                     }
                     if (emp == null)
@@ -150,7 +150,7 @@ namespace EvneNex.Model
                         objRetorno.cStat = 9017;
                         objRetorno.xMotivo = "Recriar XML - Não foi possível localizar a empresa";
                         strErros = objRetorno.xMotivo;
-                        Util.CriarLog("RV: " + sRV + " / NF: " + sNF + " não criado - Não foi possível localizar registro na tabela empresa.", "clsRecriar", "RecriarXMLMYSQL", false, false, false, false, TipoLog.CydeRo);
+                        Util.CriarLog("RV: " + sRV + " / NF: " + sNF + " não criado - Não foi possível localizar registro na tabela empresa.", "clsRecriar", "RecriarXMLMYSQL", false, false, false, false, TipoLog.WSlinear);
                         if (bMSG)
                         {
                             MessageBox.Show(strErros);
@@ -206,7 +206,7 @@ namespace EvneNex.Model
                             // written for earlier rows stay on disk.
                             objRetorno.cStat = 9015;
                             objRetorno.xMotivo = "Recriar XML - Sem registro na tabela de venda ou com inconsistencia";
-                            Util.CriarLog("RV: " + sRV + " / NF: " + sNF + " - " + strErros + " / csql = " + csql, "clsRecriar", "RecriarXMLMYSQL", false, false, false, false, TipoLog.CydeRo);
+                            Util.CriarLog("RV: " + sRV + " / NF: " + sNF + " - " + strErros + " / csql = " + csql, "clsRecriar", "RecriarXMLMYSQL", false, false, false, false, TipoLog.WSlinear);
                             strErros = objRetorno.xMotivo;
                             if (dtClientes != null)
                             {
@@ -685,12 +685,12 @@ namespace EvneNex.Model
                             // A fixed two-second pause before the table is read. Every document
                             // pays it, and each item adds another 200 ms below.
                             Thread.Sleep(2000);
-                            Util.CriarLog("RV: " + sRV + " / NF: " + sNF + " inserindo registro de produtos csql = " + csql, "clsRecriar", "RecriarXMLMYSQL", false, false, false, false, TipoLog.CydeRo);
+                            Util.CriarLog("RV: " + sRV + " / NF: " + sNF + " inserindo registro de produtos csql = " + csql, "clsRecriar", "RecriarXMLMYSQL", false, false, false, false, TipoLog.WSlinear);
                             csql = "select * from " + sTabelaDados;
                             dtItens = BaseModel.ExecutaQueryDT(csql);
                             if (dtItens != null && dtItens.Rows.Count != 0)
                             {
-                                Util.CriarLog("RV: " + sRV + " / NF: " + sNF + " quantidade de itens: " + dtItens.Rows.Count, "clsRecriar", "RecriarXMLMYSQL", false, false, false, false, TipoLog.CydeRo);
+                                Util.CriarLog("RV: " + sRV + " / NF: " + sNF + " quantidade de itens: " + dtItens.Rows.Count, "clsRecriar", "RecriarXMLMYSQL", false, false, false, false, TipoLog.WSlinear);
 
                                 foreach (DataRow drVendaItem in dtItens.Rows)
                                 {
@@ -1381,7 +1381,7 @@ namespace EvneNex.Model
                                 objRetorno.cStat = 9015;
                                 objRetorno.xMotivo = "Recriar XML - Sem registro na tabela de venda ou com inconsistencia";
                                 strErros = objRetorno.xMotivo;
-                                Util.CriarLog("RV: " + sRV + " / NF: " + sNF + " não criada - " + strErros, "clsRecriar", "RecriarXMLMYSQL", false, false, false, false, TipoLog.CydeRo);
+                                Util.CriarLog("RV: " + sRV + " / NF: " + sNF + " não criada - " + strErros, "clsRecriar", "RecriarXMLMYSQL", false, false, false, false, TipoLog.WSlinear);
                                 if (write != null)
                                 {
                                     write.Dispose();
@@ -1504,7 +1504,7 @@ namespace EvneNex.Model
                             csql += "where lf.empresa = " + sLoja + " and lf.caixa = '" + drDestaque["caixa"].ToString().PadLeft(3, '0') + "' and lf.data = '" + Convert.ToDateTime(drDestaque["dt_doc"]).ToString("yyyy-MM-dd") + "' and lf.cupom = '" + drDestaque["rv"].ToString().PadLeft(6, '0') + "'";
                             csql += " order by lf.codigo asc";
                             dtClientes = BaseModel.ExecutaQueryDT(csql);
-                            Util.CriarLog("RV: " + sRV + " / NF: " + sNF + " inserindo registro de pagamento. csql = " + csql, "clsRecriar", "RecriarXMLMYSQL", false, false, false, false, TipoLog.CydeRo);
+                            Util.CriarLog("RV: " + sRV + " / NF: " + sNF + " inserindo registro de pagamento. csql = " + csql, "clsRecriar", "RecriarXMLMYSQL", false, false, false, false, TipoLog.WSlinear);
                             decimal vFormaPagto = 0;
                             decimal vDadoTroco = 0;
                             decimal desdescpag = 0;
@@ -1666,7 +1666,7 @@ namespace EvneNex.Model
                                 objRetorno.cStat = 9021;
                                 objRetorno.xMotivo = "Recriar XML - Sem registro na tabela de pagamento ou com inconsistencia";
                                 strErros = "Não foi possível localizar registro na tabela de pagamento (logfin).";
-                                Util.CriarLog("RV: " + sRV + " / NF: " + sNF + " não criada - " + strErros, "clsRecriar", "RecriarXMLMYSQL", false, false, false, false, TipoLog.CydeRo);
+                                Util.CriarLog("RV: " + sRV + " / NF: " + sNF + " não criada - " + strErros, "clsRecriar", "RecriarXMLMYSQL", false, false, false, false, TipoLog.WSlinear);
 
                                 if (write != null)
                                 {
@@ -1827,7 +1827,7 @@ namespace EvneNex.Model
                                 File.Move(sAuxArq, PathFile);
                             }
 
-                            Util.CriarLog("RV: " + sRV + " / NF: " + sNF + " recriado com sucesso, arquivo: " + PathFile + " xml: " + xmlRecriar.InnerXml, "clsRecriar", "RecriarXMLMYSQL", false, false, false, false, TipoLog.CydeRo);
+                            Util.CriarLog("RV: " + sRV + " / NF: " + sNF + " recriado com sucesso, arquivo: " + PathFile + " xml: " + xmlRecriar.InnerXml, "clsRecriar", "RecriarXMLMYSQL", false, false, false, false, TipoLog.WSlinear);
                         }
                     }
                     if (dtTeste != null) {
@@ -1837,7 +1837,7 @@ namespace EvneNex.Model
                     {
                         MessageBox.Show("O Processamento foi finalizado. Os arquivos foram gerados em " + sBase + "\\Recriar_XML\\" + DateTime.Now.Date.ToString("ddMMyy") + "\\");
                     }
-                    Util.CriarLog("RV: " + sRV + " / NF: " + sNF + " foi recriado com sucesso!", "", "", false, false, false, false, TipoLog.CydeRo);
+                    Util.CriarLog("RV: " + sRV + " / NF: " + sNF + " foi recriado com sucesso!", "", "", false, false, false, false, TipoLog.WSlinear);
 
                     // Removes the temp file and item table of the last document.
                     if (File.Exists(sAuxArq))

@@ -11,12 +11,9 @@ using System.Linq;
 using System.Xml;
 using System.Xml.Serialization;
 using EvneNex.Services;
-using EvneNex.Converters;
 using VelleTo.Exp;
 using LinearEstruturaXML.NFE.BaseNF.Servicos.RecepcaoEvento;
-using RenveLio.Utilitarios;
 using Microsoft.Win32;
-using EvneNex.External;
 
 namespace EvneNex.Model
 {

@@ -54,7 +54,7 @@ namespace EvneNex.Model
                 short validaRTC = Convert.ToInt16(DBHelper.LerParametro("CYDERO_VALIDA_RTC", true, int.Parse(empresa.Emp_Codigo)));
                 if (validaRTC == 0)
                 {
-                    Util.CriarLog("RTC - Parâmetro não habilitado.", "clsRecriar", "AplicarRTC_Autorizacao", false, false, false, false, TipoLog.CydeRo);
+                    Util.CriarLog("RTC - Parâmetro não habilitado.", "clsRecriar", "AplicarRTC_Autorizacao", false, false, false, false, TipoLog.WSlinear);
                     return false;
                 }
 
@@ -63,7 +63,7 @@ namespace EvneNex.Model
 
                 if (string.IsNullOrWhiteSpace(xml))
                 {
-                    Util.CriarLog("RTC - XML vazio ou nulo.", "clsRecriar", "AplicarRTC_Autorizacao", false, false, false, false, TipoLog.CydeRo);
+                    Util.CriarLog("RTC - XML vazio ou nulo.", "clsRecriar", "AplicarRTC_Autorizacao", false, false, false, false, TipoLog.WSlinear);
                     return false;
                 }
 
@@ -77,7 +77,7 @@ namespace EvneNex.Model
                 var detNodes = doc.SelectNodes("//*[local-name()='det']");
                 if (detNodes == null || detNodes.Count == 0)
                 {
-                    Util.CriarLog("RTC - Nenhum produto encontrado no xml.", "clsRecriar", "AplicarRTC_Autorizacao", false, false, false, false, TipoLog.CydeRo);
+                    Util.CriarLog("RTC - Nenhum produto encontrado no xml.", "clsRecriar", "AplicarRTC_Autorizacao", false, false, false, false, TipoLog.WSlinear);
                     return false;
                 }
 
@@ -86,7 +86,7 @@ namespace EvneNex.Model
                     
                     if (!ValidarCadastroItensRTC(doc, ns, true, "", tipoCodProd, emp))
                     {
-                        Util.CriarLog("RTC - validação de cadastro falhou: Algum iten não cadastrado corretamente.", "clsRecriar", "AplicarRTC_Autorizacao", false, false, false, false, TipoLog.CydeRo);
+                        Util.CriarLog("RTC - validação de cadastro falhou: Algum iten não cadastrado corretamente.", "clsRecriar", "AplicarRTC_Autorizacao", false, false, false, false, TipoLog.WSlinear);
                         return false;
                     }
                 }
@@ -122,7 +122,7 @@ namespace EvneNex.Model
                     var ibsExistente = impostoVazio.SelectSingleNode("*[local-name()='IBSCBS']") as XmlElement;
                     if (ibsExistente != null)
                     {
-                        Util.CriarLog("RTC - Já existe as tags, então aceito o que foi enviado via PDV.", "clsRecriar", "AplicarRTC_Autorizacao", false, false, false, false, TipoLog.CydeRo);
+                        Util.CriarLog("RTC - Já existe as tags, então aceito o que foi enviado via PDV.", "clsRecriar", "AplicarRTC_Autorizacao", false, false, false, false, TipoLog.WSlinear);
                         return true; // já tem as tags, então não precisa criar.
                     }
 
@@ -213,7 +213,7 @@ namespace EvneNex.Model
             }
             catch (Exception ex)
             {
-                Util.CriarLog("Erro: " + ex.Message + " / " + ex.StackTrace, "clsRecriar", "AplicarRTC_Autorizacao", false, true, false, false, TipoLog.CydeRo);
+                Util.CriarLog("Erro: " + ex.Message + " / " + ex.StackTrace, "clsRecriar", "AplicarRTC_Autorizacao", false, true, false, false, TipoLog.WSlinear);
                 return false;
             }
         }
@@ -245,7 +245,7 @@ namespace EvneNex.Model
                         var _cProd = GetText(det, "prod", "cProd");
                         if (string.IsNullOrWhiteSpace(_cProd))
                         {
-                            Util.CriarLog("RTC - validação de cadastro falhou: Item sem cProd na posição " + (i + 1).ToString() + " " + strComplementoLog, "clsRecriar", "ValidarCadastroItensRTC", false, false, false, false, TipoLog.CydeRo);
+                            Util.CriarLog("RTC - validação de cadastro falhou: Item sem cProd na posição " + (i + 1).ToString() + " " + strComplementoLog, "clsRecriar", "ValidarCadastroItensRTC", false, false, false, false, TipoLog.WSlinear);
                             return false;
                         }
 
@@ -263,28 +263,28 @@ namespace EvneNex.Model
                         // CST vazio ou 0 -> erro
                         if (string.IsNullOrEmpty(cstTrim) || cstTrim == "0")
                         {
-                            Util.CriarLog("RTC - validação de cadastro falhou: cProd " + _cProd + ": CST vazio / 0 " + strComplementoLog, "clsRecriar", "ValidarCadastroItensRTC", false, false, false, false, TipoLog.CydeRo);
+                            Util.CriarLog("RTC - validação de cadastro falhou: cProd " + _cProd + ": CST vazio / 0 " + strComplementoLog, "clsRecriar", "ValidarCadastroItensRTC", false, false, false, false, TipoLog.WSlinear);
                             return false; 
                         }
 
                         // ClassTrib vazio ou 0 -> erro
                         if (string.IsNullOrEmpty(cClassTribTrim) || cClassTribTrim == "0")
                         {
-                            Util.CriarLog("RTC - validação de cadastro falhou: ClassTrib vazio/0 com CST informado " + strComplementoLog, "clsRecriar", "ValidarCadastroItensRTC", false, false, false, false, TipoLog.CydeRo);
+                            Util.CriarLog("RTC - validação de cadastro falhou: ClassTrib vazio/0 com CST informado " + strComplementoLog, "clsRecriar", "ValidarCadastroItensRTC", false, false, false, false, TipoLog.WSlinear);
                             return false; 
                         }
 
                         // Regra: o primeiro caractere de CST e ClassTrib devem ser iguais
                         if (cstTrim.Substring(0, 1) != cClassTribTrim.Substring(0, 1))
                         {
-                            Util.CriarLog($"RTC - validação de cadastro falhou: cProd {_cProd}: divergência entre início do CST ({cstTrim.ToString()}) e ClassTrib ({cClassTribTrim.ToString()}) {strComplementoLog}", "clsRecriar", "ValidarCadastroItensRTC", false, false, false, false, TipoLog.CydeRo);
+                            Util.CriarLog($"RTC - validação de cadastro falhou: cProd {_cProd}: divergência entre início do CST ({cstTrim.ToString()}) e ClassTrib ({cClassTribTrim.ToString()}) {strComplementoLog}", "clsRecriar", "ValidarCadastroItensRTC", false, false, false, false, TipoLog.WSlinear);
                             return false;
                         }
 
                         // Valida em st_cbsibs_classtrib: cclasstrib precisa existir e indnfce = 1 (NFC-e)
                         if (!vClassTribNFCe.Contains(cClassTribTrim))
                         {
-                            Util.CriarLog($"RTC - validação de cadastro falhou: cProd: {_cProd} CST: {cstTrim} cclasstrib: {cClassTribTrim} - não aceito para NFC-e (st_cbsibs_classtrib.indnfce <> 1) {strComplementoLog}", "clsRecriar", "ValidarCadastroItensRTC", false, false, false, false, TipoLog.CydeRo);
+                            Util.CriarLog($"RTC - validação de cadastro falhou: cProd: {_cProd} CST: {cstTrim} cclasstrib: {cClassTribTrim} - não aceito para NFC-e (st_cbsibs_classtrib.indnfce <> 1) {strComplementoLog}", "clsRecriar", "ValidarCadastroItensRTC", false, false, false, false, TipoLog.WSlinear);
                             return false;
                         }
                     }
@@ -328,7 +328,7 @@ namespace EvneNex.Model
             }
             catch (Exception ex)
             {
-                Util.CriarLog("Erro: " + ex.Message + " / " + ex.StackTrace, "clsRecriar", "ValidarCadastroItensRTC", false, true, false, false, TipoLog.CydeRo);
+                Util.CriarLog("Erro: " + ex.Message + " / " + ex.StackTrace, "clsRecriar", "ValidarCadastroItensRTC", false, true, false, false, TipoLog.WSlinear);
                 return false;
             }
         }

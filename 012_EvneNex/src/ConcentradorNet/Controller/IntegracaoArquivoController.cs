@@ -10,8 +10,7 @@ using System.IO;
 using System.Linq;
 using System.Reflection;
 using System.Text;
-using EvneNex.Data.Map;
-using EvneNex.Uteis;
+using static EvneNex.Data.Map;
 
 namespace EvneNex.ConcentradorNet.Controller
 {
@@ -225,7 +224,7 @@ namespace EvneNex.ConcentradorNet.Controller
                 //Recupero os diretorios que devem ser enviados...
                 StringBuilder sCriterio = new StringBuilder("select a.extensao,b.* from integracao_arquivos a ");
                 sCriterio.Append("inner join integracao_arquivos_diretorios b on a.id = b.id_integracao_arquivos ");
-                sCriterio.Append($"where a.ativo = 1 and b.filial = {filial} and b.tipodiretorio = {(int)EnumTipoDiretorio.transmissao} and a.id = {idIntegracao}");
+                sCriterio.Append($"where a.ativo = 1 and b.filial = {filial} and b.tipodiretorio = {(int)EnumTipoDiretorio.Transmissao} and a.id = {idIntegracao}");
 
                 IList<MIntegracaoArquivoDiretorio> listaDiretorios = null;
                 using (FiltrosController oFiltros = new FiltrosController())
@@ -265,7 +264,7 @@ namespace EvneNex.ConcentradorNet.Controller
                                 Filial = filial,
                                 Id_Integracao_Arquivos = diretorio.Id_Integracao_Arquivos,
                                 NomeArquivo = file.FullName,
-                                TipoDiretorio = EnumTipoDiretorio.entrada,
+                                TipoDiretorio = EnumTipoDiretorio.Recepcao,
                                 HashArquivo = RecuperaHash(file.FullName),
                                 Erro = "",
                                 Arquivo = File.ReadAllBytes(file.FullName),
@@ -336,7 +335,7 @@ namespace EvneNex.ConcentradorNet.Controller
                 //Recupero o diretorio de entrada para salvar o arquivo...
                 StringBuilder sCriterio = new StringBuilder("select b.* from integracao_arquivos a ");
                 sCriterio.Append("inner join integracao_arquivos_diretorios b on a.id = b.id_integracao_arquivos ");
-                sCriterio.Append($"where b.filial = {filial} and b.tipodiretorio = {(int)EnumTipoDiretorio.entrada} and a.id = {id_Integracao_Arquivo}");
+                sCriterio.Append($"where b.filial = {filial} and b.tipodiretorio = {(int)EnumTipoDiretorio.Recepcao} and a.id = {id_Integracao_Arquivo}");
 
                 IList<MIntegracaoArquivoDiretorio> listaDiretorios = null;
                 using (FiltrosController oFiltros = new FiltrosController())
@@ -422,7 +421,7 @@ namespace EvneNex.ConcentradorNet.Controller
                 }
 
                 //Atualiza os Status dentro do Banco dos arquivos enviados para API...
-                AtualizaStatusArquivos(listaItens, EnumTipoDiretorio.entrada);
+                AtualizaStatusArquivos(listaItens, EnumTipoDiretorio.Recepcao);
             }
             catch (Exception ex)
             {

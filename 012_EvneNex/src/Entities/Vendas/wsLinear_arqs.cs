@@ -14,7 +14,6 @@ using MySql.Data.MySqlClient;
 using EvneNex.DB;
 using EvneNex.Entities.Cadastros;
 using EvneNex.Model;
-using GalnoNor.Model;
 
 namespace EvneNex.Entities.Vendas
 {
@@ -670,7 +669,7 @@ namespace EvneNex.Entities.Vendas
             }
             catch (Exception er)
             {
-                Util.CriarLog("Não foi possível remover chave: " + er.Message + " / " + er.StackTrace, "wsLinear_arqs", "RemoverDadosChaveNormal", BGravaAuditoria: false);
+                Util.CriarLog("Não foi possível remover chave: " + er.Message + " / " + er.StackTrace, "wsLinear_arqs", "RemoverDadosChaveNormal");
                 return false;
             }
         }
