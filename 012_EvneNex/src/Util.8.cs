@@ -34,7 +34,7 @@ namespace EvneNex
                 string pasta = "";
                 DateTime diaAnterior = DateTime.Now;
                 diaAnterior = diaAnterior.AddDays(-1);
-                string pathCustomizado = ResolverPathLogXML(0, TipoPath.Logs_Dia_Anterior);
+                string pathCustomizado = ResolverPathLogXML(0, TipoPath.Logs_Dia_Anterior, TipoDocumento.NFCe);
                 string pathPasta = "\\LogCompactado" + diaAnterior.ToString("dd-MM-yyyy");
                 if (!string.IsNullOrWhiteSpace(pathCustomizado))
                 {
@@ -458,7 +458,7 @@ namespace EvneNex
         /// _strXMLEnvio and may reload or change _xmlDoc. Any failure, including the last fallback,
         /// is logged and gives null.
         /// </summary>
-        public static object SerializarXML(TipoArquivo _tipoArquivo, ref string _strXMLEnvio, ref XmlDocument _xmlDoc)
+        public static dynamic SerializarXML(TipoArquivo _tipoArquivo, ref string _strXMLEnvio, ref XmlDocument _xmlDoc)
         {
             try
             {

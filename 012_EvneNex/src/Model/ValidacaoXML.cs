@@ -36,7 +36,7 @@ namespace EvneNex.Model
             }
             catch (Exception err)
             {
-                EvneNex.Model.Util.CriarLog("Erro: " + err.Message + " / " + err.StackTrace, "Util", "VerificarProtocoloXML", false, true, false, false, TipoLog.WSlinear);
+                EvneNex.Util.CriarLog("Erro: " + err.Message + " / " + err.StackTrace, "Util", "VerificarProtocoloXML", false, true, false, false, TipoLog.WSlinear);
                 return false;
             }
         }
@@ -116,7 +116,7 @@ namespace EvneNex.Model
             }
             catch (Exception err)
             {
-                EvneNex.Model.Util.CriarLog("Erro ao verificar se o arquivo possui protocolo: " + err.Message + " / " + err.StackTrace, "Validacao", "VerificarProtocoloXML_Inutilizacao", false, true, false, false, TipoLog.WSlinear);
+                EvneNex.Util.CriarLog("Erro ao verificar se o arquivo possui protocolo: " + err.Message + " / " + err.StackTrace, "Validacao", "VerificarProtocoloXML_Inutilizacao", false, true, false, false, TipoLog.WSlinear);
                 return false;
             }
         }
@@ -178,7 +178,7 @@ namespace EvneNex.Model
             }
             catch (Exception err)
             {
-                EvneNex.Model.Util.CriarLog("Erro ao verificar se o arquivo possui protocolo: " + err.Message + " / " + err.StackTrace, "Validacao", "VerificarProtocoloXML_Cancelamento", false, true, false, false, TipoLog.WSlinear);
+                EvneNex.Util.CriarLog("Erro ao verificar se o arquivo possui protocolo: " + err.Message + " / " + err.StackTrace, "Validacao", "VerificarProtocoloXML_Cancelamento", false, true, false, false, TipoLog.WSlinear);
                 return false;
             }
         }
@@ -238,7 +238,7 @@ namespace EvneNex.Model
             }
             catch (Exception err)
             {
-                EvneNex.Model.Util.CriarLog("Erro ao verificar se o arquivo possui protocolo: " + err.Message + " / " + err.StackTrace, "Validacao", "VerificarProtocoloXML", false, true, false, false, TipoLog.WSlinear);
+                EvneNex.Util.CriarLog("Erro ao verificar se o arquivo possui protocolo: " + err.Message + " / " + err.StackTrace, "Validacao", "VerificarProtocoloXML", false, true, false, false, TipoLog.WSlinear);
                 return false;
             }
         }
@@ -268,7 +268,7 @@ namespace EvneNex.Model
             }
             catch (Exception err)
             {
-                EvneNex.Model.Util.CriarLog("Erro: " + err.Message + " / " + err.StackTrace, "ValidacaoXML", "ValidarNameSpace", false, false, false, false, TipoLog.WSlinear);
+                EvneNex.Util.CriarLog("Erro: " + err.Message + " / " + err.StackTrace, "ValidacaoXML", "ValidarNameSpace", false, false, false, false, TipoLog.WSlinear);
                 return false;
             }
         }
@@ -335,7 +335,7 @@ namespace EvneNex.Model
             }
             catch (Exception err)
             {
-                EvneNex.Model.Util.CriarLog("Erro: " + err.Message + " / " + err.StackTrace, "ValidacaoXML", "ValidarNameSpace_Inutilizacao", false, false, false, false, TipoLog.WSlinear);
+                EvneNex.Util.CriarLog("Erro: " + err.Message + " / " + err.StackTrace, "ValidacaoXML", "ValidarNameSpace_Inutilizacao", false, false, false, false, TipoLog.WSlinear);
             }
             return false;
         }
@@ -402,7 +402,7 @@ namespace EvneNex.Model
             }
             catch (Exception err)
             {
-                EvneNex.Model.Util.CriarLog("Erro: " + err.Message + " / " + err.StackTrace, "ValidacaoXML", "ValidarNameSpace_Cancelamento", false, false, false, false, TipoLog.WSlinear);
+                EvneNex.Util.CriarLog("Erro: " + err.Message + " / " + err.StackTrace, "ValidacaoXML", "ValidarNameSpace_Cancelamento", false, false, false, false, TipoLog.WSlinear);
             }
             return false;
         }
@@ -465,7 +465,7 @@ namespace EvneNex.Model
             }
             catch (Exception err)
             {
-                EvneNex.Model.Util.CriarLog("Erro: " + err.Message + " / " + err.StackTrace, "ValidacaoXML", "ValidarNameSpace_Autorizacao", false, false, false, false, TipoLog.WSlinear);
+                EvneNex.Util.CriarLog("Erro: " + err.Message + " / " + err.StackTrace, "ValidacaoXML", "ValidarNameSpace_Autorizacao", false, false, false, false, TipoLog.WSlinear);
             }
             return false;
         }
@@ -517,7 +517,7 @@ namespace EvneNex.Model
             }
             catch (Exception err)
             {
-                EvneNex.Model.Util.CriarLog("Erro ao verificar se o arquivo possui assinatura: " + err.Message + " / " + err.StackTrace, "ValidacaoXML", "VerificarAssinaturaXML", false, true, false, false, TipoLog.WSlinear);
+                EvneNex.Util.CriarLog("Erro ao verificar se o arquivo possui assinatura: " + err.Message + " / " + err.StackTrace, "ValidacaoXML", "VerificarAssinaturaXML", false, true, false, false, TipoLog.WSlinear);
                 return false;
             }
         }
@@ -544,7 +544,7 @@ namespace EvneNex.Model
             }
             catch(Exception err)
             {
-                EvneNex.Model.Util.CriarLog("Erro ao verificar se a tag " + _tag + " existe: " + err.Message + " / " + err.StackTrace, "ValidacaoXML", "ValidarTagExiste", false, true, false, false, TipoLog.WSlinear);
+                EvneNex.Util.CriarLog("Erro ao verificar se a tag " + _tag + " existe: " + err.Message + " / " + err.StackTrace, "ValidacaoXML", "ValidarTagExiste", false, true, false, false, TipoLog.WSlinear);
                 return false;
             }
         }

@@ -585,7 +585,7 @@ namespace EvneNex.Model
                     }
                     // This pause runs once per item, so a 50-item sale waits 10 seconds here.
                     Thread.Sleep(200);
-                    tmp = Util.RemoverAcentos(tmp, false, false, "/");
+                    tmp = Util.RemoverAcentos(tmp, false, false, new[] { "/" });
                     writer.WriteElementString("xProd", tmp.Trim());
                 }
                 return true;

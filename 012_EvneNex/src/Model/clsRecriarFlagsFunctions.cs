@@ -533,7 +533,7 @@ namespace EvneNex.Model
                         Util.CriarLog("Meio de pagamento identificado para finalizadora código(" + rsTemp["codigo"].ToString() + "): " + tmp, "clsRecriar", "Pagamento_Layout400", false, false, false, false, TipoLog.WSlinear);
                         tmp = rsTemp3["codMPSATNFCe"].ToString();
                         tmp2 = rsTemp3["indpag"].ToString();
-                        tmpDesc = Util.VerficaNulo(rsTemp3["descpag"].ToString(), "C");
+                        tmpDesc = Convert.ToString(Util.VerficaNulo(rsTemp3["descpag"].ToString(), "C"));
                     }
 
                     if (tmp.Trim() == "")
