@@ -646,6 +646,40 @@ namespace LinearMonitorCommons
         /// </summary>
         /// <param name="formato">Formato</param>
         /// <returns></returns>
+        /// <summary>
+        /// Formatos de data nomeados usados pelos processamentos do monitor.
+        /// </summary>
+        public enum FormatoData { Usa, FormataUS, DataHora, DataHoraSql, DataHoraMilessegundosSql, HoraSql }
+        public enum TipoData { DATA_AMERICANA, DATA_HORA_MYSQL }
+        public enum TipoUsoData { DATA, DATA_HORA }
+
+        /// <summary>
+        /// Data no formato do MySQL (yyyy-MM-dd).
+        /// </summary>
+        public static String FormataData(DateTime date) => FormataData(date, DataFormato.MysqlData);
+
+        public static String FormataData(DateTime date, FormatoData formato)
+        {
+            switch (formato)
+            {
+                case FormatoData.DataHora:
+                case FormatoData.DataHoraSql:
+                    return FormataData(date, DataFormato.MysqlDataHora);
+                case FormatoData.DataHoraMilessegundosSql:
+                    return String.Format("{0:yyyy-MM-dd HH:mm:ss.fff}", date);
+                case FormatoData.HoraSql:
+                    return FormataData(date, DataFormato.Hora);
+                default:
+                    return FormataData(date, DataFormato.MysqlData);
+            }
+        }
+
+        public static String FormataData(DateTime date, TipoData formato)
+            => FormataData(date, formato == TipoData.DATA_HORA_MYSQL ? DataFormato.MysqlDataHora : DataFormato.MysqlData);
+
+        public static String FormataData(DateTime date, TipoUsoData formato)
+            => formato == TipoUsoData.DATA_HORA ? String.Format("{0:dd/MM/yyyy HH:mm:ss}", date) : FormataData(date, DataFormato.MysqlData);
+
         public static String FormataData(int formato)
         {
             // Uses the database clock, so it needs a working connection.

@@ -8,6 +8,7 @@ namespace EvneNex.DB
     {
         mysql,
         velrivel,
-        repositorio
+        repositorio,
+        help_gman
     }
 }

@@ -78,6 +78,7 @@ namespace LinearMonitorCommons.DB
             mysql = 0,
             velrivel = 1,
             repositorio = 2,
+            help_gman = 3,
         }
     }
 
