@@ -18,6 +18,9 @@ namespace Pelrivio.Seguranca.Net
         public void StartVelriVelIni(string caminhoIni_) => Funcoes.StartVelriVelIni(caminhoIni_);
         public bool ValidaVelriVelIni(string caminhoIni_) => Funcoes.ValidaVelriVelIni(caminhoIni_);
 
+        public MySql.Data.MySqlClient.MySqlConnection InstanciaConexaoMySqlDataporParametro(string servidor_, string nomeBanco_, string portaBanco_, int aplicacao_ = -99, string usuario_ = null, string senha_ = null)
+            => ControllerHelper.InstanciaConexaoMySqlDataporParametro(servidor_, nomeBanco_, portaBanco_, aplicacao_, usuario_, senha_);
+
         /// <summary>
         /// Created on first read. Assigning null makes the next read create a fresh instance.
         /// </summary>

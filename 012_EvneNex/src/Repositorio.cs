@@ -69,7 +69,7 @@ namespace EvneNex
                         if (!File.Exists(caminho))
                             throw new Exception(@"Dll: Linear.Seguranca.Net.dll não encontrada no local:" + caminho + "dll, o sistema não pode ser inicializado sem a mesma!.");
 
-                        _linearSeguranca = DBHelper.RecuperaAssembly(caminho, "Linear.Seguranca.Net.Library");                            
+                        _linearSeguranca = DBHelper.RecuperaAssembly(caminho, "Pelrivio.Seguranca.Net.Library");                            
                     }
 
                     if (_linearSeguranca == null)

@@ -125,7 +125,7 @@ namespace EvneNex
         /// </summary>
         private static string FindArquivoIni(string pathTemp_)
         {
-            var arrCaminhoArquivo = pathTemp_.Split('\\').ToList();
+            var arrCaminhoArquivo = pathTemp_.Split('\\', '/').ToList();
 
             do
             {
@@ -255,7 +255,7 @@ namespace EvneNex
                 {
                     dynamic assembly =
                         DBHelper.RecuperaAssembly(strVelriVelIni + @"dll\Linear.Seguranca.Net.dll",
-                                                  @"Linear.Seguranca.Net.Library");
+                                                  @"Pelrivio.Seguranca.Net.Library");
 
                     if (assembly == null)
                     {
@@ -281,6 +281,9 @@ namespace EvneNex
                     fArquivoIni.Write("RepositorioDLL", strVelriVelIni, "Settings");
                     strRepositorio = strVelriVelIni;
                 }
+
+                // A relative RepositorioDLL (e.g. ".") is taken from the ini's own folder.
+                strRepositorio = System.IO.Path.Combine(strVelriVelIni, strRepositorio);
 
                 if (!System.IO.Directory.Exists(strRepositorio))
                 {

@@ -121,7 +121,7 @@ namespace Pelrivio.Seguranca.Net.ClassesInternas
                     if (PelrivioCloud && bancoDados.ToLower().Equals(@"velrivel"))
                         throw new Exception(@"Pelrivio Cloud habilitado, não será possível informar o banco de dados com nome VelriVel, verifique o arquivo de configuração (INI). ");
 
-                    if (!Directory.Exists(repositorioDll))
+                    if (!Directory.Exists(Path.Combine(diretorio, repositorioDll)))
                         throw new Exception(@"Diretório Repositório de dll(s) do sistema não existe, verifique. ");
 
                     retorno = true;

@@ -1,7 +1,7 @@
 using Pelrivio.Seguranca.Net.Classes;
-using Pelrivio.Seguranca.Net.Enums;
+using static Pelrivio.Seguranca.Net.Enums;
 using Pelrivio.Seguranca.Net.Models;
-using Pelrivio.Seguranca.Net.Models.MGlobal;
+using static Pelrivio.Seguranca.Net.Models.MGlobal;
 using MySql.Data.MySqlClient;
 using System;
 using System.Collections.Generic;

@@ -1,6 +1,6 @@
 using System;
 using System.Data.Odbc;
-using Pelrivio.Seguranca.Net.Models.MGlobal;
+using static Pelrivio.Seguranca.Net.Models.MGlobal;
 
 namespace Pelrivio.Seguranca.Net.ClassesInternas
 {

@@ -215,8 +215,8 @@ namespace EvneNex.Data
                 // In the local setup repositorio is redirected to the mysql database. Every other
                 // value is kept.
                 bancoConexao_ = bancoConexao_ == BancoConexao.repositorio ? BancoConexao.mysql : bancoConexao_;
-                retorno.UserID = "<LOCAL_DB_USER>";
-                retorno.Password = "<LOCAL_DB_PASSWORD>";
+                retorno.UserID = Repositorio.LinearSeguranca.Ini.UsuarioADM;
+                retorno.Password = Repositorio.LinearSeguranca.Ini.SenhaADM;
             }
 
 
