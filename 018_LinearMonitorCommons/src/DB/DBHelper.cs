@@ -79,6 +79,29 @@ namespace LinearMonitorCommons.DB
             velrivel = 1,
             repositorio = 2,
             help_gman = 3,
+
+            // Other names the monitor's modules use for the store database (velrivel).
+            BDLinear = 1,
+            BDMonitor = 1,
+            Cadastro = 1,
+            CentralNegocios = 1,
+            CONNSecundaria = 1,
+            Dados01 = 1,
+            DBMySQL = 1,
+            Entidade = 1,
+            Linear = 1,
+            LinearMonitor = 1,
+            LinearPrincipal = 1,
+            Local = 1,
+            Magnus = 1,
+            MYSQL = 1,
+            MySql = 1,
+            Mysql = 1,
+            NEW = 1,
+            Principal = 1,
+            SG = 1,
+            ViaSoft = 1,
+            WebService = 1,
         }
     }
 
