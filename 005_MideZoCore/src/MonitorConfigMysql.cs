@@ -25,7 +25,7 @@ internal class MonitorConfigMysql
                                        SELECT * FROM {Ini.NomeBanco}.help_gman 
                                        where customer_id = '{cnpj}' ";
 
-            using (var con = DBHelper.ConexaoBD(BancoConexao.Repositorio))
+            using (var con = DBHelper.ConexaoBD(BancoConexao.repositorio))
             {
                 // The drop runs first so CREATE TABLE IF NOT EXISTS always rebuilds and reloads
                 // the table instead of keeping the old rows.

@@ -311,7 +311,7 @@ namespace MideZo
 
             try
             {
-                using (var conexao = DBHelper.ConexaoBD(BancoConexao.db2))
+                using (var conexao = DBHelper.ConexaoBD(BancoConexao.repositorio))
                 {
 
                     if (!DBHelper.TabelaExistente("help_gman", conexao))
@@ -429,7 +429,7 @@ namespace MideZo
         {
             try
             {
-                using (var conexao = DBHelper.ConexaoBD(BancoConexao.db2))
+                using (var conexao = DBHelper.ConexaoBD(BancoConexao.repositorio))
                 {
                     // A missing repository table reads as "no row" instead of a query error.
                     if (!DBHelper.TabelaExistente("help_gman", conexao))
@@ -503,7 +503,7 @@ namespace MideZo
                     // ... from MySQL.user". All others use ExecutaQuery's default connection.
                     if (query.ToLower().IndexOf("mysql.") >= 0)
                     {
-                        using (var conexao = DBHelper.ConexaoBD(BancoConexao.db2))
+                        using (var conexao = DBHelper.ConexaoBD(BancoConexao.repositorio))
                         {
                             InserirScripNaTabelaMigration(id, BaseModel.ExecutaQuery(query, conexao));
                         }

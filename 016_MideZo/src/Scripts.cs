@@ -1425,7 +1425,7 @@ $"                     ) ENGINE={Ini.Engine} ";
                 }
 
                 // The using block disposes the connection even when the query throws.
-                using (var con = DBHelper.ConexaoBD(BancoConexao.Repositorio))
+                using (var con = DBHelper.ConexaoBD(BancoConexao.repositorio))
                 {
                     BaseModel.ExecutaQuery(SQL_CREATE_TABELA_HELP_GMAN, con);
                 }
@@ -1452,7 +1452,7 @@ $"                     ) ENGINE={Ini.Engine} ";
                     BaseModel.ExecutaQuery(SQL_CREATE_TABELA_MIGRATION);
                 }
 
-                if (!DBHelper.ExisteCampoTabela("migration", "versao", BancoConexao.Repositorio))
+                if (!DBHelper.ExisteCampoTabela("migration", "versao", BancoConexao.repositorio))
                 {
                     BaseModel.ExecutaQuery("ALTER TABLE migration CHANGE COLUMN versao versao VARCHAR(50) NOT NULL DEFAULT ''");
                 }
