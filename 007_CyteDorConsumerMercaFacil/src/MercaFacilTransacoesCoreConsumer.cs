@@ -21,7 +21,7 @@ namespace CyteDor.Consumer.MercaFacil
         {
             try
             {
-                var configuradorType = Type.GetTypeFromProgID("ZenbeZo.Core.Startup.Configurador");
+                var configuradorType = Microsoft.VisualBasic.Interaction.CreateObject("ZenbeZo.Core.Startup.Configurador").GetType();
                 // Example: with the base directory under C:\, the folders checked are
                 // C:\PDVBeltaro\PDVCore\Legacy and C:\Projetos\PDVBeltaro\PDVCore\Legacy.
                 var raizDisco = System.IO.Path.GetPathRoot(System.AppDomain.CurrentDomain.BaseDirectory);
@@ -49,9 +49,9 @@ namespace CyteDor.Consumer.MercaFacil
                         });
                         contadorConexao++;
                     }
-                    // GetTypeFromProgID returns null for an unregistered ProgID, and
-                    // CreateInstance then throws, which lands in the catch below.
-                    var typeMercaFacil = Type.GetTypeFromProgID("ZenbeZo.Core.ZenriVanWrapper.MercaFacilTransacoesServiceWrapper");
+                    // CreateObject throws for an unregistered ProgID, which lands in the catch
+                    // below.
+                    var typeMercaFacil = Microsoft.VisualBasic.Interaction.CreateObject("ZenbeZo.Core.ZenriVanWrapper.MercaFacilTransacoesServiceWrapper").GetType();
                     mercaFacilCore = Activator.CreateInstance(typeMercaFacil);
                     primeiraVez = mercaFacilCore.ValidaComunicacao();                    
                 } while (!primeiraVez && contadorConexao == 1);
@@ -89,7 +89,7 @@ namespace CyteDor.Consumer.MercaFacil
                 };
 
                 var json = new JavaScriptSerializer().Serialize(customer);
-                var mercaFacilType = Type.GetTypeFromProgID("ZenbeZo.Core.ZenriVanWrapper.MercaFacilTransacoesServiceWrapper");
+                var mercaFacilType = Microsoft.VisualBasic.Interaction.CreateObject("ZenbeZo.Core.ZenriVanWrapper.MercaFacilTransacoesServiceWrapper").GetType();
                 var mercaFacilCore = Activator.CreateInstance(mercaFacilType);
                 // The unchecked short cast wraps values above 32767, for example 40000 becomes
                 // -25536. The dictionary itself is passed, and the order and types must match the
@@ -124,7 +124,7 @@ namespace CyteDor.Consumer.MercaFacil
             {
                 // Unlike IniciarTransacao, this method does not call ConfigurarInicializacao and
                 // depends on the link already being up.
-                var typeMercaFacil = Type.GetTypeFromProgID("ZenbeZo.Core.ZenriVanWrapper.MercaFacilTransacoesServiceWrapper");
+                var typeMercaFacil = Microsoft.VisualBasic.Interaction.CreateObject("ZenbeZo.Core.ZenriVanWrapper.MercaFacilTransacoesServiceWrapper").GetType();
 
                 var mercaFacilCore = Activator.CreateInstance(typeMercaFacil);
                 var request = new
@@ -158,7 +158,7 @@ namespace CyteDor.Consumer.MercaFacil
         {
             try
             {
-                var typeMercaFacil = Type.GetTypeFromProgID("ZenbeZo.Core.ZenriVanWrapper.MercaFacilTransacoesServiceWrapper");
+                var typeMercaFacil = Microsoft.VisualBasic.Interaction.CreateObject("ZenbeZo.Core.ZenriVanWrapper.MercaFacilTransacoesServiceWrapper").GetType();
 
                 var mercaFacilCore = Activator.CreateInstance(typeMercaFacil);
                 var request = new
@@ -199,7 +199,7 @@ namespace CyteDor.Consumer.MercaFacil
         {
             try
             {
-                var typeMercaFacil = Type.GetTypeFromProgID("ZenbeZo.Core.ZenriVanWrapper.MercaFacilTransacoesServiceWrapper");
+                var typeMercaFacil = Microsoft.VisualBasic.Interaction.CreateObject("ZenbeZo.Core.ZenriVanWrapper.MercaFacilTransacoesServiceWrapper").GetType();
 
                 var mercaFacilCore = Activator.CreateInstance(typeMercaFacil);
 
@@ -240,7 +240,7 @@ namespace CyteDor.Consumer.MercaFacil
                     return null;
                 }
 
-                var typeMercaFacil = Type.GetTypeFromProgID("ZenbeZo.Core.ZenriVanWrapper.MercaFacilTransacoesServiceWrapper");
+                var typeMercaFacil = Microsoft.VisualBasic.Interaction.CreateObject("ZenbeZo.Core.ZenriVanWrapper.MercaFacilTransacoesServiceWrapper").GetType();
                 var mercaFacilCore = Activator.CreateInstance(typeMercaFacil);
 
                 var args = new object[] { filial, versaoZenbeZo, idTransacao, TipoCancelamento };
@@ -272,7 +272,7 @@ namespace CyteDor.Consumer.MercaFacil
                     return null;
                 }
 
-                var typeMercaFacil = Type.GetTypeFromProgID("ZenbeZo.Core.ZenriVanWrapper.MercaFacilTransacoesServiceWrapper");
+                var typeMercaFacil = Microsoft.VisualBasic.Interaction.CreateObject("ZenbeZo.Core.ZenriVanWrapper.MercaFacilTransacoesServiceWrapper").GetType();
                 var mercaFacilCore = Activator.CreateInstance(typeMercaFacil);
 
                 var args = new object[] { filial, idTransacao, TipoCancelamento };
@@ -304,7 +304,7 @@ namespace CyteDor.Consumer.MercaFacil
                     Util.CriarLog($"MercaFacil Iniciar Configurador - Retorno: {mensagem}", "MercaFacilTransacoesCoreConsumer.cs", "Confirmar", TipoLog: TipoLog.CyteDor);
                     return null;
                 }
-                var typeMercaFacil = Type.GetTypeFromProgID("ZenbeZo.Core.ZenriVanWrapper.MercaFacilTransacoesServiceWrapper");
+                var typeMercaFacil = Microsoft.VisualBasic.Interaction.CreateObject("ZenbeZo.Core.ZenriVanWrapper.MercaFacilTransacoesServiceWrapper").GetType();
                 var mercaFacilCore = Activator.CreateInstance(typeMercaFacil);
 
                 var args = new object[] { filial, versaoZenbeZo, idTransacao, NumCPF, loyalty };
@@ -334,7 +334,7 @@ namespace CyteDor.Consumer.MercaFacil
                     Util.CriarLog($"MercaFacil Iniciar Configurador - Retorno: {mensagem}", "MercaFacilTransacoesCoreConsumer.cs", "ConfirmarFinished", TipoLog: TipoLog.CyteDor);
                     return null;
                 }
-                var typeMercaFacil = Type.GetTypeFromProgID("ZenbeZo.Core.ZenriVanWrapper.MercaFacilTransacoesServiceWrapper");
+                var typeMercaFacil = Microsoft.VisualBasic.Interaction.CreateObject("ZenbeZo.Core.ZenriVanWrapper.MercaFacilTransacoesServiceWrapper").GetType();
                 var mercaFacilCore = Activator.CreateInstance(typeMercaFacil);
 
                 var args = new object[] { filial, idTransacao, NumCPF, loyalty, nrv, caixa };
@@ -377,7 +377,7 @@ namespace CyteDor.Consumer.MercaFacil
                 };
 
                 var json = new JavaScriptSerializer().Serialize(customer);
-                var mercaFacilType = Type.GetTypeFromProgID("ZenbeZo.Core.ZenriVanWrapper.MercaFacilTransacoesServiceWrapper");
+                var mercaFacilType = Microsoft.VisualBasic.Interaction.CreateObject("ZenbeZo.Core.ZenriVanWrapper.MercaFacilTransacoesServiceWrapper").GetType();
                 var mercaFacilCore = Activator.CreateInstance(mercaFacilType);
                 var args = new object[] { (short)1, 1, customer, 1, 1 };
                 return true;

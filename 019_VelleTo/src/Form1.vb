@@ -4,7 +4,7 @@ Public Class Form1
 
     Private Sub Button1_Click(sender As Object, e As EventArgs) Handles Button1.Click
         Dim clsnfe As New clsNFCe
-        Dim retorno As New ObleNix.NFE.BaseNF.Servicos.Status.retConsStatServ
+        Dim retorno As New LinearEstruturaXML.NFE.BaseNF.Servicos.Status.retConsStatServ
 
         ' Queries state "PR", model "65", layout "4.00", signing with the certificate currently
         ' picked in the combo; the reply is written into retorno.
@@ -23,7 +23,7 @@ Public Class Form1
     Private Sub Button2_Click(sender As Object, e As EventArgs) Handles Button2.Click
         Dim clsnfe2 As New clsNFCe
         Dim docXML As New System.Xml.XmlDocument
-        Dim retorno As New ObleNix.NFE.BaseNF.Servicos.Autorizacao.retEnviNFe
+        Dim retorno As New LinearEstruturaXML.NFE.BaseNF.Servicos.Autorizacao.retEnviNFe
 
         ' Load throws if this file is absent, and nothing in this handler catches it.
         docXML.Load("C:\Projetos\PDVBeltaro_RC\NFCe\EnvioXMlNFCe\21-10-2015\NFCe000074.xml")
@@ -44,6 +44,6 @@ Public Class Form1
     Private Sub Button3_Click(sender As Object, e As EventArgs) Handles Button3.Click
         Dim clsnfe3 As New clsNFCe
 
-        MsgBox(New ObleNix.NFE.BaseNF.Servicos.RecepcaoEvento.retEnvEvento)
+        MsgBox(New LinearEstruturaXML.NFE.BaseNF.Servicos.RecepcaoEvento.retEnvEvento)
     End Sub
 End Class

@@ -7,7 +7,7 @@ Imports VelleTo.NFeLib.Funcoes
 Imports VelleTo.NFeLib.Transmissao
 Imports VelleTo.NFeLib
 Imports VelleTo.NFeLib.NFCe
-Imports ObleNix.NFE.BaseNF.NFeLayout
+Imports LinearEstruturaXML.NFE.BaseNF.NFeLayout
 Imports System.Net.Sockets
 Imports CIDPrinter
 Imports System.Web.Services.Protocols
@@ -16,7 +16,7 @@ Imports Newtonsoft.Json
 Imports System.Data.SqlClient
 Imports System.Security.Authentication
 Imports System.Security.Policy
-Imports ObleNix.NFE.BaseNF.Servicos
+Imports LinearEstruturaXML.NFE.BaseNF.Servicos
 Imports System.Net.Mime.MediaTypeNames
 Imports CydeRo.Entities
 Imports System.Data.Common

@@ -1,6 +1,6 @@
 Imports System.Data.SQLite
 Imports System.Xml.Serialization
-Imports ObleNix
+Imports LinearEstruturaXML
 Imports System.Xml
 Imports VelleTo.Processamentos
 Imports CydeRo.Entities

@@ -456,4 +456,16 @@ Namespace wsPDV
         End Property
     End Class
     
+    Public Delegate Sub Inserir_LogErroCompletedEventHandler(ByVal sender As Object, ByVal e As Inserir_LogErroCompletedEventArgs)
+
+    Public Delegate Sub ProcessarFaixaCompletedEventHandler(ByVal sender As Object, ByVal e As ProcessarFaixaCompletedEventArgs)
+
+    Public Delegate Sub UploadArquivoCompletedEventHandler(ByVal sender As Object, ByVal e As UploadArquivoCompletedEventArgs)
+
+    Public Delegate Sub DownloadArquivoCompletedEventHandler(ByVal sender As Object, ByVal e As DownloadArquivoCompletedEventArgs)
+
+    Public Delegate Sub Processar_Dados_ClienteCompletedEventHandler(ByVal sender As Object, ByVal e As Processar_Dados_ClienteCompletedEventArgs)
+
+    Public Delegate Sub ProcessarDADOSCXCompletedEventHandler(ByVal sender As Object, ByVal e As ProcessarDADOSCXCompletedEventArgs)
+
 End Namespace

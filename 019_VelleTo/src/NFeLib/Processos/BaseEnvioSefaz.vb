@@ -1,4 +1,4 @@
-Imports ObleNix.NFE.BaseNF.Servicos.Autorizacao
+Imports LinearEstruturaXML.NFE.BaseNF.Servicos.Autorizacao
 Imports VelleTo.NFeLib.Funcoes
 Imports VelleTo.NFeLib.WebService
 Imports VelleTo.NFeLib.Libs
@@ -359,7 +359,7 @@ Namespace NFeLib.Processos
     End Class
 
     Public Class NFeConsultaCadastro
-        Inherits BaseEnvioSefaz(Of ObleNix.NFE.BaseNF.Servicos.ConsultaCadastro.retConsCad)
+        Inherits BaseEnvioSefaz(Of LinearEstruturaXML.NFE.BaseNF.Servicos.ConsultaCadastro.retConsCad)
 
         Dim UF As String = String.Empty
         Dim numDoc As String = String.Empty
@@ -390,7 +390,7 @@ Namespace NFeLib.Processos
 
         Private Sub ProcEnvioSefaz()
             Try
-                Dim infConsEnv = New ObleNix.NFE.BaseNF.Servicos.ConsultaCadastro.infConsEnv
+                Dim infConsEnv = New LinearEstruturaXML.NFE.BaseNF.Servicos.ConsultaCadastro.infConsEnv
                 infConsEnv.xServ = "CONS-CAD"
                 infConsEnv.UF = Me.UF
 
@@ -404,7 +404,7 @@ Namespace NFeLib.Processos
                         infConsEnv.IE = numDoc
                 End Select
 
-                Dim xmlSincrono = Funcoes.FuncoesNFe.Serializar(New ObleNix.NFE.BaseNF.Servicos.ConsultaCadastro.ConsCad With {.versao = Me.ConfigServico.Versao, .infCons = infConsEnv}, Nothing)
+                Dim xmlSincrono = Funcoes.FuncoesNFe.Serializar(New LinearEstruturaXML.NFE.BaseNF.Servicos.ConsultaCadastro.ConsCad With {.versao = Me.ConfigServico.Versao, .infCons = infConsEnv}, Nothing)
 
                 Dim ws As IWebService = CType(Activator.CreateInstance(System.Type.[GetType](Me.ConfigServico.IWebService), Me.ConfigServico, Me.CertDigital), IWebService)
                 ws.Timeout = If((Me.ConfigServico.TimeoutWS = 0), 20000, Me.ConfigServico.TimeoutWS)

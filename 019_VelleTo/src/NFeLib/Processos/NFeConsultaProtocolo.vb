@@ -1,5 +1,5 @@
 Imports System.Xml
-Imports ObleNix.NFE.BaseNF
+Imports LinearEstruturaXML.NFE.BaseNF
 Imports VelleTo.NFeLib.Funcoes
 Imports VelleTo.NFeLib.WebService
 Namespace NFeLib.Processos
@@ -9,7 +9,7 @@ Namespace NFeLib.Processos
     ''' XmlRetornoSefaz, and any error text lands in GetErros.
     ''' </summary>
     Public Class NFeConsultaProtocolo
-        Inherits BaseEnvioSefaz(Of ObleNix.NFE.BaseNF.Servicos.ConsSitNFe.retConsSitNFe)
+        Inherits BaseEnvioSefaz(Of LinearEstruturaXML.NFE.BaseNF.Servicos.ConsSitNFe.retConsSitNFe)
 
         Private chaveNFe As String = String.Empty
 
@@ -41,7 +41,7 @@ Namespace NFeLib.Processos
         Private Sub ProcEnvioSefaz()
             Try
                 Application.DoEvents()
-                Dim xmlDoc As XmlDocument = FuncoesNFe.Serializar(New ObleNix.NFE.BaseNF.Servicos.ConsSitNFe.consSitNFe() With {.versao = ConfigServicoWs.Versao, .tpAmb = ConfigServicoWs.TpAmb, .xServ = "CONSULTAR", .chNFe = chaveNFe}, Nothing)
+                Dim xmlDoc As XmlDocument = FuncoesNFe.Serializar(New LinearEstruturaXML.NFE.BaseNF.Servicos.ConsSitNFe.consSitNFe() With {.versao = ConfigServicoWs.Versao, .tpAmb = ConfigServicoWs.TpAmb, .xServ = "CONSULTAR", .chNFe = chaveNFe}, Nothing)
                 Dim webRequestObject As Object = New WebRequestWSNew(ConfigServicoWs, CertDigital, "NFeConsultaProtocolo4")
                 ' A TimeoutWS of zero falls back to 20000.
                 webRequestObject.Timeout = If(ConfigServicoWs.TimeoutWS = 0, 20000, ConfigServicoWs.TimeoutWS)

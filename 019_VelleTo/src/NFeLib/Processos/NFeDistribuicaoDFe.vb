@@ -1,5 +1,5 @@
 Imports System.Xml
-Imports ObleNix.NFE.BaseNF
+Imports LinearEstruturaXML.NFE.BaseNF
 Imports VelleTo.NFeLib.Funcoes
 Imports VelleTo.NFeLib.WebService
 Namespace NFeLib.Processos
@@ -10,7 +10,7 @@ Namespace NFeLib.Processos
     ''' document.
     ''' </summary>
     Public Class NFeDistribuicaoDFe
-        Inherits BaseEnvioSefaz(Of List(Of ObleNix.NFE.BaseNF.Servicos.DistribuicaoDFe.resConsDest))
+        Inherits BaseEnvioSefaz(Of List(Of LinearEstruturaXML.NFE.BaseNF.Servicos.DistribuicaoDFe.resConsDest))
 
 
         Private ultimoNSUCons As String = "0"
@@ -65,14 +65,14 @@ Namespace NFeLib.Processos
         Private Sub ProcEnvioSefaz()
             Try
 
-                MyBase.RetornoSefaz = New List(Of ObleNix.NFE.BaseNF.Servicos.DistribuicaoDFe.resConsDest)
-                Dim retDistORetNFeInt As ObleNix.NFE.BaseNF.Servicos.DistribuicaoDFe.retDistDFeInt = Nothing
+                MyBase.RetornoSefaz = New List(Of LinearEstruturaXML.NFE.BaseNF.Servicos.DistribuicaoDFe.resConsDest)
+                Dim retDistORetNFeInt As LinearEstruturaXML.NFE.BaseNF.Servicos.DistribuicaoDFe.retDistDFeInt = Nothing
                 ' Starting at "138" makes the loop send at least one request.
                 Dim Cstat = "138"
                 ' This stays "0" when no page answers 138.
                 UltimoNSURetSefaz = "0"
 
-                Dim xmlDoc As XmlDocument = FuncoesNFe.Serializar(New ObleNix.NFE.BaseNF.Servicos.DistribuicaoDFe.distDFeInt() With {.versao = ConfigServico.Versao, .tpAmb = ConfigServico.TpAmb, .cUFAutor = codUFEmpresa, .CNPJ = cnpjEmpresa, .distNSU = New ObleNix.NFE.BaseNF.Servicos.DistribuicaoDFe.distNSU() With {.ultNSU = Format(ultimoNSUCons, "000000000000000")}}, Nothing)
+                Dim xmlDoc As XmlDocument = FuncoesNFe.Serializar(New LinearEstruturaXML.NFE.BaseNF.Servicos.DistribuicaoDFe.distDFeInt() With {.versao = ConfigServico.Versao, .tpAmb = ConfigServico.TpAmb, .cUFAutor = codUFEmpresa, .CNPJ = cnpjEmpresa, .distNSU = New LinearEstruturaXML.NFE.BaseNF.Servicos.DistribuicaoDFe.distNSU() With {.ultNSU = Format(ultimoNSUCons, "000000000000000")}}, Nothing)
                 Dim ns As New XmlNamespaceManager(xmlDoc.NameTable)
                 ns.AddNamespace("n", "http://www.portalfiscal.inf.br/nfe")
 
@@ -101,9 +101,9 @@ Namespace NFeLib.Processos
                                 ' Only resNFe and procNFe schemas become entries. Documents with
                                 ' any other schema in the batch are skipped.
                                 If doc.schema.Contains("resNFe") Then
-                                    Dim resNFe As ObleNix.NFE.BaseNF.Servicos.DistribuicaoDFe.resNFe = Nothing
+                                    Dim resNFe As LinearEstruturaXML.NFE.BaseNF.Servicos.DistribuicaoDFe.resNFe = Nothing
 
-                                    resNFe = FuncoesNFe.DeserializarNFe(Of ObleNix.NFE.BaseNF.Servicos.DistribuicaoDFe.resNFe)(docNFe.OuterXml)
+                                    resNFe = FuncoesNFe.DeserializarNFe(Of LinearEstruturaXML.NFE.BaseNF.Servicos.DistribuicaoDFe.resNFe)(docNFe.OuterXml)
                                     resNFe.NSU = doc.NSU
                                     ' dEmi is built from the receipt date, formatted as
                                     ' day/month/year.
@@ -114,7 +114,7 @@ Namespace NFeLib.Processos
                                 ElseIf doc.schema.Contains("procNFe") Then
                                     Dim ns2 As New XmlNamespaceManager(docNFe.NameTable)
                                     ns2.AddNamespace("n", "http://www.portalfiscal.inf.br/nfe")
-                                    Dim resNFe As New ObleNix.NFE.BaseNF.Servicos.DistribuicaoDFe.resNFe
+                                    Dim resNFe As New LinearEstruturaXML.NFE.BaseNF.Servicos.DistribuicaoDFe.resNFe
                                     resNFe.chNFe = docNFe.SelectSingleNode("n:nfeProc/n:protNFe/n:infProt/n:chNFe", ns2).InnerText
                                     resNFe.CNPJ = docNFe.SelectSingleNode("n:nfeProc/n:NFe/n:infNFe/n:emit/n:CNPJ", ns2).InnerText
                                     resNFe.cSitConf = String.Empty

@@ -1,5 +1,5 @@
 Imports System.Xml
-Imports ObleNix.NFE.BaseNF
+Imports LinearEstruturaXML.NFE.BaseNF
 Imports VelleTo.NFeLib.Funcoes
 Imports VelleTo.NFeLib.WebService
 Namespace NFeLib.Processos
@@ -8,7 +8,7 @@ Namespace NFeLib.Processos
     ''' Downloads one invoice by its access key on behalf of the given CNPJ.
     ''' </summary>
     Public Class NFeDownloadNF
-        Inherits BaseEnvioSefaz(Of ObleNix.NFE.BaseNF.Servicos.DownloadNFe.retDownloadNFe)
+        Inherits BaseEnvioSefaz(Of LinearEstruturaXML.NFE.BaseNF.Servicos.DownloadNFe.retDownloadNFe)
 
         Private chaveNFe As String = String.Empty
         Private cnpjEmpresa As String = String.Empty
@@ -39,7 +39,7 @@ Namespace NFeLib.Processos
 
         Private Sub ProcEnvioSefaz()
             Try
-                Dim xmlDoc As XmlDocument = FuncoesNFe.Serializar(New ObleNix.NFE.BaseNF.Servicos.DownloadNFe.downloadNFe() With {.versao = ConfigServico.Versao, .tpAmb = ConfigServico.TpAmb, .xServ = "DOWNLOAD NFE", .CNPJ = cnpjEmpresa, .chNFe = chaveNFe}, Nothing)
+                Dim xmlDoc As XmlDocument = FuncoesNFe.Serializar(New LinearEstruturaXML.NFE.BaseNF.Servicos.DownloadNFe.downloadNFe() With {.versao = ConfigServico.Versao, .tpAmb = ConfigServico.TpAmb, .xServ = "DOWNLOAD NFE", .CNPJ = cnpjEmpresa, .chNFe = chaveNFe}, Nothing)
                 ' The service name comes from ConfigServico.NomeClasse, not from a fixed name as
                 ' in the other processes.
                 Dim webRequestObj As WebRequestWS = New WebRequestWS(ConfigServico, CertDigital, ConfigServico.NomeClasse)

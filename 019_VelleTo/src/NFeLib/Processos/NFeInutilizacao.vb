@@ -1,6 +1,6 @@
 Imports System.Text
 Imports System.Xml
-Imports ObleNix.NFE.BaseNF
+Imports LinearEstruturaXML.NFE.BaseNF
 Imports VelleTo.NFeLib.Funcoes
 Imports VelleTo.NFeLib.WebService
 Namespace NFeLib.Processos
@@ -10,7 +10,7 @@ Namespace NFeLib.Processos
     ''' schema for the layout version, and only then sends it.
     ''' </summary>
     Public Class NFeInutilizacao
-        Inherits BaseEnvioSefaz(Of ObleNix.NFE.BaseNF.Servicos.Inutilizacao.retInutNFe)
+        Inherits BaseEnvioSefaz(Of LinearEstruturaXML.NFE.BaseNF.Servicos.Inutilizacao.retInutNFe)
 
         Private cnpjEmpresa As String = String.Empty
         Private modNF As String = String.Empty
@@ -25,7 +25,7 @@ Namespace NFeLib.Processos
         ''' This is set by EnviarSefaz or Assinar. ProcEnvioSefaz sends whatever document it holds.
         ''' </summary>
         Public xmlAssinado As XmlDocument = Nothing
-        Public envInutNFe As ObleNix.NFE.BaseNF.Servicos.Inutilizacao.InutNFe = Nothing
+        Public envInutNFe As LinearEstruturaXML.NFE.BaseNF.Servicos.Inutilizacao.InutNFe = Nothing
 
 
         Public Sub New(cnpjEmpresa As String, modNF As String, ano As String, serie As String, numNFIni As String, numNFFin As String, justificativa As String)
@@ -133,7 +133,7 @@ Namespace NFeLib.Processos
                 sb.Append(String.Format("{0:000000000}", CLng(numNFFin)))
 
                 'Monta a tag infInut
-                Dim inf As New ObleNix.NFE.BaseNF.Servicos.Inutilizacao.infInutEnv() With {.Id = sb.ToString, _
+                Dim inf As New LinearEstruturaXML.NFE.BaseNF.Servicos.Inutilizacao.infInutEnv() With {.Id = sb.ToString, _
                                                                                       .tpAmb = ConfigServicoWs.TpAmb, _
                                                                                       .xServ = "INUTILIZAR", _
                                                                                       .cUF = ConfigServicoWs.CodUF, _
@@ -144,7 +144,7 @@ Namespace NFeLib.Processos
                                                                                       .nNFIni = numNFIni, _
                                                                                       .nNFFin = numNFFin, _
                                                                                       .xJust = justificativa}
-                envInutNFe = New ObleNix.NFE.BaseNF.Servicos.Inutilizacao.InutNFe() With {.versao = ConfigServicoWs.Versao, .infInut = inf}
+                envInutNFe = New LinearEstruturaXML.NFE.BaseNF.Servicos.Inutilizacao.InutNFe() With {.versao = ConfigServicoWs.Versao, .infInut = inf}
 
             Catch ex As Exception
                 MsgBox(ex.StackTrace)

@@ -79,20 +79,20 @@ Namespace NFeLib.WebService
         End Property
 
 #Region "Webservice Autorizacao"
-        Public Function NFeAutorizacao(ByVal xmlDoc As XmlDocument, Optional ByVal objRetCont As Object = Nothing) As ObleNix.NFE.BaseNF.Servicos.Autorizacao.retEnviNFe
+        Public Function NFeAutorizacao(ByVal xmlDoc As XmlDocument, Optional ByVal objRetCont As Object = Nothing) As LinearEstruturaXML.NFE.BaseNF.Servicos.Autorizacao.retEnviNFe
             Try
-                Dim retorno As ObleNix.NFE.BaseNF.Servicos.Autorizacao.retEnviNFe = Nothing
+                Dim retorno As LinearEstruturaXML.NFE.BaseNF.Servicos.Autorizacao.retEnviNFe = Nothing
 
                 CriarArquivoLog("xmlDoc: " & xmlDoc.InnerXml, "NFeAutorizacao", "DynamicWS", False, False, False)
 
                 ' objRetCont is passed ByRef. On a timeout or connection failure, EnviarSefaz
                 ' returns Nothing and leaves a contingency status (9003 or 9016) in it.
-                retorno = EnviarSefaz(Of ObleNix.NFE.BaseNF.Servicos.Autorizacao.retEnviNFe)(xmlDoc, objRetCont:=objRetCont)
+                retorno = EnviarSefaz(Of LinearEstruturaXML.NFE.BaseNF.Servicos.Autorizacao.retEnviNFe)(xmlDoc, objRetCont:=objRetCont)
 
                 If retorno Is Nothing Then
                     ' This returns the contingency object when there was no reply. If no proxy was
                     ' built, objRetCont is left as the caller passed it.
-                    retorno = DirectCast(objRetCont, ObleNix.NFE.BaseNF.Servicos.Autorizacao.retEnviNFe)
+                    retorno = DirectCast(objRetCont, LinearEstruturaXML.NFE.BaseNF.Servicos.Autorizacao.retEnviNFe)
                 End If
 
                 Return retorno
@@ -105,9 +105,9 @@ Namespace NFeLib.WebService
 #End Region
 
 #Region "Webservice RetAutorizacao"
-        Public Function NFeRetAutorizacao(ByVal xmlDoc As XmlDocument) As ObleNix.NFE.BaseNF.Servicos.Autorizacao.retConsReciNFe
+        Public Function NFeRetAutorizacao(ByVal xmlDoc As XmlDocument) As LinearEstruturaXML.NFE.BaseNF.Servicos.Autorizacao.retConsReciNFe
             Try
-                Dim retorno As ObleNix.NFE.BaseNF.Servicos.Autorizacao.retConsReciNFe = EnviarSefaz(Of ObleNix.NFE.BaseNF.Servicos.Autorizacao.retConsReciNFe)(xmlDoc)
+                Dim retorno As LinearEstruturaXML.NFE.BaseNF.Servicos.Autorizacao.retConsReciNFe = EnviarSefaz(Of LinearEstruturaXML.NFE.BaseNF.Servicos.Autorizacao.retConsReciNFe)(xmlDoc)
                 Return retorno
             Catch ex As Exception
                 msgErros = ex.Message
@@ -117,9 +117,9 @@ Namespace NFeLib.WebService
 #End Region
 
 #Region "Webservice ConsultaProtocolo"
-        Public Function NFeConsultaProtocolo(xmlDoc As XmlDocument) As ObleNix.NFE.BaseNF.Servicos.ConsSitNFe.retConsSitNFe
+        Public Function NFeConsultaProtocolo(xmlDoc As XmlDocument) As LinearEstruturaXML.NFE.BaseNF.Servicos.ConsSitNFe.retConsSitNFe
             Try
-                Dim retorno As ObleNix.NFE.BaseNF.Servicos.ConsSitNFe.retConsSitNFe = EnviarSefaz(Of ObleNix.NFE.BaseNF.Servicos.ConsSitNFe.retConsSitNFe)(xmlDoc)
+                Dim retorno As LinearEstruturaXML.NFE.BaseNF.Servicos.ConsSitNFe.retConsSitNFe = EnviarSefaz(Of LinearEstruturaXML.NFE.BaseNF.Servicos.ConsSitNFe.retConsSitNFe)(xmlDoc)
                 Return retorno
             Catch ex As Exception
                 msgErros = ex.Message
@@ -129,9 +129,9 @@ Namespace NFeLib.WebService
 #End Region
 
 #Region "Webservice RecepcaoEvento"
-        Public Function RecepcaoEvento(xmlDoc As XmlDocument) As ObleNix.NFE.BaseNF.Servicos.RecepcaoEvento.retEnvEvento
+        Public Function RecepcaoEvento(xmlDoc As XmlDocument) As LinearEstruturaXML.NFE.BaseNF.Servicos.RecepcaoEvento.retEnvEvento
             Try
-                Dim retorno As ObleNix.NFE.BaseNF.Servicos.RecepcaoEvento.retEnvEvento = EnviarSefaz(Of ObleNix.NFE.BaseNF.Servicos.RecepcaoEvento.retEnvEvento)(xmlDoc)
+                Dim retorno As LinearEstruturaXML.NFE.BaseNF.Servicos.RecepcaoEvento.retEnvEvento = EnviarSefaz(Of LinearEstruturaXML.NFE.BaseNF.Servicos.RecepcaoEvento.retEnvEvento)(xmlDoc)
                 Return retorno
             Catch ex As Exception
                 msgErros = ex.Message
@@ -145,10 +145,10 @@ Namespace NFeLib.WebService
         ''' Executar o webservice "NFeInutilizacao"
         ''' </summary>
         ''' <param name="xmlDoc">XmlDocument</param>
-        ''' <returns>ObleNix.NFE.BaseNF.Servicos.Inutilizacao.retInutNFe</returns>
-        Public Function NFeInutilizacao(xmlDoc As XmlDocument) As ObleNix.NFE.BaseNF.Servicos.Inutilizacao.retInutNFe
+        ''' <returns>LinearEstruturaXML.NFE.BaseNF.Servicos.Inutilizacao.retInutNFe</returns>
+        Public Function NFeInutilizacao(xmlDoc As XmlDocument) As LinearEstruturaXML.NFE.BaseNF.Servicos.Inutilizacao.retInutNFe
             Try
-                Dim retorno As ObleNix.NFE.BaseNF.Servicos.Inutilizacao.retInutNFe = EnviarSefaz(Of ObleNix.NFE.BaseNF.Servicos.Inutilizacao.retInutNFe)(xmlDoc)
+                Dim retorno As LinearEstruturaXML.NFE.BaseNF.Servicos.Inutilizacao.retInutNFe = EnviarSefaz(Of LinearEstruturaXML.NFE.BaseNF.Servicos.Inutilizacao.retInutNFe)(xmlDoc)
                 Return retorno
             Catch ex As Exception
                 msgErros = ex.Message
@@ -162,10 +162,10 @@ Namespace NFeLib.WebService
         ''' Executar o webservice "NFeStatusServico"
         ''' </summary>
         ''' <param name="xmlDoc">XmlDocument</param>
-        ''' <returns>ObleNix.NFE.BaseNF.Servicos.Status.retConsStatServ</returns>
-        Public Function NFeStatusServico(xmlDoc As XmlDocument) As ObleNix.NFE.BaseNF.Servicos.Status.retConsStatServ
+        ''' <returns>LinearEstruturaXML.NFE.BaseNF.Servicos.Status.retConsStatServ</returns>
+        Public Function NFeStatusServico(xmlDoc As XmlDocument) As LinearEstruturaXML.NFE.BaseNF.Servicos.Status.retConsStatServ
             Try
-                Dim retorno As ObleNix.NFE.BaseNF.Servicos.Status.retConsStatServ = EnviarSefaz(Of ObleNix.NFE.BaseNF.Servicos.Status.retConsStatServ)(xmlDoc)
+                Dim retorno As LinearEstruturaXML.NFE.BaseNF.Servicos.Status.retConsStatServ = EnviarSefaz(Of LinearEstruturaXML.NFE.BaseNF.Servicos.Status.retConsStatServ)(xmlDoc)
                 Return retorno
             Catch ex As Exception
                 msgErros = ex.Message
@@ -179,10 +179,10 @@ Namespace NFeLib.WebService
         ''' Executar o webservice "NFeDownloadNF"
         ''' </summary>
         ''' <param name="xmlDoc">XmlDocument</param>
-        ''' <returns>ObleNix.NFE.BaseNF.Servicos.DownloadNFe.retDownloadNFe</returns>
-        Public Function NFeDownloadNF(xmlDoc As XmlDocument) As ObleNix.NFE.BaseNF.Servicos.DownloadNFe.retDownloadNFe
+        ''' <returns>LinearEstruturaXML.NFE.BaseNF.Servicos.DownloadNFe.retDownloadNFe</returns>
+        Public Function NFeDownloadNF(xmlDoc As XmlDocument) As LinearEstruturaXML.NFE.BaseNF.Servicos.DownloadNFe.retDownloadNFe
             Try
-                Dim retorno As ObleNix.NFE.BaseNF.Servicos.DownloadNFe.retDownloadNFe = EnviarSefaz(Of ObleNix.NFE.BaseNF.Servicos.DownloadNFe.retDownloadNFe)(xmlDoc)
+                Dim retorno As LinearEstruturaXML.NFE.BaseNF.Servicos.DownloadNFe.retDownloadNFe = EnviarSefaz(Of LinearEstruturaXML.NFE.BaseNF.Servicos.DownloadNFe.retDownloadNFe)(xmlDoc)
                 Return retorno
             Catch ex As Exception
                 msgErros = ex.Message
@@ -196,12 +196,12 @@ Namespace NFeLib.WebService
         ''' Executar o webservice "NFeDistribuicaoDFe"
         ''' </summary>
         ''' <param name="xmlDoc">XmlDocument</param>
-        ''' <returns>ObleNix.NFE.BaseNF.Servicos.DistribuicaoDFe.retDistDFeInt</returns>
-        Public Function NFeDistribuicaoDFe(xmlDoc As XmlDocument) As ObleNix.NFE.BaseNF.Servicos.DistribuicaoDFe.retDistDFeInt
+        ''' <returns>LinearEstruturaXML.NFE.BaseNF.Servicos.DistribuicaoDFe.retDistDFeInt</returns>
+        Public Function NFeDistribuicaoDFe(xmlDoc As XmlDocument) As LinearEstruturaXML.NFE.BaseNF.Servicos.DistribuicaoDFe.retDistDFeInt
             Try
                 ' DistribuicaoDFe always sends without the nfeCabecMsg header, whatever the layout
                 ' version.
-                Dim retorno As ObleNix.NFE.BaseNF.Servicos.DistribuicaoDFe.retDistDFeInt = EnviarSefaz(Of ObleNix.NFE.BaseNF.Servicos.DistribuicaoDFe.retDistDFeInt)(xmlDoc, True, False)
+                Dim retorno As LinearEstruturaXML.NFE.BaseNF.Servicos.DistribuicaoDFe.retDistDFeInt = EnviarSefaz(Of LinearEstruturaXML.NFE.BaseNF.Servicos.DistribuicaoDFe.retDistDFeInt)(xmlDoc, True, False)
                 Return retorno
             Catch ex As Exception
                 msgErros = ex.Message
@@ -216,10 +216,10 @@ Namespace NFeLib.WebService
         ''' Executar o webservice "ConsultaCadastro"
         ''' </summary>
         ''' <param name="xmlDoc">XmlDocument</param>
-        ''' <returns>ObleNix.NFE.BaseNF.Servicos.ConsultaCadastro.retConsCad</returns>
-        Public Function NFeConsultaCadastro(xmlDoc As XmlDocument) As ObleNix.NFE.BaseNF.Servicos.ConsultaCadastro.retConsCad
+        ''' <returns>LinearEstruturaXML.NFE.BaseNF.Servicos.ConsultaCadastro.retConsCad</returns>
+        Public Function NFeConsultaCadastro(xmlDoc As XmlDocument) As LinearEstruturaXML.NFE.BaseNF.Servicos.ConsultaCadastro.retConsCad
             Try
-                Dim retorno As ObleNix.NFE.BaseNF.Servicos.ConsultaCadastro.retConsCad = EnviarSefaz(Of ObleNix.NFE.BaseNF.Servicos.ConsultaCadastro.retConsCad)(xmlDoc)
+                Dim retorno As LinearEstruturaXML.NFE.BaseNF.Servicos.ConsultaCadastro.retConsCad = EnviarSefaz(Of LinearEstruturaXML.NFE.BaseNF.Servicos.ConsultaCadastro.retConsCad)(xmlDoc)
                 Return retorno
             Catch ex As Exception
                 msgErros = ex.Message
@@ -345,7 +345,7 @@ Namespace NFeLib.WebService
                     ' Whatever the service, the caller's object is always replaced by a new
                     ' retEnviNFe. The late-bound cstat, xmotivo, cUf and tpamb below resolve
                     ' against that type.
-                    objRetCont = New ObleNix.NFE.BaseNF.Servicos.Autorizacao.retEnviNFe
+                    objRetCont = New LinearEstruturaXML.NFE.BaseNF.Servicos.Autorizacao.retEnviNFe
 
                     CriarArquivoLog("Depuração EnviarSefaz/DynamicWS... retorno => OK", "", "", False, False, False)
                     If objRetornoWS IsNot Nothing Then
@@ -365,8 +365,8 @@ Namespace NFeLib.WebService
                             Catch o As Exception
 
                                 ' #31382 Tratamento de serialização para rejeições de bloqueio
-                                Dim TmpRetLote As ObleNix.NFE.BaseNF.Servicos.Autorizacao.retConsReciNFe = Funcoes.FuncoesNFe.DeserializarNFe(Of ObleNix.NFE.BaseNF.Servicos.Autorizacao.retConsReciNFe)(nodeRetorno.OuterXml)
-                                Dim TmpRetEnv As ObleNix.NFE.BaseNF.Servicos.Autorizacao.retEnviNFe = New ObleNix.NFE.BaseNF.Servicos.Autorizacao.retEnviNFe() With {.cStat = CStr(TmpRetLote.cStat), .xMotivo = TmpRetLote.xMotivo}
+                                Dim TmpRetLote As LinearEstruturaXML.NFE.BaseNF.Servicos.Autorizacao.retConsReciNFe = Funcoes.FuncoesNFe.DeserializarNFe(Of LinearEstruturaXML.NFE.BaseNF.Servicos.Autorizacao.retConsReciNFe)(nodeRetorno.OuterXml)
+                                Dim TmpRetEnv As LinearEstruturaXML.NFE.BaseNF.Servicos.Autorizacao.retEnviNFe = New LinearEstruturaXML.NFE.BaseNF.Servicos.Autorizacao.retEnviNFe() With {.cStat = CStr(TmpRetLote.cStat), .xMotivo = TmpRetLote.xMotivo}
                                 Return Funcoes.FuncoesNFe.DeserializarNFe(Of T)(Funcoes.FuncoesNFe.Serializar(TmpRetEnv, Nothing).InnerXml)
                             End Try
                         Else
