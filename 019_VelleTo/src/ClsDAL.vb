@@ -16,7 +16,7 @@ Public Class ClsDAL
 
     Dim cn As SQLiteConnection
 
-    Private constring As String = "Data Source=@filedb3;Version=3;Password=<DB_PASSWORD>;"
+    Private constring As String = "Data Source=@filedb3;Version=3;Password=" & My.Settings.SenhaBancoPDV & ";"
     Private constringNSenha As String = "Data Source=@filedb3;Version=3;"
 
 #End Region

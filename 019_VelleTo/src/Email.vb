@@ -65,7 +65,7 @@ Public Class Email
                               ByVal body As String, ByVal sAttach As String) As Boolean
 
 
-        Dim clsPlugin As New CyteDor.clsPlugin
+        Dim clsPlugin As New VelleTo.clsPlugin
 
         Try
 

@@ -40,9 +40,9 @@ Public Class clsBematechNF
             params.Add(versao_layout)
             params.Add(TipoCod_CProd)
 
-            t.Start(params)
-            ' 0 means no result yet. Any nonzero value from the worker ends the wait.
             iRetTrImp = 0
+            ' 0 means no result yet. Any nonzero value from the worker ends the wait.
+            t.Start(params)
             Dim i As Integer
             While iRetTrImp = 0
                 ' One check per second. After 30 checks (about 30 seconds) it reports 9.

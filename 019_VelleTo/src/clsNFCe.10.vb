@@ -99,7 +99,7 @@ Partial Public Class clsNFCe
             If bWsLinear = False Then
                 rsCertif = CreateObject("vbRichClient5.cConnection")
                 CriarArquivoLog("strPath = " & strPath)
-                rsCertif.OpenDB(AppPath & "\CFe.db3", "<CFE_DB_PASSWORD>", True)
+                rsCertif.OpenDB(AppPath & "\CFe.db3", My.Settings.SenhaBancoPDV, True)
             End If
 #End Region
 

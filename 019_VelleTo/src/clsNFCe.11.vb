@@ -325,14 +325,10 @@ Partial Public Class clsNFCe
 
             Dim pbQrCode As New PictureBox
 
-            Dim oEncoder As New MessagingToolkit.QRCode.Codec.QRCodeEncoder
-            oEncoder.QRCodeEncodeMode = MessagingToolkit.QRCode.Codec.QRCodeEncoder.ENCODE_MODE.BYTE
-            oEncoder.QRCodeErrorCorrect = MessagingToolkit.QRCode.Codec.QRCodeEncoder.ERROR_CORRECTION.M
-            oEncoder.QRCodeVersion = 0
-            oEncoder.QRCodeScale = iQrScale
+            Dim oEncoder As New QRCoder.QRCodeGenerator
 
 
-            Dim bmp As Bitmap = oEncoder.Encode(strURL)
+            Dim bmp As Bitmap = New QRCoder.QRCode(oEncoder.CreateQrCode(strURL, QRCoder.QRCodeGenerator.ECCLevel.M)).GetGraphic(iQrScale)
 
             pbQrCode.Image = bmp
 

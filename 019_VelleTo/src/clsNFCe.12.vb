@@ -172,7 +172,7 @@ Partial Public Class clsNFCe
         Try
             Do Until vbFalse
                 Dim cn As Object = CreateObject("vbRichClient5.cConnection")
-                cn.OpenDB(AppPath & "\Plu_meu.mdb", "<DB_PASSWORD>", True)
+                cn.OpenDB(AppPath & "\Plu_meu.mdb", My.Settings.SenhaBancoPDV, True)
                 Dim qry As String = "select * from produtos"
                 Dim rs As Object = Nothing
                 rs = cn.openrecordset(qry)

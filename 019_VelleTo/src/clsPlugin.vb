@@ -125,7 +125,7 @@ Partial Public Class clsPlugin
 
     Public Shared Function ExecutarSQL_CFe(SQL As String) As Object
         Try
-            Dim db As New SQLiteConnection("Data Source=" & AppPath & "\cfe.db3;Version=3;Password=SUA_SENHA_AQUI;")
+            Dim db As New SQLiteConnection("Data Source=" & AppPath & "\cfe.db3;Version=3;Password=" & My.Settings.SenhaBancoPDV & ";")
             db.Open()
             Dim cmd As New SQLiteCommand(SQL, db)
             Dim reader As SQLiteDataReader = cmd.ExecuteReader()
@@ -272,7 +272,7 @@ Partial Public Class clsPlugin
 #Region "   NFCe"
     Public Function ValidaFuncaoNFCe(iTipo As Integer) As Boolean
         Try
-            Dim db As New SQLiteConnection("Data Source=" & AppPath & "\plu.mdb;Version=3;Password=SUA_SENHA_AQUI;")
+            Dim db As New SQLiteConnection("Data Source=" & AppPath & "\plu.mdb;Version=3;Password=" & My.Settings.SenhaBancoPDV & ";")
             db.Open()
 
             Dim sHabFunc As String
@@ -325,7 +325,7 @@ Partial Public Class clsPlugin
         Dim db As Object
         Try
             db = CreateObject("vbRichClient5.cConnection")
-            db.OpenDB(mdlGeral.AppPath & "\" & NomeMDB, "SUA_SENHA_AQUI", True)
+            db.OpenDB(mdlGeral.AppPath & "\" & NomeMDB, My.Settings.SenhaBancoPDV, True)
             Nome_Retorno = ""
             csql = "select " & sCampoRetorno & " from " & sNomeTabela
             If sCriterio <> "" Then
@@ -417,7 +417,7 @@ Partial Public Class clsPlugin
 
     Public Function ProxSeqTEF(Coo As Integer, NSU As String) As Integer
         Try
-            Dim db As New SQLiteConnection("Data Source=" & AppPath & "\cfe.db3;Version=3;Password=SUA_SENHA_AQUI;")
+            Dim db As New SQLiteConnection("Data Source=" & AppPath & "\cfe.db3;Version=3;Password=" & My.Settings.SenhaBancoPDV & ";")
             db.Open()
             Dim iSeq As Integer
             cSql = "select seq from tef where coo = " & Coo & " and nsu = @nsu"

@@ -43,10 +43,10 @@ Public Class clsPrinterIDNF
             params.Add(bReduzido)
             params.Add(versao_layout)
 
-            t.Start(params)
+            iRetTrImp = 0
             ' Reset before polling. 0 means no result yet, so any nonzero value written by the
             ' worker ends the wait.
-            iRetTrImp = 0
+            t.Start(params)
             Dim i As Integer
             While iRetTrImp = 0
                 ' Checks once per second. After 30 checks (about 30 seconds) it stops waiting and

@@ -1,6 +1,6 @@
 Imports System.IO
 Imports System.Data.SQLite
-Module mdlGeral
+Public Module mdlGeral
 
     Public Const nomeArquivoPLU As String = "plu.db3"
     ''' <summary>
@@ -609,7 +609,7 @@ ByVal FileSystemNameSize As Integer) As Long
     Public Sub ExecutaSQL(ByVal cSql As String)
         Dim RcConn As Object
         RcConn = CreateObject("vbRichClient5.cConnection")
-        RcConn.OpenDB(AppPath & "\CFe.db3", "<DB_PASSWORD>", True)
+        RcConn.OpenDB(AppPath & "\CFe.db3", My.Settings.SenhaBancoPDV, True)
         RcConn.execute(cSql)
     End Sub
 

@@ -29,7 +29,7 @@ Public Class Integracao_Logs
     ''' If the cydero/hostaddress INI entry is blank, it returns False without any request.
     ''' Otherwise it PUTs this object to host + "/api/Integracao".
     ''' </summary>
-    Public Function Gravar_Log(ByRef objRetorno As Object) As Object
+    Public Function Gravar_Log(Optional ByRef objRetorno As Object = Nothing) As Object
         Dim dicParametros As New Dictionary(Of String, String)
         Dim strRetorno As String = ""
         Dim strHost As String = LeINI("cydero", "hostaddress", "", "")

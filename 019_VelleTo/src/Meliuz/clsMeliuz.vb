@@ -59,7 +59,7 @@ Public Class clsMeliuz
                 cTransactions = cTransactions & """"";"
 
                 'Payments
-                For Each itemMP As CydeRo.Entities.Payment In objPost.transactions(0).payments
+                For Each itemMP As Meliuz.Payment In objPost.transactions(0).payments
 
                     If cMPs <> "" Then
                         cMPs = cMPs & "|"
@@ -74,7 +74,7 @@ Public Class clsMeliuz
                 ' cMPs is reused, so it is emptied here to keep payments out of the product field.
                 cMPs = ""
 
-                For Each itemProduct As CydeRo.Entities.Product In objPost.transactions(0).products
+                For Each itemProduct As Meliuz.Product In objPost.transactions(0).products
 
                     If cMPs <> "" Then
                         cMPs = cMPs & "|"

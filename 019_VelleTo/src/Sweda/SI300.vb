@@ -84,6 +84,14 @@ Friend Class SI300
     Public Shared Function SI300_iImprimirBMPMemoria() As Integer
     End Function
 
+    <DllImport("SI300.DLL", EntryPoint:="SI300_iImprimirArquivo", CallingConvention:=CallingConvention.Cdecl)>
+    Public Shared Function SI300_iImprimirArquivo(pszPath As String) As Integer
+    End Function
+
+    <DllImport("SI300.DLL", EntryPoint:="SI300_rStatusGaveta", CallingConvention:=CallingConvention.Cdecl)>
+    Public Shared Function SI300_rStatusGaveta(ByRef status As Integer) As Integer
+    End Function
+
     ''' <summary>
     ''' Endereco is a Boolean, which marshals as a 4-byte Win32 BOOL by default.
     ''' </summary>

@@ -277,7 +277,7 @@ Namespace NFeLib.Funcoes
             Try
                 ' clsEmp is late-bound and must expose cert_pass and cnpj members, otherwise the
                 ' call throws and the catch logs it and returns Nothing.
-                Dim sPass As String = Crypto.Decrypt(clsEmp.cert_pass, "CHAVE_CERTIFICADO_PLACEHOLDER")
+                Dim sPass As String = Crypto.Decrypt(clsEmp.cert_pass, My.Settings.ChaveCertificado)
                 ' The file name uses the first 8 characters of cnpj, e.g. "12345678000190" gives
                 ' "file12345678.pfx". If that file is missing, the shared file.pfx is used.
                 sPathFIle = AppPath & "\file" & Mid(clsEmp.cnpj, 1, 8) & ".pfx"
@@ -313,7 +313,7 @@ Namespace NFeLib.Funcoes
         Public Shared Function ValidadeCert(clsEmp As Object, Optional strPathFile As String = "") As String
 
             Try
-                Dim sPass As String = Crypto.Decrypt(clsEmp.cert_pass, "CHAVE_CERTIFICADO_PLACEHOLDER")
+                Dim sPass As String = Crypto.Decrypt(clsEmp.cert_pass, My.Settings.ChaveCertificado)
                 Dim strPathFilePfx As String
 
                 If Trim(strPathFile) = "" Then
@@ -338,7 +338,7 @@ Namespace NFeLib.Funcoes
 
         Public Shared Function CNPJCert(ByRef clsEmp As Object) As String
             Try
-                Dim sPass As String = Crypto.Decrypt(clsEmp.cert_pass, "CHAVE_CERTIFICADO_PLACEHOLDER")
+                Dim sPass As String = Crypto.Decrypt(clsEmp.cert_pass, My.Settings.ChaveCertificado)
                 Dim strPathFilePfx As String = AppPath & "\file" & Mid(clsEmp.cnpj, 1, 8) & ".pfx"
                 If Not File.Exists(strPathFilePfx) Then strPathFilePfx = AppPath & "\file.pfx"
 
