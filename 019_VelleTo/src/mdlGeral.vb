@@ -1087,10 +1087,39 @@ Calcula_DV_err:
             ByVal default_value As String, Optional strFile As String = "") As String
 
         Dim returned_string As New System.Text.StringBuilder(500)
-        GetPrivateProfileString(section_name, key_name, default_value,
-            returned_string, 500, If(strFile.Trim = "", AppPath & "\pdvlinx.ini", strFile))
+        Try
+            GetPrivateProfileString(section_name, key_name, default_value,
+                returned_string, 500, If(strFile.Trim = "", AppPath & "\pdvlinx.ini", strFile))
+        Catch ex As Exception When TypeOf ex Is DllNotFoundException OrElse TypeOf ex Is EntryPointNotFoundException
+            ' Without kernel32 (Mono on Linux) the file is read here.
+            Return LerINIArquivo(section_name, key_name, default_value, If(strFile.Trim = "", AppPath & "\pdvlinx.ini", strFile))
+        End Try
 
         Return returned_string.ToString()
+    End Function
+
+    ''' <summary>
+    ''' Reads one key of an INI file as GetPrivateProfileString does: section and key ignore
+    ''' case, the value is cut at 499 characters, and default_value comes back when either is
+    ''' missing.
+    ''' </summary>
+    Private Function LerINIArquivo(section_name As String, key_name As String, default_value As String, strFile As String) As String
+        If Path.DirectorySeparatorChar = "/"c Then strFile = strFile.Replace("\", "/")
+        If Not File.Exists(strFile) Then Return default_value
+        Dim secao As String = ""
+        For Each linha In File.ReadAllLines(strFile, Text.Encoding.Default)
+            Dim l = linha.Trim
+            If l.StartsWith("[") AndAlso l.EndsWith("]") Then
+                secao = l.Substring(1, l.Length - 2).Trim
+            ElseIf String.Equals(secao, section_name, StringComparison.OrdinalIgnoreCase) AndAlso l.Contains("=") Then
+                Dim i = l.IndexOf("="c)
+                If String.Equals(l.Substring(0, i).Trim, key_name, StringComparison.OrdinalIgnoreCase) Then
+                    Dim valor = l.Substring(i + 1).Trim
+                    Return If(valor.Length > 499, valor.Substring(0, 499), valor)
+                End If
+            End If
+        Next
+        Return default_value
     End Function
     ''' <summary>
     ''' False when the file is missing, empty, unreadable or starts with a NUL character.
