@@ -16,7 +16,7 @@ Public Class ClsDAL
 
     Dim cn As SQLiteConnection
 
-    Private constring As String = "Data Source=@filedb3;Version=3;Password=" & My.Settings.SenhaBancoPDV & ";"
+    Private constring As String = "Data Source=@filedb3;Version=3;" & SenhaSQLite()
     Private constringNSenha As String = "Data Source=@filedb3;Version=3;"
 
 #End Region
@@ -34,9 +34,9 @@ Public Class ClsDAL
             cn = New SQLiteConnection()
             ' 0 selects the connection string with a password. Any other value opens without one.
             If iTipoConsString = 0 Then
-                cn.ConnectionString = constring.Replace("@filedb3", strPathDb3)
+                cn.ConnectionString = constring.Replace("@filedb3", CaminhoSQLite(strPathDb3))
             Else
-                cn.ConnectionString = constringNSenha.Replace("@filedb3", strPathDb3)
+                cn.ConnectionString = constringNSenha.Replace("@filedb3", CaminhoSQLite(strPathDb3))
             End If
             cn.Open()
             Return cn
@@ -121,7 +121,7 @@ Public Class ClsDAL
             ' Adds exactly one trailing backslash. Example: "C:\PDV" plus "cfe.db3" gives
             ' "C:\PDV\cfe.db3".
             If (Not AppPath.EndsWith("\")) And (Not String.IsNullOrEmpty(AppPath)) Then AppPath = AppPath & "\"
-            Using con As New SQLiteConnection(constring.Replace("@filedb3", AppPath & strPathFile))
+            Using con As New SQLiteConnection(constring.Replace("@filedb3", CaminhoSQLite(AppPath & strPathFile)))
                 Using cmd As New SQLiteCommand(query, con)
                     Using da As New SQLiteDataAdapter(cmd)
                         ' Fill opens the closed connection itself and closes it again afterwards.
@@ -234,7 +234,7 @@ Public Class ClsDAL
             End If
 
             ' AppPath is used as it stands here and is not defaulted to the startup folder.
-            Using con As New SQLiteConnection(constring.Replace("@filedb3", AppPath & "\" & strPathFile))
+            Using con As New SQLiteConnection(constring.Replace("@filedb3", CaminhoSQLite(AppPath & "\" & strPathFile)))
                 Using cmd As New SQLiteCommand(sql, con)
                     cmd.Parameters.AddWithValue("@nomeTabela", nomeTabela)
                     con.Open()

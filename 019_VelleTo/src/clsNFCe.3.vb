@@ -19,7 +19,7 @@ Imports LinearEstruturaXML.NFE.BaseNFs.Consulta
 Imports System.Data
 
 Partial Public Class clsNFCe
-    Inherits clsNFCe._clsNFCe
+    Inherits _clsNFCe
 
 #Region "Processos"
 

@@ -125,7 +125,7 @@ Partial Public Class clsPlugin
 
     Public Shared Function ExecutarSQL_CFe(SQL As String) As Object
         Try
-            Dim db As New SQLiteConnection("Data Source=" & AppPath & "\cfe.db3;Version=3;Password=" & My.Settings.SenhaBancoPDV & ";")
+            Dim db As New SQLiteConnection("Data Source=" & CaminhoSQLite(AppPath & "\cfe.db3") & ";Version=3;" & SenhaSQLite())
             db.Open()
             Dim cmd As New SQLiteCommand(SQL, db)
             Dim reader As SQLiteDataReader = cmd.ExecuteReader()
@@ -272,7 +272,7 @@ Partial Public Class clsPlugin
 #Region "   NFCe"
     Public Function ValidaFuncaoNFCe(iTipo As Integer) As Boolean
         Try
-            Dim db As New SQLiteConnection("Data Source=" & AppPath & "\plu.mdb;Version=3;Password=" & My.Settings.SenhaBancoPDV & ";")
+            Dim db As New SQLiteConnection("Data Source=" & CaminhoSQLite(AppPath & "\plu.mdb") & ";Version=3;" & SenhaSQLite())
             db.Open()
 
             Dim sHabFunc As String
@@ -417,7 +417,7 @@ Partial Public Class clsPlugin
 
     Public Function ProxSeqTEF(Coo As Integer, NSU As String) As Integer
         Try
-            Dim db As New SQLiteConnection("Data Source=" & AppPath & "\cfe.db3;Version=3;Password=" & My.Settings.SenhaBancoPDV & ";")
+            Dim db As New SQLiteConnection("Data Source=" & CaminhoSQLite(AppPath & "\cfe.db3") & ";Version=3;" & SenhaSQLite())
             db.Open()
             Dim iSeq As Integer
             cSql = "select seq from tef where coo = " & Coo & " and nsu = @nsu"

@@ -38,7 +38,7 @@ Public Class clsWsPDV
         ' "True" or "False".
         Try
             Dim urlServer As String = LeINI("wslinear", "hostaddress", "", "")
-            Dim conDb3 As New SQLiteConnection("Data Source=" & AppPath & "\cfe.db3;Version=3;Password=" & My.Settings.SenhaBancoPDV & ";")
+            Dim conDb3 As New SQLiteConnection("Data Source=" & CaminhoSQLite(AppPath & "\cfe.db3") & ";Version=3;" & SenhaSQLite())
             Dim retDb3 As SQLiteDataReader
             conDb3.Open()
             Dim oCmd As New SQLiteCommand(querySql, conDb3)
@@ -145,7 +145,7 @@ Public Class clsWsPDV
         Try
             If objRet IsNot Nothing Then
 
-                Dim dbDbs As New SQLiteConnection("Data Source=" & AppPath & "\cfe.db3;Version=3;Password=" & My.Settings.SenhaBancoPDV & ";")
+                Dim dbDbs As New SQLiteConnection("Data Source=" & CaminhoSQLite(AppPath & "\cfe.db3") & ";Version=3;" & SenhaSQLite())
                 dbDbs.Open()
 
                 ' Rows are marked by the idPDV values in the server's reply, not by what was read

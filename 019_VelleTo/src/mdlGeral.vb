@@ -1083,6 +1083,25 @@ Calcula_DV_err:
     ''' The value is read into a 500-character buffer, so longer values come back cut. Without
     ''' strFile, pdvlinx.ini in AppPath is used.
     ''' </summary>
+    ''' <summary>
+    ''' Password part of a SQLite connection string for the till's files: empty when the
+    ''' SenhaBancoPDV setting is empty (plain files), since any Password key asks the driver for
+    ''' encryption.
+    ''' </summary>
+    ''' <summary>
+    ''' A till file's path for the SQLite driver, which takes the name as it is: on Linux the
+    ''' backslashes the paths are built with become slashes.
+    ''' </summary>
+    Public Function CaminhoSQLite(caminho As String) As String
+        If Path.DirectorySeparatorChar = "/"c Then Return caminho.Replace("\", "/")
+        Return caminho
+    End Function
+
+    Public Function SenhaSQLite() As String
+        If My.Settings.SenhaBancoPDV = "" Then Return ""
+        Return "Password=" & My.Settings.SenhaBancoPDV & ";"
+    End Function
+
     Public Function LeINI(ByVal section_name As String, ByVal key_name As String,
             ByVal default_value As String, Optional strFile As String = "") As String
 

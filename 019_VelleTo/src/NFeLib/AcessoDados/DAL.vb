@@ -12,7 +12,7 @@ Namespace NFeLib.AcessoDados
         Private Function Conexao() As SQLiteConnection
             Dim arquivo As String = ArquivoBanco
             If arquivo = "" Then arquivo = mdlGeral.AppPath & "\nfe.db3"
-            Dim cn As New SQLiteConnection("Data Source=" & arquivo & ";Version=3;")
+            Dim cn As New SQLiteConnection("Data Source=" & CaminhoSQLite(arquivo) & ";Version=3;")
             cn.Open()
             Return cn
         End Function
