@@ -14,6 +14,12 @@ namespace GalnoNor.Configuration
     {
         public static string LogBasePath { get; set; } 
 
+        /// <summary>
+        /// Endereço do servidor Seq (variável de ambiente GALNONOR_SEQ_URL, ex.: http://127.0.0.1:5341).
+        /// Vazio: os logs não são enviados ao Seq.
+        /// </summary>
+        public static string SeqServerUrl { get; set; } = Environment.GetEnvironmentVariable("GALNONOR_SEQ_URL");
+
         public static string GetCnpj()
         {
             if(!string.IsNullOrEmpty(LogBasePath)) {

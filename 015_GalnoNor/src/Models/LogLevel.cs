@@ -15,6 +15,11 @@ namespace GalnoNor.Models
         /// Informações gerais sobre o funcionamento
         /// </summary>
         Information,
+
+        /// <summary>
+        /// Mesmo nível que Information
+        /// </summary>
+        Info = Information,
         
         /// <summary>
         /// Situações que podem ser problemáticas

@@ -15,13 +15,16 @@ namespace GalnoNor.Services
     {
         public enum Modulo : int
         {
-            integracoes=0,
+            INTEGRACOES=0,
             financeiro=1,
             vendas=2,
             estoque=3,
             fiscal=4,
             pagamentos=5,
-            undefined=6
+            undefined=6,
+            Sistema=7,
+            Outros=8,
+            Controller=9
         }
 
         private static Serilog.Core.Logger _logger;
@@ -56,7 +59,7 @@ namespace GalnoNor.Services
                 // shared: true lets several processes append to the same file. Events are flushed
                 // to disk every second. The Seq sink drops events over 256 KB and stops queueing
                 // past 100000 pending events.
-                _logger = new LoggerConfiguration()
+                var configuracao = new LoggerConfiguration()
                     .MinimumLevel.Information()
                     .Enrich.WithProperty("application", appName)
                     .Enrich.FromLogContext()
@@ -73,14 +76,16 @@ namespace GalnoNor.Services
                         rollOnFileSizeLimit: true,
                         retainedFileCountLimit: StructuredLoggerConfiguration.RetainedFileCountLimit,
                         fileSizeLimitBytes: StructuredLoggerConfiguration.FileSizeLimitBytes
-                    )
-                    .WriteTo.Seq(
-                        serverUrl: "https://debug.logserver.example:443",
+                    );
+                // O servidor Seq vem da configuração (GALNONOR_SEQ_URL); sem ela, nada é enviado.
+                if (!string.IsNullOrEmpty(StructuredLoggerConfiguration.SeqServerUrl))
+                    configuracao = configuracao.WriteTo.Seq(
+                        serverUrl: StructuredLoggerConfiguration.SeqServerUrl,
                         apiKey: null,
                         eventBodyLimitBytes: 256 * 1024,
                         queueSizeLimit: 100000
-                    )
-                    .CreateLogger();
+                    );
+                _logger = configuracao.CreateLogger();
 
                 // The flag is set only after CreateLogger succeeds, so a failure while building
                 // leaves it false and the next call tries again.
@@ -105,10 +110,10 @@ namespace GalnoNor.Services
         }
 
         public static void LogEstruturado(
-            LogLevel level,
+            LogLevel nivel,
             Modulo modulo,
-            string message,
-            int? loja = null,
+            string mensagem,
+            int? cdEmpresa = null,
             string correlationId = null,
             [CallerMemberName] string metodo = "",
             [CallerFilePath] string nomeClasseArquivo = "",
@@ -117,8 +122,19 @@ namespace GalnoNor.Services
             Exception exception = null,
             object metadata = null
             ,
-            [CallerLineNumber] int linha = 0)
+            [CallerLineNumber] int linha = 0,
+            // Nomes com que os chamadores (ZenriVan, DorveTo, CydeRo) passam os mesmos campos
+            string operation = null, string operacao = null, string tipoOperacao = null, string metodoHttp = null,
+            string servico = null, string sistema = null, string classe = null,
+            int? tempoRespostaMs = null, int? duracaoMs = null, int? tempoExecucaoMs = null,
+            Exception ex = null, Exception excecao = null,
+            object extraInfo = null, object contexto = null, object metadados = null, object parametros = null)
         {
+            apioperation = apioperation ?? operation ?? operacao;
+            nomeClasseArquivo = classe ?? nomeClasseArquivo;
+            durationMs = durationMs ?? tempoRespostaMs ?? duracaoMs ?? tempoExecucaoMs;
+            exception = exception ?? ex ?? excecao;
+            metadata = metadata ?? extraInfo ?? contexto ?? metadados ?? parametros;
             // All failures are swallowed so logging never throws into the caller. A broken sink or
             // configuration means lost entries, not exceptions.
             try
@@ -126,7 +142,7 @@ namespace GalnoNor.Services
                 EnsureInitialized();
 
                 // Null or empty messages are dropped without writing anything.
-                if (string.IsNullOrEmpty(message))
+                if (string.IsNullOrEmpty(mensagem))
                     return;
 
                 var service = GetApplicationName();
@@ -137,7 +153,7 @@ namespace GalnoNor.Services
                 correlationId = correlationId ?? _currentCorrelationId.Value ?? Guid.NewGuid().ToString();
                 var environment = GetEnvironment();
                 
-                var serilogLevel = MapLogLevel(level);
+                var serilogLevel = MapLogLevel(nivel);
 
                 // Contexto para propriedades indexáveis
                 using (Serilog.Context.LogContext.PushProperty("service", service))
@@ -149,7 +165,9 @@ namespace GalnoNor.Services
                 using (Serilog.Context.LogContext.PushProperty("correlationId", correlationId))
                 using (Serilog.Context.LogContext.PushProperty("linenumber", linha))
                 using (Serilog.Context.LogContext.PushProperty("environment", environment))
-                using (Serilog.Context.LogContext.PushProperty("loja", loja))
+                using (Serilog.Context.LogContext.PushProperty("loja", cdEmpresa))
+                using (Serilog.Context.LogContext.PushProperty("tipoOperacao", metodoHttp ?? tipoOperacao))
+                using (Serilog.Context.LogContext.PushProperty("servico", servico ?? sistema))
                 using (Serilog.Context.LogContext.PushProperty("durationMs", durationMs))
                 {
                     // Adiciona metadata se disponível
@@ -172,7 +190,7 @@ namespace GalnoNor.Services
                         }
                     }
 
-                    _logger.Write(serilogLevel, exception, message);
+                    _logger.Write(serilogLevel, exception, mensagem);
                 }
             }
             catch (Exception)
@@ -185,28 +203,29 @@ namespace GalnoNor.Services
         public static void SetCnpj(string cnpj) => Cnpj = cnpj;
         
         // Métodos de compatibilidade com código existente
-        public static void CriarLog(string texto, string Classe = "", [CallerMemberName] string Metodo = "",
-            bool Principal = false, bool TrataErro = false, bool Rejeicao = false, bool LogSG = false,
-            GalnoNor.Models.TipoLog TipoLog = GalnoNor.Models.TipoLog.CydeRo,
+        public static void CriarLog(string texto, string classe = "", [CallerMemberName] string metodo = "",
+            bool principal = false, bool trataErro = false, bool rejeicao = false, bool logSG = false,
+            GalnoNor.Models.TipoLog tipolog = GalnoNor.Models.TipoLog.CydeRo,
             System.Exception exception = null,
             [CallerFilePath] string nomeClasseArquivo = "",
             [CallerLineNumber] int linha = 0)
         {
             // TrataErro or Rejeicao raises the entry to Error; everything else is Information.
-            var logLevel = (TrataErro || Rejeicao) ? (int)LogLevel.Error : (int)LogLevel.Information;
+            var logLevel = (trataErro || rejeicao) ? (int)LogLevel.Error : (int)LogLevel.Information;
             // CallerMemberName normally fills Metodo. Only when it is empty is the start of the
             // text used, e.g. a 120-character text gives its first 50 characters.
-            var operation = string.IsNullOrEmpty(Metodo) ? texto.Substring(0, Math.Min(50, texto.Length)) : Metodo;
+            var operation = string.IsNullOrEmpty(metodo) ? texto.Substring(0, Math.Min(50, texto.Length)) : metodo;
             var metadata = new
             {
-                Classe = Classe,
-                Rejeicao = Rejeicao,
-                Principal = Principal,
-                LogSG = LogSG
+                Classe = classe,
+                Rejeicao = rejeicao,
+                Principal = principal,
+                LogSG = logSG,
+                TipoLog = tipolog.ToString()
             };
             
-            // Legacy calls always log under Modulo.undefined with no store or duration, and
-            // TipoLog is not passed on.
+            // Legacy calls always log under Modulo.undefined with no store or duration; TipoLog
+            // goes in the metadata.
             LogEstruturado((LogLevel)logLevel, StructuredLogger.Modulo.undefined, texto, null, null, operation ,nomeClasseArquivo,null,null,exception,metadata, linha);
         }
         
