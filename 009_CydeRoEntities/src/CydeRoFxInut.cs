@@ -8,6 +8,9 @@ namespace CydeRo.Entities
         public CydeRoFxInut(IDbConnection connection) : base("cydero_fxinut", connection)
         {
         }
+        private CydeRoFxInut()
+        {
+        }
         [System.ComponentModel.DataAnnotations.Schema.DatabaseGeneratedAttribute(System.ComponentModel.DataAnnotations.Schema.DatabaseGeneratedOption.Identity)]
         public int Id { get; set; }
         public DateTime Data { get; set; }

@@ -1,0 +1,103 @@
+using System;
+using System.Linq;
+using CydeRo.Entities;
+using MySql.Data.MySqlClient;
+using Xunit;
+
+namespace Linear.Tests.CydeRoEntitiesDb
+{
+    public class EntityTests
+    {
+        private const string Conexao = "server=127.0.0.1;port=3306;user id=linear;password=linear;database=velrivel;SslMode=None;AllowPublicKeyRetrieval=true";
+        private static readonly DateTime Mes = new DateTime(1999, 1, 15);
+
+        private static MySqlConnection Abrir()
+        {
+            var con = new MySqlConnection(Conexao);
+            con.Open();
+            // Tabela do mês de teste com as colunas que o programa cria para cyderoMMyy_arqs
+            using (var cmd = new MySqlCommand(@"CREATE TABLE IF NOT EXISTS cydero0199_arqs (
+                id INT(10) NOT NULL AUTO_INCREMENT, data DATE NULL, datamov DATE NULL, hora VARCHAR(10) NOT NULL DEFAULT '',
+                datahora_rec_ws VARCHAR(25) NULL, NomeArq VARCHAR(80) NOT NULL DEFAULT '', caixa INT(4) NOT NULL DEFAULT 0,
+                rv INT(10) NOT NULL DEFAULT 0, num_nfce INT(10) NOT NULL DEFAULT 0, serie INT(3) NOT NULL DEFAULT 0,
+                loja INT(3) NOT NULL DEFAULT 0, cpfcnpj VARCHAR(20) NOT NULL DEFAULT '0', vlrNFCe DECIMAL(16,3) NOT NULL DEFAULT 0,
+                tipo_arq INT(2) NOT NULL DEFAULT 0, status_arq INT(2) NOT NULL DEFAULT 0, info_arq VARCHAR(50) NOT NULL DEFAULT '',
+                info2_arq VARCHAR(50) NOT NULL DEFAULT '', chaveNFe VARCHAR(50) NOT NULL DEFAULT '', WsCstat INT(3) NOT NULL DEFAULT 0,
+                WsxMotivo VARCHAR(300) NOT NULL DEFAULT '', NFeDevol INT(9) NOT NULL DEFAULT 0, WsdhRecbto VARCHAR(30) NOT NULL DEFAULT '',
+                WsNProt_trans VARCHAR(30) NOT NULL DEFAULT '', WsNprot_canc VARCHAR(30) NOT NULL DEFAULT '', PathFile VARCHAR(512) NOT NULL DEFAULT '',
+                idGED INT(9) NOT NULL DEFAULT 0, StatusGED INT(1) NOT NULL DEFAULT 0, QtdRej INT(3) NOT NULL DEFAULT 0,
+                check_rx INT(1) NOT NULL DEFAULT 0, cod_mod INT(3) NOT NULL DEFAULT 65, XMLNFCE LONGTEXT NULL,
+                XMLNFCE_CANC LONGTEXT NULL, XMLNFCE_INUT LONGTEXT NULL, PRIMARY KEY (id), UNIQUE INDEX chaveNFe (chaveNFe))", con))
+                cmd.ExecuteNonQuery();
+            return con;
+        }
+
+        private static CydeRoArqs Nota(MySqlConnection con, string chave, int numero, int status) => new CydeRoArqs(Mes, con)
+        {
+            Data = Mes.Date, Datamov = Mes.Date, Hora = "10:00:00", Datahora_Rec_Ws = "1999-01-15 10:00:01",
+            NomeArq = "NFCe" + chave + ".xml", Caixa = 7, Rv = numero, Num_Nfce = numero, Serie = 1, Loja = 901,
+            Cpfcnpj = "0", VlrNFCe = 12.5m, Tipo_Arq = 1, Status_Arq = status, Info_Arq = "", Info2_Arq = "",
+            ChaveNFe = chave, WsxMotivo = "", WsdhRecbto = "", WsNProt_Trans = "", WsNprot_Canc = "", PathFile = "", Cod_Mod = 65
+        };
+
+        [Fact]
+        public void CydeRoArqs_InsereAtualizaDiferencasEBuscaNaTabelaDoMes()
+        {
+            var numero = new Random().Next(100000, 999999);
+            var chave = "35990112345678000190650010" + numero.ToString("000000000");
+            using (var con = Abrir())
+            {
+                try
+                {
+                    Assert.Equal("cydero0199_arqs", Nota(con, chave, numero, 3).NomeTabela);
+                    Nota(con, chave, numero, 3).Inserir();
+                    var mudanca = Nota(con, chave, numero, 5);
+                    mudanca.WsCstat = 100;
+                    mudanca.WsxMotivo = "Autorizado o uso da NF-e";
+                    mudanca.InserirOuAtualizarDiferencas();
+
+                    var lidas = new CydeRoArqs(Mes, con) { ChaveNFe = chave }.Buscar();
+                    var lida = Assert.Single(lidas);
+                    Assert.Equal(5, lida.Status_Arq);
+                    Assert.Equal(100, lida.WsCstat);
+                    Assert.Equal("Autorizado o uso da NF-e", lida.WsxMotivo);
+                    Assert.Equal(12.5m, lida.VlrNFCe);
+                    Assert.Equal(Mes.Date, lida.Data);
+                }
+                finally
+                {
+                    using (var cmd = new MySqlCommand("delete from cydero0199_arqs where chaveNFe = @chave", con))
+                    {
+                        cmd.Parameters.AddWithValue("@chave", chave);
+                        cmd.ExecuteNonQuery();
+                    }
+                }
+            }
+        }
+
+        [Fact]
+        public void CydeRoFxInut_InsereEBuscaFaixa()
+        {
+            var filial = new Random().Next(500, 999);
+            using (var con = Abrir())
+            {
+                try
+                {
+                    new CydeRoFxInut(con) { Data = Mes.Date, Caixa = 3, Serie = 1, Filial = filial, NumINI = 10, NumFIM = 12, nProt = "135990000000001", Mes_Salto = "01/1999" }.Inserir();
+                    var faixa = new CydeRoFxInut(con) { Filial = filial, Caixa = 3 }.Buscar().Single();
+                    Assert.Equal(10, faixa.NumINI);
+                    Assert.Equal(12, faixa.NumFIM);
+                    Assert.Equal("135990000000001", faixa.nProt);
+                }
+                finally
+                {
+                    using (var cmd = new MySqlCommand("delete from cydero_fxinut where Filial = @filial", con))
+                    {
+                        cmd.Parameters.AddWithValue("@filial", filial);
+                        cmd.ExecuteNonQuery();
+                    }
+                }
+            }
+        }
+    }
+}
