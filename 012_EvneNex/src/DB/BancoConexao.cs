@@ -8,6 +8,14 @@ namespace EvneNex.DB
     {
         mysql,
         velrivel,
-        repositorio
+        repositorio,
+        // Bases das integrações (ZenriVan): no servidor da loja, a mesma base velrivel
+        PDV = velrivel,
+        Emporium = velrivel,
+        DBLinear = velrivel,
+        local = velrivel,
+        BDDados = velrivel,
+        Gpos = velrivel,
+        Remoto = velrivel
     }
 }

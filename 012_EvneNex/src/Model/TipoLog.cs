@@ -11,6 +11,7 @@ namespace EvneNex.Model
         GED, //gerenciamento eletronico de documentos
         WSManutencaoRegistros,
         ZenriVan,
-        CyviVia
+        CyviVia,
+        NoSpecified
     }
 }
