@@ -22,7 +22,7 @@ namespace ZenriVan.DatabaseLoggers
         /// A header call stores the message as a prefix and writes it alone. Later calls write
         /// "header - message".
         /// </summary>
-        public void LogMensagemRealTime(string mensagem, bool header)
+        public void LogMensagemRealTime(string mensagem, bool header = false)
         {
             if (header)
             {

@@ -3,7 +3,7 @@ using MySql.Data.MySqlClient;
 using System;
 using System.Collections.Generic;
 using EvneNex.Model;
-using EvneNex.Repositorio;
+using static EvneNex.Repositorio;
 
 namespace ZenriVan.DatabaseLoggers
 {

@@ -20,7 +20,9 @@ namespace ZenriVan.Enums
     {
         Normal = 0,
         Substituicao = 1,
-        Desintencia = 2
+        Desintencia = 2,
+        ExclusivamenteNaPdv = 3,
+        Cliente = 4
     }
 
     /// <summary>

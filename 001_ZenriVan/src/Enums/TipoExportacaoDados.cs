@@ -6,6 +6,8 @@ namespace ZenriVan.Enums
     public enum TipoExportacaoDados
     {
         SINCRONO,
-        ASSINCRONO
+        ASSINCRONO,
+        Compra = SINCRONO,
+        Insert = SINCRONO
     }
 }

@@ -16,7 +16,7 @@ namespace ZenriVan.Models
         public void Preencher(IDataReader reader)
         {
             CliendId = reader["client_id"].ToString();
-            ClientSecret = reader["client_secrt"].ToString();
+            ClientSecret = reader["client_secret"].ToString();
         }
     }
 }

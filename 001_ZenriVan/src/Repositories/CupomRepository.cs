@@ -50,7 +50,7 @@ namespace ZenriVan.Repositories
                 TotalComDesconto = (decimal)reader["total_com_desconto"],
                 NumNf = reader["num_cfe"] as int?,
                 SerieNf = reader["serie"] as int?,
-                TipoDocumento = reader["cod_mod"].ToString() == "59" ? TipoDocumento.SATCFe : TipoDocumento.NFCe,
+                TipoDocumento = reader["cod_mod"].ToString() == "59" ? TipoDocumento.SAT : TipoDocumento.NFCE,
                 ChaveNf = reader["chv_cfe"].ToString(),
                 NumSat = reader["nr_sat"].ToString(),
                 DataHora = Convert.ToDateTime(((DateTime)reader["date"]).ToString("yyyy-MM-dd") + " " + reader["time"]?.ToString())

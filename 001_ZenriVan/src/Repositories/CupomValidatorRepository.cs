@@ -2,7 +2,6 @@ using MySql.Data.MySqlClient;
 using System;
 using System.Data;
 using EvneNex.DB;
-using EvneNex.Enums;
 using EvneNex.Services;
 using ZenriVan.Models;
 using ZenriVan.Interfaces;

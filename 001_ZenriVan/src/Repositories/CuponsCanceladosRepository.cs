@@ -1,7 +1,6 @@
 using MySql.Data.MySqlClient;
 using System.Collections.Generic;
 using EvneNex.DB;
-using EvneNex.ExceptionCustomizada;
 using EvneNex.Services;
 using ZenriVan.Enums;
 using ZenriVan.Interfaces;

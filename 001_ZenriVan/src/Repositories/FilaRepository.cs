@@ -1,6 +1,5 @@
 using ZenriVan.Enums;
 using ZenriVan.Interfaces;
-using RenveLio.Services;
 using MySql.Data.MySqlClient;
 using System.Collections.Generic;
 using System;
@@ -9,14 +8,11 @@ using System.Linq;
 using EvneNex.Attributes;
 using EvneNex.DB;
 using System.Data;
-using EvneNex.ExceptionCustomizada;
 using EvneNex;
 using EvneNex.Services;
 using System.ComponentModel.DataAnnotations.Schema;
-using EvneNexExceptions.Services;
 using Newtonsoft.Json;
 using ZenriVan.Models;
-using EvneNex.Enums;
 
 namespace ZenriVan.Repositories
 {

@@ -6,11 +6,7 @@ using System;
 using System.Collections.Generic;
 using System.Data;
 using System.Linq;
-using EvneNex.ErrosPersonalizados;
 using EvneNex.DB;
-using EvneNex.Enums;
-using EvneNex.ExceptionCustomizada;
-using Util;
 
 namespace ZenriVan.Repositories
 {

@@ -8,7 +8,7 @@ namespace ZenriVan.Interfaces.NpsFrenteDeLoja
         /// <summary>
         /// The whole list is passed in one call, with a single bool for the batch.
         /// </summary>
-        bool AdicionarTransacao(List<NpsFrenteDeLoja> listaNps);
+        bool AdicionarTransacao(List<Models.NpsFrenteDeLoja.NpsFrenteDeLoja> listaNps);
 
         /// <summary>
         /// Returns a table name as a string.

@@ -6,6 +6,6 @@ namespace ZenriVan.Interfaces.NpsFrenteDeLoja
     public interface INpsFrenteDeLojaService
     {
 
-        bool ConcluirTransacao(List<NpsFrenteDeLoja> listaNps);
+        bool ConcluirTransacao(List<Models.NpsFrenteDeLoja.NpsFrenteDeLoja> listaNps);
     }
 }

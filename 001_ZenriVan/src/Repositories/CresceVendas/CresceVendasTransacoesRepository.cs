@@ -3,7 +3,6 @@ using ZenriVan.Enums;
 using ZenriVan.Enums.CresceVendas;
 using ZenriVan.Interfaces.CresceVendas;
 using ZenriVan.Models;
-using ZenriVan.Verifiers;
 using System;
 using Newtonsoft.Json;
 

@@ -171,7 +171,7 @@ namespace ZenriVan.Repositories.Mercafacil
             var json = response != null ? JsonConvert.SerializeObject(response) : null;
             var data = DateTime.Now;
 
-            return BaseModel.ExecutaQuery($"UPDATE `{NomeTabela(loja)}` SET status =  {(int)StatusTransacao.Cancelada}, json_retorno = '{Escapar(json ?? "")}', data_requisicao = '{data:yyyy/MM/dd}', hora_requisicao = '{data:HH:mm:ss}', tipo_cancelamento = {(int)tipoCancelamento} where id = '{Escapar(id)}'"); 
+            return BaseModel.ExecutaQuery($"UPDATE `{NomeTabela(loja)}` SET status =  {(int)StatusTransacao.Cancel}, json_retorno = '{Escapar(json ?? "")}', data_requisicao = '{data:yyyy/MM/dd}', hora_requisicao = '{data:HH:mm:ss}', tipo_cancelamento = {(int)tipoCancelamento} where id = '{Escapar(id)}'"); 
         }
 
         public bool ErroTransacao(int loja, string id)

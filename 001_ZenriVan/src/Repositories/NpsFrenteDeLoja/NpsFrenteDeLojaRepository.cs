@@ -41,7 +41,7 @@ namespace ZenriVan.Repositories.NpsFrenteDeLoja
 
             return "nps_frentedeloja_dados";
         }
-        public bool AdicionarTransacao(List<NpsFrenteDeLoja> listaNps)
+        public bool AdicionarTransacao(List<Models.NpsFrenteDeLoja.NpsFrenteDeLoja> listaNps)
         {
             try
             {

@@ -4,7 +4,6 @@ using ZenriVan.Enums.iDever;
 using ZenriVan.Interfaces.iDever;
 using ZenriVan.Models;
 using ZenriVan.Models.iDever.Requests;
-using ZenriVan.Verifiers;
 using MySql.Data.MySqlClient;
 using System;
 using System.Globalization;

@@ -1,7 +1,6 @@
 using System.Net.Http;
 using ZenriVan.Interfaces;
 using ZenriVan.Models;
-using ZenriVan.Services.Base;
 
 namespace ZenriVan.Services.iDever.v1
 {

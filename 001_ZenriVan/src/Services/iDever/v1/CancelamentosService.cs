@@ -81,11 +81,11 @@ namespace ZenriVan.Services.iDever.v1
                     // retried cancellation from being sent twice.
                     if (!filaDinamicaRepo.ContemItem(filaCuponsEnviados, cancelamento))
                     {
-                        HttpResponseMessage responseMessage = (await this._cuponsService.ExportarCupomCancelamentoManual(cancelamento, TipoExportacaoDados.ASSINCRONO)).Item1;
+                        var responseMessage = (await this._cuponsService.ExportarCupomCancelamentoManual(cancelamento, TipoExportacaoDados.ASSINCRONO)).Item1;
 
                         // A missing response or a status outside the success range counts as a
                         // failure. The exception sends the item back to the pending queue.
-                        if (responseMessage?.StatusCode == null || !new HttpResponseMessage(responseMessage.StatusCode).IsSuccessStatusCode)
+                        if (responseMessage?.StatusCode == null || !new HttpResponseMessage((System.Net.HttpStatusCode)responseMessage.StatusCode).IsSuccessStatusCode)
                         {
                             throw new ArgumentException($"Cancelamento não foi processado corretamente pelo idever. Status Code = {responseMessage?.StatusCode}");
                         }

@@ -1,0 +1,11 @@
+using ZenriVan.Enums;
+using ZenriVan.Models;
+using System.Threading.Tasks;
+
+namespace ZenriVan.Interfaces.CresceVendas
+{
+    public interface ICresceVendasExportacaoCupomService
+    {
+        Task<int> ProcessarExportacaoManualCupom(Cupom cupom, TipoExportacaoDados tipoExportacaoDados);
+    }
+}

@@ -1,0 +1,7 @@
+namespace ZenriVan.Interfaces.CresceVendas
+{
+    public interface IPromocoesService
+    {
+        bool ProcessarPromocoes(int filial);
+    }
+}

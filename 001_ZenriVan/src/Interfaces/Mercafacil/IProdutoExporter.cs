@@ -1,0 +1,6 @@
+namespace ZenriVan.Interfaces.Mercafacil
+{
+    public interface IProdutoExporter : IExporter
+    {
+    }
+}
