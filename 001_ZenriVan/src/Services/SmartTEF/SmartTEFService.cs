@@ -28,7 +28,7 @@ namespace ZenriVan.Services.SmartTEF
             }
             catch (Exception ex)
             {
-                Util.CriarLog($"$\"Erro ao processar conclusão da venda SmartTEF - 'loja: {{filial}} - cupom: {{cupom}} - caixa: {{caixa}} ---{ex.MensagemCompleta()} {ex.StackTrace}");
+                Util.CriarLog($"Erro ao processar conclusão da venda SmartTEF - 'loja: {transacao.Filial} - cupom: {transacao.Cupom} - caixa: {transacao.Caixa} ---{ex.MensagemCompleta()} {ex.StackTrace}");
                 return false;
             }
         }
@@ -46,7 +46,7 @@ namespace ZenriVan.Services.SmartTEF
             }
             catch (Exception ex)
             {
-                Util.CriarLog($"$\"Erro ao processar conclusão da venda SmartTEF - 'loja: {{filial}} - cupom: {{cupom}} - caixa: {{caixa}} ---{ex.MensagemCompleta()} {ex.StackTrace}");
+                Util.CriarLog($"Erro ao processar cancelamento da venda SmartTEF - 'loja: {transacao.Filial} - cupom: {transacao.Cupom} - caixa: {transacao.Caixa} ---{ex.MensagemCompleta()} {ex.StackTrace}");
                 return false;
             }
         }
