@@ -203,25 +203,25 @@ namespace GalnoNor.Services
         public static void SetCnpj(string cnpj) => Cnpj = cnpj;
         
         // Métodos de compatibilidade com código existente
-        public static void CriarLog(string texto, string classe = "", [CallerMemberName] string metodo = "",
-            bool principal = false, bool trataErro = false, bool rejeicao = false, bool logSG = false,
-            GalnoNor.Models.TipoLog tipolog = GalnoNor.Models.TipoLog.CydeRo,
+        public static void CriarLog(string texto, string Classe = "", [CallerMemberName] string Metodo = "",
+            bool Principal = false, bool TrataErro = false, bool Rejeicao = false, bool LogSG = false,
+            GalnoNor.Models.TipoLog TipoLog = GalnoNor.Models.TipoLog.CydeRo,
             System.Exception exception = null,
             [CallerFilePath] string nomeClasseArquivo = "",
             [CallerLineNumber] int linha = 0)
         {
             // TrataErro or Rejeicao raises the entry to Error; everything else is Information.
-            var logLevel = (trataErro || rejeicao) ? (int)LogLevel.Error : (int)LogLevel.Information;
+            var logLevel = (TrataErro || Rejeicao) ? (int)LogLevel.Error : (int)LogLevel.Information;
             // CallerMemberName normally fills Metodo. Only when it is empty is the start of the
             // text used, e.g. a 120-character text gives its first 50 characters.
-            var operation = string.IsNullOrEmpty(metodo) ? texto.Substring(0, Math.Min(50, texto.Length)) : metodo;
+            var operation = string.IsNullOrEmpty(Metodo) ? texto.Substring(0, Math.Min(50, texto.Length)) : Metodo;
             var metadata = new
             {
-                Classe = classe,
-                Rejeicao = rejeicao,
-                Principal = principal,
-                LogSG = logSG,
-                TipoLog = tipolog.ToString()
+                Classe = Classe,
+                Rejeicao = Rejeicao,
+                Principal = Principal,
+                LogSG = LogSG,
+                TipoLog = TipoLog.ToString()
             };
             
             // Legacy calls always log under Modulo.undefined with no store or duration; TipoLog
