@@ -9,6 +9,14 @@ namespace EvneNex.DB
         mysql,
         velrivel,
         repositorio,
-        help_gman
+        help_gman,
+        // Bases das integrações (ZenriVan): no servidor da loja, a mesma base velrivel
+        PDV = velrivel,
+        Emporium = velrivel,
+        DBLinear = velrivel,
+        local = velrivel,
+        BDDados = velrivel,
+        Gpos = velrivel,
+        Remoto = velrivel
     }
 }
