@@ -17,10 +17,9 @@ public class CupomService : DependencyResolver, ICupomService
 
     public CupomService(IApiClient? apiClient = null)
     {
-        // A client must be passed here. Otherwise the field stays null and every recovery call
-        // throws.
+        // Without a client given, the API client of the register settings (quadatro.ini) is used.
         if (_apiClient == null)        
-            _apiClient = apiClient!;        
+            _apiClient = apiClient ?? new ApiClient(new Configuracao.ConfiguracaoIniProvider());        
     }    
 
     public async Task<RecuperaCupomDto> RecuperarCupomAsync

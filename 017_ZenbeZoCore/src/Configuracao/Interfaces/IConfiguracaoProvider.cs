@@ -1,0 +1,8 @@
+using ZenbeZo.Core.Configuracao.Models;
+
+namespace ZenbeZo.Core.Configuracao.Interfaces;
+
+public interface IConfiguracaoProvider
+{
+    ConfiguracaoPdv ObterConfiguracao();
+}
