@@ -1,0 +1,51 @@
+// Stand-in for LinearTransportador (the maker's file transporter between server and PDVs, started
+// as LinearTransportadorStarter.exe), which is not in the repo. A plain stand-in that lets the
+// callers run (020_DorveTo's LinearTransportadorService and Startup, 003_CydeRo's panel): it keeps
+// what it was started with and runs no transport.
+using SimpleInjector;
+using LinearTransportador.Interfaces;
+
+namespace LinearTransportador.Interfaces
+{
+    public interface IServerProvider
+    {
+        void IniciarTarefasServer();
+    }
+}
+
+namespace LinearTransportador
+{
+    public class Iniciador
+    {
+        public string Identificador { get; private set; }
+        public string Porta { get; private set; }
+        public string Caminho { get; private set; }
+        public bool Iniciado { get; private set; }
+
+        public void IniciarServerProcess(string identificador, string porta, string caminho, bool exibirJanela)
+        {
+            Identificador = identificador;
+            Porta = porta;
+            Caminho = caminho;
+            Iniciado = true;
+        }
+    }
+
+    public class ServerProvider : IServerProvider
+    {
+        public bool TarefasIniciadas { get; private set; }
+
+        public void IniciarTarefasServer()
+        {
+            TarefasIniciadas = true;
+        }
+    }
+
+    public static class SetupServices
+    {
+        public static void Registrar(Container container)
+        {
+            container.Register<IServerProvider, ServerProvider>(Lifestyle.Singleton);
+        }
+    }
+}
