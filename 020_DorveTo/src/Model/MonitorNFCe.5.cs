@@ -22,7 +22,7 @@ using EvneNex;
 using EvneNex.DB;
 using EvneNex.Enums;
 using EvneNex.Model;
-using EvneNex.Repositorio;
+using static EvneNex.Repositorio;
 using EvneNex.Services;
 using EvneNex.Utils.Files;
 using EvneNex.Utils.Logger;

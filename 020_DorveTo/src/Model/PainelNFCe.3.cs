@@ -8,7 +8,7 @@ namespace DorveTo.Model
 	using EvneNex.DB;
 	using EvneNex.Entities.Vendas;
 	using EvneNex.Model;
-	using EvneNex.Model.Enums;
+	using static EvneNex.Model.Enums;
 	using FileParameter = EvneNex.Model.FileParameter;
 	using WSRow = EvneNex.Model.WSRow;
 

@@ -8,7 +8,7 @@ using System.Net.Http;
 using System.Net.Http.Headers;
 using EvneNex.Model;
 using EvneNex.Model.Err;
-using EvneNex.Model.Enums;
+using static EvneNex.Model.Enums;
 
 namespace DorveTo.Model
 {

@@ -8,7 +8,6 @@ namespace DorveTo.Model
 {
     public partial class PainelNFCe
     {
-        private WsNFCe WsTx;
 
         /// <summary>
         /// Always returns true; deserialization errors are not caught here and reach the caller.

@@ -8,7 +8,7 @@ using System.Runtime.Serialization;
 using System.Text;
 using EvneNex.DB;
 using EvneNex.Model;
-using EvneNex.Util;
+using EvneNex;
 
 namespace DorveTo.Model
 {

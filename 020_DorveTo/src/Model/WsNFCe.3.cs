@@ -19,7 +19,7 @@ using EvneNex;
 using EvneNex.DB;
 using EvneNex.Entities.Vendas;
 using EvneNex.Model;
-using EvneNex.Model.Enums;
+using static EvneNex.Model.Enums;
 
 namespace DorveTo.Model
 {

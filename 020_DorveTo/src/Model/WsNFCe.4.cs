@@ -8,7 +8,7 @@ using EvneNex.Entities.Pagamentos;
 using EvneNex.Entities.Vendas;
 using EvneNex.Interfaces;
 using EvneNex.Model;
-using EvneNex.Model.Enums;
+using static EvneNex.Model.Enums;
 using EvneNex.Services;
 using DorveTo.Model.CFeModel.Entities;
 using DorveTo.Model.CupomVerde;

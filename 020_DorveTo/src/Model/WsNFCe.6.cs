@@ -17,7 +17,7 @@ using System.Security.Cryptography.X509Certificates;
 namespace DorveTo.Model
 {
     [DataContract]
-    public class WsNFCe
+    public partial class WsNFCe
     {
         #region CONSULTAS
 

@@ -22,7 +22,7 @@ using EvneNex.DB;
 using EvneNex.Model;
 using EvneNex.Model.DTOs;
 using EvneNex.Attributes;
-using EvneNex.Model.Enums;
+using static EvneNex.Model.Enums;
 using EvneNex.Model.NFCe_XML;
 using EvneNex.Services;
 using DorveTo.Utils;

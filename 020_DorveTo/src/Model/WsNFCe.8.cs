@@ -10,7 +10,6 @@ using EvneNex.Model;
 
 namespace DorveTo.Model
 {
-    [DataContract]
     public partial class WsNFCe
     {
         /// <summary>

@@ -5,7 +5,7 @@ using System.Web.Http.Filters;
 using DorveTo.Controllers.Seguranca;
 using DorveTo.Model.Seguranca;
 using DorveTo.Model.Servidor;
-using EvneNex.Repositorio;
+using static EvneNex.Repositorio;
 
 namespace DorveTo.Seguranca
 {

@@ -2,7 +2,7 @@ using System;
 using System.Windows.Forms;
 
 namespace DorveTo.ValidacaoPDV {
-    public class clsValidarPDV {
+    public partial class clsValidarPDV {
         /// <summary>
         /// Returns the next receipt number for the terminal's store and terminal.
         /// </summary>

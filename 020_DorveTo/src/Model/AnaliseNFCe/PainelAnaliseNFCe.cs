@@ -10,7 +10,7 @@ using CydeRo.Entities.AnaliseFissal;
 using EvneNex;
 using EvneNex.DB;
 using EvneNex.Model;
-using EvneNex.Repositorio;
+using static EvneNex.Repositorio;
 using EvneNex.Services;
 using EvneNex.Vault;
 

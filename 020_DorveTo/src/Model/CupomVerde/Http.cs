@@ -9,7 +9,7 @@ using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
 using DorveTo.Model.CupomVerde.TagLinear;
 using DorveTo.RenneTra;
-using EvneNex.Repositorio;
+using static EvneNex.Repositorio;
 
 namespace DorveTo.Model.CupomVerde
 {

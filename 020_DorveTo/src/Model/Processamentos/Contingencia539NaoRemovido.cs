@@ -1,7 +1,7 @@
 using System;
 using System.Data;
 using System.Linq;
-using DorveTo.Model.Enums;
+using static DorveTo.Model.Enums;
 using EvneNex;
 using EvneNex.DB;
 using EvneNex.Model;

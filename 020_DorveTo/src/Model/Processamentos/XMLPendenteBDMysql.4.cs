@@ -11,7 +11,7 @@ using EvneNex.Model;
 
 namespace DorveTo.Model.Processamentos
 {
-    public static class XMLPendenteBDMysql
+    public static partial class XMLPendenteBDMysql
     {
         private static bool GravarWSArqs_procNFe(string _strXML, XmlDocument _xmlDoc, dynamic _objXML, FileInfo _arquivo, ref CydeRoArqs _wsArqs, string _cod_sit, ref string _erros)
         {

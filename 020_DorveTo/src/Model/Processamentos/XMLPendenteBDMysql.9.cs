@@ -6,11 +6,11 @@ namespace DorveTo.Model.Processamentos {
     using System.IO;
     using System.Xml;
     using CydeRo.Entities;
-    using DorveTo.Model.Transportador;
+    using static DorveTo.Model.Transportador;
     using EvneNex;
     using EvneNex.Model;
 
-    public static class XMLPendenteBDMysql {
+    public static partial class XMLPendenteBDMysql {
         private static bool GravarWSArqs_CancNFe(string _strXML, System.Xml.XmlDocument _xmlDoc, dynamic _objXML, System.IO.FileInfo _arquivo, ref WsLinearArqs _wsArqs, string _cod_sit, ref string _erros) {
             try {
                 int caixa;

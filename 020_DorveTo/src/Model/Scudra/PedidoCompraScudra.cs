@@ -3,7 +3,7 @@ using System.Collections.Generic;
 using System.Linq;
 using System.Runtime.Serialization;
 using System.Web;
-using DorveTo.Model.Enums;
+using static DorveTo.Model.Enums;
 using DorveTo.Model.Processamentos;
 using EvneNex.Model;
 

@@ -6,7 +6,7 @@ using System.Diagnostics;
 using System.IO;
 using System.Linq;
 using EvneNex;
-using EvneNex.ContainerGerenciador;
+using static EvneNex.ContainerGerenciador;
 
 namespace DorveTo.Services.Transportador
 {

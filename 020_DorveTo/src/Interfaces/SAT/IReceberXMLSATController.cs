@@ -1,0 +1,10 @@
+using DorveTo.DTO;
+using EvneNex.Model;
+
+namespace DorveTo.Interfaces.SAT
+{
+    public interface IReceberXMLSATController
+    {
+        retWsLinear Post(WsSATDto Arquivo);
+    }
+}
