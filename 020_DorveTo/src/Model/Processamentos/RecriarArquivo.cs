@@ -294,15 +294,15 @@ namespace DorveTo.Model.Processamentos
                     }
                     else if (recriarAux.status == 1)
                     {
-                        switch ((TipoRecriar)recriarAux.tipo_recriar)
+                        switch ((EvneNex.Model.tipoRecriarArquivo)recriarAux.tipo_recriar)
                         {
-                            case TipoRecriar.XML:
+                            case EvneNex.Model.tipoRecriarArquivo.XML:
                                 Processar_XML(retArquivo, nomeArquivo, recriarAux, empresa, AppPath);
                                 break;
-                            case TipoRecriar.RV:
+                            case EvneNex.Model.tipoRecriarArquivo.RV:
                                 Processar_RV(retArquivo, nomeArquivo, recriarAux, empresa, AppPath);
                                 break;
-                            case TipoRecriar.TF:
+                            case EvneNex.Model.tipoRecriarArquivo.TF:
                                 Processar_TF(retArquivo, nomeArquivo, recriarAux, empresa, AppPath);
                                 break;
                             default:
