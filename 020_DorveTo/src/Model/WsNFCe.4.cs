@@ -100,11 +100,11 @@ namespace DorveTo.Model
 
                 var appWSLinear = new ArquivoIni(string.Format("{0}velrivel.ini", clsGeralBM.RetornaDiretorioBaseINI()));
                 bool cancelExecution = false;
-                Entities.Vendas.wsLinear_arqs arqs = new Entities.Vendas.wsLinear_arqs();
+                EvneNex.Entities.Vendas.wsLinear_arqs arqs = new EvneNex.Entities.Vendas.wsLinear_arqs();
                 Empresa empresaLojistaOrigem = new Empresa();
                 retEnviNFe retEnvio = new retEnviNFe();
                 Model.Validacao.ValidaRestricoesNFCe restricoes = new ValidaRestricoesNFCe();
-                Entities.Validacoes.Restricoes.Restricoes restricoesEntities = new Entities.Validacoes.Restricoes.Restricoes();
+                EvneNex.Entities.Validacoes.Restricoes.Restricoes restricoesEntities = new EvneNex.Entities.Validacoes.Restricoes.Restricoes();
 
                 var nfceSefaz = new VelleTo.clsNFCe(new SefazService(Convert.ToInt16(_tipoAmbienteNFCe), 65));
 
@@ -306,7 +306,7 @@ namespace DorveTo.Model
 
                     case "XML_PROC_REGISTROS":
                         // Each monitor routine below is called with its run flag cleared first.
-                        DorveTo.Controllers.MonitorNFCe.bTrExecSinc = false;
+                        MonitorNFCe.bTrExecSinc = false;
 
                         MonitorNFCe.WsEnviarSincronizarWS_LogCFe(1, dadosTX);
 
@@ -328,8 +328,8 @@ namespace DorveTo.Model
                         // value is exactly 1. Otherwise it is only logged.
                         if (clsGeralBM.configWS.ProcessarCONTPEND == 1)
                         {
-                            DorveTo.Controllers.MonitorNFCe.bTrExec = false;
-                            DorveTo.Controllers.MonitorNFCe.WsEnviarContingencia(dadosTX.Filiais);
+                            MonitorNFCe.bTrExec = false;
+                            MonitorNFCe.WsEnviarContingencia(dadosTX.Filiais);
                         }
                         else
                         {
@@ -341,12 +341,12 @@ namespace DorveTo.Model
                         MonitorNFCe.WSProcessarPendente_Processamento("");
                         break;
                     case "XML_PROCESSAR_PEND_GED":
-                        DorveTo.Controllers.MonitorNFCe.bTrExecGED = false;
-                        DorveTo.Controllers.MonitorNFCe.WSProcessarPendGED(true, dadosTX.strData, int.Parse(dadosTX.Loja.ToString()));
+                        MonitorNFCe.bTrExecGED = false;
+                        MonitorNFCe.WSProcessarPendGED(true, dadosTX.strData, int.Parse(dadosTX.Loja.ToString()));
                         break;
                     case "XML_PROCESSAR_PROT_GED":
-                        DorveTo.Controllers.MonitorNFCe.bTrExecProtGED = false;
-                        DorveTo.Controllers.MonitorNFCe.WSProcessarProtocolosGED();
+                        MonitorNFCe.bTrExecProtGED = false;
+                        MonitorNFCe.WSProcessarProtocolosGED();
                         break;
                     case "XML_STATUSWS":
                         {
@@ -379,8 +379,8 @@ namespace DorveTo.Model
                         }
 
                         new MonitorNFCe();
-                        DorveTo.Controllers.MonitorNFCe.bTrExec = false;
-                        DorveTo.Controllers.MonitorNFCe.WsEnviarContingencia(dadosTX.Filiais);
+                        MonitorNFCe.bTrExec = false;
+                        MonitorNFCe.WsEnviarContingencia(dadosTX.Filiais);
 
                         break;
 
@@ -438,7 +438,7 @@ namespace DorveTo.Model
                             // actually sent.
                             IncluirResponsavelTecnico(ref cOrgaoUF, ref strXML, empresaLojistaOrigem);
 
-                            var restricoessDados = new Entities.Validacoes.Restricoes.Restricoes();
+                            var restricoessDados = new EvneNex.Entities.Validacoes.Restricoes.Restricoes();
 
                             dadosTX.XMLTagLinear = "";
 
@@ -629,7 +629,7 @@ namespace DorveTo.Model
                         break;
 
                     case "XML_RECRIAR":
-                        MonitorNFCe.RecriarXML(Convert.ToInt32(dadosTX.Caixa), Convert.ToInt32(dadosTX.Loja), Convert.ToInt32(dadosTX.SerieNFCe), Convert.ToInt64(dadosTX.NumINI), dadosTX.ChaveNFCe, pVersao, Convert.ToInt32(dadosTX.iTipoArq), out erros, Convert.ToInt32(dadosTX.RV), dadosTX.strData, dadosTX.Str_xmlProt, Convert.ToInt64(dadosTX.idregistro), out nomeArquivo);
+                        MonitorNFCe.RecriarXML(Convert.ToInt32(dadosTX.Caixa), Convert.ToInt32(dadosTX.Loja), Convert.ToInt32(dadosTX.SerieNFCe), Convert.ToInt64(dadosTX.NumINI), dadosTX.ChaveNFCe, pVersao, Convert.ToInt32(dadosTX.iTipoArq), ref erros, Convert.ToInt32(dadosTX.RV), dadosTX.strData, dadosTX.Str_xmlProt, Convert.ToInt64(dadosTX.idregistro), ref nomeArquivo);
 
 
                         break;
@@ -641,7 +641,7 @@ namespace DorveTo.Model
                             dadosTX.iTipoArq = 3;
                         }
 
-                        MonitorNFCe.RecriarXML(Convert.ToInt32(dadosTX.Caixa), Convert.ToInt32(dadosTX.Loja), Convert.ToInt32(dadosTX.SerieNFCe), Convert.ToInt64(dadosTX.NumINI), dadosTX.ChaveNFCe, pVersao, Convert.ToInt32(dadosTX.iTipoArq), out erros, Convert.ToInt32(dadosTX.RV), dadosTX.strData, dadosTX.Str_xmlProt, Convert.ToInt64(dadosTX.idregistro), out nomeArquivo);
+                        MonitorNFCe.RecriarXML(Convert.ToInt32(dadosTX.Caixa), Convert.ToInt32(dadosTX.Loja), Convert.ToInt32(dadosTX.SerieNFCe), Convert.ToInt64(dadosTX.NumINI), dadosTX.ChaveNFCe, pVersao, Convert.ToInt32(dadosTX.iTipoArq), ref erros, Convert.ToInt32(dadosTX.RV), dadosTX.strData, dadosTX.Str_xmlProt, Convert.ToInt64(dadosTX.idregistro), ref nomeArquivo);
 
 
                         break;
@@ -652,12 +652,12 @@ namespace DorveTo.Model
                         break;
 
                     case "XML_REPROCESSAR":
-                        MonitorNFCe.ReprocessarXML(Convert.ToInt32(dadosTX.Caixa), Convert.ToInt32(dadosTX.Loja), Convert.ToInt32(dadosTX.SerieNFCe), Convert.ToInt64(dadosTX.NumINI), dadosTX.ChaveNFCe, pVersao, Convert.ToInt32(dadosTX.iTipoArq), out erros, Convert.ToInt32(dadosTX.RV), dadosTX.strData, Convert.ToInt64(dadosTX.idregistro));
+                        MonitorNFCe.ReprocessarXML(Convert.ToInt32(dadosTX.Caixa), Convert.ToInt32(dadosTX.Loja), Convert.ToInt32(dadosTX.SerieNFCe), Convert.ToInt64(dadosTX.NumINI), dadosTX.ChaveNFCe, pVersao, Convert.ToInt32(dadosTX.iTipoArq), ref erros, Convert.ToInt32(dadosTX.RV), dadosTX.strData, Convert.ToInt64(dadosTX.idregistro));
                         break;
 
                     case "RV_REPROCESSAR_SUPERVISOR":
 
-                        MonitorNFCe.ReprocessarRVSupervisor(Convert.ToInt32(dadosTX.Caixa), Convert.ToInt32(dadosTX.Loja), Convert.ToInt32(dadosTX.SerieNFCe), Convert.ToInt64(dadosTX.NumINI), dadosTX.ChaveNFCe, pVersao, Convert.ToInt32(dadosTX.iTipoArq), out erros, Convert.ToInt32(dadosTX.RV), dadosTX.strData, Convert.ToInt64(dadosTX.idregistro));
+                        MonitorNFCe.ReprocessarRVSupervisor(Convert.ToInt32(dadosTX.Caixa), Convert.ToInt32(dadosTX.Loja), Convert.ToInt32(dadosTX.SerieNFCe), Convert.ToInt64(dadosTX.NumINI), dadosTX.ChaveNFCe, pVersao, Convert.ToInt32(dadosTX.iTipoArq), ref erros, Convert.ToInt32(dadosTX.RV), dadosTX.strData, Convert.ToInt64(dadosTX.idregistro));
 
                         break;
                 }

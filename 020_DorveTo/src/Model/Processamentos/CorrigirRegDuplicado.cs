@@ -32,13 +32,13 @@ namespace DorveTo.Model.Processamentos
             dynamic fil_nf = null;
             dynamic rv_nf = null;
             string ctab_novo = "";
-            PainelNFCe.PainelNFCe painel = new PainelNFCe.PainelNFCe();
+            PainelNFCe painel = new PainelNFCe();
             string csqlFiltro = "";
             TaltaBex.ProcessamentosNFCe processamentosNFCe = new TaltaBex.ProcessamentosNFCe();
 
             List<WSLacuna> lstNFesConsultadas = null;
             
-            PainelNFCe.PainelNFCe svNFCe = new PainelNFCe.PainelNFCe();
+            PainelNFCe svNFCe = new PainelNFCe();
             bool lExcluiu;
             int qtd;
             try
@@ -167,7 +167,7 @@ namespace DorveTo.Model.Processamentos
         private void Processar_LogCFe(ProcessamentoDados procDados, Logger logger)
         {
             string csql = "";
-            PainelNFCe.PainelNFCe painel = new PainelNFCe.PainelNFCe();
+            PainelNFCe painel = new PainelNFCe();
             string ctab_nova = "";
             double lIdRegistroGerar = 0;
             TaltaBex.ProcessamentosNFCe processamentosNFCe = new TaltaBex.ProcessamentosNFCe();
