@@ -157,7 +157,7 @@ namespace DorveTo.Model
                         // soon as that store's send finishes.
                         using (IDbConnection oConn = DBHelper.ConexaoBD(BancoConexao.DB_INTEGRACAO))
                         {
-                            WsLinearArqs oDbLinear = new WsLinearArqs(DateTime.MinValue, oConn);
+                            CydeRoArqs oDbLinear = new CydeRoArqs(DateTime.MinValue, oConn);
                             oClsNFCe.EnviarContingencia(oD.FullName, true, oLoja, "0", true, oDbLinear, oArqImp, oConn, "", "", "", oProcessamento, objGed, ref erro, lstConsumoIndevido);
                         }
 

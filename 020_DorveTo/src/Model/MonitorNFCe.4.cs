@@ -126,7 +126,7 @@ namespace DorveTo.Model
         {
           using (IDbConnection conn = DBHelper.ConexaoBD(BancoConexao.LinearApi))
           {
-            WsLinearArqs arsT = new WsLinearArqs(DateTime.MinValue, conn);
+            CydeRoArqs arsT = new CydeRoArqs(DateTime.MinValue, conn);
             retorno = NFCe.EnviarContingencia(PastaCont_PEND, true, Emp, "0", true, arsT, Arq_Envio, conn, "", "", "NFe" + StrChaveNFe + "-ContOff.xml." + nCaixa.ToString("000"), ProcessamentosNFCe, GED, ref xMotivo_ctg, null);
           }
         }
@@ -157,7 +157,7 @@ namespace DorveTo.Model
             {
               using (IDbConnection conn = DBHelper.ConexaoBD(BancoConexao.LinearApi))
               {
-                WsLinearArqs arsT = new WsLinearArqs(DateTime.MinValue, conn);
+                CydeRoArqs arsT = new CydeRoArqs(DateTime.MinValue, conn);
                 retorno = NFCe.EnviarContingencia(PastaCont_PEND, true, Emp, "0", true, arsT, Arq_Envio, conn, "", "", "NFe" + StrChaveNFe + "-ContOff.xml." + nCaixa.ToString("000"), ProcessamentosNFCe, GED, ref xMotivo_ctg, null);
               }
             }

@@ -49,7 +49,7 @@ namespace DorveTo.Model
             string tipoNFCe = "";
             decimal valorNFCe;
             valorNFCe = 0.00M;
-            WsLinearArqs xmlMonitor = null;
+            CydeRoArqs xmlMonitor = null;
             ProcessamentosNFCe proc = new ProcessamentosNFCe();
             String Diretorio = "";
             String arquivo = String.Format("{0}{1}", clsGeralBM.RetornaDiretorioBaseINI(), "velrivel.ini");
@@ -67,7 +67,7 @@ namespace DorveTo.Model
                 {
                     RetornarLayoutNFCe(xNfce, ref valorNFCe, out tipoNFCe);
                     DateTime agora = RetornarDataHora(xNfce, dados);
-                    xmlMonitor = new WsLinearArqs(agora, conn);
+                    xmlMonitor = new CydeRoArqs(agora, conn);
                     
                     // Without a movement date, the receipt's own date and time is used.
                     if (!string.IsNullOrEmpty(dados.DataMov))

@@ -40,7 +40,7 @@ namespace DorveTo.Model
 
             using (var connection = DBHelper.ConexaoBD(BancoConexao.MYSQL))
             {
-                CydeRo.Entities.WsLinearArqs NovoCon = null;
+                CydeRo.Entities.CydeRoArqs NovoCon = null;
                 try
                 {
                     // Arquivo is dynamic, so if it is not a DadosArquivo this throws at run time
@@ -54,7 +54,7 @@ namespace DorveTo.Model
                     RetornarLayoutNFCe(Documento, ref vlrNfce, out Modelo);
 
                     DateTime wsData = RetornarDataHora(Documento, tmpDados);
-                    NovoCon = new WsLinearArqs(wsData, connection);
+                    NovoCon = new CydeRoArqs(wsData, connection);
 
                     //se for vazio usar a data de recebimento como fixo
                     if (!String.IsNullOrEmpty(tmpDados.DataMov))

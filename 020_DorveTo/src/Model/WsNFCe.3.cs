@@ -38,7 +38,7 @@ namespace DorveTo.Model
 
             var arquivo = new ArquivoIni(string.Format("{0}velrivel.ini", clsGeralBM.RetornaDiretorioBaseINI()));
 
-            WsLinearArqs arquivoWebserviceArqs = null;
+            CydeRoArqs arquivoWebserviceArqs = null;
 
             Util.CriarLog("Salvando XML Normal na Pasta ", "WsNFCe", "ThProcXML_Normal");
             // A failed disk save is only logged. Recording, follow-up processing and RenneTra
@@ -152,7 +152,7 @@ namespace DorveTo.Model
                     // The connection is disposed when this block ends. Every write and lookup
                     // below must use it before then.
                     arquivoWebserviceArqs =
-                        new WsLinearArqs(dataConversaoTipoNfce, pgSql);
+                        new CydeRoArqs(dataConversaoTipoNfce, pgSql);
 
                     arquivoWebserviceArqs.Data = dataConversaoTipoNfce;
                     arquivoWebserviceArqs.Datahora_Rec_Ws = DateTime.Now.ToString();
@@ -233,7 +233,7 @@ namespace DorveTo.Model
                     arquivoWebserviceArqs.InserirOuAtualizarDiferencas();
 
                     //Verificar se ja existe registro na base
-                    var existeWsArq = new WsLinearArqs(arquivoWebserviceArqs.DataTabela, pgSql)
+                    var existeWsArq = new CydeRoArqs(arquivoWebserviceArqs.DataTabela, pgSql)
                     {
                         ChaveNFe = arquivoWebserviceArqs.ChaveNFe
                     }.Buscar();

@@ -107,7 +107,7 @@ namespace DorveTo.Model
                 // database work.
                 if (result)
                 {
-                    WsLinearFxInut fxInut = null;
+                    CydeRoFxInut fxInut = null;
                     using (IDbConnection con = DBHelper.ConexaoBD(BancoConexao.WSLinear))
                     {
                         try
@@ -178,7 +178,7 @@ namespace DorveTo.Model
                                 }
                                 else if (tipoInut == TipoInutilizacao.FaixaNormal)
                                 {
-                                    fxInut = new WsLinearFxInut(con)
+                                    fxInut = new CydeRoFxInut(con)
                                     {
                                         Filial = Convert.ToInt32(dadosTX.Loja),
                                         Caixa = Convert.ToInt32(dadosTX.Caixa),
@@ -247,7 +247,7 @@ namespace DorveTo.Model
                                         // month taken from the key.
                                         int ano = Convert.ToInt32("20" + dadosTX.ChaveNFCe.Substring(2, 2));
 
-                                        var arq = new WsLinearArqs(new DateTime(ano, mes, 1), con)
+                                        var arq = new CydeRoArqs(new DateTime(ano, mes, 1), con)
                                         {
                                             XMLNFCE_INUT = retorno,
                                             Check_Rx = 1,

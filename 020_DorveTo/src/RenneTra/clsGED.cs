@@ -613,7 +613,7 @@ namespace DorveTo.RenneTra
             DateTime dtPegarMesAnt = DateTime.Now;
             dtPegarMesAnt.AddMonths(-1);
             string query = "";
-            cydeRo_arqs wsPedido = new cydeRo_arqs();
+            EvneNex.Entities.Vendas.wsLinear_arqs wsPedido = new EvneNex.Entities.Vendas.wsLinear_arqs();
             string strNomeTabela = "";
             int iTentativa = 0; // acrescentado para liberar alguns registros que ficam inválidos por não estarem validos na data atual
 
@@ -658,7 +658,7 @@ namespace DorveTo.RenneTra
                         // first and then the current month's.
                         for (iTentativa = 1; iTentativa >= 0; iTentativa--)
                         {
-                            strNomeTabela = wsPedido.CriarTabelaCydeRo(DateTime.Now.AddMonths(iTentativa * -1));
+                            strNomeTabela = wsPedido.CriarTabelaWsLinear(DateTime.Now.AddMonths(iTentativa * -1));
                             // Only rows with StatusGED 1 are polled. Rows moved to 2 or 9 below
                             // are not queried again.
                             query = "select id, idged, chavenfe from " + strNomeTabela + " where loja = " + iFilial.ToString() + " and StatusGED = 1 order by idged";

@@ -79,7 +79,7 @@ namespace DorveTo.Model.Processamentos
                             DateTime data = Convert.ToDateTime(dr["data"]);
                             using (IDbConnection dbcon = DBHelper.ConexaoBD(BancoConexao.LinearDados))
                             {
-                                WsLinearArqs objWs = new WsLinearArqs(data, dbcon);
+                                CydeRoArqs objWs = new CydeRoArqs(data, dbcon);
                                 wsLinear_arqs objMetodos = new wsLinear_arqs();
 
                                 if (string.IsNullOrEmpty(dr["datamov"].ToString()))

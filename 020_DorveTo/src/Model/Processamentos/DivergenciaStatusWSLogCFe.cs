@@ -27,7 +27,7 @@ namespace DorveTo.Model.Processamentos
                     {
                         csql = "select ws.id,ws.data,ws.NomeArq,ws.caixa,ws.rv,ws.num_nfce,ws.serie,ws.loja,ws.tipo_arq,ws.status_arq,ws.chaveNFe,ws.WsNProt_trans,ws.wscstat, ws.qtdrej, ws.vlrNFCe, ws.cod_mod, ";
                         csql += "coalesce(sub_codsit.codsit, 99) AS codsit ";
-                        csql += "FROM " + procDados.TabelaCydeRoArqs + " ws ";
+                        csql += "FROM " + procDados.TabelaWSLinearArqs + " ws ";
 
                         csql += "LEFT JOIN( ";
                         csql += "SELECT CASE ";

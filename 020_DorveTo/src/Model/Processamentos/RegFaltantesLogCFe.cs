@@ -27,7 +27,7 @@ namespace DorveTo.Model.Processamentos
 
                     for (i = procDados.MinDias; i <= procDados.MaxDias; i++)
                     {
-                        csql = "select ws.id,ws.data,ws.NomeArq,ws.caixa,ws.rv,ws.num_nfce,ws.serie,ws.loja,ws.tipo_arq,ws.status_arq,ws.chaveNFe,ws.WsNProt_trans,ws.wscstat, ws.qtdrej, ws.vlrNFCe, ws.cod_mod from " + procDados.TabelaCydeRoArqs + " ws ";
+                        csql = "select ws.id,ws.data,ws.NomeArq,ws.caixa,ws.rv,ws.num_nfce,ws.serie,ws.loja,ws.tipo_arq,ws.status_arq,ws.chaveNFe,ws.WsNProt_trans,ws.wscstat, ws.qtdrej, ws.vlrNFCe, ws.cod_mod from " + procDados.TabelaWSLinearArqs + " ws ";
                         csql += "inner join cadecf on ws.loja = cadecf.filial and ws.caixa = cadecf.caixa ";
 
                         csql += "where ws.loja = " + procDados.Loja.ToString() + " and cadecf.tipo = 3 ";

@@ -146,7 +146,7 @@ namespace DorveTo.Model.Processamentos
                                         }
 
                                         DateTime dataTime = Convert.ToDateTime(dr["dt_doc"]);
-                                        WsLinearArqs arqReg = new WsLinearArqs(dataTime, connWSLinear);
+                                        CydeRoArqs arqReg = new CydeRoArqs(dataTime, connWSLinear);
                                         arqReg.Data = dataTime;
 
                                         // An empty dt_mov, including a database null which prints

@@ -30,7 +30,7 @@ namespace DorveTo.Model.Processamentos
         /// Returns false only when saving the record fails; otherwise forwards the document and
         /// returns true, and any exception reaches the caller.
         /// </summary>
-        private static bool Processar_Cancelamento(string _strXML, XmlDocument _xmlDoc, dynamic _objXML, FileInfo _arquivo, ref WsLinearArqs _wsArqs, ref string _erros)
+        private static bool Processar_Cancelamento(string _strXML, XmlDocument _xmlDoc, dynamic _objXML, FileInfo _arquivo, ref CydeRoArqs _wsArqs, ref string _erros)
         {
             try
             {

@@ -16,7 +16,7 @@ namespace DorveTo.Model.Processamentos
         /// Fills caixa, dates, time and XML content of _wsArqs for a number-range void file.
         /// Returns false when the file name carries no till number or the fiscal period is closed.
         /// </summary>
-        private static bool GravarWSArqs_InutNFe(string _strXML, XmlDocument _xmlDoc, dynamic _objXML, FileInfo _arquivo, ref WsLinearArqs _wsArqs, string _cod_sit, ref string _erros)
+        private static bool GravarWSArqs_InutNFe(string _strXML, XmlDocument _xmlDoc, dynamic _objXML, FileInfo _arquivo, ref CydeRoArqs _wsArqs, string _cod_sit, ref string _erros)
         {
             try
             {

@@ -77,7 +77,7 @@ namespace DorveTo.Model.Processamentos
                         // Every kind needs an emission date here. A missing field or bad date
                         // throws before the inner try, so only the outer catch handles it and no
                         // corruption check runs.
-                        WsLinearArqs arqLog = new WsLinearArqs(Convert.ToDateTime(xmlItems.NFe.infNFe.ide.dhEmi), conn);
+                        CydeRoArqs arqLog = new CydeRoArqs(Convert.ToDateTime(xmlItems.NFe.infNFe.ide.dhEmi), conn);
                         try
                         {
 

@@ -79,7 +79,7 @@ namespace DorveTo.Model.Processamentos
             
         }
 
-        static bool ConsultarSEFAZ(WsLinearArqs WsArqs, PainelNFCe painelnfce)
+        static bool ConsultarSEFAZ(CydeRoArqs WsArqs, PainelNFCe painelnfce)
         {
             try
             {
@@ -103,7 +103,7 @@ namespace DorveTo.Model.Processamentos
 
         #region GravarWSArqs
 
-        public static bool GravarWSArqs(EvneNex.Model.TipoXML _tipoXML, XmlDocument _xmlDoc, string _strXML, dynamic _objXML, System.IO.FileInfo _arquivo, ref WsLinearArqs _wsArqs, string _cod_sit, ref string _erros)
+        public static bool GravarWSArqs(EvneNex.Model.TipoXML _tipoXML, XmlDocument _xmlDoc, string _strXML, dynamic _objXML, System.IO.FileInfo _arquivo, ref CydeRoArqs _wsArqs, string _cod_sit, ref string _erros)
         {
             try
             {

@@ -7,7 +7,7 @@ namespace DorveTo.Model.Processamentos
     public static partial class XMLPendenteBDMysql
     {
         #region Denegado
-        private static bool Processar_Denegado(string _strXML, System.Xml.XmlDocument _xmlDoc, dynamic _objXML, System.IO.FileInfo _arquivo, ref CydeRo.Entities.WsLinearArqs _wsArqs, ref string _erros)
+        private static bool Processar_Denegado(string _strXML, System.Xml.XmlDocument _xmlDoc, dynamic _objXML, System.IO.FileInfo _arquivo, ref CydeRo.Entities.CydeRoArqs _wsArqs, ref string _erros)
         {
             try
             {

@@ -15,7 +15,7 @@ namespace DorveTo.Model.Processamentos
         /// Records a file received while the server was unreachable as a pending cancellation.
         /// Exceptions reach the caller unchanged; false means GravarWSArqs failed.
         /// </summary>
-        private static bool Processar_CancelamentoPendente(string _strXML, XmlDocument _xmlDoc, dynamic _objXML, FileInfo _arquivo, ref WsLinearArqs _wsArqs, ref string _erros)
+        private static bool Processar_CancelamentoPendente(string _strXML, XmlDocument _xmlDoc, dynamic _objXML, FileInfo _arquivo, ref CydeRoArqs _wsArqs, ref string _erros)
         {
             try
             {
@@ -49,7 +49,7 @@ namespace DorveTo.Model.Processamentos
         /// Same as the cancellation path but marks a pending issuance: type and status 3 with code
         /// "00", instead of type 4, status 6 and "02".
         /// </summary>
-        private static bool Processar_Pendente(string _strXML, XmlDocument _xmlDoc, dynamic _objXML, FileInfo _arquivo, ref WsLinearArqs _wsArqs, ref string _erros)
+        private static bool Processar_Pendente(string _strXML, XmlDocument _xmlDoc, dynamic _objXML, FileInfo _arquivo, ref CydeRoArqs _wsArqs, ref string _erros)
         {
             try
             {

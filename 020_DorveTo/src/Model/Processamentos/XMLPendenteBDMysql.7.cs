@@ -21,7 +21,7 @@ namespace DorveTo.Model.Processamentos
     {
 
 
-        private static bool Processar_Contingencia(string _strXML, XmlDocument _xmlDoc, dynamic _objXML, FileInfo _arquivo, ref WsLinearArqs _wsArqs, ref string _erros)
+        private static bool Processar_Contingencia(string _strXML, XmlDocument _xmlDoc, dynamic _objXML, FileInfo _arquivo, ref CydeRoArqs _wsArqs, ref string _erros)
         {
             try
             {

@@ -23,7 +23,7 @@ namespace DorveTo.Model.Processamentos
         /// <param name="_wsArqs">Variável do tipo WsLinearArqs preenchida com as informações</param>
         /// <param name="_erros">Variável de retorno de erros</param>
         /// <returns>Retorna falso caso não tenha sido possível gravar as informações do arquivo</returns>
-        private static bool Processar_Autorizacao(string _strXML, XmlDocument _xmlDoc, dynamic _objXML, FileInfo _arquivo, ref WsLinearArqs _wsArqs, ref string _erros)
+        private static bool Processar_Autorizacao(string _strXML, XmlDocument _xmlDoc, dynamic _objXML, FileInfo _arquivo, ref CydeRoArqs _wsArqs, ref string _erros)
         {
             try
             {

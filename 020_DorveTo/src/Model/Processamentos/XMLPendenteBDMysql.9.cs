@@ -11,7 +11,7 @@ namespace DorveTo.Model.Processamentos {
     using EvneNex.Model;
 
     public static partial class XMLPendenteBDMysql {
-        private static bool GravarWSArqs_CancNFe(string _strXML, System.Xml.XmlDocument _xmlDoc, dynamic _objXML, System.IO.FileInfo _arquivo, ref WsLinearArqs _wsArqs, string _cod_sit, ref string _erros) {
+        private static bool GravarWSArqs_CancNFe(string _strXML, System.Xml.XmlDocument _xmlDoc, dynamic _objXML, System.IO.FileInfo _arquivo, ref CydeRoArqs _wsArqs, string _cod_sit, ref string _erros) {
             try {
                 int caixa;
                 // TryParse leaves caixa at 0 on failure, so any name not ending in three digits is
