@@ -50,9 +50,24 @@ namespace EvneNex.Model
 
         }
 
+        /// <summary>
+        /// Instancia um novo Campo com o tipo dado por <see cref="TipoCampo"/>, cujos nomes são os de <see cref="TipoDadoCampo"/>.
+        /// </summary>
+        public Campo(string nome, object valor, TipoCampo tipoDado) : this(nome, valor, tipoDado.ToString())
+        {
+
+        }
+
         #endregion
 
 
+    }
+
+    public enum TipoCampo
+    {
+        Integer,
+        String,
+        Decimal
     }
 
     public class TipoDadoCampo
