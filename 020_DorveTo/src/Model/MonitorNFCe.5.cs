@@ -310,7 +310,7 @@ namespace DorveTo.Model
                         string xmlT = xml.GetElementsByTagName("infNFe").Item(0).InnerXml;
                         xmlT = "<infNFe>" + xmlT + "</infNFe>";
                         xmlT = xmlT.Replace("xmlns=\"http://www.portalfiscal.inf.br/nfe\"", "");
-                        infnfe = FunctionNFe.DeserializarNFe<infNFe>(xmlT);
+                        infnfe = FuncoesNFe.DeserializarNFe<infNFe>(xmlT);
                         // The contingency XML is reused as the pending one. Its Id and number are
                         // switched to the pending key and number, and the emission type is set
                         // back to normal.

@@ -3,7 +3,6 @@ using System.Net;
 using System.Net.Http;
 using System.Threading.Tasks;
 using System.Web.Http;
-using LinearEstruturaXML.NotafiscalXML.v20_wslinerp.TCFe;
 using DorveTo.Controllers.Seguranca;
 using DorveTo.DTO.Vendas;
 using DorveTo.Interfaces.Vendas;
