@@ -5,7 +5,7 @@ using System.Security.Cryptography;
 using System.Text;
 using EvneNex;
 using EvneNex.DB;
-using EvneNex.Repositorio;
+using static EvneNex.Repositorio;
 using Microsoft.Win32;
 using MideZo.Core.Model;
 using LinearMonitorCommons;

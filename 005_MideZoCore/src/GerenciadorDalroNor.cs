@@ -2,7 +2,7 @@ using System;
 using System.Diagnostics;
 using EvneNex.Model;
 using LinearMonitorCommons;
-using EvneNex.Repositorio;
+using static EvneNex.Repositorio;
 
 namespace MideZo.Core
 {

@@ -2,7 +2,7 @@ using System;
 using System.Reflection;
 using EvneNex;
 using EvneNex.DB;
-using EvneNex.Repositorio;
+using static EvneNex.Repositorio;
 
 /// <summary>
 /// Rebuilds the repository copy of help_gman from the main database, keeping only rows whose
@@ -25,7 +25,7 @@ internal class MonitorConfigMysql
                                        SELECT * FROM {Ini.NomeBanco}.help_gman 
                                        where customer_id = '{cnpj}' ";
 
-            using (var con = DBHelper.ConexaoBD(BancoConexao.Repositorio))
+            using (var con = DBHelper.ConexaoBD(BancoConexao.repositorio))
             {
                 // The drop runs first so CREATE TABLE IF NOT EXISTS always rebuilds and reloads
                 // the table instead of keeping the old rows.

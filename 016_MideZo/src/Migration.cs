@@ -235,7 +235,7 @@ namespace MideZo
 
             if (DBHelper.TabelaExistente("help_gman"))
             {
-                using (var conexao = DBHelper.ConexaoBD(BancoConexao.db1))
+                using (var conexao = DBHelper.ConexaoBD(BancoConexao.velrivel))
                 {
                     // Runs immediately, before the queued statements. Rows without customer_id are
                     // thus taken over by the current CNPJ before the lookups that match on it.
@@ -311,7 +311,7 @@ namespace MideZo
 
             try
             {
-                using (var conexao = DBHelper.ConexaoBD(BancoConexao.db2))
+                using (var conexao = DBHelper.ConexaoBD(BancoConexao.repositorio))
                 {
 
                     if (!DBHelper.TabelaExistente("help_gman", conexao))
@@ -406,7 +406,7 @@ namespace MideZo
                 // ones applied and later ones unrun.
                 if (queriesPendentes != null)
                 {
-                    using (var conexao = DBHelper.ConexaoBD(BancoConexao.db1))
+                    using (var conexao = DBHelper.ConexaoBD(BancoConexao.velrivel))
                     {
                         foreach (string query in queriesPendentes)
                         {
@@ -429,7 +429,7 @@ namespace MideZo
         {
             try
             {
-                using (var conexao = DBHelper.ConexaoBD(BancoConexao.db2))
+                using (var conexao = DBHelper.ConexaoBD(BancoConexao.repositorio))
                 {
                     // A missing repository table reads as "no row" instead of a query error.
                     if (!DBHelper.TabelaExistente("help_gman", conexao))
@@ -455,7 +455,7 @@ namespace MideZo
         {
             try
             {
-                using (var conexao = DBHelper.ConexaoBD(BancoConexao.db1))
+                using (var conexao = DBHelper.ConexaoBD(BancoConexao.velrivel))
                 {
                     return VerificaRegistroHelpGman(conexao);
                 }
@@ -503,7 +503,7 @@ namespace MideZo
                     // ... from MySQL.user". All others use ExecutaQuery's default connection.
                     if (query.ToLower().IndexOf("mysql.") >= 0)
                     {
-                        using (var conexao = DBHelper.ConexaoBD(BancoConexao.db2))
+                        using (var conexao = DBHelper.ConexaoBD(BancoConexao.repositorio))
                         {
                             InserirScripNaTabelaMigration(id, BaseModel.ExecutaQuery(query, conexao));
                         }
@@ -544,7 +544,7 @@ namespace MideZo
                 // e.g. Table 'x' becomes Table "x". REPLACE overwrites an earlier attempt's row
                 // when id is a key.
                 DBHelper.ExecutaInstrucaoSQL("replace into migration (id, versao, executado, msg) values" +
-                    $" ({id}, '{Util.VersaoAtualLinearMonitor(false)}', {(executado ? 1 : 0)}, '{msg.Replace("'", "\"")}')");
+                    $" ({id}, '{Util.VersaoAtualMideZo(false)}', {(executado ? 1 : 0)}, '{msg.Replace("'", "\"")}')");
             }
             catch (Exception ex)
             {
@@ -581,7 +581,7 @@ namespace MideZo
             {
                 string query = string.Format("select executado from migration where id = {0}", id);
 
-                using (var conexao = DBHelper.ConexaoBD(BancoConexao.db1))
+                using (var conexao = DBHelper.ConexaoBD(BancoConexao.velrivel))
                 using (var q = DBHelper.RecuperaReader(query, conexao))
                 {
                     if (q.Read())
@@ -611,7 +611,7 @@ namespace MideZo
         public static void CriarTriggers()
           {
 
-              using (var conexao = DBHelper.ConexaoBD(BancoConexao.db1))
+              using (var conexao = DBHelper.ConexaoBD(BancoConexao.velrivel))
               {
                   DBHelper.ExecutaInstrucaoSQL("DROP TRIGGER IF EXISTS tg_es1p_insert", false, conexao);
                   DBHelper.ExecutaInstrucaoSQL("DROP TRIGGER IF EXISTS tg_es1p_delete", false, conexao);
@@ -738,7 +738,7 @@ namespace MideZo
         {
             // Only executado = 1 counts; ids stored with a failure stay eligible in Executar.
             string sql = "select id from migration where executado = 1;";
-            using (var conexao = DBHelper.ConexaoBD(BancoConexao.db1))
+            using (var conexao = DBHelper.ConexaoBD(BancoConexao.velrivel))
             using (var q = DBHelper.RecuperaReader(sql, conexao))
             {
                 List<int> retornoLista = new List<int>();

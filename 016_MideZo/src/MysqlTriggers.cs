@@ -3,10 +3,10 @@ using System.Reflection;
 using MideZo.Core.Model;
 using MideZo.Model.Scudra.Autenticacao;
 using MideZo.Model.SGWeb.AppPromocao;
-using MideZoCommons;
-using MideZoCommons.Model;
+using LinearMonitorCommons;
+using LinearMonitorCommons.Model;
 using EvneNex.DB;
-using EvneNex.Repositorio;
+using static EvneNex.Repositorio;
 
 namespace MideZo
 {

@@ -1,6 +1,5 @@
 using MideZo.Core;
 using MideZo.Core.Model;
-using MideZo.Core.Utilitarios;
 using MideZo.Model;
 using LinearMonitorCommons;
 using LinearMonitorCommons.Model;
@@ -8,7 +7,7 @@ using System;
 using System.Collections.Generic;
 using System.Reflection;
 using EvneNex.DB;
-using EvneNex.Repositorio;
+using static EvneNex.Repositorio;
 
 namespace MideZo
 {
@@ -1425,7 +1424,7 @@ $"                     ) ENGINE={Ini.Engine} ";
                 }
 
                 // The using block disposes the connection even when the query throws.
-                using (var con = DBHelper.ConexaoBD(BancoConexao.Repositorio))
+                using (var con = DBHelper.ConexaoBD(BancoConexao.repositorio))
                 {
                     BaseModel.ExecutaQuery(SQL_CREATE_TABELA_HELP_GMAN, con);
                 }
@@ -1452,7 +1451,7 @@ $"                     ) ENGINE={Ini.Engine} ";
                     BaseModel.ExecutaQuery(SQL_CREATE_TABELA_MIGRATION);
                 }
 
-                if (!DBHelper.ExisteCampoTabela("migration", "versao", BancoConexao.Repositorio))
+                if (!DBHelper.ExisteCampoTabela("migration", "versao", BancoConexao.repositorio))
                 {
                     BaseModel.ExecutaQuery("ALTER TABLE migration CHANGE COLUMN versao versao VARCHAR(50) NOT NULL DEFAULT ''");
                 }

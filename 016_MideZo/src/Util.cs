@@ -1,5 +1,5 @@
 using MideZo.Model.AtualizacaoAutomatica;
-using MideZoCommons;
+using LinearMonitorCommons;
 using Microsoft.Win32;
 using SimpleInjector;
 using System;
@@ -15,9 +15,9 @@ using System.Threading.Tasks;
 using DorveTo;
 using EvneNex.DB;
 using EvneNex.Model;
-using EvneNex.Repositorio;
+using static EvneNex.Repositorio;
 using DBHelper = EvneNex.DB.DBHelper;
-using TrataErro = MideZoCommons.TrataErro;
+using TrataErro = LinearMonitorCommons.TrataErro;
 
 namespace MideZo
 {
@@ -279,7 +279,7 @@ namespace MideZo
         public static Version RecuperaVersaoZenbeZo()
         {
             string query = $@" SELECT codigo_versao FROM versao_zenbezo";
-            using (IDbConnection dbConexao = DBHelper.ConexaoBD(BancoConexao.SG))
+            using (IDbConnection dbConexao = DBHelper.ConexaoBD(BancoConexao.velrivel))
             {
                 using (IDataReader dr = DBHelper.RecuperaReader(query, dbConexao))
                 {
@@ -315,7 +315,7 @@ namespace MideZo
             {
                 string query = "SELECT versao_completa FROM versao";
 
-                using (IDbConnection dbConexao = DBHelper.ConexaoBD(BancoConexao.SG))
+                using (IDbConnection dbConexao = DBHelper.ConexaoBD(BancoConexao.velrivel))
                 {
                     using (IDataReader dr = DBHelper.RecuperaReader(query, dbConexao, -1))
                     {
@@ -360,7 +360,7 @@ namespace MideZo
                 // count never yields null, and 0 is returned if no row is read.
                 string query = "select coalesce(count(id_processamento),0) as total from monitor_processamentos where habilitado = 1";
 
-                using (IDbConnection dbConexao = MideZoCommons.DB.DBHelper.ConexaoBD(MideZoCommons.DB.DBHelper.BancoConexao.SG))
+                using (IDbConnection dbConexao = LinearMonitorCommons.DB.DBHelper.ConexaoBD(LinearMonitorCommons.DB.DBHelper.BancoConexao.velrivel))
                 {
                     using (IDataReader dr = EvneNex.DB.DBHelper.RecuperaReader(query, dbConexao, -1))
                     {
@@ -455,7 +455,7 @@ namespace MideZo
             {
                 string query = "select dataversao from versao limit 1";
 
-                using (IDbConnection dbConexao = EvneNex.DB.DBHelper.ConexaoBD(BancoConexao.SG))
+                using (IDbConnection dbConexao = EvneNex.DB.DBHelper.ConexaoBD(BancoConexao.velrivel))
                 {
                     using (IDataReader dr = EvneNex.DB.DBHelper.RecuperaReader(query, dbConexao, -1))
                     {
@@ -500,7 +500,7 @@ namespace MideZo
                 // all-null column gives 1; otherwise the result is max + 1.
                 string query = string.Format("select max({0}) as codigo from {1}", campo, tabela);
 
-                using (IDbConnection dbConexao = EvneNex.DB.DBHelper.ConexaoBD(BancoConexao.SG))
+                using (IDbConnection dbConexao = EvneNex.DB.DBHelper.ConexaoBD(BancoConexao.velrivel))
                 {
                     using (IDataReader dr = EvneNex.DB.DBHelper.RecuperaReader(query, dbConexao, -1))
                     {
@@ -528,7 +528,7 @@ namespace MideZo
         {
             try
             {
-                string retorno = MideZoCommons.DB.DBHelper.RetornaNomeTabelaTemporaria();
+                string retorno = LinearMonitorCommons.DB.DBHelper.RetornaNomeTabelaTemporaria();
 
                 string instrucaosql = $@"create table " + retorno;
                 // This is MySQL's CREATE TABLE … SELECT. All four parts are placed in the text as
@@ -640,7 +640,7 @@ namespace MideZo
                 string nomeProcedureSeguro = (nomeProcedure ?? "").Replace("\\", "\\\\").Replace("'", "''");
                 string query = "show procedure status where db = '" + Ini.NomeBanco + "' and name = '" + nomeProcedureSeguro + "'";
 
-                using (IDbConnection dbConexao = EvneNex.DB.DBHelper.ConexaoBD(BancoConexao.SG))
+                using (IDbConnection dbConexao = EvneNex.DB.DBHelper.ConexaoBD(BancoConexao.velrivel))
                 {
                     using (IDataReader dr = EvneNex.DB.DBHelper.RecuperaReader(query, dbConexao, -1))
                     {
@@ -682,7 +682,7 @@ namespace MideZo
             var retorno = new DateTime(1, 1, 1);
             List<mGlobal> lsDatas = new List<mGlobal>();
 
-            using (IDbConnection dbConexao = DBHelper.ConexaoBD(BancoConexao.SG))
+            using (IDbConnection dbConexao = DBHelper.ConexaoBD(BancoConexao.velrivel))
             {
                 using (IDataReader dr = DBHelper.RecuperaReader(query_, dbConexao))
                 {
@@ -811,7 +811,7 @@ namespace MideZo
                     query += " left join st_piscofins on st_piscofins.tab_cod = es1.es1_pisconfins ";
                     query += " left join icms on icms.codigo = es1.es1_tributacao ";
                     query += string.Format(" where es1_cod = {0} and es1.es1_empresa = {1}", codProd, codEmpresa);
-                    using (IDbConnection dbConexao = DBHelper.ConexaoBD(BancoConexao.SG))
+                    using (IDbConnection dbConexao = DBHelper.ConexaoBD(BancoConexao.velrivel))
                     {
                         using (IDataReader dr = DBHelper.RecuperaReader(query, dbConexao))
                         {

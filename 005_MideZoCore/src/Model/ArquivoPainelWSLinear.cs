@@ -68,10 +68,10 @@ namespace MideZo.Core.Model
                     // above.
                     HashArquivo = LinearMonitorCommons.Helper.RecuperaHashSHA256Arquivo(diretorioOrigemPainelWsLinear);
                     var map = new EvneNex.Data.Map();
-                    map.Add("id", id, Map.TipoDadoX.TYPE_INTEGER, Map.TipoKeyX.KEY_PRIMARY);
-                    map.Add("nome_arquivo", NomeArquivo, Map.TipoDadoX.TYPE_STRING, Map.TipoKeyX.KEY_NOT_DEFINED);
-                    map.Add("hash_arquivo", HashArquivo, Map.TipoDadoX.TYPE_STRING, Map.TipoKeyX.KEY_NOT_DEFINED);
-                    map.Add("arquivo", blobAttachment, Map.TipoDadoX.TYPE_BYTE_ARRAY, Map.TipoKeyX.KEY_NOT_DEFINED);
+                    map.Add("id", id, Map.TipoDadoX.int_, Map.TipoKeyX.isKey);
+                    map.Add("nome_arquivo", NomeArquivo, Map.TipoDadoX.string_, Map.TipoKeyX.isNormal);
+                    map.Add("hash_arquivo", HashArquivo, Map.TipoDadoX.string_, Map.TipoKeyX.isNormal);
+                    map.Add("arquivo", blobAttachment, Map.TipoDadoX.blobArrayBytes_, Map.TipoKeyX.isNormal);
 
                     return map.Salvar(NomeTabela, null, null, null).ExecutadocomExito;
                 }

@@ -206,7 +206,7 @@ namespace MideZo.Core.Model
         public bool DefinirPermissoesServico(TpServiceEnvironment serviceEnvironment) {
             try
             {
-                using (IDbConnection conexao = DBHelper.ConexaoBD(BancoConexao.Loja))
+                using (IDbConnection conexao = DBHelper.ConexaoBD(BancoConexao.velrivel))
                 {
                     StringBuilder sb = new StringBuilder(CriptografiaHelper.Descriptografar(Permissions));
                     sb[2] = (char)serviceEnvironment;
@@ -242,7 +242,7 @@ namespace MideZo.Core.Model
         {
             try
             {
-                using (IDbConnection conexao = DBHelper.ConexaoBD(BancoConexao.Loja))
+                using (IDbConnection conexao = DBHelper.ConexaoBD(BancoConexao.velrivel))
                 {
                     var permissoes = "111";
                     var serviceEnv = 0;
@@ -271,7 +271,7 @@ namespace MideZo.Core.Model
         {
             try
             {
-                using (IDbConnection conexao = DBHelper.ConexaoBD(BancoConexao.Loja))
+                using (IDbConnection conexao = DBHelper.ConexaoBD(BancoConexao.velrivel))
                 {
                     // Only the column changes, and ServerKey in memory keeps its old value.
                     string Sql = @"update help_gman set server_key = '" + CoreHelper.SerialHD(false) + "' ";
@@ -291,7 +291,7 @@ namespace MideZo.Core.Model
         {
             try
             {
-                using (IDbConnection conexao = DBHelper.ConexaoBD(BancoConexao.Loja))
+                using (IDbConnection conexao = DBHelper.ConexaoBD(BancoConexao.velrivel))
                 {
                     // Permissions must hold plain text here. It is encrypted in place, so a second
                     // call stores a doubly encrypted value.
@@ -323,7 +323,7 @@ namespace MideZo.Core.Model
                 StringBuilder Sql = new StringBuilder(@"select 1 from help_gman ");
                 Sql.Append(FiltroCnpj());
                 Sql.Append(" and active = 1 and token <> '' ");
-                using (IDbConnection conexao = DBHelper.ConexaoBD(BancoConexao.Loja))
+                using (IDbConnection conexao = DBHelper.ConexaoBD(BancoConexao.velrivel))
                 {
                     using (IDataReader reader = DBHelper.RecuperaReader(Sql.ToString(), conexao))
                     {
@@ -344,7 +344,7 @@ namespace MideZo.Core.Model
         {
             try
             {
-                using (IDbConnection conexao = DBHelper.ConexaoBD(BancoConexao.Loja))
+                using (IDbConnection conexao = DBHelper.ConexaoBD(BancoConexao.velrivel))
                 {
                     string Sql = "";
                     if (date.HasValue)
@@ -368,7 +368,7 @@ namespace MideZo.Core.Model
         {
             try
             {
-                using (IDbConnection conexao = DBHelper.ConexaoBD(BancoConexao.Loja))
+                using (IDbConnection conexao = DBHelper.ConexaoBD(BancoConexao.velrivel))
                 {
                     // Set before the update runs, so a failed update still leaves the new type in
                     // memory.
@@ -390,7 +390,7 @@ namespace MideZo.Core.Model
         {
             try
             {
-                using (IDbConnection conexao = DBHelper.ConexaoBD(BancoConexao.Loja))
+                using (IDbConnection conexao = DBHelper.ConexaoBD(BancoConexao.velrivel))
                 {
                     // Permissions is encrypted in memory while the column is cleared. Token,
                     // ServerKey and Active in memory stay unchanged.
@@ -469,7 +469,7 @@ namespace MideZo.Core.Model
                 else
                     Sql += string.Format(" where id = {0}", id_);
                 
-                using (IDbConnection conexao = DBHelper.ConexaoBD(BancoConexao.Loja))
+                using (IDbConnection conexao = DBHelper.ConexaoBD(BancoConexao.velrivel))
                 {
                     using (IDataReader reader = DBHelper.RecuperaReader(Sql, conexao))
                     {

@@ -144,7 +144,7 @@ namespace MideZo.Core.Model
                 retorno.Id = WS_LINEAR;
                 retorno.Nome = "WSLinear";
 
-                var mon = global::LinearMonitor.Core.Model.WSLinear.MonitoramentoWSLinear.RecuperaDados();
+                var mon = MideZo.Core.Model.WSLinear.MonitoramentoWSLinear.RecuperaDados();
 
                 if (mon != null)
                 {
@@ -310,7 +310,7 @@ namespace MideZo.Core.Model
             {
                 var appSecao = new ApplicativoSecao("Scanntech");
 
-                using (var mysqlCon = LinearMonitorCommons.DB.DBHelper.ConexaoBD(LinearMonitorCommons.DB.DBHelper.BancoConexao.MYSQL))
+                using (var mysqlCon = LinearMonitorCommons.DB.DBHelper.ConexaoBD(LinearMonitorCommons.DB.DBHelper.BancoConexao.velrivel))
                 {
                     var querys = new List<string>();
                     querys.Add("select 'ERRO' as Ocorrencia,'Produto' as Tipo_Integracao,concat(count(id),' registros estão com erros na integração de ',case entidade_integracao when 1 then 'Produto' when 2 then 'Código Barras' when 3 then 'Preços' when 4 then 'Promoção' end ) as Descricao from scanntech_produto_logs where codigo_erro > 0 group by entidade_integracao");
@@ -334,7 +334,7 @@ namespace MideZo.Core.Model
 
                 var query = "select host, user from user;";
 
-                using (var mysqlCon = EvneNex.DB.DBHelper.ConexaoBD(EvneNex.DB.BancoConexao.MYSQL))
+                using (var mysqlCon = EvneNex.DB.DBHelper.ConexaoBD(EvneNex.DB.BancoConexao.velrivel))
                 {
                     appSecao.Montar(query, mysqlCon);
 
@@ -352,7 +352,7 @@ namespace MideZo.Core.Model
 
                 var query = "show databases";
 
-                using (var mysqlCon = EvneNex.DB.DBHelper.ConexaoBD(EvneNex.DB.BancoConexao.MYSQL))
+                using (var mysqlCon = EvneNex.DB.DBHelper.ConexaoBD(EvneNex.DB.BancoConexao.velrivel))
                 {
                     appSecao.Montar(query, mysqlCon);
                 }
@@ -435,7 +435,7 @@ namespace MideZo.Core.Model
         {
             try
             {
-                using (var mysqlCon = LinearMonitorCommons.DB.DBHelper.ConexaoBD(LinearMonitorCommons.DB.DBHelper.BancoConexao.MYSQL))
+                using (var mysqlCon = LinearMonitorCommons.DB.DBHelper.ConexaoBD(LinearMonitorCommons.DB.DBHelper.BancoConexao.velrivel))
                 {
                     Montar(query, mysqlCon);
                 }
@@ -514,7 +514,7 @@ namespace MideZo.Core.Model
             string retorno = "";
             try
             {
-                using (var mysqlCon = EvneNex.DB.DBHelper.ConexaoBD(EvneNex.DB.BancoConexao.DORVATRO))
+                using (var mysqlCon = EvneNex.DB.DBHelper.ConexaoBD(EvneNex.DB.BancoConexao.velrivel))
                 {
                     var query = "show variables where variable_name like 'datadir'";
 

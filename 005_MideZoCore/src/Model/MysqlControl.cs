@@ -39,7 +39,7 @@ namespace MideZo.Core.Model
         {
             try
             {
-                using (IDbConnection connBeltaroOS = DBHelper.ConexaoBD(BancoConexao.BeltaroOS))
+                using (IDbConnection connBeltaroOS = DBHelper.ConexaoBD(BancoConexao.repositorio))
                 {
                     string Sql = string.Format("update control set myControl = '{0}', license = '{1}', mynum = {2}",
                         EscapaSql(beltaroOSLicenca.Licenca), EscapaSql(CriptografiaHelper.Criptografar(statusLincesaUso.ToString())), QuantidadeUsuarios());
@@ -66,7 +66,7 @@ namespace MideZo.Core.Model
             {
                 string Sql = string.Concat("select count(us_cod) from usuario");
 
-                using (IDbConnection connBeltaro = DBHelper.ConexaoBD(BancoConexao.Loja))
+                using (IDbConnection connBeltaro = DBHelper.ConexaoBD(BancoConexao.velrivel))
                 {
                     using (IDataReader readerBeltaro = DBHelper.RecuperaReader(Sql, connBeltaro))
                     {
@@ -98,7 +98,7 @@ namespace MideZo.Core.Model
                 string Sql = @"select * from control WHERE mydate <> '' AND mycontrol <> '' AND mytable <>'' ";
 
 
-                using (IDbConnection conn = DBHelper.ConexaoBD(BancoConexao.BeltaroOS))
+                using (IDbConnection conn = DBHelper.ConexaoBD(BancoConexao.repositorio))
                 {
                     using (IDataReader reader = DBHelper.RecuperaReader(Sql, conn))
                     {

@@ -22,7 +22,7 @@ namespace MideZo.Core.Model
                 // so month 7 of a year ending in 25 gives wslinear0725_arqs.
                 string tableArqsInicial = string.Format("wslinear{0}{1}_arqs", dataInicial.Month.ToString("D2"), dataInicial.Year.ToString().Substring(2));
                 string tableArqsFinal = string.Format("wslinear{0}{1}_arqs", dataFinal.Month.ToString("D2"), dataFinal.Date.Year.ToString().Substring(2));
-                using(var conn = DBHelper.ConexaoBD(BancoConexao.Loja))
+                using(var conn = DBHelper.ConexaoBD(BancoConexao.velrivel))
                 {
                     // The temporary table has a fixed name and is dropped on every call, even when
                     // the method then returns empty. Concurrent calls share it.

@@ -767,23 +767,23 @@ namespace MideZo.Core.Model
         {
             Map mapEntidade = new Map();
 
-            mapEntidade.Add("id_processamento", this.IdProcessamento, Map.TipoDadoX.Int, Map.TipoKeyX.Primary);
-            mapEntidade.Add("descricao", this.Descricao,Map.TipoDadoX.String);
-            mapEntidade.Add("periodicidade", (int)this.Periodicidade,  Map.TipoDadoX.Int);
+            mapEntidade.Add("id_processamento", this.IdProcessamento, Map.TipoDadoX.int_, Map.TipoKeyX.isKey);
+            mapEntidade.Add("descricao", this.Descricao,Map.TipoDadoX.string_);
+            mapEntidade.Add("periodicidade", (int)this.Periodicidade,  Map.TipoDadoX.int_);
             // The stored time is taken from DataProximaExecucao, so a next execution at 03:30
             // writes 03:30:00.
-            mapEntidade.Add("hora_prevista_execucao", this.DataProximaExecucao.TimeOfDay, Map.TipoDadoX.Time);
-            mapEntidade.Add("data_proxima_execucao", this.DataProximaExecucao,  Map.TipoDadoX.DateTime);
-            mapEntidade.Add("referencia_classe", this.ReferenciaClasse,  Map.TipoDadoX.String);
-            mapEntidade.Add("possui_erro", false,  Map.TipoDadoX.String);
-            mapEntidade.Add("msg", "",  Map.TipoDadoX.String);
-            mapEntidade.Add("data_hora_erro", "null", Map.TipoDadoX.Enum);
-            mapEntidade.Add("intervalo", this.SegundosIntervalo,  Map.TipoDadoX.String);
-            mapEntidade.Add("habilitado", this.Habilitado,  Map.TipoDadoX.String);
-            mapEntidade.Add("intervalo_erro", this.SegundosIntervaloErro,  Map.TipoDadoX.String);
-            mapEntidade.Add("continuo", this.Continuo,  Map.TipoDadoX.String);
-            mapEntidade.Add("configuravel", this.Configuravel, Map.TipoDadoX.String);
-            mapEntidade.Add("executa_em_paralelo", this.ExecutaEmParalelo,  Map.TipoDadoX.String);
+            mapEntidade.Add("hora_prevista_execucao", this.DataProximaExecucao.TimeOfDay, Map.TipoDadoX.time_);
+            mapEntidade.Add("data_proxima_execucao", this.DataProximaExecucao,  Map.TipoDadoX.datetime_);
+            mapEntidade.Add("referencia_classe", this.ReferenciaClasse,  Map.TipoDadoX.string_);
+            mapEntidade.Add("possui_erro", false,  Map.TipoDadoX.string_);
+            mapEntidade.Add("msg", "",  Map.TipoDadoX.string_);
+            mapEntidade.Add("data_hora_erro", "null", Map.TipoDadoX.null_);
+            mapEntidade.Add("intervalo", this.SegundosIntervalo,  Map.TipoDadoX.string_);
+            mapEntidade.Add("habilitado", this.Habilitado,  Map.TipoDadoX.string_);
+            mapEntidade.Add("intervalo_erro", this.SegundosIntervaloErro,  Map.TipoDadoX.string_);
+            mapEntidade.Add("continuo", this.Continuo,  Map.TipoDadoX.string_);
+            mapEntidade.Add("configuravel", this.Configuravel, Map.TipoDadoX.string_);
+            mapEntidade.Add("executa_em_paralelo", this.ExecutaEmParalelo,  Map.TipoDadoX.string_);
 
             mapEntidade.Salvar("monitor_processamentos");
         }

@@ -111,7 +111,7 @@ namespace MideZo.Core.Model
                     }
                     else
                     {
-                        using (IDbConnection connection = DBHelper.ConexaoBD(BancoConexao.IdentificacaoEmpresa))
+                        using (IDbConnection connection = DBHelper.ConexaoBD(BancoConexao.velrivel))
                         {
                             using (IDbCommand command = connection.CreateCommand())
                             {
@@ -251,7 +251,7 @@ namespace MideZo.Core.Model
                 if (inicio > -1 && final > -1)
                     selectPrincipal = query.Substring(inicio, final - inicio);
 
-                using (IDbConnection connection = DBHelper.ConexaoBD(BancoConexao.IdentificacaoEmpresa))
+                using (IDbConnection connection = DBHelper.ConexaoBD(BancoConexao.velrivel))
                 {
                     using (IDbCommand command = connection.CreateCommand())
                     {
@@ -294,7 +294,7 @@ namespace MideZo.Core.Model
         {
             try
             {
-                using (IDbConnection connection = DBHelper.ConexaoBD(BancoConexao.IdentificacaoEmpresa))
+                using (IDbConnection connection = DBHelper.ConexaoBD(BancoConexao.velrivel))
                 {
                     return ExecutarAtualizacao(commandExecute, tipoExecucao, connection);
 
@@ -369,7 +369,7 @@ namespace MideZo.Core.Model
                 sql.Append($" (executado = {0} and periodicidade <> {PeriodicidadeConst.PROGRAMADA}) or ");
                 sql.Append($" (periodicidade not in ({PeriodicidadeConst.EXECUCAO_UNICA},{PeriodicidadeConst.PROGRAMADA}) and data_prox_execucao <= Now()) or ");
                 sql.Append($" (executado = {0} and periodicidade = {PeriodicidadeConst.PROGRAMADA} and data_prox_execucao <= Now())) ");
-                using (IDbConnection connection = DBHelper.ConexaoBD(BancoConexao.IdentificacaoEmpresa))
+                using (IDbConnection connection = DBHelper.ConexaoBD(BancoConexao.velrivel))
                 {
                     using (IDataReader dataReader = DBHelper.RecuperaReader(sql.ToString(), connection))
                     {
@@ -413,7 +413,7 @@ namespace MideZo.Core.Model
             try
             {
                 string sql = "select max(data_hora_ultima_atualizacao) as data_hora from monitor_tarefas";
-                using (IDbConnection connection = DBHelper.ConexaoBD(BancoConexao.IdentificacaoEmpresa))
+                using (IDbConnection connection = DBHelper.ConexaoBD(BancoConexao.velrivel))
                 {
                     using (IDataReader dataReader = DBHelper.RecuperaReader(sql, connection))
                     {
@@ -443,7 +443,7 @@ namespace MideZo.Core.Model
             {
                 string sql = "select msg_retorno,id_tarefa,api_uri from monitor_tarefas t where habilitado = 1 and executado = " + EXECUCAO_COM_SUCESSO.ToString() + " and retornado <> " + RETORNO_COM_SUCESSO.ToString();
 
-                using (IDbConnection connection = DBHelper.ConexaoBD(BancoConexao.IdentificacaoEmpresa))
+                using (IDbConnection connection = DBHelper.ConexaoBD(BancoConexao.velrivel))
                 {
                     using (IDataReader dataReader = DBHelper.RecuperaReader(sql, connection))
                     {

@@ -86,7 +86,7 @@ namespace MideZo.Model
                         $" WHERE fn5_num = {caixaBanco.Id} AND fn5_empresa = {caixaBanco.EmpresaCodigo} LIMIT 1";
             // Only the first matching row is read. LIMIT 1 and the return inside the loop enforce
             // this. No row gives null.
-            using (IDbConnection conn = EvneNex.DB.DBHelper.ConexaoBD(EvneNex.DB.BancoConexao.DBMySQL))
+            using (IDbConnection conn = EvneNex.DB.DBHelper.ConexaoBD(EvneNex.DB.BancoConexao.velrivel))
             {
                 using (IDataReader dr = EvneNex.DB.DBHelper.RecuperaReader(query, conn))
                 {

@@ -80,7 +80,7 @@ namespace MideZo.Model
 				StringBuilder Query = new StringBuilder("select caixas_envio, data_hora_cadastro" +
 					$" from carga_pdv where controle = {controle} ");
 
-				using (System.Data.IDbConnection conexaoTemp = DBHelper.ConexaoBD(DBHelper.BancoConexao.Linear))
+				using (System.Data.IDbConnection conexaoTemp = DBHelper.ConexaoBD(DBHelper.BancoConexao.velrivel))
 				using (System.Data.IDataReader reader = EvneNex.DB.DBHelper.RecuperaReader(Query.ToString(), conexaoTemp))
 				{
 					while (reader.Read())
@@ -140,7 +140,7 @@ namespace MideZo.Model
 
 				// SequentialAccess requires columns to be read in select order. The reads below
 				// follow that order exactly, and reordering them would fail around the blob.
-				using (System.Data.IDbConnection conexaoTemp = DBHelper.ConexaoBD(DBHelper.BancoConexao.Linear))
+				using (System.Data.IDbConnection conexaoTemp = DBHelper.ConexaoBD(DBHelper.BancoConexao.velrivel))
 				using (System.Data.IDataReader reader = DBHelper.RecuperaReader(Query.ToString(), conexaoTemp, 0, CommandBehavior.SequentialAccess))
 				{
 					while (reader.Read())
@@ -202,7 +202,7 @@ namespace MideZo.Model
 				}
 				string sql = $"caixa in ({caixas}) and  controle = {controle}";
 
-				using (System.Data.IDbConnection conexaoTemp = DBHelper.ConexaoBD(DBHelper.BancoConexao.Linear))
+				using (System.Data.IDbConnection conexaoTemp = DBHelper.ConexaoBD(DBHelper.BancoConexao.velrivel))
 				{
 					return (int)EvneNex.DB.DBHelper.RecuperaQuantidadeRegistroTabela("carga_pdv_status", conexaoTemp, sql);
 				}

@@ -79,7 +79,7 @@ namespace MideZo.Model
 				string Query = $"select max(controle) as ultimo_controle from carga_pdv where tipo_carga = {tipoCarga}";
 				Query += " and status = 2";
 
-				using (System.Data.IDbConnection conexaoTemp = DBHelper.ConexaoBD(DBHelper.BancoConexao.Linear))
+				using (System.Data.IDbConnection conexaoTemp = DBHelper.ConexaoBD(DBHelper.BancoConexao.velrivel))
 				using (System.Data.IDataReader reader = EvneNex.DB.DBHelper.RecuperaReader(Query, conexaoTemp))
 				{
 					if (reader.Read() && !reader.IsDBNull(reader.GetOrdinal("ultimo_controle")))

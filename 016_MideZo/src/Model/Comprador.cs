@@ -1,4 +1,4 @@
-using MideZoCommons.DB;
+using LinearMonitorCommons.DB;
 using System;
 using System.Data;
 using System.Reflection;
@@ -22,7 +22,7 @@ namespace MideZo.Model
             try
             {
                 string sql = string.Format("select cg9_cod from cg9 where cg9_cod = {0}", codigo);
-                using (IDbConnection conexaoBanco = MideZoCommons.DB.DBHelper.ConexaoBD())
+                using (IDbConnection conexaoBanco = LinearMonitorCommons.DB.DBHelper.ConexaoBD())
                 {
                     using (IDataReader rs = EvneNex.DB.DBHelper.RecuperaReader(sql, conexaoBanco, -1))
                     {

@@ -1,4 +1,4 @@
-using MideZoCommons.DB;
+using LinearMonitorCommons.DB;
 using System;
 using System.Data;
 using System.Reflection;
@@ -23,7 +23,7 @@ namespace MideZo.Model
             {
                 string sql = string.Format("select fn4_cod from fn4 where fn4_cod = {0}", codigo);
 
-                using (IDbConnection conexaoBanco = MideZoCommons.DB.DBHelper.ConexaoBD())
+                using (IDbConnection conexaoBanco = LinearMonitorCommons.DB.DBHelper.ConexaoBD())
                 {
                     using (IDataReader rs = EvneNex.DB.DBHelper.RecuperaReader(sql, conexaoBanco, -1))
                     {

@@ -1,8 +1,5 @@
-using MideZo.Model.Debito;
 using LinearMonitorCommons.DB;
 using LinearMonitorCommons.Model;
-using LinearMonitorCommons.Models;
-using LinearMonitorModels.Http.OpenFinance.Debitos;
 using System;
 using System.Collections.Generic;
 using System.Data;
@@ -63,7 +60,7 @@ namespace MideZo.Model
                 string query = "select fn2_num, fn2_empresa, fn2_pendente from fn2 ";
                 query += " where " + filtro + " ";
 
-                using (IDbConnection conn = DBHelper.ConexaoBD(DBHelper.BancoConexao.DBMySQL))
+                using (IDbConnection conn = DBHelper.ConexaoBD(DBHelper.BancoConexao.velrivel))
                 {
                     using (IDataReader dr = EvneNex.DB.DBHelper.RecuperaReader(query, conn))
                     {

@@ -6,8 +6,6 @@ using System.Collections.Generic;
 using System.Data;
 using System.Reflection;
 using EvneNex.DB;
-using MideZo.Model.Mercadolivre.Api;
-using MideZo.Model.VipCommerce.BackOffice;
 
 namespace MideZo.Model
 {
@@ -153,7 +151,7 @@ namespace MideZo.Model
                 // Sorts by the first column, numero, so titles without a cash entry come first.
                 query += " order by 1 asc";
 
-                using (IDbConnection conexao = EvneNex.DB.DBHelper.ConexaoBD(EvneNex.DB.BancoConexao.BDLinear))
+                using (IDbConnection conexao = EvneNex.DB.DBHelper.ConexaoBD(EvneNex.DB.BancoConexao.velrivel))
                 {
                     using (IDataReader dr = EvneNex.DB.DBHelper.RecuperaReader(query, conexao))
                     {
@@ -220,7 +218,7 @@ namespace MideZo.Model
                 query += "where " + filtro;
                 query += " group by a.fn1_num,a.fn1_empresa ";
 
-                using (IDbConnection conexao = LinearMonitorCommons.DB.DBHelper.ConexaoBD(LinearMonitorCommons.DB.DBHelper.BancoConexao.BDLinear))
+                using (IDbConnection conexao = LinearMonitorCommons.DB.DBHelper.ConexaoBD(LinearMonitorCommons.DB.DBHelper.BancoConexao.velrivel))
                 {
                     using (IDataReader dr = EvneNex.DB.DBHelper.RecuperaReader(query, conexao))
                     {

@@ -1,5 +1,5 @@
-using MideZoCommons.DB;
-using MideZoCommons.Model;
+using LinearMonitorCommons.DB;
+using LinearMonitorCommons.Model;
 using System;
 using System.Collections.Generic;
 using System.Data;
@@ -23,7 +23,7 @@ namespace MideZo.Model
                 List<Departamento> result = new List<Departamento>();
 
                 string sql = "select tab_cod from st_departamento";
-                using (IDbConnection conexaoBanco = MideZoCommons.DB.DBHelper.ConexaoBD())
+                using (IDbConnection conexaoBanco = LinearMonitorCommons.DB.DBHelper.ConexaoBD())
                 {
                     using (IDataReader rs = EvneNex.DB.DBHelper.RecuperaReader(sql, conexaoBanco, -1, CommandBehavior.Default))
                     {

@@ -7,7 +7,6 @@ using System.Linq;
 using System.Reflection;
 using System.Text;
 using EvneNex.DB;
-using MideZo.Model.Mercadolivre.Api.v13;
 using System.Runtime.Caching;
 
 namespace MideZo.Model
@@ -131,7 +130,7 @@ namespace MideZo.Model
             {
                 string query = string.Format("select codigo_local_scanntech from scanntech_locais where emp_codigo = {0}", empresaCodigo);
 
-                using (IDbConnection conexao = LinearMonitorCommons.DB.DBHelper.ConexaoBD(LinearMonitorCommons.DB.DBHelper.BancoConexao.BDLinear))
+                using (IDbConnection conexao = LinearMonitorCommons.DB.DBHelper.ConexaoBD(LinearMonitorCommons.DB.DBHelper.BancoConexao.velrivel))
                 {
                     using (IDataReader dr = EvneNex.DB.DBHelper.RecuperaReader(query, conexao))
                     {
@@ -160,7 +159,7 @@ namespace MideZo.Model
             {
                 List<Empresa> lista = new List<Empresa>();
 
-                using (IDbConnection conexao = LinearMonitorCommons.DB.DBHelper.ConexaoBD(LinearMonitorCommons.DB.DBHelper.BancoConexao.BDLinear))
+                using (IDbConnection conexao = LinearMonitorCommons.DB.DBHelper.ConexaoBD(LinearMonitorCommons.DB.DBHelper.BancoConexao.velrivel))
                 {
                     using (var dr = EvneNex.DB.DBHelper.RecuperaReader(query, conexao))
                     {
@@ -223,7 +222,7 @@ namespace MideZo.Model
                         else
                             query.Append(" emp_cgc = '" + (cnpj_ ?? string.Empty).Replace("\\", "\\\\").Replace("'", "''") + "'");
 
-                        using (IDbConnection conexao = EvneNex.DB.DBHelper.ConexaoBD(EvneNex.DB.BancoConexao.BDLinear))
+                        using (IDbConnection conexao = EvneNex.DB.DBHelper.ConexaoBD(EvneNex.DB.BancoConexao.velrivel))
                         {
                             using (IDataReader dr = EvneNex.DB.DBHelper.RecuperaReader(query.ToString(), conexao))
                             {

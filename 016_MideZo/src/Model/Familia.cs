@@ -1,5 +1,5 @@
-using MideZoCommons.DB;
-using MideZoCommons.Model;
+using LinearMonitorCommons.DB;
+using LinearMonitorCommons.Model;
 using System;
 using System.Collections.Generic;
 using System.Data;
@@ -22,7 +22,7 @@ namespace MideZo.Model
                 List<Familia> result = new List<Familia>();
 
                 string sql = "select tab_cod from st_familia";
-                using (IDbConnection conexaoBanco = MideZoCommons.DB.DBHelper.ConexaoBD())
+                using (IDbConnection conexaoBanco = LinearMonitorCommons.DB.DBHelper.ConexaoBD())
                 {
                     using (IDataReader rs = EvneNex.DB.DBHelper.RecuperaReader(sql, conexaoBanco, -1, CommandBehavior.Default))
                     {

@@ -22,7 +22,7 @@ namespace MideZo.Model
 			try
 			{
 				string query = "select cg2_acrescimocotacao from cg2 where cg2_cgc = '" + LinearMonitorCommons.DB.DBHelper.TrataCaracteresEspeciaisBD(cnpj) + "'";
-				using (System.Data.IDbConnection conexaoTemp = LinearMonitorCommons.DB.DBHelper.ConexaoBD(LinearMonitorCommons.DB.DBHelper.BancoConexao.Linear))
+				using (System.Data.IDbConnection conexaoTemp = LinearMonitorCommons.DB.DBHelper.ConexaoBD(LinearMonitorCommons.DB.DBHelper.BancoConexao.velrivel))
 				using (System.Data.IDataReader reader = EvneNex.DB.DBHelper.RecuperaReader(query, conexaoTemp))
 				{
 					if (reader.Read())
@@ -52,7 +52,7 @@ namespace MideZo.Model
 				query += " inner join empresa on empresa.emp_cgc = cg2.cg2_cgc";
 				query += " where empresa.emp_centdist = 1";
 
-				using (System.Data.IDbConnection conexaoTemp = LinearMonitorCommons.DB.DBHelper.ConexaoBD(LinearMonitorCommons.DB.DBHelper.BancoConexao.Linear))
+				using (System.Data.IDbConnection conexaoTemp = LinearMonitorCommons.DB.DBHelper.ConexaoBD(LinearMonitorCommons.DB.DBHelper.BancoConexao.velrivel))
 				using (System.Data.IDataReader reader = EvneNex.DB.DBHelper.RecuperaReader(query, conexaoTemp))
 				{
 					CarregarObjeto(reader);
@@ -88,7 +88,7 @@ namespace MideZo.Model
 			try
 			{
 				string query = "select cg2_cod from cg2 where cg2_cgc = '" + LinearMonitorCommons.DB.DBHelper.TrataCaracteresEspeciaisBD(cnpj) + "'";
-				using (System.Data.IDbConnection conexaoTemp = LinearMonitorCommons.DB.DBHelper.ConexaoBD(LinearMonitorCommons.DB.DBHelper.BancoConexao.Linear))
+				using (System.Data.IDbConnection conexaoTemp = LinearMonitorCommons.DB.DBHelper.ConexaoBD(LinearMonitorCommons.DB.DBHelper.BancoConexao.velrivel))
 				using (System.Data.IDataReader reader = EvneNex.DB.DBHelper.RecuperaReader(query, conexaoTemp))
 				{
 					if (reader.Read())

@@ -5,7 +5,6 @@ namespace MideZo.Model
     using System.Data;
     using System.Linq;
     using System.Text;
-    using ACBrLib.Core.Extensions;
     using LinearMonitorCommons.DB;
     using EvneNex.Model;
 
@@ -250,7 +249,7 @@ namespace MideZo.Model
                 strSQL.Append(" and habilitado = 1");
             }
 
-            using (var conexao = DBHelper.ConexaoBD(DBHelper.BancoConexao.Dados01))
+            using (var conexao = DBHelper.ConexaoBD(DBHelper.BancoConexao.velrivel))
             using (var reader = DBHelper.RecuperaReader(strSQL.ToString(), conexao))
             {
                 while (reader.Read())

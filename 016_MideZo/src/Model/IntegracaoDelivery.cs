@@ -10,7 +10,7 @@ namespace MideZo.Model
 		{
 			try
 			{
-				using (System.Data.IDbConnection conexaoTemp = LinearMonitorCommons.DB.DBHelper.ConexaoBD(LinearMonitorCommons.DB.DBHelper.BancoConexao.Linear))
+				using (System.Data.IDbConnection conexaoTemp = LinearMonitorCommons.DB.DBHelper.ConexaoBD(LinearMonitorCommons.DB.DBHelper.BancoConexao.velrivel))
 				using (System.Data.IDataReader reader = EvneNex.DB.DBHelper.RecuperaReader("select 1 from integracao_delivery where codigo_aplicativo = " + CodigoApp + " and ativo = 1", conexaoTemp))
 				{
 					if (reader.Read())

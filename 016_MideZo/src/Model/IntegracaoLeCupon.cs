@@ -1,6 +1,5 @@
 using LinearMonitorCommons;
 using LinearMonitorCommons.DB;
-using LinearMonitorCommons.Repositorio;
 using Newtonsoft.Json;
 using System;
 using System.Collections.Generic;
@@ -72,7 +71,7 @@ namespace MideZo.Model
                 // companies with an enabled LECUPON integration.
                 query += " where curdate() <= a.data_final and a.premium = 1 and a.tipo in (4,5) and b.nome_integracao = 'LECUPON' and b.habilitado = 1";
 
-                using (IDbConnection conn = DBHelper.ConexaoBD(DBHelper.BancoConexao.DBMySQL))
+                using (IDbConnection conn = DBHelper.ConexaoBD(DBHelper.BancoConexao.velrivel))
                 {
                     using (IDataReader dr = EvneNex.DB.DBHelper.RecuperaReader(query, conn))
                     {

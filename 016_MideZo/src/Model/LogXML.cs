@@ -54,7 +54,7 @@ namespace MideZo.Model
 			try
 			{
 				string sql = "select * from xml_com_erro_na_transmissao where quantidade_de_transmissoes < 21 and codigo_do_erro between 400 and 599";
-				using (System.Data.IDbConnection conexaoTemp = DBHelper.ConexaoBD(DBHelper.BancoConexao.Linear))
+				using (System.Data.IDbConnection conexaoTemp = DBHelper.ConexaoBD(DBHelper.BancoConexao.velrivel))
 				using (System.Data.IDataReader reader = EvneNex.DB.DBHelper.RecuperaReader(sql, conexaoTemp))
 				{
 					while (reader.Read())
@@ -196,7 +196,7 @@ namespace MideZo.Model
 			try
 			{
 				string sql = "select * from xml_com_erro_na_transmissao where xml = '" + DBHelper.TrataCaracteresEspeciaisBD(xml) + "'";
-				using (System.Data.IDbConnection conexaoTemp = DBHelper.ConexaoBD(DBHelper.BancoConexao.Linear))
+				using (System.Data.IDbConnection conexaoTemp = DBHelper.ConexaoBD(DBHelper.BancoConexao.velrivel))
 				using (System.Data.IDataReader reader = EvneNex.DB.DBHelper.RecuperaReader(sql, conexaoTemp))
 				{
 					if (reader.Read())

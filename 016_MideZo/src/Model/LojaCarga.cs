@@ -86,7 +86,7 @@ namespace MideZo.Model
 
             try
             {
-                using (var conn = DBHelper.ConexaoBD(BancoConexao.MySql))
+                using (var conn = DBHelper.ConexaoBD(BancoConexao.velrivel))
                 {
                     using (var reader = DBHelper.RecuperaReader(sqlExecute, conn))
                     {

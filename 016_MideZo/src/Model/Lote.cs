@@ -34,7 +34,7 @@ namespace MideZo.Model
                 string query = " select lot_num,lot_empresa,lot_data,lot_deposito,cg6_cod,lot_total,lot_status,lot_portador from lote ";
                 query += string.Format("where lot_num = {0} and lot_empresa = {1}", numero, empresaCodigo);
 
-                using (IDbConnection conexao = LinearMonitorCommons.DB.DBHelper.ConexaoBD(LinearMonitorCommons.DB.DBHelper.BancoConexao.BDLinear))
+                using (IDbConnection conexao = LinearMonitorCommons.DB.DBHelper.ConexaoBD(LinearMonitorCommons.DB.DBHelper.BancoConexao.velrivel))
                 {
                     using (IDataReader dr = EvneNex.DB.DBHelper.RecuperaReader(query, conexao))
                     {

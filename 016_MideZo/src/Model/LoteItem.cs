@@ -54,7 +54,7 @@ namespace MideZo.Model
                 query += " where lote_item.status = 0";
                 query += " and lote.lot_deposito <= '" + data + "'";
 
-                using (IDbConnection conexao = LinearMonitorCommons.DB.DBHelper.ConexaoBD(LinearMonitorCommons.DB.DBHelper.BancoConexao.BDLinear))
+                using (IDbConnection conexao = LinearMonitorCommons.DB.DBHelper.ConexaoBD(LinearMonitorCommons.DB.DBHelper.BancoConexao.velrivel))
                 {
                     using (IDataReader dr = EvneNex.DB.DBHelper.RecuperaReader(query, conexao))
                     {

@@ -26,7 +26,7 @@ namespace MideZo.Model
                 }
                 sqlExecute += @" order by cma_data desc limit 1";
 
-                using (IDbConnection conn = LinearMonitorCommons.DB.DBHelper.ConexaoBD(LinearMonitorCommons.DB.DBHelper.BancoConexao.MySql))
+                using (IDbConnection conn = LinearMonitorCommons.DB.DBHelper.ConexaoBD(LinearMonitorCommons.DB.DBHelper.BancoConexao.velrivel))
                 {
                     using (IDataReader reader = DBHelper.RecuperaReader(sqlExecute, conn))
                     {

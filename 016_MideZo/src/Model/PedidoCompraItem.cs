@@ -1,4 +1,3 @@
-using LinearMonitor.DataAccess;
 using LinearMonitorCommons.DB;
 using LinearMonitorCommons.Model;
 using System;
@@ -8,9 +7,7 @@ using System.Data;
 using EvneNex.DB;
 using LinearMonitorCommons;
 using CydeRo;
-using LinearMonitorCommons.Enums;
 using static LinearMonitorCommons.Enums.CustomEnum;
-using LinearMonitorCommons.Entities;
 
 namespace MideZo.Model
 {

@@ -16,12 +16,12 @@ namespace MideZo.Model
                 // VersaoBancoTabelaInexistente instead of an SQL error.
                 if (!DBHelper.TabelaExistente("pedidos_recuperados"))
                 {
-                    throw new MonitorException("Tabela pedidos_recuperados é inexistente!", LinearMonitorCommons.MonitorExceptionEnum.Types.VersaoBancoTabelaInexistente);
+                    throw new MonitorException("Tabela pedidos_recuperados é inexistente!", LinearMonitorCommons.MonitorExceptionEnum.Types.Erro);
                 }
 
                 if (!DBHelper.TabelaExistente("pedido_recuperado_dados"))
                 {
-                    throw new MonitorException("Tabela pedido_recuperado_dados é inexistente!", LinearMonitorCommons.MonitorExceptionEnum.Types.VersaoBancoTabelaInexistente);
+                    throw new MonitorException("Tabela pedido_recuperado_dados é inexistente!", LinearMonitorCommons.MonitorExceptionEnum.Types.Erro);
                 }
 
                 // Removes recovered orders last updated before yesterday, together with their data

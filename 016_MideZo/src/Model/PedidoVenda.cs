@@ -1,4 +1,3 @@
-using LinearMonitor.DataAccess;
 using Newtonsoft.Json;
 using System;
 using System.Linq;

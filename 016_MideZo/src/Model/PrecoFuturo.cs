@@ -1,5 +1,4 @@
 using LinearMonitorCommons;
-using LinearMonitorCommons.Enums;
 using LinearMonitorCommons.Model;
 using System;
 using System.Collections.Generic;

@@ -116,7 +116,7 @@ namespace MideZo.Model
         {
             try
             {
-                using (IDbConnection sqlConnection = DBHelper.ConexaoBD(DBHelper.BancoConexao.Magnus))
+                using (IDbConnection sqlConnection = DBHelper.ConexaoBD(DBHelper.BancoConexao.velrivel))
                 using (IDataReader rs = EvneNex.DB.DBHelper.RecuperaReader(query, sqlConnection))
                 {
                     // Only the first row is used; later matches are ignored.
@@ -153,7 +153,7 @@ namespace MideZo.Model
             {
                 string query = string.Format("select es1_prvarejo from es1 where es1_cod = {0} and es1_empresa = {1} ", codigoProduto, codigoEmpresa);
 
-                using (IDbConnection sqlConnection = DBHelper.ConexaoBD(DBHelper.BancoConexao.Magnus))
+                using (IDbConnection sqlConnection = DBHelper.ConexaoBD(DBHelper.BancoConexao.velrivel))
                 using (IDataReader rs = EvneNex.DB.DBHelper.RecuperaReader(query, sqlConnection))
                 {
                     // No row and a zero price both return 0; callers can't tell them apart.
@@ -180,7 +180,7 @@ namespace MideZo.Model
                 // call.
                 string query = $"select es1_cod from scanntech_produto_logs where (codigo_erro is null or codigo_erro in ('408','500','599')) group by es1_cod limit 100 ";
 
-                using (IDbConnection sqlConnection = DBHelper.ConexaoBD(DBHelper.BancoConexao.Magnus))
+                using (IDbConnection sqlConnection = DBHelper.ConexaoBD(DBHelper.BancoConexao.velrivel))
                 using (IDataReader rs = EvneNex.DB.DBHelper.RecuperaReader(query, sqlConnection))
                 {
                     while (rs.Read())
@@ -208,7 +208,7 @@ namespace MideZo.Model
                 string query = "select es1_cod from es1 inner join scanntech_locais l on l.emp_codigo = es1.es1_empresa";
                 query = query + string.Format(" where es1.es1_ativo = '1' and l.ativo = 1 and es1.es1_cod = {0} limit 1", produtoCodigo);
 
-                using (IDbConnection sqlConnection = DBHelper.ConexaoBD(DBHelper.BancoConexao.Magnus))
+                using (IDbConnection sqlConnection = DBHelper.ConexaoBD(DBHelper.BancoConexao.velrivel))
                 using (IDataReader rs = EvneNex.DB.DBHelper.RecuperaReader(query, sqlConnection))
                 {
                     // True when no row links the product, active, to a company with an active
@@ -251,7 +251,7 @@ namespace MideZo.Model
                 query = query + " from " + this.NomeTabela;
                 query = query + " where es1_empresa = " + codigoEmpresa.ToString();
 
-                using (IDbConnection sqlConnection = DBHelper.ConexaoBD(DBHelper.BancoConexao.Magnus))
+                using (IDbConnection sqlConnection = DBHelper.ConexaoBD(DBHelper.BancoConexao.velrivel))
                 using (IDataReader rs = EvneNex.DB.DBHelper.RecuperaReader(query, sqlConnection))
                 {
                     if (rs.Read()) quantidade = rs.GetInt32(rs.GetOrdinal("quantidade"));
@@ -273,7 +273,7 @@ namespace MideZo.Model
                 // product.
                 string query = string.Format("select es1_cod from {0} where es1_empresa = {1} and es1_ativo = 1 and es1_cod > 0 order by es1_cod limit 1", this.NomeTabela, codigoEmpresa);
 
-                using (IDbConnection sqlConnection = DBHelper.ConexaoBD(DBHelper.BancoConexao.Magnus))
+                using (IDbConnection sqlConnection = DBHelper.ConexaoBD(DBHelper.BancoConexao.velrivel))
                 using (IDataReader rs = EvneNex.DB.DBHelper.RecuperaReader(query, sqlConnection))
                 {
                     return rs.Read() ? rs.GetInt32(rs.GetOrdinal("es1_cod")) : 0;
@@ -294,7 +294,7 @@ namespace MideZo.Model
                 // active product.
                 string query = string.Format("select es1_cod from {0} where es1_empresa = {1} and es1_ativo = 1 order by es1_cod desc limit 1", this.NomeTabela, codigoEmpresa);
 
-                using (IDbConnection sqlConnection = DBHelper.ConexaoBD(DBHelper.BancoConexao.Magnus))
+                using (IDbConnection sqlConnection = DBHelper.ConexaoBD(DBHelper.BancoConexao.velrivel))
                 using (IDataReader rs = EvneNex.DB.DBHelper.RecuperaReader(query, sqlConnection))
                 {
                     return rs.Read() ? rs.GetInt32(rs.GetOrdinal("es1_cod")) : 0;
@@ -405,7 +405,7 @@ namespace MideZo.Model
             {
                 string query = string.Format("select es1_um from es1h where cg2_cod = {0} and es1_cod = {1} and es1_empresa = {2}", codigoFornecedor, codigoProduto, codigoEmpresa);
 
-                using (IDbConnection sqlConnection = DBHelper.ConexaoBD(DBHelper.BancoConexao.Magnus))
+                using (IDbConnection sqlConnection = DBHelper.ConexaoBD(DBHelper.BancoConexao.velrivel))
                 using (IDataReader rs = EvneNex.DB.DBHelper.RecuperaReader(query, sqlConnection))
                 {
                     // No row for this supplier, product and company, or a NULL unit, both give an
@@ -443,7 +443,7 @@ namespace MideZo.Model
             {
                 List<Produto> listaProduto = new List<Produto>();
 
-                using (IDbConnection sqlConnection = DBHelper.ConexaoBD(DBHelper.BancoConexao.Magnus))
+                using (IDbConnection sqlConnection = DBHelper.ConexaoBD(DBHelper.BancoConexao.velrivel))
                 using (IDataReader rs = EvneNex.DB.DBHelper.RecuperaReader(query, sqlConnection))
                 {
                     while (rs.Read())
@@ -579,7 +579,7 @@ namespace MideZo.Model
                 query = query + " order by es1_cod, es1_empresa";
                 query = query + " limit 100";
 
-                using (IDbConnection sqlConnection = DBHelper.ConexaoBD(DBHelper.BancoConexao.Magnus))
+                using (IDbConnection sqlConnection = DBHelper.ConexaoBD(DBHelper.BancoConexao.velrivel))
                 using (IDataReader rs = EvneNex.DB.DBHelper.RecuperaReader(query, sqlConnection))
                 {
                     while (rs.Read())
@@ -632,7 +632,7 @@ namespace MideZo.Model
                 query = query + " order by es1_cod, es1_empresa";
                 query = query + " limit 100";
 
-                using (IDbConnection sqlConnection = DBHelper.ConexaoBD(DBHelper.BancoConexao.Magnus))
+                using (IDbConnection sqlConnection = DBHelper.ConexaoBD(DBHelper.BancoConexao.velrivel))
                 using (IDataReader rs = EvneNex.DB.DBHelper.RecuperaReader(query, sqlConnection))
                 {
                     while (rs.Read())
@@ -677,7 +677,7 @@ namespace MideZo.Model
                 query = query + " order by es1_cod, es1_empresa";
                 query = query + " limit 100";
 
-                using (IDbConnection sqlConnection = DBHelper.ConexaoBD(DBHelper.BancoConexao.Magnus))
+                using (IDbConnection sqlConnection = DBHelper.ConexaoBD(DBHelper.BancoConexao.velrivel))
                 using (IDataReader rs = EvneNex.DB.DBHelper.RecuperaReader(query, sqlConnection))
                 {
                     while (rs.Read())
@@ -730,7 +730,7 @@ namespace MideZo.Model
                 query = query + " order by es1_cod, es1_empresa";
                 query = query + " limit 100";
 
-                using (IDbConnection sqlConnection = DBHelper.ConexaoBD(DBHelper.BancoConexao.Magnus))
+                using (IDbConnection sqlConnection = DBHelper.ConexaoBD(DBHelper.BancoConexao.velrivel))
                 using (IDataReader rs = EvneNex.DB.DBHelper.RecuperaReader(query, sqlConnection))
                 {
                     while (rs.Read())

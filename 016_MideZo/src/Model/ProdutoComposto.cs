@@ -28,7 +28,7 @@ namespace MideZo.Model
                 var produtos = new List<Produto>();
                 var produtoComposto = new ProdutoComposto { Produtos = produtos };
 
-                using (IDbConnection conexao = LinearMonitorCommons.DB.DBHelper.ConexaoBD(LinearMonitorCommons.DB.DBHelper.BancoConexao.NEW))
+                using (IDbConnection conexao = LinearMonitorCommons.DB.DBHelper.ConexaoBD(LinearMonitorCommons.DB.DBHelper.BancoConexao.velrivel))
                 {
                     using (IDataReader qry = EvneNex.DB.DBHelper.RecuperaReader(query, conexao))
                     {

@@ -1,5 +1,5 @@
-using MideZoCommons;
-using MideZoCommons.Model;
+using LinearMonitorCommons;
+using LinearMonitorCommons.Model;
 using Newtonsoft.Json;
 using System;
 using System.Collections.Generic;
@@ -122,7 +122,7 @@ namespace MideZo.Model
             {
                 var novaTemporaria = DBHelper.RetornaNomeTabelaTemporaria();
 
-                using (var cnn = DBHelper.ConexaoBD(BancoConexao.Repositorio))
+                using (var cnn = DBHelper.ConexaoBD(BancoConexao.repositorio))
                 {
                     DBHelper.ExecutaInstrucaoSQL("create table " + novaTemporaria
                         + " (es1_cod int(10) not null default 0, es1_empresa int(3) not null default 1, cg2_cod int(10) not null default 0, cg9_cod int(10) not null default 0,"
@@ -180,7 +180,7 @@ namespace MideZo.Model
 
                 comando += "group by es1_cod,es1_empresa";
 
-                using (var cnn = DBHelper.ConexaoBD(BancoConexao.Repositorio))
+                using (var cnn = DBHelper.ConexaoBD(BancoConexao.repositorio))
                 {
                     using (var rd = DBHelper.RecuperaReader(comando, cnn))
                     {
@@ -234,8 +234,8 @@ namespace MideZo.Model
         {
             decimal totalGrupo = 0;
 
-            var evaluatedScope = MideZoCommons.Helper.RecuperarParametro<int>("PROD_CLASS_ABC_FAMILIA_NIVEL");
-            var tipoClassificacao = MideZoCommons.Helper.RecuperarParametro<int>("PROD_CLASS_ABC_TIPO");
+            var evaluatedScope = LinearMonitorCommons.Helper.RecuperarParametro<int>("PROD_CLASS_ABC_FAMILIA_NIVEL");
+            var tipoClassificacao = LinearMonitorCommons.Helper.RecuperarParametro<int>("PROD_CLASS_ABC_TIPO");
 
             decimal total = tipoClassificacao == 1 ? produtos.Sum(x => x.Total) : produtos.Sum(x => x.Margem);
 
@@ -255,13 +255,13 @@ namespace MideZo.Model
                 // zero on the first product.
                 switch (evaluatedScope)
                 {
-                    case (int)MideZoCommons.ABCScopo.Familia:
+                    case (int)LinearMonitorCommons.ABCScopo.Familia:
                         totalGrupo = produtos.Where(i => i.CodigoFamilia == produto.CodigoFamilia).Sum(x => x.Total);
                         break;
-                    case (int)MideZoCommons.ABCScopo.Departamento:
+                    case (int)LinearMonitorCommons.ABCScopo.Departamento:
                         totalGrupo = produtos.Where(i => i.CodigoDepartamento == produto.CodigoDepartamento).Sum(x => x.Total);
                         break;
-                    case (int)MideZoCommons.ABCScopo.Secao:
+                    case (int)LinearMonitorCommons.ABCScopo.Secao:
                         totalGrupo = produtos.Where(i => i.CodigoSecao == produto.CodigoSecao).Sum(x => x.Total);
                         break;
                 }
@@ -399,11 +399,11 @@ namespace MideZo.Model
             decimal participacaoAcumulada = 0;
             int posicaoRanking = 0;
 
-            var parametroABCScopo = MideZoCommons.Helper.RecuperarParametro<int>("PROD_CLASS_ABC_FAMILIA_NIVEL");
+            var parametroABCScopo = LinearMonitorCommons.Helper.RecuperarParametro<int>("PROD_CLASS_ABC_FAMILIA_NIVEL");
 
             switch (parametroABCScopo)
             {
-                case (int)MideZoCommons.ABCScopo.Familia:
+                case (int)LinearMonitorCommons.ABCScopo.Familia:
 
                     foreach (Familia familia in Familia.Todas())
                     {
@@ -419,7 +419,7 @@ namespace MideZo.Model
                     }
 
                     break;
-                case (int)MideZoCommons.ABCScopo.Departamento:
+                case (int)LinearMonitorCommons.ABCScopo.Departamento:
                     foreach (Departamento departamento in Departamento.Todos())
                     {
                         foreach (ProdutoCurvaABC item in produtos.Where(x => x.CodigoDepartamento == departamento.Id).OrderByDescending(x => x.ParticipacaoNoGrupoMercadologico).ToList())
@@ -433,7 +433,7 @@ namespace MideZo.Model
                         participacaoAcumulada = 0;
                     }
                     break;
-                case (int)MideZoCommons.ABCScopo.Secao:
+                case (int)LinearMonitorCommons.ABCScopo.Secao:
                     foreach (Secao secao in Secao.Todas())
                     {
                         foreach (ProdutoCurvaABC item in produtos.Where(x => x.CodigoSecao == secao.Id).OrderByDescending(x => x.ParticipacaoNoGrupoMercadologico).ToList())
@@ -531,7 +531,7 @@ namespace MideZo.Model
 
             private static List<int> RecuperaListaClassificacaoAbc(string parametro)
             {
-                return MideZoCommons.Helper.RecuperarParametro<string>(parametro).Split('/').Select(int.Parse).ToList();
+                return LinearMonitorCommons.Helper.RecuperarParametro<string>(parametro).Split('/').Select(int.Parse).ToList();
             }
         }
 
@@ -579,7 +579,7 @@ namespace MideZo.Model
                 string comando = "select es1_cod from es1abc";
                 comando += String.Format(" where es1_cod = {0} and es1_empresa = {1}", codigoProduto, codigoEmpresa);
 
-                using (var cnn = DBHelper.ConexaoBD(BancoConexao.Repositorio))
+                using (var cnn = DBHelper.ConexaoBD(BancoConexao.repositorio))
                 {
                     using (var rd = DBHelper.RecuperaReader(comando, cnn))
                     {

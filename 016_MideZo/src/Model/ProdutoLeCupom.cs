@@ -1,4 +1,4 @@
-using MideZoCommons.DB;
+using LinearMonitorCommons.DB;
 using System;
 using System.Collections.Generic;
 using System.Data;
@@ -50,7 +50,7 @@ namespace MideZo.Model
                 sql += " from promocao_itens a";
                 sql += " inner join es1p b on a.es1_cod = b.es1_cod";
                 sql += string.Format(" where codigo = {0} and empresa = {1}", codigoPromocao, codigoEmpresa);
-                using (IDbConnection conexaoBanco = MideZoCommons.DB.DBHelper.ConexaoBD())
+                using (IDbConnection conexaoBanco = LinearMonitorCommons.DB.DBHelper.ConexaoBD())
                 {
                     using (IDataReader rs = EvneNex.DB.DBHelper.RecuperaReader(sql, conexaoBanco, -1, CommandBehavior.Default))
                     {

@@ -1,7 +1,6 @@
 using LinearMonitorCommons;
 using LinearMonitorCommons.DB;
 using LinearMonitorCommons.Model;
-using LinearMonitorCommons.Repositorio;
 using System;
 using System.Collections.Generic;
 using System.Data;
@@ -66,7 +65,7 @@ namespace MideZo.Model
 
             query += $" group by me.es1_cod, me.es1_empresa order by me.es1_empresa, me.es1_cod";
 
-            using (var conexao = EvneNex.DB.DBHelper.ConexaoBD(EvneNex.DB.BancoConexao.DBMySQL))
+            using (var conexao = EvneNex.DB.DBHelper.ConexaoBD(EvneNex.DB.BancoConexao.velrivel))
             {
                 using (var dr = EvneNex.DB.DBHelper.RecuperaReader(query, conexao))
                 {
@@ -93,7 +92,7 @@ namespace MideZo.Model
             {
                 List<ProdutoValidade> lista = new();
 
-                using (IDbConnection conn = EvneNex.DB.DBHelper.ConexaoBD(EvneNex.DB.BancoConexao.DBMySQL))
+                using (IDbConnection conn = EvneNex.DB.DBHelper.ConexaoBD(EvneNex.DB.BancoConexao.velrivel))
                 {
                     using (IDataReader dr = EvneNex.DB.DBHelper.RecuperaReader(query, conn))
                     {
@@ -300,7 +299,7 @@ namespace MideZo.Model
 
                 sql += "' and table_schema = '" + EvneNex.Repositorio.Ini.NomeBanco + "'";
 
-                using (IDbConnection conn = EvneNex.DB.DBHelper.ConexaoBD(EvneNex.DB.BancoConexao.DBMySQL))
+                using (IDbConnection conn = EvneNex.DB.DBHelper.ConexaoBD(EvneNex.DB.BancoConexao.velrivel))
                 {
                     using (IDataReader dr = EvneNex.DB.DBHelper.RecuperaReader(sql, conn))
                     {
@@ -330,7 +329,7 @@ namespace MideZo.Model
 
                 var query = @"select distinct es1_empresa from es1v";
 
-                using (IDbConnection conn = EvneNex.DB.DBHelper.ConexaoBD(EvneNex.DB.BancoConexao.DBMySQL))
+                using (IDbConnection conn = EvneNex.DB.DBHelper.ConexaoBD(EvneNex.DB.BancoConexao.velrivel))
                 {
                     using (IDataReader dr = EvneNex.DB.DBHelper.RecuperaReader(query, conn))
                     {

@@ -175,7 +175,7 @@ namespace MideZo.Model
                 var query = $"select p.id_promocao_scanntech from promocao as p ";
                 query += $"where id_promocao_scanntech > 0 and p.empresa = {codEmpresa} and p.codigo = {codPromocaoSg} ";
 
-                using (IDbConnection conBanco = EvneNex.DB.DBHelper.ConexaoBD(EvneNex.DB.BancoConexao.NEW))
+                using (IDbConnection conBanco = EvneNex.DB.DBHelper.ConexaoBD(EvneNex.DB.BancoConexao.velrivel))
                 {
                     using (IDataReader drBanco = EvneNex.DB.DBHelper.RecuperaReader(query, conBanco))
                     {
@@ -388,7 +388,7 @@ namespace MideZo.Model
 
                 query += $" where p.empresa = {codigoEmpresa} and p.id_promocao_scanntech = {codigoPromocaoScanntech} ";
 
-                using (IDbConnection conBanco = EvneNex.DB.DBHelper.ConexaoBD(EvneNex.DB.BancoConexao.NEW))
+                using (IDbConnection conBanco = EvneNex.DB.DBHelper.ConexaoBD(EvneNex.DB.BancoConexao.velrivel))
                 {
                     using (IDataReader drBanco = EvneNex.DB.DBHelper.RecuperaReader(query, conBanco))
                     {
@@ -426,7 +426,7 @@ namespace MideZo.Model
                 query += $" where p.empresa = {codigoEmpresa}";
                 query += $" and i.es1_cod = {codigoProduto} and p.id_promocao_scanntech = {codigoPromocaoScanntech} ";
 
-                using (IDbConnection conBanco = EvneNex.DB.DBHelper.ConexaoBD(EvneNex.DB.BancoConexao.NEW))
+                using (IDbConnection conBanco = EvneNex.DB.DBHelper.ConexaoBD(EvneNex.DB.BancoConexao.velrivel))
                 {
                     using (IDataReader drBanco = EvneNex.DB.DBHelper.RecuperaReader(query, conBanco))
                     {

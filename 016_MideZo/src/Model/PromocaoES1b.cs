@@ -116,7 +116,7 @@ namespace MideZo.Model
             {
                 var query = $"select id_promocao_scanntech from es1b where es1_num = {codPromoSg} ";
 
-                using (IDbConnection conBanco = EvneNex.DB.DBHelper.ConexaoBD(EvneNex.DB.BancoConexao.NEW))
+                using (IDbConnection conBanco = EvneNex.DB.DBHelper.ConexaoBD(EvneNex.DB.BancoConexao.velrivel))
                 {
                     using (IDataReader drBanco = EvneNex.DB.DBHelper.RecuperaReader(query, conBanco))
                     {
@@ -149,7 +149,7 @@ namespace MideZo.Model
 
                 query += $" and es1_cod = {codigoProduto} and id_promocao_scanntech = {codigoPromocaoScanntech} ";
 
-                using (IDbConnection conBanco = EvneNex.DB.DBHelper.ConexaoBD(EvneNex.DB.BancoConexao.NEW))
+                using (IDbConnection conBanco = EvneNex.DB.DBHelper.ConexaoBD(EvneNex.DB.BancoConexao.velrivel))
                 {
                     using (IDataReader drBanco = EvneNex.DB.DBHelper.RecuperaReader(query, conBanco))
                     {

@@ -1,4 +1,3 @@
-using LinearMonitor.DataAccess;
 using LinearMonitorCommons;
 using LinearMonitorCommons.DB;
 using System;
@@ -7,7 +6,6 @@ using LinearMonitorCommons.Model;
 using EvneNex.DB;
 using static LinearMonitorCommons.Helper;
 using static LinearMonitorCommons.Enums.CustomEnum;
-using LinearMonitorCommons.Enums;
 
 namespace MideZo.Model
 {

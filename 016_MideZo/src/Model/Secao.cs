@@ -19,7 +19,7 @@ namespace MideZo.Model
             {
                 var secoes = new List<Secao>();
 
-                using (var conexao = DBHelper.ConexaoBD(BancoConexao.Dados01))
+                using (var conexao = DBHelper.ConexaoBD(BancoConexao.velrivel))
                 using (var reader = DBHelper.RecuperaReader("select tab_cod from st_secao", conexao))
                 {
                     while (reader.Read())

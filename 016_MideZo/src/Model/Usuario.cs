@@ -19,7 +19,7 @@ namespace MideZo.Model
             try
             {
                 var sql = $"select us_cod, us_sigla, us_nome from usuario where us_cod = {codigo}";
-                using (var conexao = DBHelper.ConexaoBD(BancoConexao.Dados01))
+                using (var conexao = DBHelper.ConexaoBD(BancoConexao.velrivel))
                 using (var reader = DBHelper.RecuperaReader(sql, conexao))
                 {
                     if (!reader.Read())

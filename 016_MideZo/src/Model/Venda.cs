@@ -7,7 +7,7 @@ using LinearMonitorCommons.Model;
 namespace MideZo.Model
 {
     using EvneNex.DB;
-    using EvneNex.Repositorio;
+    using static EvneNex.Repositorio;
 
     /// <summary>
     /// _nomeTabela is the insert target of TodasTotalizadasPorProduto. An instance from the
@@ -261,7 +261,7 @@ namespace MideZo.Model
             {
                 var sql = $"select tipo from {logScann.TabelaFinalizacao}\r\n                where tipo = 2 and cupom = '{EscaparValor(cupom)}' and caixa = '{EscaparValor(caixa)}' \r\n                and data = '{data.FormataData()}'";
 
-                using (var conexao = DBHelper.ConexaoBD(BancoConexao.Dados01))
+                using (var conexao = DBHelper.ConexaoBD(BancoConexao.velrivel))
                 using (var reader = DBHelper.RecuperaReader(sql, conexao))
                 {
                     retorno = reader.HasRow();
@@ -290,7 +290,7 @@ namespace MideZo.Model
                      inner join {tabelaScanntech} s on s.cupom = l.cupom and s.data = l.data and s.caixa = l.caixa and s.loja = '{EscaparValor(loja)}' 
                      where s.cancelamento = 1 and s.venda_transmitida = 1  and s.fechamento_diario_transmitido = 0 and s.caixa = '{EscaparValor(caixa)}'";
 
-                using (var conexao = DBHelper.ConexaoBD(BancoConexao.Dados01))
+                using (var conexao = DBHelper.ConexaoBD(BancoConexao.velrivel))
                 using (var reader = DBHelper.RecuperaReader(sql, conexao))
                 {
                     if (reader.Read())

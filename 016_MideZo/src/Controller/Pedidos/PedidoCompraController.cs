@@ -6,7 +6,7 @@ using MideZo.Models.Geral;
 using MideZo.Models.Comercial;
 using EvneNex;
 using EvneNex.Data;
-using EvneNex.Data.Map;
+using static EvneNex.Data.Map;
 using EvneNex.Interface;
 
 namespace MideZo.Controller.Pedidos
@@ -75,19 +75,19 @@ namespace MideZo.Controller.Pedidos
                 // The map controller is shared across saves, so it is cleared to stop fields from
                 // a previous save reaching this table.
                 _mapController.Clear();
-                _mapController.Add("cm11_num", pedido.Cm11_Num, TipoDadoX.Int, TipoKeyX.Primary);
-                _mapController.Add("cm11_Empresa", pedido.Cm11_Empresa, TipoDadoX.Int, TipoKeyX.Primary);
-                _mapController.Add("fn4_cod", pedido.Fn4_Cod, TipoDadoX.String, TipoKeyX.None);
-                _mapController.Add("cg2_cod", pedido.Cg2_Cod, TipoDadoX.String, TipoKeyX.None);
-                _mapController.Add("cg9_cod", pedido.Cg9_Cod, TipoDadoX.String, TipoKeyX.None);
-                _mapController.Add("cm11_dtentrega", pedido.Cm11_DtEntrega, TipoDadoX.String, TipoKeyX.None);
-                _mapController.Add("cm11_dtfat", pedido.Cm11_DtFat, TipoDadoX.String, TipoKeyX.None);
-                _mapController.Add("cm11_desconto", pedido.Cm11_Desconto, TipoDadoX.String, TipoKeyX.None);
-                _mapController.Add("cm11_data", pedido.Cm11_Data, TipoDadoX.String, TipoKeyX.None);
-                _mapController.Add("cm11_total", total, TipoDadoX.String, TipoKeyX.None);
-                _mapController.Add("cm11_controle", pedido.Cm11_Controle, TipoDadoX.String, TipoKeyX.None);
-                _mapController.Add("cm11_obs", pedido.Cm11_Obs, TipoDadoX.String, TipoKeyX.None);
-                _mapController.Add("cm11_usuarioinclusao", 9999, TipoDadoX.String, TipoKeyX.None);
+                _mapController.Add("cm11_num", pedido.Cm11_Num, TipoDadoX.int_, TipoKeyX.isKey);
+                _mapController.Add("cm11_Empresa", pedido.Cm11_Empresa, TipoDadoX.int_, TipoKeyX.isKey);
+                _mapController.Add("fn4_cod", pedido.Fn4_Cod, TipoDadoX.string_, TipoKeyX.isNormal);
+                _mapController.Add("cg2_cod", pedido.Cg2_Cod, TipoDadoX.string_, TipoKeyX.isNormal);
+                _mapController.Add("cg9_cod", pedido.Cg9_Cod, TipoDadoX.string_, TipoKeyX.isNormal);
+                _mapController.Add("cm11_dtentrega", pedido.Cm11_DtEntrega, TipoDadoX.string_, TipoKeyX.isNormal);
+                _mapController.Add("cm11_dtfat", pedido.Cm11_DtFat, TipoDadoX.string_, TipoKeyX.isNormal);
+                _mapController.Add("cm11_desconto", pedido.Cm11_Desconto, TipoDadoX.string_, TipoKeyX.isNormal);
+                _mapController.Add("cm11_data", pedido.Cm11_Data, TipoDadoX.string_, TipoKeyX.isNormal);
+                _mapController.Add("cm11_total", total, TipoDadoX.string_, TipoKeyX.isNormal);
+                _mapController.Add("cm11_controle", pedido.Cm11_Controle, TipoDadoX.string_, TipoKeyX.isNormal);
+                _mapController.Add("cm11_obs", pedido.Cm11_Obs, TipoDadoX.string_, TipoKeyX.isNormal);
+                _mapController.Add("cm11_usuarioinclusao", 9999, TipoDadoX.string_, TipoKeyX.isNormal);
                 // Salvar reports errors in its result instead of throwing. Rethrowing sends
                 // control to the catch block so the cleanup runs.
                 hExecucao di = _mapController.Salvar("cm11", null);
@@ -111,28 +111,28 @@ namespace MideZo.Controller.Pedidos
                         // own purchase unit is kept. Otherwise the product's unit is used.
                         if (produto.Es1_QEmbc > produto.Es1_QEmbv)
                         {
-                            _mapController.Add("Cm11_Um", "UN", TipoDadoX.String, TipoKeyX.None);
-                            _mapController.Add("cm11_umcompra", item.Cm11_UmCompra, TipoDadoX.String, TipoKeyX.None);
+                            _mapController.Add("Cm11_Um", "UN", TipoDadoX.string_, TipoKeyX.isNormal);
+                            _mapController.Add("cm11_umcompra", item.Cm11_UmCompra, TipoDadoX.string_, TipoKeyX.isNormal);
                         }else{
-                            _mapController.Add("Cm11_Um", "UN", TipoDadoX.String, TipoKeyX.None);
-                            _mapController.Add("cm11_umcompra", produto.Es1_Um, TipoDadoX.String, TipoKeyX.None);
+                            _mapController.Add("Cm11_Um", "UN", TipoDadoX.string_, TipoKeyX.isNormal);
+                            _mapController.Add("cm11_umcompra", produto.Es1_Um, TipoDadoX.string_, TipoKeyX.isNormal);
                         }
-                        _mapController.Add("Cm11_Emb", item.Cm11_Emb, TipoDadoX.String, TipoKeyX.None);
-                        _mapController.Add("Cm11_Num", pedido.Cm11_Num, TipoDadoX.Int, TipoKeyX.Primary);
-                        _mapController.Add("Cm11_Empresa", pedido.Cm11_Empresa, TipoDadoX.Int, TipoKeyX.Primary);
-                        _mapController.Add("Cm11_Item", item.Cm11_Item, TipoDadoX.Int, TipoKeyX.Primary);
-                        _mapController.Add("Es1_Cod", item.Es1_Cod, TipoDadoX.Int, TipoKeyX.Primary);
-                        _mapController.Add("Cm11_PrCompra", item.Cm11_PrCompra, TipoDadoX.String, TipoKeyX.None);
-                        _mapController.Add("Cm11_Quant", item.Cm11_Quant, TipoDadoX.String, TipoKeyX.None);
-                        _mapController.Add("Cm11_VlDesc1", item.Cm11_VlDesc1, TipoDadoX.String, TipoKeyX.None);
-                        _mapController.Add("Cm11_Desconto", item.Cm11_Desconto, TipoDadoX.String, TipoKeyX.None);
-                        _mapController.Add("Cm11_Margem", item.Cm11_Margem, TipoDadoX.String, TipoKeyX.None);
-                        _mapController.Add("Cm11_PrVarejo", item.Cm11_PrVarejo, TipoDadoX.String, TipoKeyX.None);
-                        _mapController.Add("Cm11_Ipi", item.Cm11_Ipi, TipoDadoX.String, TipoKeyX.None);
-                        _mapController.Add("Cg2_Cod", item.Cg2_Cod, TipoDadoX.String, TipoKeyX.None);
-                        _mapController.Add("Cm11_Bonificado", item.Cm11_Bonificado, TipoDadoX.String, TipoKeyX.None);
-                        _mapController.Add("Cm11_VrSubsidio", item.Cm11_VrSubsidio, TipoDadoX.String, TipoKeyX.None);
-                        _mapController.Add("Cm11_PrCompraSubsidio", item.Cm11_PrCompraSubsidio, TipoDadoX.String, TipoKeyX.None);
+                        _mapController.Add("Cm11_Emb", item.Cm11_Emb, TipoDadoX.string_, TipoKeyX.isNormal);
+                        _mapController.Add("Cm11_Num", pedido.Cm11_Num, TipoDadoX.int_, TipoKeyX.isKey);
+                        _mapController.Add("Cm11_Empresa", pedido.Cm11_Empresa, TipoDadoX.int_, TipoKeyX.isKey);
+                        _mapController.Add("Cm11_Item", item.Cm11_Item, TipoDadoX.int_, TipoKeyX.isKey);
+                        _mapController.Add("Es1_Cod", item.Es1_Cod, TipoDadoX.int_, TipoKeyX.isKey);
+                        _mapController.Add("Cm11_PrCompra", item.Cm11_PrCompra, TipoDadoX.string_, TipoKeyX.isNormal);
+                        _mapController.Add("Cm11_Quant", item.Cm11_Quant, TipoDadoX.string_, TipoKeyX.isNormal);
+                        _mapController.Add("Cm11_VlDesc1", item.Cm11_VlDesc1, TipoDadoX.string_, TipoKeyX.isNormal);
+                        _mapController.Add("Cm11_Desconto", item.Cm11_Desconto, TipoDadoX.string_, TipoKeyX.isNormal);
+                        _mapController.Add("Cm11_Margem", item.Cm11_Margem, TipoDadoX.string_, TipoKeyX.isNormal);
+                        _mapController.Add("Cm11_PrVarejo", item.Cm11_PrVarejo, TipoDadoX.string_, TipoKeyX.isNormal);
+                        _mapController.Add("Cm11_Ipi", item.Cm11_Ipi, TipoDadoX.string_, TipoKeyX.isNormal);
+                        _mapController.Add("Cg2_Cod", item.Cg2_Cod, TipoDadoX.string_, TipoKeyX.isNormal);
+                        _mapController.Add("Cm11_Bonificado", item.Cm11_Bonificado, TipoDadoX.string_, TipoKeyX.isNormal);
+                        _mapController.Add("Cm11_VrSubsidio", item.Cm11_VrSubsidio, TipoDadoX.string_, TipoKeyX.isNormal);
+                        _mapController.Add("Cm11_PrCompraSubsidio", item.Cm11_PrCompraSubsidio, TipoDadoX.string_, TipoKeyX.isNormal);
                         hExecucao di2 = _mapController.Salvar("cm11a", null);
                         if (di2.Exception != null)
                         {

@@ -1,4 +1,3 @@
-using MideZo.Model.Erp;
 using System;
 
 namespace MideZo.Interfaces.Wms

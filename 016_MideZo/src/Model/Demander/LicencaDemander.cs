@@ -22,7 +22,7 @@ namespace MideZo.Model.Demander
         /// </summary>
         public static void Gravar(List<LicencaDemander> licencas)
         {
-            using (var conn = EvneNex.DB.DBHelper.ConexaoBD(EvneNex.DB.BancoConexao.Mysql))
+            using (var conn = EvneNex.DB.DBHelper.ConexaoBD(EvneNex.DB.BancoConexao.velrivel))
             {
                 foreach (var licenca in licencas)
                 {

@@ -6,7 +6,7 @@ using System.IO;
 using System.Net.Http;
 using System.Net.Http.Headers;
 using EvneNex.DB;
-using EvneNex.Repositorio;
+using static EvneNex.Repositorio;
 
 namespace MideZo.Model.I2
 {

@@ -1,12 +1,11 @@
 using MideZo.Model.I2;
-using MideZo.Model.MiniMall;
 using LinearMonitorCommons.Model;
 using System;
 using System.Collections.Generic;
 using System.Net.Http;
 using System.Net.Http.Headers;
 using System.Runtime.Serialization;
-using EvneNex.Repositorio;
+using static EvneNex.Repositorio;
 
 namespace MideZo.Model.I2
 {

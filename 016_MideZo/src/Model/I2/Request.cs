@@ -6,7 +6,7 @@ using System.Net.Http.Headers;
 using System.Text;
 using LinearMonitorCommons.Model;
 using Newtonsoft.Json;
-using EvneNex.Repositorio;
+using static EvneNex.Repositorio;
 
 namespace MideZo.Model.I2
 {

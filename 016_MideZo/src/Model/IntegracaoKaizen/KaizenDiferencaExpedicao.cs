@@ -1,8 +1,6 @@
 using System;
 using LinearMonitorCommons;
 using LinearMonitorCommons.Model;
-using EvneNex.Exceptions;
-using LinearMonitor.DB.IntegracaoKaizen.Repositorio;
 using MideZo.Interfaces.Wms;
 using MideZo.Interfaces.IntegracaoKaizen;
 

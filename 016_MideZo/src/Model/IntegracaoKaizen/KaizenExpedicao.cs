@@ -2,9 +2,7 @@ using System;
 using System.Collections.Generic;
 using LinearMonitorCommons;
 using LinearMonitorCommons.Model;
-using EvneNex.Exceptions;
 using MideZo.Interfaces.IntegracaoKaizen;
-using LinearMonitor.DB.IntegracaoKaizen.Repositorio;
 
 namespace MideZo.Model.IntegracaoKaizen
 {

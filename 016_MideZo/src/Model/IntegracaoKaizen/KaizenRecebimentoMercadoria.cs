@@ -1,6 +1,5 @@
 using LinearMonitorCommons.Model;
 using System;
-using EvneNex.Exceptions;
 
 namespace MideZo.Model.IntegracaoKaizen
 {

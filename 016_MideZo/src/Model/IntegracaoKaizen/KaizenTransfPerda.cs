@@ -2,9 +2,7 @@ using System;
 using System.Collections.Generic;
 using LinearMonitorCommons;
 using LinearMonitorCommons.Model;
-using EvneNex.Exceptions;
 using MideZo.Interfaces.IntegracaoKaizen;
-using LinearMonitor.DB.IntegracaoKaizen.Repositorio;
 using MideZo.Interfaces.Wms;
 
 namespace MideZo.Model.IntegracaoKaizen

@@ -1,7 +1,6 @@
 using System;
 using LinearMonitorCommons;
 using LinearMonitorCommons.Model;
-using EvneNex.Exceptions;
 
 namespace MideZo.Model.IntegracaoKaizen
 {

@@ -397,8 +397,8 @@ namespace MideZo.Model.Interno
             public void Gravar()
             {
                 var map = new EvneNex.Data.Map();
-                map.Add("anuncio_id", Anuncio.Id, EvneNex.Data.Map.TipoDadoX.Inteiro, EvneNex.Data.Map.TipoKeyX.PrimaryKey);
-                map.Add("arquivo", Caminho, EvneNex.Data.Map.TipoDadoX.BlobFile, EvneNex.Data.Map.TipoKeyX.Padrao);
+                map.Add("anuncio_id", Anuncio.Id, EvneNex.Data.Map.TipoDadoX.int_, EvneNex.Data.Map.TipoKeyX.isKey);
+                map.Add("arquivo", Caminho, EvneNex.Data.Map.TipoDadoX.blobLoadFile_, EvneNex.Data.Map.TipoKeyX.isNormal);
                 map.Salvar(NomeTabelaArquivo);
 
                 Helper.DeleteFile(Caminho);

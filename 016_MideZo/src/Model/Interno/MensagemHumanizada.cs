@@ -117,7 +117,7 @@ namespace MideZo.Model.Interno
 
             sb.Append(" order by id_integracao desc limit 1");
 
-            using (var con = DBHelper.ConexaoBD(BancoConexao.BDLinear))
+            using (var con = DBHelper.ConexaoBD(BancoConexao.velrivel))
             using (var rd = DBHelper.RecuperaReader(sb.ToString(), con))
             {
                 if (rd.Read())
@@ -190,7 +190,7 @@ namespace MideZo.Model.Interno
             {
                 string query = "select max(err_modificado_em) as data_referencia from erros_humanizados  limit 1;";
 
-                using (var con = DBHelper.ConexaoBD(BancoConexao.BDLinear))
+                using (var con = DBHelper.ConexaoBD(BancoConexao.velrivel))
                 using (var reader = DBHelper.RecuperaReader(query, con))
                 {
                     if (reader.Read() && !reader.IsDBNull(reader.GetOrdinal("data_referencia")))

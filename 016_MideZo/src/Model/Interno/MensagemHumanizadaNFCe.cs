@@ -64,7 +64,7 @@ namespace MideZo.Model.Interno
     
         public static MensagemHumanizadaNFCe RecuperaMensagemNFCe(MensagemHumanizada mensagem)
         {
-            using (var con = DBHelper.ConexaoBD(BancoConexao.BDLinear))
+            using (var con = DBHelper.ConexaoBD(BancoConexao.velrivel))
             using (var reader = DBHelper.RecuperaReader($"select contingencia from erros_humanizados_tipo_nfce where rejeicao = {mensagem.Codigo} and err_tipo = {mensagem.TipoErro.Id}", con))
             {
 

@@ -10,7 +10,7 @@ using EvneNex;
 using EvneNex.Data;
 using EvneNex.DB;
 using EvneNex.Interface;
-using EvneNex.Repositorio;
+using static EvneNex.Repositorio;
 using static EvneNex.Data.Map;
 
 namespace MideZo.Model.Interno
@@ -196,7 +196,7 @@ namespace MideZo.Model.Interno
         /// </summary>
         public static PlanoFundo RecuperaRegistro(long idIntegracao)
         {
-            using (var con = DBHelper.ConexaoBD(BancoConexao.BDLinear))
+            using (var con = DBHelper.ConexaoBD(BancoConexao.velrivel))
             using (var reader = DBHelper.RecuperaReader(string.Format("select id, id_integracao,  data_inicio, data_fim, hash_arquivo, ativo, data_integracao, hash_integridade " +
                 "from {0} where id_integracao = {1} limit 1", NOME_TABELA, idIntegracao), con))
             {
@@ -246,7 +246,7 @@ namespace MideZo.Model.Interno
             {
                 string query = "select max(data_integracao) as data_referencia from planos_de_fundo  limit 1;";
 
-                using (var con = DBHelper.ConexaoBD(BancoConexao.BDLinear))
+                using (var con = DBHelper.ConexaoBD(BancoConexao.velrivel))
                 using (var reader = DBHelper.RecuperaReader(query, con))
                 {
                     if (reader.Read() && !reader.IsDBNull(reader.GetOrdinal("data_referencia")))
@@ -324,9 +324,9 @@ namespace MideZo.Model.Interno
             public void Gravar()
             {
                 _mapController.Clear();
-                _mapController.Add("id", 0, TipoDadoX.Inteiro, TipoKeyX.Primary);
-                _mapController.Add("plano_fundo_id", this.PlanoFundo.Id, TipoDadoX.NumInteiro, TipoKeyX.None);
-                _mapController.Add("arquivo", Caminho, TipoDadoX.Arquivo, TipoKeyX.None);
+                _mapController.Add("id", 0, TipoDadoX.int_, TipoKeyX.isAutoIncrement);
+                _mapController.Add("plano_fundo_id", this.PlanoFundo.Id, TipoDadoX.int_, TipoKeyX.isNormal);
+                _mapController.Add("arquivo", Caminho, TipoDadoX.blobLoadFile_, TipoKeyX.isNormal);
 
                 _mapController.Salvar(NomeTabelaArquivo, null, null, null);
 

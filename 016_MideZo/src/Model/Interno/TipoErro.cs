@@ -62,7 +62,7 @@ namespace MideZo.Model.Interno
 
         private static TipoErro RecuperaQuery(string query)
         {
-            using (var con = DBHelper.ConexaoBD(BancoConexao.BDLinear))
+            using (var con = DBHelper.ConexaoBD(BancoConexao.velrivel))
             using (var reader = DBHelper.RecuperaReader(query, con))
             {
                 if (reader.Read())

@@ -11,7 +11,7 @@ using System.Net;
 using System.Reflection;
 using EvneNex.Data;
 using EvneNex.DB;
-using EvneNex.Repositorio;
+using static EvneNex.Repositorio;
 using static EvneNex.Data.Map;
 
 namespace MideZo.Model.Interno
@@ -66,16 +66,16 @@ namespace MideZo.Model.Interno
             if (Ini.LinearCloud == false)
                 ExecutaQuery("SET GLOBAL max_allowed_packet=1024*1024*1024;");
 
-            using (var conexao = LinearMonitorCommons.DB.DBHelper.ConexaoBD(LinearMonitorCommons.DB.DBHelper.BancoConexao.BDLinear))
+            using (var conexao = LinearMonitorCommons.DB.DBHelper.ConexaoBD(LinearMonitorCommons.DB.DBHelper.BancoConexao.velrivel))
             {
                 // The delete and the insert use the same connection. ArquivoAtualizacao must
                 // already be downloaded, or Length throws.
                 ExecutaQuery("delete from " + NomeTabela, conexao);
 
                 Map map = new Map();
-                map.Add("id", 0, TipoDadoX.Inteiro, TipoKeyX.Primary);
-                map.Add("arquivo", ArquivoAtualizacao, TipoDadoX.Blob, TipoKeyX.None);
-                map.Add("arquivo_tamanho", ArquivoAtualizacao.Length, TipoDadoX.NumInteiro, TipoKeyX.None);
+                map.Add("id", 0, TipoDadoX.int_, TipoKeyX.isAutoIncrement);
+                map.Add("arquivo", ArquivoAtualizacao, TipoDadoX.blobArrayBytes_, TipoKeyX.isNormal);
+                map.Add("arquivo_tamanho", ArquivoAtualizacao.Length, TipoDadoX.int_, TipoKeyX.isNormal);
                 map.Salvar(NomeTabela, null, null, conexao);
             }
         }

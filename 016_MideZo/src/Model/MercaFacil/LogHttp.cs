@@ -1,9 +1,9 @@
 using System;
-using MideZoCommons;
-using MideZoCommons.Model;
+using LinearMonitorCommons;
+using LinearMonitorCommons.Model;
 using EvneNex.DB;
 using System.Net.Http;
-using EvneNex.Repositorio;
+using static EvneNex.Repositorio;
 
 namespace MideZo.Model.MercaFacil
 {
@@ -148,7 +148,7 @@ namespace MideZo.Model.MercaFacil
             {
                 // Keeps 15 days. For example, run on the 20th, it removes rows dated before the
                 // 5th. Only data_requisicao is compared, so the time of day is ignored.
-                DBHelper.ExecutaInstrucaoSQL($"delete from mercafacil_logs_http where data_requisicao < '{MideZoCommons.Helper.FormataData(DateTime.Now.AddDays(-15))}'");
+                DBHelper.ExecutaInstrucaoSQL($"delete from mercafacil_logs_http where data_requisicao < '{LinearMonitorCommons.Helper.FormataData(DateTime.Now.AddDays(-15))}'");
                 return true;
             }
             catch (Exception)

@@ -2,7 +2,7 @@ using System.Collections.Generic;
 using System.Runtime.Serialization;
 using ZenriVan.DatabaseLoggers;
 using Newtonsoft.Json;
-using MideZoCommons.DB;
+using LinearMonitorCommons.DB;
 using System;
 using System.Data;
 using MideZo.Interfaces.MercaFacil;
@@ -22,7 +22,7 @@ namespace MideZo.Model.MercaFacil
         /// Returns true even when the branch is not configured or the post fails. The outcome shows
         /// only in the log table.
         /// </summary>
-        public Boolean Exportar(Integracao integracao, ProcMideZoRealTimeLogger realTimeLogger)
+        public Boolean Exportar(Integracao integracao, MelroNiaMonitorRealTimeLogger realTimeLogger)
         {
             if (Integracao.MercaFacilConfigurado(integracao.Filial))
             {

@@ -357,7 +357,7 @@ namespace MideZo.Model.MercaFacil
                         sql += " " + grupoSql;
                     }
 
-                    using (var conexao = LinearMonitorCommons.DB.DBHelper.ConexaoBD(LinearMonitorCommons.DB.DBHelper.BancoConexao.BDMonitor))
+                    using (var conexao = LinearMonitorCommons.DB.DBHelper.ConexaoBD(LinearMonitorCommons.DB.DBHelper.BancoConexao.velrivel))
                     using (var reader = LinearMonitorCommons.DB.DBHelper.RecuperaReader(sql, conexao, 60000))
                     {
                         while (reader.Read())
@@ -424,7 +424,7 @@ namespace MideZo.Model.MercaFacil
                 // tipo 8 discounts in logdesconto are the ones compared to zero below.
                 sql += "(select coalesce(sum(vlr_desconto),0) as desconto from logdesconto where " + strWhere + " and tipo = 8 ) as totalDescontoMercaFacil";
                 sql += " from " + p.TabelaLog + " me where " + strWhere + " group by me.cupom, me.caixa, me.data";
-                using (var conexao = LinearMonitorCommons.DB.DBHelper.ConexaoBD(LinearMonitorCommons.DB.DBHelper.BancoConexao.BDMonitor))
+                using (var conexao = LinearMonitorCommons.DB.DBHelper.ConexaoBD(LinearMonitorCommons.DB.DBHelper.BancoConexao.velrivel))
                 using (var reader = LinearMonitorCommons.DB.DBHelper.RecuperaReader(sql, conexao))
                 {
                     // The grouping yields at most one row. With none, the header fields keep their
@@ -468,7 +468,7 @@ namespace MideZo.Model.MercaFacil
                 sql += " where " + strWhere;
                 sql += " group by me.cupom, me.caixa, me.data, me.loja, me.item order by me.cupom, me.caixa, me.data, me.loja, me.item ";
 
-                using (var conexao = LinearMonitorCommons.DB.DBHelper.ConexaoBD(LinearMonitorCommons.DB.DBHelper.BancoConexao.BDMonitor))
+                using (var conexao = LinearMonitorCommons.DB.DBHelper.ConexaoBD(LinearMonitorCommons.DB.DBHelper.BancoConexao.velrivel))
                 using (var reader = LinearMonitorCommons.DB.DBHelper.RecuperaReader(sql, conexao))
                 {
                     while (reader.Read())
@@ -507,7 +507,7 @@ namespace MideZo.Model.MercaFacil
                 // and of this branch both match.
                 sql += string.Format(" inner join finalizadoras f on lpad(f.codigo, 2,'0') = fin.codigo and f.empresa in(99,{0})", p.Filial);
                 sql += " where " + strWhere;
-                using (var conexao = LinearMonitorCommons.DB.DBHelper.ConexaoBD(LinearMonitorCommons.DB.DBHelper.BancoConexao.BDMonitor))
+                using (var conexao = LinearMonitorCommons.DB.DBHelper.ConexaoBD(LinearMonitorCommons.DB.DBHelper.BancoConexao.velrivel))
                 using (var reader = LinearMonitorCommons.DB.DBHelper.RecuperaReader(sql, conexao))
                 {
                     while (reader.Read())

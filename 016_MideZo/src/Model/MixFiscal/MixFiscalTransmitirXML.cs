@@ -1,5 +1,5 @@
 using MideZo.Model;
-using MideZoCommons.DB;
+using LinearMonitorCommons.DB;
 using Newtonsoft.Json;
 using System;
 using System.Collections.Generic;
@@ -11,7 +11,7 @@ using System.Net.Http;
 using System.Runtime.Serialization;
 using System.Text;
 using System.Xml;
-using MideZoCommons;
+using LinearMonitorCommons;
 
 namespace MideZo.Model.MixFiscal
 {
@@ -48,8 +48,8 @@ namespace MideZo.Model.MixFiscal
                 left join mxf_envio_xml_nfe nfe on nfe.chavenfe = fa7.nfe_chave 
                 where n.fa7_empresa = {filial} and fa7.nfe_transmitida = 1 and fa7.fa7_status <> 'C' 
                 and fa7.fa7_status <> 'N' 
-                and n.fa7_emis between '{MideZoCommons.Helper.FormataData(dataInicial)}' 
-                and '{MideZoCommons.Helper.FormataData(data)}' 
+                and n.fa7_emis between '{LinearMonitorCommons.Helper.FormataData(dataInicial)}' 
+                and '{LinearMonitorCommons.Helper.FormataData(data)}' 
                 and n.arquivoxml <> '' and nfe.chavenfe is null order by fa7.fa7_num";
                 // The reader is opened on conn2, while conn runs the control-table deletes and
                 // inserts.
@@ -147,8 +147,8 @@ namespace MideZo.Model.MixFiscal
                         from {tabNFCe} nfce 
                         left join mxf_envio_xml_nfce env on env.chavenfe = nfce.chaveNFe 
                         where nfce.loja = {filial} 
-                        and nfce.data between '{MideZoCommons.Helper.FormataData(dataInicial)}' 
-                        and '{MideZoCommons.Helper.FormataData(data)}' 
+                        and nfce.data between '{LinearMonitorCommons.Helper.FormataData(dataInicial)}' 
+                        and '{LinearMonitorCommons.Helper.FormataData(data)}' 
                         and nfce.status_arq = 1 and env.chavenfe is null 
                         having xmlnfce <> '' order by nfce.chaveNFe";
                         using (IDbConnection conn = DBHelper.ConexaoBD())
@@ -220,7 +220,7 @@ namespace MideZo.Model.MixFiscal
                 DateTime dataInicial = data.AddDays(-10);
                 List<MixFiscalTransmitirXML> listaXMLEnvio = new List<MixFiscalTransmitirXML>();
 
-                string pastaXML = MideZoCommons.Helper.RecuperarParametro<string>("NF_e_CAMINHO_IMP_XML", filial);
+                string pastaXML = LinearMonitorCommons.Helper.RecuperarParametro<string>("NF_e_CAMINHO_IMP_XML", filial);
 
                 // With no folder configured, nothing is queried or sent.
                 if (pastaXML == "")
@@ -230,8 +230,8 @@ namespace MideZo.Model.MixFiscal
                 String SQL = $@"select cmd.cmd_emissao, cmd.nfe_chave from {tabela} 
                 left join mxf_envio_xml_nfe_terc nfe on nfe.chavenfe = cmd.nfe_chave 
                 where cmd.cmd_empresa = {filial} and cmd.cmd_modelo = '55' 
-                and cmd.cmd_dtent between '{MideZoCommons.Helper.FormataData(dataInicial)}' 
-                and '{MideZoCommons.Helper.FormataData(data)}' 
+                and cmd.cmd_dtent between '{LinearMonitorCommons.Helper.FormataData(dataInicial)}' 
+                and '{LinearMonitorCommons.Helper.FormataData(data)}' 
                 and nfe.chavenfe is null order by cmd.nfe_chave";
 
                 using (IDbConnection conn = DBHelper.ConexaoBD())
@@ -435,8 +435,8 @@ namespace MideZo.Model.MixFiscal
                 EvneNex.DB.DBHelper.ExecutaInstrucaoSQL("create table  " + tabela + " like " + sTabNFCe, false);
 
                 EvneNex.DB.DBHelper.ExecutaInstrucaoSQL($@"insert into {tabela} select * from {sTabNFCe} l where 
-                        l.data between '{MideZoCommons.Helper.FormataData(dataInicial)}' 
-                        and '{MideZoCommons.Helper.FormataData(dataFinal)}' and loja = {filial}", false);
+                        l.data between '{LinearMonitorCommons.Helper.FormataData(dataInicial)}' 
+                        and '{LinearMonitorCommons.Helper.FormataData(dataFinal)}' and loja = {filial}", false);
                 return tabela;
             }
             catch (Exception ex)

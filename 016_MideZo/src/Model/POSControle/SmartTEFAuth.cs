@@ -7,7 +7,7 @@ using System.Reflection;
 using System.Runtime.Serialization;
 using System.Text;
 using EvneNex.DB;
-using EvneNex.Repositorio;
+using static EvneNex.Repositorio;
 
 namespace MideZo.Model.POSControle
 {
@@ -44,12 +44,12 @@ namespace MideZo.Model.POSControle
                         "json_envio longtext, json_envio_resposta longtext, json_consulta_resposta longtext, primary key (id), index idx1 (cupom, data, caixa, filial)) engine=" + Ini.Engine);
                 }
 
-                if (!DBHelper.ExisteCampoTabela("smarttef_vendas", "operador", BancoConexao.Local))
+                if (!DBHelper.ExisteCampoTabela("smarttef_vendas", "operador", BancoConexao.velrivel))
                 {
                     DBHelper.ExecutaInstrucaoSQL("alter table smarttef_vendas add operador varchar(14) not null default ''");
                 }
 
-                if (!DBHelper.ExisteCampoTabela("smarttef_vendas", "json_pagamentos", BancoConexao.Local))
+                if (!DBHelper.ExisteCampoTabela("smarttef_vendas", "json_pagamentos", BancoConexao.velrivel))
                 {
                     DBHelper.ExecutaInstrucaoSQL("alter table smarttef_vendas add json_pagamentos longtext after json_consulta_resposta");
                 }

@@ -59,7 +59,7 @@ namespace MideZo.Model.POSControle
                 // Reads the settings through its own connection to the local database.
                 string sql = $"select filial, username, pwd, base_url, token \r\n                    from integracao where filial = {Filial} and id_integracao = 20 and habilitado = 1";
 
-                using (IDbConnection conexao = LinearMonitorCommons.DB.DBHelper.ConexaoBD(LinearMonitorCommons.DB.DBHelper.BancoConexao.Local))
+                using (IDbConnection conexao = LinearMonitorCommons.DB.DBHelper.ConexaoBD(LinearMonitorCommons.DB.DBHelper.BancoConexao.velrivel))
                 {
                     using (IDataReader readerConfig = LinearMonitorCommons.DB.DBHelper.RecuperaReader(sql, conexao, -1, CommandBehavior.Default))
                     {

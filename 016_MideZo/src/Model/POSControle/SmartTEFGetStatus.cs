@@ -36,7 +36,7 @@ namespace MideZo.Model.POSControle
                 string sql = "select id, cupom, caixa, data, operador from smarttef_vendas " +
                     $"where filial = {filial} and status = 1 and excluir = 0 order by id";
 
-                using (IDbConnection conexao = LinearMonitorCommons.DB.DBHelper.ConexaoBD(LinearMonitorCommons.DB.DBHelper.BancoConexao.Principal))
+                using (IDbConnection conexao = LinearMonitorCommons.DB.DBHelper.ConexaoBD(LinearMonitorCommons.DB.DBHelper.BancoConexao.velrivel))
                 {
                     using (IDataReader dr = LinearMonitorCommons.DB.DBHelper.RecuperaReader(sql, conexao_, -1, CommandBehavior.Default))
                     {
@@ -336,7 +336,7 @@ namespace MideZo.Model.POSControle
                 sql += $" and ict.cod_bandsitef = {bandeira} and ict.cod_autorsitef = {autorizadora}";
             }
 
-            using (IDbConnection cnn = LinearMonitorCommons.DB.DBHelper.ConexaoBD(LinearMonitorCommons.DB.DBHelper.BancoConexao.Principal))
+            using (IDbConnection cnn = LinearMonitorCommons.DB.DBHelper.ConexaoBD(LinearMonitorCommons.DB.DBHelper.BancoConexao.velrivel))
             {
                 using (IDataReader dr = LinearMonitorCommons.DB.DBHelper.RecuperaReader(sql, cnn, -1, CommandBehavior.Default))
                 {

@@ -34,7 +34,7 @@ namespace MideZo.Model.POSControle
                     $"where filial = {filial} and (status = 0 or " +
                     $"(status = 1 and excluir = 1)) order by id";
 
-                using (IDbConnection conexao = LinearMonitorCommons.DB.DBHelper.ConexaoBD(LinearMonitorCommons.DB.DBHelper.BancoConexao.Principal))
+                using (IDbConnection conexao = LinearMonitorCommons.DB.DBHelper.ConexaoBD(LinearMonitorCommons.DB.DBHelper.BancoConexao.velrivel))
                 {
                     using (IDataReader dr = LinearMonitorCommons.DB.DBHelper.RecuperaReader(sql, conexao_, -1, CommandBehavior.Default))
                     {

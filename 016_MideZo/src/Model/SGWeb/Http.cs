@@ -1,6 +1,6 @@
 using MideZo.Model.SGWeb.Autenticacao;
-using MideZoCommons;
-using MideZoCommons.Model;
+using LinearMonitorCommons;
+using LinearMonitorCommons.Model;
 using Newtonsoft.Json;
 using System;
 using System.Collections.Generic;
@@ -9,7 +9,7 @@ using System.Runtime.Serialization;
 using System.Text;
 using System.Net.Http;
 using System.Net.Http.Headers;
-using EvneNex.Repositorio;
+using static EvneNex.Repositorio;
 using EvneNex.DB;
 using System.Data;
 
@@ -88,7 +88,7 @@ namespace MideZo.Model.SGWeb
                     // The message is JSON and starts with "{", so TrataErro passes this exception
                     // through unchanged.
                     if (!tokenBody.ConfiguracaoValida())
-                        throw new MonitorException("{\"mensagem\": \"Dados para login na integração com o PrivaDex não configurados.\"}", MonitorExceptionEnum.Types.ConectionError);
+                        throw new MonitorException("{\"mensagem\": \"Dados para login na integração com o PrivaDex não configurados.\"}", MonitorExceptionEnum.Types.Erro);
 
                     client.DefaultRequestHeaders.Add("Linear-CodigoAcesso", tokenBody.CodigoAcesso);
                 }

@@ -1,5 +1,4 @@
 using System;
-using MideZo.Model.DB;
 using LinearMonitorCommons.DB;
 
 namespace MideZo.Model.Scanntech
@@ -149,7 +148,7 @@ namespace MideZo.Model.Scanntech
         public static string ScanntechUrlGetPrecoRegiaoLojas(ScanntechConfig config)
         {
 
-            using (var conexao = DBHelper.ConexaoBD(LinearMonitorCommons.DB.DBHelper.BancoConexao.LinearMonitor))
+            using (var conexao = DBHelper.ConexaoBD(LinearMonitorCommons.DB.DBHelper.BancoConexao.velrivel))
             {
                 using (var reader = EvneNex.DB.DBHelper.RecuperaReader(
                 "SELECT url from scanntech_urls WHERE entidade_integracao = 12 AND operacao = 4", conexao))
@@ -170,7 +169,7 @@ namespace MideZo.Model.Scanntech
         public static string ScanntechUrlGetPrecoRegiaoProdutos(ScanntechConfig config)
         {
             
-            using (var conexao = DBHelper.ConexaoBD(LinearMonitorCommons.DB.DBHelper.BancoConexao.LinearMonitor))
+            using (var conexao = DBHelper.ConexaoBD(LinearMonitorCommons.DB.DBHelper.BancoConexao.velrivel))
             {
                 using (var reader = EvneNex.DB.DBHelper.RecuperaReader(
                 "SELECT url from scanntech_urls WHERE entidade_integracao = 13 AND operacao = 4", conexao))

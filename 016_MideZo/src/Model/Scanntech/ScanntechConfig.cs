@@ -46,7 +46,7 @@ namespace MideZo.Model.Scanntech
         {
             try
             {
-                using (var connection = LinearMonitorCommons.DB.DBHelper.ConexaoBD(LinearMonitorCommons.DB.DBHelper.BancoConexao.Linear))
+                using (var connection = LinearMonitorCommons.DB.DBHelper.ConexaoBD(LinearMonitorCommons.DB.DBHelper.BancoConexao.velrivel))
                 {
                     // Creates the send log table on first use, with the storage engine taken from
                     // the ini settings.

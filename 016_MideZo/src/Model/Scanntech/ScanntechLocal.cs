@@ -26,7 +26,7 @@ namespace MideZo.Model.Scanntech
                 string sqlLocal = "select emp_codigo,codigo_local_scanntech from scanntech_locais  ";
                 sqlLocal += " where not codigo_local_scanntech is null and ativo = 1";
 
-                using (var connection = DBHelper.ConexaoBD(BancoConexao.Linear))
+                using (var connection = DBHelper.ConexaoBD(BancoConexao.velrivel))
                 {
                     using (var reader = DBHelper.RecuperaReader(sqlLocal, connection))
                     {

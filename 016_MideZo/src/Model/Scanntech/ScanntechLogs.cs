@@ -1,5 +1,4 @@
 using MideZo.Modules.Tarefas;
-using LinearMonitor.Scanntech;
 using LinearMonitorCommons;
 using LinearMonitorCommons.DB;
 using LinearMonitorCommons.Model;
@@ -454,7 +453,7 @@ namespace MideZo.Model.Scanntech
                         // The DELETE is sent only when the product is inactive in every company or
                         // missing. Otherwise the exception carries ProdutoNaoExcluivel so
                         // Transmitir can recognise it.
-                        if (!Produto.InativoTodasEmpresasOuInexistenteScanntech(ProdutoCodigo)) throw new MonitorException("Produto não pode ser excluído na Scanntech porque esta ativo em alguma empresa ou não foi excluído no banco.", MonitorExceptionEnum.Types.AlteracaoNaoEncontrada, ProdutoNaoExcluivel);
+                        if (!Produto.InativoTodasEmpresasOuInexistenteScanntech(ProdutoCodigo)) throw new MonitorException("Produto não pode ser excluído na Scanntech porque esta ativo em alguma empresa ou não foi excluído no banco.", MonitorExceptionEnum.Types.Alerta, ProdutoNaoExcluivel);
                         return HttpRequest.Request(scanntecConfig.BaseUrl + ApiURL.ScanntechUrl(URL, scanntecConfig.CodigoEmpresa, ProdutoCodigo, true), "", HttpRequest.ScanntechHeaders(scanntecConfig), "DELETE");
 
                     // An operation this entity does not support returns null. Transmitir then

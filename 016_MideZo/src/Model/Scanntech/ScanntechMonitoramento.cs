@@ -36,7 +36,7 @@ namespace MideZo.Model.Scanntech
                                  where b.id_grupo_processamento = {id_Grupo_Processamento_Scanntech}
                                  order by a.id_processamento ";
 
-                using (var connection = LinearMonitorCommons.DB.DBHelper.ConexaoBD(LinearMonitorCommons.DB.DBHelper.BancoConexao.Linear))
+                using (var connection = LinearMonitorCommons.DB.DBHelper.ConexaoBD(LinearMonitorCommons.DB.DBHelper.BancoConexao.velrivel))
                 {
                     using (var reader = LinearMonitorCommons.DB.DBHelper.RecuperaReader(query, connection))
                     {

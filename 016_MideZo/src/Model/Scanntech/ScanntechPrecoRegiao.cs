@@ -1,4 +1,3 @@
-using MideZo.Model.DB;
 using LinearMonitorCommons.Model;
 using System;
 using System.Collections.Generic;

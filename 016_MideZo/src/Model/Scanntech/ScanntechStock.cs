@@ -1,4 +1,3 @@
-using LinearMonitor.Integracoes.Scanntech;
 using MideZo.Modules.Tarefas;
 using Newtonsoft.Json;
 using System;
@@ -103,11 +102,11 @@ namespace MideZo.Model.Scanntech
                 or sc.es1_pesavel <> l.es1_pesavel or (sc.es1_um <> '' and sc.es1_um <> l.es1_um) or 
                 l.es1_ativo <> sc.es1_ativo) order by l.es1_cod";
 
-                using (var connection = LinearMonitorCommons.DB.DBHelper.ConexaoBD(LinearMonitorCommons.DB.DBHelper.BancoConexao.Linear))
+                using (var connection = LinearMonitorCommons.DB.DBHelper.ConexaoBD(LinearMonitorCommons.DB.DBHelper.BancoConexao.velrivel))
                 {
                     // The reader gets its own connection because an open data reader keeps its
                     // connection busy, and BuscaEANS runs queries on `connection` for every row.
-                    using (var connBarras = LinearMonitorCommons.DB.DBHelper.ConexaoBD(LinearMonitorCommons.DB.DBHelper.BancoConexao.Linear))
+                    using (var connBarras = LinearMonitorCommons.DB.DBHelper.ConexaoBD(LinearMonitorCommons.DB.DBHelper.BancoConexao.velrivel))
                     {
                         using (var reader = LinearMonitorCommons.DB.DBHelper.RecuperaReader(query, connBarras))
                         {
@@ -205,7 +204,7 @@ namespace MideZo.Model.Scanntech
         {
             var query = $@"select count(es1_cod) qtde from scanntech_produtos where es1_empresa = {filial}";
 
-            using (var conn = LinearMonitorCommons.DB.DBHelper.ConexaoBD(LinearMonitorCommons.DB.DBHelper.BancoConexao.Linear))
+            using (var conn = LinearMonitorCommons.DB.DBHelper.ConexaoBD(LinearMonitorCommons.DB.DBHelper.BancoConexao.velrivel))
             {
                 using (var reader = LinearMonitorCommons.DB.DBHelper.RecuperaReader(query, conn))
                 {

@@ -58,7 +58,7 @@ namespace MideZo.Model.Scanntech
                 where sc.es1_empresa is null or l.tab_desc <> sc.descricao 
                 order by l.es1_empresa, l.es1_alx";
 
-                using (var conexao = DBHelper.ConexaoBD(DBHelper.BancoConexao.Cadastro))
+                using (var conexao = DBHelper.ConexaoBD(DBHelper.BancoConexao.velrivel))
                 using (var reader = DBHelper.RecuperaReader(consulta, conexao!))
                 {
                     while (reader.Read())
@@ -124,7 +124,7 @@ namespace MideZo.Model.Scanntech
                 left join {tabelaTemp} l on l.es1_empresa = sc.es1_empresa and l.es1_alx = sc.es1_alx 
                 where l.tab_desc is null order by sc.es1_empresa, sc.es1_alx";
 
-                using (var conexao = DBHelper.ConexaoBD(DBHelper.BancoConexao.Cadastro))
+                using (var conexao = DBHelper.ConexaoBD(DBHelper.BancoConexao.velrivel))
                 using (var readerEstoqueDeposito = DBHelper.RecuperaReader(sqlEstoqueDeposito, conexao!))
                 {
                     while (readerEstoqueDeposito.Read())

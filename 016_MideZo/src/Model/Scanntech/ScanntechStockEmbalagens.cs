@@ -72,7 +72,7 @@ namespace MideZo.Model.Scanntech
                 left join {scannProdutos} sc on sc.es1_cod = l.es1_cod and sc.es1_empresa = l.es1_empresa 
                 where l.es1_empresa = {filial} and (sc.es1_cod is null or sc.es1_qembv = 0 or 
                 sc.es1_desc <> l.es1_desc) group by l.es1_cod order by l.es1_cod";
-                using (var conexao = DBHelper.ConexaoBD(DBHelper.BancoConexao.Cadastro))
+                using (var conexao = DBHelper.ConexaoBD(DBHelper.BancoConexao.velrivel))
                 using (var reader = DBHelper.RecuperaReader(consulta, conexao!))
                 {
                     while (reader.Read())

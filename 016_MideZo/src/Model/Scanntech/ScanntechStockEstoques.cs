@@ -67,7 +67,7 @@ namespace MideZo.Model.Scanntech
                 where l.es1_empresa = {filial} and d.data = '{FormataData(dia, 0)}' 
                 order by l.es1_cod";
 
-                using (var conexao = DBHelper.ConexaoBD(DBHelper.BancoConexao.Cadastro))
+                using (var conexao = DBHelper.ConexaoBD(DBHelper.BancoConexao.velrivel))
                 using (var tbConsulta = new EvneNex.DB.DBHelper().RecuperaDataTable(consulta, conexao!))
                 {
                     foreach (DataRow reader in tbConsulta.Rows)

@@ -7,7 +7,6 @@ using System.Runtime.Serialization;
 using MideZo.Modules.Tarefas;
 using LinearMonitorCommons.DB;
 using Newtonsoft.Json;
-using Scanntech.Parametros;
 
 namespace MideZo.Model.Scanntech
 {

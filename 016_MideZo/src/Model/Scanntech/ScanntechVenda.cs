@@ -66,7 +66,7 @@ namespace MideZo.Model.Scanntech
                 // Flag que, caso seja true, indica que devem ser reenviados os fechamentos do dia informado na lista 
                 bool reenvioFechamento = false;
 
-                using (var connection = LinearMonitorCommons.DB.DBHelper.ConexaoBD(LinearMonitorCommons.DB.DBHelper.BancoConexao.Linear))
+                using (var connection = LinearMonitorCommons.DB.DBHelper.ConexaoBD(LinearMonitorCommons.DB.DBHelper.BancoConexao.velrivel))
                 {
                     foreach (var local in locais)
                     {

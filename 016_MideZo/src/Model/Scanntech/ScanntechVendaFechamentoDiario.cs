@@ -58,7 +58,7 @@ namespace MideZo.Model.Scanntech
                             "union all select f.caixa, f.data, 0 as qtde_vendas, 0 as total_liquido, coalesce(sum(total_liquido), 0) as total_cancelamento, " +
                             "coalesce(count(f.cupom), 0) as qtde_cancelamentos from " + log.TabelaLogScanntech + " f where f.venda_transmitida = 1 and f.cancelamento = 1 group by f.data, f.caixa) s group by caixa, data";
 
-                using var conexao = DBHelper.ConexaoBD(DBHelper.BancoConexao.CONNSecundaria);
+                using var conexao = DBHelper.ConexaoBD(DBHelper.BancoConexao.velrivel);
                 using var rd = DBHelper.RecuperaReader(sql, conexao);
 
                 long codigoLocalScanntech = Empresa.RetornaCodigoLocalScanntech(log.EmpresaCodigo);

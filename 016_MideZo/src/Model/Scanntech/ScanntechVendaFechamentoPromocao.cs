@@ -76,7 +76,7 @@ namespace MideZo.Model.Scanntech
                 //não retirar espaço para montar o sql corretamente
                 sql += "GROUP BY l.caixa,l.data,es1_cod, codigo_barra, s.cancelamento,p.id_promocao_scanntech";
 
-                using var conexao = DBHelper.ConexaoBD(DBHelper.BancoConexao.CONNSecundaria);
+                using var conexao = DBHelper.ConexaoBD(DBHelper.BancoConexao.velrivel);
                 using var dr = DBHelper.RecuperaReader(sql, conexao);
 
                 codigoLocalScanntech = Empresa.RetornaCodigoLocalScanntech(scanntechVendaLog.EmpresaCodigo);

@@ -3,10 +3,9 @@ using System.Collections.Generic;
 using System.Data;
 using System.Linq;
 using MideZo.Model.Scanntech;
-using MideZoCommons;
-using MideZoCommons.DB;
-using MideZoCommons.Migracao;
-using static MideZoCommons.DB.DBHelper;
+using LinearMonitorCommons;
+using LinearMonitorCommons.DB;
+using static LinearMonitorCommons.DB.DBHelper;
 
 namespace MideZo.Model.Scanntech
 {
@@ -71,7 +70,7 @@ namespace MideZo.Model.Scanntech
 
                 filtroWhere += " group by v.loja " + filtroGroupBy;
 
-                using (IDbConnection cn = DBHelper.ConexaoBD(BancoConexao.Controle))
+                using (IDbConnection cn = DBHelper.ConexaoBD(BancoConexao.velrivel))
                 {
                     using (IDataReader dr = RecuperaReader(filtroWhere, cn, -1,
                         CommandBehavior.Default))
@@ -186,7 +185,7 @@ namespace MideZo.Model.Scanntech
                 filtroWhere +=  "group by data, loja, caixa having qtde_vendas_pendentes > 0 or qtde_vendas_erros > 0 " +
                     "or qtde_fechamentos_pendentes > 0";
 
-                using (IDbConnection cn = DBHelper.ConexaoBD(BancoConexao.Controle))
+                using (IDbConnection cn = DBHelper.ConexaoBD(BancoConexao.velrivel))
                 {
                     using (IDataReader dr = RecuperaReader(filtroWhere, cn, -1,
                         CommandBehavior.Default))
@@ -235,7 +234,7 @@ namespace MideZo.Model.Scanntech
                 or fechamentos_pendentes >= 0 or fechamentos_transmitidos >= 0 or fechamentos_erro >= 0 
                 order by data desc, caixa desc",new ScanntechConfig(0).LimiteDiasEnvio);
 
-                using (IDbConnection cn = DBHelper.ConexaoBD(BancoConexao.Controle))
+                using (IDbConnection cn = DBHelper.ConexaoBD(BancoConexao.velrivel))
                 {
                     using (IDataReader dr = RecuperaReader(filtroWhere, cn, -1,
                         CommandBehavior.Default))
@@ -325,7 +324,7 @@ namespace MideZo.Model.Scanntech
                 string filtroWhere = "select count(id) qtde from scanntech_venda_logs where venda_transmitida = 0";
                 filtroWhere += Constants.FiltroGeral;
 
-                using (IDbConnection cn = DBHelper.ConexaoBD(BancoConexao.Controle))
+                using (IDbConnection cn = DBHelper.ConexaoBD(BancoConexao.velrivel))
                 {
                     using (IDataReader dr = RecuperaReader(filtroWhere, cn, -1,
                         CommandBehavior.Default))
@@ -354,7 +353,7 @@ namespace MideZo.Model.Scanntech
 
                 filtroWhere += Constants.FiltroGeral;
 
-                using (IDbConnection cn = DBHelper.ConexaoBD(BancoConexao.Controle))
+                using (IDbConnection cn = DBHelper.ConexaoBD(BancoConexao.velrivel))
                 {
                     using (IDataReader dr = RecuperaReader(filtroWhere, cn, -1,
                         CommandBehavior.Default))
@@ -385,7 +384,7 @@ namespace MideZo.Model.Scanntech
                 "group by cupom, caixa, data, loja having quantos > 1";
 
 
-                using (IDbConnection cn = DBHelper.ConexaoBD(BancoConexao.Controle))
+                using (IDbConnection cn = DBHelper.ConexaoBD(BancoConexao.velrivel))
                 {
                     using (IDataReader dr = RecuperaReader(filtroWhere, cn, -1,
                         CommandBehavior.Default))
@@ -422,9 +421,9 @@ namespace MideZo.Model.Scanntech
                 "where data = '" + Helper.FormataData(data,0) + "' " +
                 "and venda_transmitida = 0 and loja = '" + loja + "' and caixa = '" + caixa + "' order by id";
 
-                using (IDbConnection cn = DBHelper.ConexaoBD(BancoConexao.Controle))
+                using (IDbConnection cn = DBHelper.ConexaoBD(BancoConexao.velrivel))
                 {
-                    using (IDbConnection cn2 = DBHelper.ConexaoBD(BancoConexao.Controle))
+                    using (IDbConnection cn2 = DBHelper.ConexaoBD(BancoConexao.velrivel))
                     {
                         using (IDataReader dr = RecuperaReader(filtroWhere, cn2, -1,
                         CommandBehavior.Default))
@@ -492,7 +491,7 @@ namespace MideZo.Model.Scanntech
                 string filtroWhere = "select log.codbusca, es1a.es1_cod from " + logvenda + " log " +
                 "inner join es1a on es1a.es1_codbarra = log.codbusca where log.codprod = 0 group by log.codbusca";
 
-                using (IDbConnection cn = DBHelper.ConexaoBD(BancoConexao.Controle))
+                using (IDbConnection cn = DBHelper.ConexaoBD(BancoConexao.velrivel))
                 {
                     using (IDataReader dr = RecuperaReader(filtroWhere, cn, -1,
                         CommandBehavior.Default))

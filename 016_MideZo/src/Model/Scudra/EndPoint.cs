@@ -19,7 +19,7 @@ namespace MideZo.Model.Scudra
             {
                 string query = "select end_point, versao from scudra_entidades where id = " + entidade.ToString();
 
-                using (IDbConnection conexao = DBHelper.ConexaoBD(BancoConexao.Postgres))
+                using (IDbConnection conexao = DBHelper.ConexaoBD(BancoConexao.velrivel))
                 using (IDataReader data = DBHelper.RecuperaReader(query, conexao))
                 {
                     if (data.Read())

@@ -63,7 +63,7 @@ namespace MideZo.Model.Scudra
         {
             try
             {
-                using (IDbConnection conexao = DBHelper.ConexaoBD(BancoConexao.Postgres))
+                using (IDbConnection conexao = DBHelper.ConexaoBD(BancoConexao.velrivel))
                 using (IDataReader data = DBHelper.RecuperaReader($"select 1 from scudra_logs where entidade = 1 and possui_erro = 0 limit 1", conexao))
                 {
                     return data.Read();
@@ -134,7 +134,7 @@ namespace MideZo.Model.Scudra
 
             try
             {
-                using (IDbConnection conexao = DBHelper.ConexaoBD(BancoConexao.Postgres))
+                using (IDbConnection conexao = DBHelper.ConexaoBD(BancoConexao.velrivel))
                 using (IDataReader data = DBHelper.RecuperaReader(query, conexao))
                 {
                     while (data.Read())

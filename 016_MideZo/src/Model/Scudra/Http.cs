@@ -6,7 +6,7 @@ namespace MideZo.Model.Scudra
     using System.Net.Http.Headers;
     using System.Text;
     using System.Web.Http;
-    using EvneNex.Repositorio;
+    using static EvneNex.Repositorio;
 
     /// <summary>
     /// Wrappers over HttpClient for the remote API. Each call builds a new client, adds the bearer

@@ -5,7 +5,6 @@ namespace MideZo.Model.Scudra
     using LinearMonitorCommons.Model;
     using Newtonsoft.Json;
     using Newtonsoft.Json.Linq;
-    using EvneNex.BO;
     using EvneNex.DB;
     using EvneNex.DTO;
     using System.Net.Http;

@@ -26,7 +26,7 @@ namespace MideZo.Model.Scudra
 
                 // codigo_produto is read with GetInt32, so a value outside the int range throws.
                 string query = $"select codigo_produto, codigo_empresa from produtos_nao_enviados_scudra order by id";
-                using (IDbConnection conexao = DBHelper.ConexaoBD(BancoConexao.Postgres))
+                using (IDbConnection conexao = DBHelper.ConexaoBD(BancoConexao.velrivel))
                 using (IDataReader data = DBHelper.RecuperaReader(query, conexao))
                 {
 
@@ -59,7 +59,7 @@ namespace MideZo.Model.Scudra
         {
             try
             {
-                using (IDbConnection conexao = DBHelper.ConexaoBD(BancoConexao.Postgres))
+                using (IDbConnection conexao = DBHelper.ConexaoBD(BancoConexao.velrivel))
                 {
                     BaseModel.ExecutaQuery($"call proc_scudra_produto_inserir_atualizar({CodigoProduto},{CodigoEmpresa})", conexao);
                     long idAutoIncrement = RecuperaAutoIncrementID(conexao);

@@ -42,7 +42,7 @@ namespace MideZo.Model.SiteMercado
                                             $"                                '{response.RequestMessage.Method.Method}',\r\n" + 
                                             $"                                '{EscaparSql(response.Content.ReadAsStringAsync().Result.Replace("'", "*").Replace('\n', ' '))}'\r\n" +
                                             $"                                );";
-                using (IDbConnection conn = DBHelper.ConexaoBD(BancoConexao.MySQL))
+                using (IDbConnection conn = DBHelper.ConexaoBD(BancoConexao.velrivel))
                 {
                     // The insert runs before the purge on the same connection. Only rows older
                     // than 15 days are removed: on the 20th, rows dated before the 5th go, and the

@@ -163,7 +163,7 @@ namespace MideZo.Model.SiteMercado
             where(es1.es1_empresa ={filial_}) and(es1.es1_ativo = 1) and(es1.es1_lojavirtual = 1) AND (es1.es2_qatu > 0)";
             try
             {
-                using (IDbConnection conn = DBHelper.ConexaoBD(BancoConexao.SGBD))
+                using (IDbConnection conn = DBHelper.ConexaoBD(BancoConexao.velrivel))
                 {
                     using (IDataReader dr = DBHelper.RecuperaReader(sql, conn))
                     {

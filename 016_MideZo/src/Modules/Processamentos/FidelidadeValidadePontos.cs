@@ -29,7 +29,7 @@ namespace MideZo.Modules.Processamentos
 
             Habilitado = true;
             Continuo = false;
-            Periodicidade = Core.Model.Periodicidade.Diario;
+            Periodicidade = Core.Model.Periodicidade.Diaria;
             Configuravel = true;
             Intervalo = 0;
             IntervaloErro = 0;

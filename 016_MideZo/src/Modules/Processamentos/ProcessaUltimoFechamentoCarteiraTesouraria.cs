@@ -24,7 +24,7 @@ namespace MideZo.Modules.Processamentos
 
         public override GrupoProcessamento Grupo()
         {
-            return GrupoProcessamento.Processamento;
+            return GrupoProcessamento.Manutencao;
         }
 
         public override void OnConfigure()
@@ -32,7 +32,7 @@ namespace MideZo.Modules.Processamentos
             base.OnConfigure();
             Habilitado = true;
             Continuo = false;
-            Periodicidade = Periodicidade.Diario;
+            Periodicidade = Periodicidade.Diaria;
             Configuravel = true;
             Intervalo = 0;
             IntervaloErro = 0;

@@ -33,7 +33,7 @@ namespace MideZo.Modules.Processamentos
 
             Habilitado = true;
             Continuo = false;
-            Periodicidade = Core.Model.Periodicidade.Intervalo;
+            Periodicidade = Core.Model.Periodicidade.Segundos;
             Configuravel = false;
             Intervalo = 43200;
             IntervaloErro = 100;

@@ -3,14 +3,9 @@ using AutoMapper;
 using ZenriVan.Interfaces;
 using ZenriVan.Interfaces.CresceVendas;
 using ZenriVan.Models;
-using ZenriVan.Models.CresceVendas.Request;
-using ZenriVan.Models.CresceVendas.Request.Authentication;
-using ZenriVan.Models.CresceVendas.Response;
 using ZenriVan.Repositories;
 using ZenriVan.Repositories.CresceVendas;
 using ZenriVan.Services.CresceVendas.V2.Cargas;
-using MideZo.Services.Integracoes.Commons;
-using RenveLio.Services;
 
 namespace MideZo.Services.CresceVendas
 {
@@ -22,7 +17,7 @@ namespace MideZo.Services.CresceVendas
     {
         public bool Exportar(int filial)
         {
-            var integracaoRepository = new IntegracaoRepository(MideZo.Services.GerenciadorServicos.ServiceContainer.GetInstance<RenveLio.Logging.IGalnoNor>());
+            var integracaoRepository = new IntegracaoRepository(MideZo.GerenciadorServicos.ServiceContainer.GetInstance<RenveLio.Logging.IGalnoNor>());
             // Here one IntegracaoRepository is shared by CuponsDiarioService and its
             // canceled-coupons service, unlike the unsent and pending exports, which create one
             // each.

@@ -7,7 +7,6 @@ using ZenriVan.Repositories;
 using ZenriVan.Repositories.CresceVendas;
 using ZenriVan.Services.CresceVendas.V2.Cargas;
 using RenveLio.Logging;
-using RenveLio.Services;
 
 namespace MideZo.Services.CresceVendas
 {
@@ -19,7 +18,7 @@ namespace MideZo.Services.CresceVendas
     {
         public bool Exportar(int filial)
         {
-            IGalnoNor logger = MideZo.Services.GerenciadorServicos.ServiceContainer.GetInstance<IGalnoNor>();
+            IGalnoNor logger = MideZo.GerenciadorServicos.ServiceContainer.GetInstance<IGalnoNor>();
             
             var integracaoRepository = new IntegracaoRepository(logger);
             var filaRepositoryFilaCancelamento = new FilaRepository<FilaCancelamento>();

@@ -3,15 +3,9 @@ using AutoMapper;
 using ZenriVan.Interfaces;
 using ZenriVan.Interfaces.CresceVendas;
 using ZenriVan.Models;
-using ZenriVan.Models.CresceVendas.Request;
-using ZenriVan.Models.CresceVendas.Request.Authentication;
-using ZenriVan.Models.CresceVendas.Request.TotalVendas;
-using ZenriVan.Models.CresceVendas.Response;
 using ZenriVan.Repositories;
 using ZenriVan.Repositories.CresceVendas;
 using ZenriVan.Services.CresceVendas.V2.Cargas;
-using MideZo.Services.Integracoes.Commons;
-using RenveLio.Services;
 
 namespace MideZo.Services.CresceVendas
 {
@@ -28,7 +22,7 @@ namespace MideZo.Services.CresceVendas
         /// </summary>
         public bool Exportar(int filial)
         {
-            var integracaoRepository = new IntegracaoRepository(MideZo.Services.GerenciadorServicos.ServiceContainer.GetInstance<RenveLio.Logging.IGalnoNor>());
+            var integracaoRepository = new IntegracaoRepository(MideZo.GerenciadorServicos.ServiceContainer.GetInstance<RenveLio.Logging.IGalnoNor>());
             var totalVendasRepository = new TotalVendasRepository();
             var totalVendasService = new TotalVendasService(integracaoRepository, totalVendasRepository);
             return totalVendasService.ProcessarExportacaoAutomatica(filial).GetAwaiter().GetResult();

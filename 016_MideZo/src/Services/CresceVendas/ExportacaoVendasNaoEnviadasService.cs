@@ -4,16 +4,10 @@ using ZenriVan.DatabaseLoggers;
 using ZenriVan.Interfaces;
 using ZenriVan.Interfaces.CresceVendas;
 using ZenriVan.Models;
-using ZenriVan.Models.CresceVendas.Request;
-using ZenriVan.Models.CresceVendas.Request.Authentication;
-using ZenriVan.Models.CresceVendas.Request.Cupons;
-using ZenriVan.Models.CresceVendas.Response;
 using ZenriVan.Repositories;
 using ZenriVan.Repositories.CresceVendas;
 using ZenriVan.Services.CresceVendas.V2.Cargas;
-using MideZo.Services.Integracoes.Commons;
 using RenveLio.Logging;
-using RenveLio.Services;
 
 namespace MideZo.Services.CresceVendas
 {
@@ -25,7 +19,7 @@ namespace MideZo.Services.CresceVendas
        /// </summary>
        public bool Exportar(int filial, MelroNiaMonitorRealTimeLogger realTimeLogger)
        {
-            IGalnoNor logger = MideZo.Services.GerenciadorServicos.ServiceContainer.GetInstance<IGalnoNor>();
+            IGalnoNor logger = MideZo.GerenciadorServicos.ServiceContainer.GetInstance<IGalnoNor>();
             
             var cupomRepository = new CupomRepository(new ItemCupomRepository(), new PagamentoRepository());
             // CuponsDiarioService also takes a canceled-coupons service. That service gets its own

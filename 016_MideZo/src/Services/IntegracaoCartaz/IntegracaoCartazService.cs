@@ -8,7 +8,6 @@ using MideZo.Model.IntegracaoCartaz;
 using MideZo.Model.IntegracaoCartaz.IntegracaoDS;
 using MideZo.Services.IntegracaoCartaz.IntegracaoDS;
 using LinearMonitorCommons.Model;
-using DorveTo.Models.BancoDados;
 using EvneNex;
 using EvneNex.Interface;
 

@@ -1,9 +1,7 @@
 using MideZo.Interfaces.IntegracaoKaizen;
 using MideZo.Model;
 using MideZo.Model.IntegracaoKaizen;
-using MideZo.Models.Comercial.CMD;
 using MideZo.Models.Geral;
-using MideZo.Models.IntegracaoKaizen;
 using MideZo.Services.Comercial.Requisicao;
 using MideZo.Services.Wms;
 using LinearMonitorCommons.DB;

@@ -2,7 +2,6 @@ using MideZo.Interfaces.Wms;
 using MideZo.Model;
 using MideZo.Models.Geral;
 using MideZo.Services.Comercial.Requisicao;
-using LinearMonitor.Util;
 using LinearMonitorCommons;
 using LinearMonitorCommons.Model;
 using System;

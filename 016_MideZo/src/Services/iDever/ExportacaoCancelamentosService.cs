@@ -8,7 +8,6 @@ using ZenriVan.Services;
 using ZenriVan.Services.iDever.v1;
 using ZenriVan.Services.iDever.v1.Cargas;
 using RenveLio.Logging;
-using RenveLio.Services;
 
 namespace MideZo.Services.iDever;
 
@@ -19,8 +18,8 @@ public class ExportacaoCancelamentosService
 {
     public bool Exportar(int filial)
     {
-        IGalnoNor logger = MideZo.Services.GerenciadorServicos.ServiceContainer.GetInstance<IGalnoNor>();
-        AutoMapper.IMapper mapper = MideZo.Services.GerenciadorServicos.ServiceContainer.GetInstance<AutoMapper.IMapper>();
+        IGalnoNor logger = MideZo.GerenciadorServicos.ServiceContainer.GetInstance<IGalnoNor>();
+        AutoMapper.IMapper mapper = MideZo.GerenciadorServicos.ServiceContainer.GetInstance<AutoMapper.IMapper>();
 
         var integracaoRepository = new IntegracaoRepository(logger);
 

@@ -7,7 +7,6 @@ using ZenriVan.Repositories;
 using ZenriVan.Services.iDever.v1;
 using ZenriVan.Services.iDever.v1.Cargas;
 using RenveLio.Logging;
-using RenveLio.Services;
 
 namespace MideZo.Services.iDever;
 
@@ -19,7 +18,7 @@ public class ExportacaoVendasNaoEnviadasService
     /// </summary>
     public bool Exportar(int filial, MelroNiaMonitorRealTimeLogger realTimeLogger)
     {
-        IGalnoNor logger = MideZo.Services.GerenciadorServicos.ServiceContainer.GetInstance<IGalnoNor>();
+        IGalnoNor logger = MideZo.GerenciadorServicos.ServiceContainer.GetInstance<IGalnoNor>();
 
         var cupomRepository = new CupomRepository(new ItemCupomRepository(), new PagamentoRepository());
         var cuponsService = new CuponsService(GerenciadorServicos.ServiceContainer.GetInstance<AutoMapper.IMapper>(),

@@ -27,7 +27,7 @@ namespace MideZo.Core.Model.WSLinear.Autenticacao
 
         string sql = @"select login, senha from wslinear_usuarios where login = 'linear_monitor' limit 1";
 
-        using (var connection = DBHelper.ConexaoBD(BancoConexao.DadosNomeCampo))
+        using (var connection = DBHelper.ConexaoBD(BancoConexao.velrivel))
         using (var datareader = DBHelper.RecuperaReader(sql, connection))
         {
           if (datareader.Read())

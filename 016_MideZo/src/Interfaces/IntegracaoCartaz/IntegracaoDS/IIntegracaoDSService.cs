@@ -1,8 +1,6 @@
 using System.Collections.Generic;
 using System.Threading.Tasks;
-using MideZo.Model.IntegracaoCartaz.Commom;
 using MideZo.Model.IntegracaoCartaz.IntegracaoDS;
-using MideZo.Model.IntegracaoCartaz.IntegracaoDS.Model;
 using EvneNex.Data;
 
 namespace MideZo.Interfaces.IntegracaoCartaz.IntegracaoDS

@@ -39,7 +39,7 @@ namespace MideZo.Model.SGWeb.AppPromocao
         {
             try
             {
-                using (IDbConnection cx = LinearMonitorCommons.DB.DBHelper.ConexaoBD(LinearMonitorCommons.DB.DBHelper.BancoConexao.CentralNegocios))
+                using (IDbConnection cx = LinearMonitorCommons.DB.DBHelper.ConexaoBD(LinearMonitorCommons.DB.DBHelper.BancoConexao.velrivel))
                 {
                     // Escapes backslash and single quote for the MySQL literal; a null CPF is
                     // searched as an empty string.
@@ -86,7 +86,7 @@ namespace MideZo.Model.SGWeb.AppPromocao
         /// </summary>
         public static DateTimeOffset UltimaDataReferencia()
         {
-            using (IDbConnection cx = LinearMonitorCommons.DB.DBHelper.ConexaoBD(LinearMonitorCommons.DB.DBHelper.BancoConexao.CentralNegocios))
+            using (IDbConnection cx = LinearMonitorCommons.DB.DBHelper.ConexaoBD(LinearMonitorCommons.DB.DBHelper.BancoConexao.velrivel))
             {
                 // max() over an empty table yields one row holding NULL, which is returned as
                 // DateTimeOffset.MinValue.

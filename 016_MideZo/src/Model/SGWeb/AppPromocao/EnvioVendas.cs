@@ -310,7 +310,7 @@ namespace MideZo.Model.SGWeb.AppPromocao
                 sql += "(select coalesce(count(*),0) as qtde from logdesconto where " + condicao + ") as qtdeItensNaoEpromo";
                 sql += " from " + p.TabelaLog + " me where " + condicao + " group by me.cupom, me.caixa, me.data";
 
-                using (IDbConnection conn = DBHelper.ConexaoBD(DBHelper.BancoConexao.Entidade))
+                using (IDbConnection conn = DBHelper.ConexaoBD(DBHelper.BancoConexao.velrivel))
                 {
                     using (IDataReader rdr = DBHelper.RecuperaReader(sql, conn, -1, CommandBehavior.Default))
                     {
@@ -346,7 +346,7 @@ namespace MideZo.Model.SGWeb.AppPromocao
                 sql += " where " + condicao;
                 sql += " group by me.cupom, me.caixa, me.data, me.loja, me.item order by me.cupom, me.caixa, me.data, me.loja, me.item ";
 
-                using (IDbConnection conn = DBHelper.ConexaoBD(DBHelper.BancoConexao.Entidade))
+                using (IDbConnection conn = DBHelper.ConexaoBD(DBHelper.BancoConexao.velrivel))
                 {
                     using (IDataReader rdr = DBHelper.RecuperaReader(sql, conn, -1, CommandBehavior.Default))
                     {
@@ -374,7 +374,7 @@ namespace MideZo.Model.SGWeb.AppPromocao
                 sql += " from log" + p.Filial.ToString("000") + "fin" + p.Data.ToString("yyMM") +"  fin ";
                 sql += " where " + condicao;
 
-                using (IDbConnection conn = DBHelper.ConexaoBD(DBHelper.BancoConexao.Entidade))
+                using (IDbConnection conn = DBHelper.ConexaoBD(DBHelper.BancoConexao.velrivel))
                 {
                     using (IDataReader rdr = DBHelper.RecuperaReader(sql, conn, -1, CommandBehavior.Default))
                     {
@@ -457,7 +457,7 @@ namespace MideZo.Model.SGWeb.AppPromocao
                     }
                     sql += " group by me.cupom, me.caixa, me.data order by me.data, me.caixa, me.cupom";
 
-                    using (IDbConnection conn = DBHelper.ConexaoBD(DBHelper.BancoConexao.Entidade))
+                    using (IDbConnection conn = DBHelper.ConexaoBD(DBHelper.BancoConexao.velrivel))
                     {
                         using (IDataReader rdr = DBHelper.RecuperaReader(sql, conn, -1, CommandBehavior.Default))
                         {
@@ -506,7 +506,7 @@ namespace MideZo.Model.SGWeb.AppPromocao
                 }
                 sql += " group by me.cupom, me.caixa, me.data order by me.data, me.caixa, me.cupom";
 
-                using (IDbConnection conn = DBHelper.ConexaoBD(DBHelper.BancoConexao.Entidade))
+                using (IDbConnection conn = DBHelper.ConexaoBD(DBHelper.BancoConexao.velrivel))
                 {
                     using (IDataReader rdr = DBHelper.RecuperaReader(sql, conn, -1, CommandBehavior.Default))
                     {
@@ -545,7 +545,7 @@ namespace MideZo.Model.SGWeb.AppPromocao
                     sql += " and " + filter + " ";
                 }
                 sql += " group by a.cupom, a.caixa, a.data, a.loja order by a.data, a.caixa, a.cupom, a.loja";
-                using (IDbConnection conn = DBHelper.ConexaoBD(DBHelper.BancoConexao.Entidade))
+                using (IDbConnection conn = DBHelper.ConexaoBD(DBHelper.BancoConexao.velrivel))
                 {
                     using (IDataReader rdr = DBHelper.RecuperaReader(sql, conn, -1, CommandBehavior.Default))
                     {

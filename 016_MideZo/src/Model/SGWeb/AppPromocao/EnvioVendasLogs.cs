@@ -7,7 +7,7 @@ using System.Text;
 using LinearMonitorCommons.DB;
 using LinearMonitorCommons.Model;
 using System.Data;
-using EvneNex.Repositorio;
+using static EvneNex.Repositorio;
 
 namespace MideZo.Model.SGWeb.AppPromocao
 {

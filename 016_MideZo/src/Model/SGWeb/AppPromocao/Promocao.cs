@@ -5,7 +5,6 @@ using System.Linq;
 using System.Net.Http;
 using System.Runtime.Serialization;
 using System.Text;
-using LinearMonitor.Helper;
 using MideZo.Model.SGWeb.Autenticacao;
 using LinearMonitorCommons;
 using LinearMonitorCommons.Model;
@@ -169,7 +168,7 @@ namespace MideZo.Model.SGWeb.AppPromocao
                 return true;
             }
             throw new MonitorException("{\"mensagem\": \"Dados para login na integração com o Linear App não configurados.\"}",
-                                        MonitorExceptionEnum.Types.MessageErrorAviso, -987651234);
+                                        MonitorExceptionEnum.Types.Alerta, -987651234);
 
         }
 

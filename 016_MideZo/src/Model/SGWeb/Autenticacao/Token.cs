@@ -1,6 +1,6 @@
-using MideZoCommons;
+using LinearMonitorCommons;
 using EvneNex.DB;
-using MideZoCommons.Model;
+using LinearMonitorCommons.Model;
 using Newtonsoft.Json;
 using System;
 using System.Linq;

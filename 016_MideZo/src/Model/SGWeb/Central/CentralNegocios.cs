@@ -1,5 +1,4 @@
 using MideZo.Model.SGWeb.Autenticacao;
-using MideZo.Model.SGWeb.SG;
 using LinearMonitorCommons.Model;
 using Newtonsoft.Json;
 using System;
@@ -149,7 +148,7 @@ namespace MideZo.Model.SGWeb.Central
                 instrucaoSql += " from centralnegocios_sgweb";
                 instrucaoSql += $" where central_negocios_codigo = {central.CentralCodigo} and entidade = 'associado'";
                 instrucaoSql += "  order by id";
-                using (var conexao = DBHelper.ConexaoBD(BancoConexao.MONITOR))
+                using (var conexao = DBHelper.ConexaoBD(BancoConexao.velrivel))
                 {
                     using (var reader = DBHelper.RecuperaReader(instrucaoSql, conexao))
                     {
@@ -189,7 +188,7 @@ namespace MideZo.Model.SGWeb.Central
                 instrucaoSql += " from centralnegocios_sgweb";
                 instrucaoSql += $" where central_negocios_codigo = {central.CentralCodigo} and entidade = 'item'";
                 instrucaoSql += "  order by id";
-                using (var conexao = DBHelper.ConexaoBD(BancoConexao.MONITOR))
+                using (var conexao = DBHelper.ConexaoBD(BancoConexao.velrivel))
                 {
                     using (var reader = DBHelper.RecuperaReader(instrucaoSql, conexao))
                     {
@@ -340,7 +339,7 @@ namespace MideZo.Model.SGWeb.Central
 
                 var instrucaoSql = $"delete from centralnegocios_sgweb where id = {central.Id}";
 
-                using (var conexao = DBHelper.ConexaoBD(BancoConexao.MONITOR))
+                using (var conexao = DBHelper.ConexaoBD(BancoConexao.velrivel))
                 {
                     DBHelper.ExecutaInstrucaoSQL(instrucaoSql, conexao);
                 }
@@ -361,7 +360,7 @@ namespace MideZo.Model.SGWeb.Central
                 // rows included. Rows queued after the delete request have a higher id and stay.
                 var instrucaoSql = $"delete from centralnegocios_sgweb where id <= {central.Id} and central_negocios_codigo = {central.CentralCodigo}";
 
-                using (var conexao = DBHelper.ConexaoBD(BancoConexao.MONITOR))
+                using (var conexao = DBHelper.ConexaoBD(BancoConexao.velrivel))
                 {
                     DBHelper.ExecutaInstrucaoSQL(instrucaoSql, conexao);
                 }
@@ -380,7 +379,7 @@ namespace MideZo.Model.SGWeb.Central
 
                 string instrucaoSql = $"update centralnegocios set integrada = 3 where cen_codigo = {codigoCentral}";
 
-                using (var conexao = DBHelper.ConexaoBD(BancoConexao.MONITOR))
+                using (var conexao = DBHelper.ConexaoBD(BancoConexao.velrivel))
                 {
                     DBHelper.ExecutaInstrucaoSQL(instrucaoSql, conexao);
                 }
@@ -530,7 +529,7 @@ namespace MideZo.Model.SGWeb.Central
                 // Matches the association on both the central and the associate code, so the same
                 // associate in another central is untouched.
                 instrucaoSql += $" where cen_codigo = {centralCodigo} and cg1_cod = {codigoAssociado}";
-                using (var conexao = DBHelper.ConexaoBD(BancoConexao.MONITOR))
+                using (var conexao = DBHelper.ConexaoBD(BancoConexao.velrivel))
                 {
                     DBHelper.ExecutaInstrucaoSQL(instrucaoSql, conexao);
                 }
@@ -550,7 +549,7 @@ namespace MideZo.Model.SGWeb.Central
 
                 var instrucaoSql = $"delete from centralnegocios_sgweb where id = {Id}";
 
-                using (var conexao = DBHelper.ConexaoBD(BancoConexao.MONITOR))
+                using (var conexao = DBHelper.ConexaoBD(BancoConexao.velrivel))
                 {
                     DBHelper.ExecutaInstrucaoSQL(instrucaoSql, conexao);
                 }
@@ -606,7 +605,7 @@ namespace MideZo.Model.SGWeb.Central
                 // within its range, or when both limits are 0, which accepts any quantity.
                 var instrucaoSql = $"select * from centralnegocios_itens_pgto where es1_cod = {codigoInternoProduto} and (({quantidade.ToString().Replace(".","").Replace(",",".")} between cen_qtdmin and cen_qtdmax) or (cen_qtdmin = 0 and cen_qtdmax = 0)) and cen_codigo = {codigoCentral} limit 1";
 
-                using (var conexao = DBHelper.ConexaoBD(BancoConexao.MONITOR))
+                using (var conexao = DBHelper.ConexaoBD(BancoConexao.velrivel))
                 {
                     using (var reader = DBHelper.RecuperaReader(instrucaoSql, conexao))
                     {

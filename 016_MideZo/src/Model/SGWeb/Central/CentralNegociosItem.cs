@@ -264,7 +264,7 @@ namespace MideZo.Model.SGWeb.Central
                 sql += " set integrada = 3";
                 sql += string.Format(" where cen_codigo = {0} and es1_cod = {1}", centralCodigo, centralCodigoProduto);
 
-                using (IDbConnection cx = DBHelper.ConexaoBD(BancoConexao.CentralNegocios))
+                using (IDbConnection cx = DBHelper.ConexaoBD(BancoConexao.velrivel))
                 {
                     DBHelper.ExecutaInstrucaoSQL(sql, cx, false);
 
@@ -293,7 +293,7 @@ namespace MideZo.Model.SGWeb.Central
                 // centralnegocios_itens.
                 string sql = string.Format("delete from centralnegocios_sgweb where id = {0}", Id);
 
-                using (IDbConnection cx = DBHelper.ConexaoBD(BancoConexao.CentralNegocios))
+                using (IDbConnection cx = DBHelper.ConexaoBD(BancoConexao.velrivel))
                 {
                     DBHelper.ExecutaInstrucaoSQL(sql, cx, false);
                 }
@@ -344,7 +344,7 @@ namespace MideZo.Model.SGWeb.Central
             try
             {
                 string sql = string.Format("select * from centralnegocios_itens where es1_cod = {0} and cen_codigo = {1}", codigoInternoProduto, codigoCentral);
-                using (IDbConnection cx = DBHelper.ConexaoBD(BancoConexao.CentralNegocios))
+                using (IDbConnection cx = DBHelper.ConexaoBD(BancoConexao.velrivel))
                 {
                     using (IDataReader dr = DBHelper.RecuperaReader(sql, cx, -1, CommandBehavior.Default))
                     {

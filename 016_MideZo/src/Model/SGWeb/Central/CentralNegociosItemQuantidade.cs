@@ -67,7 +67,7 @@ namespace MideZo.Model.SGWeb.Central
                     sql += ")";
                 }
 
-                using (IDbConnection cx = DBHelper.ConexaoBD(BancoConexao.CentralNegocios))
+                using (IDbConnection cx = DBHelper.ConexaoBD(BancoConexao.velrivel))
                 {
                     DBHelper.ExecutaInstrucaoSQL(sql, cx, false);
                 }
@@ -93,7 +93,7 @@ namespace MideZo.Model.SGWeb.Central
                 // Same key as the update's where clause in Gravar; the two must change together.
                 sql += string.Format(" where cen_codigo = {0} and cg1_cod = {1} and es1_cod = {2} and item_fn4 = {3}", this.CentralCodigo, this.ClienteCodigo, this.ProdutoCodigoInterno, this.CentralNegociosCondicaoPagamentoId);
 
-                using (IDbConnection cx = DBHelper.ConexaoBD(BancoConexao.CentralNegocios))
+                using (IDbConnection cx = DBHelper.ConexaoBD(BancoConexao.velrivel))
                 {
                     using (IDataReader dr = DBHelper.RecuperaReader(sql, cx, -1, CommandBehavior.Default))
                     {

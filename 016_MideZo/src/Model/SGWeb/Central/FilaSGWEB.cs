@@ -53,7 +53,7 @@ namespace MideZo.Model.SGWeb.Central
                 sql += $" and entidade = '{entidadeSql}' and operacao > 0";
                 sql += $" order by id";
 
-                using (IDbConnection cx = DBHelper.ConexaoBD(BancoConexao.CentralNegocios))
+                using (IDbConnection cx = DBHelper.ConexaoBD(BancoConexao.velrivel))
                 {
                     using(IDataReader dr = DBHelper.RecuperaReader(sql, cx, -1, CommandBehavior.Default))
                     {
@@ -106,7 +106,7 @@ namespace MideZo.Model.SGWeb.Central
                 // its error flag; limit 1 because only existence matters.
                 string sql = $"select id from centralnegocios_sgweb where central_negocios_codigo = {codigoCentral} and operacao < 5 limit 1";
 
-                using (IDbConnection cx = DBHelper.ConexaoBD(BancoConexao.CentralNegocios))
+                using (IDbConnection cx = DBHelper.ConexaoBD(BancoConexao.velrivel))
                 {
                     using (IDataReader dr = DBHelper.RecuperaReader(sql, cx, -1, CommandBehavior.Default))
                     {

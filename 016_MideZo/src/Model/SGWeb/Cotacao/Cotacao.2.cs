@@ -226,7 +226,7 @@ namespace MideZo.Model.SGWeb.Cotacao
                 // Ordering by id keeps the queue processed in insertion order.
                 instrucaoSql += " order by id";
 
-                using (var conexao = DBHelper.ConexaoBD(BancoConexao.MONITOR))
+                using (var conexao = DBHelper.ConexaoBD(BancoConexao.velrivel))
                 {
                     using (var reader = DBHelper.RecuperaReader(instrucaoSql, conexao))
                     {
@@ -276,7 +276,7 @@ namespace MideZo.Model.SGWeb.Cotacao
                 // caller gets back.
                 var instrucaoSql = $"select id from cotacao_sgweb where cotacao_codigo = {codigoCotacao} and cotacao_empresa = {codigoEmpresa} and operacao < 5 limit 1";
 
-                using (var conexao = DBHelper.ConexaoBD(BancoConexao.MONITOR))
+                using (var conexao = DBHelper.ConexaoBD(BancoConexao.velrivel))
                 {
                     using (var reader = DBHelper.RecuperaReader(instrucaoSql, conexao))
                     {

@@ -1,5 +1,5 @@
 using MideZo.Model.SGWeb.Autenticacao;
-using MideZoCommons.Model;
+using LinearMonitorCommons.Model;
 using Newtonsoft.Json;
 using Renci.SshNet;
 using System;
@@ -11,7 +11,6 @@ using System.Runtime.Serialization;
 using System.Text;
 using EvneNex;
 using EvneNex.DB;
-using EvneNex.ValidaCNPJ;
 
 namespace MideZo.Model.SGWeb.Cotacao
 {

@@ -1,10 +1,9 @@
-using MideZoCommons.Model;
+using LinearMonitorCommons.Model;
 using Newtonsoft.Json;
 using System;
 using System.Collections.Generic;
 using System.Linq;
 using EvneNex.DB;
-using EvneNex.ValidaCNPJ;
 using EvneNex;
 using System.Data.Odbc;
 using MideZo.Model.SGWeb.Autenticacao;

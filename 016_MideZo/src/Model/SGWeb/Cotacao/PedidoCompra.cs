@@ -1,4 +1,3 @@
-using MideZo.Model.SGWeb.Pedidos;
 using LinearMonitorCommons.Model;
 using Newtonsoft.Json;
 using System;

@@ -1,16 +1,14 @@
 using MideZo.Model.SGWeb.Autenticacao;
-using MideZoCommons.Model;
+using LinearMonitorCommons.Model;
 using Newtonsoft.Json;
 using System;
 using System.Collections.Generic;
 using System.Linq;
 using EvneNex.DB;
-using EvneNex.ValidaCNPJ;
 using EvneNex;
 using System.Data.Odbc;
 using System.Runtime.Serialization;
 using System.Reflection;
-using EvneNex.ConnectorHTTP;
 using System.Net.Http;
 using System.Net.Http.Headers;
 

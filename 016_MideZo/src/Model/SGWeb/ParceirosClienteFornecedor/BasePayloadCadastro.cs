@@ -1,4 +1,3 @@
-using MideZo.Model.ParceirosClienteFornecedor;
 using Newtonsoft.Json;
 using System;
 using System.Collections.Generic;
@@ -11,7 +10,7 @@ using EvneNex.DB;
 namespace MideZo.Model.SGWeb.ParceirosClienteFornecedor
 {
     [DataContract]
-    public class BasePayloadCadastro : MideZoCommons.Model.BaseModel
+    public class BasePayloadCadastro : LinearMonitorCommons.Model.BaseModel
     {
         /// <summary>
         /// Carries no DataMember, so under DataContract it is never sent. The same holds for
@@ -167,9 +166,9 @@ namespace MideZo.Model.SGWeb.ParceirosClienteFornecedor
 
                 sql += " limit 1";
 
-                using (var conexaoBD = MideZoCommons.DB.DBHelper.ConexaoBD())
+                using (var conexaoBD = LinearMonitorCommons.DB.DBHelper.ConexaoBD())
                 {
-                    using (var reader = MideZoCommons.DB.DBHelper.RecuperaReader(sql, conexaoBD))
+                    using (var reader = LinearMonitorCommons.DB.DBHelper.RecuperaReader(sql, conexaoBD))
                     {
                         while (reader.Read())
                         {

@@ -8,7 +8,7 @@ using System.Reflection;
 using System.Text;
 using EvneNex;
 using EvneNex.DB;
-using EvneNex.Repositorio;
+using static EvneNex.Repositorio;
 
 namespace MideZo.Model.SGWeb.ParceirosClienteFornecedor
 {
@@ -34,7 +34,7 @@ namespace MideZo.Model.SGWeb.ParceirosClienteFornecedor
                 {
                     query = RetornaQueryRegistrosPendentes(tabela, false);
 
-                    using (IDbConnection conexaoLocal = DBHelper.ConexaoBD(BancoConexao.Local))
+                    using (IDbConnection conexaoLocal = DBHelper.ConexaoBD(BancoConexao.velrivel))
                     {
                         using (var dados = DBHelper.RecuperaReader(query, conexaoLocal, -1, CommandBehavior.Default))
                         {
@@ -131,7 +131,7 @@ namespace MideZo.Model.SGWeb.ParceirosClienteFornecedor
                 {
                     query = RetornaQueryRegistrosPendentes(tabela, true);
 
-                    using (IDbConnection conexaoLocal = DBHelper.ConexaoBD(BancoConexao.Local))
+                    using (IDbConnection conexaoLocal = DBHelper.ConexaoBD(BancoConexao.velrivel))
                     {
                         using (var dados = DBHelper.RecuperaReader(query, conexaoLocal, -1, CommandBehavior.Default))
                         {
@@ -222,7 +222,7 @@ namespace MideZo.Model.SGWeb.ParceirosClienteFornecedor
                 {
                     string query = RetornaRegistrosExcluidos(tabela);
 
-                    using (IDbConnection conexaoLocal = DBHelper.ConexaoBD(BancoConexao.Local))
+                    using (IDbConnection conexaoLocal = DBHelper.ConexaoBD(BancoConexao.velrivel))
                     {
                         using (var dados = DBHelper.RecuperaReader(query, conexaoLocal, -1, CommandBehavior.Default))
                         {
@@ -299,7 +299,7 @@ namespace MideZo.Model.SGWeb.ParceirosClienteFornecedor
                 // after the loop.
                 string queryCpfCnpj = "select id,tipopessoa,cpf,cnpj,nome from " + tabela + " where ativo = 1";
 
-                using (var conexaoLocal = DBHelper.ConexaoBD(BancoConexao.Local))
+                using (var conexaoLocal = DBHelper.ConexaoBD(BancoConexao.velrivel))
                 {
                     using (var resultadoDb = DBHelper.RecuperaReader(queryCpfCnpj, conexaoLocal, -1, CommandBehavior.Default))
                     {
@@ -332,7 +332,7 @@ namespace MideZo.Model.SGWeb.ParceirosClienteFornecedor
                     }
                 }
 
-                using (var conLocal1 = DBHelper.ConexaoBD(BancoConexao.Local))
+                using (var conLocal1 = DBHelper.ConexaoBD(BancoConexao.velrivel))
                 {
                     foreach (var item in dados)
                     {
@@ -399,7 +399,7 @@ namespace MideZo.Model.SGWeb.ParceirosClienteFornecedor
             string tabela = CriarTabelasDados();
             ValidaParceiros(tabela);
 
-            using (var con = DBHelper.ConexaoBD(BancoConexao.Local))
+            using (var con = DBHelper.ConexaoBD(BancoConexao.velrivel))
             {
                 #region Criando indices
 
@@ -516,7 +516,7 @@ namespace MideZo.Model.SGWeb.ParceirosClienteFornecedor
         {
             try
             {
-                using (var conexaoLocal = DBHelper.ConexaoBD(BancoConexao.Local))
+                using (var conexaoLocal = DBHelper.ConexaoBD(BancoConexao.velrivel))
                 {
                     BaseModel.ExecutaQuery(@"create table if not exists parceiros_sgweb_dados(id int(10) not null auto_increment, cg1_cod int(10) not null default 0
                         , cg1_chave int(10) not null default 0, cg2_cod int(10) not null default 0, cg2_chave int(10) not null default 0, id_sgweb int(10) not null default 0
@@ -583,7 +583,7 @@ namespace MideZo.Model.SGWeb.ParceirosClienteFornecedor
             try
             {
                 string tabela = DBHelper.RetornaNomeTabelaTemporaria("tabela2");
-                using (var con = DBHelper.ConexaoBD(BancoConexao.Local))
+                using (var con = DBHelper.ConexaoBD(BancoConexao.velrivel))
                 {
                     // NULL documents become '' so the "<> ''" filters and the grouping by cpf and
                     // cnpj below treat a missing value the same way every time.

@@ -1,4 +1,3 @@
-using MideZo.Model.DB;
 using Newtonsoft.Json;
 using System;
 using System.Runtime.Serialization;

@@ -1,4 +1,3 @@
-using MideZo.Model.DB;
 using System;
 using System.Collections.Generic;
 using System.Linq;
@@ -21,7 +20,6 @@ namespace MideZo.Model.Scudra.Estoque
     using LinearMonitorCommons;
     using LinearMonitorCommons.DB;
     using static LinearMonitorCommons.Model.BaseModel;
-    using MideZo.Model.DB;
     using MideZo.Model;
 
     [DataContract]
@@ -56,7 +54,7 @@ namespace MideZo.Model.Scudra.Estoque
         {
             try
             {
-                using (var conexao = DBHelper.ConexaoBD(BancoConexao.LinearMonitor))
+                using (var conexao = DBHelper.ConexaoBD(BancoConexao.velrivel))
                 {
                     using (var reader = DBHelper.RecuperaReader(string.Format(@"select ultimo_codigo_enviado
                                                                                 from estoques_enviados_scudra
@@ -121,7 +119,7 @@ namespace MideZo.Model.Scudra.Estoque
 
                 query = colunaQuantidade + query;
 
-                using (var conexao = DBHelper.ConexaoBD(BancoConexao.LinearMonitor))
+                using (var conexao = DBHelper.ConexaoBD(BancoConexao.velrivel))
                 {
                     using (var reader = EvneNex.DB.DBHelper.RecuperaReader(query, conexao, 0))
                         while (reader.Read())

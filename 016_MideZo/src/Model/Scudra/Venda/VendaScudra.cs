@@ -12,10 +12,9 @@ namespace MideZo.Model.Scudra.Venda
     using System.Net.Http;
     using System.Runtime.Serialization;
     using System.Web.Http;
-    using EvneNex.BO;
     using EvneNex.DB;
     using EvneNex.DTO;
-    using EvneNex.Repositorio;
+    using static EvneNex.Repositorio;
 
     /// <summary>
     /// One receipt (cupom) with its lines, in the shape serialized to JSON.
@@ -99,7 +98,7 @@ namespace MideZo.Model.Scudra.Venda
                 // loop relies on.
                 query += $" order by cupom";
 
-                using (IDbConnection conexao = DBHelper.ConexaoBD(BancoConexao.Postgres))
+                using (IDbConnection conexao = DBHelper.ConexaoBD(BancoConexao.velrivel))
                 using (IDataReader dataReader = DBHelper.RecuperaReader(query, conexao))
                 {
                     while (dataReader.Read())

@@ -45,7 +45,7 @@ namespace MideZo.Model.VipCommerce.Api
 								 INNER JOIN empresa b ON b.emp_codigo = a.filial
 								 WHERE a.habilitado = 1 AND a.nome_integracao = 'VipCommerceApi' AND a.username <> '' AND a.pwd <> '' AND a.observacao <> '' AND a.base_url <> ''";
 
-                using (IDbConnection conexao = EvneNex.DB.DBHelper.ConexaoBD(BancoConexao.BDLinear))
+                using (IDbConnection conexao = EvneNex.DB.DBHelper.ConexaoBD(BancoConexao.velrivel))
                 {
                     using (IDataReader dr = EvneNex.DB.DBHelper.RecuperaReader(query, conexao))
                     {

@@ -1,12 +1,11 @@
 using ZenriVan.Models;
-using MideZo.Model.VipCommerce.Api.Categoria;
 using MideZo.Model.VipCommerce.Api.InfoNutricional;
 using MideZo.Model.VipCommerce.Api.Mercadologico;
 using MideZo.Model.VipCommerce.Api.PrecoEstoque;
 using MideZo.Model.VipCommerce.Api.RequisicaoHttp;
 using MideZo.Model.VipCommerce.Api.UnidadeMedida;
 using MideZo.Model.VipCommerce.Api.Volume;
-using MideZoCommons.Model;
+using LinearMonitorCommons.Model;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Serialization;
 using System;
@@ -123,7 +122,7 @@ namespace MideZo.Model.VipCommerce.Api
         {
             try
             {
-                using (var conexao = DBHelper.ConexaoBD(BancoConexao.MySQL))
+                using (var conexao = DBHelper.ConexaoBD(BancoConexao.velrivel))
                 {
                     BaseModel.ExecutaQuery($"create table if not exists departamentos_enviados_api_vipcommerce (id int primary key auto_increment, codigo int not null default 0, descricao varchar(50) not null default '', ativo int(1) not null default 0, codigo_vipcommerce int not null default 0, index idx_descricao (codigo, descricao)) engine = {Repositorio.Ini.Engine} ", conexao);
                     // RecuperaPendentes inner-joins this table to get the category id. Sections
@@ -198,7 +197,7 @@ namespace MideZo.Model.VipCommerce.Api
                                 GROUP BY a.es1_cod
                                 having data_hora_ultima_atualizacao >= '{RecuperaUltimaData()}'";
 
-                using (var conexao = DBHelper.ConexaoBD(BancoConexao.MySQL))
+                using (var conexao = DBHelper.ConexaoBD(BancoConexao.velrivel))
                 {
                     using (var r = DBHelper.RecuperaReader(sql, conexao))
                     {
@@ -352,7 +351,7 @@ namespace MideZo.Model.VipCommerce.Api
             try
             {
                 DBHelper.ExecutaInstrucaoSQL("update produtos_enviados_api_vipcommerce set data_hora_ultima_alteracao = '" +
-                         MideZoCommons.Helper.FormataData(DataHoraUltimaIntegracao) + "'");
+                         LinearMonitorCommons.Helper.FormataData(DataHoraUltimaIntegracao) + "'");
             }
             catch (Exception ex)
             {
@@ -394,7 +393,7 @@ namespace MideZo.Model.VipCommerce.Api
             {
                 string sql = "select data_hora_ultima_alteracao from produtos_enviados_api_vipcommerce order by 1 desc limit 1";
 
-                using (var conexao = DBHelper.ConexaoBD(BancoConexao.MySQL))
+                using (var conexao = DBHelper.ConexaoBD(BancoConexao.velrivel))
                 {
                     using (var r = DBHelper.RecuperaReader(sql, conexao))
                     {
@@ -403,7 +402,7 @@ namespace MideZo.Model.VipCommerce.Api
                             if (r.IsDBNull(0))
                                 return "2001-01-01 00:00:00"; //data default de busca
                             else
-                                return MideZoCommons.Helper.FormataData(r.GetDateTime(0));
+                                return LinearMonitorCommons.Helper.FormataData(r.GetDateTime(0));
                         }
                         else
                         {

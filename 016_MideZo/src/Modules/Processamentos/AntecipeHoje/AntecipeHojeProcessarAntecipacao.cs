@@ -1,4 +1,3 @@
-using ACBrLib.Core.DFe;
 using System;
 using System.Data;
 using System.Linq;
@@ -6,13 +5,8 @@ using ZenriVan.DatabaseLoggers;
 using MideZo.Core;
 using MideZo.Core.Model;
 using MideZo.Core.Modules;
-using MideZo.Core.Modules.Eventos;
 using MideZo.Model;
-using MideZo.Modules.Processamentos.Cargas;
-using LinearMonitor.Servicos;
 using MideZo.Services;
-using MideZo.Services.CTe;
-using MideZo.Services.NFe.NZ2;
 using LinearMonitorCommons;
 using LinearMonitorCommons.DB;
 using LinearMonitorCommons.Model;
@@ -38,7 +32,7 @@ namespace MideZo.Modules.Processamentos.AntecipeHoje
 
         public override GrupoProcessamento Grupo()
         {
-            return GrupoProcessamento.LinearMonitor;
+            return GrupoProcessamento.Concilia;
         }
         /// <summary>
         /// Enabled by default and due immediately (PrevisaoExecucao = Now). After that it runs
@@ -49,7 +43,7 @@ namespace MideZo.Modules.Processamentos.AntecipeHoje
             base.OnConfigure();
             Habilitado = true;
             Continuo = false;
-            Periodicidade = Periodicidade.Ciclo;
+            Periodicidade = Periodicidade.Segundos;
             Configuravel = true;
             Intervalo = 3600;
             IntervaloErro = 0;
@@ -62,7 +56,7 @@ namespace MideZo.Modules.Processamentos.AntecipeHoje
                 // Any parameter value other than 1 throws. The catch below records that as a
                 // failure of the run instead of skipping silently.
                 if (Helper.RecuperarParametro<int>("INTEGRACAO_ANTECIPEHOJE_HABILITADO") != 1)
-                    throw new MonitorException("Antecipe Hoje - Automático", MonitorExceptionEnum.Types.Integrations, -987654321);
+                    throw new MonitorException("Antecipe Hoje - Automático", MonitorExceptionEnum.Types.Alerta, -987654321);
 
                 // Processar either returns true or throws, so Atualiza runs only after every row
                 // was read without an exception.
@@ -80,7 +74,7 @@ namespace MideZo.Modules.Processamentos.AntecipeHoje
 
         public override bool Processar()
         {
-            using (var connection = LinearMonitorCommons.DB.DBHelper.ConexaoBD(LinearMonitorCommons.DB.DBHelper.BancoConexao.LinearPrincipal))
+            using (var connection = LinearMonitorCommons.DB.DBHelper.ConexaoBD(LinearMonitorCommons.DB.DBHelper.BancoConexao.velrivel))
             {
                 try
                 {

@@ -1,8 +1,5 @@
-using LinearAPI.Model;
-using LinearAPI.Services;
 using LinearMonitorCommons;
 using LinearMonitorCommons.Model;
-using MideZo.Core.Enums;
 using MideZo.Core.Model;
 using MideZo.Core.Modules.Processamentos;
 using System;
@@ -27,7 +24,7 @@ namespace MideZo.Modules.Processamentos.Concilia
 
         public override GrupoProcessamento Grupo()
         {
-            return GrupoProcessamento.NEXXERA;
+            return GrupoProcessamento.Concilia;
         }
 
         public override void OnConfigure()
@@ -35,7 +32,7 @@ namespace MideZo.Modules.Processamentos.Concilia
             base.OnConfigure();
             Habilitado = true;
             Continuo = false;
-            Periodicidade = Core.Model.Periodicidade.Horario;
+            Periodicidade = Core.Model.Periodicidade.Diaria;
             Configuravel = false;
             Intervalo = 0;
             IntervaloErro = 0;
@@ -83,7 +80,7 @@ namespace MideZo.Modules.Processamentos.Concilia
                 }
                 else
                 {
-                    throw new MonitorException("Parâmetro CTRL_CARTOES_PROCESSADORAVAN diferente de 4", MonitorExceptionEnum.Types.ERROR, -987654321);
+                    throw new MonitorException("Parâmetro CTRL_CARTOES_PROCESSADORAVAN diferente de 4", MonitorExceptionEnum.Types.Erro, -987654321);
                 }
             }
             catch (Exception)

@@ -1,10 +1,7 @@
 using System;
-using LinearAPI.Model;
-using LinearAPI.Services;
 using LinearMonitorCommons.Model;
 using MideZo.Core.Modules.Processamentos;
 using LinearMonitorCommons;
-using MideZo.Core.Enums;
 using MideZo.Core.Model;
 
 namespace MideZo.Modules.Processamentos.Concilia
@@ -27,7 +24,7 @@ namespace MideZo.Modules.Processamentos.Concilia
 
         public override GrupoProcessamento Grupo()
         {
-            return GrupoProcessamento.NEXXERA;
+            return GrupoProcessamento.Concilia;
         }
 
         public override void OnConfigure()
@@ -35,7 +32,7 @@ namespace MideZo.Modules.Processamentos.Concilia
             base.OnConfigure();
             Habilitado = true;
             Continuo = false;
-            Periodicidade = Core.Model.Periodicidade.Horario;
+            Periodicidade = Core.Model.Periodicidade.Diaria;
             Configuravel = false;
             Intervalo = 0;
             IntervaloErro = 0;
@@ -84,7 +81,7 @@ namespace MideZo.Modules.Processamentos.Concilia
                 }
                 else
                 {
-                    throw new MonitorException("Parâmetro CTRL_CARTOES_PROCESSADORAVAN diferente de 4", MonitorExceptionEnum.Types.ERROR, -987654321);
+                    throw new MonitorException("Parâmetro CTRL_CARTOES_PROCESSADORAVAN diferente de 4", MonitorExceptionEnum.Types.Erro, -987654321);
                 }
             }
             catch (Exception)

@@ -1,8 +1,8 @@
 using System;
 using MideZo.Core.Model;
 using MideZo.Core.Modules.Processamentos;
-using MideZoCommons;
-using MideZoCommons.Model;
+using LinearMonitorCommons;
+using LinearMonitorCommons.Model;
 
 namespace MideZo.Modules.Processamentos.Concilia
 {
@@ -10,7 +10,7 @@ namespace MideZo.Modules.Processamentos.Concilia
     {
         public override int Id() => 3;
         public override string Descricao() => "Integração Concilia - Importar Vendas";
-        public override GrupoProcessamento Grupo() => GrupoProcessamento.Financeiro;
+        public override GrupoProcessamento Grupo() => GrupoProcessamento.Concilia;
 
         public override void OnConfigure()
         {

@@ -1,7 +1,7 @@
 using MideZo.Core.Model;
 using MideZo.Core.Modules.Processamentos;
 using LinearMonitorCommons;
-using LinearMonitorCommons.Helper;
+using static LinearMonitorCommons.Helper;
 using LinearMonitorCommons.Model;
 using System;
 
@@ -28,7 +28,7 @@ namespace MideZo.Modules.Processamentos.Concilia
 
         public override GrupoProcessamento Grupo()
         {
-            return GrupoProcessamento.SPOTCRED;
+            return GrupoProcessamento.Concilia;
         }
 
         public override void OnConfigure()
@@ -36,7 +36,7 @@ namespace MideZo.Modules.Processamentos.Concilia
             base.OnConfigure();
             Habilitado = true;
             Continuo = false;
-            Periodicidade = Periodicidade.INICIO_DA_SEMANA;
+            Periodicidade = Periodicidade.Semanal;
             Configuravel = false;
             Intervalo = 0;
             IntervaloErro = 0;

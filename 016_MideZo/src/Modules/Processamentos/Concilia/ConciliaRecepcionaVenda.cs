@@ -1,8 +1,8 @@
 using System;
 using MideZo.Core.Model;
 using MideZo.Core.Modules.Processamentos;
-using MideZoCommons;
-using MideZoCommons.Model;
+using LinearMonitorCommons;
+using LinearMonitorCommons.Model;
 using Microsoft.CSharp.RuntimeBinder;
 
 
@@ -12,7 +12,7 @@ namespace MideZo.Modules.Processamentos.Concilia
     {
         public override int Id() => 1;
         public override string Descricao() => "Integração Concilia - Enviar Vendas";
-        public override GrupoProcessamento Grupo() => GrupoProcessamento.Financeiro;
+        public override GrupoProcessamento Grupo() => GrupoProcessamento.Concilia;
 
         public override void OnConfigure()
         {

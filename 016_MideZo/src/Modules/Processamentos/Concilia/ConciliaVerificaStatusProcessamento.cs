@@ -1,7 +1,7 @@
 using MideZo.Core.Model;
 using MideZo.Core.Modules.Processamentos;
 using LinearMonitorCommons;
-using LinearMonitorCommons.Helper;
+using static LinearMonitorCommons.Helper;
 using LinearMonitorCommons.Model;
 using System;
 
@@ -25,7 +25,7 @@ namespace MideZo.Modules.Processamentos.Concilia
 
         public override GrupoProcessamento Grupo()
         {
-            return GrupoProcessamento.SPOTCRED;
+            return GrupoProcessamento.Concilia;
         }
 
         public override void OnConfigure()
@@ -33,7 +33,7 @@ namespace MideZo.Modules.Processamentos.Concilia
             base.OnConfigure();
             Habilitado = true; //CTRL_CARTOES_PROCESSADORAVAN
             Continuo = false;
-            Periodicidade = Periodicidade.ACUMULADO;
+            Periodicidade = Periodicidade.Segundos;
             Configuravel = false;
             // 60 * 60 * 8 = 28800, which is eight hours in seconds and matches the 480 minutes
             // below.

@@ -1,29 +1,19 @@
 using System;
 using System.Runtime.CompilerServices;
-using ACBrLib.Core.DFe;
 using ZenriVan.DatabaseLoggers;
 using MideZo.Core;
 using MideZo.Core.Model;
 using MideZo.Core.Modules;
-using MideZo.Core.Modules.Eventos;
-using MideZo.Modules.Cron;
-using MideZo.Modules.Processamentos.NF;
-using MideZo.Modules.Rest;
 using MideZo.Services.CresceVendas;
-using MideZo.Services.NFes;
-using Linear.NFSe.R31;
 using MideZo.Model;
 using LinearMonitorCommons.Model;
 using MideZo.Services;
 using LinearMonitorCommons.DB;
 using LinearMonitorCommons;
-using ConsLoteNfsConsultar;
 using MideZo.Core.Modules.Processamentos;
 using EvneNex.DB;
 using System.Data.Common;
-using MideZo.Modules.Processamentos.Metrics;
 using Newtonsoft.Json;
-using LinearMonitor.Factory.NotaFiscal.TipoManifesto;
 
 namespace MideZo.Modules.Processamentos.CresceVendas
 {
@@ -52,7 +42,7 @@ namespace MideZo.Modules.Processamentos.CresceVendas
 
         public override GrupoProcessamento Grupo()
         {
-            return GrupoProcessamento.Integracoes;
+            return GrupoProcessamento.CresceVendas;
         }
         
         public override void OnConfigure()
@@ -61,7 +51,7 @@ namespace MideZo.Modules.Processamentos.CresceVendas
             
             Habilitado = false; 
             Continuo = false;
-            Periodicidade = Periodicidade.Ciclo;
+            Periodicidade = Periodicidade.Segundos;
             Configuravel = true; 
             // Both intervals are in seconds, since the first run is set with
             // AddSeconds(Intervalo). 60 means one minute between runs and one minute after an

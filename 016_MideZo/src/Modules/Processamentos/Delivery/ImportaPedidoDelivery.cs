@@ -38,7 +38,7 @@ namespace MideZo.Modules.Processamentos.Delivery
 
         public override GrupoProcessamento Grupo()
         {
-            return GrupoProcessamento.DELIVERY;
+            return GrupoProcessamento.Delivery;
         }
 
         public override void OnConfigure()
@@ -46,7 +46,7 @@ namespace MideZo.Modules.Processamentos.Delivery
             base.OnConfigure();
             Habilitado = true;
             Continuo = false;
-            Periodicidade = Periodicidade.ACUMULADO;
+            Periodicidade = Periodicidade.Segundos;
             Configuravel = false;
             // 300 between normal runs and 120 after an error, so a failed run is retried sooner.
             Intervalo = 60 * 5;
@@ -103,7 +103,7 @@ namespace MideZo.Modules.Processamentos.Delivery
 
         public override GrupoProcessamento Grupo()
         {
-            return GrupoProcessamento.DELIVERY;
+            return GrupoProcessamento.Delivery;
         }
 
         public override void OnConfigure()
@@ -111,7 +111,7 @@ namespace MideZo.Modules.Processamentos.Delivery
             base.OnConfigure();
             Habilitado = true;
             Continuo = false;
-            Periodicidade = Periodicidade.ACUMULADO;
+            Periodicidade = Periodicidade.Segundos;
             Configuravel = false;
             Intervalo = 60 * 5;
             IntervaloErro = 60 * 2;

@@ -2,8 +2,8 @@ using System;
 using Newtonsoft.Json;
 using MideZo.Core.Model;
 using MideZo.Core.Modules.Processamentos;
-using MideZoCommons.Model;
-using Helper = MideZoCommons.Helper;
+using LinearMonitorCommons.Model;
+using Helper = LinearMonitorCommons.Helper;
 using MideZo.Modules.Tarefas;
 using MideZo.Model.Demander;
 using System.Collections.Generic;
@@ -48,7 +48,7 @@ namespace MideZo.Modules.Processamentos.Demander
 
             Habilitado = true;
             Continuo = false;
-            Periodicidade = Periodicidade.Nunca;
+            Periodicidade = Periodicidade.Segundos;
             Configuravel = true;
             // Both intervals are 12 * 60 = 720, the same after success and after failure.
             Intervalo = 12 * 60;
@@ -67,7 +67,7 @@ namespace MideZo.Modules.Processamentos.Demander
                 // The request is keyed by the CNPJ from DBHelper.RecuperaCnpj, and the JSON array
                 // is deserialized into a list before saving. A body of "null" passes null to
                 // Gravar. HTTP and parse errors propagate to the caller.
-                LicencaDemander.Gravar(JsonConvert.DeserializeObject<List<LicencaDemander>>(HttpRequest.Get($"http://vendas.example/api/v1/customer_salesman_count/{MideZoCommons.DB.DBHelper.RecuperaCnpj()}")));
+                LicencaDemander.Gravar(JsonConvert.DeserializeObject<List<LicencaDemander>>(HttpRequest.Get($"http://vendas.example/api/v1/customer_salesman_count/{LinearMonitorCommons.DB.DBHelper.RecuperaCnpj()}")));
                
                 return true;
             }

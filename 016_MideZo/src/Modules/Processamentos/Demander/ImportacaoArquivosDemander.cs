@@ -1,8 +1,8 @@
 using System;
 using MideZo.Core.Model;
 using MideZo.Core.Modules.Processamentos;
-using MideZoCommons.Model;
-using Helper = MideZoCommons.Helper;
+using LinearMonitorCommons.Model;
+using Helper = LinearMonitorCommons.Helper;
 
 namespace MideZo.Modules.Processamentos.Demander
 {
@@ -44,7 +44,7 @@ namespace MideZo.Modules.Processamentos.Demander
 
             Habilitado = true;
             Continuo = false;
-            Periodicidade = Periodicidade.Nunca;
+            Periodicidade = Periodicidade.Segundos;
             Configuravel = true;
             // Both intervals are 30 * 60 = 1800, so the wait is the same after success and after
             // failure.

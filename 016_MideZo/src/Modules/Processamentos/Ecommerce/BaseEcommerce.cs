@@ -1,12 +1,12 @@
 using System;
 using System.IO;
-using MideZoCommons;
+using LinearMonitorCommons;
 using MideZo.Core;
 using MideZo.Core.Model;
 using MideZo.Core.Modules.Processamentos;
-using MideZoCommons.Model;
-using Helper = MideZoCommons.Helper;
-using MonitorException = MideZoCommons.MonitorException;
+using LinearMonitorCommons.Model;
+using Helper = LinearMonitorCommons.Helper;
+using MonitorException = LinearMonitorCommons.MonitorException;
 
 namespace MideZo.Modules.Processamentos.Ecommerce
 {
@@ -23,7 +23,7 @@ namespace MideZo.Modules.Processamentos.Ecommerce
 
             Habilitado = true;
             Continuo = false;
-            Periodicidade = Periodicidade.Nunca;
+            Periodicidade = Periodicidade.Diaria;
             Configuravel = true;
             Intervalo = 0;
             IntervaloErro = 86400;
@@ -46,7 +46,7 @@ namespace MideZo.Modules.Processamentos.Ecommerce
                         parametro = "ECOMMERCE_HABILITADO";
 
                     if (Helper.RecuperarParametro<int>(parametro) != 2)
-                        throw new MonitorException($"Parâmetro {parametro} diferente de 2", MonitorExceptionEnum.Types.Aviso);
+                        throw new MonitorException($"Parâmetro {parametro} diferente de 2", MonitorExceptionEnum.Types.Alerta);
 
                     // Atualiza is called only when Processar returns true. Exceptions are recorded
                     // by RegistraFalha and are not rethrown.

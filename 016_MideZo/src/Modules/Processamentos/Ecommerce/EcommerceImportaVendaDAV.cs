@@ -1,6 +1,6 @@
 using System;
-using MideZoCommons.Model;
-using MonitorException = MideZoCommons.MonitorException;
+using LinearMonitorCommons.Model;
+using MonitorException = LinearMonitorCommons.MonitorException;
 
 namespace MideZo.Modules.Processamentos.Ecommerce
 {
@@ -33,7 +33,7 @@ namespace MideZo.Modules.Processamentos.Ecommerce
         /// <returns></returns>
         public override GrupoProcessamento Grupo()
         {
-            return GrupoProcessamento.ECommerce | GrupoProcessamento.Venda;
+            return GrupoProcessamento.IntegracaoEcommerceLinear;
         }
 
         /// <summary>
@@ -55,7 +55,7 @@ namespace MideZo.Modules.Processamentos.Ecommerce
             Continuo = false;
             // Overrides the base settings: not configurable, an interval of 60, no error interval,
             // and a first run one minute after configuration.
-            Periodicidade = MideZo.Core.Model.Periodicidade.Nunca;
+            Periodicidade = MideZo.Core.Model.Periodicidade.Segundos;
             Configuravel = false;
             Intervalo = 60;
             IntervaloErro = 0;

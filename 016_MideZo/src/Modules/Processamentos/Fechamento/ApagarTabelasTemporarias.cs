@@ -4,9 +4,9 @@ using System;
 using System.Collections.Generic;
 using System.Data;
 using System.Linq;
-using MideZoCommons;
+using LinearMonitorCommons;
 using EvneNex.DB;
-using EvneNex.Repositorio;
+using static EvneNex.Repositorio;
 
 #endregion
 
@@ -32,7 +32,7 @@ namespace MideZo.Modules.Processamentos.Fechamento
             // table already gone from failing the drop.
             var dropTemp = tabelas.Select(tabela => $"DROP TABLE IF EXISTS `{tabela.Replace("`", "``")}`");
 
-            using (var conn = DBHelper.ConexaoBD(BancoConexao.Conexao))
+            using (var conn = DBHelper.ConexaoBD(BancoConexao.velrivel))
             {
                 foreach (var drop in dropTemp)
                 {
@@ -55,7 +55,7 @@ namespace MideZo.Modules.Processamentos.Fechamento
                 // 10th, tables up to the 8th at 00:00 qualify.
                 query += $" WHERE table_schema = '{Ini.NomeBanco?.Replace("\\", "\\\\").Replace("'", "''")}' AND RIGHT(TABLE_NAME, 15) REGEXP '^([0-9]{{15}})$' AND create_time <= DATE_SUB(CURDATE(), INTERVAL 2 DAY)";
 
-                using (var conn = DBHelper.ConexaoBD(BancoConexao.Conexao))
+                using (var conn = DBHelper.ConexaoBD(BancoConexao.velrivel))
                 using (var reader = DBHelper.RecuperaReader(query, conn))
                 {
                     while (reader.Read())

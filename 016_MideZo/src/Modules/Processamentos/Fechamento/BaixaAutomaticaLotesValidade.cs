@@ -2,7 +2,7 @@
 
 using MideZo.Model;
 using MideZo.Model.Interno;
-using MideZoCommons;
+using LinearMonitorCommons;
 
 #endregion
 

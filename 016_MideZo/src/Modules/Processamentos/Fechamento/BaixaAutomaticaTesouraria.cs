@@ -20,7 +20,7 @@ namespace MideZo.Modules.Processamentos.Fechamento
             try
             {
                 // Receives both the system date and the machine clock.
-                var titulos = ContasReceber.TitulosParaBaixaAutomatica(MideZoCommons.Helper.DataSistema(), DateTime.Now);
+                var titulos = ContasReceber.TitulosParaBaixaAutomatica(LinearMonitorCommons.Helper.DataSistema(), DateTime.Now);
 
                 foreach (var titulo in titulos)
                 {

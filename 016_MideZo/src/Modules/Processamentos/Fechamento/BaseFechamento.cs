@@ -16,7 +16,7 @@ namespace MideZo.Modules.Processamentos.Fechamento
     {
         public override GrupoProcessamento Grupo()
         {
-            return GrupoProcessamento.Fechamento;
+            return GrupoProcessamento.FechamentoDiario;
         }
 
         public override void OnConfigure()
@@ -25,7 +25,7 @@ namespace MideZo.Modules.Processamentos.Fechamento
 
             this.Habilitado = true;
             this.Continuo = false;
-            this.Periodicidade = Periodicidade.Diariamente;
+            this.Periodicidade = Periodicidade.Diaria;
             this.Configuravel = true;
             this.Intervalo = 0; //roda apenas 1 vez por dia
             this.IntervaloErro = 86400; //roda novamente em 24 horas caso tenha dado erro.

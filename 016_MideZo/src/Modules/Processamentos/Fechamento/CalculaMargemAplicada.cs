@@ -1,7 +1,7 @@
 #region using directives
 
 using MideZo.Model;
-using MideZoCommons;
+using LinearMonitorCommons;
 using System;
 using EvneNex;
 using EvneNex.Interface;
@@ -44,7 +44,7 @@ namespace MideZo.Modules.Processamentos.Fechamento
 
                 // Dynamic: method names and arguments are resolved only at run time, so a mismatch
                 // fails on the first call, not at build.
-                dynamic melroLio = _dBHelperController.InstanciaMelroLio();
+                dynamic melroLio = _dBHelperController.InstanciaLinearUtil();
                 // Reads come from the active-only copy; each item is pointed back at es1 before
                 // Gravar so the live table is updated.
                 var prod = new Produto(tabelaTemp);

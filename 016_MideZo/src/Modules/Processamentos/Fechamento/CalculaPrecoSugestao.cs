@@ -43,7 +43,7 @@ namespace MideZo.Modules.Processamentos.Fechamento
 
             // Dynamic: calls bind at run time, so a wrong name or argument list fails only when
             // reached.
-            melroLio = _dBHelperController.InstanciaMelroLio();
+            melroLio = _dBHelperController.InstanciaLinearUtil();
 
             // Reads come from the active-only copy; writes go to es1 through NomeTabela.
             var prod = new Produto(tabelaTemp);

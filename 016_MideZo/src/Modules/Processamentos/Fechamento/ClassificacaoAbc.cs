@@ -27,12 +27,12 @@ namespace MideZo.Modules.Processamentos.Fechamento
                string tabelaProdutosEmpresa = MideZo.Model.ProdutoCurvaABC.CriarCopiaEs1(emp.Codigo);
 
                // recupera a quantidade de período cadastrado n° devem ser negativos
-               int parametroPeriodo = MideZoCommons.Helper.RecuperarParametro<int>("PROD_CLASS_ABC_PRAZO") * -1;
+               int parametroPeriodo = LinearMonitorCommons.Helper.RecuperarParametro<int>("PROD_CLASS_ABC_PRAZO") * -1;
 
                var produtoCurva = new MideZo.Model.ProdutoCurvaABC(true);
 
                // processamento dos itens vendidos
-               if (MideZoCommons.Helper.RecuperarParametro<string>("PD_VENDA_EFETIVA", emp.Codigo) == "SIM")
+               if (LinearMonitorCommons.Helper.RecuperarParametro<string>("PD_VENDA_EFETIVA", emp.Codigo) == "SIM")
                {
                   // With PROD_CLASS_ABC_PRAZO = 90 the window starts at midnight 90 days ago; this
                   // source ends at the current time, the other two at today's midnight.
@@ -40,7 +40,7 @@ namespace MideZo.Modules.Processamentos.Fechamento
                }
 
                // Read without the company code, so one setting applies to every company.
-               if (MideZoCommons.Helper.RecuperarParametro<string>("PDV_VENDA_EFETIVA") == "SIM")
+               if (LinearMonitorCommons.Helper.RecuperarParametro<string>("PDV_VENDA_EFETIVA") == "SIM")
                {
                   new MideZo.Model.Venda(produtoCurva.NomeTabela).TodasTotalizadasPorProduto(emp.Codigo, DateTime.Now.Date.AddDays(parametroPeriodo), DateTime.Now.Date, tabelaProdutosEmpresa, tabelaProdutosTodos);
                }

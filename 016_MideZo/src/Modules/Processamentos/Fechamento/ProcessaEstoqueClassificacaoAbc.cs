@@ -1,7 +1,7 @@
 using System;
 using System.Collections.Generic;
 using MideZo.Model;
-using Helper = MideZoCommons.Helper;
+using Helper = LinearMonitorCommons.Helper;
 
 namespace MideZo.Modules.Processamentos.Fechamento
 {
@@ -71,7 +71,7 @@ namespace MideZo.Modules.Processamentos.Fechamento
                 // Any value other than 1 ends the job with a warning, before any copy table is
                 // created.
                 if (Helper.RecuperarParametro<int>("PROD_CALCULA_ESTOQUE_MIM_MAX") != 1)
-                    throw new MideZoCommons.MonitorException("Parâmetro PROD_CALCULA_ESTOQUE_MIM_MAX = 0.", MideZoCommons.MonitorExceptionEnum.Types.Aviso);
+                    throw new LinearMonitorCommons.MonitorException("Parâmetro PROD_CALCULA_ESTOQUE_MIM_MAX = 0.", LinearMonitorCommons.MonitorExceptionEnum.Types.Alerta);
 
                 // Products are read from a copy of es1 that holds only active rows, ordered by
                 // code and company. The finally block drops that copy.

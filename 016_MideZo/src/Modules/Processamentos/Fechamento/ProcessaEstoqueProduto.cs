@@ -1,11 +1,11 @@
 using System;
 using MideZo.Model;
-using MideZoCommons.Model;
+using LinearMonitorCommons.Model;
 using EvneNex;
 using EvneNex.DB;
 using EvneNex.Interface;
-using Helper = MideZoCommons.Helper;
-using MonitorException = MideZoCommons.MonitorException;
+using Helper = LinearMonitorCommons.Helper;
+using MonitorException = LinearMonitorCommons.MonitorException;
 
 namespace MideZo.Modules.Processamentos.Fechamento
 {

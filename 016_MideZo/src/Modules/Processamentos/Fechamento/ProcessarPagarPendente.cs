@@ -1,10 +1,10 @@
 using System;
 using MideZo.Model;
-using MideZoCommons.Model;
-using MideZoCommons;
-using Helper = MideZoCommons.Helper;
+using LinearMonitorCommons.Model;
+using LinearMonitorCommons;
+using Helper = LinearMonitorCommons.Helper;
 using MideZo.Core.Model;
-using MonitorException = MideZoCommons.MonitorException;
+using MonitorException = LinearMonitorCommons.MonitorException;
 
 namespace MideZo.Modules.Processamentos.Fechamento
 {
@@ -37,7 +37,7 @@ namespace MideZo.Modules.Processamentos.Fechamento
         /// <returns></returns>
         public override GrupoProcessamento Grupo()
         {
-            return GrupoProcessamento.Financeiro;
+            return GrupoProcessamento.FechamentoDiario;
         }
 
         /// <summary>
@@ -68,12 +68,12 @@ namespace MideZo.Modules.Processamentos.Fechamento
 
                 // A value of 0 disables the job with a warning.
                 if (qtdDias == 0)
-                    throw new MonitorException("Parâmetro FIN_MAXIMO_DIAS_BAIXA igual a 0", MonitorExceptionEnum.Types.Aviso);
+                    throw new MonitorException("Parâmetro FIN_MAXIMO_DIAS_BAIXA igual a 0", MonitorExceptionEnum.Types.Alerta);
 
                 //pendente = 0 => pendente "false", significa, que está baixado o titulo.
                 string query = "fn2_pendente = 0 and fn2_dtbaixa is null and fn2_venc < '";
 
-                DateTime dataHora = MideZoCommons.Helper.DataSistema();
+                DateTime dataHora = LinearMonitorCommons.Helper.DataSistema();
 
                 //subtrair a quantidade de dias parametrizada da data atual
                 dataHora = dataHora.AddDays(qtdDias * -1);

@@ -1,9 +1,9 @@
 using System;
 using System.Linq;
-using MideZoCommons.Model;
+using LinearMonitorCommons.Model;
 using EvneNex.DB;
-using EvneNex.Repositorio;
-using MideZoCommons;
+using static EvneNex.Repositorio;
+using LinearMonitorCommons;
 using System.Collections.Generic;
 
 namespace MideZo.Modules.Processamentos.Fechamento
@@ -37,7 +37,7 @@ namespace MideZo.Modules.Processamentos.Fechamento
         /// <returns></returns>
         public override bool Processar()
         {
-            DateTime dataProcessamento = MideZoCommons.Helper.DataSistema();
+            DateTime dataProcessamento = LinearMonitorCommons.Helper.DataSistema();
 
             string dataDiarioStr = Helper.FormataData(dataProcessamento);
 

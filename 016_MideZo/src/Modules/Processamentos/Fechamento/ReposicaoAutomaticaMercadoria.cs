@@ -3,9 +3,9 @@ using System.Collections.Generic;
 using System.Globalization;
 using System.Linq;
 using MideZo.Model;
-using MideZoCommons;
-using Helper = MideZoCommons.Helper;
-using MonitorException = MideZoCommons.MonitorException;
+using LinearMonitorCommons;
+using Helper = LinearMonitorCommons.Helper;
+using MonitorException = LinearMonitorCommons.MonitorException;
 
 namespace MideZo.Modules.Processamentos.Fechamento
 {
@@ -41,7 +41,7 @@ namespace MideZo.Modules.Processamentos.Fechamento
             try
             {
                 if (Helper.RecuperarParametro<int>("PC_CENTRAL_DISTRIBUICAO_REP_AUTO") != 1)
-                    throw new MonitorException("Parâmetro PC_CENTRAL_DISTRIBUICAO_REP_AUTO = 0", MonitorExceptionEnum.Types.Aviso);
+                    throw new MonitorException("Parâmetro PC_CENTRAL_DISTRIBUICAO_REP_AUTO = 0", MonitorExceptionEnum.Types.Alerta);
 
                 // Distribution-centre companies are skipped. Each remaining company gets at most
                 // one order.
@@ -91,8 +91,8 @@ namespace MideZo.Modules.Processamentos.Fechamento
                         pedidoCompra.Empresa = empresa;
                         pedidoCompra.CondicaoPagamento = pedidoCompra.Fornecedor.CondicaoPagamento;
                         pedidoCompra.Comprador.CarregaObjeto(Helper.RecuperarParametro<long>("PC_CENTRAL_DISTRIBUICAO_REP_AUTO_COMPRADOR"));
-                        pedidoCompra.Observacao = $"MideZo - Gerado por Reposição Automática em: {MideZoCommons.Helper.DataSistema()}";
-                        pedidoCompra.Data = MideZoCommons.Helper.DataSistema();
+                        pedidoCompra.Observacao = $"MideZo - Gerado por Reposição Automática em: {LinearMonitorCommons.Helper.DataSistema()}";
+                        pedidoCompra.Data = LinearMonitorCommons.Helper.DataSistema();
                         pedidoCompra.DataEntrega = pedidoCompra.Data;
                         pedidoCompra.DataFaturamento = pedidoCompra.Data;
                         pedidoCompra.Cm11Controle = 1;

@@ -25,7 +25,7 @@ namespace MideZo.Modules.Processamentos.FracionaAuditoria
 
         public override GrupoProcessamento Grupo()
         {
-            return GrupoProcessamento.Diversos;
+            return GrupoProcessamento.Manutencao;
         }
 
         public override void OnConfigure()
@@ -34,7 +34,7 @@ namespace MideZo.Modules.Processamentos.FracionaAuditoria
 
             Habilitado = true;
             Continuo = false;
-            Periodicidade = Core.Model.Periodicidade.Diariamente;
+            Periodicidade = Core.Model.Periodicidade.Diaria;
             Configuravel = false;
             Intervalo = 0; //roda apenas 1 vez por dia
             IntervaloErro = 0; //roda apenas 1 vez por dia

@@ -1,7 +1,6 @@
-using MideZo.Core.Modules.Exportacoes;
 using MideZo.Model.I2;
-using MideZoCommons;
-using MideZoCommons.Model;
+using LinearMonitorCommons;
+using LinearMonitorCommons.Model;
 using System;
 using System.IO;
 
@@ -31,7 +30,7 @@ namespace MideZo.Modules.Processamentos.I2
 
         public override GrupoProcessamento Grupo()
         {
-            return GrupoProcessamento.Ecommerce_I2;
+            return GrupoProcessamento.I2Ecommerce;
         }
 
         /// <summary>
@@ -47,7 +46,7 @@ namespace MideZo.Modules.Processamentos.I2
             base.OnConfigure();
             base.Habilitado = false;
             base.Continuo = false;
-            base.Periodicidade = MideZo.Core.Model.Periodicidade.Nunca;
+            base.Periodicidade = MideZo.Core.Model.Periodicidade.Segundos;
             base.Configuravel = true;
             base.Intervalo = 900;
             base.IntervaloErro = 0;
@@ -83,7 +82,7 @@ namespace MideZo.Modules.Processamentos.I2
                 else
                 {
                     // Any nonzero value ends the run before any file is sent.
-                    throw new MonitorException("Parâmetro ECOMMERCE_COMPACTAR_ARQUIVO diferente de 0", MonitorExceptionEnum.Types.TERMINA_PROCESSAMENTO, -987654321);
+                    throw new MonitorException("Parâmetro ECOMMERCE_COMPACTAR_ARQUIVO diferente de 0", MonitorExceptionEnum.Types.Alerta, -987654321);
                 }
             }
             catch (Exception)

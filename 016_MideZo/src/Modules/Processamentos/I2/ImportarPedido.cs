@@ -1,14 +1,10 @@
 using System;
 using MideZo.Modules.Processamentos.Ecommerce;
-using LinearMonitorCommons.Helper;
+using static LinearMonitorCommons.Helper;
 using LinearMonitorCommons.Model;
 using LinearMonitorCommons;
 using Model = MideZo.Model;
-using MideZo.Models.Loja;
-using MideZo.Model.CRM;
-using MideZo.Models.Loja.Models.SpotCred;
 using MideZo.Core;
-using MideZo.Core.Helper;
 using MideZo.Core.Model;
 
 namespace MideZo.Modules.Processamentos.I2
@@ -33,7 +29,7 @@ namespace MideZo.Modules.Processamentos.I2
 
         public override GrupoProcessamento Grupo()
         {
-            return GrupoProcessamento.E_COMMERCE;
+            return GrupoProcessamento.I2Ecommerce;
         }
 
         public override bool ExecutaEmParalelo()
@@ -46,7 +42,7 @@ namespace MideZo.Modules.Processamentos.I2
             base.OnConfigure();
             Habilitado = false; //ECOMMERCE_COMPACTAR_ARQUIVO
             Continuo = false;
-            Periodicidade = Periodicidade.ACUMULADO;
+            Periodicidade = Periodicidade.Segundos;
             Configuravel = true;
             // 60 * 15 = 900, which is fifteen minutes when counted in seconds.
             Intervalo = 60 * 15;

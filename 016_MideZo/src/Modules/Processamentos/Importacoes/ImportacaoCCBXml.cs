@@ -3,7 +3,7 @@ using System;
 using MideZo.Core.Model;
 using MideZo.Interfaces.Pedidos;
 using MideZo.Controller.Pedidos;
-using MideZoCommons.Model;
+using LinearMonitorCommons.Model;
 using EvneNex.Interface;
 using System.Runtime.Caching;
 using System.Collections.Generic;
@@ -14,10 +14,9 @@ using MideZo.Models.Geral;
 using System.Xml.Linq;
 using System.Data;
 using EvneNex.Data;
-using EvneNex.Data.Map;
+using static EvneNex.Data.Map;
 using MideZo.Models.Comercial;
 using System.Linq;
-using EvneNex.Data.Filtros;
 using System.Text;
 
 namespace MideZo.Modules.Processamentos.Importacoes
@@ -80,7 +79,7 @@ namespace MideZo.Modules.Processamentos.Importacoes
 
         public override GrupoProcessamento Grupo()
         {
-            return GrupoProcessamento.INTEGRACOES;
+            return GrupoProcessamento.Integracoes;
         }
 
         public override void OnConfigure()
@@ -89,7 +88,7 @@ namespace MideZo.Modules.Processamentos.Importacoes
 
             Habilitado = true;
             Continuo = true;
-            Periodicidade = Periodicidade.FIXA;
+            Periodicidade = Periodicidade.Segundos;
             Configuravel = true;
             Intervalo = 1800; // a cada 30 minutos
             IntervaloErro = 0;
@@ -142,12 +141,12 @@ namespace MideZo.Modules.Processamentos.Importacoes
             }
 
             _mapController.Clear();
-            _mapController.Add("id", _logImportacao.Id, TipoDadoX.CampoInt, TipoKeyX.PKey);
-            _mapController.Add("datahoralog", _logImportacao.DataHoraLog, TipoDadoX.CampoString);
-            _mapController.Add("filial", _logImportacao.Filial, TipoDadoX.CampoString);
-            _mapController.Add("localarquivo", _logImportacao.LocalArquivo, TipoDadoX.CampoString);
-            _mapController.Add("erro", _logImportacao.Erro, TipoDadoX.CampoString);
-            _mapController.Add("funcaoerro", _logImportacao.FuncaoErro, TipoDadoX.CampoString);
+            _mapController.Add("id", _logImportacao.Id, TipoDadoX.int_, TipoKeyX.isAutoIncrement);
+            _mapController.Add("datahoralog", _logImportacao.DataHoraLog, TipoDadoX.string_);
+            _mapController.Add("filial", _logImportacao.Filial, TipoDadoX.string_);
+            _mapController.Add("localarquivo", _logImportacao.LocalArquivo, TipoDadoX.string_);
+            _mapController.Add("erro", _logImportacao.Erro, TipoDadoX.string_);
+            _mapController.Add("funcaoerro", _logImportacao.FuncaoErro, TipoDadoX.string_);
 
             var saida = _mapController.Salvar("importacaoccb");
 

@@ -9,7 +9,7 @@ using MideZo.Core.Model;
 using MideZo.Interfaces.IntegracaoCartaz.IntegracaoDS;
 using MideZo.Model;
 using MideZo.Services.IntegracaoCartaz;
-using MideZoCommons.Model;
+using LinearMonitorCommons.Model;
 
 namespace MideZo.Modules.Processamentos.IntegracaoCartaz
 {
@@ -58,7 +58,7 @@ namespace MideZo.Modules.Processamentos.IntegracaoCartaz
 
         public override GrupoProcessamento Grupo()
         {
-            return GrupoProcessamento.INTEGRACOES;
+            return GrupoProcessamento.Integracoes;
         }
 
         public override void OnConfigure()
@@ -67,7 +67,7 @@ namespace MideZo.Modules.Processamentos.IntegracaoCartaz
 
             Habilitado = true;
             Continuo = false;
-            Periodicidade = Periodicidade.FIXA;
+            Periodicidade = Periodicidade.Segundos;
             Configuravel = true;
             Intervalo = 60; // a cada 1 minuto
             IntervaloErro = 0;

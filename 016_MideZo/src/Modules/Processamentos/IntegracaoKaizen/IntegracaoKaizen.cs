@@ -2,7 +2,7 @@ using System;
 using MideZo.Core.Modules.Processamentos;
 using MideZo.Core.Model;
 using MideZo.Services.IntegracaoKaizen;
-using MideZoCommons.Model;
+using LinearMonitorCommons.Model;
 
 namespace MideZo.Modules.Processamentos.IntegracaoKaizen
 {
@@ -38,7 +38,7 @@ namespace MideZo.Modules.Processamentos.IntegracaoKaizen
 
         public override GrupoProcessamento Grupo()
         {
-            return GrupoProcessamento.INTEGRACOES;
+            return GrupoProcessamento.Integracoes;
         }
 
         public override void OnConfigure()
@@ -47,7 +47,7 @@ namespace MideZo.Modules.Processamentos.IntegracaoKaizen
 
             Habilitado = true;
             Continuo = false;
-            Periodicidade = Periodicidade.FIXA;
+            Periodicidade = Periodicidade.Segundos;
             Configuravel = true;
             Intervalo = 3600; // a cada 1 hora
             IntervaloErro = 0;

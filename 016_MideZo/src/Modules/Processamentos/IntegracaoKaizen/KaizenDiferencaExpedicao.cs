@@ -1,6 +1,6 @@
 using System;
 using MideZo.Core.Model;
-using MideZoCommons.Model;
+using LinearMonitorCommons.Model;
 using MideZo.Core.Modules.Processamentos;
 using MideZo.Services.IntegracaoKaizen;
 
@@ -24,7 +24,7 @@ namespace MideZo.Modules.Processamentos.IntegracaoKaizen
 
         public override GrupoProcessamento Grupo()
         {
-            return GrupoProcessamento.INTEGRACOES;
+            return GrupoProcessamento.Integracoes;
         }
 
         public KaizenDiferencaExpedicao()
@@ -38,7 +38,7 @@ namespace MideZo.Modules.Processamentos.IntegracaoKaizen
 
             Habilitado = true;
             Continuo = false;
-            Periodicidade = Periodicidade.FIXA;
+            Periodicidade = Periodicidade.Segundos;
             Configuravel = true;
             Intervalo = 3600; // a cada 1 hora
             IntervaloErro = 0;

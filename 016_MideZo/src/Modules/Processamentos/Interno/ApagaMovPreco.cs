@@ -20,7 +20,7 @@ namespace MideZo.Modules.Processamentos.Interno
 
         public override GrupoProcessamento Grupo()
         {
-            return GrupoProcessamento.Nenhum;
+            return GrupoProcessamento.Interno;
         }
 
         public override void OnConfigure()
@@ -28,7 +28,7 @@ namespace MideZo.Modules.Processamentos.Interno
             base.OnConfigure();
             Habilitado = true;
             Continuo = false;
-            Periodicidade = Core.Model.Periodicidade.Diario;
+            Periodicidade = Core.Model.Periodicidade.Diaria;
             Configuravel = true;
             Intervalo = 0;
             IntervaloErro = 0;
@@ -44,7 +44,7 @@ namespace MideZo.Modules.Processamentos.Interno
                     MovPreco.ApagarRegistros(quantidadeDatas);
                 }
                 else
-                    throw new MonitorException("Tabela movpreco não existe.", MonitorExceptionEnum.Types.Nenhum, -987654321);
+                    throw new MonitorException("Tabela movpreco não existe.", MonitorExceptionEnum.Types.Info, -987654321);
                 #endregion [ ApagarMovPrecoAntiga ]
             }
             catch (Exception)

@@ -2,7 +2,6 @@ using MideZo.Core.Modules.Processamentos;
 using LinearMonitorCommons.Model;
 using System;
 using System.IO;
-using MonitorDB;
 
 namespace MideZo.Modules.Processamentos.Interno
 {
@@ -22,7 +21,7 @@ namespace MideZo.Modules.Processamentos.Interno
 
         public override GrupoProcessamento Grupo()
         {
-            return GrupoProcessamento.Atualizacao;
+            return GrupoProcessamento.Interno;
         }
 
         public override void OnConfigure()
@@ -31,7 +30,7 @@ namespace MideZo.Modules.Processamentos.Interno
 
             Habilitado = true;
             Continuo = false;
-            Periodicidade = Core.Model.Periodicidade.Segundo;
+            Periodicidade = Core.Model.Periodicidade.Segundos;
             Configuravel = false;
             Intervalo = 14400;
             IntervaloErro = 900;

@@ -23,9 +23,9 @@ namespace MideZo.Modules.Processamentos.Interno
             return "Processamento para atualização de preço futuro";
         }
 
-        public override MideZoCommons.Model.GrupoProcessamento Grupo()
+        public override LinearMonitorCommons.Model.GrupoProcessamento Grupo()
         {
-            return MideZoCommons.Model.GrupoProcessamento.Utilitario;
+            return LinearMonitorCommons.Model.GrupoProcessamento.Interno;
         }
 
         public override int Id()
@@ -47,13 +47,13 @@ namespace MideZo.Modules.Processamentos.Interno
         {
             try
             {
-                dynamic bd = _dBHelperController.InstanciaMelroLio();
+                dynamic bd = _dBHelperController.InstanciaLinearUtil();
 
                 // The parameters are read once per run. Only the exact value "SIM" turns an option
                 // on.
-                bool prAtacadoAut = MideZoCommons.Helper.RecuperarParametro<string>("PR_ATACADO_AUTO") == "SIM";
-                bool prodAlteraSemelhante = MideZoCommons.Helper.RecuperarParametro<string>("PROD_ALTERA_SEMELHANTE") == "SIM";
-                bool prodAtualizaCompostos = MideZoCommons.Helper.RecuperarParametro<string>("PROD_ATUALIZA_COMPOSTOS") == "SIM";
+                bool prAtacadoAut = LinearMonitorCommons.Helper.RecuperarParametro<string>("PR_ATACADO_AUTO") == "SIM";
+                bool prodAlteraSemelhante = LinearMonitorCommons.Helper.RecuperarParametro<string>("PROD_ALTERA_SEMELHANTE") == "SIM";
+                bool prodAtualizaCompostos = LinearMonitorCommons.Helper.RecuperarParametro<string>("PROD_ATUALIZA_COMPOSTOS") == "SIM";
 
                 System.Collections.Generic.List<Produto> produtos = new System.Collections.Generic.List<Produto>();
 
@@ -144,7 +144,7 @@ namespace MideZo.Modules.Processamentos.Interno
 
                 // Reached only when every pending price went through, because any exception skips
                 // straight to the rethrow.
-                _dBHelperController.FinalizaMelroLio();
+                _dBHelperController.FinalizaLinearUtil();
 
                 bd = null;
                 return true;

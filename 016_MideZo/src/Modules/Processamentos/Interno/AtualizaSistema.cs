@@ -9,7 +9,6 @@ using System.Diagnostics;
 using System.Threading;
 using EvneNex.DB;
 using LinearMonitorCommons;
-using MonitorDB;
 
 namespace MideZo.Modules.Processamentos.Interno
 {
@@ -30,7 +29,7 @@ namespace MideZo.Modules.Processamentos.Interno
 
         public override GrupoProcessamento Grupo()
         {
-            return GrupoProcessamento.Atualizacao;
+            return GrupoProcessamento.Interno;
         }
 
         public override void OnConfigure()
@@ -39,7 +38,7 @@ namespace MideZo.Modules.Processamentos.Interno
 
             Habilitado = true;
             Continuo = false;
-            Periodicidade = Core.Model.Periodicidade.Segundo;
+            Periodicidade = Core.Model.Periodicidade.Segundos;
             Configuravel = false;
             Intervalo = 14400;
             IntervaloErro = 900;

@@ -21,9 +21,9 @@ namespace MideZo.Modules.Processamentos.Interno
         }
 
         /// <returns>Grupo do Processamento</returns>
-        public override MideZoCommons.Model.GrupoProcessamento Grupo()
+        public override LinearMonitorCommons.Model.GrupoProcessamento Grupo()
         {
-            return MideZoCommons.Model.GrupoProcessamento.Utilitario;
+            return LinearMonitorCommons.Model.GrupoProcessamento.Interno;
         }
 
         /// <returns>Identificador unico do Processamento</returns>
@@ -41,7 +41,7 @@ namespace MideZo.Modules.Processamentos.Interno
 
             Habilitado = true;
             Continuo = false;
-            Periodicidade = MideZo.Core.Model.Periodicidade.Diario;
+            Periodicidade = MideZo.Core.Model.Periodicidade.Diaria;
             Configuravel = false;
             Intervalo = 0;
             // 60 * 12 * 60 = 43200 seconds, so the retry after an error comes 12 hours later.

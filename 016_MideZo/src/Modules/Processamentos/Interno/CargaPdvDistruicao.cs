@@ -26,7 +26,7 @@ namespace MideZo.Modules.Processamentos.Interno
 
         public override GrupoProcessamento Grupo()
         {
-            return GrupoProcessamento.Cofres;
+            return GrupoProcessamento.CargaCentralizada;
         }
 
         public override void OnConfigure()
@@ -77,7 +77,7 @@ namespace MideZo.Modules.Processamentos.Interno
                     // Only the values 1 and 4 are rejected; any other value goes on, not just 2 or
                     // 3.
                     if (Helper.RecuperarParametro<int>("EXP_TIPO") == 1 || Helper.RecuperarParametro<int>("EXP_TIPO") == 4)
-                        throw new MonitorException("Parâmetro EXP_TIPO diferente de 2 ou 3", MonitorExceptionEnum.Types.Warning, -987654321);
+                        throw new MonitorException("Parâmetro EXP_TIPO diferente de 2 ou 3", MonitorExceptionEnum.Types.Alerta, -987654321);
 
                     MonitorParametros monitorParametros = MonitorParametros.Carregar();
                     bool MaquinaServidor = Helper.MaquinaServidor();

@@ -1,7 +1,7 @@
 using MideZo.Core;
 using MideZo.Core.Model;
 using MideZo.Model;
-using MideZoCommons;
+using LinearMonitorCommons;
 using System;
 using System.IO;
 using System.Linq;
@@ -27,9 +27,9 @@ namespace MideZo.Modules.Processamentos.Interno
         }
 
         /// <returns>Grupo do Processamento</returns>
-        public override MideZoCommons.Model.GrupoProcessamento Grupo()
+        public override LinearMonitorCommons.Model.GrupoProcessamento Grupo()
         {
-            return MideZoCommons.Model.GrupoProcessamento.Integracao;
+            return LinearMonitorCommons.Model.GrupoProcessamento.CargaCentralizada;
         }
 
         /// <summary>
@@ -79,10 +79,10 @@ namespace MideZo.Modules.Processamentos.Interno
         {
             try
             {
-                if (MideZoCommons.Helper.RecuperarParametro<int>("EXP_TIPO") == 1 || 
-                    MideZoCommons.Helper.RecuperarParametro<int>("EXP_TIPO") == 4)
+                if (LinearMonitorCommons.Helper.RecuperarParametro<int>("EXP_TIPO") == 1 || 
+                    LinearMonitorCommons.Helper.RecuperarParametro<int>("EXP_TIPO") == 4)
                 {
-                    throw new MideZoCommons.MonitorException("Parâmetro EXP_TIPO diferente de 2 ou 3", MideZoCommons.MonitorExceptionEnum.Types.Falha, -987654321);
+                    throw new LinearMonitorCommons.MonitorException("Parâmetro EXP_TIPO diferente de 2 ou 3", LinearMonitorCommons.MonitorExceptionEnum.Types.Erro, -987654321);
                 }
                 else
                 {
@@ -91,9 +91,9 @@ namespace MideZo.Modules.Processamentos.Interno
                     // Files are read only on the machine chosen by LeitorRetornoCargas: the server
                     // when the value is "servidor", the concentrator when it is "concentrador".
                     // The comparison is case-sensitive.
-                    if (MideZoCommons.Helper.MaquinaServidor() || param.MaquinaConcentrador)
+                    if (LinearMonitorCommons.Helper.MaquinaServidor() || param.MaquinaConcentrador)
                     {
-                        if ((MideZoCommons.Helper.MaquinaServidor() && param.LeitorRetornoCargas == "servidor") ||
+                        if ((LinearMonitorCommons.Helper.MaquinaServidor() && param.LeitorRetornoCargas == "servidor") ||
                             (param.MaquinaConcentrador && param.LeitorRetornoCargas == "concentrador"))
                         {
                             foreach (var loja in param.LojasCarga)

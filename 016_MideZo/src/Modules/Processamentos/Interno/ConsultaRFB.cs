@@ -20,7 +20,7 @@ namespace MideZo.Modules.Processamentos.Interno
 
         public override GrupoProcessamento Grupo()
         {
-            return GrupoProcessamento.Nenhum;
+            return GrupoProcessamento.Interno;
         }
 
         public override bool ExecutaEmParalelo()
@@ -33,7 +33,7 @@ namespace MideZo.Modules.Processamentos.Interno
             base.OnConfigure();
             Habilitado = false;
             Continuo = false;
-            Periodicidade = Core.Model.Periodicidade.Intervalo;
+            Periodicidade = Core.Model.Periodicidade.Segundos;
             Configuravel = true;
             Intervalo = 3660;       // 61 minutos
             IntervaloErro = 0;

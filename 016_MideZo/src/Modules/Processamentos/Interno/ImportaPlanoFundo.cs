@@ -25,7 +25,7 @@ namespace MideZo.Modules.Processamentos.Interno
 
         public override GrupoProcessamento Grupo()
         {
-            return GrupoProcessamento.Diversos;
+            return GrupoProcessamento.Interno;
         }
 
         public override int Id() => 76;

@@ -1,5 +1,4 @@
 using MideZo.Core.Modules.Processamentos;
-using MideZo.Core.Processamento;
 using MideZo.Model.Interno;
 using LinearMonitorCommons.DB;
 using LinearMonitorCommons.Model;
@@ -29,7 +28,7 @@ namespace MideZo.Modules.Processamentos.Interno
 
         public override GrupoProcessamento Grupo()
         {
-            return GrupoProcessamento.Nenhum;
+            return GrupoProcessamento.Interno;
         }
 
         public override void OnConfigure()
@@ -37,7 +36,7 @@ namespace MideZo.Modules.Processamentos.Interno
             base.OnConfigure();
             Habilitado = true;
             Continuo = true;
-            Periodicidade = Core.Model.Periodicidade.Intervalo;
+            Periodicidade = Core.Model.Periodicidade.Segundos;
             Configuravel = true;
             Intervalo = 600;
             IntervaloErro = 0;
@@ -97,11 +96,11 @@ namespace MideZo.Modules.Processamentos.Interno
                                 if (lCodigo.Equals(0))
                                     lCodigo = Util.ProximoCodigo("st_instituicaocartaotef", "tab_cod");
                                 var map = new Map();
-                                map.Add("tab_cod", lCodigo, Map.TipoDadoX.Int, Map.TipoKeyX.PrimaryKey);
-                                map.Add("tab_desc", t.Instituicao, Map.TipoDadoX.DateTime, Map.TipoKeyX.Nenhum);
-                                map.Add("tab_valor", 0, Map.TipoDadoX.DateTime, Map.TipoKeyX.Nenhum);
-                                map.Add("cod_bandsitef", t.Bandeira, Map.TipoDadoX.DateTime, Map.TipoKeyX.Nenhum);
-                                map.Add("cod_autorsitef", t.Autorizadora, Map.TipoDadoX.DateTime, Map.TipoKeyX.Nenhum);
+                                map.Add("tab_cod", lCodigo, Map.TipoDadoX.int_, Map.TipoKeyX.isKey);
+                                map.Add("tab_desc", t.Instituicao, Map.TipoDadoX.datetime_, Map.TipoKeyX.isNormal);
+                                map.Add("tab_valor", 0, Map.TipoDadoX.datetime_, Map.TipoKeyX.isNormal);
+                                map.Add("cod_bandsitef", t.Bandeira, Map.TipoDadoX.datetime_, Map.TipoKeyX.isNormal);
+                                map.Add("cod_autorsitef", t.Autorizadora, Map.TipoDadoX.datetime_, Map.TipoKeyX.isNormal);
                                 executadocomExito = map.Salvar("st_instituicaocartaotef", "Cadastro Tabela Instituição TEF", string.Format("Descrição: {0} - Código: {1}", t.Instituicao, lCodigo), conn).ExecutadocomExito;
                                 if (!executadocomExito)
                                     break;

@@ -24,7 +24,7 @@ namespace MideZo.Modules.Processamentos.Interno
         
         public override LinearMonitorCommons.Model.GrupoProcessamento Grupo()
         {
-            return LinearMonitorCommons.Model.GrupoProcessamento.Diversos;
+            return LinearMonitorCommons.Model.GrupoProcessamento.Interno;
         }
 
         public override void OnConfigure()
@@ -32,7 +32,7 @@ namespace MideZo.Modules.Processamentos.Interno
             base.OnConfigure();
             Intervalo = 0;
             IntervaloErro = 0;
-            Periodicidade = Periodicidade.Diariamente;
+            Periodicidade = Periodicidade.Diaria;
             PrevisaoExecucao = DateTime.Now.AddDays(1);
 
             this.Habilitado = true;

@@ -1,7 +1,6 @@
 using System;
 using System.Data;
 using MideZo.Core.Modules.Processamentos;
-using MideZo.Core.Processamento;
 using LinearMonitorCommons;
 using LinearMonitorCommons.DB;
 using LinearMonitorCommons.Model;
@@ -22,7 +21,7 @@ namespace MideZo.Modules.Processamentos.Interno
 
         public override GrupoProcessamento Grupo()
         {
-            return GrupoProcessamento.Nenhum;
+            return GrupoProcessamento.Interno;
         }
 
         public override void OnConfigure()
@@ -30,7 +29,7 @@ namespace MideZo.Modules.Processamentos.Interno
             base.OnConfigure();
             Habilitado = true;
             Continuo = false;
-            Periodicidade = Core.Model.Periodicidade.Diario;
+            Periodicidade = Core.Model.Periodicidade.Diaria;
             Configuravel = false;
             Intervalo = 0;
             IntervaloErro = 0;
@@ -82,7 +81,7 @@ namespace MideZo.Modules.Processamentos.Interno
                     }
                 }
                 else
-                    throw new MonitorException("Tabela NCM Agendados não existe.", MonitorExceptionEnum.Types.Nenhum, -987654321);
+                    throw new MonitorException("Tabela NCM Agendados não existe.", MonitorExceptionEnum.Types.Info, -987654321);
                 #endregion [ AtualizaNCMAgendados ]
             }
             catch (Exception)

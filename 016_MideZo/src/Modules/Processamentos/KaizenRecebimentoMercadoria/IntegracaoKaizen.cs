@@ -1,8 +1,8 @@
 using MideZo.Core.Model;
 using MideZo.Core.Modules.Processamentos;
 using MideZo.Services.IntegracaoKaizen;
-using MideZoCommons;
-using MideZoCommons.Model;
+using LinearMonitorCommons;
+using LinearMonitorCommons.Model;
 using System;
 
 namespace MideZo.Modules.Processamentos.KaizenRecebimentoMercadoria
@@ -18,7 +18,7 @@ namespace MideZo.Modules.Processamentos.KaizenRecebimentoMercadoria
 
         public override int Id() => 134;
         public override string Descricao() => "Integração Kaizen Recebimento Mercadoria";
-        public override GrupoProcessamento Grupo() => GrupoProcessamento.Estoque;
+        public override GrupoProcessamento Grupo() => GrupoProcessamento.Integracoes;
 
         public override void OnConfigure()
         {
@@ -26,8 +26,8 @@ namespace MideZo.Modules.Processamentos.KaizenRecebimentoMercadoria
 
             this.Habilitado = true;
             this.Continuo = false;
-            // With Periodicidade.Intervalo, 3600 gives the hourly run.
-            this.Periodicidade = Periodicidade.Intervalo;
+            // With Periodicidade.Segundos, 3600 gives the hourly run.
+            this.Periodicidade = Periodicidade.Segundos;
             this.Configuravel = true;
             this.Intervalo = 3600;
             this.IntervaloErro = 0;

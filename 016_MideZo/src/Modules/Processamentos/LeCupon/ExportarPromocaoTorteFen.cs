@@ -1,8 +1,8 @@
 using MideZo.Core;
 using MideZo.Core.Modules.Processamentos;
 using MideZo.Model;
-using MideZoCommons.Model;
-using MideZoCommons;
+using LinearMonitorCommons.Model;
+using LinearMonitorCommons;
 using System;
 using System.IO;
 
@@ -33,7 +33,7 @@ namespace MideZo.Modules.Processamentos.LeCupon
             base.OnConfigure();
             base.Habilitado = false;
             base.Continuo = false;
-            base.Periodicidade = MideZo.Core.Model.Periodicidade.Nunca;
+            base.Periodicidade = MideZo.Core.Model.Periodicidade.Segundos;
             base.Configuravel = true;
             base.Intervalo = 43200;
             base.IntervaloErro = 0;
@@ -61,7 +61,7 @@ namespace MideZo.Modules.Processamentos.LeCupon
                     {
                         // This is thrown inside the using, so the lock file is already gone when
                         // the failure is recorded.
-                        throw new MonitorException("Token não configurado ou desabilitado.", MonitorExceptionEnum.Types.TERMINA_PROCESSAMENTO, -987654321);
+                        throw new MonitorException("Token não configurado ou desabilitado.", MonitorExceptionEnum.Types.Alerta, -987654321);
                     }
                 }
             }

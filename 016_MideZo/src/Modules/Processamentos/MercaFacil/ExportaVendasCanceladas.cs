@@ -2,7 +2,7 @@ using ZenriVan.DatabaseLoggers;
 using MideZo.Core.Modules.Processamentos;
 using MideZo.Model;
 using MideZo.Model.MercaFacil;
-using MideZoCommons.Model;
+using LinearMonitorCommons.Model;
 using System;
 
 namespace MideZo.Modules.Processamentos.MercaFacil
@@ -32,7 +32,7 @@ namespace MideZo.Modules.Processamentos.MercaFacil
             base.OnConfigure();
             base.Habilitado = false;
             base.Continuo = false;
-            base.Periodicidade = MideZo.Core.Model.Periodicidade.Nunca;
+            base.Periodicidade = MideZo.Core.Model.Periodicidade.Segundos;
             base.Configuravel = true;
             base.Intervalo = 43200;
             base.IntervaloErro = 43200;
@@ -43,7 +43,7 @@ namespace MideZo.Modules.Processamentos.MercaFacil
         {
             try
             {
-                ProcMideZoRealTimeLogger _log = new ProcMideZoRealTimeLogger(this.Id());
+                MelroNiaMonitorRealTimeLogger _log = new MelroNiaMonitorRealTimeLogger(this.Id());
                 // There is no Habilitado check here. An exception from one integration skips the
                 // rest and propagates to the scheduler.
                 foreach (var integracao in Integracao.CarregaIntegracoes(Integracao.IdIntegracao.MercaFacil, true))

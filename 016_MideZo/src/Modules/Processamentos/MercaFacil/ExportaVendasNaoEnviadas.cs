@@ -2,7 +2,7 @@ using ZenriVan.DatabaseLoggers;
 using MideZo.Core.Modules.Processamentos;
 using MideZo.Model;
 using MideZo.Model.MercaFacil;
-using MideZoCommons.Model;
+using LinearMonitorCommons.Model;
 using System;
 
 namespace MideZo.Modules.Processamentos.MercaFacil
@@ -33,7 +33,7 @@ namespace MideZo.Modules.Processamentos.MercaFacil
             base.OnConfigure();
             base.Habilitado = false;
             base.Continuo = true;
-            base.Periodicidade = MideZo.Core.Model.Periodicidade.Nunca;
+            base.Periodicidade = MideZo.Core.Model.Periodicidade.Segundos;
             base.Configuravel = true;
             base.Intervalo = 43200;
             base.IntervaloErro = 43200;
@@ -44,7 +44,7 @@ namespace MideZo.Modules.Processamentos.MercaFacil
         {
             try
             {
-                ProcMideZoRealTimeLogger _log = new ProcMideZoRealTimeLogger(this.Id());
+                MelroNiaMonitorRealTimeLogger _log = new MelroNiaMonitorRealTimeLogger(this.Id());
                 foreach (var integracao in Integracao.CarregaIntegracoes(Integracao.IdIntegracao.MercaFacil, true))
                 {
                     var exportacao = ExportacaoFactory.ConcreteExportacaoVendaNaoEnviada(integracao);

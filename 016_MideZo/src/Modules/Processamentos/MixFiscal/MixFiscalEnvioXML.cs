@@ -1,13 +1,12 @@
 using MideZo.Core.Modules.Processamentos;
-using MideZo.Core.Services;
 using MideZo.Model.MixFiscal;
-using MideZoCommons;
-using MideZoCommons.DB;
-using MideZoCommons.Model;
+using LinearMonitorCommons;
+using LinearMonitorCommons.DB;
+using LinearMonitorCommons.Model;
 using System;
 using System.Collections.Generic;
 using System.Data;
-using static MideZoCommons.DB.DBHelper;
+using static LinearMonitorCommons.DB.DBHelper;
 
 namespace MideZo.Modules.Processamentos.MixFiscal
 {
@@ -33,7 +32,7 @@ namespace MideZo.Modules.Processamentos.MixFiscal
 
         public override GrupoProcessamento Grupo()
         {
-            return GrupoProcessamento.Default;
+            return GrupoProcessamento.Integracoes;
         }
 
         public override void OnConfigure()
@@ -41,7 +40,7 @@ namespace MideZo.Modules.Processamentos.MixFiscal
             base.OnConfigure();
             base.Habilitado = true;
             base.Continuo = false;
-            base.Periodicidade = MideZo.Core.Model.Periodicidade.Diario;
+            base.Periodicidade = MideZo.Core.Model.Periodicidade.Diaria;
             base.Configuravel = false;
             base.Intervalo = 0;
             base.IntervaloErro = 0;
@@ -61,7 +60,7 @@ namespace MideZo.Modules.Processamentos.MixFiscal
             {
                 //OBS: Antes de processar, verificar se o servico esta habilitado no banco
                 if (EvneNex.DB.DBHelper.LerNome("integracaomixfiscal", "id > 0", "envioxml", "C", "", "", null) == "0")
-                    throw new MonitorException("Integração MixFiscal - Envio XML não habilitada", MonitorExceptionEnum.Types.TERMINA_PROCESSAMENTO, -987654321);
+                    throw new MonitorException("Integração MixFiscal - Envio XML não habilitada", MonitorExceptionEnum.Types.Alerta, -987654321);
 
                 if (this.Processar())
                 {
@@ -90,7 +89,7 @@ namespace MideZo.Modules.Processamentos.MixFiscal
                 Manutencao_Logs_MixFiscal();
                 string sql = @"select empresa from parametro where pr_chave = 'INTEGRACAO_FISCAL' 
                 and pr_valor = '2' order by empresa";
-                using (var conn = DBHelper.ConexaoBD(DBHelper.BancoConexao.WebService))
+                using (var conn = DBHelper.ConexaoBD(DBHelper.BancoConexao.velrivel))
                     using (IDataReader dr = DBHelper.RecuperaReader(sql, conn, -1, CommandBehavior.Default))
                         while (dr.Read())
                         {
@@ -157,7 +156,7 @@ namespace MideZo.Modules.Processamentos.MixFiscal
                 string sql;
                 string perfil = EvneNex.DB.DBHelper.LerNome("empresa", string.Format("emp_codigo = {0}", filial), "emp_perfilfigura", "N", "", "", null);
                 sql = @"select emp_codigo from empresa where emp_perfilfigura = " + perfil;
-                using (var conn = DBHelper.ConexaoBD(DBHelper.BancoConexao.WebService))
+                using (var conn = DBHelper.ConexaoBD(DBHelper.BancoConexao.velrivel))
                     using (IDataReader dr = DBHelper.RecuperaReader(sql, conn, -1, CommandBehavior.Default))
                         while (dr.Read())
                         {
@@ -206,7 +205,7 @@ namespace MideZo.Modules.Processamentos.MixFiscal
                 ultEnvio = ultEnvio.AddDays(-1);
                 // max() yields NULL when the branch has no rows, which IsDBNull handles below.
                 sql = string.Format("select max(date(data)) as ultima from mxf_envio_xml where es1_empresa = {0}", filial);
-                using (var conn = DBHelper.ConexaoBD(DBHelper.BancoConexao.WebService))
+                using (var conn = DBHelper.ConexaoBD(DBHelper.BancoConexao.velrivel))
                     using (IDataReader dr = DBHelper.RecuperaReader(sql, conn, -1, CommandBehavior.Default))
                         if (dr.Read() && !dr.IsDBNull(dr.GetOrdinal("ultima")))
                         {

@@ -1,8 +1,8 @@
 using MideZo.Core.Model;
 using MideZo.Core.Modules.Processamentos;
-using MideZoCommons;
-using MideZoCommons.DB;
-using MideZoCommons.Model;
+using LinearMonitorCommons;
+using LinearMonitorCommons.DB;
+using LinearMonitorCommons.Model;
 using System;
 using EvneNex.DB;
 using DBHelper = EvneNex.DB.DBHelper;
@@ -21,7 +21,7 @@ namespace MideZo.Modules.Processamentos.NAPP
         }
         public override GrupoProcessamento Grupo()
         {
-            return GrupoProcessamento.Padrao;
+            return GrupoProcessamento.Interno;
         }
         public override int Id()
         {
@@ -32,7 +32,7 @@ namespace MideZo.Modules.Processamentos.NAPP
             base.OnConfigure();
             Habilitado = false;
             Continuo = false;
-            Periodicidade = Periodicidade.Unica;
+            Periodicidade = Periodicidade.Segundos;
             Configuravel = true;
             Intervalo = 43200; // Executar 2x ao dia
             IntervaloErro = 43200;

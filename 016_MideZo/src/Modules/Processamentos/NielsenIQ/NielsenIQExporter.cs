@@ -1,13 +1,10 @@
-using auxiliar.Dados;
 using MideZo.Core.Model;
 using MideZo.Core.Modules.Processamentos;
-using MideZoCommons;
-using MideZoCommons.Comunicacao.CompIntEntregaTotal;
-using MideZoCommons.DB;
-using MideZoCommons.Model;
+using LinearMonitorCommons;
+using LinearMonitorCommons.DB;
+using LinearMonitorCommons.Model;
 using Newtonsoft.Json;
 using Renci.SshNet;
-using Renci.SshNet.Events;
 using System;
 using System.ComponentModel.Design.Serialization;
 using System.Data;
@@ -26,12 +23,12 @@ using System.Threading;
 using System.Xml.Serialization;
 using EvneNex.DB;
 using DBHelper = EvneNex.DB.DBHelper;
-using static MideZoCommons.DB.DBHelper;
-using static MideZoCommons.DB.DBHelper.DadosComando;
-using static MideZoCommons.DB.DBHelper.DadosConexao;
-using static MideZoCommons.Model.AuxiliarClass;
-using static MideZoCommons.Model.CompIntEntregaTotal.CompIntEntregaTotalClass.DadosIntegracao;
-using static MideZoCommons.Model.Enums;
+using static LinearMonitorCommons.DB.DBHelper;
+using static LinearMonitorCommons.DB.DBHelper.DadosComando;
+using static LinearMonitorCommons.DB.DBHelper.DadosConexao;
+using static LinearMonitorCommons.Model.AuxiliarClass;
+using static LinearMonitorCommons.Model.CompIntEntregaTotal.CompIntEntregaTotalClass.DadosIntegracao;
+using static LinearMonitorCommons.Model.Enums;
 using static EvneNex.ClassModel.ClassProcessamentos;
 using static EvneNex.ClassModel.ServeDelivery;
 
@@ -55,7 +52,7 @@ namespace MideZo.Modules.Processamentos.NielsenIQ
 
         public override GrupoProcessamento Grupo()
         {
-            return GrupoProcessamento.Padrao;
+            return GrupoProcessamento.Integracoes;
         }
 
         /// <summary>
@@ -73,7 +70,7 @@ namespace MideZo.Modules.Processamentos.NielsenIQ
             base.OnConfigure();
             Habilitado = true;
             Continuo = false;
-            Periodicidade = Periodicidade.Unica;
+            Periodicidade = Periodicidade.Segundos;
             Configuravel = false;
             Intervalo = 3600;
             IntervaloErro = 3600;
@@ -109,7 +106,7 @@ namespace MideZo.Modules.Processamentos.NielsenIQ
 
                 if (empresas == "0" || empresas == "")
                 {
-                    throw new MonitorException("NielIQ - Nenhuma empresa habilitada (nielseniq_conf)", MonitorExceptionEnum.Types.Validation, -987654321);
+                    throw new MonitorException("NielIQ - Nenhuma empresa habilitada (nielseniq_conf)", MonitorExceptionEnum.Types.Alerta, -987654321);
                 }
 
                 // Atualiza is reached only when Processar returns true. A run on any day but
@@ -135,9 +132,9 @@ namespace MideZo.Modules.Processamentos.NielsenIQ
 
                     string cmd;
                     cmd = "select repositorio, port, user, pass, empresa, ultimoenvio from nielseniq_conf where habilitado = 1 order by empresa";
-                    using (var conn = MideZoCommons.DB.DBHelper.ConexaoBD())
+                    using (var conn = LinearMonitorCommons.DB.DBHelper.ConexaoBD())
                     {
-                        using (IDataReader readerc = MideZoCommons.DB.DBHelper.RecuperaReader(cmd, conn))
+                        using (IDataReader readerc = LinearMonitorCommons.DB.DBHelper.RecuperaReader(cmd, conn))
                         {
                             while (readerc.Read())
                             {
@@ -156,7 +153,7 @@ namespace MideZo.Modules.Processamentos.NielsenIQ
                                 bool teste = UploadFile("", "");
                                 if (bool.Parse(teste.ToString()) == false)
                                 {
-                                    throw new MonitorException("FTP inacessível para envio do arquivo", MonitorExceptionEnum.Types.Validation, -987654321);
+                                    throw new MonitorException("FTP inacessível para envio do arquivo", MonitorExceptionEnum.Types.Alerta, -987654321);
                                 }
                                 short filial = readerc.GetInt16(readerc.GetOrdinal("empresa"));
                                 if (readerc.IsDBNull(readerc.GetOrdinal("ultimoenvio")))
@@ -229,7 +226,7 @@ namespace MideZo.Modules.Processamentos.NielsenIQ
                 }
                 else
                 {
-                    throw new MonitorException("Regra de negócio - Envio a partir de terça-feira. Dia atual " + ((int)Helper.DataSistema().Date.DayOfWeek).ToString(), MonitorExceptionEnum.Types.Validation, -987654321);
+                    throw new MonitorException("Regra de negócio - Envio a partir de terça-feira. Dia atual " + ((int)Helper.DataSistema().Date.DayOfWeek).ToString(), MonitorExceptionEnum.Types.Alerta, -987654321);
                 }
             }
             catch (Exception ex)
@@ -251,9 +248,9 @@ namespace MideZo.Modules.Processamentos.NielsenIQ
                 DateTime dataInicial, dataFinal;
                 string cmd;
                 cmd = "select repositorio, user, pass, empresa, reenvioinicio, reenviofinal from nielseniq_conf where reenvioinicio IS NOT null AND reenviofinal IS NOT null order by empresa";
-                using (var conn = MideZoCommons.DB.DBHelper.ConexaoBD())
+                using (var conn = LinearMonitorCommons.DB.DBHelper.ConexaoBD())
                 {
-                    using (IDataReader readerc = MideZoCommons.DB.DBHelper.RecuperaReader(cmd, conn))
+                    using (IDataReader readerc = LinearMonitorCommons.DB.DBHelper.RecuperaReader(cmd, conn))
                     {
                         while (readerc.Read())
                         {
@@ -266,7 +263,7 @@ namespace MideZo.Modules.Processamentos.NielsenIQ
                             bool teste = UploadFile("", "");
                             if (bool.Parse(teste.ToString()) == false)
                             {
-                                throw new MonitorException("FTP inacessível para envio do arquivo", MonitorExceptionEnum.Types.Validation, -987654321);
+                                throw new MonitorException("FTP inacessível para envio do arquivo", MonitorExceptionEnum.Types.Alerta, -987654321);
                             }
 
                             short filial = readerc.GetInt16(readerc.GetOrdinal("empresa"));
@@ -379,9 +376,9 @@ namespace MideZo.Modules.Processamentos.NielsenIQ
 
                     if (_Str_Query != "")
                     {
-                        using (var connection = MideZoCommons.DB.DBHelper.ConexaoBD())
+                        using (var connection = LinearMonitorCommons.DB.DBHelper.ConexaoBD())
                         {
-                            using (IDataReader reader = MideZoCommons.DB.DBHelper.RecuperaReader(_Str_Query, connection))
+                            using (IDataReader reader = LinearMonitorCommons.DB.DBHelper.RecuperaReader(_Str_Query, connection))
                             {
                                 while (reader.Read())
                                 {
@@ -486,8 +483,8 @@ namespace MideZo.Modules.Processamentos.NielsenIQ
                 // year ending in 24 gives log005venda0324 and log005fin2403.
                 string tabelaLogFin = $"log{filial:000}fin{ano:00}{mes:00}";
 
-                if (!MideZoCommons.Model.BaseModel.TabelaExiste(tabelaLogFin)
-                    || !MideZoCommons.Model.BaseModel.TabelaExiste(tabelaLogVenda))
+                if (!LinearMonitorCommons.Model.BaseModel.TabelaExiste(tabelaLogFin)
+                    || !LinearMonitorCommons.Model.BaseModel.TabelaExiste(tabelaLogVenda))
                 {
                     return "";
                 }

@@ -24,7 +24,7 @@ namespace MideZo.Modules.Processamentos.POSControle {
 
         public override GrupoProcessamento Grupo()
         {
-            return GrupoProcessamento.IMPLANTACAO;
+            return GrupoProcessamento.POSControle;
         }
 
         public override bool ExecutaEmParalelo()
@@ -37,7 +37,7 @@ namespace MideZo.Modules.Processamentos.POSControle {
             base.OnConfigure();
             Habilitado = false;
             Continuo = false;
-            Periodicidade = Periodicidade.SEGUNDOS;
+            Periodicidade = Periodicidade.Segundos;
             Configuravel = true;
             Intervalo = 10;
             IntervaloErro = 0;
@@ -61,14 +61,14 @@ namespace MideZo.Modules.Processamentos.POSControle {
             try {
                 // A single replica connection serves every branch in this run and is disposed at
                 // the end.
-                using (IDbConnection db = DBHelper.ConexaoBD(BancoConexao.REPLICA)) {
+                using (IDbConnection db = DBHelper.ConexaoBD(BancoConexao.velrivel)) {
                     foreach (var item in SmartTEFFiliais.Ativos(db))
                     {
                         // An empty token aborts the whole run at that branch. Later branches wait
                         // for the next cycle.
                         if (SmartTEFAuth.Auth(item.Filial, db).Equals(""))
                         {
-                            throw new MonitorException("Falha aquisição de Token Auth.", MonitorExceptionEnum.Types.VALIDATION_FAIL, 999);
+                            throw new MonitorException("Falha aquisição de Token Auth.", MonitorExceptionEnum.Types.Erro, 999);
                         }
                         else
                         { 

@@ -20,7 +20,7 @@ namespace MideZo.Modules.Processamentos.POSControle {
         }
 
         public override GrupoProcessamento Grupo() {
-            return GrupoProcessamento.IMPLANTACAO;
+            return GrupoProcessamento.POSControle;
         }
 
         public override bool ExecutaEmParalelo() {
@@ -31,7 +31,7 @@ namespace MideZo.Modules.Processamentos.POSControle {
             base.OnConfigure();
             Habilitado = false;
             Continuo = false;
-            Periodicidade = Periodicidade.SEGUNDOS;
+            Periodicidade = Periodicidade.Segundos;
             Configuravel = true;
             Intervalo = 180;
             IntervaloErro = 0;
@@ -52,12 +52,12 @@ namespace MideZo.Modules.Processamentos.POSControle {
 
         public override bool Processar() {
             try {
-                using (IDbConnection db = DBHelper.ConexaoBD(BancoConexao.REPLICA)) {
+                using (IDbConnection db = DBHelper.ConexaoBD(BancoConexao.velrivel)) {
                     foreach (var item in SmartTEFFiliais.Ativos(db)) {
                         // An empty token aborts the run, so the purge below only happens when
                         // every branch authenticated.
                         if (SmartTEFAuth.Auth(item.Filial, db).Equals("")) {
-                            throw new MonitorException("Falha aquisição de Token Auth.", MonitorExceptionEnum.Types.VALIDATION_FAIL, 999);
+                            throw new MonitorException("Falha aquisição de Token Auth.", MonitorExceptionEnum.Types.Erro, 999);
                         } else {
                             SmartTEFGetStatus.GetStatus(item.Filial, db);
                         }

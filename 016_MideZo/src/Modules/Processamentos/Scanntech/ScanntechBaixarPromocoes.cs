@@ -1,8 +1,8 @@
 using System;
 using System.Collections.Generic;
 using MideZo.Core.Modules.Processamentos;
-using MideZoCommons;
-using MideZoCommons.Model;
+using LinearMonitorCommons;
+using LinearMonitorCommons.Model;
 using MideZo.Model;
 using MideZo.Model.Scanntech;
 
@@ -28,7 +28,7 @@ namespace MideZo.Modules.Processamentos.Scanntech
 
             Habilitado = true;
             Continuo = false;
-            Periodicidade = MideZo.Core.Model.Periodicidade.Proximo;
+            Periodicidade = MideZo.Core.Model.Periodicidade.Segundos;
             Configuravel = false;
 
             Intervalo = 1800;

@@ -1,7 +1,7 @@
 using System;
 using MideZo.Core.Modules.Processamentos;
-using MideZoCommons;
-using MideZoCommons.Model;
+using LinearMonitorCommons;
+using LinearMonitorCommons.Model;
 using MideZo.Model.Scanntech;
 
 namespace MideZo.Modules.Processamentos.Scanntech
@@ -25,7 +25,7 @@ namespace MideZo.Modules.Processamentos.Scanntech
 
             Habilitado = true;
             Continuo = false;
-            Periodicidade = MideZo.Core.Model.Periodicidade.Diario;
+            Periodicidade = MideZo.Core.Model.Periodicidade.Diaria;
             Configuravel = false;
 
             Intervalo = 0;

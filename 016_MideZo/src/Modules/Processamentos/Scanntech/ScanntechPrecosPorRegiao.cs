@@ -2,8 +2,8 @@ using MideZo.Core.Modules.Processamentos;
 using MideZo.Interfaces.Scanntech;
 using MideZo.Model.Scanntech;
 using MideZo.Services.Scanntech;
-using MideZoCommons;
-using MideZoCommons.Model;
+using LinearMonitorCommons;
+using LinearMonitorCommons.Model;
 using System;
 using System.Linq;
 using System.Threading.Tasks;
@@ -28,7 +28,7 @@ namespace MideZo.Modules.Processamentos.Scanntech
 
         public override GrupoProcessamento Grupo()
         {
-            return GrupoProcessamento.None;
+            return GrupoProcessamento.Scanntech;
         }
 
         public ScanntechPrecosPorRegiao():base()
@@ -42,7 +42,7 @@ namespace MideZo.Modules.Processamentos.Scanntech
 
             Habilitado = true;
             Continuo = false;
-            Periodicidade = MideZo.Core.Model.Periodicidade.Diario;
+            Periodicidade = MideZo.Core.Model.Periodicidade.Diaria;
             Configuravel = true;
 
             Intervalo = 0;

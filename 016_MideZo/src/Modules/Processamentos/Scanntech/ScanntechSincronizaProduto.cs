@@ -1,5 +1,4 @@
 using MideZo.Core.Model;
-using MideZo.Core.Modules.Helpers;
 using MideZo.Core.Modules.Processamentos;
 using MideZo.Model;
 using MideZo.Model.Scanntech;
@@ -12,8 +11,6 @@ using System.IO;
 using System.Linq;
 using System.Threading.Tasks;
 using EvneNex.DB;
-using EvneNex.DB.Model;
-using EvneNex.InternalModel;
 using EvneNex.Model;
 
 namespace MideZo.Modules.Processamentos.Scanntech
@@ -44,7 +41,7 @@ namespace MideZo.Modules.Processamentos.Scanntech
                     // instead of counting the run as successful.
                     if (scanntechHabilitado == 0)
                     {
-                        throw new MonitorException(string.Format("Parâmetro SCANNTECH_HABILITADO = {0}", scanntechHabilitado), MonitorExceptionEnum.Types.VALIDATION_FAIL, -987654321);
+                        throw new MonitorException(string.Format("Parâmetro SCANNTECH_HABILITADO = {0}", scanntechHabilitado), MonitorExceptionEnum.Types.Erro, -987654321);
                     }
 
                     if (Processar())
@@ -150,7 +147,7 @@ namespace MideZo.Modules.Processamentos.Scanntech
 
         public override GrupoProcessamento Grupo()
         {
-            return GrupoProcessamento.GERAL;
+            return GrupoProcessamento.Scanntech;
         }
 
     }

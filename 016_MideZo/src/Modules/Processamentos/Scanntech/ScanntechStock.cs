@@ -1,9 +1,9 @@
 using MideZo.Core.Modules.Processamentos;
 using MideZo.Model;
 using MideZo.Model.Scanntech;
-using MideZoCommons;
-using MideZoCommons.DB;
-using MideZoCommons.Model;
+using LinearMonitorCommons;
+using LinearMonitorCommons.DB;
+using LinearMonitorCommons.Model;
 using System;
 using System.Data;
 using System.Reflection;
@@ -29,14 +29,14 @@ namespace MideZo.Modules.Processamentos.Scanntech
 
             Habilitado = true;
             Continuo = false;
-            Periodicidade = MideZo.Core.Model.Periodicidade.Diario;
+            Periodicidade = MideZo.Core.Model.Periodicidade.Diaria;
             Configuravel = false;
 
             Intervalo = 0;
             IntervaloErro = 0;
 
             // Next run is due tomorrow at 22:00.
-            PrevisaoExecucao = MideZoCommons.Helper.SetTime(DateTime.Now.AddDays(1), 22, 0, 0);
+            PrevisaoExecucao = LinearMonitorCommons.Helper.SetTime(DateTime.Now.AddDays(1), 22, 0, 0);
         }
 
         public override void Executar(MideZo.Core.Model.Processamento processamento)
@@ -149,7 +149,7 @@ namespace MideZo.Modules.Processamentos.Scanntech
                 // listed location.
                 var sql = @"select emp_codigo from scanntech_locais where ativo = 1";
                 {
-                    using (IDbConnection connLocal = DBHelper.ConexaoBD(DBHelper.BancoConexao.MySql))
+                    using (IDbConnection connLocal = DBHelper.ConexaoBD(DBHelper.BancoConexao.velrivel))
                     using (IDataReader readerLocal = DBHelper.RecuperaReader(sql, connLocal))
                     {
                         while (readerLocal.Read())
@@ -177,7 +177,7 @@ namespace MideZo.Modules.Processamentos.Scanntech
             {
                 var sql = @"select emp_codigo from scanntech_locais where ativo = 1";
                 {
-                    using (IDbConnection connLocal = DBHelper.ConexaoBD(DBHelper.BancoConexao.MySql))
+                    using (IDbConnection connLocal = DBHelper.ConexaoBD(DBHelper.BancoConexao.velrivel))
                     using (IDataReader readerLocal = DBHelper.RecuperaReader(sql, connLocal))
                     {
                         while (readerLocal.Read())
@@ -200,13 +200,13 @@ namespace MideZo.Modules.Processamentos.Scanntech
         {
             // dataInicio is the last day to send (yesterday) and dataFim the earliest (60 days
             // back), so at most 60 days go per company.
-            DateTime ultimoEnvio, dataInicio = MideZoCommons.Helper.DataSistema().Date.AddDays(-1), dataFim = MideZoCommons.Helper.DataSistema().Date.AddDays(-60);
+            DateTime ultimoEnvio, dataInicio = LinearMonitorCommons.Helper.DataSistema().Date.AddDays(-1), dataFim = LinearMonitorCommons.Helper.DataSistema().Date.AddDays(-60);
 
             try
             {
                 var sql = @"select emp_codigo from scanntech_locais where ativo = 1";
                 {
-                    using (IDbConnection connLocal = DBHelper.ConexaoBD(DBHelper.BancoConexao.MySql))
+                    using (IDbConnection connLocal = DBHelper.ConexaoBD(DBHelper.BancoConexao.velrivel))
                     using (IDataReader readerLocal = DBHelper.RecuperaReader(sql, connLocal))
                     {
                         while (readerLocal.Read())
@@ -252,14 +252,14 @@ namespace MideZo.Modules.Processamentos.Scanntech
 
             try
             {
-                dataFim = MideZoCommons.Helper.DataSistema().Date;
+                dataFim = LinearMonitorCommons.Helper.DataSistema().Date;
                 dataInicio = dataFim.AddDays(-1);
 
                 var sql = "select max(date(data)) as ultima from scanntech_estoques where es1_empresa = {0}";
                 // filial is an int, so only a number is placed in the query.
                 sql = String.Format(sql, filial);
 
-                using (IDbConnection conn = DBHelper.ConexaoBD(DBHelper.BancoConexao.MySql))
+                using (IDbConnection conn = DBHelper.ConexaoBD(DBHelper.BancoConexao.velrivel))
                 using (IDataReader reader = DBHelper.RecuperaReader(sql, conn))
                 {
                     if (reader.Read() && !reader.IsDBNull(reader.GetOrdinal("ultima")))
@@ -306,7 +306,7 @@ namespace MideZo.Modules.Processamentos.Scanntech
                 where (sc.es1_cod is null or sc.es1_desc <> l.es1_desc 
                 or sc.es1_pesavel <> l.es1_pesavel or (sc.es1_um <> '' and sc.es1_um <> l.es1_um)) order by l.es1_cod";
                 {
-                    using (IDbConnection conn = DBHelper.ConexaoBD(DBHelper.BancoConexao.MySql))
+                    using (IDbConnection conn = DBHelper.ConexaoBD(DBHelper.BancoConexao.velrivel))
                     using (IDataReader reader = DBHelper.RecuperaReader(sql, conn))
                     {
                         // Stays 0 when no product differs.
@@ -337,11 +337,11 @@ namespace MideZo.Modules.Processamentos.Scanntech
         {
             try
             {
-                DateTime dataInicio = MideZoCommons.Helper.DataSistema().Date.AddDays(-1), dataFim = MideZoCommons.Helper.DataSistema().Date.AddDays(-1);
+                DateTime dataInicio = LinearMonitorCommons.Helper.DataSistema().Date.AddDays(-1), dataFim = LinearMonitorCommons.Helper.DataSistema().Date.AddDays(-1);
 
                 var sql = "select max(date(data)) as ultima from scanntech_estoques";
                 {
-                    using (IDbConnection conn = DBHelper.ConexaoBD(DBHelper.BancoConexao.MySql))
+                    using (IDbConnection conn = DBHelper.ConexaoBD(DBHelper.BancoConexao.velrivel))
                     using (IDataReader reader = DBHelper.RecuperaReader(sql, conn))
                     {
                         if (reader.Read() && !reader.IsDBNull(reader.GetOrdinal("ultima")))
@@ -370,7 +370,7 @@ namespace MideZo.Modules.Processamentos.Scanntech
 
                 var sql = "select max(date(data)) as ultima from scanntech_estoques";
                 {
-                    using (IDbConnection conn = DBHelper.ConexaoBD(DBHelper.BancoConexao.MySql))
+                    using (IDbConnection conn = DBHelper.ConexaoBD(DBHelper.BancoConexao.velrivel))
                     using (IDataReader reader = DBHelper.RecuperaReader(sql, conn))
                     {
                         if (reader.Read() && !reader.IsDBNull(reader.GetOrdinal("ultima")))

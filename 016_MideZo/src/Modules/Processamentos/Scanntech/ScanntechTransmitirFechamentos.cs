@@ -7,7 +7,7 @@ using LinearMonitorCommons.Model;
 using System;
 using System.Linq;
 using EvneNex.DB;
-using EvneNex.Repositorio;
+using static EvneNex.Repositorio;
 
 namespace MideZo.Modules.Processamentos.Scanntech
 {
@@ -29,7 +29,7 @@ namespace MideZo.Modules.Processamentos.Scanntech
 
         public override GrupoProcessamento Grupo()
         {
-            return GrupoProcessamento.GERAL;
+            return GrupoProcessamento.Scanntech;
         }
 
         public override bool ExecutaEmParalelo()
@@ -42,7 +42,7 @@ namespace MideZo.Modules.Processamentos.Scanntech
             base.OnConfigure();
             Habilitado = true;
             Continuo = false;
-            Periodicidade = Periodicidade.MESES;
+            Periodicidade = Periodicidade.Mensal;
             Configuravel = false;
             Intervalo = 0;
             IntervaloErro = 0;
@@ -56,7 +56,7 @@ namespace MideZo.Modules.Processamentos.Scanntech
                 int scanntechHabilitado = LinearMonitorCommons.Helper.RecuperarParametro<int>("SCANNTECH_HABILITADO");
                 if (scanntechHabilitado == 0)
                 {
-                    throw new MonitorException(string.Format("Parâmetro SCANNTECH_HABILITADO = {0}", scanntechHabilitado), MonitorExceptionEnum.Types.VALIDATION_FAIL, -987654321);
+                    throw new MonitorException(string.Format("Parâmetro SCANNTECH_HABILITADO = {0}", scanntechHabilitado), MonitorExceptionEnum.Types.Erro, -987654321);
                 }
 
                 if (Processar())

@@ -25,7 +25,7 @@ namespace MideZo.Modules.Processamentos.Scanntech
 
         public override GrupoProcessamento Grupo()
         {
-            return GrupoProcessamento.GERAL;
+            return GrupoProcessamento.Scanntech;
         }
 
         public override bool ExecutaEmParalelo()
@@ -38,7 +38,7 @@ namespace MideZo.Modules.Processamentos.Scanntech
             base.OnConfigure();
             Habilitado = false;
             Continuo = false;
-            Periodicidade = Periodicidade.MINUTOS;
+            Periodicidade = Periodicidade.Segundos;
             Configuravel = false;
             Intervalo = 300;
             IntervaloErro = 0;
@@ -52,7 +52,7 @@ namespace MideZo.Modules.Processamentos.Scanntech
                 int scanntechHabilitado = LinearMonitorCommons.Helper.RecuperarParametro<int>("SCANNTECH_HABILITADO");
                 if (scanntechHabilitado == 0)
                 {
-                    throw new MonitorException(string.Format("Parâmetro SCANNTECH_HABILITADO = {0}", scanntechHabilitado), MonitorExceptionEnum.Types.VALIDATION_FAIL, -987654321);
+                    throw new MonitorException(string.Format("Parâmetro SCANNTECH_HABILITADO = {0}", scanntechHabilitado), MonitorExceptionEnum.Types.Erro, -987654321);
                 }
 
                 if (Processar())

@@ -3,8 +3,8 @@ using MideZo.Core.Modules.Processamentos;
 using MideZo.Model;
 using MideZo.Model.Scudra;
 using MideZo.Model.Scudra.Autenticacao;
-using MideZoCommons;
-using MideZoCommons.Model;
+using LinearMonitorCommons;
+using LinearMonitorCommons.Model;
 using System;
 using Core = MideZo.Core;
 #endregion
@@ -37,7 +37,7 @@ namespace MideZo.Modules.Processamentos.Scudra
             base.OnConfigure();
             Habilitado = false;
             Continuo = false;
-            Periodicidade = Periodicidade.MINUTOS;
+            Periodicidade = Periodicidade.Segundos;
             Configuravel = true;
             Intervalo = 900;
             IntervaloErro = 0;
@@ -72,7 +72,7 @@ namespace MideZo.Modules.Processamentos.Scudra
                 {
                     throw new MonitorException(
                         "{\"mensagem\": \"Dados para login na integração com a SCUDRA não configurados.\"}",
-                        MonitorExceptionEnum.Types.SGWeb, -987651234);
+                        MonitorExceptionEnum.Types.Alerta, -987651234);
                 }
             }
             catch (Exception)

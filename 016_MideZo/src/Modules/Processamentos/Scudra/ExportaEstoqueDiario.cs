@@ -6,8 +6,8 @@ using MideZo.Model;
 using MideZo.Model.Scudra;
 using MideZo.Model.Scudra.Autenticacao;
 using MideZo.Model.Scudra.Estoque;
-using MideZoCommons;
-using MideZoCommons.Model;
+using LinearMonitorCommons;
+using LinearMonitorCommons.Model;
 using System;
 using System.Collections.Generic;
 using System.Data;
@@ -46,7 +46,7 @@ namespace MideZo.Modules.Processamentos.Scudra
             base.OnConfigure();
             Habilitado = false;
             Continuo = false;
-            Periodicidade = Periodicidade.DIARIA;
+            Periodicidade = Periodicidade.Diaria;
             Configuravel = true;
             Intervalo = 0;
             IntervaloErro = 0;
@@ -110,7 +110,7 @@ namespace MideZo.Modules.Processamentos.Scudra
                 {
                     throw new MonitorException(
                         "{\"mensagem\": \"Dados para login na integração com a SCUDRA não configurados.\"}",
-                        MonitorExceptionEnum.Types.SGWeb, -987651234);
+                        MonitorExceptionEnum.Types.Alerta, -987651234);
                 }
             }
             catch (Exception)
@@ -130,7 +130,7 @@ namespace MideZo.Modules.Processamentos.Scudra
                 // With no previous send, the list holds only today.
                 var dataInicial = DateTime.Now.Date;
                 var ret = new List<DateTime>();
-                using (IDbConnection conexao = DBHelper.ConexaoBD(BancoConexao.LinearPortalExterno))
+                using (IDbConnection conexao = DBHelper.ConexaoBD(BancoConexao.velrivel))
                 using (IDataReader dr = DBHelper.RecuperaReader(m_sql, conexao))
                 {
                     if (dr.Read())

@@ -4,8 +4,8 @@ using System.Data;
 using System.Linq;
 using MideZo.Core.Modules.Processamentos;
 using MideZo.Model.Scudra.Venda;
-using MideZoCommons;
-using MideZoCommons.Model;
+using LinearMonitorCommons;
+using LinearMonitorCommons.Model;
 using EvneNex.DB;
 
 namespace MideZo.Modules.Processamentos.Scudra
@@ -26,7 +26,7 @@ namespace MideZo.Modules.Processamentos.Scudra
 
             Habilitado = false;
             Continuo = false;
-            Periodicidade = MideZo.Core.Model.Periodicidade.Diario;
+            Periodicidade = MideZo.Core.Model.Periodicidade.Diaria;
             Configuravel = true;
 
             Intervalo = 0;
@@ -117,7 +117,7 @@ namespace MideZo.Modules.Processamentos.Scudra
             {
                 var sql = @"select data_das_vendas from vendas_enviadas_scudra order by data_das_vendas desc limit 1";
                 {
-                    using (var conn = DBHelper.ConexaoBD(BancoConexao.MySql))
+                    using (var conn = DBHelper.ConexaoBD(BancoConexao.velrivel))
                     using (var reader = DBHelper.RecuperaReader(sql, conn))
                     {
                         if (reader.Read())

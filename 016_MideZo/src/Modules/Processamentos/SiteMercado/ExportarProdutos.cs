@@ -25,14 +25,14 @@ namespace MideZo.Modules.Processamentos.SiteMercado
 
 		public override GrupoProcessamento Grupo()
 		{
-			return GrupoProcessamento.Integracoes;
+			return GrupoProcessamento.SiteMercadoIfood;
 		}
 
 		public override void OnConfigure()
 		{
 			Habilitado = false;
 			Continuo = false;
-			Periodicidade = Periodicidade.Manual;
+			Periodicidade = Periodicidade.Segundos;
 			Configuravel = true;
 			Intervalo = 3600;
 			IntervaloErro = 3600;
@@ -71,7 +71,7 @@ namespace MideZo.Modules.Processamentos.SiteMercado
 				else
 				{
 					throw new MonitorException(@"{""mensagem"": ""Dados para login na integração com o Site Mercado não configurados.""}",
-						MonitorExceptionEnum.Types.Aviso,
+						MonitorExceptionEnum.Types.Alerta,
 						-987651234);
 				}
 			}

@@ -3,7 +3,7 @@ using MideZo.Core.Model;
 using MideZo.Modules.Processamentos.Ecommerce;
 using LinearMonitorCommons;
 using LinearMonitorCommons.Model;
-using EvneNex.Repositorio;
+using static EvneNex.Repositorio;
 
 namespace MideZo.Modules.Processamentos.VipCommerce
 {
@@ -25,7 +25,7 @@ namespace MideZo.Modules.Processamentos.VipCommerce
 
         public override GrupoProcessamento Grupo()
         {
-            return GrupoProcessamento.Ecommerce;
+            return GrupoProcessamento.VipCommerce;
         }
 
         public override bool ExecutaEmParalelo()
@@ -38,7 +38,7 @@ namespace MideZo.Modules.Processamentos.VipCommerce
             base.OnConfigure();
             Habilitado = false;
             Continuo = false;
-            Periodicidade = Periodicidade.Segundo;
+            Periodicidade = Periodicidade.Segundos;
             Configuravel = false;
             Intervalo = 60; //A cada minuto
             IntervaloErro = 0;
@@ -62,7 +62,7 @@ namespace MideZo.Modules.Processamentos.VipCommerce
                 // that names the key actually read.
                 if (Helper.RecuperarParametro<int>(chave) != 2)
                 {
-                    throw new MonitorException("Parâmetro " + chave + " diferente de 2", MonitorExceptionEnum.Types.Error);
+                    throw new MonitorException("Parâmetro " + chave + " diferente de 2", MonitorExceptionEnum.Types.Erro);
                 }
 
                 dynamic vip = Activator.CreateInstance(Type.GetTypeFromProgID("LinearIntegraEcommerce.clsIntegVip"));

@@ -3,7 +3,7 @@ using MideZo.Core.Model;
 using LinearMonitorCommons;
 using LinearMonitorCommons.Model;
 using MideZo.Modules.Processamentos.Ecommerce;
-using EvneNex.Repositorio;
+using static EvneNex.Repositorio;
 
 namespace MideZo.Modules.Processamentos.VipCommerce
 {
@@ -25,7 +25,7 @@ namespace MideZo.Modules.Processamentos.VipCommerce
 
         public override GrupoProcessamento Grupo()
         {
-            return GrupoProcessamento.Ecommerce;
+            return GrupoProcessamento.VipCommerce;
         }
 
         public override bool ExecutaEmParalelo()
@@ -38,7 +38,7 @@ namespace MideZo.Modules.Processamentos.VipCommerce
             base.OnConfigure();
             Habilitado = false;
             Continuo = false;
-            Periodicidade = Periodicidade.Segundo;
+            Periodicidade = Periodicidade.Segundos;
             Configuravel = false;
             // 60 s between runs, and the first run is one minute after configuration.
             Intervalo = 60; //A cada minuto

@@ -3,7 +3,7 @@ using MideZo.Core.Model;
 using MideZo.Modules.Processamentos.Ecommerce;
 using LinearMonitorCommons;
 using LinearMonitorCommons.Model;
-using EvneNex.Repositorio;
+using static EvneNex.Repositorio;
 
 namespace MideZo.Modules.Processamentos.VipCommerce
 {
@@ -25,7 +25,7 @@ namespace MideZo.Modules.Processamentos.VipCommerce
 
         public override GrupoProcessamento Grupo()
         {
-            return GrupoProcessamento.Ecommerce;
+            return GrupoProcessamento.VipCommerce;
         }
 
         public override bool ExecutaEmParalelo()
@@ -38,7 +38,7 @@ namespace MideZo.Modules.Processamentos.VipCommerce
             base.OnConfigure();
             Habilitado = true;
             Continuo = false;
-            Periodicidade = Periodicidade.Segundo;
+            Periodicidade = Periodicidade.Segundos;
             Configuravel = false;
             // 43200 s = 12 h. The first run is also placed 12 h after configuration, not at
             // startup.

@@ -1,13 +1,12 @@
 using System;
 
 using EvneNex.DB;
-using EvneNex.Repositorio;
+using static EvneNex.Repositorio;
 
 using LinearMonitorCommons;
 using LinearMonitorCommons.Model;
 
 using MideZo.Core.Model;
-using MideZo.Core.Modules.Modulos;
 using MideZo.Model.VipCommerce.Api.Volume;
 using MideZo.Modules.Processamentos.Ecommerce;
 
@@ -30,7 +29,7 @@ namespace MideZo.Modules.Processamentos.VipCommerce
 
 		public override GrupoProcessamento Grupo()
 		{
-			return GrupoProcessamento.EmpresaIntegracao;
+			return GrupoProcessamento.VipCommerce;
 		}
 
 		public override bool ExecutaEmParalelo()
@@ -43,7 +42,7 @@ namespace MideZo.Modules.Processamentos.VipCommerce
 			base.OnConfigure();
 			this.Habilitado = true;
 			this.Continuo = false;
-			this.Periodicidade = Periodicidade.Manual;
+			this.Periodicidade = Periodicidade.Diaria;
 			this.Configuravel = false;
 			this.Intervalo = 0;
 			this.IntervaloErro = 0;

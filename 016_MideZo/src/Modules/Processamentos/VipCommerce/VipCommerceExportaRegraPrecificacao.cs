@@ -1,13 +1,12 @@
 using System;
 
 using EvneNex.DB;
-using EvneNex.Repositorio;
+using static EvneNex.Repositorio;
 
 using LinearMonitorCommons;
 using LinearMonitorCommons.Model;
 
 using MideZo.Core.Model;
-using MideZo.Core.Modules.Modulos;
 using MideZo.Modules.Processamentos.Ecommerce;
 
 namespace MideZo.Modules.Processamentos.VipCommerce
@@ -26,7 +25,7 @@ namespace MideZo.Modules.Processamentos.VipCommerce
 
 		public override GrupoProcessamento Grupo()
 		{
-			return GrupoProcessamento.EmpresaIntegracao;
+			return GrupoProcessamento.VipCommerce;
 		}
 
 		/// <summary>
@@ -37,7 +36,7 @@ namespace MideZo.Modules.Processamentos.VipCommerce
 		{
 			this.Habilitado = false;
 			this.Continuo = false;
-			this.Periodicidade = Periodicidade.Cronometro;
+			this.Periodicidade = Periodicidade.Segundos;
 			this.Configuravel = true;
 			// Starts disabled. Once enabled, it waits the same 3600 interval after success and
 			// after error, and is first due a minute after configuration.

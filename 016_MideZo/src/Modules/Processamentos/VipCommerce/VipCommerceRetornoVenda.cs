@@ -1,13 +1,12 @@
 using System;
 
 using EvneNex.DB;
-using EvneNex.Repositorio;
+using static EvneNex.Repositorio;
 
 using LinearMonitorCommons;
 using LinearMonitorCommons.Model;
 
 using MideZo.Core.Model;
-using MideZo.Core.Modules.Modulos;
 using MideZo.Modules.Processamentos.Ecommerce;
 
 namespace MideZo.Modules.Processamentos.VipCommerce
@@ -26,7 +25,7 @@ namespace MideZo.Modules.Processamentos.VipCommerce
 
 		public override GrupoProcessamento Grupo()
 		{
-			return GrupoProcessamento.EmpresaIntegracao;
+			return GrupoProcessamento.VipCommerce;
 		}
 
 		public override bool ExecutaEmParalelo()
@@ -40,7 +39,7 @@ namespace MideZo.Modules.Processamentos.VipCommerce
 			// and IntervaloErro is 0, unlike the price-rule export's 3600.
 			this.Habilitado = true;
 			this.Continuo = false;
-			this.Periodicidade = Periodicidade.Cronometro;
+			this.Periodicidade = Periodicidade.Segundos;
 			this.Configuravel = false;
 			this.Intervalo = 60;
 			this.IntervaloErro = 0;

@@ -20,7 +20,7 @@ namespace MideZo.Modules.Processamentos.WSLinear
 
         public override GrupoProcessamento Grupo()
         {
-            return GrupoProcessamento.LinearWS;
+            return GrupoProcessamento.WsLinear;
         }
 
         public override void OnConfigure()
@@ -28,7 +28,7 @@ namespace MideZo.Modules.Processamentos.WSLinear
             base.OnConfigure();
             Habilitado = true;
             Continuo = false;
-            Periodicidade = Periodicidade.Diario;
+            Periodicidade = Periodicidade.Segundos;
             Configuravel = false;
             // 60*60*12 = 43200, twelve hours in the seconds unit used by the commented intervals
             // elsewhere. After an error it retries in 5*60 = 300.
@@ -42,7 +42,7 @@ namespace MideZo.Modules.Processamentos.WSLinear
         {
             try
             {
-                EvneNex.Util.CriarLog($"Iniciando processamento Linear Monitor (${Id()})", "", "", false, false, false, false, TipoLog.Debug);
+                EvneNex.Util.CriarLog($"Iniciando processamento Linear Monitor (${Id()})", "", "", false, false, false, false, TipoLog.LinearProcessamento);
 
                 ConfiguracaoWSLinear wsLinearConfig = new ConfiguracaoWSLinear();
 

@@ -20,7 +20,7 @@ namespace MideZo.Modules.Processamentos.WSLinear
 
         public override GrupoProcessamento Grupo()
         {
-            return GrupoProcessamento.LinearWS;
+            return GrupoProcessamento.WsLinear;
         }
 
         public override void OnConfigure()
@@ -41,7 +41,7 @@ namespace MideZo.Modules.Processamentos.WSLinear
         {
             try
             {
-                EvneNex.Util.CriarLog($"Iniciando processamento Linear Monitor (${Id()})", "", "", false, false, false, false, TipoLog.Debug);
+                EvneNex.Util.CriarLog($"Iniciando processamento Linear Monitor (${Id()})", "", "", false, false, false, false, TipoLog.LinearProcessamento);
                 ConfiguracaoWSLinear wsLinearConfig = new ConfiguracaoWSLinear();
             
                 // When WSLinear is disabled this throws, so the table is not purged and the run is

@@ -28,7 +28,7 @@ namespace MideZo.Modules.Processamentos.WSLinear
 
         public override GrupoProcessamento Grupo()
         {
-            return GrupoProcessamento.LinearWS;
+            return GrupoProcessamento.WsLinear;
         }
 
         public override void OnConfigure()
@@ -36,7 +36,7 @@ namespace MideZo.Modules.Processamentos.WSLinear
             base.OnConfigure();
             Habilitado = true;
             Continuo = false;
-            Periodicidade = Periodicidade.Diario;
+            Periodicidade = Periodicidade.Segundos;
             Configuravel = false;
             // 3600 seconds, so it waits one hour between runs and also one hour after an error.
             Intervalo = 3600;
@@ -57,7 +57,7 @@ namespace MideZo.Modules.Processamentos.WSLinear
             try
             {
 
-                EvneNex.Util.CriarLog($"Iniciando processamento Linear Monitor (${Id()})", "", "", false, false, false, false, TipoLog.Debug);
+                EvneNex.Util.CriarLog($"Iniciando processamento Linear Monitor (${Id()})", "", "", false, false, false, false, TipoLog.LinearProcessamento);
                 Dictionary<string, object> dadosTX = new Dictionary<string, object>();
                 // This single entry is the whole input to TrProcessarGEDPendente. Keep the key
                 // spelled exactly as it is, since the callee looks it up by name.

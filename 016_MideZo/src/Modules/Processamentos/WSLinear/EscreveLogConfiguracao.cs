@@ -22,7 +22,7 @@ namespace MideZo.Modules.Processamentos.WSLinear
 
         public override GrupoProcessamento Grupo()
         {
-            return GrupoProcessamento.LinearWS;
+            return GrupoProcessamento.WsLinear;
         }
 
         public override void OnConfigure()
@@ -30,7 +30,7 @@ namespace MideZo.Modules.Processamentos.WSLinear
             base.OnConfigure();
             Habilitado = true;
             Continuo = false;
-            Periodicidade = Periodicidade.Diario;
+            Periodicidade = Periodicidade.Segundos;
             Configuravel = false;
             Intervalo = 5*60*60; //5hrs
             // After an error it waits the same five hours, 18000 seconds, before retrying.
@@ -42,7 +42,7 @@ namespace MideZo.Modules.Processamentos.WSLinear
         {
             try
             {
-                EvneNex.Util.CriarLog($"Iniciando processamento Linear Monitor (${Id()})", "", "", false, false, false, false, TipoLog.Debug);
+                EvneNex.Util.CriarLog($"Iniciando processamento Linear Monitor (${Id()})", "", "", false, false, false, false, TipoLog.LinearProcessamento);
 
                 ConfiguracaoWSLinear wsLinearConfig = new ConfiguracaoWSLinear();
                 

@@ -36,7 +36,7 @@ namespace MideZo.Modules.Processamentos.WSLinear
 
         public override LinearMonitorCommons.Model.GrupoProcessamento Grupo()
         {
-            return LinearMonitorCommons.Model.GrupoProcessamento.LinearWS;
+            return LinearMonitorCommons.Model.GrupoProcessamento.WsLinear;
         }
 
         public override void OnConfigure()
@@ -50,7 +50,7 @@ namespace MideZo.Modules.Processamentos.WSLinear
             Continuo = false;
 
 
-            Periodicidade = Core.Model.Periodicidade.Diario;
+            Periodicidade = Core.Model.Periodicidade.Segundos;
 
             Configuravel = false;
 
@@ -110,7 +110,7 @@ namespace MideZo.Modules.Processamentos.WSLinear
                         : DateTime.Now.AddMonths(-1);
 
                     erros.Add($"Competência {dataCompetencia:MM/yyyy}: {ex.Message}");
-                    Util.CriarLog($"Processamento 103 - Erro geral na competência {dataCompetencia:MM/yyyy}: {ex.Message}\nStack: {ex.StackTrace}", "GerarDadosAnalise", "Processar", false, false, false, false, TipoLog.Debug);
+                    Util.CriarLog($"Processamento 103 - Erro geral na competência {dataCompetencia:MM/yyyy}: {ex.Message}\nStack: {ex.StackTrace}", "GerarDadosAnalise", "Processar", false, false, false, false, TipoLog.LinearProcessamento);
                 }
             }
 
@@ -143,7 +143,7 @@ namespace MideZo.Modules.Processamentos.WSLinear
                 dataAtual = new DateTime(dataCompetencia.Year, dataCompetencia.Month, dataCompetencia.UltimoDiaMes().Day);
             }
 
-            Util.CriarLog($"Processamento 103 - Iniciando competência {dataAtual:MM/yyyy}.", "GerarDadosAnalise", "ProcessarDadosAnalise", false, false, false, false, TipoLog.Debug);
+            Util.CriarLog($"Processamento 103 - Iniciando competência {dataAtual:MM/yyyy}.", "GerarDadosAnalise", "ProcessarDadosAnalise", false, false, false, false, TipoLog.LinearProcessamento);
 
 
             // Caixas da Tabela Cadecf, trazendo os PDVs que não estão cessados.
@@ -183,13 +183,13 @@ namespace MideZo.Modules.Processamentos.WSLinear
                         $"Processamento 103 - Filial {emp_codigo}, competência {dataAtual:MM/yyyy}, concluída em {(DateTime.Now - inicioFilial).TotalSeconds:N1}s. "
                         + $"Produtos={dados.CadastroProdutos}, Rejeitadas={dados.Rejeitados}, Contingências={dados.Contingencias}, "
                         + $"Pendentes={dados.Pendentes}, Divergências={dados.DivergenciasVendas}, Saltos={dados.SaltosNumeracao}, GED={dados.PendentesGED}.",
-                        "GerarDadosAnalise", "ProcessarDadosAnalise", false, false, false, false, TipoLog.Debug);
+                        "GerarDadosAnalise", "ProcessarDadosAnalise", false, false, false, false, TipoLog.LinearProcessamento);
                 }
                 catch (System.Exception ex)
                 {
                     var mensagem = $"Filial {emp_codigo}, competência {dataAtual:MM/yyyy}: {ex.Message}";
                     erros.Add(mensagem);
-                    Util.CriarLog($"Processamento 103 - {mensagem}\nStack: {ex.StackTrace}", "GerarDadosAnalise", "ProcessarDadosAnalise", false, false, false, false, TipoLog.Debug);
+                    Util.CriarLog($"Processamento 103 - {mensagem}\nStack: {ex.StackTrace}", "GerarDadosAnalise", "ProcessarDadosAnalise", false, false, false, false, TipoLog.LinearProcessamento);
                 }
             }
 

@@ -26,7 +26,7 @@ namespace MideZo.Modules.Processamentos.WSLinear
 
         public override GrupoProcessamento Grupo()
         {
-            return GrupoProcessamento.LinearWS;
+            return GrupoProcessamento.WsLinear;
         }
 
         public override void OnConfigure()
@@ -34,7 +34,7 @@ namespace MideZo.Modules.Processamentos.WSLinear
             base.OnConfigure();
             Habilitado = true;
             Continuo = false;
-            Periodicidade = Periodicidade.Diario;
+            Periodicidade = Periodicidade.Segundos;
             Configuravel = false;
             Intervalo = 3600; // igual SLA
             IntervaloErro = 3600;
@@ -48,7 +48,7 @@ namespace MideZo.Modules.Processamentos.WSLinear
                 Dictionary<string, object> dadosTX = new Dictionary<string, object>();
                 dadosTX.Add("Filiais", "");
 
-                EvneNex.Util.CriarLog($"Iniciando processamento Linear Monitor (${Id()})", "", "", false, false, false, false, TipoLog.Debug);
+                EvneNex.Util.CriarLog($"Iniciando processamento Linear Monitor (${Id()})", "", "", false, false, false, false, TipoLog.LinearProcessamento);
 
                 ConfiguracaoWSLinear wsLinearConfig = new ConfiguracaoWSLinear();
  
@@ -92,7 +92,7 @@ namespace MideZo.Modules.Processamentos.WSLinear
                             // whole run.
                             dadosProcessamento.Loja = int.Parse(emp_codigo.Emp_Codigo);
        
-                            new RegStatusRejeitado(TipoLog.Error).Executar(dadosProcessamento, manual:true);
+                            new RegStatusRejeitado(TipoLog.LinearProcessamento).Executar(dadosProcessamento, manual:true);
                         }
                     }
                 }

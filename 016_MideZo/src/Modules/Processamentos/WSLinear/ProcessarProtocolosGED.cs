@@ -20,7 +20,7 @@ namespace MideZo.Modules.Processamentos.WSLinear
 
         public override GrupoProcessamento Grupo()
         {
-            return GrupoProcessamento.LinearWS;
+            return GrupoProcessamento.WsLinear;
         }
 
         public override void OnConfigure()
@@ -28,7 +28,7 @@ namespace MideZo.Modules.Processamentos.WSLinear
             base.OnConfigure();
             Habilitado = true;
             Continuo = false;
-            Periodicidade = Periodicidade.Diario;
+            Periodicidade = Periodicidade.Segundos;
             // The only WSLinear module here left Configuravel. All the others set it to false.
             Configuravel = true;
             Intervalo = 60*60; // 1hr
@@ -49,7 +49,7 @@ namespace MideZo.Modules.Processamentos.WSLinear
         {
             try
             {
-                EvneNex.Util.CriarLog($"Iniciando processamento Linear Monitor (${Id()})", "", "", false, false, false, false, TipoLog.Debug);
+                EvneNex.Util.CriarLog($"Iniciando processamento Linear Monitor (${Id()})", "", "", false, false, false, false, TipoLog.LinearProcessamento);
 
                 ConfiguracaoWSLinear wsLinearConfig = new ConfiguracaoWSLinear();
  

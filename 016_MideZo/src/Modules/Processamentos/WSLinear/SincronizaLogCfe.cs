@@ -22,7 +22,7 @@ namespace MideZo.Modules.Processamentos.WSLinear
 
         public override GrupoProcessamento Grupo()
         {
-            return GrupoProcessamento.LinearWS;
+            return GrupoProcessamento.WsLinear;
         }
 
         public override void OnConfigure()
@@ -30,7 +30,7 @@ namespace MideZo.Modules.Processamentos.WSLinear
             base.OnConfigure();
             Habilitado = true;
             Continuo = false;
-            Periodicidade = Periodicidade.Diario;
+            Periodicidade = Periodicidade.Segundos;
             Configuravel = false;
             Intervalo = 60*60*12; // a cada 12hrs
             IntervaloErro = 60*60*12; // 12 hrs
@@ -41,7 +41,7 @@ namespace MideZo.Modules.Processamentos.WSLinear
         {
             try
             {
-                EvneNex.Util.CriarLog($"Iniciando processamento Linear Monitor (${Id()})", "", "", false, false, false, false, TipoLog.Debug);
+                EvneNex.Util.CriarLog($"Iniciando processamento Linear Monitor (${Id()})", "", "", false, false, false, false, TipoLog.LinearProcessamento);
 
                 // These two entries are the whole input to TrProcessarDivergencias_WS_LogCFe:
                 // iTipoProc fixed at 1, and a "dadosTX" key holding null. Keep both keys spelled

@@ -27,7 +27,7 @@ namespace MideZo.Modules.Processamentos.WSLinear
 
         public override GrupoProcessamento Grupo()
         {
-            return GrupoProcessamento.WSLinear;
+            return GrupoProcessamento.WsLinear;
         }
 
         public override void OnConfigure()
@@ -35,7 +35,7 @@ namespace MideZo.Modules.Processamentos.WSLinear
             base.OnConfigure();
             Habilitado = false;
             Continuo = false;
-            Periodicidade = Periodicidade.Segundo;
+            Periodicidade = Periodicidade.Segundos;
             Configuravel = false;
             // 7200 s = 2 h. IntervaloErro repeats it, so a failed run waits as long as a good one.
             Intervalo = 7200;
@@ -61,7 +61,7 @@ namespace MideZo.Modules.Processamentos.WSLinear
                 {
                     // A disabled web service is raised as an error, so the run shows as a failure
                     // rather than as a quiet success.
-                    throw new MonitorException("WSLinear não habilitado.", MonitorExceptionEnum.Types.Error);
+                    throw new MonitorException("WSLinear não habilitado.", MonitorExceptionEnum.Types.Erro);
                 }
 
                 return true;

@@ -30,7 +30,7 @@ namespace MideZo.Modules.Processamentos.WmsQuebec
                     if (Helper.RecuperarParametro<int>("WMS_INTEGRACAO_EXTERNA") != 1)
                     {
                         throw new MonitorException("Parâmetro WMS_INTEGRACAO_EXTERNA igual a 0 (Zero)",
-                                                   MonitorExceptionEnum.Types.Error);
+                                                   MonitorExceptionEnum.Types.Erro);
                     }
 
                     // Atualiza runs only when Processar returns true. Every exception is recorded

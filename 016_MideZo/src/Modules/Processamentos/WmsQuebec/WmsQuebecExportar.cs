@@ -24,7 +24,7 @@ namespace MideZo.Modules.Processamentos.WmsQuebec
             base.OnConfigure();
             Habilitado = true;
             Continuo = false;
-            Periodicidade = Periodicidade.Segundo;
+            Periodicidade = Periodicidade.Segundos;
             Configuravel = false;
             // 900 s = 15 min between runs. The first run is set one day after configuration.
             Intervalo = 900;

@@ -25,7 +25,7 @@ namespace MideZo.Modules.Processamentos.WmsQuebec
             base.OnConfigure();
             Habilitado = true;
             Continuo = false;
-            Periodicidade = Periodicidade.Segundo;
+            Periodicidade = Periodicidade.Segundos;
             Configuravel = false;
             Intervalo = 900;
             IntervaloErro = 0;

@@ -20,7 +20,7 @@ namespace MideZo.Modules.Processamentos.ZenbeZo
 
         public override GrupoProcessamento Grupo()
         {
-            return GrupoProcessamento.Comunicacao;
+            return GrupoProcessamento.Interno;
         }
 
         public override void OnConfigure()
@@ -28,7 +28,7 @@ namespace MideZo.Modules.Processamentos.ZenbeZo
             base.OnConfigure();
             Habilitado = true;
             Continuo = false;
-            Periodicidade = Periodicidade.SEGUNDOS;
+            Periodicidade = Periodicidade.Segundos;
             Configuravel = false;
             // 21600 seconds is 6 hours, and the interval after an error is the same.
             Intervalo = 21600;

@@ -1,4 +1,4 @@
-using GerenciadorServicos;
+using static MideZo.GerenciadorServicos;
 using ZenriVan.DatabaseLoggers;
 using ZenriVan.Factories.Mercafacil;
 using ZenriVan.Interfaces;

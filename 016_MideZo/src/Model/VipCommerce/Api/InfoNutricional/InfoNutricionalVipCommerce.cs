@@ -5,7 +5,6 @@ using System;
 using System.Data;
 using System.Net.Http;
 using System.Runtime.Serialization;
-using EvneNex.BO;
 using EvneNex.DB;
 
 namespace MideZo.Model.VipCommerce.Api.InfoNutricional
@@ -137,7 +136,7 @@ namespace MideZo.Model.VipCommerce.Api.InfoNutricional
                                $" LEFT JOIN informacoes_nutricionais_enviados_api_vipcommerce d ON d.codigo_informacao_nutricional = b.codigo" +
                                $" WHERE a.es1_cod = {CodigoProduto}" +
                                $" GROUP BY a.es1_cod";
-                using (IDbConnection conn = DBHelper.ConexaoBD(BancoConexao.MySQL))
+                using (IDbConnection conn = DBHelper.ConexaoBD(BancoConexao.velrivel))
                 using (IDataReader dr = DBHelper.RecuperaReader(query, conn))
                 {
                     // With no row, CodigoInformacaoNutricional stays 0 and Integrar sends nothing.

@@ -68,7 +68,7 @@ namespace MideZo.Model.VipCommerce.Api.Mercadologico
             var strSql = $"select b.codigo_vipcommerce from st_secao_web a " +
                          $"inner join departamentos_enviados_api_vipcommerce b on a.codigo_dep = b.codigo " +
                          $"where a.codigo = {RecuperaCodigoSecao(codigoCategoria)}";
-            using (var conn = DBHelper.ConexaoBD(BancoConexao.Magic))
+            using (var conn = DBHelper.ConexaoBD(BancoConexao.velrivel))
             {
                 using (var rs = DBHelper.RecuperaReader(strSql, conn))
                 {
@@ -83,7 +83,7 @@ namespace MideZo.Model.VipCommerce.Api.Mercadologico
         private int RecuperaCodigoSecao(int codigoCategoria)
         {
             var strSql = $"select codigo_sec from {NomeTabela} where codigo = {codigoCategoria}";
-            using (var conn = DBHelper.ConexaoBD(BancoConexao.Magic))
+            using (var conn = DBHelper.ConexaoBD(BancoConexao.velrivel))
             {
                 using (var rs = DBHelper.RecuperaReader(strSql, conn))
                 {
@@ -104,7 +104,7 @@ namespace MideZo.Model.VipCommerce.Api.Mercadologico
             var strSql = $"select codigo_vipcommerce from {NomeTabela} a " +
                          $"inner join secoes_enviados_api_vipcommerce b on a.codigo_sec = b.codigo " +
                          $"where a.codigo = {codigoCategoria}";
-            using (var conn = DBHelper.ConexaoBD(BancoConexao.Magic))
+            using (var conn = DBHelper.ConexaoBD(BancoConexao.velrivel))
             {
                 using (var rs = DBHelper.RecuperaReader(strSql, conn))
                 {

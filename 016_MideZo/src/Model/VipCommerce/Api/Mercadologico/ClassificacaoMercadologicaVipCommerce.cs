@@ -55,7 +55,7 @@ namespace MideZo.Model.VipCommerce.Api.Mercadologico
             {
                 List<ClassificacaoMercadologicaVipCommerce> list = new List<ClassificacaoMercadologicaVipCommerce>();
                 string strSql = $"SELECT b.id, a.codigo, a.descricao, a.ativo, b.descricao, if(b.codigo_vipcommerce is null, 0, b.codigo_vipcommerce) as codigo_vipcommerce\r\n                                  FROM {NomeTabela} a\r\n                                  LEFT JOIN {NomeTabelaEnviados} b ON a.codigo = b.codigo\r\n                                  WHERE (b.descricao IS NULL OR (a.descricao <> b.descricao)) OR (b.ativo IS NULL OR (a.ativo <> b.ativo)) \r\n                                  ORDER BY a.codigo";
-                using (var conn = DBHelper.ConexaoBD(BancoConexao.Magic))
+                using (var conn = DBHelper.ConexaoBD(BancoConexao.velrivel))
                 {
                     using (var rs = DBHelper.RecuperaReader(strSql, conn))
                     {

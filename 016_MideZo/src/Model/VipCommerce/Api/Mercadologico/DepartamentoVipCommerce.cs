@@ -4,7 +4,6 @@ using MideZo.Model.VipCommerce.Api.RequisicaoHttp;
 using LinearMonitorCommons.Model;
 using Newtonsoft.Json;
 using EvneNex.DB;
-using EvneNex.Service;
 
 namespace MideZo.Model.VipCommerce.Api.Mercadologico
 {

@@ -65,7 +65,7 @@ namespace MideZo.Model.VipCommerce.Api.Mercadologico
             var strSql = $"select b.codigo_vipcommerce from {NomeTabela} a " +
                          $"inner join departamentos_enviados_api_vipcommerce b on a.codigo_dep = b.codigo " +
                          $"where a.codigo = {codigoSecao}";
-            using (var conn = DBHelper.ConexaoBD(BancoConexao.Magic))
+            using (var conn = DBHelper.ConexaoBD(BancoConexao.velrivel))
             {
                 using (var rs = DBHelper.RecuperaReader(strSql, conn))
                 {

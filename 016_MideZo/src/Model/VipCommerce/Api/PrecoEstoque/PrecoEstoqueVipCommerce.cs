@@ -7,7 +7,6 @@ using System.Data;
 using System.Linq;
 using System.Net.Http;
 using System.Runtime.Serialization;
-using EvneNex.BO;
 using EvneNex.DB;
 
 namespace MideZo.Model.VipCommerce.Api.PrecoEstoque
@@ -100,7 +99,7 @@ namespace MideZo.Model.VipCommerce.Api.PrecoEstoque
                                $" LEFT JOIN precos_estoques_enviados_api_vipcommerce c ON c.codigo_produto = a.es1_cod AND c.codigo_empresa = a.es1_empresa" +
                                $" WHERE a.es1_cod = {codigoProduto} and a.es1_empresa in ({FilialVipCommerce.RecuperaEmpresasConfiguradas()})" +
                                $" GROUP BY a.es1_cod, a.es1_empresa";
-                using (IDbConnection conn = DBHelper.ConexaoBD(BancoConexao.MySQL))
+                using (IDbConnection conn = DBHelper.ConexaoBD(BancoConexao.velrivel))
                 using (IDataReader dr = DBHelper.RecuperaReader(query, conn))
                 {
                     while (dr.Read())

@@ -5,7 +5,7 @@ using System.Text;
 using System.Web.Http;
 using MideZo.Core;
 using EvneNex.DB;
-using EvneNex.Repositorio;
+using static EvneNex.Repositorio;
 
 namespace MideZo.Model.VipCommerce.Api.RequisicaoHttp
 {

@@ -4,7 +4,7 @@ using System.Reflection;
 using LinearMonitorCommons;
 using LinearMonitorCommons.Model;
 using EvneNex.DB;
-using EvneNex.Repositorio;
+using static EvneNex.Repositorio;
 
 namespace MideZo.Model.VipCommerce.Api.RequisicaoHttp
 {
@@ -40,7 +40,7 @@ namespace MideZo.Model.VipCommerce.Api.RequisicaoHttp
                              $"                                '{response.RequestMessage.Method.Method}',\r\n" +
                              $"                                '{response.Content.ReadAsStringAsync().Result.Replace("\\", "\\\\").Replace("'", "*").Replace('\n', ' ')}'\r\n" +
                              $"                                );";
-                using (var conn = DBHelper.ConexaoBD(BancoConexao.Magic))
+                using (var conn = DBHelper.ConexaoBD(BancoConexao.velrivel))
                 {
                     DBHelper.ExecutaInstrucaoSQL(strSql, conn, false, -1);
                     

@@ -65,7 +65,7 @@ namespace MideZo.Model.VipCommerce.Api.UnidadeMedida
                 string strSql = "SELECT b.id, a.tab_cod, a.tab_desc, if(b.codigo_vipcommerce is null, 0, b.codigo_vipcommerce) as codigo_vipcommerce FROM st_um a " +
                                 "LEFT JOIN unidades_enviados_api_vipcommerce b ON a.tab_cod = b.sigla " +
                                 "WHERE b.id IS NULL OR(a.tab_desc<> b.descricao)";
-                using (var conn = DBHelper.ConexaoBD(BancoConexao.Magic))
+                using (var conn = DBHelper.ConexaoBD(BancoConexao.velrivel))
                 {
                     using (var rs = DBHelper.RecuperaReader(strSql, conn))
                     {
@@ -177,7 +177,7 @@ namespace MideZo.Model.VipCommerce.Api.UnidadeMedida
             {
                 var strSql =
                     "select codigo_vipcommerce from unidades_enviados_api_vipcommerce where sigla = '" + um?.Replace("\\", "\\\\").Replace("'", "''") + "'";
-                using (var conn = DBHelper.ConexaoBD(BancoConexao.Magic))
+                using (var conn = DBHelper.ConexaoBD(BancoConexao.velrivel))
                 {
                     using (var rs = DBHelper.RecuperaReader(strSql, conn))
                     {

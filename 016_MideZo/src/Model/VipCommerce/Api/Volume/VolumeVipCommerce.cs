@@ -1,5 +1,5 @@
 using MideZo.Model.VipCommerce.Api.RequisicaoHttp;
-using MideZoCommons.Model;
+using LinearMonitorCommons.Model;
 using Newtonsoft.Json;
 using System;
 using System.Collections.Generic;
@@ -59,7 +59,7 @@ namespace MideZo.Model.VipCommerce.Api.Volume
                             WHERE b.es1_codbarra<> c.es1_codbarra AND(e.quantidade IS NULL OR (e.quantidade<> b.es1_qtvenda))
                             GROUP BY a.es1_cod";
 
-                using (var conexao = DBHelper.ConexaoBD(BancoConexao.MySQL))
+                using (var conexao = DBHelper.ConexaoBD(BancoConexao.velrivel))
                 {
                     using (var r = DBHelper.RecuperaReader(sql, conexao))
                     {

@@ -1,7 +1,7 @@
 #region Usings
 using MideZo.Model.SGWeb.AppPromocao;
-using MideZoCommons;
-using MideZoCommons.Model;
+using LinearMonitorCommons;
+using LinearMonitorCommons.Model;
 using System;
 using System.IO;
 using MideZo.Model;
@@ -38,7 +38,7 @@ namespace MideZo.Modules.Processamentos.SGWeb.AppPromocao
             base.OnConfigure();
             Habilitado = false;
             Continuo = false;
-            Periodicidade = Periodicidade.MINUTOS;
+            Periodicidade = Periodicidade.Segundos;
             Configuravel = true;
             Intervalo = 900;
             IntervaloErro = 0;

@@ -2,8 +2,8 @@
 using MideZo.Model;
 using MideZo.Model.SGWeb;
 using MideZo.Model.SGWeb.AppPromocao;
-using MideZoCommons;
-using MideZoCommons.Model;
+using LinearMonitorCommons;
+using LinearMonitorCommons.Model;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
 using System;
@@ -41,7 +41,7 @@ namespace MideZo.Modules.Processamentos.SGWeb.AppPromocao
             base.OnConfigure();
             Habilitado = false;
             Continuo = false;
-            Periodicidade = Periodicidade.MINUTOS;
+            Periodicidade = Periodicidade.Segundos;
             Configuravel = true;
             Intervalo = 7200;
             IntervaloErro = 0;
@@ -79,7 +79,7 @@ namespace MideZo.Modules.Processamentos.SGWeb.AppPromocao
                 {
                     throw new MonitorException(
             "{\"mensagem\": \"Dados para login na integração com o Linear App não configurados.\"}",
-            MonitorExceptionEnum.Types.SGWeb, -987651234);
+            MonitorExceptionEnum.Types.Alerta, -987651234);
                 }
             }
             catch

@@ -1,7 +1,7 @@
 #region Usings
 using MideZo.Model.SGWeb.Central;
-using MideZoCommons;
-using MideZoCommons.Model;
+using LinearMonitorCommons;
+using LinearMonitorCommons.Model;
 using System;
 #endregion
 
@@ -32,7 +32,7 @@ namespace MideZo.Modules.Processamentos.SGWeb.Central
             base.OnConfigure();
             Habilitado = false;
             Continuo = false;
-            Periodicidade = Periodicidade.MINUTOS;
+            Periodicidade = Periodicidade.Segundos;
             Configuravel = true;
             Intervalo = 35;
             IntervaloErro = 0;
@@ -68,7 +68,7 @@ namespace MideZo.Modules.Processamentos.SGWeb.Central
                 {
                     throw new MonitorException(
                     "{\"mensagem\": \"Dados para login na integração com o ErpLinear não configurados.\"}",
-                    MonitorExceptionEnum.Types.SGWeb, -987651234);
+                    MonitorExceptionEnum.Types.Alerta, -987651234);
                 }
 
             }

@@ -38,7 +38,7 @@ namespace MideZo.Modules.Processamentos.SGWeb.CotacaoWeb
         }
         public override GrupoProcessamento Grupo()
         {
-            return GrupoProcessamento.Contabilidade;
+            return GrupoProcessamento.SGWeb;
         }
 
         /// <summary>
@@ -48,7 +48,7 @@ namespace MideZo.Modules.Processamentos.SGWeb.CotacaoWeb
         {
             this.Habilitado = true;
             this.Continuo = false;
-            this.Periodicidade = Periodicidade.Cronometro;
+            this.Periodicidade = Periodicidade.Segundos;
             this.Configuravel = true;
             this.Intervalo = 60;
             this.IntervaloErro = 0;
@@ -80,14 +80,14 @@ namespace MideZo.Modules.Processamentos.SGWeb.CotacaoWeb
                         else
                         {
                             throw new MonitorException(@"{""mensagem"": ""Dados para login na integração com o ErpLinear não configurados.""}",
-                                   MonitorExceptionEnum.Types.Aviso,
+                                   MonitorExceptionEnum.Types.Alerta,
                                    -987651234);
                         }
                     }
                     else
                     {
                         throw new MonitorException(@"Parâmetro COTACAO_DIGITACAO_WEB = 0",
-                                    MonitorExceptionEnum.Types.Aviso,
+                                    MonitorExceptionEnum.Types.Alerta,
                                     -987654321);
                     }
                 }

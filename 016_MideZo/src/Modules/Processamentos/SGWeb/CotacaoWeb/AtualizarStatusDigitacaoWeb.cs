@@ -37,7 +37,7 @@ namespace MideZo.Modules.Processamentos.SGWeb.CotacaoWeb
         }
         public override GrupoProcessamento Grupo()
         {
-            return GrupoProcessamento.Contabilidade;
+            return GrupoProcessamento.SGWeb;
         }
 
         /// <summary>
@@ -47,7 +47,7 @@ namespace MideZo.Modules.Processamentos.SGWeb.CotacaoWeb
         {
             this.Habilitado = true;
             this.Continuo = false;
-            this.Periodicidade = Periodicidade.Cronometro;
+            this.Periodicidade = Periodicidade.Segundos;
             this.Configuravel = true;
             // Polls on a 10 interval, the shortest of these jobs, and is first due a day after
             // configuration.
@@ -77,14 +77,14 @@ namespace MideZo.Modules.Processamentos.SGWeb.CotacaoWeb
                         else
                         {
                             throw new MonitorException(@"{""mensagem"": ""Dados para login na integração com o ErpLinear não configurados.""}",
-                                   MonitorExceptionEnum.Types.Aviso,
+                                   MonitorExceptionEnum.Types.Alerta,
                                    -987651234);
                         }
                     }
                     else
                     {
                         throw new MonitorException(@"Parâmetro COTACAO_DIGITACAO_WEB = 0",
-                                    MonitorExceptionEnum.Types.Aviso,
+                                    MonitorExceptionEnum.Types.Alerta,
                                     -987654321);
                     }
                 }

@@ -1,9 +1,9 @@
 #region Usings
 using MideZo.Model.SGWeb.Cotacao;
-using MideZoCommons.Model;
+using LinearMonitorCommons.Model;
 using System;
 using System.IO;
-using MideZoCommons;
+using LinearMonitorCommons;
 using MideZo.Core.Model;
 using System.Reflection;
 using System.Runtime.Serialization;
@@ -40,7 +40,7 @@ namespace MideZo.Modules.Processamentos.SGWeb.CotacaoWeb
             base.OnConfigure();
             Habilitado = true;
             Continuo = false;
-            Periodicidade = Periodicidade.MINUTOS;
+            Periodicidade = Periodicidade.Segundos;
             Configuravel = true;
             Intervalo = 15;
             IntervaloErro = 0;
@@ -74,13 +74,13 @@ namespace MideZo.Modules.Processamentos.SGWeb.CotacaoWeb
                         {
                             throw new MonitorException(
                                "{\"mensagem\": \"Dados para login na integração com o ErpLinear não configurados.\"}",
-                               MonitorExceptionEnum.Types.SGWeb, -987651234);
+                               MonitorExceptionEnum.Types.Alerta, -987651234);
                         }
                     }
                     else
                     {
                         throw new MonitorException("Parâmetro COTACAO_DIGITACAO_WEB = 0",
-                                                    MonitorExceptionEnum.Types.SGWeb,
+                                                    MonitorExceptionEnum.Types.Alerta,
                                                     -987654321);
                     }
                 }

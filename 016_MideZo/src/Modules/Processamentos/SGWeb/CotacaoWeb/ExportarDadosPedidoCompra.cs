@@ -1,7 +1,7 @@
 #region Usings
 using MideZo.Model.SGWeb.Cotacao;
-using MideZoCommons;
-using MideZoCommons.Model;
+using LinearMonitorCommons;
+using LinearMonitorCommons.Model;
 using System;
 using System.IO;
 using MideZo.Model;
@@ -39,7 +39,7 @@ namespace MideZo.Modules.Processamentos.SGWeb.CotacaoWeb
             base.OnConfigure();
             Habilitado = true;
             Continuo = false;
-            Periodicidade = Periodicidade.MINUTOS;
+            Periodicidade = Periodicidade.Segundos;
             Configuravel = true;
             Intervalo = 20;
             IntervaloErro = 0;
@@ -71,13 +71,13 @@ namespace MideZo.Modules.Processamentos.SGWeb.CotacaoWeb
                         {
                             throw new MonitorException(
                                "{\"mensagem\": \"Dados para login na integração com o ErpLinear não configurados.\"}",
-                               MonitorExceptionEnum.Types.SGWeb, -987651234);
+                               MonitorExceptionEnum.Types.Alerta, -987651234);
                         }
                     }
                     else
                     {
                         throw new MonitorException("Parâmetro COTACAO_DIGITACAO_WEB = 0",
-                                                    MonitorExceptionEnum.Types.SGWeb,
+                                                    MonitorExceptionEnum.Types.Alerta,
                                                     -987654321);
                     }
                 }

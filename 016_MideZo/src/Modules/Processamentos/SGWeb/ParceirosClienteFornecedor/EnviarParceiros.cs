@@ -3,7 +3,7 @@ using System.IO;
 using System.Reflection;
 
 using EvneNex.DB;
-using EvneNex.Repositorio;
+using static EvneNex.Repositorio;
 
 using Newtonsoft.Json;
 
@@ -31,14 +31,14 @@ namespace MideZo.Modules.Processamentos.SGWeb.ParceirosClienteFornecedor
 
 		public override GrupoProcessamento Grupo()
 		{
-			return GrupoProcessamento.Contabilidade;
+			return GrupoProcessamento.SGWeb;
 		}
 
 		public override void OnConfigure()
 		{
 			this.Habilitado = false;
 			this.Continuo = false;
-			this.Periodicidade = Periodicidade.Manual;
+			this.Periodicidade = Periodicidade.Segundos;
 			this.Configuravel = true;
 			this.Intervalo = 43200;
 			this.IntervaloErro = 43200;

@@ -1,7 +1,5 @@
 using System;
-using MideZo.Core.App;
 using MideZo.Core.Model;
-using MideZo.Core.Modules.Modulos;
 using MideZo.Model;
 using MideZo.Model.VipCommerce.Api;
 using MideZo.Model.VipCommerce.Api.Mercadologico;
@@ -32,7 +30,7 @@ namespace MideZo.Modules.Processamentos.VipCommerce.Api
 
 		public override GrupoProcessamento Grupo()
 		{
-			return GrupoProcessamento.EmpresaMonitor;
+			return GrupoProcessamento.VipCommerce;
 		}
 
 		public override bool ExecutaEmParalelo()
@@ -44,7 +42,7 @@ namespace MideZo.Modules.Processamentos.VipCommerce.Api
 		{
 			Habilitado = false;
 			Continuo = false;
-			Periodicidade = Periodicidade.Manual;
+			Periodicidade = Periodicidade.Segundos;
 			Configuravel = true;
 			Intervalo = 600;
 			IntervaloErro = 600;
@@ -165,7 +163,7 @@ namespace MideZo.Modules.Processamentos.VipCommerce.Api
 				else
 				{
 					throw new MonitorException("Não existe configuração para a API VipCommerce em Utilitários> Integrações> Cadastro de Configuração.",
-						MonitorExceptionEnum.Types.Aviso,
+						MonitorExceptionEnum.Types.Alerta,
 						-987654321);
 				}
 			}
