@@ -9,7 +9,7 @@ using EvneNex.DB;
 
 namespace MideZo
 {
-    public class Monitor : ServiceBase
+    public partial class Monitor : ServiceBase
     {
         GerenciaProcessos process;
 

@@ -25,6 +25,16 @@ namespace MideZo.Core.Model
 
         private const string CamposSelect = "p.id_processamento, p.referencia_classe,p.periodicidade, p.intervalo, p.descricao, p.data_proxima_execucao, p.habilitado, p.msg, p.data_hora_erro, p.data_hora_ultima_execucao, p.hora_prevista_execucao, p.configuravel, p.execucao_imediata, p.possui_erro, p.running, p.executa_em_paralelo";
 
+        /// <summary>
+        /// Ids of the processings kept in this assembly, and of the update download (AtualizaSistema).
+        /// </summary>
+        public enum Lista
+        {
+            EnvioDeMonitoramentos = 5,
+            RenovacaoLicenca = 27,
+            DownloadAtualizacaoLMonitor = 43
+        }
+
         public const int PROCESSAMENTO_SCANNTECH_PRODUTOS = 19;
         public const int PROCESSAMENTO_SCANNTECH_PROMOCOES = 20;
         public const int PROCESSAMENTO_SCANNTECH_VENDAS = 21;
@@ -199,7 +209,7 @@ namespace MideZo.Core.Model
         /// <summary>
         /// Retorna a referencia do grupo
         /// </summary>
-        public List<GrupoProcessamento> Grupos { get; set; }
+        public List<LinearMonitorCommons.Model.GrupoProcessamento> Grupos { get; set; }
 
         /// <summary>
         /// Indica se necessário dependencia do DorvaTro para realizar o processamento

@@ -11,7 +11,7 @@ namespace MideZo.Core.Modules.Processamentos {
     public abstract class BaseProcessamento {
         public abstract int Id();
         public abstract string Descricao();
-        public abstract GrupoProcessamento Grupo();
+        public abstract LinearMonitorCommons.Model.GrupoProcessamento Grupo();
 
         // Define o período	do processamento (hora, dia, mês..).
         public Periodicidade Periodicidade { get; set; }

@@ -56,6 +56,8 @@ namespace MideZo.Modules.Processamentos.IntegracaoKaizen
             PrevisaoExecucao = DateTime.Now;
         }
 
+        public override bool Processar() => _kaizenService.ProcessarInventariosKaizen();
+
         public override void Executar(Processamento processamento)
         {
             try

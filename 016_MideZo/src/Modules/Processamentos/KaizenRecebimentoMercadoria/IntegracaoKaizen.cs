@@ -36,6 +36,8 @@ namespace MideZo.Modules.Processamentos.KaizenRecebimentoMercadoria
             this.PrevisaoExecucao = DateTime.Now;
         }
 
+        public override bool Processar() => Helper.RecuperarParametro<int>("NFE_ENTRADA_PENDENTE") == 1 && _kaizenService.ProcessarNotasPendentes();
+
         public override void Executar(Processamento processamento)
         {
             try

@@ -1,0 +1,84 @@
+-- 016_MideZo monitor service: its own tables (final shape of what Migration/Scripts build; the
+-- scripts that add these columns again count as done) and the ERP tables its jobs read.
+CREATE TABLE IF NOT EXISTS monitor_processamentos (
+  id_processamento int(10) NOT NULL DEFAULT 0,
+  descricao varchar(100) NULL DEFAULT NULL,
+  periodicidade smallint(1) NULL DEFAULT NULL,
+  hora_prevista_execucao time NULL DEFAULT NULL,
+  data_proxima_execucao date NULL DEFAULT NULL,
+  data_hora_ultima_execucao datetime NULL DEFAULT NULL,
+  referencia_classe varchar(255) NULL DEFAULT NULL,
+  possui_erro smallint(1) NOT NULL DEFAULT 0,
+  msg text NOT NULL,
+  data_hora_erro datetime NULL,
+  intervalo int NOT NULL DEFAULT 0,
+  habilitado smallint(1) NOT NULL DEFAULT 1,
+  intervalo_erro int(11) NOT NULL DEFAULT 0,
+  continuo smallint(1) NOT NULL DEFAULT 0,
+  configuravel smallint(1) NOT NULL DEFAULT 0,
+  execucao_imediata smallint(1) NOT NULL DEFAULT 0,
+  grupo_processamento_id int NOT NULL DEFAULT 0,
+  running smallint(1) NOT NULL DEFAULT 0,
+  possui_dependencia_dorvatro smallint(1) NOT NULL DEFAULT 0,
+  versao_minima_dorvatro int NULL DEFAULT NULL,
+  executa_em_paralelo smallint(1) NOT NULL DEFAULT 1,
+  PRIMARY KEY (id_processamento)
+) COLLATE='latin1_swedish_ci';
+
+CREATE TABLE IF NOT EXISTS monitor_tarefas (
+  id_tarefa int(10) NOT NULL,
+  periodicidade int(10) NULL DEFAULT NULL,
+  comando longtext NOT NULL,
+  campos_retorno longtext NOT NULL,
+  data_execucao datetime NULL DEFAULT NULL,
+  data_prox_execucao datetime NULL DEFAULT NULL,
+  executado smallint(1) NOT NULL DEFAULT 0,
+  condicao longtext NULL,
+  erro_executacao longtext NULL,
+  data_retorno datetime NULL DEFAULT NULL,
+  retornado smallint(1) NOT NULL DEFAULT 0,
+  erro_retorno longtext NULL,
+  estrutura smallint(1) NULL DEFAULT NULL,
+  api_uri longtext NULL,
+  operacao smallint(1) NULL DEFAULT NULL,
+  tipo_execucao smallint(1) NULL DEFAULT NULL,
+  msg_retorno longtext NULL,
+  PRIMARY KEY (id_tarefa)
+) COLLATE='latin1_swedish_ci';
+
+CREATE TABLE IF NOT EXISTS monitor_grupo_processamentos (
+  id int NOT NULL DEFAULT 1 PRIMARY KEY,
+  descricao varchar(255)
+);
+
+CREATE TABLE IF NOT EXISTS relacao_grupo_processamento_monitor_processamento (
+  id int AUTO_INCREMENT PRIMARY KEY,
+  id_processamento int NOT NULL DEFAULT 0,
+  id_grupo_processamento int NOT NULL DEFAULT 0
+);
+
+CREATE TABLE IF NOT EXISTS migration (
+  id MEDIUMINT(9) NOT NULL,
+  versao VARCHAR(50) NOT NULL DEFAULT '',
+  executado INT(11) NOT NULL DEFAULT 1,
+  msg longtext NOT NULL,
+  PRIMARY KEY (id)
+) COMMENT='Tabela para controlar execução dos scripts do Linear Monitor' COLLATE='latin1_swedish_ci';
+
+CREATE TABLE IF NOT EXISTS help_gman (
+  id INT(10) NOT NULL AUTO_INCREMENT,
+  token VARCHAR(255) NOT NULL DEFAULT '',
+  server_key VARCHAR(255) NOT NULL DEFAULT '',
+  active SMALLINT(1) NOT NULL DEFAULT 0,
+  running SMALLINT(1) NOT NULL DEFAULT 0,
+  server_name VARCHAR(50) NOT NULL DEFAULT '',
+  permissions VARCHAR(50) NOT NULL DEFAULT '',
+  enabled SMALLINT(1) NOT NULL DEFAULT 0,
+  customer_id VARCHAR(14) NULL DEFAULT NULL,
+  serverkey_type INT(5) NOT NULL DEFAULT 0,
+  service_environment VARCHAR(50) NOT NULL DEFAULT '',
+  health_check_started_at DATETIME NULL DEFAULT NULL,
+  health_check_enabled SMALLINT(1) NOT NULL DEFAULT 0,
+  version VARCHAR(50) NOT NULL DEFAULT '0',
+  PRIMARY KEY (id)
+) COLLATE='latin1_swedish_ci';
