@@ -6,8 +6,6 @@ using LinearMonitorCommons.Model;
 using EvneNex.DB;
 using System.Reflection;
 using System.Text;
-using EvneNex.Web;
-using EvneNex.Web.Util;
 using MideZo.Core.Model.Health;
 using Helper = LinearMonitorCommons.Helper;
 

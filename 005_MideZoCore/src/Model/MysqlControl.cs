@@ -2,7 +2,6 @@ using System;
 using System.Data;
 using LinearMonitorCommons.Model;
 using EvneNex.DB;
-using EvneNex.Web.Util;
 using System.Collections.Generic;
 
 namespace MideZo.Core.Model
