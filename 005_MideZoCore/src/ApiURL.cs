@@ -94,7 +94,8 @@ namespace MideZo.Core
 
         private static string GetHost()
         {
-            return "api.monitor.example";
+            // MIDEZO_API_HOST (host[:port]) points the central API at another address, e.g. a local stand-in.
+            return System.Environment.GetEnvironmentVariable("MIDEZO_API_HOST") ?? "api.monitor.example";
         }
     }
 }
