@@ -11,7 +11,6 @@ using EvneNex.Model;
 using EvneNex.DB;
 using GalnoNor.Services;
 using GalnoNor.Models;
-using CydeRo.Model.Services;
 using System.Threading;
 using System.Data;
 using System.Threading.Tasks;

@@ -7,7 +7,6 @@ using GalnoNor;
 using EvneNex;
 using EvneNex.Model;
 using EvneNex.DB;
-using EvneNex.Forms;
 
 namespace CydeRo
 {

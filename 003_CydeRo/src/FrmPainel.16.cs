@@ -1,4 +1,3 @@
-using LinearNfeProcessamento;
 using Microsoft.VisualBasic.CompilerServices;
 using System;
 using System.Drawing.Drawing2D;
@@ -6,10 +5,7 @@ using System.Windows.Forms;
 using CydeRo.Model;
 using EvneNex;
 using EvneNex.DB;
-using EvneNex.Entidades;
 using EvneNex.Model;
-using EvneNex.OpenXML;
-using EvneNex.SpedContabilidade;
 
 namespace CydeRo
 {

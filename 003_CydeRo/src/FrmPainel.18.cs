@@ -1,4 +1,3 @@
-using RenveLio.Classes;
 using LinearTransportador;
 using Newtonsoft.Json;
 using System;

@@ -7,18 +7,12 @@ using EvneNex.Model;
 using CydeRo.Model.Processamentos.ProcessamentoRegistros;
 using System.Threading.Tasks;
 using System.Net;
-using EvneNex.Model.SAT;
 using System.Linq;
 using static CydeRo.Model.ProcessamentosAutomaticos;
 using System.Drawing;
-using static CydeRo.Interfaces.IFrmPainel;
 using LinearTransportador;
 using RenveLio.Entities;
-using RenveLio.Model.Enums.ProvedorAutorizacao;
-using CydeRo.Model.SAT;
 using EvneNex.DB;
-using static CydeRo.Model.ItensMonitorPDV;
-using static EvneNex.Model.enumCydeRo;
 
 namespace CydeRo
 {

@@ -5,16 +5,12 @@ using System.Windows.Forms;
 using CydeRo.Model;
 using EvneNex;
 using EvneNex.Model;
-using EvneNex.XML;
 using static EvneNex.Util;
 
 namespace CydeRo
 {
     public partial class FrmPainel : Form
     {
-        [DllImport("LinearSegurancaTeste.dll", EntryPoint = "SenhaLinear", ExactSpelling = true, CharSet = CharSet.Auto)]
-        private static extern string SenhaLinear();
-
         /// <summary>
         /// Access is refused when _validaEmpCFe equals 59. Otherwise a password must match the one
         /// that LinearSeguranca generates for the current date before the service is asked to
@@ -139,21 +135,5 @@ namespace CydeRo
                 CarregaCampos_ManutencaoRegistros(tipoManutencaoRegistros.tmrCorrigirTipoDocumento);
         }
 
-        #region Campos e Propriedades
-
-        private TextBox txtResult;
-        private CheckedListBox chkProcCaixas;
-        private GroupBox gbProcRegistros;
-        private ComboBox cboFilialProc;
-        private RadioButton rbRecArquivos;
-        private RadioButton rbProcRegistros;
-        private GroupBox gbRecriarArquivos;
-        private Label lblProcCaixas;
-        private DataGridViewTextBoxColumn xMotivo;
-        private Button btnCancelProcessar;
-        private GroupBox gbSalvarLogs;
-        private object sender;
-        private EventArgs e;
-        #endregion
     }
 }

@@ -9,6 +9,7 @@ using System.Windows.Forms;
 using CydeRo.Model;
 using EvneNex;
 using EvneNex.Model;
+using ExportacaoXML = CydeRo.Model.ExportacaoXML;
 
 namespace CydeRo
 {

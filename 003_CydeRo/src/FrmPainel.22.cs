@@ -10,14 +10,11 @@ namespace CydeRo
     using System.Threading.Tasks;
     using System.Windows.Forms;
     using CydeRo.Model;
-    using CydeRo.Model.ManipulacaoXML;
     using EvneNex;
     using EvneNex.Model;
     using EvneNex.DB;
-    using WSLinear.Properties;
     using Newtonsoft.Json.Linq;
     using Newtonsoft.Json;
-    using Linear.Arquivos;
     using GalnoNor;
 
     public partial class FrmPainel : Form

@@ -10,8 +10,6 @@ using EvneNex;
 using Util = EvneNex.Util;
 using EvneNex.Model;
 using System.Media;
-using static EvneNex.Model.ParametroModel;
-using WSLinear.Controller;
 
 namespace CydeRo
 {

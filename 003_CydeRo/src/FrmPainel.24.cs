@@ -3,30 +3,24 @@ using System.ComponentModel;
 using System.Text;
 using System.Timers;
 using System.Windows.Forms;
-using LinearDataBase;
 using RenveLio;
 using System.Drawing;
 using System.Data;
 using System.Collections.Generic;
 using System.Xml.Linq;
-using CyteDor;
 using Newtonsoft.Json;
 using System.Data.SqlClient;
 using RemoteViewing.Windows.Forms;
 using Microsoft.VisualBasic;
 using System.Security.Policy;
 using System.Runtime.InteropServices.ComTypes;
-using WSLinear.Logistica;
 using System.Security.Cryptography;
 using System.Security.Cryptography.X509Certificates;
-using EvneNex.Models;
 #pragma warning disable IDE0060, CS0169
 using System.Net.Http;
 using Color = System.Drawing.Color;
-using CheckBox = EvneNex.Models.CheckBox;
 using Form = System.Windows.Forms.Form;
 using ProgressBar = System.Windows.Forms.ProgressBar;
-using WSLinear.Funcoes;
 
 
 namespace CydeRo

@@ -2,11 +2,9 @@ using System;
 using System.Collections.Generic;
 using System.IO;
 using System.Windows.Forms;
-using WSLinear.Base;
 using CydeRo.Model;
 using EvneNex;
 using EvneNex.Model;
-using static CydeRo.Model.clsConsultacadastro;
 using static CydeRo.Model.clsGeralPainel;
 
 namespace CydeRo

@@ -1,12 +1,8 @@
-using FastColoredTextBoxNS;
 using LinearEstruturaXML.NFE.BaseNF;
 using LinearEstruturaXML.NFE.BaseNF.Servicos.http.NFe;
 using ZenriVan;
-using RenveLio.Util.Service;
 using Microsoft.Win32;
 using Newtonsoft.Json;
-using RemoteViewing.Vnc.Server;
-using RemoteViewing.Vnc.Server.Video;
 using RemoteViewing.Windows.Forms;
 using System;
 using System.Collections.Generic;
@@ -18,58 +14,16 @@ using System.Threading;
 using System.Threading.Tasks;
 using System.Windows.Forms;
 using System.Xml;
-using WSLinear.Factory;
 using CydeRo.Interfaces;
 using CydeRo.Model;
 using EvneNex;
 using EvneNex.DB;
 using EvneNex.Model;
 using EvneNex.Model.DTOs;
-using EvneNex.Service;
 namespace CydeRo
 {
     public partial class FrmPainel : Form
     {
-        private mdlMetodosExternos _parametrosIniciais = null;
-
-        private EvneNex.Model.Empresa empresa;
-        private DataTable dtPages;
-        private object sender;
-        private EventArgs e;
-        private readonly IWSProcessosService _wsProcessosService;
-
-        private DataGridView DtgMonitor;
-        private System.Windows.Forms.Timer tTimer;
-        private ToolStripDropDownButton toolStripDropDownButton1;
-        private ToolStripMenuItem cancelarToolStripMenuItem;
-        private ToolStripMenuItem consultarStatusNFCeToolStripMenuItem;
-        private ToolStripMenuItem ResolverPendnete;
-        private ToolStripMenuItem reprocessamentoXMLToolStripMenuItem;
-        private ToolStripMenuItem processarContingênciasNFCeToolStripMenuItem;
-        private DataGridViewTextBoxColumn data;
-        private DataGridViewTextBoxColumn Caixa;
-        private DataGridViewTextBoxColumn RV;
-        private DataGridViewTextBoxColumn NumNFCe;
-        private DataGridViewTextBoxColumn modelo;
-        private DataGridViewTextBoxColumn Serie;
-        private DataGridViewTextBoxColumn Filial;
-        private DataGridViewTextBoxColumn tipo_arq;
-        private DataGridViewTextBoxColumn chavefe;
-        private DataGridViewTextBoxColumn xMotivo;
-        private DataGridViewTextBoxColumn id;
-        private CheckedListBox chkFilialList;
-        private string StrChaveNFe;
-        private int nLojaNFCe;
-        private int nCaixa;
-        private int iTipoArq;
-        private int iSerieNFCe;
-        private long lNumNFCe;
-        private long lNRV;
-        private string strDataRec;
-        private long idregistro;
-        private int UserCode = 0;
-        private int ReasonCode = 0;
-
         #region Painel NFCe
 
         #region Consultar Status NFCe

@@ -5,14 +5,11 @@ using System.Linq;
 using System.Threading.Tasks;
 using System.Windows.Forms;
 using System.Windows.Forms.DataVisualization.Charting;
-using CydeRo.Gadgets;
 using EvneNex;
 using EvneNex.Model;
 using CydeRo.Model;
-using CydeRo.Model.Streaming;
 using System.Drawing.Printing;
 using static CydeRo.Model.clsGeralPainel;
-using CydeRo.Forms.SATS.Carga;
 using System.Diagnostics;
 
 namespace CydeRo

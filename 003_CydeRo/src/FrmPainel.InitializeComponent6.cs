@@ -10,7 +10,6 @@ using LinearEstruturaXML.Classes.NFe;
 using LinearEstruturaXML.Serializer;
 using TaltaBex;
 using ZenriVan;
-using VelleTo.Classes;
 using VelleTo;
 using LinearTransportador;
 

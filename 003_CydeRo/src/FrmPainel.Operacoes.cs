@@ -10,7 +10,6 @@ using ZenriVan;
 using CydeRo.Model;
 using EvneNex;
 using EvneNex.DB;
-using EvneNex.Forms;
 using EvneNex.Model;
 
 namespace CydeRo

@@ -9,7 +9,6 @@ using ZenriVan;
 using CydeRo.Model;
 using EvneNex;
 using EvneNex.DB;
-using EvneNex.Forms;
 using EvneNex.Model;
 
 namespace CydeRo

@@ -1,13 +1,9 @@
 #region LinearCore Using's
 
 using LinearEstruturaXML;
-using ZenriVan.Entities;
 using TaltaBex;
 using RenveLio.Entities;
 using RemoteViewing.Vnc;
-using RemoteViewing.Vnc.Server;
-using RemoteViewing.Vnc.Server.Video;
-using RemoteViewing.Windows.Forms.Server;
 using System;
 using System.Collections.Concurrent;
 using System.Collections.Generic;
@@ -21,23 +17,16 @@ using System.Threading;
 using System.Threading.Tasks;
 using System.Windows.Forms;
 using System.Windows.Forms.DataVisualization.Charting;
-using WSLinear.Classe;
 using CydeRo.Model;
 using CydeRo.Model.ExportacaoXML;
-using WSLinear.Properties;
-using WSLinear.PainelWS;
 using EvneNex.Extensions;
-using EvneNex.Integracoes.ClassesJson.Response;
 using EvneNex.Model;
-using EvneNex.Repositorio;
+using static EvneNex.Repositorio;
 using Path = System.IO.Path;
 using Util = EvneNex.Util;
 using Timer = System.Timers.Timer;
 using LinearTransportador;
 using EvneNex;
-using RenveLio.DTO.Raiz;
-using RenveLio.DTO.SubDTO;
-using RenveLio.DTO.SubDTO.NFCe;
 #endregion
 
 

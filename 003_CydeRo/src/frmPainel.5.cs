@@ -1,4 +1,3 @@
-using FastColoredTextBoxNS;
 using LinearTransportador;
 using Microsoft.VisualBasic.ApplicationServices;
 using Newtonsoft.Json;
@@ -13,9 +12,7 @@ using System.Net.Http;
 using System.Windows.Forms;
 using CydeRo.Model;
 using EvneNex.DB;
-using EvneNex.Enum;
 using EvneNex.Model;
-using static EvneNex.Enum.ClasseEnum;
 using CodigoModelo = EvneNex.Model.CodigoModelo;
 using Util = EvneNex.Util;
 

@@ -4,7 +4,7 @@ using System.Collections.Generic;
 using System.Net;
 using System.Net.Http;
 using System.Net.Http.Headers;
-using EvneNex.Repositorio;
+using static EvneNex.Repositorio;
 
 namespace CydeRo.Model
 {

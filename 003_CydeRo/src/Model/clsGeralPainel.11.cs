@@ -13,7 +13,6 @@ namespace CydeRo.Model
     public partial class clsGeralPainel
     {
 
-        public object retWSTH = null;
         public int iQtdTentativas = 0;
         public clsGeralPainel()
         {

@@ -18,20 +18,6 @@ namespace CydeRo.Model
 {
     public partial class clsGeralPainel
     {
-        public object objTrRetorno;
-        public bool bWSLive;
-        public bool bContPend_Exec;
-        public Thread trWS;
-        /// <summary>
-        /// Static, so all instances share one timer and one set of contingency fields.
-        /// </summary>
-        public static System.Timers.Timer timerVerificaAPI;
-        public static int iContEnvio = 0;
-        public static DateTime Cont_TempororizadorContingencia;
-        public static String Cont_PDVTempororizadorContingencia;
-        public static bool Cont_Forcar_Temporario = false;
-
-        public static OptionsWarning clickWarnning;
         #region "Thread Status Operacional"
         public dynamic retWSTH = null;
         public void THDWsLinear(Object source, ElapsedEventArgs e)

@@ -1,9 +1,6 @@
 using LinearEstruturaXML.NFE.Utils;
-using RenveLio.Objetos;
 using Newtonsoft.Json;
-using RemoteViewing.Forms;
 using RemoteViewing.Vnc;
-using RemoteViewing.Vnc.Server;
 using System;
 using System.Collections.Generic;
 using System.Data;
@@ -13,15 +10,12 @@ using System.Text;
 using System.Threading;
 using EvneNex;
 using EvneNex.Model;
-using EvneNex.ViewModels;
 using ZenriVan;
-using EvneNex.Model.Enums;
+using static EvneNex.Model.Enums;
 using LinearEstruturaXML.NFE.Emissao;
 using LinearEstruturaXML.NFE.Emissao.Interfaces;
 using TaltaBex.Model;
-using ZenriVan.Emisison;
 using GalnoNor.Models;
-using GalnoNor.Singleton;
 
 namespace CydeRo.Model
 {

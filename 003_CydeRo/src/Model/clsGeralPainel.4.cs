@@ -1,7 +1,6 @@
 using LinearEstruturaXML.NFE.BaseNF.Servicos.ConsSitNFe;
 using LinearEstruturaXML.NFE.BaseNF.Transmissao.RetornoTransmissaoNFe;
 using VelleTo;
-using TaltaBex.Metodos.Models;
 using LinearTransportador;
 using Newtonsoft.Json;
 using System;

@@ -2,7 +2,6 @@ namespace CydeRo.Model
 {
     using VelleTo;
     using RenveLio;
-    using RenveLio.Model;
     using System;
     using System.Collections.Generic;
     using System.Data;

@@ -1,15 +1,11 @@
 using System;
 using System.Collections.Generic;
-using LinearConfigBanco;
-using WSLinear.Properties;
 using System.Net.NetworkInformation;
-using ProcessarProdutosLinear;
 using RenveLio;
 using ZenriVan;
 using Microsoft.VisualBasic;
 using Newtonsoft.Json.Serialization;
 using Newtonsoft.Json;
-using RemoteViewing.Vnc.Server;
 using EvneNex;
 using LinearEstruturaXML.NFE.BaseNF.Servicos.Status;
 using LinearEstruturaXML.NFE.Utils;

@@ -6,8 +6,6 @@ using System.IO;
 using Newtonsoft.Json;
 using EvneNex;
 using EvneNex.Model;
-using EvneNex.Server;
-using WSLinear.Watcher_NFCe.NFCe;
 using System.Data;
 using Newtonsoft.Json.Linq;
 

@@ -1,4 +1,3 @@
-using RemoteViewing;
 using System;
 using System.Collections.Generic;
 using System.Diagnostics;
@@ -12,7 +11,6 @@ using EvneNex;
 using EvneNex.DB;
 using EvneNex.Entities.Vendas;
 using EvneNex.Model;
-using WSRenveLio;
 
 namespace CydeRo.Model
 {

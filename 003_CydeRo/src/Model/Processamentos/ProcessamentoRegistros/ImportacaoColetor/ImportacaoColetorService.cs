@@ -6,8 +6,6 @@ using System.Drawing;
 using System.Linq;
 using System.Text;
 using System.Windows.Forms;
-using CydeRo.Model.ProcessamentoService;
-using CydeRo.Model.Services;
 using EvneNex;
 using EvneNex.DB;
 using EvneNex.DTO.Processamentos.ProcessamentoRegistros;
