@@ -2,7 +2,7 @@ using System;
 using System.Reflection;
 using EvneNex;
 using EvneNex.DB;
-using EvneNex.Repositorio;
+using static EvneNex.Repositorio;
 
 /// <summary>
 /// Rebuilds the repository copy of help_gman from the main database, keeping only rows whose

@@ -1,6 +1,5 @@
 using MideZo.Core;
 using MideZo.Core.Model;
-using MideZo.Core.Utilitarios;
 using MideZo.Model;
 using LinearMonitorCommons;
 using LinearMonitorCommons.Model;
@@ -8,7 +7,7 @@ using System;
 using System.Collections.Generic;
 using System.Reflection;
 using EvneNex.DB;
-using EvneNex.Repositorio;
+using static EvneNex.Repositorio;
 
 namespace MideZo
 {
