@@ -5,7 +5,7 @@ namespace EvneNex.Model
     /// <summary>
     /// Plain field holder; nothing here checks or defaults the values.
     /// </summary>
-    public class ConfigCydeRo
+    public class ConfigWSLinear
     {
         public bool Habilitado;
         public string base_url;

@@ -11,8 +11,6 @@ using System.Linq;
 using GalnoNor;
 using MideZo.Models;
 using RenveLio;
-using LinearEstruturaXML.NFE.BaseNF.Servicos.EventoCancelamento;
-using LinearEstruturaXML.NFE.Servicos.EventoCancelamento;
 
 namespace EvneNex.Model
 {

@@ -11,7 +11,6 @@ using System.Linq;
 using System.Xml;
 using System.Xml.Serialization;
 using EvneNex.Services;
-using VelleTo.Exp;
 using LinearEstruturaXML.NFE.BaseNF.Servicos.RecepcaoEvento;
 using Microsoft.Win32;
 

@@ -1,6 +1,5 @@
 using LinearEstruturaXML.NFE.BaseNF.Servicos.Autorizacao;
 using VelleTo;
-using VelleTo.NFeLib.Comum;
 using VelleTo.NFeLib.Funcoes;
 using VelleTo.NFeLib.WebService;
 using RenveLio;
@@ -49,9 +48,9 @@ namespace EvneNex.Services
                     return !bErro;
                 }
 
-                string digestValue = VelleTo.mdlGeral.GerarDigestValueXML(xmlSemAssinar.GetElementsByTagName("NFe").Item(0).InnerXml);
+                string digestValue = (string)VelleTo.mdlGeral.GerarDigestValueXML(xmlSemAssinar.GetElementsByTagName("NFe").Item(0).InnerXml);
 
-                XmlDocument nXmlDoc = new VelleTo.NFeLib.Funcoes.CertificadoDigital().Assinar(this.xmlSemAssinar, "infNFe", this.CertDigital, out this.xmlAssDig);
+                XmlDocument nXmlDoc = new VelleTo.NFeLib.Funcoes.CertificadoDigital().Assinar(this.xmlSemAssinar, "infNFe", this.CertDigital, ref this.xmlAssDig);
 
 
 

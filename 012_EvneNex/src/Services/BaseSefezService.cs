@@ -1,6 +1,4 @@
-using LinearEstruturaXML.NFE.BaseNF.Dados;
 using VelleTo;
-using VelleTo.NFeLib.Comum;
 using VelleTo.NFeLib.Funcoes;
 using System.Windows.Forms;
 using EvneNex.DB;

@@ -1,6 +1,5 @@
 using System;
 using System.Data;
-using LinearEstruturaXML.NFE.BaseNF.Servicos.ImportacaoXML.Envio;
 using EvneNex.Model;
 
 namespace EvneNex.Services
