@@ -1006,7 +1006,7 @@ ByVal FileSystemNameSize As Integer) As Long
         Next
 
         ' With tSoma 16 the quotient is 1, so tSoma becomes 16 - 11 = 5, the remainder.
-        P = Val(tSoma / 11)
+        P = tSoma \ 11
         tSoma = tSoma - P * 11
         Calcula_DV = 11 - tSoma
         If Calcula_DV >= 10 Then Calcula_DV = 0
