@@ -8,6 +8,15 @@ namespace EvneNex.DB
     {
         mysql,
         velrivel,
-        repositorio
+        repositorio,
+        help_gman,
+        // Bases das integrações (ZenriVan): no servidor da loja, a mesma base velrivel
+        PDV = velrivel,
+        Emporium = velrivel,
+        DBLinear = velrivel,
+        local = velrivel,
+        BDDados = velrivel,
+        Gpos = velrivel,
+        Remoto = velrivel
     }
 }

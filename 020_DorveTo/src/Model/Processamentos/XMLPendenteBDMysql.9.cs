@@ -6,12 +6,12 @@ namespace DorveTo.Model.Processamentos {
     using System.IO;
     using System.Xml;
     using CydeRo.Entities;
-    using DorveTo.Model.Transportador;
+    using static DorveTo.Model.Transportador;
     using EvneNex;
     using EvneNex.Model;
 
-    public static class XMLPendenteBDMysql {
-        private static bool GravarWSArqs_CancNFe(string _strXML, System.Xml.XmlDocument _xmlDoc, dynamic _objXML, System.IO.FileInfo _arquivo, ref WsLinearArqs _wsArqs, string _cod_sit, ref string _erros) {
+    public static partial class XMLPendenteBDMysql {
+        private static bool GravarWSArqs_CancNFe(string _strXML, System.Xml.XmlDocument _xmlDoc, dynamic _objXML, System.IO.FileInfo _arquivo, ref CydeRoArqs _wsArqs, string _cod_sit, ref string _erros) {
             try {
                 int caixa;
                 // TryParse leaves caixa at 0 on failure, so any name not ending in three digits is
