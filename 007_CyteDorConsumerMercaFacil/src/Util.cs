@@ -10,7 +10,8 @@ namespace CyteDor
     {
         CyteDor,
         Integracao,
-        Erro
+        Erro,
+        Xml
     }
 
     /// <summary>
@@ -37,6 +38,15 @@ namespace CyteDor
             catch (Exception)
             {
             }
+        }
+
+        /// <summary>
+        /// The till's form of the call (VelleTo): the flags are the till's log options and the
+        /// line goes to the file of tipoLog.
+        /// </summary>
+        public static void CriarLog(string mensagem, string classe, string metodo, bool principal, bool trataErro, bool rejeicao, bool logSG, TipoLog tipoLog, bool logServidor = false)
+        {
+            CriarLog(mensagem, classe, metodo, tipoLog);
         }
 
         /// <summary>

@@ -34,7 +34,7 @@ Partial Public Class clsNFCe
                            Optional clsEmp As Object = Nothing,
                           Optional strCX As String = "",
                           Optional bWsLinear As Boolean = False,
-                          Optional wsArqs As WsLinearArqs = Nothing,
+                          Optional wsArqs As CydeRoArqs = Nothing,
                           Optional ByVal wsService As Object = Nothing,
                           Optional ByVal cn As System.Data.IDbConnection = Nothing,
                           Optional ByVal strNFCeLayout As String = "",
@@ -243,7 +243,7 @@ Partial Public Class clsNFCe
                             Else
                                 ' A regional settings failure is routed to erro with status 9022.
                                 ' statusServico is set so that the error branch runs.
-                                If Not WsLinearArqs.RegionalWindowsOptions() Then
+                                If Not CydeRoArqs.RegionalWindowsOptions() Then
                                     iCStat = 9022
                                     wsxMotivo = "Configuração de opção regional incorreta"
                                     statusServico = wsxMotivo
@@ -349,7 +349,7 @@ mnd:
                                     ' YY, MM, 1), not by dtEmiss.
                                     destination = New DateTime(Val("20" & Mid(strProtEnvio, 3, 2)), Val(Mid(strProtEnvio, 5, 2)), 1)
 
-                                    wsArqs = New WsLinearArqs(destination, cn)
+                                    wsArqs = New CydeRoArqs(destination, cn)
                                     wsArqs.ChaveNFe = strProtEnvio
 
                                     ' A new key gets a full insert. An existing record only
@@ -402,7 +402,7 @@ mnd:
                                             SalvarXML(cUF, AppPath & "\NFCe\PendenteProcessamento\LJ" & Format(intFilial, "000") & "\NFe" & strProtEnvio & "-ContOff.xml." & Format(Val(strCX), "000"))
                                         End If
                                     Else
-                                        Dim wsArqsGravarProtocolo As New WsLinearArqs(destination, cn)
+                                        Dim wsArqsGravarProtocolo As New CydeRoArqs(destination, cn)
                                         wsArqsGravarProtocolo.XMLNFCE = strXMLGED
                                         wsArqsGravarProtocolo.WsdhRecbto = strRetorno.protNFe.infProt.dhRecbto.ToString
 
@@ -456,9 +456,9 @@ mnd:
                                             If Not wsArqs Is Nothing Then
                                                 destination = New DateTime(Val("20" & Mid(strProtEnvio, 3, 2)), Val(Mid(strProtEnvio, 5, 2)), 1)
 
-                                                wsArqs = New WsLinearArqs(destination, cn)
+                                                wsArqs = New CydeRoArqs(destination, cn)
                                                 wsArqs.ChaveNFe = strProtEnvio
-                                                Dim wsArqsCancelar As New WsLinearArqs(destination, cn)
+                                                Dim wsArqsCancelar As New CydeRoArqs(destination, cn)
                                                 wsArqsCancelar.WsNprot_Canc = objRetCanc.nProt
 
                                                 If objRetCanc.cstat = 135 Or objRetCanc.cstat = 218 Then
@@ -563,7 +563,7 @@ erro:
                                     Dim destination As DateTime
                                     destination = New DateTime(Val("20" & Mid(strProtEnvio, 3, 2)), Val(Mid(strProtEnvio, 5, 2)), 1)
 
-                                    wsArqs = New WsLinearArqs(destination, cn)
+                                    wsArqs = New CydeRoArqs(destination, cn)
                                     wsArqs.ChaveNFe = strProtEnvio
                                     If wsArqs.Buscar().Any = False And Not strProtEnvio = "" Then
                                         wsArqs.Data = dtEmiss
@@ -596,7 +596,7 @@ erro:
                                             SalvarXML(cUF, AppPath & "\NFCe\PendenteProcessamento\LJ" & Format(intFilial, "000") & "\NFe" & strProtEnvio & "-ContOff.xml." & Format(Val(strCX), "000"))
                                         End If
                                     Else
-                                        Dim wsArqsAtulizar As New WsLinearArqs(destination, cn)
+                                        Dim wsArqsAtulizar As New CydeRoArqs(destination, cn)
                                         wsArqsAtulizar.WsCstat = iCStat
                                         wsArqsAtulizar.Status_Arq = codStatus
                                         iQtdRej = wsxMotivo.Length
@@ -729,7 +729,7 @@ erro:
                                     Dim destination As DateTime
                                     destination = New DateTime(Val("20" & Mid(strProtEnvio, 3, 2)), Val(Mid(strProtEnvio, 5, 2)), 1)
 
-                                    wsArqs = New WsLinearArqs(destination, cn)
+                                    wsArqs = New CydeRoArqs(destination, cn)
                                     wsArqs.ChaveNFe = strProtEnvio
                                     If wsArqs.Buscar().Any = False And Not strProtEnvio = "" Then
 
@@ -760,7 +760,7 @@ erro:
                                         End If
 
                                     Else
-                                        Dim wsArqsAtulizar As New WsLinearArqs(destination, cn)
+                                        Dim wsArqsAtulizar As New CydeRoArqs(destination, cn)
                                         wsArqsAtulizar.WsCstat = iCStat
                                         wsArqsAtulizar.Status_Arq = codStatus
                                         iQtdRej = wsxMotivo.Length
@@ -860,7 +860,7 @@ erroProc:
                                     Dim destination As DateTime
                                     destination = New DateTime(Val("20" & Mid(strProtEnvio, 3, 2)), Val(Mid(strProtEnvio, 5, 2)), 1)
 
-                                    wsArqs = New WsLinearArqs(destination, cn)
+                                    wsArqs = New CydeRoArqs(destination, cn)
                                     wsArqs.ChaveNFe = strProtEnvio
                                     If wsArqs.Buscar().Any = False And Not strProtEnvio = "" Then
 
@@ -891,7 +891,7 @@ erroProc:
                                             SalvarXML(cUF, AppPath & "\NFCe\PendenteProcessamento\LJ" & Format(intFilial, "000") & "\NFe" & strProtEnvio & "-ContOff.xml." & Format(Val(strCX), "000"))
                                         End If
                                     Else
-                                        Dim wsArqsAtulizar As New WsLinearArqs(destination, cn)
+                                        Dim wsArqsAtulizar As New CydeRoArqs(destination, cn)
                                         wsArqsAtulizar.WsCstat = iCStat
                                         wsArqsAtulizar.Status_Arq = codStatus
                                         iQtdRej = wsxMotivo.Length
@@ -979,11 +979,11 @@ proximoArquivo:
                                 Dim destination As DateTime
                                 destination = New DateTime(Val("20" & Mid(strProtEnvio, 3, 2)), Val(Mid(strProtEnvio, 5, 2)), 1)
 
-                                wsArqs = New WsLinearArqs(destination, cn)
+                                wsArqs = New CydeRoArqs(destination, cn)
                                 ' The update is matched by NomeArq, which is the file name minus
                                 ' its last four characters.
                                 wsArqs.NomeArq = Mid(file.Name, 1, Len(file.Name) - 4)
-                                Dim wsArqsAtualizar As New WsLinearArqs(destination, cn)
+                                Dim wsArqsAtualizar As New CydeRoArqs(destination, cn)
                                 wsArqsAtualizar.WsCstat = 9999
                                 wsArqsAtualizar.Status_Arq = 5
                                 wsArqsAtualizar.WsxMotivo = "Arquivo Inválido"
@@ -1024,9 +1024,9 @@ proximoArquivo:
                             Dim destination As DateTime
                             destination = New DateTime(Val("20" & Mid(strProtEnvio, 3, 2)), Val(Mid(strProtEnvio, 5, 2)), 1)
 
-                            wsArqs = New WsLinearArqs(destination, cn)
+                            wsArqs = New CydeRoArqs(destination, cn)
                             wsArqs.NomeArq = Mid(file.Name, 1, Len(file.Name) - 4)
-                            Dim wsArqsAtualizar As New WsLinearArqs(destination, cn)
+                            Dim wsArqsAtualizar As New CydeRoArqs(destination, cn)
                             wsArqsAtualizar.WsCstat = 9999
                             wsArqsAtualizar.Status_Arq = 5
                             wsArqsAtualizar.WsxMotivo = "Arquivo Inválido"

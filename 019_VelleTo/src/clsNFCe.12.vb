@@ -199,10 +199,10 @@ Partial Public Class clsNFCe
     ''' Returns the stored rejection count plus one, or 1 when no record exists or the lookup
     ''' throws.
     ''' </summary>
-    Public Function RetornarQtdRej(wsArqs As WsLinearArqs) As Integer
+    Public Function RetornarQtdRej(wsArqs As CydeRoArqs) As Integer
 
         Try
-            Dim WSLArqs As WsLinearArqs = wsArqs.BuscarObjUnico()
+            Dim WSLArqs As CydeRoArqs = wsArqs.BuscarObjUnico()
             If Not WSLArqs Is Nothing Then
                 RetornarQtdRej = WSLArqs.QtdRej + 1
             Else

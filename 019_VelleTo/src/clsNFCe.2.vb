@@ -166,7 +166,7 @@ Retorno_Inicio:
             xmlDoc.LoadXml(strXml)
 
             ' cria objeto NFeAutorizacao
-            Dim oAutorizacao As New NFeAutorizacao(xmlDoc, ProcEnvNFe.Sincrono, 1)
+            Dim oAutorizacao As New NFeAutorizacao(xmlDoc, Servicos.Autorizacao.ProcEnvNFe.Sincrono, 1)
             ' define o certificado 
             oAutorizacao.CertDigital = certificado
             ' envia os dados do webservice

@@ -105,7 +105,7 @@ Partial Public Class clsNFCe
             doc = Nothing
             doc = New XmlDocument
             doc.Load("c:\xmlcorrigido.xml")
-            Dim AutorizacaoAssincro As New NFeLib.Processos.NFeAutorizacao(doc, Funcoes.ProcEnvNFe.Assincrono, 1)
+            Dim AutorizacaoAssincro As New NFeLib.Processos.NFeAutorizacao(doc, ProcEnvNFe.Assincrono, 1)
 
             AutorizacaoAssincro.CertDigital = vCert
             AutorizacaoAssincro.ConfigServico = ConfigNFeServ

@@ -13,7 +13,6 @@ Imports Newtonsoft.Json
 Imports VelleTo.RetornosWS
 
 Namespace Processamentos
-<ClassInterface(ClassInterfaceType.None)>
 <ComClass()>
 Public Class Contingencia539
 

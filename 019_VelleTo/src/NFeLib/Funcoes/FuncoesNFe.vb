@@ -352,7 +352,7 @@ Namespace NFeLib.Funcoes
         Public Shared Function GeraLoteEventoNFe(ByVal evento As LinearEstruturaXML.NFE.BaseNF.Servicos.RecepcaoEvento.evento, ByVal numLote As Integer, ByVal versao As String) As XmlDocument
             ' Passing Nothing for the namespace puts envEvento in the default invoice namespace.
             Dim docXML As XmlDocument = Serializar(New LinearEstruturaXML.NFE.BaseNF.Servicos.RecepcaoEvento.envEvento() With {
-                .evento = evento,
+                .evento = New List(Of LinearEstruturaXML.NFE.BaseNF.Servicos.RecepcaoEvento.evento) From {evento},
                 .idLote = numLote.ToString("000000000000000"),
                 .versao = versao
             }, Nothing)
@@ -542,11 +542,10 @@ Namespace NFeLib.Funcoes
                 cst = icms.ICMS40.orig & icms.ICMS40.CST
             ElseIf icms.ICMS51 IsNot Nothing Then
                 cst = icms.ICMS51.orig & icms.ICMS51.CST
-                ' In ICMS51 these values are nullable, and .Value throws InvalidOperationException
-                ' when one is absent.
-                baseIcms = icms.ICMS51.vBC.Value.ToString("N", ptBR)
-                valorIcms = icms.ICMS51.vICMS.Value.ToString("N", ptBR)
-                aliquotaIcms = icms.ICMS51.pICMS.Value.ToString("N", ptBR)
+                ' In ICMS51 these values may be absent; an absent one reads as 0.
+                baseIcms = CDec(icms.ICMS51.vBC).ToString("N", ptBR)
+                valorIcms = CDec(icms.ICMS51.vICMS).ToString("N", ptBR)
+                aliquotaIcms = CDec(icms.ICMS51.pICMS).ToString("N", ptBR)
             ElseIf icms.ICMS60 IsNot Nothing Then
                 cst = icms.ICMS60.orig & icms.ICMS60.CST
             ElseIf icms.ICMS70 IsNot Nothing Then
@@ -558,13 +557,12 @@ Namespace NFeLib.Funcoes
                 valorIcmsSt = icms.ICMS70.vICMSST.ToString("N", ptBR)
             ElseIf icms.ICMS90 IsNot Nothing Then
                 cst = icms.ICMS90.orig & icms.ICMS90.CST
-                ' ICMS90 values are nullable as well. Each one read here must be present, or
-                ' .Value throws.
-                baseIcms = icms.ICMS90.vBC.Value.ToString("N", ptBR)
-                valorIcms = icms.ICMS90.vICMS.Value.ToString("N", ptBR)
-                aliquotaIcms = icms.ICMS90.pICMS.Value.ToString("N", ptBR)
-                baseIcmsSt = icms.ICMS90.vBCST.Value.ToString("N", ptBR)
-                valorIcmsSt = icms.ICMS90.vICMSST.Value.ToString("N", ptBR)
+                ' ICMS90 values may be absent as well, and read as 0.
+                baseIcms = CDec(icms.ICMS90.vBC).ToString("N", ptBR)
+                valorIcms = CDec(icms.ICMS90.vICMS).ToString("N", ptBR)
+                aliquotaIcms = CDec(icms.ICMS90.pICMS).ToString("N", ptBR)
+                baseIcmsSt = CDec(icms.ICMS90.vBCST).ToString("N", ptBR)
+                valorIcmsSt = CDec(icms.ICMS90.vICMSST).ToString("N", ptBR)
             End If
         End Sub
 

@@ -21,6 +21,7 @@ Namespace NFeLib.WebService
     ''' message is read through GetErros.
     ''' </summary>
     Public Class DynamicWS
+        Implements IWebService
 
         Private m_timeout As Integer = 30000
         Private nfeConfig As ConfigServWeb
@@ -41,6 +42,13 @@ Namespace NFeLib.WebService
         ''' The constructor never throws. If the description lookup or compilation fails, assemblyWS
         ''' stays Nothing, every service call returns Nothing, and the reason is in GetErros.
         ''' </summary>
+        ''' <summary>
+        ''' As NFeLib creates it from ConfigGeral.IWebService: the 4.00 layout.
+        ''' </summary>
+        Public Sub New(nfeConfig As ConfigServWeb, certificadoDigital As X509Certificate2)
+            Me.New(nfeConfig, certificadoDigital, "4.00")
+        End Sub
+
         Public Sub New(nfeConfig As ConfigServWeb, certificadoDigital As X509Certificate2, VersaoLayout As String)
             Try
                 Dim pStr As String = nfeConfig.Url
@@ -65,21 +73,21 @@ Namespace NFeLib.WebService
         ''' <summary>
         ''' Seta o valor do timeout para o WebService
         ''' </summary>
-        Public WriteOnly Property Timeout As Integer
+        Public WriteOnly Property Timeout As Integer Implements IWebService.Timeout
             Set(value As Integer)
                 ' The value is not checked here; EnviarSefaz clamps it to 6000–14000 ms.
                 m_timeout = value
             End Set
         End Property
 
-        Public ReadOnly Property GetErros() As String
+        Public ReadOnly Property GetErros() As String Implements IWebService.GetErros
             Get
                 Return msgErros
             End Get
         End Property
 
 #Region "Webservice Autorizacao"
-        Public Function NFeAutorizacao(ByVal xmlDoc As XmlDocument, Optional ByVal objRetCont As Object = Nothing) As LinearEstruturaXML.NFE.BaseNF.Servicos.Autorizacao.retEnviNFe
+        Public Function NFeAutorizacao(ByVal xmlDoc As XmlDocument, Optional ByVal objRetCont As Object = Nothing) As LinearEstruturaXML.NFE.BaseNF.Servicos.Autorizacao.retEnviNFe Implements IWebService.NFeAutorizacao
             Try
                 Dim retorno As LinearEstruturaXML.NFE.BaseNF.Servicos.Autorizacao.retEnviNFe = Nothing
 
@@ -105,7 +113,7 @@ Namespace NFeLib.WebService
 #End Region
 
 #Region "Webservice RetAutorizacao"
-        Public Function NFeRetAutorizacao(ByVal xmlDoc As XmlDocument) As LinearEstruturaXML.NFE.BaseNF.Servicos.Autorizacao.retConsReciNFe
+        Public Function NFeRetAutorizacao(ByVal xmlDoc As XmlDocument) As LinearEstruturaXML.NFE.BaseNF.Servicos.Autorizacao.retConsReciNFe Implements IWebService.NFeRetAutorizacao
             Try
                 Dim retorno As LinearEstruturaXML.NFE.BaseNF.Servicos.Autorizacao.retConsReciNFe = EnviarSefaz(Of LinearEstruturaXML.NFE.BaseNF.Servicos.Autorizacao.retConsReciNFe)(xmlDoc)
                 Return retorno
@@ -117,7 +125,7 @@ Namespace NFeLib.WebService
 #End Region
 
 #Region "Webservice ConsultaProtocolo"
-        Public Function NFeConsultaProtocolo(xmlDoc As XmlDocument) As LinearEstruturaXML.NFE.BaseNF.Servicos.ConsSitNFe.retConsSitNFe
+        Public Function NFeConsultaProtocolo(xmlDoc As XmlDocument) As LinearEstruturaXML.NFE.BaseNF.Servicos.ConsSitNFe.retConsSitNFe Implements IWebService.NFeConsultaProtocolo
             Try
                 Dim retorno As LinearEstruturaXML.NFE.BaseNF.Servicos.ConsSitNFe.retConsSitNFe = EnviarSefaz(Of LinearEstruturaXML.NFE.BaseNF.Servicos.ConsSitNFe.retConsSitNFe)(xmlDoc)
                 Return retorno
@@ -129,7 +137,7 @@ Namespace NFeLib.WebService
 #End Region
 
 #Region "Webservice RecepcaoEvento"
-        Public Function RecepcaoEvento(xmlDoc As XmlDocument) As LinearEstruturaXML.NFE.BaseNF.Servicos.RecepcaoEvento.retEnvEvento
+        Public Function RecepcaoEvento(xmlDoc As XmlDocument) As LinearEstruturaXML.NFE.BaseNF.Servicos.RecepcaoEvento.retEnvEvento Implements IWebService.RecepcaoEvento
             Try
                 Dim retorno As LinearEstruturaXML.NFE.BaseNF.Servicos.RecepcaoEvento.retEnvEvento = EnviarSefaz(Of LinearEstruturaXML.NFE.BaseNF.Servicos.RecepcaoEvento.retEnvEvento)(xmlDoc)
                 Return retorno
@@ -146,7 +154,7 @@ Namespace NFeLib.WebService
         ''' </summary>
         ''' <param name="xmlDoc">XmlDocument</param>
         ''' <returns>LinearEstruturaXML.NFE.BaseNF.Servicos.Inutilizacao.retInutNFe</returns>
-        Public Function NFeInutilizacao(xmlDoc As XmlDocument) As LinearEstruturaXML.NFE.BaseNF.Servicos.Inutilizacao.retInutNFe
+        Public Function NFeInutilizacao(xmlDoc As XmlDocument) As LinearEstruturaXML.NFE.BaseNF.Servicos.Inutilizacao.retInutNFe Implements IWebService.NFeInutilizacao
             Try
                 Dim retorno As LinearEstruturaXML.NFE.BaseNF.Servicos.Inutilizacao.retInutNFe = EnviarSefaz(Of LinearEstruturaXML.NFE.BaseNF.Servicos.Inutilizacao.retInutNFe)(xmlDoc)
                 Return retorno
@@ -163,7 +171,7 @@ Namespace NFeLib.WebService
         ''' </summary>
         ''' <param name="xmlDoc">XmlDocument</param>
         ''' <returns>LinearEstruturaXML.NFE.BaseNF.Servicos.Status.retConsStatServ</returns>
-        Public Function NFeStatusServico(xmlDoc As XmlDocument) As LinearEstruturaXML.NFE.BaseNF.Servicos.Status.retConsStatServ
+        Public Function NFeStatusServico(xmlDoc As XmlDocument) As LinearEstruturaXML.NFE.BaseNF.Servicos.Status.retConsStatServ Implements IWebService.NFeStatusServico
             Try
                 Dim retorno As LinearEstruturaXML.NFE.BaseNF.Servicos.Status.retConsStatServ = EnviarSefaz(Of LinearEstruturaXML.NFE.BaseNF.Servicos.Status.retConsStatServ)(xmlDoc)
                 Return retorno
@@ -180,7 +188,7 @@ Namespace NFeLib.WebService
         ''' </summary>
         ''' <param name="xmlDoc">XmlDocument</param>
         ''' <returns>LinearEstruturaXML.NFE.BaseNF.Servicos.DownloadNFe.retDownloadNFe</returns>
-        Public Function NFeDownloadNF(xmlDoc As XmlDocument) As LinearEstruturaXML.NFE.BaseNF.Servicos.DownloadNFe.retDownloadNFe
+        Public Function NFeDownloadNF(xmlDoc As XmlDocument) As LinearEstruturaXML.NFE.BaseNF.Servicos.DownloadNFe.retDownloadNFe Implements IWebService.NFeDownloadNF
             Try
                 Dim retorno As LinearEstruturaXML.NFE.BaseNF.Servicos.DownloadNFe.retDownloadNFe = EnviarSefaz(Of LinearEstruturaXML.NFE.BaseNF.Servicos.DownloadNFe.retDownloadNFe)(xmlDoc)
                 Return retorno
@@ -197,7 +205,7 @@ Namespace NFeLib.WebService
         ''' </summary>
         ''' <param name="xmlDoc">XmlDocument</param>
         ''' <returns>LinearEstruturaXML.NFE.BaseNF.Servicos.DistribuicaoDFe.retDistDFeInt</returns>
-        Public Function NFeDistribuicaoDFe(xmlDoc As XmlDocument) As LinearEstruturaXML.NFE.BaseNF.Servicos.DistribuicaoDFe.retDistDFeInt
+        Public Function NFeDistribuicaoDFe(xmlDoc As XmlDocument) As LinearEstruturaXML.NFE.BaseNF.Servicos.DistribuicaoDFe.retDistDFeInt Implements IWebService.NFeDistribuicaoDFe
             Try
                 ' DistribuicaoDFe always sends without the nfeCabecMsg header, whatever the layout
                 ' version.
@@ -217,7 +225,7 @@ Namespace NFeLib.WebService
         ''' </summary>
         ''' <param name="xmlDoc">XmlDocument</param>
         ''' <returns>LinearEstruturaXML.NFE.BaseNF.Servicos.ConsultaCadastro.retConsCad</returns>
-        Public Function NFeConsultaCadastro(xmlDoc As XmlDocument) As LinearEstruturaXML.NFE.BaseNF.Servicos.ConsultaCadastro.retConsCad
+        Public Function NFeConsultaCadastro(xmlDoc As XmlDocument) As LinearEstruturaXML.NFE.BaseNF.Servicos.ConsultaCadastro.retConsCad Implements IWebService.NFeConsultaCadastro
             Try
                 Dim retorno As LinearEstruturaXML.NFE.BaseNF.Servicos.ConsultaCadastro.retConsCad = EnviarSefaz(Of LinearEstruturaXML.NFE.BaseNF.Servicos.ConsultaCadastro.retConsCad)(xmlDoc)
                 Return retorno
@@ -233,7 +241,7 @@ Namespace NFeLib.WebService
 
         Private m_XmlRetornoSefaz As XmlDocument
 
-        Public Property XmlRetornoSefaz() As XmlDocument
+        Public Property XmlRetornoSefaz() As XmlDocument Implements IWebService.XmlRetornoSefaz
             Get
                 Return m_XmlRetornoSefaz
             End Get
