@@ -518,26 +518,26 @@ Namespace NFeLib.Funcoes
                 cst = icms.ICMS00.orig & icms.ICMS00.CST
                 ' Format "N" with pt-BR gives two decimals with dot grouping and a decimal comma,
                 ' so 1234.5 becomes "1.234,50".
-                baseIcms = icms.ICMS00.vBC.ToString("N", ptBR)
-                valorIcms = icms.ICMS00.vICMS.ToString("N", ptBR)
-                aliquotaIcms = icms.ICMS00.pICMS.ToString("N", ptBR)
+                baseIcms = CDec(icms.ICMS00.vBC).ToString("N", ptBR)
+                valorIcms = CDec(icms.ICMS00.vICMS).ToString("N", ptBR)
+                aliquotaIcms = CDec(icms.ICMS00.pICMS).ToString("N", ptBR)
             ElseIf icms.ICMS10 IsNot Nothing Then
                 cst = icms.ICMS10.orig & icms.ICMS10.CST
-                baseIcms = icms.ICMS10.vBC.ToString("N", ptBR)
-                valorIcms = icms.ICMS10.vICMS.ToString("N", ptBR)
-                aliquotaIcms = icms.ICMS10.pICMS.ToString("N", ptBR)
-                baseIcmsSt = icms.ICMS10.vBCST.ToString("N", ptBR)
-                valorIcmsSt = icms.ICMS10.vICMSST.ToString("N", ptBR)
+                baseIcms = CDec(icms.ICMS10.vBC).ToString("N", ptBR)
+                valorIcms = CDec(icms.ICMS10.vICMS).ToString("N", ptBR)
+                aliquotaIcms = CDec(icms.ICMS10.pICMS).ToString("N", ptBR)
+                baseIcmsSt = CDec(icms.ICMS10.vBCST).ToString("N", ptBR)
+                valorIcmsSt = CDec(icms.ICMS10.vICMSST).ToString("N", ptBR)
             ElseIf icms.ICMS20 IsNot Nothing Then
                 cst = icms.ICMS20.orig & icms.ICMS20.CST
-                baseIcms = icms.ICMS20.vBC.ToString("N", ptBR)
-                valorIcms = icms.ICMS20.vICMS.ToString("N", ptBR)
-                aliquotaIcms = icms.ICMS20.pICMS.ToString("N", ptBR)
+                baseIcms = CDec(icms.ICMS20.vBC).ToString("N", ptBR)
+                valorIcms = CDec(icms.ICMS20.vICMS).ToString("N", ptBR)
+                aliquotaIcms = CDec(icms.ICMS20.pICMS).ToString("N", ptBR)
             ElseIf icms.ICMS30 IsNot Nothing Then
                 Dim icms30 = icms.ICMS30
                 cst = icms.ICMS30.orig & icms.ICMS30.CST
-                baseIcmsSt = icms.ICMS30.vBCST.ToString("N", ptBR)
-                valorIcmsSt = icms.ICMS30.vICMSST.ToString("N", ptBR)
+                baseIcmsSt = CDec(icms.ICMS30.vBCST).ToString("N", ptBR)
+                valorIcmsSt = CDec(icms.ICMS30.vICMSST).ToString("N", ptBR)
             ElseIf icms.ICMS40 IsNot Nothing Then
                 cst = icms.ICMS40.orig & icms.ICMS40.CST
             ElseIf icms.ICMS51 IsNot Nothing Then
@@ -550,11 +550,11 @@ Namespace NFeLib.Funcoes
                 cst = icms.ICMS60.orig & icms.ICMS60.CST
             ElseIf icms.ICMS70 IsNot Nothing Then
                 cst = icms.ICMS70.orig & icms.ICMS70.CST
-                baseIcms = icms.ICMS70.vBC.ToString("N", ptBR)
-                valorIcms = icms.ICMS70.vICMS.ToString("N", ptBR)
-                aliquotaIcms = icms.ICMS70.pICMS.ToString("N", ptBR)
-                baseIcmsSt = icms.ICMS70.vBCST.ToString("N", ptBR)
-                valorIcmsSt = icms.ICMS70.vICMSST.ToString("N", ptBR)
+                baseIcms = CDec(icms.ICMS70.vBC).ToString("N", ptBR)
+                valorIcms = CDec(icms.ICMS70.vICMS).ToString("N", ptBR)
+                aliquotaIcms = CDec(icms.ICMS70.pICMS).ToString("N", ptBR)
+                baseIcmsSt = CDec(icms.ICMS70.vBCST).ToString("N", ptBR)
+                valorIcmsSt = CDec(icms.ICMS70.vICMSST).ToString("N", ptBR)
             ElseIf icms.ICMS90 IsNot Nothing Then
                 cst = icms.ICMS90.orig & icms.ICMS90.CST
                 ' ICMS90 values may be absent as well, and read as 0.
