@@ -42,12 +42,18 @@ namespace TaltaBex
         private string cNomeBanco = "";
 
         /* ENUMERADOR DOS TIPOS DE XML */
-        public enum TipoXML { protNFe, InutNFe, CancNFe, ContNFe, DenegNFe };
+        public enum TipoXML { protNFe, InutNFe, CancNFe, ContNFe, DenegNFe,
+            // Names the callers use for the same five kinds; the sale kinds after them fall to the
+            // protNFe default of ProcessarXMLLogs.
+            NFCe = protNFe, NFCeNormal = protNFe, retAutoriza = protNFe, NFe = protNFe,
+            retInutNFe = InutNFe, Inutilizacao = InutNFe, Cancelamento = CancNFe,
+            NFCeDeAlguemContingencia = ContNFe, Denegado = DenegNFe, Denegacao = DenegNFe,
+            Pre_Venda = 5, Venda_SEFAZ, Customizar, SAT };
         Random random = new Random();        
 
         public static bool ValidarTotaisNFCe(string strXML)
         {
-            return ValidarTotaisNFCe(ObleNix.NFE.Utils.FunctionNFe.DeserializarNFe<ObleNix.NFE.BaseNF.Informacoes.infNFe>(strXML));
+            return ValidarTotaisNFCe(LinearEstruturaXML.NFE.Utils.FunctionNFe.DeserializarNFe<LinearEstruturaXML.NFE.BaseNF.Informacoes.infNFe>(strXML));
         }
 
         /// <summary>
@@ -55,7 +61,7 @@ namespace TaltaBex
         /// equals ICMSTot.vProd; vProd + vOutro + vFrete + vSeg - vDesc equals vNF; payments minus
         /// change equal vNF. Every comparison is of FormatABNT text, not exact decimals.
         /// </summary>
-        private static bool ValidarTotaisNFCe(ObleNix.NFE.BaseNF.Informacoes.infNFe infNFCe)
+        private static bool ValidarTotaisNFCe(LinearEstruturaXML.NFE.BaseNF.Informacoes.infNFe infNFCe)
         {
             try
             {
@@ -121,7 +127,7 @@ namespace TaltaBex
                 XmlDocument doc = new XmlDocument();
                 double numRes = 0;
                 bool flag = false;
-                ObleNix.NFE.BaseNF.nfeProc nfeProc = new ObleNix.NFE.BaseNF.nfeProc();
+                LinearEstruturaXML.NFE.BaseNF.nfeProc nfeProc = new LinearEstruturaXML.NFE.BaseNF.nfeProc();
                 XmlDocument XmlEnviNFe = new XmlDocument();
 
                 // The text is tried wrapped in nfeProc first, and as sent only when that yields no
@@ -129,13 +135,13 @@ namespace TaltaBex
                 XmlEnviNFe.LoadXml("<nfeProc>" + StrXML + "</nfeProc>");
                 XmlEnviNFe.DocumentElement.SetAttribute("versao", "4.00");
                 XmlEnviNFe.DocumentElement.SetAttribute("xmlns", "http://www.portalfiscal.inf.br/nfe");
-                nfeProc = ObleNix.NFE.Utils.FunctionNFe.DeserializarNFe<ObleNix.NFE.BaseNF.nfeProc>(XmlEnviNFe.InnerXml);
+                nfeProc = LinearEstruturaXML.NFE.Utils.FunctionNFe.DeserializarNFe<LinearEstruturaXML.NFE.BaseNF.nfeProc>(XmlEnviNFe.InnerXml);
                 if (nfeProc == null || nfeProc.NFe == null)
                 {
                     XmlEnviNFe.LoadXml(StrXML);
                     XmlEnviNFe.DocumentElement.SetAttribute("versao", "4.00");
                     XmlEnviNFe.DocumentElement.SetAttribute("xmlns", "http://www.portalfiscal.inf.br/nfe");
-                    nfeProc = ObleNix.NFE.Utils.FunctionNFe.DeserializarNFe<ObleNix.NFE.BaseNF.nfeProc>(XmlEnviNFe.InnerXml);
+                    nfeProc = LinearEstruturaXML.NFE.Utils.FunctionNFe.DeserializarNFe<LinearEstruturaXML.NFE.BaseNF.nfeProc>(XmlEnviNFe.InnerXml);
                 }
 
                 flag = true;
@@ -381,10 +387,10 @@ namespace TaltaBex
 
                     if (tp == TipoXML.InutNFe)
                     {
-                        ObleNix.NFE.BaseNF.Servicos.Inutilizacao.procInutNFe objproc;
+                        LinearEstruturaXML.NFE.BaseNF.Servicos.Inutilizacao.procInutNFe objproc;
                         try
                         {
-                            objproc = ObleNix.NFE.Utils.FunctionNFe.DeserializarNFe<ObleNix.NFE.BaseNF.Servicos.Inutilizacao.procInutNFe>(XmlNFCe);
+                            objproc = LinearEstruturaXML.NFE.Utils.FunctionNFe.DeserializarNFe<LinearEstruturaXML.NFE.BaseNF.Servicos.Inutilizacao.procInutNFe>(XmlNFCe);
                         }
                         catch (Exception)
                         {
@@ -398,7 +404,7 @@ namespace TaltaBex
                             XmlEnviNFe.LoadXml("<procInutNFe><InutNFe/>" + XmlNFCe + "</procInutNFe>");
                             XmlEnviNFe.DocumentElement.SetAttribute("versao", "4.00");
                             XmlEnviNFe.DocumentElement.SetAttribute("xmlns", "http://www.portalfiscal.inf.br/nfe");
-                            objproc = ObleNix.NFE.Utils.FunctionNFe.DeserializarNFe<ObleNix.NFE.BaseNF.Servicos.Inutilizacao.procInutNFe>(XmlEnviNFe.InnerXml);
+                            objproc = LinearEstruturaXML.NFE.Utils.FunctionNFe.DeserializarNFe<LinearEstruturaXML.NFE.BaseNF.Servicos.Inutilizacao.procInutNFe>(XmlEnviNFe.InnerXml);
                         }
                         ProcessarInutilizacao(objproc.retInutNFe, Filial, Caixa, RV);
                     }
@@ -426,10 +432,10 @@ namespace TaltaBex
                             </procEventoNFe>
                             */
 
-                            ObleNix.NFE.BaseNF.Servicos.RecepcaoEvento.procEventoNFe objreceb = new ObleNix.NFE.BaseNF.Servicos.RecepcaoEvento.procEventoNFe();
+                            LinearEstruturaXML.NFE.BaseNF.Servicos.RecepcaoEvento.procEventoNFe objreceb = new LinearEstruturaXML.NFE.BaseNF.Servicos.RecepcaoEvento.procEventoNFe();
                             try
                             {
-                                objreceb = ObleNix.NFE.Utils.FunctionNFe.DeserializarNFe<ObleNix.NFE.BaseNF.Servicos.RecepcaoEvento.procEventoNFe>(XmlNFCe);
+                                objreceb = LinearEstruturaXML.NFE.Utils.FunctionNFe.DeserializarNFe<LinearEstruturaXML.NFE.BaseNF.Servicos.RecepcaoEvento.procEventoNFe>(XmlNFCe);
                             }
                             catch (Exception)
                             {
@@ -443,7 +449,7 @@ namespace TaltaBex
                                 XmlEnviNFe.LoadXml("<procEventoNFe><evento/><retEnvEvento><retEvento>" + xml.GetElementsByTagName("retEvento").Item(0).InnerXml + "</retEvento></retEnvEvento></procEventoNFe>");
                                 XmlEnviNFe.DocumentElement.SetAttribute("versao", "4.00");
                                 XmlEnviNFe.DocumentElement.SetAttribute("xmlns", "http://www.portalfiscal.inf.br/nfe");
-                                objreceb = ObleNix.NFE.Utils.FunctionNFe.DeserializarNFe<ObleNix.NFE.BaseNF.Servicos.RecepcaoEvento.procEventoNFe>(XmlEnviNFe.InnerXml);
+                                objreceb = LinearEstruturaXML.NFE.Utils.FunctionNFe.DeserializarNFe<LinearEstruturaXML.NFE.BaseNF.Servicos.RecepcaoEvento.procEventoNFe>(XmlEnviNFe.InnerXml);
                             }
 
                             bDF = true;
@@ -507,7 +513,7 @@ namespace TaltaBex
                             XmlNFCe = EvneNex.Util.RemoveXMLDeclaration(XmlNFCe);
                             XmlNF.LoadXml(XmlNFCe);
 
-                            ObleNix.NFE.BaseNF.nfeProc ojnfeProc = new ObleNix.NFE.BaseNF.nfeProc();
+                            LinearEstruturaXML.NFE.BaseNF.nfeProc ojnfeProc = new LinearEstruturaXML.NFE.BaseNF.nfeProc();
 
                             // "00" tries three shapes in turn: the text as sent, then the root
                             // with versao and namespace added, then the text wrapped in nfeProc.
@@ -517,29 +523,29 @@ namespace TaltaBex
                             {
                                 try
                                 {
-                                    ojnfeProc = new ObleNix.NFE.BaseNF.nfeProc();
-                                    ojnfeProc = ObleNix.NFE.Utils.FunctionNFe.DeserializarNFe<ObleNix.NFE.BaseNF.nfeProc>(XmlNFCe);
+                                    ojnfeProc = new LinearEstruturaXML.NFE.BaseNF.nfeProc();
+                                    ojnfeProc = LinearEstruturaXML.NFE.Utils.FunctionNFe.DeserializarNFe<LinearEstruturaXML.NFE.BaseNF.nfeProc>(XmlNFCe);
                                 }
                                 catch
                                 {
                                     try
                                     {
                                         ojnfeProc = null;
-                                        ojnfeProc = new ObleNix.NFE.BaseNF.nfeProc();
+                                        ojnfeProc = new LinearEstruturaXML.NFE.BaseNF.nfeProc();
                                         XmlNF.DocumentElement.SetAttribute("versao", "4.00");
                                         XmlNF.DocumentElement.SetAttribute("xmlns", "http://www.portalfiscal.inf.br/nfe");
-                                        ojnfeProc = ObleNix.NFE.Utils.FunctionNFe.DeserializarNFe<ObleNix.NFE.BaseNF.nfeProc>(XmlNF.InnerXml);
+                                        ojnfeProc = LinearEstruturaXML.NFE.Utils.FunctionNFe.DeserializarNFe<LinearEstruturaXML.NFE.BaseNF.nfeProc>(XmlNF.InnerXml);
                                     }
                                     catch
                                     {
 
                                         ojnfeProc = null;
-                                        ojnfeProc = new ObleNix.NFE.BaseNF.nfeProc();
+                                        ojnfeProc = new LinearEstruturaXML.NFE.BaseNF.nfeProc();
                                         XmlDocument XmlEnviNFe = new XmlDocument();
                                         XmlEnviNFe.LoadXml("<nfeProc>" + XmlNFCe + "</nfeProc>");
                                         XmlEnviNFe.DocumentElement.SetAttribute("versao", "4.00");
                                         XmlEnviNFe.DocumentElement.SetAttribute("xmlns", "http://www.portalfiscal.inf.br/nfe");
-                                        ojnfeProc = ObleNix.NFE.Utils.FunctionNFe.DeserializarNFe<ObleNix.NFE.BaseNF.nfeProc>(XmlEnviNFe.InnerXml);
+                                        ojnfeProc = LinearEstruturaXML.NFE.Utils.FunctionNFe.DeserializarNFe<LinearEstruturaXML.NFE.BaseNF.nfeProc>(XmlEnviNFe.InnerXml);
                                     }
 
                                 }
@@ -551,7 +557,7 @@ namespace TaltaBex
                                 XmlEnviNFe.LoadXml("<nfeProc>" + XmlNFCe + "</nfeProc>");
                                 XmlEnviNFe.DocumentElement.SetAttribute("versao", "4.00");
                                 XmlEnviNFe.DocumentElement.SetAttribute("xmlns", "http://www.portalfiscal.inf.br/nfe");
-                                ojnfeProc = ObleNix.NFE.Utils.FunctionNFe.DeserializarNFe<ObleNix.NFE.BaseNF.nfeProc>(XmlEnviNFe.InnerXml);
+                                ojnfeProc = LinearEstruturaXML.NFE.Utils.FunctionNFe.DeserializarNFe<LinearEstruturaXML.NFE.BaseNF.nfeProc>(XmlEnviNFe.InnerXml);
                             }
 
                             try
@@ -919,8 +925,8 @@ namespace TaltaBex
                             // Only the namespace is added, and the text is read as a bare NFe, not
                             // an nfeProc.
                             XmlNF.DocumentElement.SetAttribute("xmlns", "http://www.portalfiscal.inf.br/nfe");
-                            ObleNix.NFE.BaseNF.NFe objnfeProc = new ObleNix.NFE.BaseNF.NFe();
-                            objnfeProc = ObleNix.NFE.Utils.FunctionNFe.DeserializarNFe<ObleNix.NFE.BaseNF.NFe>(XmlNF.InnerXml);
+                            LinearEstruturaXML.NFE.BaseNF.NFe objnfeProc = new LinearEstruturaXML.NFE.BaseNF.NFe();
+                            objnfeProc = LinearEstruturaXML.NFE.Utils.FunctionNFe.DeserializarNFe<LinearEstruturaXML.NFE.BaseNF.NFe>(XmlNF.InnerXml);
 
                             try
                             {
@@ -1009,11 +1015,11 @@ namespace TaltaBex
                             XmlNFCe = EvneNex.Util.RemoveXMLDeclaration(XmlNFCe);
                             XmlNF.LoadXml(XmlNFCe);
 
-                            ObleNix.NFE.BaseNF.nfeProc ojnfeProc = new ObleNix.NFE.BaseNF.nfeProc();
+                            LinearEstruturaXML.NFE.BaseNF.nfeProc ojnfeProc = new LinearEstruturaXML.NFE.BaseNF.nfeProc();
                             try
                             {
-                                ojnfeProc = new ObleNix.NFE.BaseNF.nfeProc();
-                                ojnfeProc = ObleNix.NFE.Utils.FunctionNFe.DeserializarNFe<ObleNix.NFE.BaseNF.nfeProc>(XmlNFCe);
+                                ojnfeProc = new LinearEstruturaXML.NFE.BaseNF.nfeProc();
+                                ojnfeProc = LinearEstruturaXML.NFE.Utils.FunctionNFe.DeserializarNFe<LinearEstruturaXML.NFE.BaseNF.nfeProc>(XmlNFCe);
                             }
                             catch
                             {
@@ -1021,7 +1027,7 @@ namespace TaltaBex
                                 {
                                     XmlNF.DocumentElement.SetAttribute("versao", "4.00");
                                     XmlNF.DocumentElement.SetAttribute("xmlns", "http://www.portalfiscal.inf.br/nfe");
-                                    ojnfeProc = ObleNix.NFE.Utils.FunctionNFe.DeserializarNFe<ObleNix.NFE.BaseNF.nfeProc>(XmlNF.InnerXml);
+                                    ojnfeProc = LinearEstruturaXML.NFE.Utils.FunctionNFe.DeserializarNFe<LinearEstruturaXML.NFE.BaseNF.nfeProc>(XmlNF.InnerXml);
                                 }
                                 catch
                                 {
@@ -1029,7 +1035,7 @@ namespace TaltaBex
                                     XmlEnviNFe.LoadXml("<nfeProc>" + XmlNFCe + "</nfeProc>");
                                     XmlEnviNFe.DocumentElement.SetAttribute("versao", "4.00");
                                     XmlEnviNFe.DocumentElement.SetAttribute("xmlns", "http://www.portalfiscal.inf.br/nfe");
-                                    ojnfeProc = ObleNix.NFE.Utils.FunctionNFe.DeserializarNFe<ObleNix.NFE.BaseNF.nfeProc>(XmlEnviNFe.InnerXml);
+                                    ojnfeProc = LinearEstruturaXML.NFE.Utils.FunctionNFe.DeserializarNFe<LinearEstruturaXML.NFE.BaseNF.nfeProc>(XmlEnviNFe.InnerXml);
                                 }
                             }
                             nomeLogCfe = "log" + Filial.ToString("000") + "cfe" + ojnfeProc.NFe.infNFe.Id.Substring(5, 4);
@@ -1183,7 +1189,7 @@ namespace TaltaBex
         /// Builds one multi-row replace into the rtc table, one tuple per det item. The column list
         /// and the value order below must stay aligned.
         /// </summary>
-        private void GravarLogRtc(string sTabCFe, Model.LogCFe logcfe, ObleNix.NFE.BaseNF.nfeProc objnfeProc, IDbConnection conn)
+        private void GravarLogRtc(string sTabCFe, Model.LogCFe logcfe, LinearEstruturaXML.NFE.BaseNF.nfeProc objnfeProc, IDbConnection conn)
         {
             try
             {
@@ -1371,7 +1377,7 @@ namespace TaltaBex
             }
         }
 
-        public void ProcessarInutilizacaoAsync(ObleNix.NFE.BaseNF.Servicos.Inutilizacao.retInutNFe objInut, int filial, int caixa, long rv)
+        public void ProcessarInutilizacaoAsync(LinearEstruturaXML.NFE.BaseNF.Servicos.Inutilizacao.retInutNFe objInut, int filial, int caixa, long rv)
         {
             // Runs on a new thread and returns before any row is written.
             Thread T = new Thread(() => ProcessarInutilizacao(objInut, filial, caixa, rv));
@@ -1382,7 +1388,7 @@ namespace TaltaBex
         /// Writes one cod_sit "05" header per number from nNFIni to nNFFin. For example, 101..105
         /// gives five rows, and any row already stored under those numbers is removed.
         /// </summary>
-        public void ProcessarInutilizacao(ObleNix.NFE.BaseNF.Servicos.Inutilizacao.retInutNFe objInut, int filial, int caixa, long rv)
+        public void ProcessarInutilizacao(LinearEstruturaXML.NFE.BaseNF.Servicos.Inutilizacao.retInutNFe objInut, int filial, int caixa, long rv)
         {
             try
             {
@@ -1532,7 +1538,7 @@ namespace TaltaBex
         /// throws. The groups run in a fixed order and the last non-empty one wins, so reordering
         /// the blocks changes the stored CST.
         /// </summary>
-        public static void RetDadosProd(ObleNix.NFE.BaseNF.Informacoes.Detalhes.Tributacao.ICMS grpIMCS, ref TaltaBex.Model.clsDadosProd DadosProd, string dadosCFOP = "")
+        public static void RetDadosProd(LinearEstruturaXML.NFE.BaseNF.Informacoes.Detalhes.Tributacao.ICMS grpIMCS, ref TaltaBex.Model.clsDadosProd DadosProd, string dadosCFOP = "")
         {
             try
             {

@@ -1,6 +1,3 @@
-using ProcNFe_400 = ObleNix.Model.NFe.v400.ProcNFe_400;
-using ObleNix.Model.NFe.v400;
-
 namespace TaltaBex.Interfaces
 {
     /// <summary>

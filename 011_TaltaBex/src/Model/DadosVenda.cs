@@ -19,6 +19,6 @@ namespace TaltaBex.Model
         public string Xml { get; set; }
         public string ChaveAcesso { get; set; }
         public string NomeTabelaLogCFe { get; set; }
-        public string NomeTabelaLogRTC { get; set; }
+        public string NomeTabelaLogRTC => NomeTabelaLogCFe + "rtc";
     }
 }

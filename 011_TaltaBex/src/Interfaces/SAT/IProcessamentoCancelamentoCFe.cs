@@ -1,4 +1,4 @@
-using Raiz = ObleNix.Model.SatFiscal.BaseCFe;
+using Raiz = LinearEstruturaXML.Model.SatFiscal.BaseCFe;
 
 namespace TaltaBex.Interfaces.SAT
 {

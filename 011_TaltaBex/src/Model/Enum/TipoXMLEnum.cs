@@ -10,6 +10,8 @@ namespace TaltaBex.Model.Enum
     {
         Autorizacao = 1,
         Cancelamento = 2,
-        Inutilizacao = 3
+        Inutilizacao = 3,
+        // The authorised CF-e (CFeProc) as the SAT callers name it.
+        ProcCFe = Autorizacao
     }
 }

@@ -1,4 +1,4 @@
-using ObleNix.Model.SatFiscal.BaseCFe;
+using LinearEstruturaXML.Model.SatFiscal.BaseCFe;
 using TaltaBex.Interfaces.SAT;
 using TaltaBex.Model.CFe;
 using TaltaBex.Model.Enum;
@@ -122,7 +122,7 @@ namespace TaltaBex.Model.SAT
                 // log007cfe2403pis. The RTC table name comes from _dados.
                 BaseModel.ExecutaQuery("delete from " + _dados.NomeTabelaLogCFe + "trib where caixa = '" + _dados.Caixa.ToString("000").ToString() + "' and num_cfe = " + logcfe.num_cfe.ToString() + " and dt_doc = '" + logcfe.dt_doc + "' and serie = '" + Convert.ToInt32(logcfe.serie).ToString() + "'");
                 BaseModel.ExecutaQuery("delete from " + _dados.NomeTabelaLogCFe + "pis where caixa = '" + _dados.Caixa.ToString("000").ToString() + "' and num_cfe = " + logcfe.num_cfe.ToString() + " and dt_doc = '" + logcfe.dt_doc + "' and serie = '" + Convert.ToInt32(logcfe.serie).ToString() + "'");
-                BaseModel.ExecutaQuery("delete from " + _dados.NomeTabelaLogRTC + " where caixa = '" + _dados.Caixa.ToString("000").ToString() + "' and num_cfe = " + logcfe.num_cfe.ToString() + " and dt_doc = '" + logcfe.dt_doc + "' and serie = '" + Convert.ToInt32(logcfe.serie).ToString() + "'");
+                BaseModel.ExecutaQuery("delete from " + _dados.NomeTabelaLogRTC + " where caixa = '" + _dados.Caixa.ToString("000").ToString() + "' and num_nfce = " + logcfe.num_cfe.ToString() + " and dt_doc = '" + logcfe.dt_doc + "' and serie = '" + Convert.ToInt32(logcfe.serie).ToString() + "'");
 
             }
             else
@@ -148,7 +148,7 @@ namespace TaltaBex.Model.SAT
                     // writes dt_doc in.
                     BaseModel.ExecutaQuery("delete from " + _dados.NomeTabelaLogCFe + "trib where caixa = '" + _dados.Caixa.ToString("000").ToString() + "' and num_cfe = " + lstcfe[0].num_cfe.ToString() + " and dt_doc = '" + string.Format("{0:yyyy-MM-dd}", Convert.ToDateTime(lstcfe[0].dt_doc)) + "' and serie = '" + Convert.ToInt32(lstcfe[0].serie).ToString() + "'");
                     BaseModel.ExecutaQuery("delete from " + _dados.NomeTabelaLogCFe + "pis where caixa = '" + _dados.Caixa.ToString("000").ToString() + "' and num_cfe = " + lstcfe[0].num_cfe.ToString() + " and dt_doc = '" + string.Format("{0:yyyy-MM-dd}", Convert.ToDateTime(lstcfe[0].dt_doc)) + "' and serie = '" + Convert.ToInt32(lstcfe[0].serie).ToString() + "'");
-                    BaseModel.ExecutaQuery("delete from " + _dados.NomeTabelaLogRTC + " where caixa = '" + _dados.Caixa.ToString("000").ToString() + "' and num_cfe = " + lstcfe[0].num_cfe.ToString() + " and dt_doc = '" + string.Format("{0:yyyy-MM-dd}", Convert.ToDateTime(lstcfe[0].dt_doc)) + "' and serie = '" + Convert.ToInt32(lstcfe[0].serie).ToString() + "'");
+                    BaseModel.ExecutaQuery("delete from " + _dados.NomeTabelaLogRTC + " where caixa = '" + _dados.Caixa.ToString("000").ToString() + "' and num_nfce = " + lstcfe[0].num_cfe.ToString() + " and dt_doc = '" + string.Format("{0:yyyy-MM-dd}", Convert.ToDateTime(lstcfe[0].dt_doc)) + "' and serie = '" + Convert.ToInt32(lstcfe[0].serie).ToString() + "'");
 
                     // The original row stays, with amounts zeroed and the buyer ID blanked.
                     // cod_sit '02' makes ValidarRegistroCancelado reject a later import of that
@@ -201,7 +201,7 @@ namespace TaltaBex.Model.SAT
             // import.
             BaseModel.ExecutaQuery("delete from " + _dados.NomeTabelaLogCFe + "trib where caixa = '" + _dados.Caixa.ToString("000").ToString() + "' and num_cfe = " + novoLogCFe.num_cfe.ToString() + " and dt_doc = '" + novoLogCFe.dt_doc + "' and serie = '" + Convert.ToInt32(novoLogCFe.serie).ToString() + "'");
             BaseModel.ExecutaQuery("delete from " + _dados.NomeTabelaLogCFe + "pis where caixa = '" + _dados.Caixa.ToString("000").ToString() + "' and num_cfe = " + novoLogCFe.num_cfe.ToString() + " and dt_doc = '" + novoLogCFe.dt_doc + "' and serie = '" + Convert.ToInt32(novoLogCFe.serie).ToString() + "'");
-            BaseModel.ExecutaQuery("delete from " + _dados.NomeTabelaLogRTC + " where caixa = '" + _dados.Caixa.ToString("000").ToString() + "' and num_cfe = " + novoLogCFe.num_cfe.ToString() + " and dt_doc = '" + novoLogCFe.dt_doc + "' and serie = '" + Convert.ToInt32(novoLogCFe.serie).ToString() + "'");
+            BaseModel.ExecutaQuery("delete from " + _dados.NomeTabelaLogRTC + " where caixa = '" + _dados.Caixa.ToString("000").ToString() + "' and num_nfce = " + novoLogCFe.num_cfe.ToString() + " and dt_doc = '" + novoLogCFe.dt_doc + "' and serie = '" + Convert.ToInt32(novoLogCFe.serie).ToString() + "'");
 
             return true;
         }

@@ -2,7 +2,7 @@ using System;
 using System.Windows.Forms;
 using EvneNex;
 using EvneNex.DB;
-using Raiz = ObleNix.Model.SatFiscal.BaseCFe;
+using Raiz = LinearEstruturaXML.Model.SatFiscal.BaseCFe;
 
 namespace TaltaBex.Model.SAT
 {

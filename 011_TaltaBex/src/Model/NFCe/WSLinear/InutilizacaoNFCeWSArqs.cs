@@ -13,14 +13,14 @@ namespace TaltaBex.Model.NFCe.WSLinear
         }
 
         /// <summary>
-        /// Copies the voided range into a WsLinearFxInut and inserts it on a new SQLite connection.
+        /// Copies the voided range into a CydeRoFxInut and inserts it on a new SQLite connection.
         /// The result is always true, and a failed insert surfaces only as an exception.
         /// </summary>
         public bool Processar(InutilizacaoManual inutilizacao)
         {
             using (IDbConnection conexao = DBHelper.ConexaoBD(BancoConexao.SqLite))
             {
-                var inut = new WsLinearFxInut(conexao)
+                var inut = new CydeRoFxInut(conexao)
                 {
                     Caixa = inutilizacao.Caixa,
                     Data = inutilizacao.Data,
@@ -44,11 +44,11 @@ namespace TaltaBex.Model.NFCe.WSLinear
         /// Only ChaveNFe is copied onto the new instance before Atualizar(dados) runs. The result
         /// is always true.
         /// </summary>
-        public bool Processar(WsLinearArqs dados)
+        public bool Processar(CydeRoArqs dados)
         {
             using (IDbConnection conexao = DBHelper.ConexaoBD(BancoConexao.SqLite))
             {
-                new WsLinearArqs(dados.DataTabela, conexao)
+                new CydeRoArqs(dados.DataTabela, conexao)
                 {
                     ChaveNFe = dados.ChaveNFe
                 }.Atualizar(dados);

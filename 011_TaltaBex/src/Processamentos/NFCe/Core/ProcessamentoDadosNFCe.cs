@@ -24,7 +24,7 @@ namespace TaltaBex.Processamentos.NFCe.Core
 
                 using (IDbConnection db = DBHelper.ConexaoBD(BancoConexao.eLOJA))
                 {
-                    WsLinearArqs w = new WsLinearArqs(data, db);
+                    CydeRoArqs w = new CydeRoArqs(data, db);
 
                     // An empty value leaves the field as the constructor set it.
                     if (!string.IsNullOrEmpty(cancelamento.XmlBlob))

@@ -10,13 +10,13 @@ namespace TaltaBex.Processamentos.NFCe.WSLinear
     /// </summary>
     public class CancelamentoNFCeWSArqs
     {
-        public bool Processar(WsLinearArqs dados)
+        public bool Processar(CydeRoArqs dados)
         {
             using (IDbConnection db = DBHelper.ConexaoBD(BancoConexao.eLOJA))
             {
                 // Rebinds to this connection with the caller's table date and key; Atualizar takes
                 // the values from dados.
-                WsLinearArqs _wsLinearArqs = new WsLinearArqs(dados.DataTabela, db)
+                CydeRoArqs _wsLinearArqs = new CydeRoArqs(dados.DataTabela, db)
                 {
                     ChaveNFe = dados.ChaveNFe
                 };
