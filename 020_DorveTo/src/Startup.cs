@@ -11,7 +11,6 @@ using System.Windows.Forms;
 using Microsoft.Owin.StaticFiles;
 using DorveTo.Interfaces.SGRApi.Cargas;
 using DorveTo.Interfaces.SGRApi.Pedidos;
-using DorveTo.Interfaces.SGRApi.Volumes;
 using DorveTo.Interfaces.Vendas;
 using DorveTo.Middleware;
 using DorveTo.Model;
@@ -22,9 +21,7 @@ using EvneNex;
 using EvneNex.Data;
 using GalnoNor.Models;
 using RenveLio.Logging;
-using DorveTo.Services.Cargas;
 using DorveTo.Repositories.SGRApi;
-using DorveTo.Services.Pedidos;
 
 namespace DorveTo
 {

@@ -10,16 +10,10 @@ using EvneNex.Interfaces;
 using EvneNex.Model;
 using static EvneNex.Model.Enums;
 using EvneNex.Services;
-using DorveTo.Model.CFeModel.Entities;
 using DorveTo.Model.CupomVerde;
-using DorveTo.Model.CFeModel.NFCe.Entities.Produto;
 using DorveTo.Model.NFCe;
-using DorveTo.Model.NFCe.Entities;
-using DorveTo.Model.NFCe.Entities.Nota.Principal;
-using DorveTo.Model.Notas.NFCe;
 using DorveTo.Model.Processamentos;
 using DorveTo.Model.Validacao;
-using DorveTo.Model.Validacoes.Restricoes;
 using Entities = EvneNex.Entities;
 using System;
 using System.Collections.Generic;
@@ -28,7 +22,6 @@ using System.Threading;
 using System.Xml;
 using ZenriVan.Models;
 using System.Net.Http;
-using DorveTo.Model.Licenciado;
 using CyviVia.Model;
 using VelleTo;
 using VelleTo.Helpers;
@@ -42,7 +35,6 @@ using LinearTransportador.Notas.Models.Pre;
 using LinearTransportador.Sqlite.Entities;
 using VelleTo.Enuns.Autorizacao;
 using VelleTo.Models.Enuns.Autorizacao.RetornoAutorizacao;
-using DorveTo.Model.Validacoes.Restricoes.Save;
 
 namespace DorveTo.Model
 {

@@ -25,7 +25,6 @@ using EvneNex.Attributes;
 using static EvneNex.Model.Enums;
 using EvneNex.Model.NFCe_XML;
 using EvneNex.Services;
-using DorveTo.Utils;
 using LinearEstruturaXML.NFE.BaseNF.Servicos.Inutilizacao;
 using LinearEstruturaXML.NFE.BaseNF.Servicos.StatusServico;
 using TaltaBex.NFCe.Websefaz.RespostaRecepcao;

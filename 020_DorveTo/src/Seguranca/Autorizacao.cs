@@ -4,7 +4,6 @@ using System.Web.Http.Controllers;
 using System.Web.Http.Filters;
 using DorveTo.Controllers.Seguranca;
 using DorveTo.Model.Seguranca;
-using DorveTo.Model.Servidor;
 using static EvneNex.Repositorio;
 
 namespace DorveTo.Seguranca

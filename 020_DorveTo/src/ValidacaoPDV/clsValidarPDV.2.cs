@@ -4,7 +4,6 @@ using LinearEstruturaXML.XML.WS;
 using LinearEstruturaXML.WS;
 using System.IO.Compression;
 using System.Windows.Forms;
-using DorveTo.Models;
 using EvneNex;
 using EvneNex.Model;
 

@@ -12,7 +12,6 @@ using LinearEstruturaXML.NFE.BaseNF.Servicos.EnvDPEC;
 using VelleTo;
 using TaltaBex;
 using DorveTo.Model.Integracoes;
-using DorveTo.Utilitarios;
 using EvneNex;
 using EvneNex.DB;
 using EvneNex.Model;

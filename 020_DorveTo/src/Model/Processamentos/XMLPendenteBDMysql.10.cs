@@ -14,13 +14,11 @@ using System.IO;
 using System.Xml;
 using CydeRo.Entities;
 using WSLinear.Repository;
-using DorveTo.Models;
 using EvneNex.Extensions;
 using EvneNex.Helpers;
 using EvneNex.Providers;
 using Microsoft.IdentityModel.Tokens;
 using EvneNex.Model;
-using DorveTo.Model.Processamentos.Models;
 
 namespace DorveTo.Model.Processamentos
 {

@@ -7,10 +7,8 @@ using CydeRo.Entities;
 using EvneNex.Model;
 using System.Web.Http;
 using TaltaBex;
-using DorveTo.BLL;
 using LinearEstruturaXML;
 using Newtonsoft.Json;
-using DorveTo.Model.Status;
 
 namespace DorveTo.Model.Processamentos
 {

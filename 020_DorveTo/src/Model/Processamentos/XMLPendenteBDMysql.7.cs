@@ -9,8 +9,6 @@ using System;
 using System.IO;
 using System.Xml;
 using CydeRo.Entities;
-using DorveTo.Model.DAO;
-using DorveTo.Model.Utils;
 using EvneNex.Model;
 using GalnoNorEntities.Model;
 using GalnoNorService.Service;

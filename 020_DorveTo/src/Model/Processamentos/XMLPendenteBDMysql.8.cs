@@ -5,7 +5,6 @@ using RenveLio;
 using System;
 using System.IO;
 using System.Xml;
-using DorveTo.Model.DatabaseOperations;
 using TaltaBex;
 using EvneNex.Model;
 
