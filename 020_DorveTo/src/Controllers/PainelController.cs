@@ -5,7 +5,6 @@ using System.Web.Http;
 using DorveTo.Model;
 using EvneNex;
 using EvneNex.Model;
-using Linear.GerenciadorRetorno;
 namespace DorveTo.Controllers
 {
     public class PainelController : ApiController

@@ -29,10 +29,6 @@ using VelleTo.Models;
 using VelleTo.Enuns.Autorizacao.RetornoError;
 using Microsoft.IdentityModel.Tokens;
 using System.Windows.Forms;
-using CCVHelpers;
-using LinearTransportador.Notas.Models;
-using LinearTransportador.Notas.Models.Pre;
-using LinearTransportador.Sqlite.Entities;
 using VelleTo.Enuns.Autorizacao;
 using VelleTo.Models.Enuns.Autorizacao.RetornoAutorizacao;
 

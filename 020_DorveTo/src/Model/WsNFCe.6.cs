@@ -8,8 +8,6 @@ using System.Net.Http;
 using System.Net.NetworkInformation;
 using System.Net.Mail;
 using System.Security.Cryptography;
-using RenveLioNFCe.Data;
-using RenveLioNFCe.Model;
 using System.Xml;
 using VelleTo;
 using System.Security.Cryptography.X509Certificates;

@@ -1,5 +1,4 @@
 using RenveLio.Entities;
-using LinearTransportador.Entities;
 using System.Net.Http;
 using System.Web.Http;
 using DorveTo.Controllers.Seguranca;

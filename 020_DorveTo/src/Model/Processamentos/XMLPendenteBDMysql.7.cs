@@ -10,8 +10,6 @@ using System.IO;
 using System.Xml;
 using CydeRo.Entities;
 using EvneNex.Model;
-using GalnoNorEntities.Model;
-using GalnoNorService.Service;
 
 namespace DorveTo.Model.Processamentos
 {

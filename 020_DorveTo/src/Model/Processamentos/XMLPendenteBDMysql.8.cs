@@ -1,5 +1,4 @@
 using CydeRo.Entities;
-using WSLinear.Helper;
 using DorveTo;
 using RenveLio;
 using System;

@@ -1,7 +1,6 @@
 namespace DorveTo.Model.Processamentos {
     using LinearEstruturaXML.Consulta;
     using VelleTo;
-    using Monitor.Model;
     using System;
     using System.IO;
     using System.Xml;

@@ -12,7 +12,6 @@ using DorveTo.DTO.AtualizacaoAutomatica.ZenbeZo;
 using DorveTo.Entities.AtualizacaoAutomatica.ZenbeZo;
 using DorveTo.Model.AtualizacaoAutomatica;
 using DorveTo.Model.AtualizacaoAutomatica.ZenbeZo;
-using IoC;
 
 namespace DorveTo.Services.AtualizacaoAutomatica.ZenbeZo
 {
