@@ -1,7 +1,9 @@
 // Stand-in for LinearTransportador (the maker's file transporter between server and PDVs, started
 // as LinearTransportadorStarter.exe), which is not in the repo. A plain stand-in that lets the
 // callers run (020_DorveTo's LinearTransportadorService and Startup, 003_CydeRo's panel): it keeps
-// what it was started with and runs no transport.
+// what it was started with and runs no transport, and for the panel's remote-screen starter only
+// records the host asked for (no remote screen is shown).
+using System;
 using SimpleInjector;
 using LinearTransportador.Interfaces;
 
@@ -15,8 +17,14 @@ namespace LinearTransportador.Interfaces
 
 namespace LinearTransportador
 {
-    public class Iniciador
+    public enum WindowState { Normal, Minimized, Maximized }
+
+    public class Iniciador : IDisposable
     {
+        public string Host { get; private set; }
+        public void IniciarRemoteServer(string host, WindowState estado) { Host = host; }
+        public void Dispose() { Host = null; }
+
         public string Identificador { get; private set; }
         public string Porta { get; private set; }
         public string Caminho { get; private set; }
