@@ -247,7 +247,7 @@ namespace CydeRo
                     // is set.
                     if ((this.chkProcAtu.Visible == true) && (this.chkProcAtu.Checked == true || this.executarManutencaoRegistros == true))
                     {
-                        ManutencaoRegistros_ExibirRegistros(tipoManutencaoRegistros.Recriar_arquivos_da_pasta_param_exporta_arqs);
+                        ManutencaoRegistros_ExibirRegistros(tipoManutencaoRegistros.ProcessamentoRegistros);
                     }
                     if ((this.chkProcAtu.Visible == true) && (this.chkProcAtu.Checked == true || this.executarRecriarXMLsFaltantes == true))
                     {

@@ -70,29 +70,29 @@ namespace CydeRo
                     // A status with no case below keeps the series' default color.
                     switch (Convert.ToInt32(rs["status_arq"]))
                     {
-                        case (int)clsGeralBM.WSLinearStatus.Normal:
+                        case (int)WSStatus.Autorizacao:
                             dp.Color = Color.LightGreen;
                             break;
 
-                        case (int)clsGeralBM.WSLinearStatus.RecusaPendente:
-                        case (int)clsGeralBM.WSLinearStatus.ErroTransmissao:
-                        case (int)clsGeralBM.WSLinearStatus.Reemvio:
+                        case (int)WSStatus.Pendente:
+                        case (int)WSStatus.CancelamentoPendente:
+                        case (int)WSStatus.InutilizacaoPendente:
                             dp.Color = Color.Purple;
                             break;
 
-                        case (int)clsGeralBM.WSLinearStatus.Cancelado:
+                        case (int)WSStatus.Cancelamento:
                             dp.Color = Color.Red;
                             break;
 
-                        case (int)clsGeralBM.WSLinearStatus.Inutilizado:
+                        case (int)WSStatus.Inutilizacao:
                             dp.Color = Color.Gainsboro;
                             break;
 
-                        case (int)clsGeralBM.WSLinearStatus.Rejeitado:
+                        case (int)WSStatus.Rejeicao:
                             dp.Color = Color.LightSalmon;
                             break;
 
-                        case (int)clsGeralBM.WSLinearStatus.Contingencia:
+                        case (int)WSStatus.Contingencia:
                             dp.Color = Color.LightSkyBlue;
                             break;
                     }
@@ -373,7 +373,7 @@ namespace CydeRo
                 }
                 // Only Contingencia and Rejeitado records are recreated. Any other status returns
                 // true with no message.
-                if (nStatus == (int)clsGeralBM.WSLinearStatus.Contingencia || nStatus == (int)clsGeralBM.WSLinearStatus.Rejeitado)
+                if (nStatus == (int)WSStatus.Contingencia || nStatus == (int)WSStatus.Rejeicao)
                 {
                     clsGeralPainel.WsRecriarXML(nCaixa, nLojaNFCe, iSerieNFCe, lNumNFCe, StrChaveNFe, iTipoArq, ref strRetorno, lNRV, strDataRec, "", idregistro);
                     if (strRetorno != "")

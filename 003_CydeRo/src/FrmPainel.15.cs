@@ -29,7 +29,7 @@ namespace CydeRo
         {
             try
             {
-                dynamic class1 = Activator.CreateInstance(Type.GetTypeFromProgID("LinearSeguranca.clsInicializa"));
+                dynamic class1 = Microsoft.VisualBasic.Interaction.CreateObject("LinearSeguranca.clsInicializa");
                 // The password comes from the COM component for today's date only, and it is
                 // compared without regard to case.
                 string strSenhaLinear = (class1.Licenca.SenhaLinear(Convert.ToDateTime(DateTime.Now.ToString("dd-MM-yyyy"))));

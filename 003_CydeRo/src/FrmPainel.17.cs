@@ -52,17 +52,17 @@ namespace CydeRo
 				}
 				if (rbProcRegistros.Checked)
 				{
-					tipoManutencaoRegistros = tipoManutencaoRegistros.tpRegistrosProcessados;
+					tipoManutencaoRegistros = tipoManutencaoRegistros.ProcessamentoRegistros;
 				}
 				else if (rbRecArquivos.Checked)
 				{
-					tipoManutencaoRegistros = tipoManutencaoRegistros.tpRecriarArquivos;
+					tipoManutencaoRegistros = tipoManutencaoRegistros.RecriarXMLFaltante;
 				}
 				else if (rbSalvarLogsPdv.Checked)
 				{
-					tipoManutencaoRegistros = tipoManutencaoRegistros.tpBaixarArquivos;
+					tipoManutencaoRegistros = tipoManutencaoRegistros.SalvarLogsPDV;
 				}
-				if (tipoManutencaoRegistros == tipoManutencaoRegistros.tpRegistrosProcessados)
+				if (tipoManutencaoRegistros == tipoManutencaoRegistros.ProcessamentoRegistros)
 				{
 					// Answering Yes stops the running job and resets its monitoring right away,
 					// even if a later check here fails.
@@ -71,7 +71,7 @@ namespace CydeRo
 						if (MessageBox.Show(this, "ATENÇÃO! Já havia sido inicializado o processamento dos registros, deseja abortar e gerar um novo?", "CydeRo", MessageBoxButtons.YesNo, MessageBoxIcon.Question) == DialogResult.Yes)
 						{
 							executarManutencaoRegistros = false;
-							ManutencaoRegistros_AtualizarMonitoramento(TipoStatusProcessamento.tpsNenhum, tipoManutencaoRegistros);
+							ManutencaoRegistros_AtualizarMonitoramento(TipoStatusProcessamento.NaoExecutado, tipoManutencaoRegistros);
 						}
 						else
 						{
@@ -107,7 +107,7 @@ namespace CydeRo
 						return false;
 					}
 				}
-				else if (tipoManutencaoRegistros == tipoManutencaoRegistros.tpRecriarArquivos)
+				else if (tipoManutencaoRegistros == tipoManutencaoRegistros.RecriarXMLFaltante)
 				{
 					// Comparing .Date ignores the time of day, so only the calendar day must
 					// match.
@@ -158,7 +158,7 @@ namespace CydeRo
 						}
 					}
 				}
-				else if (tipoManutencaoRegistros == tipoManutencaoRegistros.tpBaixarArquivos)
+				else if (tipoManutencaoRegistros == tipoManutencaoRegistros.SalvarLogsPDV)
 				{
 					if (Convert.ToDateTime(dtProcFinal.Text).Date != Convert.ToDateTime(dtProcInicio.Text).Date)
 					{

@@ -21,15 +21,15 @@ namespace CydeRo
             tipoManutencaoRegistros tipoManutencao;
             if (this.rbProcRegistros.Checked)
             {
-                tipoManutencao = tipoManutencaoRegistros.Processamento;
+                tipoManutencao = tipoManutencaoRegistros.ProcessamentoRegistros;
             }
             else if (this.rbRecArquivos.Checked)
             {
-                tipoManutencao = tipoManutencaoRegistros.RecriarArquivos;
+                tipoManutencao = tipoManutencaoRegistros.RecriarXMLFaltante;
             }
             else if (this.rbSalvarLogsPdv.Checked)
             {
-                tipoManutencao = tipoManutencaoRegistros.SalvarLogsPdv;
+                tipoManutencao = tipoManutencaoRegistros.SalvarLogsPDV;
             }
             else
             {
@@ -54,7 +54,7 @@ namespace CydeRo
                 {
                     // Only file recreation and till log saving check each till's version and
                     // active state; reprocessing adds the checked tills without either check.
-                    if (tipoManutencao == tipoManutencaoRegistros.RecriarArquivos || tipoManutencao == tipoManutencaoRegistros.SalvarLogsPdv)
+                    if (tipoManutencao == tipoManutencaoRegistros.RecriarXMLFaltante || tipoManutencao == tipoManutencaoRegistros.SalvarLogsPDV)
                     {
                         string msgErro = "";
 
@@ -107,7 +107,7 @@ namespace CydeRo
                     this.filtros.caixa.Add(System.Convert.ToInt32(item.ToString()));
                 }
 
-                if (tipoManutencao == tipoManutencaoRegistros.RecriarArquivos)
+                if (tipoManutencao == tipoManutencaoRegistros.RecriarXMLFaltante)
                 {
                     // The first file type maps to 1. With nothing selected, SelectedIndex is -1
                     // and this gives 0.
@@ -154,7 +154,7 @@ namespace CydeRo
 
                 // The service reply comes back through the two ref arguments, not through a return
                 // value.
-                clsGeralPainel.WsProcessarManutencaoRegistros(this.filtros, ref dynamicValue, ref dynamicValue2, tipoManutencao, TipoExecProcessamento.AgendamentoDiretorioMonitado);
+                clsGeralPainel.WsProcessarManutencaoRegistros(this.filtros, ref dynamicValue, ref dynamicValue2, tipoManutencao, TipoExecProcessamento.Automatico);
 
 
                 // The wait message is closed before any result dialog is shown.
@@ -164,12 +164,12 @@ namespace CydeRo
                 // null reply counts as success.
                 if ((dynamicValue != null) && (dynamicValue.cStat != null))
                 {
-                    this.ManutencaoRegistros_AtualizarMonitoramento(TipoStatusProcessamento.ProcessamentoDesativado, tipoManutencao);
+                    this.ManutencaoRegistros_AtualizarMonitoramento(TipoStatusProcessamento.NaoExecutado, tipoManutencao);
                     MessageBox.Show("Não foi possível executar o comando.\nRetorno: "+ dynamicValue.cStat + " - " + dynamicValue.xMotivo, "Painel CydeRo", MessageBoxButtons.OK, MessageBoxIcon.Asterisk);
                 }
                 else
                 {
-                    this.ManutencaoRegistros_AtualizarMonitoramento(TipoStatusProcessamento.ProcessamentoEmExecucao, tipoManutencao);
+                    this.ManutencaoRegistros_AtualizarMonitoramento(TipoStatusProcessamento.EmExecucaoPainel, tipoManutencao);
                     MessageBox.Show("Um comando para execução do processamento foi enviado ao Serviço CydeRo. " +
                         "Será necessário monitorar o GRID para acompanhamento dos registros processados.", "Painel CydeRo", MessageBoxButtons.OK, MessageBoxIcon.Asterisk);
                 }
@@ -180,7 +180,7 @@ namespace CydeRo
             {
                 // Any exception in the run leaves the panel marked as not running and closes the
                 // wait message.
-                this.ManutencaoRegistros_AtualizarMonitoramento(TipoStatusProcessamento.ProcessamentoDesativado, tipoManutencao);
+                this.ManutencaoRegistros_AtualizarMonitoramento(TipoStatusProcessamento.NaoExecutado, tipoManutencao);
                 clsGeralPainel.FecharAguarde = true;
                 System.Windows.Forms.MessageBox.Show("Não foi possível executar o comando. Erro: " + exception.Message + " / Linha: " + exception.StackTrace);
                 return false;
@@ -197,7 +197,7 @@ namespace CydeRo
             {
                 string lista = "";
 
-                if (tipoManutencao == tipoManutencaoRegistros.SalvarLogsPdv)
+                if (tipoManutencao == tipoManutencaoRegistros.SalvarLogsPDV)
                 {
                     foreach (Control ctrl in this.gbSalvarLogs.Controls)
                     {
@@ -264,7 +264,7 @@ namespace CydeRo
             {
                 switch (status)
                 {
-                    case TipoStatusProcessamento.ProcessamentoEmExecucao:
+                    case TipoStatusProcessamento.EmExecucaoPainel:
                         this.picDesativado.Visible = false;
                         this.picAtivadoEngrenagem.Visible = true;
                         this.picDesativadoEngrenagem.Visible = false;
@@ -274,7 +274,7 @@ namespace CydeRo
                         ManutencaoRegistros_AtualizarStatus(tipoManutencao, true);
                         break;
 
-                    case TipoStatusProcessamento.ProcessamentoMonitor:
+                    case TipoStatusProcessamento.EmExecucaoMonitor:
                         this.picDesativado.Visible = false;
                         this.picAtivadoEngrenagem.Visible = true;
                         this.picDesativadoEngrenagem.Visible = false;
@@ -284,7 +284,7 @@ namespace CydeRo
                         ManutencaoRegistros_AtualizarStatus(tipoManutencao, true);
                         break;
 
-                    case TipoStatusProcessamento.ProcessamentoConcluido:
+                    case TipoStatusProcessamento.Executado:
                         this.picDesativado.Visible = false;
                         this.picAtivadoEngrenagem.Visible = false;
                         this.picDesativadoEngrenagem.Visible = true;
@@ -293,7 +293,7 @@ namespace CydeRo
                         ManutencaoRegistros_AtualizarStatus(tipoManutencao, false);
                         break;
 
-                    case TipoStatusProcessamento.ProcessamentoDesativado:
+                    case TipoStatusProcessamento.NaoExecutado:
                         this.picDesativado.Visible = false;
                         this.picAtivadoEngrenagem.Visible = false;
                         this.picDesativadoEngrenagem.Visible = true;
@@ -303,7 +303,7 @@ namespace CydeRo
                         ManutencaoRegistros_AtualizarStatus(tipoManutencao, false);
                         break;
 
-                    case TipoStatusProcessamento.ProcessamentoConcluidoComErro:
+                    case TipoStatusProcessamento.Erro:
                         this.lblProcStatus.Text = "Processamento com Erro";
                         this.lblProcStatus.ForeColor = Color.DarkRed;
                         this.picDesativado.Visible = true;
@@ -361,49 +361,49 @@ namespace CydeRo
         private void chkProcDivStatus_CheckedChanged(object sender, EventArgs e)
         {
             if (this.chkProcDivStatus.Checked)
-                this.filtros.listaProcessamentos.Add(TipoProcessamento.RaioXDivergenciaStatus);
+                this.filtros.listaProcessamentos.Add(TipoProcessamento.DivergStatus);
             else
-                this.filtros.listaProcessamentos.Remove(TipoProcessamento.RaioXDivergenciaStatus);
+                this.filtros.listaProcessamentos.Remove(TipoProcessamento.DivergStatus);
         }
 
         private void chkProcDivValor_CheckedChanged(object sender, EventArgs e)
         {
             if (this.chkProcDivValor.Checked)
-                this.filtros.listaProcessamentos.Add(TipoProcessamento.RaioXDivergenciaValor);
+                this.filtros.listaProcessamentos.Add(TipoProcessamento.DivergValor);
             else
-                this.filtros.listaProcessamentos.Remove(TipoProcessamento.RaioXDivergenciaValor);
+                this.filtros.listaProcessamentos.Remove(TipoProcessamento.DivergValor);
         }
 
         private void chkProcContTrans_CheckedChanged(object sender, EventArgs e)
         {
             if (this.chkProcContTrans.Checked)
-                this.filtros.listaProcessamentos.Add(TipoProcessamento.ContingenciaTransmissao);
+                this.filtros.listaProcessamentos.Add(TipoProcessamento.ContTrans);
             else
-                this.filtros.listaProcessamentos.Remove(TipoProcessamento.ContingenciaTransmissao);
+                this.filtros.listaProcessamentos.Remove(TipoProcessamento.ContTrans);
         }
 
         private void chkProcPendTrans_CheckedChanged(object sender, EventArgs e)
         {
             if (this.chkProcPendTrans.Checked)
-                this.filtros.listaProcessamentos.Add(TipoProcessamento.ContingenciaPendenteTransmissao);
+                this.filtros.listaProcessamentos.Add(TipoProcessamento.PendTrans);
             else
-                this.filtros.listaProcessamentos.Remove(TipoProcessamento.ContingenciaPendenteTransmissao);
+                this.filtros.listaProcessamentos.Remove(TipoProcessamento.PendTrans);
         }
 
         private void chkProcFaltWSArqs_CheckedChanged(object sender, EventArgs e)
         {
             if (this.chkProcFaltWSArqs.Checked)
-                this.filtros.listaProcessamentos.Add(TipoProcessamento.FaltandoArquivoPublicacaoWS);
+                this.filtros.listaProcessamentos.Add(TipoProcessamento.RegFaltWSArq);
             else
-                this.filtros.listaProcessamentos.Remove(TipoProcessamento.FaltandoArquivoPublicacaoWS);
+                this.filtros.listaProcessamentos.Remove(TipoProcessamento.RegFaltWSArq);
         }
 
         private void chkProcFaltLogCFe_CheckedChanged(object sender, EventArgs e)
         {
             if (this.chkProcFaltLogCFe.Checked)
-                this.filtros.listaProcessamentos.Add(TipoProcessamento.LogPDVSemCFe);
+                this.filtros.listaProcessamentos.Add(TipoProcessamento.RegFaltLogCFe);
             else
-                this.filtros.listaProcessamentos.Remove(TipoProcessamento.LogPDVSemCFe);
+                this.filtros.listaProcessamentos.Remove(TipoProcessamento.RegFaltLogCFe);
         }
 
         private void btnProcPesquisar_Click(object sender, EventArgs e)
@@ -421,22 +421,22 @@ namespace CydeRo
             }
 
             else
-                ManutencaoRegistros_ExibirRegistros(tipoManutencaoRegistros.Processamento);
+                ManutencaoRegistros_ExibirRegistros(tipoManutencaoRegistros.ProcessamentoRegistros);
         }
         private void chkProcContFalt_CheckedChanged(object sender, EventArgs e)
         {
             if (this.chkProcContFalt.Checked)
-                this.filtros.listaProcessamentos.Add(TipoProcessamento.ContingenciaFaltando);
+                this.filtros.listaProcessamentos.Add(TipoProcessamento.ContFaltWSArqLogCFe);
             else
-                this.filtros.listaProcessamentos.Remove(TipoProcessamento.ContingenciaFaltando);
+                this.filtros.listaProcessamentos.Remove(TipoProcessamento.ContFaltWSArqLogCFe);
         }
 
         private void chkProcChaveDup_CheckedChanged(object sender, EventArgs e)
         {
             if (this.chkProcChaveDup.Checked)
-                this.filtros.listaProcessamentos.Add(TipoProcessamento.ManutencaoChaveDuplicada);
+                this.filtros.listaProcessamentos.Add(TipoProcessamento.CorrigChaveDuplicada);
             else
-                this.filtros.listaProcessamentos.Remove(TipoProcessamento.ManutencaoChaveDuplicada);
+                this.filtros.listaProcessamentos.Remove(TipoProcessamento.CorrigChaveDuplicada);
         }
 
         /// <summary>

@@ -199,8 +199,8 @@ namespace CydeRo
 
                 // The monitoring status becomes AguardandoPDVEmissao if at least one range was
                 // sent, and NaoListado if none was.
-                if (resultado.FaixasEnviadas > 0) ManutencaoRegistros_AtualizarMonitoramento(TipoStatusProcessamento.AguardandoPDVEmissao, tipoManutencaoRegistros.RecriarArquivosLacuna);
-                else ManutencaoRegistros_AtualizarMonitoramento(TipoStatusProcessamento.NaoListado, tipoManutencaoRegistros.RecriarArquivosLacuna);
+                if (resultado.FaixasEnviadas > 0) ManutencaoRegistros_AtualizarMonitoramento(TipoStatusProcessamento.EmExecucaoPainel, tipoManutencaoRegistros.RecriarXMLFaltante);
+                else ManutencaoRegistros_AtualizarMonitoramento(TipoStatusProcessamento.NaoExecutado, tipoManutencaoRegistros.RecriarXMLFaltante);
 
                 // Selections are cleared whether or not the send had errors.
                 for (int linha = 0; linha <= dtgSaltos.Rows.Count - 1; linha++) dtgSaltos.Rows[linha].Cells[0].Value = false;
@@ -211,7 +211,7 @@ namespace CydeRo
             {
                 CydeRo.Model.clsGeralPainel.FecharAguarde = true;
                 // A failed send marks the monitoring status as NaoListado.
-                ManutencaoRegistros_AtualizarMonitoramento(TipoStatusProcessamento.NaoListado, tipoManutencaoRegistros.RecriarArquivosLacuna);
+                ManutencaoRegistros_AtualizarMonitoramento(TipoStatusProcessamento.NaoExecutado, tipoManutencaoRegistros.RecriarXMLFaltante);
                 EvneNex.Util.CriarLog("Ocorreu erro ao enviar faixas para recriação: " + ex.Message + ex.StackTrace, "FrmPainel", "btnRecriarSelecionados_Click", false, false);
                 MessageBox.Show("Ocorreu erro ao realizar o processamento: " + ex.Message, "Recriar Arquivos", MessageBoxButtons.OK, MessageBoxIcon.Error);
             }
@@ -628,9 +628,9 @@ namespace CydeRo
         /// This checkbox adds DistinguirEntradasSaidas to the filters when ticked and removes it
         /// when unticked. The handlers below do the same for their own TipoProcessamento.
         /// </summary>
-        private void chkProcStatusRej_CheckedChanged(object sender, EventArgs e) { if (chkProcStatusRej.Checked) filtros.listaProcessamentos.Add(TipoProcessamento.DistinguirEntradasSaidas); else filtros.listaProcessamentos.Remove(TipoProcessamento.DistinguirEntradasSaidas); }
+        private void chkProcStatusRej_CheckedChanged(object sender, EventArgs e) { if (chkProcStatusRej.Checked) filtros.listaProcessamentos.Add(TipoProcessamento.RegStatusRejeitado); else filtros.listaProcessamentos.Remove(TipoProcessamento.RegStatusRejeitado); }
 
-        private void chkProcDivXMLEmpresa_CheckedChanged(object sender, EventArgs e) { if (chkProcDivXMLEmpresa.Checked) filtros.listaProcessamentos.Add(TipoProcessamento.DistinguirEmpresas); else filtros.listaProcessamentos.Remove(TipoProcessamento.DistinguirEmpresas); }
+        private void chkProcDivXMLEmpresa_CheckedChanged(object sender, EventArgs e) { if (chkProcDivXMLEmpresa.Checked) filtros.listaProcessamentos.Add(TipoProcessamento.DivergenciaXMLEmpresa); else filtros.listaProcessamentos.Remove(TipoProcessamento.DivergenciaXMLEmpresa); }
 
         /// <summary>
         /// This handler does not read Checked, so any change of state shows grpInut.
@@ -651,11 +651,11 @@ namespace CydeRo
             dtgLoteChaves.Visible = true;
         }
 
-        private void chkProcRVSemNFCe_CheckedChanged(object sender, EventArgs e) { if (chkProcRVSemNFCe.Checked) filtros.listaProcessamentos.Add(TipoProcessamento.RVsSemNota); else filtros.listaProcessamentos.Remove(TipoProcessamento.RVsSemNota); }
+        private void chkProcRVSemNFCe_CheckedChanged(object sender, EventArgs e) { if (chkProcRVSemNFCe.Checked) filtros.listaProcessamentos.Add(TipoProcessamento.RVSemRelacionamentoNFCe); else filtros.listaProcessamentos.Remove(TipoProcessamento.RVSemRelacionamentoNFCe); }
 
-        private void chkProcDuplicidade_CheckedChanged(object sender, EventArgs e) { if (chkProcDuplicidade.Checked) filtros.listaProcessamentos.Add(TipoProcessamento.Duplicidades); else filtros.listaProcessamentos.Remove(TipoProcessamento.Duplicidades); }
+        private void chkProcDuplicidade_CheckedChanged(object sender, EventArgs e) { if (chkProcDuplicidade.Checked) filtros.listaProcessamentos.Add(TipoProcessamento.CorrigRegistroDuplicado); else filtros.listaProcessamentos.Remove(TipoProcessamento.CorrigRegistroDuplicado); }
 
-        private void chkProcDataIncorreta_CheckedChanged(object sender, EventArgs e) { if (chkProcDataIncorreta.Checked) filtros.listaProcessamentos.Add(TipoProcessamento.DataNFCeIncorreta); else filtros.listaProcessamentos.Remove(TipoProcessamento.DataNFCeIncorreta); }
+        private void chkProcDataIncorreta_CheckedChanged(object sender, EventArgs e) { if (chkProcDataIncorreta.Checked) filtros.listaProcessamentos.Add(TipoProcessamento.CorrigDataIncorreta); else filtros.listaProcessamentos.Remove(TipoProcessamento.CorrigDataIncorreta); }
 
         private void chkRemoverInut_CheckedChanged(object sender, EventArgs e)
         {

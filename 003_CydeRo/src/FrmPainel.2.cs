@@ -748,13 +748,13 @@ namespace CydeRo
             {
                 DataGridViewRow gvr;
 
-                ConfiguracaoCydeRoLoja wsConfigEmpresa = new ConfiguracaoCydeRoLoja();
-                List<ConfiguracaoCydeRoLoja> resultado = wsConfigEmpresa.CarregarConfiguracaoCydeRoLoja();
+                ConfiguracaoWSLinearLoja wsConfigEmpresa = new ConfiguracaoWSLinearLoja();
+                List<ConfiguracaoWSLinearLoja> resultado = wsConfigEmpresa.CarregarConfiguracaoWSLinearLoja();
                 // A null result leaves the grid untouched. Otherwise rows are appended to existing
                 // ones.
                 if (resultado == null)
                     return;
-                foreach (ConfiguracaoCydeRoLoja item in resultado)
+                foreach (ConfiguracaoWSLinearLoja item in resultado)
                 {
                     gvr = new DataGridViewRow();
                     gvr.CreateCells(grdConfigEmpresa);

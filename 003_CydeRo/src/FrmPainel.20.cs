@@ -26,7 +26,7 @@ namespace CydeRo
             }
             else
             {
-                dynamic objLicenca = Activator.CreateInstance(Type.GetTypeFromProgID("LinearSeguranca.clsInicializa"));
+                dynamic objLicenca = Microsoft.VisualBasic.Interaction.CreateObject("LinearSeguranca.clsInicializa");
                 // Formatting to "dd-MM-yyyy" and parsing back drops the time of day, so the
                 // expected password changes only with the date. The parse uses the current
                 // culture.
@@ -78,7 +78,7 @@ namespace CydeRo
         private void rbTipoProc2_CheckedChanged(object sender, EventArgs e)
         {
             if (rbRecArquivos.Checked)
-                CarregaCampos_ManutencaoRegistros(tipoManutencaoRegistros.tmrManRegistros);
+                CarregaCampos_ManutencaoRegistros(tipoManutencaoRegistros.RecriarXMLFaltante);
         }
 
         private void CarregaCampos_ManutencaoRegistros(
@@ -88,13 +88,13 @@ namespace CydeRo
             {
                 switch (idProcessamento)
                 {
-                    case tipoManutencaoRegistros.tmrCorrigirTipoDocumento:
+                    case tipoManutencaoRegistros.ProcessamentoRegistros:
                         gbProcRegistros.Visible = true;
                         gbRecriarArquivos.Visible = false;
                         gbSalvarLogs.Visible = false;
                         lblProcCaixas.Visible = true;
                         break;
-                    case tipoManutencaoRegistros.tmrManRegistros:
+                    case tipoManutencaoRegistros.RecriarXMLFaltante:
                         gbProcRegistros.Visible = false;
                         gbSalvarLogs.Visible = false;
                         gbRecriarArquivos.Visible = true;
@@ -103,7 +103,7 @@ namespace CydeRo
                         // true.
                         btnCancelProcessar.Visible = VerificarCancelProcesso();
                         break;
-                    case tipoManutencaoRegistros.tmrSalvarLogServ:
+                    case tipoManutencaoRegistros.SalvarLogsPDV:
                         gbProcRegistros.Visible = false;
                         gbRecriarArquivos.Visible = false;
                         gbSalvarLogs.Visible = true;
@@ -115,7 +115,7 @@ namespace CydeRo
                 // previous branch remain. The last argument is true only in record-maintenance
                 // mode.
                 if (!string.IsNullOrEmpty(cboFilialProc.Text))
-                    CarregaCaixas(cboFilialProc.Text, chkProcCaixas, idProcessamento == tipoManutencaoRegistros.tmrManRegistros);
+                    CarregaCaixas(cboFilialProc.Text, chkProcCaixas, idProcessamento == tipoManutencaoRegistros.RecriarXMLFaltante);
                 else
                     chkProcCaixas.Items.Clear();
                 ManutencaoRegistros_ExibirRegistros(idProcessamento);
@@ -132,7 +132,7 @@ namespace CydeRo
         private void rbTipoProc_CheckedChanged(object sender, EventArgs e)
         {
             if (rbProcRegistros.Checked)
-                CarregaCampos_ManutencaoRegistros(tipoManutencaoRegistros.tmrCorrigirTipoDocumento);
+                CarregaCampos_ManutencaoRegistros(tipoManutencaoRegistros.ProcessamentoRegistros);
         }
 
     }

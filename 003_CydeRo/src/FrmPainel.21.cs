@@ -288,7 +288,7 @@ namespace CydeRo
                     if (grdConfigEmpresa.CurrentCell.Tag.ToString() == "RX")
                     {                        
                         clsGeralPainel.MensagemAguarde(this, "Aguarde, processando...");
-                        var configRX = new ConfiguracaoCydeRoLoja();
+                        var configRX = new ConfiguracaoWSLinearLoja();
                         // Columns are read by position. Column 0 must stay the Cnpj, 1 the filial
                         // and 2 the RX folder, or the wrong values are stored.
                         var ret = configRX.Inserir(Convert.ToInt32(grdConfigEmpresa.CurrentRow.Cells[1].Value), // Filial
@@ -351,11 +351,11 @@ namespace CydeRo
             // Remove and the list mirrors the check box.
             if (chkProcXMLCancRVEfetivo.Checked)
             {
-                filtros.listaProcessamentos.Add(TipoProcessamento.CANCELADO_RV_EFETIVO);
+                filtros.listaProcessamentos.Add(TipoProcessamento.XMLCanceladoRVEfetivo);
             }
             else
             {
-                filtros.listaProcessamentos.Remove(TipoProcessamento.CANCELADO_RV_EFETIVO);
+                filtros.listaProcessamentos.Remove(TipoProcessamento.XMLCanceladoRVEfetivo);
             }
         }
 
@@ -364,11 +364,11 @@ namespace CydeRo
            
             if (chkProcXMLEfetivoRVCancelado.Checked)
             {
-                filtros.listaProcessamentos.Add(TipoProcessamento.EFETIVO_RV_CANCELADO);
+                filtros.listaProcessamentos.Add(TipoProcessamento.XMLEfetivoRVCancelado);
             }
             else
             {
-                filtros.listaProcessamentos.Remove(TipoProcessamento.EFETIVO_RV_CANCELADO);
+                filtros.listaProcessamentos.Remove(TipoProcessamento.XMLEfetivoRVCancelado);
             }
         }
 

@@ -45,7 +45,7 @@ namespace CydeRo
                         return;
 
                     //Inserir senha
-                    dynamic objeto = Activator.CreateInstance(Type.GetTypeFromProgID("LinearSeguranca.clsInicializa"));
+                    dynamic objeto = Microsoft.VisualBasic.Interaction.CreateObject("LinearSeguranca.clsInicializa");
 
                     string titulo = "Para Continuar, é necessário informar a Senha Linear. A senha é obrigatória.";
                     string senhatitulo = "WSLinear";

@@ -591,7 +591,7 @@ namespace CydeRo {
             this.toolStripStatusLabel2 = new System.Windows.Forms.ToolStripStatusLabel();
             this.statusStrip1 = new System.Windows.Forms.StatusStrip();
             this.lblServicoWS = new System.Windows.Forms.ToolStripStatusLabel();
-            this.Status_CydeRoArqs = new System.Windows.Forms.ToolStripStatusLabel();
+            this.Status_WSLinearArqs = new System.Windows.Forms.ToolStripStatusLabel();
             this.tsProcContPend = new System.Windows.Forms.ToolStripStatusLabel();
             this.DlgAbrir = new System.Windows.Forms.OpenFileDialog();
             this.dataGridViewImageColumn1 = new System.Windows.Forms.DataGridViewImageColumn();

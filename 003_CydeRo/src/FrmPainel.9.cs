@@ -103,7 +103,7 @@ namespace CydeRo
                             filtros.dataFinal = data;
 
                             clsGeralPainel.MensagemAguarde(this, "Aguarde, processando...", 0);
-                            clsGeralPainel.WsProcessarManutencaoRegistros(filtros, ref retorno, ref retWS, tipoManutencaoRegistros.recriarArquivoPDV, TipoExecProcessamento.tpExecImediata);
+                            clsGeralPainel.WsProcessarManutencaoRegistros(filtros, ref retorno, ref retWS, tipoManutencaoRegistros.RecriarXMLFaltante, TipoExecProcessamento.Manual);
 
                             clsGeralPainel.FecharAguarde = true;
 
@@ -111,13 +111,13 @@ namespace CydeRo
                             // null reply or null status is treated as success.
                             if (retorno != null && retorno.cStat != null)
                             {
-                                ManutencaoRegistros_AtualizarMonitoramento(TipoStatusProcessamento.stProcessadoErro, tipoManutencaoRegistros.recriarArquivoPDV);
+                                ManutencaoRegistros_AtualizarMonitoramento(TipoStatusProcessamento.Erro, tipoManutencaoRegistros.RecriarXMLFaltante);
                                 MessageBox.Show("Não foi possível executar o comando.\nRetorno: " + retorno.cStat + " - " + retorno.xMotivo, "Painel CydeRo",
                                 MessageBoxButtons.OK, MessageBoxIcon.Information);
                             }
                             else
                             {
-                                ManutencaoRegistros_AtualizarMonitoramento(TipoStatusProcessamento.stProcessado, tipoManutencaoRegistros.recriarArquivoPDV);
+                                ManutencaoRegistros_AtualizarMonitoramento(TipoStatusProcessamento.Executado, tipoManutencaoRegistros.RecriarXMLFaltante);
 
                                 // The notice appears only when this row is the grid's first row,
                                 // so it shows at most once per batch. If that row is not selected,
@@ -136,7 +136,7 @@ namespace CydeRo
                         {
                             // A failure on one row is recorded and reported, and then the loop
                             // moves on to the next row.
-                            ManutencaoRegistros_AtualizarMonitoramento(TipoStatusProcessamento.stProcessadoErro, tipoManutencaoRegistros.recriarArquivoPDV);
+                            ManutencaoRegistros_AtualizarMonitoramento(TipoStatusProcessamento.Erro, tipoManutencaoRegistros.RecriarXMLFaltante);
                             clsGeralPainel.FecharAguarde = true;
                             MessageBox.Show("Não foi possível executar o comando. Erro: " + ex.Message + " / Linha: " + ex.StackTrace);
                         }

@@ -20,7 +20,7 @@ namespace CydeRo
         {
             // The expected password comes from a COM component registered under this ProgID.
             // Creation fails if that ProgID is not registered.
-            dynamic SenhaLinear = Activator.CreateInstance(Type.GetTypeFromProgID("LinearSeguranca.clsInicializa"));
+            dynamic SenhaLinear = Microsoft.VisualBasic.Interaction.CreateObject("LinearSeguranca.clsInicializa");
             // Formatting and re-parsing the current time drops the time of day, so the password
             // depends only on the date.
             string SenhaValidar = SenhaLinear.Licenca.SenhaLinear(Convert.ToDateTime(DateTime.Now.ToString("dd-MM-yyyy")));

@@ -17,11 +17,15 @@ namespace CydeRo
             ExportarXML
         }
 
-        /// <summary>Arquivo a recriar ou reprocessar: o XML da NFC-e ou o RV do PDV.</summary>
+        /// <summary>
+        /// Arquivo a recriar ou reprocessar (XML da NFC-e, RV ou TF do PDV); o valor vai em
+        /// WSFiltros.tipoProcessamento e volta como tipoproc dos registros de recriação.
+        /// </summary>
         public enum TipoArquivoRecriar
         {
-            XML,
-            RV
+            XML = 1,
+            RV = 2,
+            TF = 3
         }
     }
 }

@@ -302,9 +302,9 @@ namespace CydeRo
         private void checkBox1_CheckedChanged_1(object sender, EventArgs e)
         {
             if (chkProcCont539NaoRemovido.Checked)
-                filtros.listaProcessamentos.Add(TipoProcessamento.CON_NÃO_REMOVIDO_539);
+                filtros.listaProcessamentos.Add(TipoProcessamento.Contingencia539NaoRemovido);
             else
-                filtros.listaProcessamentos.Remove(TipoProcessamento.CON_NÃO_REMOVIDO_539);
+                filtros.listaProcessamentos.Remove(TipoProcessamento.Contingencia539NaoRemovido);
         }
 
         private void button15_Click(object sender, EventArgs e)
@@ -317,7 +317,7 @@ namespace CydeRo
             if (MessageBox.Show("Ao selecionar essa opção, os dados do processamento atual serão encerrados. Deseja realmente continuar a execução?",
                 "Importação Coletor", MessageBoxButtons.YesNo, MessageBoxIcon.Warning) == DialogResult.Yes)
             {
-                importacaoColetor.AtualizarMonitoramento(TipoStatusProcessamento.Finalizado);
+                importacaoColetor.AtualizarMonitoramento(TipoStatusProcessamento.Executado);
             }
         }
 
@@ -718,7 +718,7 @@ namespace CydeRo
         private void rbSalvarLogsPdv_CheckedChanged(object sender, EventArgs e)
         {
             if (rbSalvarLogsPdv.Checked)
-                CarregaCampos_ManutencaoRegistros(tipoManutencaoRegistros.LOGPDV);
+                CarregaCampos_ManutencaoRegistros(tipoManutencaoRegistros.SalvarLogsPDV);
         }
 
         private void checkRV_CheckedChanged(object sender, EventArgs e)
@@ -748,14 +748,14 @@ namespace CydeRo
 
             switch (idx)
             {
-                case (int)TipoProcessamento.APENAS_REMOVE_PDV_539:
+                case (int)Model.ProcessamentosAutomaticos.TipoProcAutomatico.IdentificarItensDuplicados:
                     gbProcData.Visible = true;
                     break;
-                case (int)TipoProcessamento.REMOVER_445_ACIMA_DE_X:
+                case (int)Model.ProcessamentosAutomaticos.TipoProcAutomatico.RemoverIdentacao:
                     lblFilial.Visible = false;
                     cboProcFilial.Visible = false;
                     break;
-                case (int)TipoProcessamento.REMOVER_FLAG_113_ACIMA_DE_X:
+                case (int)Model.ProcessamentosAutomaticos.TipoProcAutomatico.CalcularDigitoVerificador:
                     lblFilial.Visible = false;
                     cboProcFilial.Visible = false;
                     break;

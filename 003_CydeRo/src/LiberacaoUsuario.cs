@@ -97,9 +97,9 @@ namespace CydeRo
 
                 try
                 {
-                    SenhaLinear = Activator.CreateInstance(Type.GetTypeFromProgID("LinearSeguranca.clsInicializa"));
+                    SenhaLinear = Microsoft.VisualBasic.Interaction.CreateObject("LinearSeguranca.clsInicializa");
 
-                    if (SenhaLinear != null || SenhaLinear.Licenca != null)
+                    if (SenhaLinear != null && SenhaLinear.Licenca != null)
                     {
                         string DataInformada = DateTime.Now.ToString("dd-MM-yyyy");
                         SenhaValidar = SenhaLinear.SenhaLinear(SenhaLinear.Licenca, Convert.ToDateTime(DataInformada));

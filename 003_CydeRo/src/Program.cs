@@ -10,6 +10,7 @@ using CydeRo.Forms;
 using EvneNex.Model;
 using GalnoNor.Services;
 using GalnoNor.Models;
+using ConsomeWS;
 
 namespace CydeRo
 {
@@ -73,7 +74,7 @@ namespace CydeRo
                         metodosNFCe.ProcessarPendentesGed(strExec[1], Convert.ToInt32(strExec[2]), ref strExec[3]);
                         break;
                     case "--painelnfce-exportarxmls":
-                        if (strExec.Length > 6)
+                        if (strExec.Length > 8)
                             metodosNFCe.ExportarXMLs(strExec[1], strExec[2], Convert.ToInt32(strExec[3]), strExec[4], Convert.ToBoolean(strExec[5]), strExec[6], Convert.ToInt64(strExec[7]), Convert.ToInt64(strExec[8]));
                         else
                             metodosNFCe.ExportarXMLs(strExec[1], strExec[2], Convert.ToInt32(strExec[3]), strExec[4], Convert.ToBoolean(strExec[5]), "", -1, -1);
@@ -82,12 +83,12 @@ namespace CydeRo
                         metodosNFCe.AbrirTelaControleGed();
                         break;
                     case "--painelnfce-registrosinutilizacao":
-                        AttachConsole(ATTACH_PARENT_PROCESS);
+                        if (Environment.OSVersion.Platform == PlatformID.Win32NT) AttachConsole(ATTACH_PARENT_PROCESS);
                         Console.WriteLine("Executando --painelnfce-registrosinutilizacao com data " + strExec[1]);
                         metodosNFCe.GravarValorRegistrosInutilizacao(strExec[1], Convert.ToInt32(strExec[2]));
                         break;
                     case "--painelnfce-registrosdivergencia":
-                        AttachConsole(ATTACH_PARENT_PROCESS);
+                        if (Environment.OSVersion.Platform == PlatformID.Win32NT) AttachConsole(ATTACH_PARENT_PROCESS);
                         Console.WriteLine("Executando --painelnfce-registrosdivergencia com data " + strExec[1]);
                         metodosNFCe.GravarValorRegistrosDivergencia(
                             strExec[1],

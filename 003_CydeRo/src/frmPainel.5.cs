@@ -13,6 +13,7 @@ using System.Windows.Forms;
 using CydeRo.Model;
 using EvneNex.DB;
 using EvneNex.Model;
+using static EvneNex.Enum.ClasseEnum;
 using CodigoModelo = EvneNex.Model.CodigoModelo;
 using Util = EvneNex.Util;
 
@@ -20,7 +21,7 @@ namespace CydeRo
 {
     public partial class FrmPainel : Form
     {
-        private void ManutencaoRegistros_ExibirRegistros(tipoManutencaoRegistros idProcessamento = tipoManutencaoRegistros.ProcessarRegistrosCFe)
+        private void ManutencaoRegistros_ExibirRegistros(tipoManutencaoRegistros idProcessamento = tipoManutencaoRegistros.ProcessamentoRegistros)
         {
             try
             {
@@ -58,11 +59,11 @@ namespace CydeRo
                 ProcTotRegPendente = 0;
 
                 if (rbProcRegistros.Checked)
-                    tipoManutencao = tipoManutencaoRegistros.ProcessarRegistrosCFe;
+                    tipoManutencao = tipoManutencaoRegistros.ProcessamentoRegistros;
                 else if (rbRecArquivos.Checked)
-                    tipoManutencao = tipoManutencaoRegistros.RecriarXMLsFaltantes;
+                    tipoManutencao = tipoManutencaoRegistros.RecriarXMLFaltante;
                 else if (rbSalvarLogsPdv.Checked)
-                    tipoManutencao = tipoManutencaoRegistros.SalvarLogsPdv;
+                    tipoManutencao = tipoManutencaoRegistros.SalvarLogsPDV;
 
                 //Verifica se o status do processamento foi finalizado na tabela processamento dados, se sim já atualiza o status no monitoramento
                 ManutencaoRegistros_VerificarMonitoramento(tipoManutencao);
@@ -91,12 +92,12 @@ namespace CydeRo
                 // Finalizado, is handled in VerificarStatus.
                 int status = Convert.ToInt16(DBHelper.LerNome("cydero_processamento_dados", "processamento_id = " + (int)tipoManutencao, "processamento_executado", "N"));
 
-                if (status == (int)TipoStatusProcessamento.Executando)
-                    ManutencaoRegistros_AtualizarMonitoramento(TipoStatusProcessamento.Executando, tipoManutencao);
-                else if (status == (int)TipoStatusProcessamento.Interrompido)
-                    ManutencaoRegistros_AtualizarMonitoramento(TipoStatusProcessamento.Interrompido, tipoManutencao);
-                else if (status == (int)TipoStatusProcessamento.NaoIniciado)
-                    ManutencaoRegistros_AtualizarMonitoramento(TipoStatusProcessamento.NaoIniciado, tipoManutencao);
+                if (status == (int)TipoStatusProcessamento.EmExecucaoPainel)
+                    ManutencaoRegistros_AtualizarMonitoramento(TipoStatusProcessamento.EmExecucaoPainel, tipoManutencao);
+                else if (status == (int)TipoStatusProcessamento.Erro)
+                    ManutencaoRegistros_AtualizarMonitoramento(TipoStatusProcessamento.Erro, tipoManutencao);
+                else if (status == (int)TipoStatusProcessamento.NaoExecutado)
+                    ManutencaoRegistros_AtualizarMonitoramento(TipoStatusProcessamento.NaoExecutado, tipoManutencao);
             }
             catch (Exception)
             {
@@ -145,14 +146,14 @@ namespace CydeRo
                             DataRow rs = dt.Rows[0];
                             // Only a Finalizado state triggers a message. Any other state leaves
                             // the monitor and txtProcRetorno unchanged.
-                            if (rs != null && Convert.ToInt16(rs["processamento_executado"]) == (int)TipoStatusProcessamento.Finalizado)
+                            if (rs != null && Convert.ToInt16(rs["processamento_executado"]) == (int)TipoStatusProcessamento.Executado)
                             {
                                 // An empty processamento_erro means the run succeeded. Any text
                                 // there marks the run as Erro and is shown both in txtProcRetorno
                                 // and in the message.
                                 if (string.IsNullOrEmpty(rs["processamento_erro"].ToString()))
                                 {
-                                    ManutencaoRegistros_AtualizarMonitoramento(TipoStatusProcessamento.Finalizado, tipoManutencao);
+                                    ManutencaoRegistros_AtualizarMonitoramento(TipoStatusProcessamento.Executado, tipoManutencao);
                                     txtProcRetorno.Text = "";
                                     MessageBox.Show("Processamento foi finalizado. Total de Registros: " + Convert.ToInt64(rs["processamento_qtdregistros"]), "Processamento Manutenção de Registros", MessageBoxButtons.OK, MessageBoxIcon.Information);
                                 }
@@ -259,7 +260,7 @@ namespace CydeRo
                                         proctotal.Cells[grdProc.Columns["ProcSituacao"].Index].Value = "Falha no processamento do registro";
                                     else if (Convert.ToInt16(rs["status"]) == (int)Status.RegistroPendente && rs["situacao"].ToString() == "")
                                     {
-                                        if (Convert.ToInt16(rs["processamento_id"]) == (int)ProcessamentoID.RecriarXml)
+                                        if (Convert.ToInt16(rs["processamento_id"]) == (int)tipoManutencaoRegistros.RecriarXMLFaltante)
                                             proctotal.Cells[grdProc.Columns["ProcSituacao"].Index].Value = "Aguardando retorno ZenbeZo";
                                     }
                                     else
@@ -277,9 +278,9 @@ namespace CydeRo
                                     // "Automático".
                                     if (!string.IsNullOrEmpty(rs["TipoExecucao"].ToString()))
                                     {
-                                        if (Convert.ToInt16(rs["TipoExecucao"]) == (int)TipoExecucao.Automatico || Convert.ToInt16(rs["TipoExecucao"]) == (int)TipoExecucao.AutomaticoProcesso)
+                                        if (Convert.ToInt16(rs["TipoExecucao"]) == (int)TipoExecProcessamento.Automatico || Convert.ToInt16(rs["TipoExecucao"]) == (int)TipoExecProcessamento.AutomaticoProcesso)
                                             proctotal.Cells[grdProc.Columns["TipoExec"].Index].Value = "Automático";
-                                        else if (Convert.ToInt16(rs["TipoExecucao"]) == (int)TipoExecucao.Manual)
+                                        else if (Convert.ToInt16(rs["TipoExecucao"]) == (int)TipoExecProcessamento.Manual)
                                             proctotal.Cells[grdProc.Columns["TipoExec"].Index].Value = "Manual";
                                         else
                                             proctotal.Cells[grdProc.Columns["TipoExec"].Index].Value = "Automático";
@@ -394,11 +395,11 @@ namespace CydeRo
                 // Only the processamento_id of the selected radio button is queried. This matches
                 // the tipoManutencao chosen in ExibirRegistros.
                 if (rbProcRegistros.Checked)
-                    csql += " and ws.processamento_id = " + (int)tipoManutencaoRegistros.ProcessarRegistrosCFe;
+                    csql += " and ws.processamento_id = " + (int)tipoManutencaoRegistros.ProcessamentoRegistros;
                 else if (rbRecArquivos.Checked)
-                    csql += " and ws.processamento_id = " + (int)tipoManutencaoRegistros.RecriarXMLsFaltantes;
+                    csql += " and ws.processamento_id = " + (int)tipoManutencaoRegistros.RecriarXMLFaltante;
                 else if (rbSalvarLogsPdv.Checked)
-                    csql += " and ws.processamento_id = " + (int)tipoManutencaoRegistros.SalvarLogsPdv;
+                    csql += " and ws.processamento_id = " + (int)tipoManutencaoRegistros.SalvarLogsPDV;
 
                 // The sort follows the date filter, so the newest rows come first by whichever
                 // date was filtered on.
@@ -429,100 +430,100 @@ namespace CydeRo
                 // gets a name under the processamento it belongs to.
                 switch (Convert.ToInt32(rs["processamento_id"]))
                 {
-                    case (int)ProcessamentoID.ProcessarRegistrosCFe:
+                    case (int)tipoManutencaoRegistros.ProcessamentoRegistros:
                         switch (Convert.ToInt32(rs["tipoproc"]))
                         {
-                            case (int)TipoProcessamento.DivergenciaStatusWSArqsxLogCfe:
+                            case (int)TipoProcessamento.DivergStatus:
                                 {
                                     retorno = "Divergência Status WSArqs x LogCFe";
                                     break;
                                 }
 
-                            case (int)TipoProcessamento.DivergenciaLogCFextLogCFeTribPis:
+                            case (int)TipoProcessamento.DivergValor:
                                 {
                                     retorno = "Divergência LogCFe x LogCFeTrib/Pis";
                                     break;
                                 }
 
-                            case (int)TipoProcessamento.RegistrosFaltantesCupomLogCfe:
+                            case (int)TipoProcessamento.RegFaltLogCFe:
                                 {
                                     retorno = "Registros Faltantes LogCFe";
                                     break;
                                 }
 
-                            case (int)TipoProcessamento.RegistrosFaltantesCupomFiscalWsArqs:
+                            case (int)TipoProcessamento.RegFaltWSArq:
                                 {
                                     retorno = "Registros Faltantes WSArqs";
                                     break;
                                 }
 
-                            case (int)TipoProcessamento.CorrigirContingenciaNaoTransmitida:
+                            case (int)TipoProcessamento.ContTrans:
                                 {
                                     retorno = "Contingencia não Transmitida";
                                     break;
                                 }
 
-                            case (int)TipoProcessamento.CorrigirPendenteNaoTransmitido:
+                            case (int)TipoProcessamento.PendTrans:
                                 {
                                     retorno = "Pendente não Transmitido";
                                     break;
                                 }
 
-                            case (int)TipoProcessamento.VerificarContingenciasFaltantesWSArqsLogCFe:
+                            case (int)TipoProcessamento.ContFaltWSArqLogCFe:
                                 {
                                     retorno = "Contingencias Faltantes tanto na WSArqs quanto LogCFe";
                                     break;
                                 }
 
-                            case (int)TipoProcessamento.CorrigirChaveAcessoDuplicada:
+                            case (int)TipoProcessamento.CorrigChaveDuplicada:
                                 {
                                     retorno = "Corrigir Chave de Acesso Duplicada";
                                     break;
                                 }
 
-                            case (int)TipoProcessamento.CorrigirRejeitados:
+                            case (int)TipoProcessamento.RegStatusRejeitado:
                                 {
                                     retorno = "Registros com Status Rejeitado";
                                     break;
                                 }
 
-                            case (int)TipoProcessamento.DivergenciaXmlEmpresa:
+                            case (int)TipoProcessamento.DivergenciaXMLEmpresa:
                                 {
                                     retorno = "Divergência XML Empresa";
                                     break;
                                 }
 
-                            case (int)TipoProcessamento.RvSemRelacionamentoNfce:
+                            case (int)TipoProcessamento.RVSemRelacionamentoNFCe:
                                 {
                                     retorno = "RV Sem Relacionamento de NFCe";
                                     break;
                                 }
 
-                            case (int)TipoProcessamento.CorrigirRegistroDuplicado:
+                            case (int)TipoProcessamento.CorrigRegistroDuplicado:
                                 {
                                     retorno = "Corrigir Registro Duplicado";
                                     break;
                                 }
 
-                            case (int)TipoProcessamento.CorrigirDataIncorreta:
+                            case (int)TipoProcessamento.CorrigDataIncorreta:
                                 {
                                     retorno = "Corrigir Data Incorreta";
                                     break;
                                 }
 
-                            case (int)TipoProcessamento.XmlCanceladoRvEfetivo:
+                            case (int)TipoProcessamento.XMLCanceladoRVEfetivo:
                                 {
                                     retorno = "XML Cancelado RV Efetivo";
                                     break;
                                 }
 
-                            case (int)TipoProcessamento.XmlEfetivoRvCancelado:
+                            case (int)TipoProcessamento.XMLEfetivoRVCancelado:
                                 {
                                     retorno = "XML Efetivo RV Cancelado";
                                     break;
                                 }
 
-                            case (int)TipoProcessamento.NaoLocalizadaRetornoEvento:
+                            case (int)TipoProcessamento.Contingencia539NaoRemovido:
                                 {
                                     retorno = "Contingencia539 NaoRemovido";
                                     break;
@@ -530,22 +531,22 @@ namespace CydeRo
                         }
                         break;
 
-                    case (int)ProcessamentoID.RecriarXml:
+                    case (int)tipoManutencaoRegistros.RecriarXMLFaltante:
                         switch (Convert.ToInt32(rs["tipoproc"]))
                         {
-                            case (int)TipoProcessamento.RecriarXml:
+                            case (int)TipoArquivoRecriar.XML:
                                 {
                                     retorno = "Recriar XML";
                                     break;
                                 }
 
-                            case (int)TipoProcessamento.RecriarRv:
+                            case (int)TipoArquivoRecriar.RV:
                                 {
                                     retorno = "Recriar RV";
                                     break;
                                 }
 
-                            case (int)TipoProcessamento.RecriarTf:
+                            case (int)TipoArquivoRecriar.TF:
                                 {
                                     retorno = "Recriar TF";
                                     break;

@@ -31,7 +31,7 @@ namespace ConsomeWS
     [Guid("D48ECC91-912D-4B69-9775-F6B12DD651B6")]
     [ClassInterface(ClassInterfaceType.AutoDual)]
     [ComVisible(true)]
-    public class clsGeralNFCe
+    public partial class clsGeralNFCe
     {
         private readonly InutilizacaoService _inutilizacaoService;
         /// <summary>

@@ -10,6 +10,11 @@ namespace LinearSeguranca
     public class clsInicializa
     {
         public clsLicenca Licenca { get; } = new clsLicenca();
+
+        public string SenhaLinear(clsLicenca licenca, DateTime data)
+        {
+            return licenca.SenhaLinear(data);
+        }
     }
 
     [ComVisible(true)]

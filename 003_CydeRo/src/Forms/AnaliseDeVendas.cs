@@ -1308,7 +1308,7 @@ namespace CydeRo.Forms
                 wsFiltros.numeroInicial = rvList.First();
                 wsFiltros.numeroFinal = rvList.Last();
 
-                clsGeralPainel.WsProcessarManutencaoRegistros(wsFiltros, ref erroReturn, ref msgReturn, tipoManutencaoRegistros.tipoManutencaoRegistrosPorRV, TipoExecProcessamento.execMain);
+                clsGeralPainel.WsProcessarManutencaoRegistros(wsFiltros, ref erroReturn, ref msgReturn, tipoManutencaoRegistros.RecriarXMLFaltante, TipoExecProcessamento.Manual);
                 // The wait message is closed on every exit path, before any message box.
                 clsGeralPainel.FecharAguarde = true;
 
@@ -1336,7 +1336,7 @@ namespace CydeRo.Forms
                     wsFiltros.numeroInicial = seqGroup.First();
                     wsFiltros.numeroFinal = seqGroup.Last();
 
-                    clsGeralPainel.WsProcessarManutencaoRegistros(wsFiltros, ref erroReturn, ref msgReturn, tipoManutencaoRegistros.tipoManutencaoRegistrosPorRV, TipoExecProcessamento.execMain);
+                    clsGeralPainel.WsProcessarManutencaoRegistros(wsFiltros, ref erroReturn, ref msgReturn, tipoManutencaoRegistros.RecriarXMLFaltante, TipoExecProcessamento.Manual);
                     if (erroReturn != null && erroReturn.cStat != null)
                     {
                         clsGeralPainel.FecharAguarde = true;

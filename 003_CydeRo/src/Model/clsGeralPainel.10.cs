@@ -38,11 +38,11 @@ namespace CydeRo.Model
                     row.LayoutNFCe = "4.00";
 
                 #region MONTAR XML RESPONSE
-                if (row.nStatus == (int)WSStatus.Autorizada)
+                if (row.nStatus == (int)WSStatus.Autorizacao)
                 {
                     StrPathFile = strPath + @"\NFe" + row.StrChaveNFe + "-procNFe.xml" + ExtensaoCaixa;
                 }
-                else if (row.nStatus == (int)WSStatus.Cancelada)
+                else if (row.nStatus == (int)WSStatus.Cancelamento)
                 {
                     StrPathFile = strPath + @"\NFe" + row.StrChaveNFe + "-CancNFe.xml" + ExtensaoCaixa;
                 }
@@ -50,14 +50,14 @@ namespace CydeRo.Model
                 {
                     StrPathFile = strPath + @"\NFe" + row.StrChaveNFe + "-Pendente.xml" + ExtensaoCaixa;
                 }
-                else if (row.nStatus == (int)WSStatus.Inutilizada)
+                else if (row.nStatus == (int)WSStatus.Inutilizacao)
                 {
                     if (!string.IsNullOrEmpty(row.StrProtocoloNFCe))
                         StrPathFile = strPath + @"\NFe" + row.StrProtocoloNFCe + "-InutNFe.xml" + ExtensaoCaixa;
                     else
                         StrPathFile = strPath + @"\NFe" + row.StrChaveNFe + "-InutNFe.xml" + ExtensaoCaixa;
                 }
-                else if (row.nStatus == (int)WSStatus.Denegada)
+                else if (row.nStatus == (int)WSStatus.Denegado)
                 {
                     StrPathFile = strPath + @"\NFe" + row.StrChaveNFe + "-DenegNFe.xml" + ExtensaoCaixa;
                 }
@@ -69,7 +69,7 @@ namespace CydeRo.Model
                         StrPathFile = strPath + @"\NFe" + row.StrChaveNFe + "-ContOff.xml" + ExtensaoCaixa;
                 }
 
-                if (row.nStatus == (int)WSStatus.Cancelada || row.nStatus == (int)WSStatus.Autorizada || row.nStatus == (int)WSStatus.Pendente || row.nStatus == (int)WSStatus.Denegada)
+                if (row.nStatus == (int)WSStatus.Cancelamento || row.nStatus == (int)WSStatus.Autorizacao || row.nStatus == (int)WSStatus.Pendente || row.nStatus == (int)WSStatus.Denegado)
                 {
                     retConsSitNFe sit;
                     WsConsultarChaveNFCe(row.nCaixa, row.nLojaNFCe, row.StrChaveNFe, out sit, ref xDocumento, row.lNumNFCe, row.iSerieNFCe, row.lNRV, row.strDataRec, row.idregistro, row.iTipoArq);
@@ -120,11 +120,11 @@ namespace CydeRo.Model
                     }
                     else
                     {
-                        clsRecriar.RecriarTagProtocoloXML(WSStatus.Autorizada, row, ref retXML);
+                        clsRecriar.RecriarTagProtocoloXML(WSStatus.Autorizacao, row, ref retXML);
 
                         RF.RecriarXMLMYSQL(ref strfieChaveNFe, ref xCscId, ref OutPutMessage, row.nLojaNFCe.ToString(), row.nCaixa.ToString(), row.iSerieNFCe.ToString(), row.lNumNFCe.ToString(), row.lNRV.ToString(), false, row.strDataRec, row.strDataRec, row.LayoutNFCe, iTipoAmb, StrPathFile, retXML, row.idregistro, false);
 
-                        if (RecriarCancelado && clsRecriar.RecriarTagProtocoloXML(WSStatus.Cancelada, row, ref retXML))
+                        if (RecriarCancelado && clsRecriar.RecriarTagProtocoloXML(WSStatus.Cancelamento, row, ref retXML))
                         {
                             Arquivo = "NFe" + strfieChaveNFe + "-CancNFe.xml" + ExtensaoCaixa;
                             Util.SalvarXML(retXML, strPath + @"\" + Arquivo);
@@ -133,7 +133,7 @@ namespace CydeRo.Model
                     }
                 }
 
-                if (row.nStatus == (int)WSStatus.Inutilizada)
+                if (row.nStatus == (int)WSStatus.Inutilizacao)
                 {
                     xDocumento = "";
 
@@ -183,7 +183,7 @@ namespace CydeRo.Model
                                     }
                                     else
                                     {
-                                        if (clsRecriar.RecriarTagProtocoloXML(WSStatus.Inutilizada, row, ref xmlResponse))
+                                        if (clsRecriar.RecriarTagProtocoloXML(WSStatus.Inutilizacao, row, ref xmlResponse))
                                         {
                                             if (!string.IsNullOrEmpty(xmlResponse))
                                             {
@@ -201,7 +201,7 @@ namespace CydeRo.Model
                     else throw new ArgumentException("Não foi possível obter a resposta da rota de inutilização.");
                 }
 
-                if (row.nStatus == (int)WSStatus.Digitada || row.nStatus == (int)WSStatus.Expirada)
+                if (row.nStatus == (int)WSStatus.Contingencia || row.nStatus == (int)WSStatus.Rejeicao)
                 {
                     if ((int)row.iTipoArq == 3)
                         StrPathFile = strPath + @"\NFe" + row.StrChaveNFe + "-Pendente.xml" + ExtensaoCaixa;
@@ -224,7 +224,7 @@ namespace CydeRo.Model
         {
             try
             {
-                dynamic Seguranca = System.Activator.CreateInstance(System.Type.GetTypeFromProgID("LinearSeguranca.clsInicializa"));
+                dynamic Seguranca = Microsoft.VisualBasic.Interaction.CreateObject("LinearSeguranca.clsInicializa");
 
                 string SenhaDoDia = Seguranca.Licenca.SenhaLinear(Convert.ToDateTime(DateTime.Now.ToString("dd-MM-yyyy")));
 

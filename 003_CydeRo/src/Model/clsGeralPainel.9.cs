@@ -143,7 +143,7 @@ namespace CydeRo.Model
                         FileParameter Item = new FileParameter();
                         switch (WSitem.nStatus)
                         {
-                            case (int)EvneNex.Model.WSStatus.NFCeAutorozidada:
+                            case (int)EvneNex.Model.WSStatus.Autorizacao:
                                 {
                                     wsLinear = "XMLNFCE";
                                     if (WSitem.modelo == 59)
@@ -152,7 +152,7 @@ namespace CydeRo.Model
                                         strArquivo = "NFe" + WSitem.StrChaveNFe + "-procNFe.xml." + WSitem.nCaixa.ToString("000");
                                     break;
                                 }
-                            case (int)EvneNex.Model.WSStatus.NFCeCancelada:
+                            case (int)EvneNex.Model.WSStatus.Cancelamento:
                                 {
                                     wsLinear = "XMLNFCE_CANC";
                                     if (WSitem.modelo == 59)
@@ -161,7 +161,7 @@ namespace CydeRo.Model
                                         strArquivo = "NFe" + WSitem.StrChaveNFe + "-CancNFe.xml." + WSitem.nCaixa.ToString("000");
                                     break;
                                 }
-                            case (int)EvneNex.Model.WSStatus.InutilizarNFCe:
+                            case (int)EvneNex.Model.WSStatus.Inutilizacao:
                                 {
                                     wsLinear = "XMLNFCE_INUT";
                                     if (WSitem.modelo == 59)
@@ -189,28 +189,28 @@ namespace CydeRo.Model
                                 // Authorized XML must pass both signature and protocol checks, and
                                 // inutilization XML only the protocol check. The cancellation XML
                                 // is added without either check.
-                                if (WSitem.nStatus == (int)EvneNex.Model.WSStatus.NFCeAutorozidada)
+                                if (WSitem.nStatus == (int)EvneNex.Model.WSStatus.Autorizacao)
                                 {
                                     xmlDoc.LoadXml(strXML);
 
                                     if ((!Util.VerificarAssinaturaXML(xmlDoc, (EvneNex.Model.CodigoModelo)WSitem.modelo))
-                                    || (!Util.VerificarProtocoloXML(EvneNex.Model.WSStatus.NFCeAutorozidada, xmlDoc, (EvneNex.Model.CodigoModelo)WSitem.modelo)))
+                                    || (!Util.VerificarProtocoloXML(EvneNex.Model.WSStatus.Autorizacao, xmlDoc, (EvneNex.Model.CodigoModelo)WSitem.modelo)))
                                     {
                                         objRetorno = null;
                                         return false;
                                     }
                                 }
-                                else if (WSitem.nStatus == (int)EvneNex.Model.WSStatus.InutilizarNFCe)
+                                else if (WSitem.nStatus == (int)EvneNex.Model.WSStatus.Inutilizacao)
                                 {
                                     xmlDoc.LoadXml(strXML);
-                                    if (!Util.VerificarProtocoloXML(EvneNex.Model.WSStatus.InutilizarNFCe, xmlDoc, (EvneNex.Model.CodigoModelo)WSitem.modelo))
+                                    if (!Util.VerificarProtocoloXML(EvneNex.Model.WSStatus.Inutilizacao, xmlDoc, (EvneNex.Model.CodigoModelo)WSitem.modelo))
                                     {
                                         objRetorno = null;
                                         return false;
                                     }
                                 }
 
-                                if (WSitem.nStatus == (int)EvneNex.Model.WSStatus.InutilizarNFCe && string.IsNullOrEmpty(WSitem.StrProtocoloNFCe))
+                                if (WSitem.nStatus == (int)EvneNex.Model.WSStatus.Inutilizacao && string.IsNullOrEmpty(WSitem.StrProtocoloNFCe))
                                 {
                                     if (WSitem.modelo == 59)
                                         strArquivo = "CFe" + WSitem.StrProtocoloNFCe + "-Inut.xml." + WSitem.nCaixa.ToString("000");
@@ -234,7 +234,7 @@ namespace CydeRo.Model
                                 // apenasXMLCancelado is set. The stored XMLNFCE column is tried
                                 // first, and the file rebuild is the fallback when that column is
                                 // empty or fails the signature or protocol check.
-                                if ((WSitem.nStatus == (int)EvneNex.Model.WSStatus.NFCeCancelada) && (!apenasXMLCancelado))
+                                if ((WSitem.nStatus == (int)EvneNex.Model.WSStatus.Cancelamento) && (!apenasXMLCancelado))
                                 {
                                     strXML = Util.RetornaStringFromBase64(DRCons["XMLNFCE"].ToString());
 
@@ -243,7 +243,7 @@ namespace CydeRo.Model
                                         xmlDoc.LoadXml(strXML);
 
                                         if ((Util.VerificarAssinaturaXML(xmlDoc, (EvneNex.Model.CodigoModelo)WSitem.modelo))
-                                        && (Util.VerificarProtocoloXML(EvneNex.Model.WSStatus.NFCeAutorozidada, xmlDoc, (EvneNex.Model.CodigoModelo)WSitem.modelo)))
+                                        && (Util.VerificarProtocoloXML(EvneNex.Model.WSStatus.Autorizacao, xmlDoc, (EvneNex.Model.CodigoModelo)WSitem.modelo)))
                                         {
                                             if (WSitem.modelo == 59)
                                                 strArquivo = "CFe" + WSitem.StrChaveNFe + ".xml." + WSitem.nCaixa.ToString("000");
@@ -277,7 +277,7 @@ namespace CydeRo.Model
                                             xmlDoc.Load(strRetorno);
 
                                             if ((!Util.VerificarAssinaturaXML(xmlDoc, (EvneNex.Model.CodigoModelo)WSitem.modelo))
-                                            || (!Util.VerificarProtocoloXML(EvneNex.Model.WSStatus.NFCeAutorozidada, xmlDoc, (EvneNex.Model.CodigoModelo)WSitem.modelo)))
+                                            || (!Util.VerificarProtocoloXML(EvneNex.Model.WSStatus.Autorizacao, xmlDoc, (EvneNex.Model.CodigoModelo)WSitem.modelo)))
                                             {
                                                 objRetorno = null;
                                                 return false;
@@ -319,7 +319,7 @@ namespace CydeRo.Model
         }
         #endregion
 
-        internal static bool WsProcessarManutencaoRegistros(EvneNex.Model.WSFiltros filtros, ref object retorno, ref object retWS, EvneNex.Model.tipoManutencaoRegistros tipoManutencaoRegistros = EvneNex.Model.tipoManutencaoRegistros.XML, EvneNex.Model.TipoExecProcessamento tipoProcessamento = EvneNex.Model.TipoExecProcessamento.PROCESSAMENTO_MANUAL)
+        internal static bool WsProcessarManutencaoRegistros(EvneNex.Model.WSFiltros filtros, ref object retorno, ref object retWS, EvneNex.Model.tipoManutencaoRegistros tipoManutencaoRegistros = EvneNex.Model.tipoManutencaoRegistros.ProcessamentoRegistros, EvneNex.Model.TipoExecProcessamento tipoProcessamento = EvneNex.Model.TipoExecProcessamento.Manual)
         {
             try
             {
@@ -327,17 +327,17 @@ namespace CydeRo.Model
                 string strMetodo = "", parametro = "";
                 // A type other than these three leaves strMetodo and parametro empty, and the
                 // request is still sent.
-                if (tipoManutencaoRegistros == EvneNex.Model.tipoManutencaoRegistros.XML)
+                if (tipoManutencaoRegistros == EvneNex.Model.tipoManutencaoRegistros.ProcessamentoRegistros)
                 {
                     strMetodo = "XML_PROC_REGISTROS";
                     parametro = "WsNFCe";
                 }
-                else if (tipoManutencaoRegistros == EvneNex.Model.tipoManutencaoRegistros.RECRIAR_ARQUIVO)
+                else if (tipoManutencaoRegistros == EvneNex.Model.tipoManutencaoRegistros.RecriarXMLFaltante)
                 {
                     strMetodo = "RECRIARARQUIVO_INSERIR";
                     parametro = "RecriarArquivo";
                 }
-                else if (tipoManutencaoRegistros == EvneNex.Model.tipoManutencaoRegistros.PDV_LOGS)
+                else if (tipoManutencaoRegistros == EvneNex.Model.tipoManutencaoRegistros.SalvarLogsPDV)
                 {
                     strMetodo = "PDV_LOGS";
                     parametro = "PdvLogs";

@@ -311,8 +311,8 @@ namespace CydeRo.Model.Processamentos.ProcessamentoRegistros.ImportacaoColetor
                 {
                     // While a run is active or forced, the filters are locked and auto-refresh is
                     // forced on so the grid keeps reloading.
-                    case TipoStatusProcessamento.ParadoForcaAbortarEmExecucaoForcaPausar:
-                    case TipoStatusProcessamento.ParadoForcaProcessamento:
+                    case TipoStatusProcessamento.EmExecucaoPainel:
+                    case TipoStatusProcessamento.EmExecucaoMonitor:
                         _painel.gbDevolucaoFiltros.Enabled = false;
                         _painel.btnDevolucaoNovo.Enabled = true;
                         _painel.chkDevolucaoAtu.Enabled = true;
@@ -320,14 +320,14 @@ namespace CydeRo.Model.Processamentos.ProcessamentoRegistros.ImportacaoColetor
                         _painel.executarImportacaoColetor = true;
                         clsGeralPainel.MensagemAguarde(_painel, "Aguarde, em execução...");
                         break;
-                    case TipoStatusProcessamento.ParadoSemForcaProcessamento:
+                    case TipoStatusProcessamento.Executado:
                         clsGeralPainel.FecharAguarde = true;
                         _painel.executarImportacaoColetor = false;
                         _painel.gbDevolucaoFiltros.Enabled = false;
                         return true;
                     // When idle, the filters are unlocked, auto-refresh is switched off and the
                     // grid is emptied.
-                    case TipoStatusProcessamento.ParadoSemForcaAbortarEmExecucaoOuPausar:
+                    case TipoStatusProcessamento.NaoExecutado:
                         _painel.gbDevolucaoFiltros.Enabled = true;
                         _painel.btnDevolucaoNovo.Enabled = false;
                         _painel.chkDevolucaoAtu.Enabled = false;
@@ -337,7 +337,7 @@ namespace CydeRo.Model.Processamentos.ProcessamentoRegistros.ImportacaoColetor
                         clsGeralPainel.FecharAguarde = true;
                         _painel.gbDevolucaoFiltros.Enabled = true;
                         break;
-                    case TipoStatusProcessamento.ErroNaExecucao:
+                    case TipoStatusProcessamento.Erro:
                         clsGeralPainel.FecharAguarde = true;
                         _painel.executarImportacaoColetor = false;
                         _painel.gbDevolucaoFiltros.Enabled = true;
@@ -428,16 +428,16 @@ namespace CydeRo.Model.Processamentos.ProcessamentoRegistros.ImportacaoColetor
                 if (stQT != null && stQT.Rows.Count > 0)
                 {
                     DataRow drQT = stQT.Rows[0];
-                    if (drQT != null && Convert.ToInt16(drQT["processamento_executado"]) == ((int)TipoStatusProcessamento.ParadoSemForcaProcessamento))
+                    if (drQT != null && Convert.ToInt16(drQT["processamento_executado"]) == ((int)TipoStatusProcessamento.Executado))
                     {
                         if (string.IsNullOrEmpty(drQT["processamento_erro"].ToString()))
                         {
-                            AtualizarMonitoramento(TipoStatusProcessamento.ParadoSemForcaProcessamento);
+                            AtualizarMonitoramento(TipoStatusProcessamento.Executado);
                             MessageBox.Show("Processamento foi finalizado. Total de Registros: " + Convert.ToInt64(drQT["processamento_qtdregistros"]).ToString(), "Processamento Manutenção de Registros", MessageBoxButtons.OK, MessageBoxIcon.Information);
                         }
                         else
                         {
-                            AtualizarMonitoramento(TipoStatusProcessamento.ErroNaExecucao);
+                            AtualizarMonitoramento(TipoStatusProcessamento.Erro);
                             MessageBox.Show("Processamento não foi finalizado por erros de processamento. Total de Registros Processados: " + Convert.ToInt64(drQT["processamento_qtdregistros"]).ToString() + ". Retorno de Erro: \r\n" + drQT["processamento_erro"].ToString(), "Processamento Manutenção de Registros", MessageBoxButtons.OK, MessageBoxIcon.Error);
                         }
                     }
@@ -473,7 +473,7 @@ namespace CydeRo.Model.Processamentos.ProcessamentoRegistros.ImportacaoColetor
                 var buffer = System.Text.Encoding.UTF8.GetBytes(jsonResult);
                 // The screen is switched to the running state before the request so the filters
                 // stay locked during the call.
-                AtualizarMonitoramento(TipoStatusProcessamento.ParadoForcaAbortarEmExecucaoForcaPausar);
+                AtualizarMonitoramento(TipoStatusProcessamento.EmExecucaoPainel);
                 string ret = clsGeralPainel.WRequest(endpoint, buffer, "application/json", "POST", ref msgErro);
                 if (string.IsNullOrEmpty(ret) || string.IsNullOrEmpty(msgErro)) return false;
                 return true;
