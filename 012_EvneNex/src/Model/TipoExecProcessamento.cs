@@ -16,6 +16,10 @@ namespace EvneNex.Model
         /// <summary>
         /// Processamento ocorreu de forma manual
         /// </summary>
-        Manual = 2
+        Manual = 2,
+        /// <summary>
+        /// Processamento automático disparado por outro processamento (lido pelo painel)
+        /// </summary>
+        AutomaticoProcesso = 3
     }
 }
