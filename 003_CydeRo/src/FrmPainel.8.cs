@@ -1,5 +1,4 @@
 using LinearEstruturaXML.NFE.BaseNF;
-using LinearEstruturaXML.NFE.BaseNF.Servicos.http.NFe;
 using ZenriVan;
 using Microsoft.Win32;
 using Newtonsoft.Json;

@@ -6,8 +6,6 @@ using System.Xml.Serialization;
 
 using System.Security.Principal;
 
-using LinearEstruturaXML.Classes.NFe;
-using LinearEstruturaXML.Serializer;
 using TaltaBex;
 using ZenriVan;
 using VelleTo;

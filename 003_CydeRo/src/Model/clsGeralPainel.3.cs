@@ -12,8 +12,6 @@ using EvneNex;
 using EvneNex.Model;
 using ZenriVan;
 using static EvneNex.Model.Enums;
-using LinearEstruturaXML.NFE.Emissao;
-using LinearEstruturaXML.NFE.Emissao.Interfaces;
 using TaltaBex.Model;
 using GalnoNor.Models;
 

@@ -1,5 +1,4 @@
 using LinearEstruturaXML.NFE.BaseNF.Servicos.ConsSitNFe;
-using LinearEstruturaXML.NFE.BaseNF.Transmissao.RetornoTransmissaoNFe;
 using VelleTo;
 using LinearTransportador;
 using Newtonsoft.Json;

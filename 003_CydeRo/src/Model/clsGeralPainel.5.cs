@@ -11,8 +11,6 @@ using Newtonsoft.Json.Linq;
 using Newtonsoft.Json;
 using System.Net.Http;
 using System.Net.Http.Headers;
-using LinearEstruturaXML.ClassHelper;
-using LinearEstruturaXML.Config;
 
 namespace CydeRo.Model
 {
