@@ -1,26 +1,18 @@
-using LinearCertificado;
 using LinearEstruturaXML.Model;
 using ZenriVan;
 using CyviVia.BancoDados.Dados;
 using TaltaBex;
-using LinearSHA1;
 using LinearTransportador;
-using LinearTransportador.Models;
-using LinearZip;
-using LinearZip.FileFormats.Zip;
 using VelleTo.Models;
 using System;
 using System.IO;
 using System.Xml;
 using CydeRo.Entities;
-using WSLinear.Repository;
-using DorveTo.Models;
 using EvneNex.Extensions;
 using EvneNex.Helpers;
 using EvneNex.Providers;
 using Microsoft.IdentityModel.Tokens;
 using EvneNex.Model;
-using DorveTo.Model.Processamentos.Models;
 
 namespace DorveTo.Model.Processamentos
 {

@@ -1,11 +1,9 @@
 using CydeRo.Entities;
-using WSLinear.Helper;
 using DorveTo;
 using RenveLio;
 using System;
 using System.IO;
 using System.Xml;
-using DorveTo.Model.DatabaseOperations;
 using TaltaBex;
 using EvneNex.Model;
 
