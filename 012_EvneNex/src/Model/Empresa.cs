@@ -469,7 +469,7 @@ namespace EvneNex.Model
                 for (int i = 0; i < pwd_.Length; i++)
                 {
                     int wPos = pwd_[i] + 71;
-                    nPwd += System.Text.Encoding.Default.GetString(new byte[] { Convert.ToByte(wPos) });
+                    nPwd += System.Text.Encoding.GetEncoding(1252).GetString(new byte[] { Convert.ToByte(wPos) }); // Windows ANSI, as the passwords were stored
                 }
                 return (User != null && User.Password.Equals(nPwd));
             }

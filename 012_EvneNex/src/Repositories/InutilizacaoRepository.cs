@@ -155,7 +155,7 @@ namespace EvneNex.Repositories
                     SELECT num
                     FROM (
                         SELECT 
-                            num_atual + 1 + offset AS num
+                            num_atual + 1 + `offset` AS num
                         FROM (
                             SELECT 
                                 num_nfce as num_atual,
@@ -170,7 +170,7 @@ namespace EvneNex.Repositories
                             ) t
                         ) gaps
                         JOIN (
-                            SELECT a.n + b.n * 10 + c.n * 100 + d.n * 1000 + e.n * 10000 + f.n * 100000 AS offset
+                            SELECT a.n + b.n * 10 + c.n * 100 + d.n * 1000 + e.n * 10000 + f.n * 100000 AS `offset`
                             FROM 
                                 (SELECT 0 AS n UNION SELECT 1 UNION SELECT 2 UNION SELECT 3 UNION SELECT 4 UNION SELECT 5 UNION SELECT 6 UNION SELECT 7 UNION SELECT 8 UNION SELECT 9) a,
                                 (SELECT 0 AS n UNION SELECT 1 UNION SELECT 2 UNION SELECT 3 UNION SELECT 4 UNION SELECT 5 UNION SELECT 6 UNION SELECT 7 UNION SELECT 8 UNION SELECT 9) b,
@@ -181,7 +181,7 @@ namespace EvneNex.Repositories
                         ) offsets
                         WHERE proximo_num IS NOT NULL 
                           AND gap_size > 0
-                          AND offset < gap_size
+                          AND `offset` < gap_size
                     ) all_gap_numbers", false, conexao);
                 
                 // Processa números entre tabelas diferentes
@@ -194,14 +194,14 @@ namespace EvneNex.Repositories
                         SELECT num
                         FROM (
                             SELECT 
-                                max_num_atual + 1 + offset AS num
+                                max_num_atual + 1 + `offset` AS num
                             FROM (
                                 SELECT 
                                     (SELECT MAX(num_nfce) FROM {tabelaWsArqs} WHERE caixa = {caixa} AND loja = {loja} AND serie = {serie} AND num_nfce > 0) as max_num_atual,
                                     (SELECT MIN(num_nfce) FROM {proximaTabela} WHERE caixa = {caixa} AND loja = {loja} AND serie = {serie} AND num_nfce > 0) as min_num_prox
                             ) ranges
                             JOIN (
-                                SELECT a.n + b.n * 10 + c.n * 100 + d.n * 1000 + e.n * 10000 AS offset
+                                SELECT a.n + b.n * 10 + c.n * 100 + d.n * 1000 + e.n * 10000 AS `offset`
                                 FROM 
                                     (SELECT 0 AS n UNION SELECT 1 UNION SELECT 2 UNION SELECT 3 UNION SELECT 4 UNION SELECT 5 UNION SELECT 6 UNION SELECT 7 UNION SELECT 8 UNION SELECT 9) a,
                                     (SELECT 0 AS n UNION SELECT 1 UNION SELECT 2 UNION SELECT 3 UNION SELECT 4 UNION SELECT 5 UNION SELECT 6 UNION SELECT 7 UNION SELECT 8 UNION SELECT 9) b,
@@ -210,7 +210,7 @@ namespace EvneNex.Repositories
                                     (SELECT 0 AS n UNION SELECT 1 UNION SELECT 2 UNION SELECT 3 UNION SELECT 4 UNION SELECT 5 UNION SELECT 6 UNION SELECT 7 UNION SELECT 8 UNION SELECT 9) e
                             ) offsets
                             WHERE min_num_prox IS NOT NULL
-                              AND (max_num_atual + 1 + offset) < min_num_prox
+                              AND (max_num_atual + 1 + `offset`) < min_num_prox
                         ) between_months", false, conexao);
                 }
 

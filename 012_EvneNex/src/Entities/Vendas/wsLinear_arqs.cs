@@ -139,7 +139,7 @@ namespace EvneNex.Entities.Vendas
 
                 // CREATE runs only when the lookup gives 0. Because of "if not exists", an
                 // existing but empty table is left as it is.
-                if (Convert.ToInt32(DBHelper.LerNome(wsLinear_Arqs, "id > 0 limit 1", "id")) == 0)
+                if (Convert.ToInt32(DBHelper.LerNome(wsLinear_Arqs, "id > 0 limit 1", "id", "N")) == 0)
                 {
                     csql = "CREATE TABLE if not exists " + wsLinear_Arqs + " (";
                     csql += "`id` INT(10) NOT NULL AUTO_INCREMENT,";
@@ -287,7 +287,7 @@ namespace EvneNex.Entities.Vendas
                 Console.WriteLine(item);
                 ColunaExiste = Convert.ToInt32(DBHelper.LerNome("information_schema.columns", "table_name = '" + NomeTabela + "' and column_name = '" + item + "' limit 2", "count(COLUMN_NAME)", "N", "total"));
 
-                if (ColunaExiste == 1 || ColunaExiste == 0)
+                if (ColunaExiste == 0)
                 {
                     switch (item)
                     {

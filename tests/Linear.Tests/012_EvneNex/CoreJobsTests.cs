@@ -1,0 +1,108 @@
+using System;
+using System.Data;
+using System.Linq;
+using EvneNex;
+using EvneNex.DB;
+using EvneNex.Entities.Vendas;
+using EvneNex.Model;
+using EvneNex.Services;
+using Xunit;
+
+namespace Linear.Tests.EvneNexCore
+{
+    public class CoreJobsTests
+    {
+        private static void Executa(string sql, params (string nome, object valor)[] parametros)
+        {
+            using (var conexao = DBHelper.ConexaoBD(BancoConexao.velrivel))
+            using (var comando = conexao.CreateCommand())
+            {
+                comando.CommandText = sql;
+                foreach (var p in parametros)
+                {
+                    var par = comando.CreateParameter();
+                    par.ParameterName = p.nome;
+                    par.Value = p.valor;
+                    comando.Parameters.Add(par);
+                }
+                comando.ExecuteNonQuery();
+            }
+        }
+
+        private static wsLinear_arqs Registro(string tabela, int loja, long numero, string chave) => new wsLinear_arqs
+        {
+            NomeTabela = tabela,
+            data = "2025-07-10",
+            datamov = "2025-07-10",
+            hora = "10:00:00",
+            NomeArq = "NFCe" + chave,
+            loja = loja,
+            caixa = 1,
+            serie = 1,
+            num_nfce = numero,
+            rv = numero,
+            tipo_arq = 1,
+            WsCstat = 100,
+            ChaveNFe = chave,
+        };
+
+        private static string Chave(string aamm, int loja, long numero) => $"35{aamm}00000000000191650{loja:00}{numero:000000000}1000000000".Substring(0, 44);
+
+        [Fact]
+        public void SenhaValida_ComparaSenhaCodificadaDoUsuario()
+        {
+            // us_senha keeps each character shifted by 71 in the Windows ANSI code page:
+            // "ab12" is stored as "¨©xy".
+            Executa("replace into usuario (us_cod, us_nome, us_sigla, us_senha, operador, ativo) values (@c, 'TESTE 012', 'T12', @s, 0, 1)",
+                    ("@c", 91201), ("@s", "¨©xy"));
+
+            Assert.True(Usuario.SenhaValida(91201, "ab12"));
+            Assert.False(Usuario.SenhaValida(91201, "ab13"));
+            Assert.False(Usuario.SenhaValida(91299, "ab12"));
+        }
+
+        [Fact]
+        public void RegistroDeArquivos_CriaTabelaDoMesGravaLocalizaERemove()
+        {
+            var tabela = new wsLinear_arqs().CriarTabelaWsLinear(new DateTime(2025, 6, 15));
+            Assert.Equal("wslinear0625_arqs", tabela);
+
+            var chave = Chave("2506", 91, 123);
+            Executa($"delete from {tabela} where loja = 91");
+            var arq = Registro(tabela, 91, 123, chave);
+            arq.data = "2025-06-15";
+            Assert.True(arq.Gravar());
+
+            // The month table is chosen from the key (characters 2-5, yyMM).
+            var achado = new wsLinear_arqs().LocalizarChaveNFCe(chave);
+            Assert.NotNull(achado);
+            Assert.Equal(123, achado.num_nfce);
+            Assert.Equal(91, achado.loja);
+
+            Assert.True(new wsLinear_arqs { NomeTabela = tabela }.RemoverDadosChaveNormal(chave));
+            Assert.Null(new wsLinear_arqs().LocalizarChaveNFCe(chave, false));
+        }
+
+        [Fact]
+        public void PesquisarSaltosNumeracao_AchaLacunaNaoInutilizada()
+        {
+            var tabela = new wsLinear_arqs().CriarTabelaWsLinear(new DateTime(2025, 7, 15));
+            Executa($"delete from {tabela} where loja = 92");
+            Executa("delete from cydero_fxinut where Filial = 92");
+            foreach (var numero in new long[] { 1, 2, 3, 6, 7, 12 })
+                Registro(tabela, 92, numero, Chave("2507", 92, numero)).Gravar();
+
+            // 8..11 was already voided, so only 4..5 is left to void.
+            Executa("insert into cydero_fxinut (Data, Caixa, Serie, Filial, NumINI, NumFIM, nProt) values ('2025-07-11', 1, 1, 92, 8, 11, '135200000000001')");
+
+            var lacunas = new InutilizacaoService().PesquisarSaltosNumeracao(92, new DateTime(2025, 7, 1));
+
+            var lacuna = Assert.Single(lacunas);
+            Assert.Equal(92, lacuna.nLojaNFCe);
+            Assert.Equal(1, lacuna.nCaixa);
+            Assert.Equal(1, lacuna.iSerieNFCe);
+            Assert.Equal(4, lacuna.lNumNFCeIni);
+            Assert.Equal(5, lacuna.lNumNFCeFin);
+        }
+    }
+}
