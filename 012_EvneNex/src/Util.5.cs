@@ -21,7 +21,7 @@ namespace EvneNex
                 wr.lNumNFCe = (Int64)_obj.NFe.infNFe.nNF;
                 wr.lNRV = (Int64)_obj.NFe.infNFe.cNF;
                 wr.iSerieNFCe = (int)_obj.NFe.infNFe.serie;
-                wr.strDataRec = Convert.ToDateTime(_obj.NFe.infNFe.dhEmi.ToString().Substring(0, 9)).ToString("yyyy-MM-dd");
+                wr.strDataRec = Convert.ToDateTime(_obj.NFe.infNFe.dhEmi.ToString().Substring(0, 10)).ToString("yyyy-MM-dd");
 
                 // Without procNFe or infProt this throws, and the catch drops the whole row.
                 if (_obj.procNFe.infProt.nProt != null)

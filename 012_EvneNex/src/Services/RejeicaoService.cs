@@ -27,29 +27,29 @@ namespace EvneNex.Services
                     iRetorno = 1;
                 else if (icStat == 215 || icStat == 225 || icStat == 613)
                 {
-                    strChaveNFCe = $"{strChaveNFCe.Substring(0, 33)}9{strChaveNFCe.Substring(35, strChaveNFCe.Length - 35)}";
-                    // Any change within the first 42 characters requires recomputing the final
+                    strChaveNFCe = $"{strChaveNFCe.Substring(0, 34)}9{strChaveNFCe.Substring(35, strChaveNFCe.Length - 35)}";
+                    // Any change within the first 43 characters requires recomputing the final
                     // check digit.
-                    strChaveNFCe = $"{strChaveNFCe.Substring(0, 42 )}{mdlGeral.Calcula_DV(strChaveNFCe.Substring(0,42))}";
+                    strChaveNFCe = $"{strChaveNFCe.Substring(0, 43 )}{mdlGeral.Calcula_DV(strChaveNFCe.Substring(0,43))}";
                     iRetorno = 1;
                 }
                 else if (icStat == 615)
                 {
                     cc = DateTime.Now.ToString("yy");
-                    strChaveNFCe = $"{strChaveNFCe.Substring(0, 1)}{cc}{strChaveNFCe.Substring(4, strChaveNFCe.Length - 4)}";
-                    strChaveNFCe = $"{strChaveNFCe.Substring(0, 42 )}{mdlGeral.Calcula_DV(strChaveNFCe.Substring(0,42))}";
+                    strChaveNFCe = $"{strChaveNFCe.Substring(0, 2)}{cc}{strChaveNFCe.Substring(4, strChaveNFCe.Length - 4)}";
+                    strChaveNFCe = $"{strChaveNFCe.Substring(0, 43 )}{mdlGeral.Calcula_DV(strChaveNFCe.Substring(0,43))}";
                     iRetorno = 1;
                 }
                 else if (icStat == 616)
                 {
                     cc = DateTime.Now.ToString("MM");
-                    strChaveNFCe = $"{strChaveNFCe.Substring(0, 3)}{cc}{strChaveNFCe.Substring(6, strChaveNFCe.Length - 6)}";
-                    strChaveNFCe = $"{strChaveNFCe.Substring(0, 42 )}{mdlGeral.Calcula_DV(strChaveNFCe.Substring(0,42))}";
+                    strChaveNFCe = $"{strChaveNFCe.Substring(0, 4)}{cc}{strChaveNFCe.Substring(6, strChaveNFCe.Length - 6)}";
+                    strChaveNFCe = $"{strChaveNFCe.Substring(0, 43 )}{mdlGeral.Calcula_DV(strChaveNFCe.Substring(0,43))}";
                     iRetorno = 1;
                 }
                 else if (icStat == 236 || icStat == 253 || icStat == 502)
                 {
-                    strChaveNFCe = $"{strChaveNFCe.Substring(0, 42 )}{mdlGeral.Calcula_DV(strChaveNFCe.Substring(0,42))}";
+                    strChaveNFCe = $"{strChaveNFCe.Substring(0, 43 )}{mdlGeral.Calcula_DV(strChaveNFCe.Substring(0,43))}";
                     iRetorno = 1;
                 }
                 else if (icStat == 704 || icStat == 703)
@@ -84,11 +84,11 @@ namespace EvneNex.Services
                     // dhEmi begins with a four-digit year. For "2024-05-10T…", characters 2–3 give
                     // "24" and characters 5–6 give "05".
                     cc = xmlDoc.GetElementsByTagName("dhEmi")[0].ChildNodes[0].InnerText.Substring(2,2);
-                    strChaveNFCe = $"{strChaveNFCe.Substring(0,1)}{cc}{strChaveNFCe.Substring(4,strChaveNFCe.Length - 4)}";
+                    strChaveNFCe = $"{strChaveNFCe.Substring(0,2)}{cc}{strChaveNFCe.Substring(4,strChaveNFCe.Length - 4)}";
 
                     cc = xmlDoc.GetElementsByTagName("dhEmi")[0].ChildNodes[0].InnerText.Substring(5,2);
-                    strChaveNFCe = $"{strChaveNFCe.Substring(0,3)}{cc}{strChaveNFCe.Substring(6,strChaveNFCe.Length - 6)}";
-                    strChaveNFCe = $"{strChaveNFCe.Substring(0, 42 )}{mdlGeral.Calcula_DV(strChaveNFCe.Substring(0,42))}";
+                    strChaveNFCe = $"{strChaveNFCe.Substring(0,4)}{cc}{strChaveNFCe.Substring(6,strChaveNFCe.Length - 6)}";
+                    strChaveNFCe = $"{strChaveNFCe.Substring(0, 43 )}{mdlGeral.Calcula_DV(strChaveNFCe.Substring(0,43))}";
                     iRetorno = 2;
                 }
                 else if (icStat == 878)
@@ -113,7 +113,7 @@ namespace EvneNex.Services
                     // The Id and cDV are kept in step with the key. If this fails, it is logged,
                     // but strXML is still refreshed and the retry counted.
                     xmlDoc.GetElementsByTagName("NFe")[0].Attributes["Id"].Value = "NFe" + strChaveNFCe;
-                    xmlDoc.GetElementsByTagName("cDV")[0].ChildNodes[0].InnerText = mdlGeral.Calcula_DV(strChaveNFCe.Substring(0,42)).ToString();
+                    xmlDoc.GetElementsByTagName("cDV")[0].ChildNodes[0].InnerText = mdlGeral.Calcula_DV(strChaveNFCe.Substring(0,43)).ToString();
                 }
                 catch (Exception ex)
                 {
