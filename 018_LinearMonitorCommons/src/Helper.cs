@@ -652,6 +652,12 @@ namespace LinearMonitorCommons
         public enum FormatoData { Usa, FormataUS, DataHora, DataHoraSql, DataHoraMilessegundosSql, HoraSql }
         public enum TipoData { DATA_AMERICANA, DATA_HORA_MYSQL }
         public enum TipoUsoData { DATA, DATA_HORA }
+        public enum FormatType { DateTime }
+
+        /// <summary>
+        /// Data e hora do servidor de banco no formato do MySQL.
+        /// </summary>
+        public static String FormataData(FormatType formato) => FormataData(DataSistema(), DataFormato.MysqlDataHora);
 
         /// <summary>
         /// Data no formato do MySQL (yyyy-MM-dd).
