@@ -149,7 +149,7 @@ namespace CalmeNo.Model
         /// Shared RestSharp sender. Caller headers are added first, then Authorization. The JSON
         /// string is attached as the raw body for every method, DELETE included.
         /// </summary>
-        IRestResponse EnviarRequisicao(string url, IEnumerable<KeyValuePair<string, string>> data, string json, bool autenticar, ref string str_response, Method method)
+        IRestResponse EnviarRequisicao(string url, dynamic data, string json, bool autenticar, ref string str_response, Method method)
         {
             var payload = new RestClient(url);
             var request = new RestRequest(method);

@@ -1,6 +1,6 @@
 using CalmeNo.Enums;
 using CalmeNo.Exceptions;
-using CalmeNo.Logging;
+using RenveLio.Logging;
 using CalmeNo.Logging.Shipay;
 using CalmeNo.Model.Shipay;
 using CalmeNo.Model.Shipay.Autenticacao;

@@ -23,12 +23,12 @@ namespace CalmeNo.Model.ITI
         /// </summary>
         private readonly Http _http;
 
-        private readonly ITI.Integracao _integracao;
+        private readonly Model.Integracao _integracao;
 
         public clsITI()
         {
             _http = new Http(new TokenITI());
-            _integracao = new ITI.Integracao(Pagamento.ITI);
+            _integracao = new Model.Integracao(Pagamento.ITI);
             // Runs in the constructor, before any method reads _integracao.BaseUrl to build a URL.
             _integracao.RecarregarDados();
         }

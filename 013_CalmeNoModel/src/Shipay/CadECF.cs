@@ -1,5 +1,6 @@
+using CalmeNo.Exceptions;
 using CalmeNo.Exceptions.Shipay;
-using CalmeNo.Logging;
+using RenveLio.Logging;
 using CalmeNo.Logging.Shipay;
 using System;
 using static GalvaLia.Data.Data.DataBasePDV.DBHelper;
@@ -28,12 +29,12 @@ namespace CalmeNo.Model.Shipay
             {
                 // The not-found case is logged as a warning and replaced by a message meant for
                 // the operator.
-                ShipayDatabaseLogger.LogWarning(e, $"Erro ao buscar client_id_shipay do caixa {caixa} e filial {filial} | Caixa não encontrado");
+                Logger<ShipayDatabaseLogger>.LogWarning(e, $"Erro ao buscar client_id_shipay do caixa {caixa} e filial {filial} | Caixa não encontrado");
                 throw new BusinessException($"Não foi possível buscar o token cadastrado para o caixa {caixa} loja {filial}, verifique se a versão do DorvaTro está atualizada e com o token do caixa cadastrado corretamente. ");
             }
             catch (Exception e)
             {
-                ShipayDatabaseLogger.LogError(e, $"Erro inesperado ao buscar client_id_shipay do caixa {caixa} e filial {filial}", true);
+                Logger<ShipayDatabaseLogger>.LogError(e, $"Erro inesperado ao buscar client_id_shipay do caixa {caixa} e filial {filial}", true);
                 throw;
             }
         }

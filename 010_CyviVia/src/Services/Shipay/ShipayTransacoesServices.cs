@@ -1,10 +1,11 @@
-using CyviVia.Enums;
-using CyviVia.Exceptions;
-using CyviVia.Extensions;
-using CyviVia.Interfaces;
-using CyviVia.Logging;
-using CyviVia.Logging.Shipay;
-using CyviVia.Model;
+using CalmeNo.Enums;
+using CalmeNo.Exceptions;
+using CalmeNo.Extensions;
+using CalmeNo.Interfaces;
+using RenveLio.Logging;
+using CalmeNo.Logging.Shipay;
+using CalmeNo.Model;
+using CalmeNo.Model.Shipay;
 using CyviVia.Model.Shipay;
 using CyviVia.Model.Shipay.Responses;
 using Newtonsoft.Json;
@@ -13,7 +14,7 @@ using System.Collections.Generic;
 using System.Net;
 using System.Net.Http;
 using System.Web.Http;
-using Order = CyviVia.Model.Shipay.Order;
+using Order = CalmeNo.Model.Shipay.Order;
 
 namespace CyviVia.Services.Shipay
 {
@@ -195,7 +196,7 @@ namespace CyviVia.Services.Shipay
 
                 // Orders with variable expiry live under "orderv" rather than "order". They must
                 // be looked up through BuscarPagamentoPixComExpiracaoVariavel.
-                var response = Singletons.Http(filial, caixa).Post(_integracao.BaseUrl.CombineUrl("orderv"), body: JsonConvert.SerializeObject(order));
+                var response = Singletons.Http(filial, caixa).Post(_integracao.BaseUrl.CombineUrl("orderv"), null, true, JsonConvert.SerializeObject(order));
                 ValidaResponse(response);
 
                 return DeserializarResponse<OrderResponse>(response);
@@ -243,18 +244,18 @@ namespace CyviVia.Services.Shipay
             switch (response.StatusCode)
             {
                 case HttpStatusCode.NotFound:
-                    throw new Exceptions.Shipay.OrderNaoEncontradaException();
+                    throw new CalmeNo.Exceptions.Shipay.OrderNaoEncontradaException();
                 case HttpStatusCode.BadRequest:
                 case HttpStatusCode.Unauthorized:
                 case HttpStatusCode.PaymentRequired:
                     break;
                 case HttpStatusCode.Forbidden:
-                    throw new Exceptions.Shipay.UsuarioNaoAutorizadoException();
+                    throw new CalmeNo.Exceptions.Shipay.UsuarioNaoAutorizadoException();
                 case HttpStatusCode.InternalServerError:
                     // If the body cannot be read as an HttpError, error stays null and the
                     // exception carries a null message and detail.
                     response.TryGetContentValue(out HttpError error);
-                    throw new Exceptions.Shipay.ShipayInternalException(error?.Message, error?.MessageDetail);
+                    throw new CalmeNo.Exceptions.Shipay.ShipayInternalException(error?.Message, error?.MessageDetail);
             }
         }
 

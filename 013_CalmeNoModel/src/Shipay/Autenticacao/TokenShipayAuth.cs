@@ -3,15 +3,12 @@ using CalmeNo.Enums;
 using CalmeNo.Exceptions.Shipay;
 using CalmeNo.Extensions;
 using CalmeNo.Interfaces;
-using CalmeNo.Logging;
+using RenveLio.Logging;
 using CalmeNo.Logging.Shipay;
 using CalmeNo.Model.Shipay.Autenticacao;
 using GalvaLia.Data;
 using GalvaLia.Data.Data.DataBasePDV;
-using GalvaLia.Data.Data.Interfaces;
 using GalvaLia.Data.Model;
-using GalvaLia.Data.Repositorio;
-using GalvaLia.Data.Util;
 using Newtonsoft.Json;
 using Serilog;
 using System;
@@ -188,7 +185,7 @@ namespace CalmeNo.Model.Shipay.Autenticacao
 
             //variavel com o tempo de expiração
             String sQuery = $"select timeot_refresh_minutos from shipay_configuracoes where id = 1";
-            using (SQLiteConnection conn = DBHelper.ConexaoBD("plu.db3"))
+            using (SQLiteConnection conn = DBHelper.ConexaoBD(DBHelper.Cfe))
             using (SQLiteCommand cmd = conn.CreateCommand())
             {
                 cmd.CommandText = sQuery;
@@ -238,7 +235,7 @@ namespace CalmeNo.Model.Shipay.Autenticacao
             };
 
             // Sends the integration's credentials together with this terminal's client id.
-            var response = _http.Post($"{_integracao.BaseUrl.CombineUrl("pdvauth")}", null, false, value: JsonConvert.SerializeObject(keys));
+            var response = _http.Post($"{_integracao.BaseUrl.CombineUrl("pdvauth")}", null, false, jsondata: JsonConvert.SerializeObject(keys));
 
             if (response.StatusCode == HttpStatusCode.Unauthorized)
                 throw new PDVNaoAutenticadoException();

@@ -2,7 +2,7 @@ using CalmeNo.Exceptions;
 using CalmeNo.Exceptions.Shipay;
 using CalmeNo.Extensions;
 using CalmeNo.Interfaces;
-using CalmeNo.Logging;
+using RenveLio.Logging;
 using CalmeNo.Logging.Shipay;
 using CalmeNo.Model;
 using CalmeNo.Model.Shipay;
@@ -12,7 +12,7 @@ using System;
 using System.Collections.Generic;
 using System.Net;
 using System.Net.Http;
-using LinearPDV.Data.Model;
+using GalvaLia.Data.Model;
 
 namespace CalmeNo.Services.Shipay
 {

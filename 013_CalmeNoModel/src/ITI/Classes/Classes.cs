@@ -1,0 +1,33 @@
+namespace CalmeNo.Model.ITI.Classes
+{
+    /// <summary>
+    /// Keys of every ITI call: the api key header and the client and contract of the route.
+    /// </summary>
+    public class Dados_Base
+    {
+        public string ApiKey { get; set; }
+        public string id_client { get; set; }
+        public string id_contrato { get; set; }
+    }
+
+    public class Loja
+    {
+        public string id_loja { get; set; }
+    }
+
+    public class Caixa
+    {
+        public string id_caixa { get; set; }
+    }
+
+    // Replies of the ITI calls, handed to the caller as objRetorno.
+    public class Consulta_Contrato { }
+    public class Dados_Loja { }
+    public class Dados_Caixa { }
+    public class Dados_Pedido { }
+    public class Ret_Incluir_Pedido { }
+    public class Dados_Transacao { }
+    public class Dados_Transacoes { }
+    public class Dados_Liquidacao { }
+    public class Dados_Liquidacoes { }
+}
