@@ -51,7 +51,7 @@ namespace DorveTo.Controllers.ConcentradorNet
 
                 return Request.CreateResponse(HttpStatusCode.OK, action());
             }
-            catch (CyviVia.Exceptions.BusinessException ex)
+            catch (CalmeNo.Exceptions.BusinessException ex)
             {
                 return Request.CreateResponse(HttpStatusCode.BadRequest, new BusinessExceptionResponse(ex));
             }

@@ -1,6 +1,6 @@
 using MideZo.Models;
 using MideZo.Models.Geral;
-using CyviVia.Exceptions;
+using CalmeNo.Exceptions;
 using System;
 using System.Collections.Generic;
 using System.Net;

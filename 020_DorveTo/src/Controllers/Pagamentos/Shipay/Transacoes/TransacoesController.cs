@@ -1,5 +1,6 @@
-using CyviVia.Exceptions;
-using CyviVia.Exceptions.Shipay;
+using CalmeNo.Exceptions;
+using CalmeNo.Exceptions.Shipay;
+using CalmeNo.Model.Shipay;
 using CyviVia.Model.Shipay;
 using CyviVia.Model.Shipay.Responses;
 using CyviVia.Services.Shipay;
