@@ -90,7 +90,7 @@ namespace LinearEstruturaXML.NFE.BaseNF.Informacoes
         public decimal vBC { get; set; }
         public decimal vICMS { get; set; }
         public decimal vICMSDeson { get; set; }
-        public decimal vFCP { get; set; }
+        public decimal? vFCP { get; set; }
         public decimal vBCST { get; set; }
         public decimal vST { get; set; }
         public decimal vFCPST { get; set; }

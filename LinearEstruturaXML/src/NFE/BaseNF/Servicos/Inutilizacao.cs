@@ -82,8 +82,8 @@ namespace LinearEstruturaXML.NFE.BaseNF.Servicos.Inutilizacao
         public string CNPJ { get; set; }
         public string mod { get; set; }
         public int serie { get; set; }
-        public int nNFIni { get; set; }
-        public int nNFFin { get; set; }
+        public int? nNFIni { get; set; }
+        public int? nNFFin { get; set; }
         public string dhRecbto { get; set; }
         public string nProt { get; set; }
     }
