@@ -10,6 +10,7 @@ using Xunit;
 
 namespace Linear.Tests.EvneNexCore
 {
+    [Collection("EvneNex banco")]
     public class CoreJobsTests
     {
         private static void Executa(string sql, params (string nome, object valor)[] parametros)

@@ -5,6 +5,8 @@ using Xunit;
 
 namespace Linear.Tests.EvneNexCore
 {
+    // The start (CarregaConfiguracoes) runs once per process and is not made for parallel callers.
+    [Collection("EvneNex banco")]
     public class InicializacaoTests
     {
         [Fact]
