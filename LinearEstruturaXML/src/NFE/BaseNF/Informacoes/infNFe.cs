@@ -90,7 +90,7 @@ namespace LinearEstruturaXML.NFE.BaseNF.Informacoes
         public decimal vBC { get; set; }
         public decimal vICMS { get; set; }
         public decimal vICMSDeson { get; set; }
-        public decimal vFCP { get; set; }
+        public decimal? vFCP { get; set; }
         public decimal vBCST { get; set; }
         public decimal vST { get; set; }
         public decimal vFCPST { get; set; }
@@ -107,6 +107,8 @@ namespace LinearEstruturaXML.NFE.BaseNF.Informacoes
         public decimal vOutro { get; set; }
         public decimal vNF { get; set; }
         public decimal vTotTrib { get; set; }
+
+        public bool ShouldSerializevFCP() => vFCP.HasValue;
     }
 
     /// <summary>Totais do IBS e da CBS (reforma tributária). Os valores do IBS lidos pelo

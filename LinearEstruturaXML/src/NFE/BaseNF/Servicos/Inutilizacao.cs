@@ -82,10 +82,13 @@ namespace LinearEstruturaXML.NFE.BaseNF.Servicos.Inutilizacao
         public string CNPJ { get; set; }
         public string mod { get; set; }
         public int serie { get; set; }
-        public int nNFIni { get; set; }
-        public int nNFFin { get; set; }
+        public int? nNFIni { get; set; }
+        public int? nNFFin { get; set; }
         public string dhRecbto { get; set; }
         public string nProt { get; set; }
+
+        public bool ShouldSerializenNFIni() => nNFIni.HasValue;
+        public bool ShouldSerializenNFFin() => nNFFin.HasValue;
     }
 
     /// <summary>Inutilização processada: pedido e retorno.</summary>

@@ -81,9 +81,7 @@ namespace LinearEstruturaXML.NFE.BaseNF.Servicos.RecepcaoEvento
         public string versao { get; set; }
 
         public string idLote { get; set; }
-
-        [XmlElement("evento")]
-        public List<evento> evento { get; set; }
+        public evento evento { get; set; }
     }
 
     [XmlRoot("retEnvEvento", Namespace = "http://www.portalfiscal.inf.br/nfe")]
