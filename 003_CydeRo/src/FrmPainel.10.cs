@@ -11,7 +11,6 @@ using EvneNex.Model;
 using EvneNex.DB;
 using GalnoNor.Services;
 using GalnoNor.Models;
-using CydeRo.Model.Services;
 using System.Threading;
 using System.Data;
 using System.Threading.Tasks;
@@ -248,7 +247,7 @@ namespace CydeRo
                     // is set.
                     if ((this.chkProcAtu.Visible == true) && (this.chkProcAtu.Checked == true || this.executarManutencaoRegistros == true))
                     {
-                        ManutencaoRegistros_ExibirRegistros(tipoManutencaoRegistros.Recriar_arquivos_da_pasta_param_exporta_arqs);
+                        ManutencaoRegistros_ExibirRegistros(tipoManutencaoRegistros.ProcessamentoRegistros);
                     }
                     if ((this.chkProcAtu.Visible == true) && (this.chkProcAtu.Checked == true || this.executarRecriarXMLsFaltantes == true))
                     {

@@ -7,18 +7,12 @@ using EvneNex.Model;
 using CydeRo.Model.Processamentos.ProcessamentoRegistros;
 using System.Threading.Tasks;
 using System.Net;
-using EvneNex.Model.SAT;
 using System.Linq;
 using static CydeRo.Model.ProcessamentosAutomaticos;
 using System.Drawing;
-using static CydeRo.Interfaces.IFrmPainel;
 using LinearTransportador;
 using RenveLio.Entities;
-using RenveLio.Model.Enums.ProvedorAutorizacao;
-using CydeRo.Model.SAT;
 using EvneNex.DB;
-using static CydeRo.Model.ItensMonitorPDV;
-using static EvneNex.Model.enumCydeRo;
 
 namespace CydeRo
 {
@@ -754,13 +748,13 @@ namespace CydeRo
             {
                 DataGridViewRow gvr;
 
-                ConfiguracaoCydeRoLoja wsConfigEmpresa = new ConfiguracaoCydeRoLoja();
-                List<ConfiguracaoCydeRoLoja> resultado = wsConfigEmpresa.CarregarConfiguracaoCydeRoLoja();
+                ConfiguracaoWSLinearLoja wsConfigEmpresa = new ConfiguracaoWSLinearLoja();
+                List<ConfiguracaoWSLinearLoja> resultado = wsConfigEmpresa.CarregarConfiguracaoWSLinearLoja();
                 // A null result leaves the grid untouched. Otherwise rows are appended to existing
                 // ones.
                 if (resultado == null)
                     return;
-                foreach (ConfiguracaoCydeRoLoja item in resultado)
+                foreach (ConfiguracaoWSLinearLoja item in resultado)
                 {
                     gvr = new DataGridViewRow();
                     gvr.CreateCells(grdConfigEmpresa);

@@ -10,8 +10,6 @@ using EvneNex;
 using Util = EvneNex.Util;
 using EvneNex.Model;
 using System.Media;
-using static EvneNex.Model.ParametroModel;
-using WSLinear.Controller;
 
 namespace CydeRo
 {
@@ -47,7 +45,7 @@ namespace CydeRo
                         return;
 
                     //Inserir senha
-                    dynamic objeto = Activator.CreateInstance(Type.GetTypeFromProgID("LinearSeguranca.clsInicializa"));
+                    dynamic objeto = Microsoft.VisualBasic.Interaction.CreateObject("LinearSeguranca.clsInicializa");
 
                     string titulo = "Para Continuar, é necessário informar a Senha Linear. A senha é obrigatória.";
                     string senhatitulo = "WSLinear";

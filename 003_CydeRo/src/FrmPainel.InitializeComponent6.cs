@@ -6,11 +6,8 @@ using System.Xml.Serialization;
 
 using System.Security.Principal;
 
-using LinearEstruturaXML.Classes.NFe;
-using LinearEstruturaXML.Serializer;
 using TaltaBex;
 using ZenriVan;
-using VelleTo.Classes;
 using VelleTo;
 using LinearTransportador;
 

@@ -45,13 +45,13 @@ namespace EvneNex
             set { _ini = value; }
         }
 
-        private static Object _linearSeguranca;
+        private static dynamic _linearSeguranca;
         /// <summary>
         /// Loads the security library once and caches it. On failure it shows a warning dialog and
         /// returns null, so callers must check for null. A failed load is not cached, so each later
         /// read retries and can show the dialog again.
         /// </summary>
-        public static Object LinearSeguranca
+        public static dynamic LinearSeguranca
         {
             get
             {
@@ -69,7 +69,7 @@ namespace EvneNex
                         if (!File.Exists(caminho))
                             throw new Exception(@"Dll: Linear.Seguranca.Net.dll não encontrada no local:" + caminho + "dll, o sistema não pode ser inicializado sem a mesma!.");
 
-                        _linearSeguranca = DBHelper.RecuperaAssembly(caminho, "Linear.Seguranca.Net.Library");                            
+                        _linearSeguranca = DBHelper.RecuperaAssembly(caminho, "Pelrivio.Seguranca.Net.Library");                            
                     }
 
                     if (_linearSeguranca == null)

@@ -13,15 +13,13 @@ using LinearEstruturaXML.NFE.BaseNF.Servicos.RecepcaoEvento;
 using LinearEstruturaXML.NFE.Utils;
 using VelleTo;
 using EvneNex.Model;
-using EvneNex.Model.Enums;
+using static EvneNex.Model.Enums;
 using EvneNex.DB;
 
 namespace EvneNex
 {
     public static partial class Util
     {
-        [DllImport("mscoree.dll", SetLastError = false, CharSet = CharSet.Unicode)]
-        private static extern int GetFileVersion(String path, StringBuilder buffer, Int32 buflen, out Int32 written);
 
         /// <summary>
         /// Moves the previous day's log of every TipoLog into a LogCompactado folder, zips it next
@@ -36,7 +34,7 @@ namespace EvneNex
                 string pasta = "";
                 DateTime diaAnterior = DateTime.Now;
                 diaAnterior = diaAnterior.AddDays(-1);
-                string pathCustomizado = ResolverPathLogXML(0, TipoPath.Logs_Dia_Anterior);
+                string pathCustomizado = ResolverPathLogXML(0, TipoPath.Logs_Dia_Anterior, TipoDocumento.NFCe);
                 string pathPasta = "\\LogCompactado" + diaAnterior.ToString("dd-MM-yyyy");
                 if (!string.IsNullOrWhiteSpace(pathCustomizado))
                 {
@@ -460,7 +458,7 @@ namespace EvneNex
         /// _strXMLEnvio and may reload or change _xmlDoc. Any failure, including the last fallback,
         /// is logged and gives null.
         /// </summary>
-        public static object SerializarXML(TipoArquivo _tipoArquivo, ref string _strXMLEnvio, ref XmlDocument _xmlDoc)
+        public static dynamic SerializarXML(TipoArquivo _tipoArquivo, ref string _strXMLEnvio, ref XmlDocument _xmlDoc)
         {
             try
             {

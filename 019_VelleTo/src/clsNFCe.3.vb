@@ -19,7 +19,7 @@ Imports LinearEstruturaXML.NFE.BaseNFs.Consulta
 Imports System.Data
 
 Partial Public Class clsNFCe
-    Inherits clsNFCe._clsNFCe
+    Inherits _clsNFCe
 
 #Region "Processos"
 
@@ -105,7 +105,7 @@ Partial Public Class clsNFCe
             doc = Nothing
             doc = New XmlDocument
             doc.Load("c:\xmlcorrigido.xml")
-            Dim AutorizacaoAssincro As New NFeLib.Processos.NFeAutorizacao(doc, Funcoes.ProcEnvNFe.Assincrono, 1)
+            Dim AutorizacaoAssincro As New NFeLib.Processos.NFeAutorizacao(doc, ProcEnvNFe.Assincrono, 1)
 
             AutorizacaoAssincro.CertDigital = vCert
             AutorizacaoAssincro.ConfigServico = ConfigNFeServ

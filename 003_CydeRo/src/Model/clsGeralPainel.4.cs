@@ -1,7 +1,5 @@
 using LinearEstruturaXML.NFE.BaseNF.Servicos.ConsSitNFe;
-using LinearEstruturaXML.NFE.BaseNF.Transmissao.RetornoTransmissaoNFe;
 using VelleTo;
-using TaltaBex.Metodos.Models;
 using LinearTransportador;
 using Newtonsoft.Json;
 using System;

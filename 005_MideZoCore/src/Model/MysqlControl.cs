@@ -2,7 +2,6 @@ using System;
 using System.Data;
 using LinearMonitorCommons.Model;
 using EvneNex.DB;
-using EvneNex.Web.Util;
 using System.Collections.Generic;
 
 namespace MideZo.Core.Model
@@ -39,7 +38,7 @@ namespace MideZo.Core.Model
         {
             try
             {
-                using (IDbConnection connBeltaroOS = DBHelper.ConexaoBD(BancoConexao.BeltaroOS))
+                using (IDbConnection connBeltaroOS = DBHelper.ConexaoBD(BancoConexao.repositorio))
                 {
                     string Sql = string.Format("update control set myControl = '{0}', license = '{1}', mynum = {2}",
                         EscapaSql(beltaroOSLicenca.Licenca), EscapaSql(CriptografiaHelper.Criptografar(statusLincesaUso.ToString())), QuantidadeUsuarios());
@@ -66,7 +65,7 @@ namespace MideZo.Core.Model
             {
                 string Sql = string.Concat("select count(us_cod) from usuario");
 
-                using (IDbConnection connBeltaro = DBHelper.ConexaoBD(BancoConexao.Loja))
+                using (IDbConnection connBeltaro = DBHelper.ConexaoBD(BancoConexao.velrivel))
                 {
                     using (IDataReader readerBeltaro = DBHelper.RecuperaReader(Sql, connBeltaro))
                     {
@@ -98,7 +97,7 @@ namespace MideZo.Core.Model
                 string Sql = @"select * from control WHERE mydate <> '' AND mycontrol <> '' AND mytable <>'' ";
 
 
-                using (IDbConnection conn = DBHelper.ConexaoBD(BancoConexao.BeltaroOS))
+                using (IDbConnection conn = DBHelper.ConexaoBD(BancoConexao.repositorio))
                 {
                     using (IDataReader reader = DBHelper.RecuperaReader(Sql, conn))
                     {

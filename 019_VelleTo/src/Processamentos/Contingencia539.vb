@@ -1,6 +1,6 @@
 Imports System.Data.SQLite
 Imports System.Xml.Serialization
-Imports ObleNix
+Imports LinearEstruturaXML
 Imports System.Xml
 Imports VelleTo.Processamentos
 Imports CydeRo.Entities
@@ -13,7 +13,6 @@ Imports Newtonsoft.Json
 Imports VelleTo.RetornosWS
 
 Namespace Processamentos
-<ClassInterface(ClassInterfaceType.None)>
 <ComClass()>
 Public Class Contingencia539
 

@@ -4,9 +4,7 @@ using System.Collections.Generic;
 using System.Data;
 using System.IO;
 using System.Threading;
-using Linear_OracleN;
 using static DorveTo.RenneTra.clsGED;
-using LinearProcessamento.Model.XML;
 using TaltaBex.Model;
 using CydeRo.Entities;
 using EvneNex.DB;
@@ -157,7 +155,7 @@ namespace DorveTo.Model
                         // soon as that store's send finishes.
                         using (IDbConnection oConn = DBHelper.ConexaoBD(BancoConexao.DB_INTEGRACAO))
                         {
-                            WsLinearArqs oDbLinear = new WsLinearArqs(DateTime.MinValue, oConn);
+                            CydeRoArqs oDbLinear = new CydeRoArqs(DateTime.MinValue, oConn);
                             oClsNFCe.EnviarContingencia(oD.FullName, true, oLoja, "0", true, oDbLinear, oArqImp, oConn, "", "", "", oProcessamento, objGed, ref erro, lstConsumoIndevido);
                         }
 

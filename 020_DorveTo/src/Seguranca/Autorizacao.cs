@@ -4,8 +4,7 @@ using System.Web.Http.Controllers;
 using System.Web.Http.Filters;
 using DorveTo.Controllers.Seguranca;
 using DorveTo.Model.Seguranca;
-using DorveTo.Model.Servidor;
-using EvneNex.Repositorio;
+using static EvneNex.Repositorio;
 
 namespace DorveTo.Seguranca
 {

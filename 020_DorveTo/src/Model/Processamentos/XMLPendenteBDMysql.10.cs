@@ -1,26 +1,18 @@
-using LinearCertificado;
 using LinearEstruturaXML.Model;
 using ZenriVan;
 using CyviVia.BancoDados.Dados;
 using TaltaBex;
-using LinearSHA1;
 using LinearTransportador;
-using LinearTransportador.Models;
-using LinearZip;
-using LinearZip.FileFormats.Zip;
 using VelleTo.Models;
 using System;
 using System.IO;
 using System.Xml;
 using CydeRo.Entities;
-using WSLinear.Repository;
-using DorveTo.Models;
 using EvneNex.Extensions;
 using EvneNex.Helpers;
 using EvneNex.Providers;
 using Microsoft.IdentityModel.Tokens;
 using EvneNex.Model;
-using DorveTo.Model.Processamentos.Models;
 
 namespace DorveTo.Model.Processamentos
 {
@@ -30,7 +22,7 @@ namespace DorveTo.Model.Processamentos
         /// Returns false only when saving the record fails; otherwise forwards the document and
         /// returns true, and any exception reaches the caller.
         /// </summary>
-        private static bool Processar_Cancelamento(string _strXML, XmlDocument _xmlDoc, dynamic _objXML, FileInfo _arquivo, ref WsLinearArqs _wsArqs, ref string _erros)
+        private static bool Processar_Cancelamento(string _strXML, XmlDocument _xmlDoc, dynamic _objXML, FileInfo _arquivo, ref CydeRoArqs _wsArqs, ref string _erros)
         {
             try
             {

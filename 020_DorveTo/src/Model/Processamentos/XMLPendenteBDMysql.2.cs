@@ -2,17 +2,9 @@ using System;
 using System.IO;
 using System.Xml;
 using System.Xml.Serialization;
-using Linear.NotaFiscalEletronica;
-using Linear.NotaFiscalEletronica.NotaFiscalCompleta;
 using Microsoft.Win32;
 using CydeRo.Entities;
 using CydeRo.Entities.Join;
-using DorveTo.Model.DAO;
-using DorveTo.Model.Entity;
-using DorveTo.Model.DAO.Base;
-using DorveTo.Model.Entity.Base;
-using Linear.Proc.XML;
-using Linear.Entities.WebService.NFeDistribuiDFe.Response;
 using System.Linq;
 using System.Runtime.InteropServices;
 using DorveTo.Controllers;
@@ -77,7 +69,7 @@ namespace DorveTo.Model.Processamentos
                         // Every kind needs an emission date here. A missing field or bad date
                         // throws before the inner try, so only the outer catch handles it and no
                         // corruption check runs.
-                        WsLinearArqs arqLog = new WsLinearArqs(Convert.ToDateTime(xmlItems.NFe.infNFe.ide.dhEmi), conn);
+                        CydeRoArqs arqLog = new CydeRoArqs(Convert.ToDateTime(xmlItems.NFe.infNFe.ide.dhEmi), conn);
                         try
                         {
 

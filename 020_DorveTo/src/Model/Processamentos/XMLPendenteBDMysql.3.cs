@@ -4,26 +4,7 @@ using System.Runtime.Serialization.Json;
 using System.Xml;
 using System.Xml.Serialization;
 using CydeRo.Entities;
-using DorveTo.Controllers.Request;
-using DorveTo.Controllers.Request.Email;
-using DorveTo.Controllers.Request.Nfce;
-using DorveTo.Controllers.Response;
 using DorveTo.RenneTra;
-using DorveTo.Models;
-using DorveTo.Models.Assinar;
-using DorveTo.Models.Configurador;
-using DorveTo.Models.Constants;
-using DorveTo.Models.Email;
-using DorveTo.Models.Entities.Admin;
-using DorveTo.Models.Entities.Core;
-using DorveTo.Models.Entities.Email;
-using DorveTo.Models.Entities.Logs;
-using DorveTo.Models.Entities.Painel;
-using DorveTo.Models.Nfce;
-using DorveTo.Models.Pdv;
-using DorveTo.Models.Pedidos;
-using DorveTo.Models.Utils;
-using DorveTo.Models.Xml;
 using EvneNex;
 using EvneNex.Entities.Admin;
 using EvneNex.Entities.Logs;
@@ -79,7 +60,7 @@ namespace DorveTo.Model.Processamentos
             
         }
 
-        static bool ConsultarSEFAZ(WsLinearArqs WsArqs, PainelNFCe painelnfce)
+        static bool ConsultarSEFAZ(CydeRoArqs WsArqs, PainelNFCe painelnfce)
         {
             try
             {
@@ -103,7 +84,7 @@ namespace DorveTo.Model.Processamentos
 
         #region GravarWSArqs
 
-        public static bool GravarWSArqs(EvneNex.Model.TipoXML _tipoXML, XmlDocument _xmlDoc, string _strXML, dynamic _objXML, System.IO.FileInfo _arquivo, ref WsLinearArqs _wsArqs, string _cod_sit, ref string _erros)
+        public static bool GravarWSArqs(EvneNex.Model.TipoXML _tipoXML, XmlDocument _xmlDoc, string _strXML, dynamic _objXML, System.IO.FileInfo _arquivo, ref CydeRoArqs _wsArqs, string _cod_sit, ref string _erros)
         {
             try
             {

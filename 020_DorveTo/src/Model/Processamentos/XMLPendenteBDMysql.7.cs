@@ -9,11 +9,7 @@ using System;
 using System.IO;
 using System.Xml;
 using CydeRo.Entities;
-using DorveTo.Model.DAO;
-using DorveTo.Model.Utils;
 using EvneNex.Model;
-using GalnoNorEntities.Model;
-using GalnoNorService.Service;
 
 namespace DorveTo.Model.Processamentos
 {
@@ -21,7 +17,7 @@ namespace DorveTo.Model.Processamentos
     {
 
 
-        private static bool Processar_Contingencia(string _strXML, XmlDocument _xmlDoc, dynamic _objXML, FileInfo _arquivo, ref WsLinearArqs _wsArqs, ref string _erros)
+        private static bool Processar_Contingencia(string _strXML, XmlDocument _xmlDoc, dynamic _objXML, FileInfo _arquivo, ref CydeRoArqs _wsArqs, ref string _erros)
         {
             try
             {

@@ -4,12 +4,6 @@ using System.Net.Http;
 using System.Net.Http.Headers;
 using System.Threading.Tasks;
 using System.Web.Http;
-using DorveTo.Constants;
-using DorveTo.DTO.ECommerce.Consulta;
-using DorveTo.DTO.ECommerce.Produto;
-using DorveTo.DTO.Pagamento;
-using DorveTo.DTO.Spedy.Orcamento;
-using DorveTo.DTO.Venda;
 using DorveTo.Interfaces.AtualizacaoAutomatica.ZenbeZo;
 using EvneNex;
 using EvneNex.Model;
@@ -18,7 +12,6 @@ using DorveTo.DTO.AtualizacaoAutomatica.ZenbeZo;
 using DorveTo.Entities.AtualizacaoAutomatica.ZenbeZo;
 using DorveTo.Model.AtualizacaoAutomatica;
 using DorveTo.Model.AtualizacaoAutomatica.ZenbeZo;
-using IoC;
 
 namespace DorveTo.Services.AtualizacaoAutomatica.ZenbeZo
 {
