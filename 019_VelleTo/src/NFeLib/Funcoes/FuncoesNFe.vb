@@ -352,7 +352,7 @@ Namespace NFeLib.Funcoes
         Public Shared Function GeraLoteEventoNFe(ByVal evento As LinearEstruturaXML.NFE.BaseNF.Servicos.RecepcaoEvento.evento, ByVal numLote As Integer, ByVal versao As String) As XmlDocument
             ' Passing Nothing for the namespace puts envEvento in the default invoice namespace.
             Dim docXML As XmlDocument = Serializar(New LinearEstruturaXML.NFE.BaseNF.Servicos.RecepcaoEvento.envEvento() With {
-                .evento = New List(Of LinearEstruturaXML.NFE.BaseNF.Servicos.RecepcaoEvento.evento) From {evento},
+                .evento = evento,
                 .idLote = numLote.ToString("000000000000000"),
                 .versao = versao
             }, Nothing)
