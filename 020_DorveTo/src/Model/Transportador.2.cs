@@ -15,7 +15,6 @@ using LinearEstruturaXML.Classes.Fiscal;
 using CydeRo.Entities.Glob;
 using LinearEstruturaXML.Classes.Fiscal.enviNFe;
 using EvneNex.Entities.Monitor;
-using System.Data.Entity;
 using System.Data.SqlClient;
 using CydeRo.Entities.Seguranca;
 using EvneNex.Entities.Seguranca;
