@@ -10,15 +10,9 @@ namespace LinearMonitorUI
 {
     public partial class ConfiguradorProcessamentos : Form
     {
-        private enum MaquinaEstadosPermissao
-        {
-            Informativa,
-            Alteracao
-        }
-
         /// <summary>
         /// The combo is editable only in Alteracao, and the button caption then offers "Aplicar".
-        /// In Informativa it offers "Alterar".
+        /// In Inicio it offers "Alterar".
         /// </summary>
         private void AplicarMaquinaDeEstados(MaquinaEstadosPermissao estadoAtual)
         {

@@ -16,8 +16,6 @@ namespace LinearMonitorUI
 {
     public partial class MonitorMonitoramento : Form
     {
-        private TabControl tabScanntech;
-
         //Método responsável por enviar para a fila de integração os produtos da Grid
         private void AdicionarProdutosNaFilaIntegracao(object sender, EventArgs e)
         {
