@@ -15,9 +15,6 @@ using System.Threading;
 using System.Windows.Forms;
 using EvneNex;
 using EvneNex.Model;
-using EvneNex.Patch;
-using EvneNex.Rede;
-using Excecao = LinearMonitorCommons.Excecao;
 
 namespace LinearMonitorUI
 {

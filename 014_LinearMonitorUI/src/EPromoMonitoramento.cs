@@ -3,7 +3,6 @@ using System.Collections.Generic;
 using System.Threading.Tasks;
 using System.Windows.Forms;
 using LinearMonitorCommons.Model;
-using LinearMonitorCommons.Lib;
 using MideZo.Model.SGWeb.AppPromocao;
 using MideZo.Core.Model;
 using MideZo.Model;
