@@ -240,7 +240,7 @@ namespace LinearMonitorUI
 
         private void toolStripButton4_Click(object sender, EventArgs e)
         {
-            _gridSelecionado.NavegarGrid(Grid.TipoNavegacao.ÚLtimo);
+            _gridSelecionado.NavegarGrid(Grid.TipoNavegacao.Ultimo);
             _gridSelecionado.ContarRegistroGrid(toolContagem);
         }        
 
@@ -316,13 +316,13 @@ namespace LinearMonitorUI
             // flag.
             if (gridTodasVendas.Columns.Count == 0)
             {
-                grid.AddHeader(Grid.TipoInfo.Checkbox, "Sel", 10, Grid.Alinhamento.Centralizado, false);
-                grid.AddHeader(Grid.TipoInfo.Texto, "Cupom", 20, Grid.Alinhamento.Centralizado);
-                grid.AddHeader(Grid.TipoInfo.Texto, "Hora", 10, Grid.Alinhamento.Esquerda);
-                grid.AddHeader(Grid.TipoInfo.Texto, "Valor", 60, Grid.Alinhamento.Direita);
-                grid.AddHeader(Grid.TipoInfo.Texto, "Desconto", 60, Grid.Alinhamento.Direita);
-                grid.AddHeader(Grid.TipoInfo.Texto, "Vl.com Desc.", 60, Grid.Alinhamento.Direita);
-                grid.AddHeader(Grid.TipoInfo.Checkbox, "Transm.", 60, Grid.Alinhamento.Centralizado);
+                grid.AddHeader(Grid.TipoInfo.Marcacao, "Sel", 10, Grid.Alinhamento.Center, false);
+                grid.AddHeader(Grid.TipoInfo.Texto, "Cupom", 20, Grid.Alinhamento.Center);
+                grid.AddHeader(Grid.TipoInfo.Texto, "Hora", 10, Grid.Alinhamento.Left);
+                grid.AddHeader(Grid.TipoInfo.Texto, "Valor", 60, Grid.Alinhamento.Right);
+                grid.AddHeader(Grid.TipoInfo.Texto, "Desconto", 60, Grid.Alinhamento.Right);
+                grid.AddHeader(Grid.TipoInfo.Texto, "Vl.com Desc.", 60, Grid.Alinhamento.Right);
+                grid.AddHeader(Grid.TipoInfo.Marcacao, "Transm.", 60, Grid.Alinhamento.Center);
             }
 
 
@@ -374,11 +374,11 @@ namespace LinearMonitorUI
                 Grid grid = new Grid(this.gridVendasxPromocoes);
                 if (gridVendasxPromocoes.Columns.Count == 0)
                 {
-                    grid.AddHeader(Grid.TipoInfo.Texto, "Cupom", 20, Grid.Alinhamento.Centralizado);
-                    grid.AddHeader(Grid.TipoInfo.Texto, "Caixa", 20, Grid.Alinhamento.Centralizado);
-                    grid.AddHeader(Grid.TipoInfo.Texto, "Data", 10, Grid.Alinhamento.Esquerda);
-                    grid.AddHeader(Grid.TipoInfo.Texto, "Hora", 10, Grid.Alinhamento.Esquerda);
-                    grid.AddHeader(Grid.TipoInfo.Texto, "Total", 60, Grid.Alinhamento.Direita);
+                    grid.AddHeader(Grid.TipoInfo.Texto, "Cupom", 20, Grid.Alinhamento.Center);
+                    grid.AddHeader(Grid.TipoInfo.Texto, "Caixa", 20, Grid.Alinhamento.Center);
+                    grid.AddHeader(Grid.TipoInfo.Texto, "Data", 10, Grid.Alinhamento.Left);
+                    grid.AddHeader(Grid.TipoInfo.Texto, "Hora", 10, Grid.Alinhamento.Left);
+                    grid.AddHeader(Grid.TipoInfo.Texto, "Total", 60, Grid.Alinhamento.Right);
                 }
 
                 Filtros filtro = new Filtros();
