@@ -16,7 +16,14 @@ namespace LinearServiceManager
             Application.EnableVisualStyles();
             Application.SetCompatibleTextRenderingDefault(false);
 
-            switch (args.Length > 0 ? args[0].ToLowerInvariant() : "")
+            string tela = args.Length > 0 ? args[0].ToLowerInvariant() : "";
+
+            // A configuração carrega o VelriVel.ini ela mesma; as telas de monitoramento o
+            // recebem daqui.
+            if (tela != "" && !EvneNex.DB.DBHelper.CarregaConfiguracoes())
+                return;
+
+            switch (tela)
             {
                 case "--scanntech":
                     Application.Run(new PainelScanntech());
