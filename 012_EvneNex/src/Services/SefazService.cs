@@ -83,7 +83,7 @@ namespace EvneNex.Services
                                 DataAlteracao = reader["data_alteracao"] is DBNull ? new DateTime() : (DateTime)reader["data_alteracao"],
                                 TimeoutWS = 14000,
                                 UF = uf,
-                                CodUF = ((int)Enum.Parse(typeof(LinearEstruturaXML.NFE.Utils.Estado), uf.ToString())).ToString()
+                                CodUF = ((int)Enum.Parse(typeof(Estado), uf.ToString())).ToString()
                             };
                             // Event reception always uses version 1.00, whatever version the row
                             // holds.
