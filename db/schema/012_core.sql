@@ -26,6 +26,27 @@ CREATE TABLE IF NOT EXISTS empresa (
   PRIMARY KEY (emp_codigo)
 );
 
+-- 011 may have created empresa first with only the columns it reads.
+ALTER TABLE empresa
+  ADD COLUMN IF NOT EXISTS emp_razao varchar(100) NOT NULL DEFAULT '',
+  ADD COLUMN IF NOT EXISTS emp_fantasia varchar(100) NOT NULL DEFAULT '',
+  ADD COLUMN IF NOT EXISTS emp_cgc varchar(20) NOT NULL DEFAULT '',
+  ADD COLUMN IF NOT EXISTS emp_inscestadual varchar(20) NOT NULL DEFAULT '',
+  ADD COLUMN IF NOT EXISTS emp_ie varchar(20) NOT NULL DEFAULT '',
+  ADD COLUMN IF NOT EXISTS emp_endereco varchar(100) NOT NULL DEFAULT '',
+  ADD COLUMN IF NOT EXISTS emp_numero varchar(10) NOT NULL DEFAULT '',
+  ADD COLUMN IF NOT EXISTS emp_bairro varchar(60) NOT NULL DEFAULT '',
+  ADD COLUMN IF NOT EXISTS emp_cidade varchar(60) NOT NULL DEFAULT '',
+  ADD COLUMN IF NOT EXISTS emp_cidadeibge varchar(10) NOT NULL DEFAULT '',
+  ADD COLUMN IF NOT EXISTS emp_cep varchar(10) NOT NULL DEFAULT '',
+  ADD COLUMN IF NOT EXISTS emp_uf varchar(2) NOT NULL DEFAULT '',
+  ADD COLUMN IF NOT EXISTS emp_ufibge int(2) NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS emp_csc varchar(60) NOT NULL DEFAULT '',
+  ADD COLUMN IF NOT EXISTS emp_idtoken int(6) NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS emp_regime int(1) NOT NULL DEFAULT 1,
+  ADD COLUMN IF NOT EXISTS emp_matriz int(1) NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS emp_ativa int(1) NOT NULL DEFAULT 1;
+
 CREATE TABLE IF NOT EXISTS empresa_cert (
   emp_codigo varchar(4) NOT NULL DEFAULT '',
   cer_pass varchar(100) NULL DEFAULT NULL,
@@ -122,5 +143,130 @@ CREATE TABLE IF NOT EXISTS auditoria (
   restaurado varchar(10) NULL DEFAULT NULL,
   empresa int(4) NOT NULL DEFAULT 0,
   nome_computador varchar(60) NOT NULL DEFAULT '',
+  PRIMARY KEY (codigo)
+);
+
+-- Products and tax tables read when an NFC-e XML is rebuilt from the sales logs
+-- (the monthly logNNNvendaMMyy / logNNNfinyyMM tables come from the PDV).
+CREATE TABLE IF NOT EXISTS es1 (
+  es1_cod bigint NOT NULL DEFAULT 0,
+  es1_empresa int(4) NOT NULL DEFAULT 1,
+  es1_st varchar(5) NOT NULL DEFAULT '',
+  es1_producao int(1) NOT NULL DEFAULT 0,
+  es1_ncm varchar(10) NOT NULL DEFAULT '',
+  es1_cest varchar(10) NOT NULL DEFAULT '',
+  es1_tribtot decimal(10,2) NOT NULL DEFAULT 0,
+  es1_tribestadual decimal(10,2) NOT NULL DEFAULT 0,
+  es1_tribmunicipal decimal(10,2) NOT NULL DEFAULT 0,
+  es1_um varchar(6) NOT NULL DEFAULT 'UN',
+  es1_origem int(1) NOT NULL DEFAULT 0,
+  es1_acrescimo_pdv decimal(10,2) NOT NULL DEFAULT 0,
+  es1_beneficio varchar(10) NOT NULL DEFAULT '',
+  es1_tributacao int(4) NOT NULL DEFAULT 0,
+  es1_icmsent int(4) NOT NULL DEFAULT 0,
+  es1_combustivel int(1) NOT NULL DEFAULT 0,
+  es1_vpart decimal(10,2) NOT NULL DEFAULT 0,
+  PRIMARY KEY (es1_cod, es1_empresa)
+);
+
+-- 011 may have created es1 first with only the columns it reads.
+ALTER TABLE es1
+  ADD COLUMN IF NOT EXISTS es1_st varchar(5) NOT NULL DEFAULT '',
+  ADD COLUMN IF NOT EXISTS es1_producao int(1) NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS es1_ncm varchar(10) NOT NULL DEFAULT '',
+  ADD COLUMN IF NOT EXISTS es1_cest varchar(10) NOT NULL DEFAULT '',
+  ADD COLUMN IF NOT EXISTS es1_tribtot decimal(10,2) NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS es1_tribestadual decimal(10,2) NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS es1_tribmunicipal decimal(10,2) NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS es1_um varchar(6) NOT NULL DEFAULT 'UN',
+  ADD COLUMN IF NOT EXISTS es1_origem int(1) NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS es1_acrescimo_pdv decimal(10,2) NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS es1_beneficio varchar(10) NOT NULL DEFAULT '',
+  ADD COLUMN IF NOT EXISTS es1_tributacao int(4) NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS es1_icmsent int(4) NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS es1_combustivel int(1) NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS es1_vpart decimal(10,2) NOT NULL DEFAULT 0;
+
+CREATE TABLE IF NOT EXISTS es1p (
+  es1_cod bigint NOT NULL DEFAULT 0,
+  es1_codbarra varchar(14) NOT NULL DEFAULT '',
+  es1_compl varchar(120) NOT NULL DEFAULT '',
+  cod_anp int(6) NOT NULL DEFAULT 0,
+  anp_mixgn decimal(10,4) NOT NULL DEFAULT 0,
+  PRIMARY KEY (es1_cod)
+);
+ALTER TABLE es1p
+  ADD COLUMN IF NOT EXISTS es1_cod bigint NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS es1_codbarra varchar(14) NOT NULL DEFAULT '',
+  ADD COLUMN IF NOT EXISTS es1_compl varchar(120) NOT NULL DEFAULT '',
+  ADD COLUMN IF NOT EXISTS cod_anp int(6) NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS anp_mixgn decimal(10,4) NOT NULL DEFAULT 0;
+
+CREATE TABLE IF NOT EXISTS es1a (
+  es1_codbarra varchar(14) NOT NULL DEFAULT '',
+  es1_cod bigint NOT NULL DEFAULT 0,
+  gtin int(1) NOT NULL DEFAULT 0,
+  es1_qtvenda decimal(10,3) NULL DEFAULT NULL,
+  es1_descembalagem varchar(60) NULL DEFAULT NULL,
+  PRIMARY KEY (es1_codbarra)
+);
+ALTER TABLE es1a
+  ADD COLUMN IF NOT EXISTS es1_codbarra varchar(14) NOT NULL DEFAULT '',
+  ADD COLUMN IF NOT EXISTS es1_cod bigint NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS gtin int(1) NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS es1_qtvenda decimal(10,3) NULL DEFAULT NULL,
+  ADD COLUMN IF NOT EXISTS es1_descembalagem varchar(60) NULL DEFAULT NULL;
+
+CREATE TABLE IF NOT EXISTS icms (
+  codigo int(4) NOT NULL DEFAULT 0,
+  codpdv varchar(4) NOT NULL DEFAULT '',
+  valor decimal(10,2) NOT NULL DEFAULT 0,
+  PRIMARY KEY (codigo)
+);
+ALTER TABLE icms
+  ADD COLUMN IF NOT EXISTS codigo int(4) NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS codpdv varchar(4) NOT NULL DEFAULT '',
+  ADD COLUMN IF NOT EXISTS valor decimal(10,2) NOT NULL DEFAULT 0;
+
+CREATE TABLE IF NOT EXISTS st_piscofins (
+  tab_cod int(4) NOT NULL DEFAULT 0,
+  tab_desc varchar(60) NOT NULL DEFAULT '',
+  tab_valor decimal(10,4) NOT NULL DEFAULT 0,
+  tab_cofins decimal(10,4) NOT NULL DEFAULT 0,
+  PRIMARY KEY (tab_cod)
+);
+ALTER TABLE st_piscofins
+  ADD COLUMN IF NOT EXISTS tab_cod int(4) NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS tab_desc varchar(60) NOT NULL DEFAULT '',
+  ADD COLUMN IF NOT EXISTS tab_valor decimal(10,4) NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS tab_cofins decimal(10,4) NOT NULL DEFAULT 0;
+
+CREATE TABLE IF NOT EXISTS st_anp (
+  tab_cod int(6) NOT NULL DEFAULT 0,
+  tab_desc varchar(20) NOT NULL DEFAULT '',
+  PRIMARY KEY (tab_cod)
+);
+
+CREATE TABLE IF NOT EXISTS st_anp_nfe (
+  codigo varchar(20) NOT NULL DEFAULT '',
+  descricao varchar(120) NOT NULL DEFAULT '',
+  PRIMARY KEY (codigo)
+);
+
+CREATE TABLE IF NOT EXISTS logcancel (
+  empresa int(4) NOT NULL DEFAULT 0,
+  data date NULL DEFAULT NULL,
+  caixa varchar(3) NOT NULL DEFAULT '',
+  cupom varchar(6) NOT NULL DEFAULT '',
+  item varchar(3) NOT NULL DEFAULT '',
+  tipo int(1) NOT NULL DEFAULT 0
+);
+
+CREATE TABLE IF NOT EXISTS finalizadoras (
+  codigo int(4) NOT NULL DEFAULT 0,
+  descricao varchar(60) NOT NULL DEFAULT '',
+  indpag int(1) NOT NULL DEFAULT 0,
+  codMPSATNFCe varchar(2) NOT NULL DEFAULT '01',
+  descricao_meio_pagamento varchar(60) NULL DEFAULT NULL,
   PRIMARY KEY (codigo)
 );
