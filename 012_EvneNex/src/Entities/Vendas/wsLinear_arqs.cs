@@ -209,7 +209,7 @@ namespace EvneNex.Entities.Vendas
             catch (Exception er)
             {
                 Util.CriarLog("Erro ao CriarTabela: " + er.Message + " / " + er.StackTrace + " / csql: " + csql, "Util", "CriarTabelaWSLinear", false);
-                Util.VerificaErroCorrompimento(er.Message, Marshal.GetExceptionCode(), wsLinear_Arqs, "");
+                Util.VerificaErroCorrompimento(er.Message, er.HResult, wsLinear_Arqs, ""); // Marshal.GetExceptionCode() is Windows-only
                 // On failure the error and the SQL are logged, and an empty name is returned.
                 // Callers must check for "" before using the result.
                 return "";
