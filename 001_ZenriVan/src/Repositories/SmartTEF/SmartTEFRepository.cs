@@ -55,12 +55,12 @@ namespace ZenriVan.Repositories.SmartTEF
                 _criadaSmarttef_vendas = true;
             }
             
-            if (DBHelper.ExisteCampoTabela("smarttef_vendas", "operador"))
+            if (!DBHelper.ExisteCampoTabela("smarttef_vendas", "operador"))
             {
                 DBHelper.ExecutaInstrucaoSQL("alter table smarttef_vendas add operador varchar(14) not null default ''");
             }
             
-            if (DBHelper.ExisteCampoTabela("smarttef_vendas", "json_pagamentos"))
+            if (!DBHelper.ExisteCampoTabela("smarttef_vendas", "json_pagamentos"))
             {
                 DBHelper.ExecutaInstrucaoSQL("alter table smarttef_vendas add json_pagamentos longtext after json_consulta_resposta");
             }

@@ -1,0 +1,140 @@
+using System;
+using System.Collections.Generic;
+using System.IO;
+using System.Linq;
+using System.Threading.Tasks;
+using Newtonsoft.Json.Linq;
+using RenveLio.Logging;
+using SimpleInjector;
+using Xunit;
+using ZenriVan.Interfaces.CresceVendas;
+using ZenriVan.Interfaces.iDever;
+using ZenriVan.Interfaces.NpsFrenteDeLoja;
+using ZenriVan.Interfaces.SmartTEF;
+using ZenriVan.Models.CresceVendas.V2;
+using ZenriVan.Models.SmartTEF;
+using ZenriVan.Services.Mercafacil;
+
+namespace Linear.Tests.ZenriVanIntegracoes
+{
+    public class IntegracoesTests
+    {
+        // Como o DorveTo monta o contêiner (Startup.ConfigurarDI)
+        private static Container Conteiner()
+        {
+            var container = new Container();
+            container.Options.EnableAutoVerification = false;
+            container.Options.ResolveUnregisteredConcreteTypes = true;
+            var pasta = Path.Combine(Path.GetTempPath(), "zenrivan-testes");
+            container.Register<IGalnoNor>(() => new Logger(new GalnoNorConfiguration { CaminhoArquivo = pasta }), Lifestyle.Transient);
+            ZenriVan.Setup.Registrar(container);
+            return container;
+        }
+
+        private static string TabelaMes(int filial, string integracao) => $"log{filial:000}{integracao}{DateTime.Now:yyMM}";
+
+        [Fact]
+        public async Task CresceVendas_IniciarTransacao_EnviaCarrinhoAoServidorDaIntegracaoEGravaTransacao()
+        {
+            const int filial = 911;
+            var shopId = Guid.NewGuid().ToString();
+            using (var servidor = new ServidorLocal("{\"response\":{\"shop_id\":\"" + shopId + "\",\"discounts\":{\"products\":[],\"subtotal\":10.5}}}"))
+            {
+                Banco.Integracao("CRESCEVENDAS", filial, "2", servidor.BaseUrl, "loja@teste.local", "token-cv");
+                var servico = Conteiner().GetInstance<ICresceVendasTransacoesService>();
+
+                var resposta = await servico.IniciarTransacao(new CarrinhoDto { Registro = "12345678909", Itens = new List<ItemDto>() }, "000123", "007", filial);
+
+                Assert.Equal(shopId, resposta.ShopId);
+                var req = Assert.Single(servidor.Recebidas);
+                Assert.Equal("POST", req.Metodo);
+                Assert.Equal("/admin/api/v2/shops", req.Caminho);
+                Assert.Equal("loja@teste.local", req.Cabecalhos["X-AdminUser-Email"]);
+                Assert.Equal("token-cv", req.Cabecalhos["X-AdminUser-Token"]);
+                Assert.Equal("12345678909", (string)JObject.Parse(req.Corpo)["registration"]);
+                var linha = Assert.Single(Banco.Ler($"select * from {TabelaMes(filial, "crescevendas")} where id = @id", ("@id", shopId)));
+                Assert.Equal("000123", linha["rv"]);
+                Assert.Equal("007", linha["caixa"]);
+                Assert.Equal("12345678909", linha["cpf"]);
+                Assert.Equal(0, Convert.ToInt32(linha["possui_erro"]));
+            }
+        }
+
+        [Fact]
+        public async Task Mercafacil_StartTransaction_EnviaClienteComTokenEGravaTransacao()
+        {
+            const int filial = 912;
+            using (var servidor = new ServidorLocal("{\"transaction_id\":\"mf-1\",\"should_display_message\":false}"))
+            {
+                Banco.Integracao("MERCAFACIL", filial, "2.2", servidor.BaseUrl, "", "token-mf");
+
+                var resposta = await new MercaFacilTransacoesService(filial).StartTransaction(filial, "3.1", new ZenriVan.Models.Mercafacil.Cliente { Cpf = "12345678909", Telefone = "11999990000" }, "007", "000456");
+
+                Assert.Equal("mf-1", resposta.TransactionId);
+                var req = Assert.Single(servidor.Recebidas);
+                Assert.Equal("/api/v2.2/transaction/start", req.Caminho);
+                Assert.Equal("Bearer token-mf", req.Cabecalhos["Authorization"]);
+                Assert.Equal("007", req.Cabecalhos["pdv-code"]);
+                Assert.Equal("3.1", req.Cabecalhos["pdv-version"]);
+                var corpo = JObject.Parse(req.Corpo);
+                Assert.Equal("12345678909", (string)corpo["Cliente"]["document_no"]);
+                var id = (string)corpo["TransactionIdGenerated"];
+                var linha = Assert.Single(Banco.Ler($"select * from {TabelaMes(filial, "mercafacil")} where id = @id", ("@id", id)));
+                Assert.Equal("000456", linha["rv"]);
+                Assert.Equal("007", linha["caixa"]);
+                Assert.Single(Banco.Ler("select * from mercafacil_transacoes_id where id = @id", ("@id", id)));
+            }
+        }
+
+        [Fact]
+        public void IDever_Identificar_ConsultaPessoaComCredenciaisNaUrlEGravaTransacao()
+        {
+            const int filial = 913;
+            var id = Guid.NewGuid().ToString();
+            using (var servidor = new ServidorLocal("{\"statusCode\":200,\"message\":\"ok\",\"data\":{\"nomeRazao\":\"Cliente Teste\",\"cpfCnpj\":\"12345678909\",\"idPessoa\":77}}"))
+            {
+                Banco.Integracao("IDEVER", filial, "1", servidor.BaseUrl, "app-1", "segredo-1");
+                var servico = Conteiner().GetInstance<IIDeverTransacoesService>();
+
+                var resposta = servico.Identificar("12345678909", "000789", "007", filial, id);
+
+                Assert.Equal(77, resposta.Data.IdPessoa);
+                var req = Assert.Single(servidor.Recebidas);
+                Assert.Equal("GET", req.Metodo);
+                Assert.Equal("/pessoa/cpf/12345678909?appid=app-1&appsecret=segredo-1", req.Caminho);
+                var linha = Assert.Single(Banco.Ler($"select * from {TabelaMes(filial, "idever")} where id = @id", ("@id", id)));
+                Assert.Equal("000789", linha["rv"]);
+                Assert.Equal("12345678909", linha["cpf"]);
+            }
+        }
+
+        [Fact]
+        public void SmartTefENps_GravamVendaCancelamentoEAvaliacoesNoBancoLocal()
+        {
+            const int filial = 914;
+            var cupom = new Random().Next(1000, 99999).ToString();
+            var container = Conteiner();
+            var smartTef = container.GetInstance<ISmartTefService>();
+            var venda = new TransacaoSmartTEF { Filial = filial, Cupom = cupom, Caixa = "007", ValorTotalVenda = "15.90", StatusTransacao = 1, Data = DateTime.Today.ToString("yyyy-MM-dd"), Operador = "12" };
+
+            Assert.True(smartTef.ConcluirTranscao(venda));
+            venda.CancelarTransacao = true;
+            Assert.True(smartTef.CancelarTranscao(venda));
+
+            var linha = Assert.Single(Banco.Ler("select * from smarttef_vendas where filial = @f and cupom = @c", ("@f", filial), ("@c", cupom.PadLeft(6, '0'))));
+            Banco.Executar("delete from smarttef_vendas where filial = @f and cupom = @c", ("@f", filial), ("@c", cupom.PadLeft(6, '0')));
+            Assert.Equal(15.9m, Convert.ToDecimal(linha["valor"]));
+            Assert.Equal("12", linha["operador"]);
+            Assert.Equal(1, Convert.ToInt32(linha["excluir"]));
+
+            var guid = Guid.NewGuid().ToString();
+            var avaliacao = new ZenriVan.Models.NpsFrenteDeLoja.NpsFrenteDeLoja { Guid = guid, Loja = filial, Data = DateTime.Today.ToString("yyyy-MM-dd"), Cupom = "000321", Caixa = "007", Descricao = "Atendimento", PontuacaoEscolhida = 9, PontuacaoNps = 8.5m, NomeAplicacao = "PDV" };
+            var nps = container.GetInstance<INpsFrenteDeLojaService>();
+            Assert.True(nps.ConcluirTransacao(new List<ZenriVan.Models.NpsFrenteDeLoja.NpsFrenteDeLoja> { avaliacao }));
+            Assert.True(nps.ConcluirTransacao(new List<ZenriVan.Models.NpsFrenteDeLoja.NpsFrenteDeLoja> { avaliacao }));
+            var npsLinha = Assert.Single(Banco.Ler("select * from nps_frentedeloja_dados where id = @id", ("@id", guid)));
+            Assert.Equal(8.5m, Convert.ToDecimal(npsLinha["pontuacao_nps"]));
+            Assert.Equal(9, Convert.ToInt32(npsLinha["pontuacao_cliente"]));
+        }
+    }
+}
