@@ -136,6 +136,7 @@ namespace ZenriVan.Repositories
                     Id = id,
                     Rv = rv,
                     Caixa = caixa,
+                    Loja = Convert.ToInt16(loja),
                     Data = data,
                     DataRequisicao = data,
                     HoraRequisicao = data.ToString("HH:mm:ss")

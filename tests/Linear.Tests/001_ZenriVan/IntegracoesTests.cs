@@ -61,6 +61,25 @@ namespace Linear.Tests.ZenriVanIntegracoes
         }
 
         [Fact]
+        public async Task CresceVendas_IniciarTransacao_RecusadaPeloServidor_GravaTransacaoComErro()
+        {
+            const int filial = 915;
+            var rv = new Random().Next(100000, 999999).ToString();
+            using (var servidor = new ServidorLocal("{\"errors\":\"loja inválida\"}", 422))
+            {
+                Banco.Integracao("CRESCEVENDAS", filial, "2", servidor.BaseUrl, "loja@teste.local", "token-cv");
+                var servico = Conteiner().GetInstance<ICresceVendasTransacoesService>();
+
+                var erro = await Assert.ThrowsAsync<ZenriVan.Exceptions.HttpPostException>(() =>
+                    servico.IniciarTransacao(new CarrinhoDto { Registro = "12345678909", Itens = new List<ItemDto>() }, rv, "007", filial));
+
+                Assert.Equal((System.Net.HttpStatusCode)422, erro.GenericResponse.StatusCode);
+                var linha = Assert.Single(Banco.Ler($"select * from {TabelaMes(filial, "crescevendas")} where rv = @rv", ("@rv", rv)));
+                Assert.Equal(1, Convert.ToInt32(linha["possui_erro"]));
+            }
+        }
+
+        [Fact]
         public async Task Mercafacil_StartTransaction_EnviaClienteComTokenEGravaTransacao()
         {
             const int filial = 912;

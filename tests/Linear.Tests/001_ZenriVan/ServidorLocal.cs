@@ -23,12 +23,14 @@ namespace Linear.Tests.ZenriVanIntegracoes
 
         private readonly HttpListener _listener = new HttpListener();
         private readonly string _resposta;
+        private readonly int _status;
         public readonly List<Requisicao> Recebidas = new List<Requisicao>();
         public string BaseUrl { get; }
 
-        public ServidorLocal(string respostaJson)
+        public ServidorLocal(string respostaJson, int status = 200)
         {
             _resposta = respostaJson;
+            _status = status;
             var tcp = new TcpListener(IPAddress.Loopback, 0);
             tcp.Start();
             var porta = ((IPEndPoint)tcp.LocalEndpoint).Port;
@@ -51,6 +53,7 @@ namespace Linear.Tests.ZenriVanIntegracoes
                 using (var leitor = new StreamReader(ctx.Request.InputStream, Encoding.UTF8)) req.Corpo = leitor.ReadToEnd();
                 lock (Recebidas) Recebidas.Add(req);
                 var bytes = Encoding.UTF8.GetBytes(_resposta);
+                ctx.Response.StatusCode = _status;
                 ctx.Response.ContentType = "application/json";
                 ctx.Response.ContentLength64 = bytes.Length;
                 ctx.Response.OutputStream.Write(bytes, 0, bytes.Length);
