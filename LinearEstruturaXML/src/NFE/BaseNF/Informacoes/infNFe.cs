@@ -107,6 +107,8 @@ namespace LinearEstruturaXML.NFE.BaseNF.Informacoes
         public decimal vOutro { get; set; }
         public decimal vNF { get; set; }
         public decimal vTotTrib { get; set; }
+
+        public bool ShouldSerializevFCP() => vFCP.HasValue;
     }
 
     /// <summary>Totais do IBS e da CBS (reforma tributária). Os valores do IBS lidos pelo

@@ -86,6 +86,9 @@ namespace LinearEstruturaXML.NFE.BaseNF.Servicos.Inutilizacao
         public int? nNFFin { get; set; }
         public string dhRecbto { get; set; }
         public string nProt { get; set; }
+
+        public bool ShouldSerializenNFIni() => nNFIni.HasValue;
+        public bool ShouldSerializenNFFin() => nNFFin.HasValue;
     }
 
     /// <summary>Inutilização processada: pedido e retorno.</summary>
