@@ -37,11 +37,12 @@ namespace Linear.Tests.TaltaBexLog
 
         public ProcessamentoCFeTests()
         {
-            Executa("replace into empresa (emp_codigo, emp_cgc) values (" + Loja + ", '12345678000199')");
+            Executa("delete from empresa where emp_codigo = '" + Loja + "' or emp_cgc = '12345678000199'");
+            Executa("insert into empresa (emp_codigo, emp_cgc) values ('" + Loja + "', '12345678000199')");
             Executa("replace into es1a (es1_codbarra, es1_cod) values ('7891000100103', 9110001)");
-            Executa("replace into es1 (es1_cod, es1_empresa, es1_pisconfins, es1_cstpis, pis_natreceita, es1_tributacao) values (9110001, " + Loja + ", 9111, '001', '', 'T911')");
+            Executa("replace into es1 (es1_cod, es1_empresa, es1_pisconfins, es1_cstpis, pis_natreceita, es1_tributacao) values (9110001, " + Loja + ", 9111, '001', '', 911)");
             Executa("replace into st_piscofins (tab_cod, tab_valor, tab_cofins) values (9111, 1.65, 7.60)");
-            Executa("replace into icms (codigo, codpdv) values ('T911', 'T18')");
+            Executa("replace into icms (codigo, codpdv) values (911, 'T18')");
             Executa("drop table if exists " + Tabela + ", " + Tabela + "trib, " + Tabela + "pis, " + Tabela + "rtc");
             CultureInfo.CurrentCulture = new CultureInfo("pt-BR");
         }
