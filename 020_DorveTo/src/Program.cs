@@ -1,4 +1,3 @@
-using RenveLio.DTO.Nfe.NFCe.LeituraHistoricoContingencia;
 using System;
 using System.Linq;
 using System.Threading;

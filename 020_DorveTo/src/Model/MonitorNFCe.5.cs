@@ -1,7 +1,6 @@
 using AutoMapper;
 using LinearEstruturaXML.NFE.BaseNF.Informacoes;
 using LinearEstruturaXML.NFE.Utils;
-using ZenriVan.Legacy_Clientes.objetos.Legacy__UnificaBufferNfe.Objetos;
 using VelleTo;
 using VelleTo.NFeLib.Funcoes;
 using TaltaBex;
@@ -20,12 +19,9 @@ using DorveTo.Controllers;
 using DorveTo.RenneTra;
 using EvneNex;
 using EvneNex.DB;
-using EvneNex.Enums;
 using EvneNex.Model;
 using static EvneNex.Repositorio;
 using EvneNex.Services;
-using EvneNex.Utils.Files;
-using EvneNex.Utils.Logger;
 
 namespace DorveTo.Model
 {

@@ -21,7 +21,6 @@ using static EvneNex.Util;
 using static EvneNex.DB.ArquivoIni;
 using static TaltaBex.ProcessamentosNFCe;
 using DorveTo.Controllers;
-using EvneNex.Class;
 using static EvneNex.Model.BaseModel;
 
 namespace DorveTo.Model

@@ -10,8 +10,6 @@ using EvneNex;
 using System.Threading;
 using System.Net.Http;
 using System.Net.Http.Formatting;
-using EvneNex.Model.WSLinear;
-using RenveLio.Util;
 using DorveTo.Controllers;
 
 namespace DorveTo.Model

@@ -7,7 +7,6 @@ using System.Linq;
 using System.Net.Http;
 using System.Net.Http.Headers;
 using EvneNex.Model;
-using EvneNex.Model.Err;
 using static EvneNex.Model.Enums;
 
 namespace DorveTo.Model

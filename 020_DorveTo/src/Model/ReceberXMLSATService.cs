@@ -1,6 +1,4 @@
 using GalnoNor.Metodos;
-using CydeRo.Entities.SAT.Entities;
-using CydeRo.Entities.SAT.Services;
 using DorveTo.Model.Interfaces;
 using DorveTo.Model.Interfaces.SAT;
 using DorveTo.Model.Services.SAT;

@@ -6,36 +6,15 @@ using EvneNex;
 using RenveLio;
 using VelleTo;
 using TaltaBex;
-using VelleTo.Objetos;
 using EvneNex.Model;
-using CydeRo.Entities.Vendas;
-using EvneNex.Entities.Empresa;
 using System.Xml;
-using LinearEstruturaXML.Classes.Fiscal;
-using CydeRo.Entities.Glob;
-using LinearEstruturaXML.Classes.Fiscal.enviNFe;
-using EvneNex.Entities.Monitor;
 using System.Data.SqlClient;
-using CydeRo.Entities.Seguranca;
-using EvneNex.Entities.Seguranca;
-using EvneNex.Entities.Vendas.ItensEcf;
 using System.Reflection;
-using ZenriVan.Classes.Monitor;
 using MideZo.Models;
-using LinearEstruturaXML.Classes.Fiscal.retConsReciNFe;
 using CyviVia;
 using EvneNex.Entities;
 using System.Transactions;
-using LinearEstruturaXML.Classes.Fiscal.evento;
-using EvneNex.Entities.Vendas.NFCePayment;
 using System.Windows.Forms;
-using LinearEstruturaXML.Classes.Fiscal.cancEvento;
-using LinearEstruturaXML.Classes.Fiscal.Proc;
-using EvneNex.Pdv.Data;
-using EvneNex.Model.Servidor;
-using EvneNex.Entities.Vendas.TransportadorEntities;
-using EvneNex.Model.Transportador;
-using EvneNex.Entities.Seguranca.Usuario;
 
 namespace DorveTo.Model
 {

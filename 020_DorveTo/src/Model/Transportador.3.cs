@@ -20,8 +20,6 @@ using System.Xml.Serialization;
 using System.Diagnostics.Eventing.Reader;
 using TaltaBex;
 using TaltaBex.Model;
-using TaltaBex.Model.EmissaoNFCe;
-using VelleTo.Model;
 using System.IO.Ports;
 using VelleTo;
 using CydeRo.Entities;
@@ -30,10 +28,7 @@ using EvneNex.DB;
 using EvneNex.Model;
 using DorveTo.Controllers;
 using DorveTo.Model.Processamentos;
-using EvneNex.Models;
 using EvneNex.Entities.Vendas;
-using EvneNex.Entities.Sistema;
-using EvneNex.Forms;
 
 namespace DorveTo.Model
 {

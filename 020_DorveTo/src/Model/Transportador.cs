@@ -1,5 +1,4 @@
 using TaltaBex;
-using VelleTo.Entities.Processamentos;
 using System;
 using System.IO;
 using System.Linq;
@@ -13,7 +12,6 @@ using EvneNex;
 using EvneNex.DB;
 using EvneNex.Entities.Vendas;
 using EvneNex.Model;
-using EvneNex.Model.UnaceSAT;
 
 namespace DorveTo.Model
 {

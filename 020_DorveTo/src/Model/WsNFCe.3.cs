@@ -1,5 +1,3 @@
-using ZenriVan.UnidadeFederativa.Sefaz;
-using VelleTo.Retorno.Validacao;
 using TaltaBex;
 using Newtonsoft.Json;
 using System;

@@ -1,12 +1,8 @@
-using LinearEstruturaXML.NFE.BaseNF.InutilizacaoNFe;
 using LinearEstruturaXML.NFE.BaseNF.Servicos.Autorizacao;
 using DorveTo.Controllers;
 using EvneNex;
 using EvneNex.DB;
-using EvneNex.Entities.Nota;
-using EvneNex.Entities.Pagamentos;
 using EvneNex.Entities.Vendas;
-using EvneNex.Interfaces;
 using EvneNex.Model;
 using static EvneNex.Model.Enums;
 using EvneNex.Services;
@@ -24,13 +20,8 @@ using ZenriVan.Models;
 using System.Net.Http;
 using CyviVia.Model;
 using VelleTo;
-using VelleTo.Helpers;
-using VelleTo.Models;
-using VelleTo.Enuns.Autorizacao.RetornoError;
 using Microsoft.IdentityModel.Tokens;
 using System.Windows.Forms;
-using VelleTo.Enuns.Autorizacao;
-using VelleTo.Models.Enuns.Autorizacao.RetornoAutorizacao;
 
 namespace DorveTo.Model
 {

@@ -4,18 +4,10 @@ using System.Globalization;
 using System.Linq;
 using System.Net.Http.Headers;
 using System.Web.Http;
-using LinearEstruturaXML.NFCe;
 using TaltaBex;
 using TaltaBex.Model;
 using TaltaBex.Models;
-using TaltaBex.Models.NFCe;
-using TaltaBex.NFCe;
-using TaltaBex.NFCe.Websefaz;
-using WebSefazService = TaltaBex.NFCe.Websefaz.WebSefazService;
 using TaltaBex.Model.NFCe.WSLinear;
-using TaltaBex.Model.NFCe.Websefaz;
-using TaltaBex.Model.Persistencia.Contingencia;
-using TaltaBex.Models.NFCe.Websefaz.Resposta.Envio;
 using Newtonsoft.Json;
 using EvneNex;
 using EvneNex.DB;
@@ -26,14 +18,8 @@ using static EvneNex.Model.Enums;
 using EvneNex.Model.NFCe_XML;
 using EvneNex.Services;
 using LinearEstruturaXML.NFE.BaseNF.Servicos.Inutilizacao;
-using LinearEstruturaXML.NFE.BaseNF.Servicos.StatusServico;
-using TaltaBex.NFCe.Websefaz.RespostaRecepcao;
-using LinearEstruturaXML.NFE.BaseNF.Servicos.ConsultaProtocolo;
-using CydeRo.Entities.Persistencia;
-using CydeRo.Entities.Persistencia.Diversos;
 using CydeRo.Entities;
 using DorveTo.RenneTra;
-using EvneNex.Model.Transportador;
 
 namespace DorveTo.Model
 {

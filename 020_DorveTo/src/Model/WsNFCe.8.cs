@@ -1,8 +1,6 @@
 using System;
 using System.Runtime.Serialization;
 using VelleTo;
-using TaltaBex.NFCe;
-using TaltaBex.NFCe.Eventos;
 using DorveTo.Model.NFCe;
 using EvneNex;
 using EvneNex.Entities.Vendas;

@@ -1,4 +1,3 @@
-using ZenriVan.Enuns;
 using ZenriVan.Interfaces.NpsFrenteDeLoja;
 using ZenriVan.Models.NpsFrenteDeLoja;
 using System.Collections.Generic;

@@ -1,4 +1,5 @@
 using DorveTo.DTO;
+using EvneNex;
 using EvneNex.Model;
 
 namespace DorveTo.Interfaces.SAT

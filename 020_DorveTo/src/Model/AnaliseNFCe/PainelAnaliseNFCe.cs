@@ -6,13 +6,11 @@ using System.Data.Common;
 using System.Linq;
 using System.Net.Http;
 using CydeRo;
-using CydeRo.Entities.AnaliseFissal;
 using EvneNex;
 using EvneNex.DB;
 using EvneNex.Model;
 using static EvneNex.Repositorio;
 using EvneNex.Services;
-using EvneNex.Vault;
 
 
 namespace DorveTo.Model.AnaliseNFCe

@@ -2,7 +2,6 @@ using System;
 using System.Runtime.Serialization;
 using System.Data;
 using EvneNex.DB;
-using EvneNex.Wcf;
 
 namespace DorveTo.Model.ConsultasDorvaTro
 {

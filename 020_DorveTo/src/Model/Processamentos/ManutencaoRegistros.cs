@@ -7,16 +7,12 @@ using System.Runtime.InteropServices;
 using System.Threading;
 using System.Xml;
 using LinearEstruturaXML.NFE.BaseNF;
-using LinearEstruturaXML.NFE.BaseNF.Servicos.ConsultarProtocolo;
-using LinearEstruturaXML.NFE.BaseNF.Servicos.EnvDPEC;
 using VelleTo;
 using TaltaBex;
 using DorveTo.Model.Integracoes;
 using EvneNex;
 using EvneNex.DB;
 using EvneNex.Model;
-using EvneNex.Model.DTOs.ConsultarDPEC;
-using EvneNex.Model.Enum;
 
 namespace DorveTo.Model.Processamentos
 {

@@ -1,8 +1,6 @@
-using VelleTo.Helper;
 using TaltaBex;
 using System;
 using CydeRo.Entities;
-using CydeRo.Entities.Vendas;
 using System.Linq;
 using EvneNex;
 using EvneNex.DB;

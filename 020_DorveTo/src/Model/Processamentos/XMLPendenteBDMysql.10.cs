@@ -1,16 +1,12 @@
 using LinearEstruturaXML.Model;
 using ZenriVan;
-using CyviVia.BancoDados.Dados;
 using TaltaBex;
 using LinearTransportador;
-using VelleTo.Models;
 using System;
 using System.IO;
 using System.Xml;
 using CydeRo.Entities;
 using EvneNex.Extensions;
-using EvneNex.Helpers;
-using EvneNex.Providers;
 using Microsoft.IdentityModel.Tokens;
 using EvneNex.Model;
 

@@ -5,7 +5,6 @@ using CydeRo.Entities;
 using System.Diagnostics;
 using VelleTo;
 using EvneNex.Model;
-using LinearEstruturaXML.Model.NFCe;
 
 namespace DorveTo.Model.Processamentos
 {

@@ -4,7 +4,6 @@ using System.Xml;
 using System.Xml.Serialization;
 using Microsoft.Win32;
 using CydeRo.Entities;
-using CydeRo.Entities.Join;
 using System.Linq;
 using System.Runtime.InteropServices;
 using DorveTo.Controllers;

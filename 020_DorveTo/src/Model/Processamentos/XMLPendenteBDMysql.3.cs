@@ -6,9 +6,6 @@ using System.Xml.Serialization;
 using CydeRo.Entities;
 using DorveTo.RenneTra;
 using EvneNex;
-using EvneNex.Entities.Admin;
-using EvneNex.Entities.Logs;
-using EvneNex.Entities.Pedidos;
 using EvneNex.Entities.Vendas;
 namespace DorveTo.Model.Processamentos
 {

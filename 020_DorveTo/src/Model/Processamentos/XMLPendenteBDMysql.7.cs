@@ -1,9 +1,5 @@
-using LinearEstruturaXML.Models;
 using ZenriVan;
-using ZenriVan.Model;
-using VelleTo.XML;
 using TaltaBex;
-using RenveLio.Model;
 using Newtonsoft.Json;
 using System;
 using System.IO;

@@ -1,5 +1,4 @@
 namespace DorveTo.Model.Processamentos {
-    using LinearEstruturaXML.Consulta;
     using VelleTo;
     using System;
     using System.IO;

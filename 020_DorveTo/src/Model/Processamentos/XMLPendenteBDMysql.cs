@@ -1,5 +1,3 @@
-using RenveLio.DAO;
-using RenveLio.Model;
 using System;
 using System.IO;
 using System.Xml.Serialization;
@@ -10,8 +8,6 @@ using VelleTo;
 using System.ComponentModel.DataAnnotations;
 using DorveTo.Model.Processamentos;
 using System.Security.Cryptography.Xml;
-using RenveLio.Util;
-using RenveLio.Model.v4;
 
 namespace DorveTo.Model.Processamentos
 {

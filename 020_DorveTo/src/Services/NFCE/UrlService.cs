@@ -4,7 +4,6 @@ using System.Data;
 using System.Linq;
 using DorveTo.Model.NFCe;
 using EvneNex.DB;
-using EvneNex.DTO.NFCe;
 using EvneNex.Model;
 
 namespace DorveTo.Services.NFCE

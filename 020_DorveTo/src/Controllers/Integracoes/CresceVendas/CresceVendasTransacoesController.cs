@@ -1,5 +1,3 @@
-using LinearEstruturaXML.Enums;
-using ZenriVan.Cupons;
 using ZenriVan.Enums;
 using ZenriVan.Interfaces.CresceVendas;
 using ZenriVan.Models;

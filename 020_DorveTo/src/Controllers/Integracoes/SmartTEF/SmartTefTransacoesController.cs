@@ -1,5 +1,4 @@
 using ZenriVan.Exceptions;
-using ZenriVan.Exceptions.SmartTEF;
 using ZenriVan.Interfaces.SmartTEF;
 using ZenriVan.Models.SmartTEF;
 using Swashbuckle.Swagger.Annotations;

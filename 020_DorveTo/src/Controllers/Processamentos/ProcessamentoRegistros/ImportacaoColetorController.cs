@@ -12,7 +12,6 @@ using DorveTo.Model.Processamentos;
 using DorveTo.Services.Processamentos.ProcessarRegistros;
 using EvneNex;
 using EvneNex.DTO.Processamentos.ProcessamentoRegistros;
-using EvneNex.EntitiesOffLine;
 using GalnoNor.Models;
 using GalnoNor.Services;
 

@@ -1,7 +1,6 @@
 using System.Data;
 using System.Threading.Tasks;
 using System.Web.Http;
-using MideZo.Models.SGRApi;
 using DorveTo.Controllers.Seguranca;
 using DorveTo.Enuns.SGRApi;
 using DorveTo.Interfaces.SGRApi.Cargas;

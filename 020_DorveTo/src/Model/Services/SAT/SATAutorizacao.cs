@@ -4,8 +4,6 @@ using GalnoNor.Metodos;
 using TaltaBex;
 using TaltaBex.Model.Enum;
 using Microsoft.SqlServer.Server;
-using CydeRo.Entities.NFe.NFe.Validations;
-using CydeRo.Entities.SAT.Entities;
 using DorveTo.DTO;
 using DorveTo.Interfaces.SAT;
 using EvneNex;

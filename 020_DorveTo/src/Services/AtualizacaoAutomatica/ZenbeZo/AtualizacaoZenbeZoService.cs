@@ -7,7 +7,6 @@ using System.Web.Http;
 using DorveTo.Interfaces.AtualizacaoAutomatica.ZenbeZo;
 using EvneNex;
 using EvneNex.Model;
-using EvneNex.Model.AppIntegracao.Spedy;
 using DorveTo.DTO.AtualizacaoAutomatica.ZenbeZo;
 using DorveTo.Entities.AtualizacaoAutomatica.ZenbeZo;
 using DorveTo.Model.AtualizacaoAutomatica;
