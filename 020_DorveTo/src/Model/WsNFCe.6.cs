@@ -14,7 +14,6 @@ using System.Security.Cryptography.X509Certificates;
 
 namespace DorveTo.Model
 {
-    [DataContract]
     public partial class WsNFCe
     {
         #region CONSULTAS

@@ -471,7 +471,7 @@ namespace DorveTo.RenneTra
             }
         }
 
-        public bool GED_ProcessarEnvio(string NomeArquivo, string StrXML, int Filial, ref object objRetEnvio, bool bSubstituto = false, string ChaveAcessoCont = "", string StrPathFile = "", TipoInutilizacao tipoInutilizacao = TipoInutilizacao.InutilizaçãoManual)
+        public bool GED_ProcessarEnvio(string NomeArquivo, string StrXML, int Filial, ref object objRetEnvio, bool bSubstituto = false, string ChaveAcessoCont = "", string StrPathFile = "", TipoInutilizacao tipoInutilizacao = TipoInutilizacao.Manual)
         {
             try
             {
@@ -499,7 +499,7 @@ namespace DorveTo.RenneTra
             }
         }
 
-        private void TrGED_ProcessarEnvio(Dictionary<string, dynamic> dados, TipoInutilizacao tipoInutilizacao = TipoInutilizacao.InutilizaçãoManual)
+        private void TrGED_ProcessarEnvio(Dictionary<string, dynamic> dados, TipoInutilizacao tipoInutilizacao = TipoInutilizacao.Manual)
         {
             try
             {
@@ -568,11 +568,11 @@ namespace DorveTo.RenneTra
                         case TipoArquivo.TipoArquivoInutilizacao:
                             switch (tipoInutilizacao)
                             {
-                                case TipoInutilizacao.InutilizaçãoManual:
+                                case TipoInutilizacao.Manual:
                                     if (TaltaBex.Model.GED.Processar_GED.Processar_InutilizacaoManual(ref StrXML, Filial, idGed) == null)
                                         Util.CriarLog("Erro ao atualizar evento de Inutilização no banco de dados.", "clsGED", "TrGED_ProcessarEnvio");
                                     break;
-                                case TipoInutilizacao.Inutilizacao:
+                                case TipoInutilizacao.Pendentes:
                                 default:
                                     if (TaltaBex.Model.GED.Processar_GED.Processar_InutilizacaoPendentes(ref StrXML, Filial, idGed) == null)
                                         Util.CriarLog("Erro ao atualizar evento de Inutilização no banco de dados.", "clsGED", "TrGED_ProcessarEnvio");
