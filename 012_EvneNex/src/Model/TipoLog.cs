@@ -12,6 +12,19 @@ namespace EvneNex.Model
         WSManutencaoRegistros,
         ZenriVan,
         CyviVia,
-        NoSpecified
+        NoSpecified,
+        // Nomes com que o WSLinear (DorveTo) grava no seu próprio log
+        Erro = WSlinear,
+        Informacao = WSlinear,
+        DEBUG = WSlinear,
+        normal = WSlinear,
+        texto = WSlinear,
+        MensagemEnter = WSlinear,
+        Processamento = WSlinear,
+        Processamentos = WSlinear,
+        PROCESSAMENTO = WSlinear,
+        PROCESSAMENTO_ARQUIVOS = WSlinear,
+        ProcessamentoWebService = WSlinear,
+        Manutencao = WSManutencaoRegistros
     }
 }
