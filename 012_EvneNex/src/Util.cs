@@ -689,18 +689,21 @@ namespace EvneNex
         /// <param name="Rejeicao"></param>
         /// <param name="LogSG"></param>
         /// <param name="TipoLog">Por sistema de origem</param>
-        public static void CriarLog(string texto, string Classe = "", string Metodo = "", bool Principal = false, bool TrataErro = false, bool Rejeicao = false, bool LogSG = false, EvneNex.Model.TipoLog TipoLog = EvneNex.Model.TipoLog.WSlinear)
+        public static void CriarLog(string texto, string nomeClasse = "", string Metodo = "", bool Principal = false, bool TrataErro = false, bool Rejeicao = false, bool LogSG = false, EvneNex.Model.TipoLog TipoLog = EvneNex.Model.TipoLog.WSlinear,
+            bool err = false, bool warning = false, bool isLogEmArquivo = false)
         {
             try
             {
                 GalnoNor.Models.TipoLog tipoLog = (GalnoNor.Models.TipoLog)TipoLog;
 
+                // err marks the entry as an error, like TrataErro; warning and isLogEmArquivo
+                // entries are written like any other (every entry goes to the log file).
                 GalnoNor.Services.StructuredLogger.CriarLog(
                     texto,
-                    Classe: Classe,
+                    Classe: nomeClasse,
                     Metodo: Metodo,
                     Principal: Principal,
-                    TrataErro: TrataErro,
+                    TrataErro: TrataErro || err,
                     Rejeicao: Rejeicao,
                     LogSG: LogSG,
                     TipoLog: tipoLog);

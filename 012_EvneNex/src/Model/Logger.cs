@@ -94,11 +94,12 @@ namespace EvneNex.Model
         /// wraps the result in an error banner, so with both set the rejection block sits inside
         /// the error block. Empty text writes nothing.
         /// </summary>
-        public void CriarLog(String texto, Boolean TrataErro = false, Boolean Rejeicao = false, Boolean LogSG = false)
+        public void CriarLog(String texto, Boolean TrataErro = false, Boolean Rejeicao = false, Boolean LogSG = false, Boolean inLogInterno = true)
         {
             try
             {
-                if (this._naoSequencial)
+                // inLogInterno false: the line goes straight to the general log, not into the block.
+                if (this._naoSequencial || !inLogInterno)
                 {
                     Util.CriarLog(texto, this._classePrincipal, this._metodoPrincipal, false, TrataErro, Rejeicao, LogSG, _tipoLog);
                     return;
