@@ -41,7 +41,15 @@ namespace EvneNex
         /// 1 -> "HH:mm:ss"  (Exibindo: 11:30:31)
         /// 2 -> "yyyy-MM-dd HH:mm:ss" (Exibindo:  2009-12-01 11:30:31)
         /// <returns></returns>
-        public static string FormataData(DateTime date, int formato)
+        /// <summary>Formats of <see cref="FormataData(DateTime, int)"/> by name.</summary>
+        public enum TipoData { Data = 0, Hora = 1, DataHora = 2 }
+
+        public static string FormataData(DateTime date, TipoData tipo)
+        {
+            return FormataData(date, (int)tipo);
+        }
+
+        public static string FormataData(DateTime date, int formato = 0)
         {
             string datafut = "";
             try
