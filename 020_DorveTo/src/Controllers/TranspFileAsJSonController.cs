@@ -234,7 +234,7 @@ namespace DorveTo.Controllers
                                 // If DataXml does not parse, this throws out of the catch. The
                                 // outer catch then logs it and skips queueing.
                                 string strdate = Convert.ToDateTime(Arquivo.DataXml).ToString("yyyyMM");
-                                string xarquivo = Util.RetornaDiretorioExe("Base") + "\\ERROS\\RecuperaXMLs\\CANC\\";
+                                string xarquivo = clsGeralBM.RetornaDiretorioBase() + "\\ERROS\\RecuperaXMLs\\CANC\\";
 
                                 // The yyyyMM folder name appears twice in this path.
                                 string xdir = xarquivo + strdate + "\\" + Convert.ToDateTime(Arquivo.DataXml).ToString("yyyyMM");

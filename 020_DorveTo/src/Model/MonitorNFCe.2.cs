@@ -32,10 +32,10 @@ namespace DorveTo.Model
             {
                 EvneNex.Util.CriarLog("Start da Thread CONTINGENCIA", "MonitorNFCe", "TrEnviarContingencia");
                 short cod_versao_sefaz = Convert.ToInt16(DBHelper.LerNome("parametro", "pr_chave = 'PDV_NFCE_TIPO_AMBIENTE'", "pr_valor"));
-                clsNFCe oClsNFCe = new clsNFCe(new SefazService(cod_versao_sefaz));
+                clsNFCe oClsNFCe = new clsNFCe(new SefazService(cod_versao_sefaz, 65));
                 // The pending phase uses its own instance. Ambient, timeout and path are set again
                 // for every store before use.
-                clsNFCe oClsNFCePendente = new clsNFCe(new SefazService(cod_versao_sefaz));
+                clsNFCe oClsNFCePendente = new clsNFCe(new SefazService(cod_versao_sefaz, 65));
                 string tipo_ambiente = "";
                 string strTimeOut = "16";
                 bTrExec = true;

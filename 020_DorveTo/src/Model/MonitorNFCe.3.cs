@@ -215,7 +215,7 @@ namespace DorveTo.Model
 
                 object ocExec = null;
 
-                PastaGED = Util.RetornaDiretorioBase() + "NFCe\\PendenteEnvioGED";
+                PastaGED = clsGeralBM.RetornaDiretorioBase() + "NFCe\\PendenteEnvioGED";
 
                 if (!Directory.Exists(PastaGED))
                 {
@@ -400,7 +400,7 @@ namespace DorveTo.Model
             {
                 Util.CriarLog("Exportar arquivos Pendente GED", "MonitorNFCe", "WSProcessarPendGED", true, false, false, false);
 
-                string diretorio = Util.RetornaDiretorioBase() + "NFCe\\PendenteEnvioGED";
+                string diretorio = clsGeralBM.RetornaDiretorioBase() + "NFCe\\PendenteEnvioGED";
                 // An empty string means the current month's table. Any other text is parsed with
                 // the current culture, and invalid text throws, ending the export.
                 DateTime data = strData == "" ? DateTime.Now : DateTime.Parse(strData);
@@ -492,7 +492,7 @@ namespace DorveTo.Model
         {
             object ReceberXML = null;
             Dictionary<string, string> parsConsultar_nfce = new Dictionary<string, string>();
-            ArquivoIni sISManager = new ArquivoIni(string.Format("{0}velrivel.ini", Util.RetornaDiretorioBaseINI()));
+            ArquivoIni sISManager = new ArquivoIni(string.Format("{0}velrivel.ini", clsGeralBM.RetornaDiretorioBaseINI()));
             String filePasta = EvneNex.Util.GetPathPastaPEND();
             filePasta = string.Format(filePasta + "\\LJ{0}", string.Format("{0:000}", Convert.ToInt32(nLojaNFCe)));
             Empresa empr = Empresa.LocalizarPorCodigo(nLojaNFCe);
@@ -519,8 +519,8 @@ namespace DorveTo.Model
                 var NFCe = new clsNFCe(new SefazService(short.Parse(tpAmb), 65));
                 NFCe.TipoAmbiente = tpAmb;
                 NFCe.TimeOutTransmissao = tmOut;
-                String xDirBase = Util.RetornaDiretorioBase();
-                NFCe.DefinirAppPath(xDirBase, "", "0", "", "", EvneNex.Util.RetornaDiretorioBaseINI());
+                String xDirBase = clsGeralBM.RetornaDiretorioBase();
+                NFCe.DefinirAppPath(xDirBase, "", "0", "", "", EvneNex.Model.clsGeralBM.RetornaDiretorioBaseINI());
                 parsConsultar_nfce.Add("caixa", nCaixa.ToString());
                 //loja escolhi passar junto com a chave ( VelleTo.cs - 283)
                 parsConsultar_nfce.Add("serie", iSerieNFCe.ToString());
@@ -529,7 +529,7 @@ namespace DorveTo.Model
                 parsConsultar_nfce.Add("chaveNFCe", StrChaveNFe);
 
                 // The folder is NFCe\MM-yyyy\Dia-dd of the current date.
-                string GEDPath = Util.RetornaDiretorioBase() + "NFCe\\"+ DateTime.Now.ToString("MM-yyyy") + "\\Dia-"+ DateTime.Now.Day.ToString("00");
+                string GEDPath = clsGeralBM.RetornaDiretorioBase() + "NFCe\\"+ DateTime.Now.ToString("MM-yyyy") + "\\Dia-"+ DateTime.Now.Day.ToString("00");
 
                 bRetFirst = NFCe.ResolverPendentesChave(parsConsultar_nfce, empr, arq, true, ref ReceberXML, GEDPath, trNfeCte, "", trGED, bSubstituicao);
 

@@ -144,9 +144,9 @@ namespace DorveTo.Model
             try
             {
                 // Date priority is dhEmi, then Arquivo.DataXml, then the current day.
-                if (data.Trim() != "" && data.Trim().IsDate())
+                if (data.Trim() != "" && Util.IsDate(data.Trim()))
                     dataHora_temp = Convert.ToDateTime(data.Trim()).ToString("yyyy-MM-dd");
-                else if (Arquivo.DataXml.Trim() != null && Arquivo.DataXml.Trim() != "" && Arquivo.DataXml.Trim().Substring(0, 10).IsDate())
+                else if (Arquivo.DataXml.Trim() != null && Arquivo.DataXml.Trim() != "" && Util.IsDate(Arquivo.DataXml.Trim().Substring(0, 10)))
                     dataHora_temp = Convert.ToDateTime(Arquivo.DataXml).ToString("yyyy-MM-dd");
                 else //Para casos que está retornando vazio
                     dataHora_temp = DateTime.Now.ToString("yyyy-MM-dd");

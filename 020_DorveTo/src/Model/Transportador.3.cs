@@ -181,7 +181,7 @@ namespace DorveTo.Model
                 // This check runs only when the monitor record was built, because it needs its
                 // table name.
                 if (xmlMonitor != null)
-                    EvneNex.Util.VerificaErroCorrompimento(e.Message, Marshal.GetExceptionCode(), xmlMonitor.NomeTabela, "");
+                    EvneNex.Util.VerificaErroCorrompimento(e.Message, e.HResult, xmlMonitor.NomeTabela, "");
 
             }
             finally

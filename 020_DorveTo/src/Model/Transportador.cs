@@ -180,7 +180,7 @@ namespace DorveTo.Model
                     // NovoCon is null if the failure happened before it was built, and then there
                     // is no table name to pass.
                     if (NovoCon != null)
-                        Util.VerificaErroCorrompimento(erro.Message, Marshal.GetExceptionCode(), NovoCon.NomeTabela);
+                        Util.VerificaErroCorrompimento(erro.Message, erro.HResult, NovoCon.NomeTabela);
 
                 }
             }

@@ -333,7 +333,7 @@ namespace DorveTo.Model
                 {
                     Util.VerificaErroCorrompimento(
                         ex2.Message,
-                        Marshal.GetExceptionCode(),
+                        ex2.HResult,
                         arquivoWebserviceArqs.NomeTabela);
                 }
             }

@@ -230,7 +230,7 @@ namespace DorveTo.Model
                 {
                     // The layout version comes from the store's parameter table. A failed lookup
                     // or a blank value both fall back to "4.00".
-                    pVersao = DBHelper.LerNome(nameof(parametro), $"empresa = {Convert.ToString(empresaLojistaOrigem.Emp_Codigo)} and pr_chave = 'PDV_NFCE_VERSAO_LAYOUT'", "pr_valor", "C", "", "");
+                    pVersao = DBHelper.LerNome("parametro", $"empresa = {Convert.ToString(empresaLojistaOrigem.Emp_Codigo)} and pr_chave = 'PDV_NFCE_VERSAO_LAYOUT'", "pr_valor", "C", "", "");
                 }
                 catch (Exception)
                 {
@@ -275,7 +275,7 @@ namespace DorveTo.Model
                 switch (dadosTX.TipoArquivo)
                 {
                     case "XML_ASSINARVALIDAR":
-                        bRet = nfceSefaz.AssinarValidar(strXML, out erros, out retXML, empresaLojistaOrigem);
+                        bRet = nfceSefaz.AssinarValidar(strXML, ref erros, ref retXML, empresaLojistaOrigem);
                         break;
 
                     // Deliberately no action. The request still gets TipoRetorno 0 and empty
@@ -298,7 +298,7 @@ namespace DorveTo.Model
                     case "XML_CANCELARNFCE":
                         // bRet is set to true whatever the cancellation outcome. The actual result
                         // is carried in retAutorizacao and strRetEv.
-                        retAutorizacao = CancelarNFCe(nfeSefaz, dadosTX, empresaLojistaOrigem, pVersao, out retXML, out strXML, out erros, out strRetEv);
+                        retAutorizacao = CancelarNFCe(nfeSefaz, dadosTX, empresaLojistaOrigem, pVersao, ref retXML, ref strXML, ref erros, ref strRetEv);
                         bRet = true;
                         break;
                     case "XML_PROCESSAR_CONT_PEND":
@@ -329,12 +329,12 @@ namespace DorveTo.Model
                         break;
                     case "XML_STATUSWS":
                         {
-                            bRet = nfeSefaz.wsStatusServico(empresaLojistaOrigem, out retAutorizacao, empresaLojistaOrigem.UF, out retXML, "65", pVersao);
+                            bRet = nfeSefaz.wsStatusServico(empresaLojistaOrigem, ref retAutorizacao, empresaLojistaOrigem.UF, ref retXML, "65", pVersao);
                             break;
                         }
 
                     case "XML_CONSULTACHAVE":
-                        retAutorizacao = ConsultaChaveNFCe(nfeSefaz, empresaLojistaOrigem, dadosTX.ChaveNFCe, pVersao, filtros, dadosTX, out strRetEv, out erros, out retXML);
+                        retAutorizacao = ConsultaChaveNFCe(nfeSefaz, empresaLojistaOrigem, dadosTX.ChaveNFCe, pVersao, filtros, dadosTX, ref strRetEv, ref erros, ref retXML);
                         break;
                     case "XML_TRANSMITIR_CONTINGENCIA":
 
@@ -422,7 +422,7 @@ namespace DorveTo.Model
                             dadosTX.XMLTagLinear = "";
 
                             bool jaFezConsultaEmContingencia = false;
-                            bRet = nfeSefaz.wsAutorizacaoCsharp(ref strXML, ref retAutorizacao, empresaLojistaOrigem.UF, out jaFezConsultaEmContingencia, out retXML, out erros, "65", empresaLojistaOrigem, dadosTX.XMLTagLinear, true,false, pVersao);
+                            bRet = nfeSefaz.wsAutorizacaoCsharp(ref strXML, ref retAutorizacao, empresaLojistaOrigem.UF, out jaFezConsultaEmContingencia, ref retXML, ref erros, "65", empresaLojistaOrigem, dadosTX.XMLTagLinear, true,false, pVersao);
 
                             // The key comes from the protocol when there is one. Otherwise it is
                             // null, and the logs show "#[]#".

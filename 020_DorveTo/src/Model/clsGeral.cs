@@ -1160,7 +1160,7 @@ namespace DorveTo.Model
                     // parameter is above zero, and it runs before the final save.
                     if (Convert.ToInt32(DBHelper.LerParametro("PDV_NFCE_NF_E_RESP_TECNICO", true, Convert.ToInt32(_wsrow.nLojaNFCe))) > 0)
                     {
-                        NFCe_XML.clsInfRespTecnico.LocalizarRegistro(empresa.UF.ToString()).AnalisarXML(strRetorno, Convert.ToInt32(_wsrow.nLojaNFCe));
+                        EvneNex.Model.NFCe_XML.clsInfRespTecnico.LocalizarRegistro(empresa.UF.ToString()).AnalisarXML(strRetorno, Convert.ToInt32(_wsrow.nLojaNFCe));
                     }
 
                     doc.LoadXml(strRetorno);

@@ -26,7 +26,7 @@ namespace DorveTo.RenneTra
         {
             // The value is clamped to seconds: 0 becomes 5, and anything above 30 becomes 30 (9999
             // gives 30).
-            TimeOut = Convert.ToInt32(DB.DBHelper.LerParametro("GUARDADOR_XML_TIMEOUT", true, 9999));
+            TimeOut = Convert.ToInt32(EvneNex.DB.DBHelper.LerParametro("GUARDADOR_XML_TIMEOUT", true, 9999));
 
             if (TimeOut == 0) TimeOut = 5;
             if (TimeOut > 30) TimeOut = 30;

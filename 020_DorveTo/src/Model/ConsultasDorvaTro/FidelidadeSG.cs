@@ -122,7 +122,7 @@ namespace DorveTo.Model.ConsultasDorvaTro
                 var sfaixas = "";
 
                 decimal dPontosReal = 0;
-                String[] sParams = Consulta.ParametroConsulta.Split('|');
+                String[] sParams = Convert.ToString(Consulta.ParametroConsulta).Split('|');
 
                 int iTipoFidelidade = Convert.ToInt32(DBHelper.LerParametro("FIDELIDADE_TIPO", true));
                 int iTipoResgate = Convert.ToInt32(DBHelper.LerParametro("PDV_FIDELIDADE_FORMA_RESGATE", true));
@@ -201,7 +201,7 @@ namespace DorveTo.Model.ConsultasDorvaTro
 
                 DataRow dr = null;
 
-                String[] sParams = Consulta.ParametroConsulta.Split('|');
+                String[] sParams = Convert.ToString(Consulta.ParametroConsulta).Split('|');
 
                 int iTipoFidelidade = Convert.ToInt32(DBHelper.LerParametro("FIDELIDADE_TIPO", true));
                 int iTipoResgate = Convert.ToInt32(DBHelper.LerParametro("PDV_FIDELIDADE_FORMA_RESGATE", true));
@@ -321,7 +321,7 @@ namespace DorveTo.Model.ConsultasDorvaTro
                 decimal dPontos = 0;
                 decimal dPontosResgate = 0;
 
-                String[] sParams = Consulta.ParametroConsulta.Split('|');
+                String[] sParams = Convert.ToString(Consulta.ParametroConsulta).Split('|');
 
                 int iTipoFidelidade = Convert.ToInt32(DBHelper.LerParametro("FIDELIDADE_TIPO", true));
 
@@ -440,7 +440,7 @@ namespace DorveTo.Model.ConsultasDorvaTro
                 var sUltResgateData = "";
                 var sDataMin = "";
 
-                String[] sParams = Consulta.ParametroConsulta.Split('|');
+                String[] sParams = Convert.ToString(Consulta.ParametroConsulta).Split('|');
 
                 int iTipoFidelidade = Convert.ToInt32(DBHelper.LerParametro("FIDELIDADE_TIPO", true));
 

@@ -26,7 +26,7 @@ namespace DorveTo.Model.ConsultasDorvaTro
             try
             {
                 Util.CriarLog("Vasilhame - Iniciando Fluxo, dados: " + Consulta.ParametroConsulta, "ConsultaSG", "WSLinearControle_Vasilhame", true, false, false, true);
-                string[] lista = Consulta.ParametroConsulta.Split('|');
+                string[] lista = Convert.ToString(Consulta.ParametroConsulta).Split('|');
                 string tipo = lista[0].ToString();
                 string linha = lista[1].ToString();
                 // The ticket is parsed as Int32 and then widened, so a value beyond int range

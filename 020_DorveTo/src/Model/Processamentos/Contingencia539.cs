@@ -228,7 +228,7 @@ namespace DorveTo.Model.Processamentos
         {
             try
             {
-                string strDados = Consulta.ParametroConsulta;
+                string strDados = Convert.ToString(Consulta.ParametroConsulta);
 
                 Util.CriarLog("Iniciando Processamento Contingencia 539", "Contingencia539", "Remover", true);
 

@@ -105,7 +105,7 @@ namespace DorveTo.Model.Processamentos
                                 {
                                     if (lstNFesConsultadas.Contains(obj) == false)
                                     {
-                                        svNFCe.WsConsultarChaveNFCe(obj.nCaixa,obj.nLojaNFCe, obj.chaveNFe, ref fil_nf, ref rv_nf,obj.lNumNFCeIni, obj.iSerieNFCe);
+                                        svNFCe.WsConsultarChaveNFCe(obj.nCaixa,obj.nLojaNFCe, obj.chaveNFe, ref fil_nf, ref rv_nf,obj.lNumNFCeIni, obj.iSerieNFCe, Convert.ToInt64(dr["rv"]), Convert.ToString(dr["data"]), Convert.ToDouble(dr["id"]));
 
                                         csql = "delete from " + procDados.TabelaWSLinearArqs + " ";
                                         csql = csql + "WHERE loja = " + obj.nLojaNFCe + " ";

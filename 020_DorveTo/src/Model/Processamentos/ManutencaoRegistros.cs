@@ -140,7 +140,7 @@ namespace DorveTo.Model.Processamentos
         /// never stops the caller.
         /// </summary>
         public void InserirRegistroDivergencia(ProcessamentoDados procDados, int status, int loja, int caixa,
-            int serie, DateTime data, double nfce, string rv, int tipoproc, string situacao, double ID = 0)
+            int serie, DateTime data, double nfce, string rv, int tipoproc, string situacao, double ID = 0, decimal vlrFin = 0)
         {
             // 0 when no filters were given, 1 for automatic or manual runs, and 2 for any other
             // execution type.
@@ -173,12 +173,21 @@ namespace DorveTo.Model.Processamentos
                     }
                 }
 
-                DadosProcessamento.Inserir(status, loja, caixa, serie, data, nfce, rv, tipoproc, situacao, (TipoExecProcessamento)iTipoExec, CodRej, tipoManutencaoRegistros.Manutencao, ref ProcQtdRegistros, 0, 0, "0", "");
+                DadosProcessamento.Inserir(status, loja, caixa, serie, data, nfce, rv, tipoproc, situacao, (TipoExecProcessamento)iTipoExec, CodRej, tipoManutencaoRegistros.Manutencao, ref ProcQtdRegistros, vlrFin, 0, "0", "");
             }
             catch (Exception ex)
             {
                 _logger.CriarLog("Falha ao inserir registro, erro: " + ex.Message + " / " + ex.StackTrace, false, false, false);
             }
+        }
+        /// <summary>
+        /// A divergence the rejected-records job records as still open (status 0), with the
+        /// coupon's value.
+        /// </summary>
+        public void InserirRegistroDivergencia(ProcessamentoDados procDados, double idWSLinear, int loja, int caixa, int serie,
+            DateTime data, long cupomFiscal, string rv, int tipo, string motivo, decimal vlrFin)
+        {
+            InserirRegistroDivergencia(procDados, 0, loja, caixa, serie, data, cupomFiscal, rv, tipo, motivo, idWSLinear, vlrFin);
         }
         /// <summary>
         /// Returns true when the record with this ID is marked rejected in the arqs table of its
@@ -390,7 +399,7 @@ namespace DorveTo.Model.Processamentos
                     {
                         // The error code and the current month's arqs and log table names are
                         // passed to the table-corruption check.
-                        var retCorr = Util.VerificaErroCorrompimento(ex.Message, Marshal.GetExceptionCode(),
+                        Util.VerificaErroCorrompimento(ex.Message, ex.HResult,
                             procDados.TabelaWSLinearArqs, procDados.NomeTabelaLogCfe);
                     }
 

@@ -145,7 +145,7 @@ namespace DorveTo.Model.Processamentos
                     EvneNex.Util.CriarLog(exUnica.Message + " // " + exUnica.StackTrace, nameof(ProcessarRegistrosRetroativos), nameof(Executar), false, true);
 
                     if (procDados != null)
-                        EvneNex.Util.VerificaErroCorrompimento(exUnica.Message, Marshal.GetExceptionCode(), procDados.TabelaWSLinearArqs, procDados.NomeTabelaLogCfe);
+                        EvneNex.Util.VerificaErroCorrompimento(exUnica.Message, exUnica.HResult, procDados.TabelaWSLinearArqs, procDados.NomeTabelaLogCfe);
 
                     // Restored here before rethrowing, and again in finally.
                     EvneNex.Util.AtualizaTimeOut(time_out_ini, time_out_fin);

@@ -79,35 +79,35 @@ namespace DorveTo.Model.Processamentos
                             switch (tipoXML)
                             {
                                 case TipoArquivo.Autorizacao:
-                                    if (!Processar_Autorizacao(typeof(XMLPendenteBDMysql), relatorio, xmlDoc, xmlItems, _arquivo, ref arqLog, ref _erros))
+                                    if (!Processar_Autorizacao(relatorio, xmlDoc, xmlItems, _arquivo, ref arqLog, ref _erros))
                                         return false;
                                     break;
                                 case TipoArquivo.Contingencia:
-                                    if (!Processar_Contingencia(typeof(XMLPendenteBDMysql), relatorio, xmlDoc, xmlItems, _arquivo, ref arqLog, ref _erros))
+                                    if (!Processar_Contingencia(relatorio, xmlDoc, xmlItems, _arquivo, ref arqLog, ref _erros))
                                         return false;
                                     break;
                                 case TipoArquivo.Pendente:
-                                    if (!Processar_Pendente(typeof(XMLPendenteBDMysql), relatorio, xmlDoc, xmlItems, _arquivo, ref arqLog, ref _erros))
+                                    if (!Processar_Pendente(relatorio, xmlDoc, xmlItems, _arquivo, ref arqLog, ref _erros))
                                         return false;
                                     enviarGED = false;
                                     break;
                                 case TipoArquivo.CancelamentoPendente:
-                                    if (!Processar_CancelamentoPendente(typeof(XMLPendenteBDMysql), relatorio, xmlDoc, xmlItems, _arquivo, ref arqLog, ref _erros))
+                                    if (!Processar_CancelamentoPendente(relatorio, xmlDoc, xmlItems, _arquivo, ref arqLog, ref _erros))
                                         return false;
                                     enviarGED = false;
                                     consultarSEFAZ = false;
                                     break;
                                 case TipoArquivo.Denegado:
-                                    if (!Processar_Denegado(typeof(XMLPendenteBDMysql), relatorio, xmlDoc, xmlItems, _arquivo, ref arqLog, ref _erros))
+                                    if (!Processar_Denegado(relatorio, xmlDoc, xmlItems, _arquivo, ref arqLog, ref _erros))
                                         return false;
                                     enviarGED = false;
                                     break;
                                 case TipoArquivo.CancelamentoHomologado:
-                                    if (!Processar_Cancelamento(typeof(XMLPendenteBDMysql), relatorio, xmlDoc, xmlItems, _arquivo, ref arqLog, ref _erros))
+                                    if (!Processar_Cancelamento(relatorio, xmlDoc, xmlItems, _arquivo, ref arqLog, ref _erros))
                                         return false;
                                     break;
                                 case TipoArquivo.Inutilizacao:
-                                    if (!Processar_Inutilizacao(typeof(XMLPendenteBDMysql), relatorio, xmlDoc, xmlItems, _arquivo, ref arqLog, ref _erros))
+                                    if (!Processar_Inutilizacao(relatorio, xmlDoc, xmlItems, _arquivo, ref arqLog, ref _erros))
                                         return false;
                                     consultarSEFAZ = false;
                                     break;
@@ -138,7 +138,7 @@ namespace DorveTo.Model.Processamentos
                             {
                                 // Checks whether the failure points to a damaged table for this
                                 // log's date.
-                                EvneNex.Util.VerificaErroCorrompimento(ex.Message, Marshal.GetExceptionCode(), arqLog.NomeTabela, "");
+                                EvneNex.Util.VerificaErroCorrompimento(ex.Message, ex.HResult, arqLog.NomeTabela, "");
                             }
                             return false;
                         }

@@ -33,7 +33,7 @@ namespace DorveTo.Model.Validacao
         /// </summary>
         private void CarregarListaRetornos()
         {
-            listaRestricoes = RestricoesRetornos.Todos(pBaseBLL: 0);
+            listaRestricoes = RestricoesRetornos.Todos(0);
         }
 
         /// <summary>  

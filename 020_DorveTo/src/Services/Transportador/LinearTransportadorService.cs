@@ -6,6 +6,7 @@ using System.Diagnostics;
 using System.IO;
 using System.Linq;
 using EvneNex;
+using EvneNex.Model;
 using static EvneNex.ContainerGerenciador;
 
 namespace DorveTo.Services.Transportador

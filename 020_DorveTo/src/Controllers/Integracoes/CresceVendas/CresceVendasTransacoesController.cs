@@ -90,7 +90,7 @@ namespace DorveTo.Controllers.Integracoes.CresceVendas
             catch (HttpPostException ex)
             {
                 dynamic response = Newtonsoft.Json.JsonConvert.DeserializeObject(ex.GenericResponse.JsonResponse);
-                return Request.CreateResponse(ex.GenericResponse.StatusCode, response); 
+                return Request.CreateResponse(ex.GenericResponse.StatusCode, (object)response); 
             }
             catch (Exception ex)
             {

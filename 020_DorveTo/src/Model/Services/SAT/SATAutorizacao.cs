@@ -123,7 +123,7 @@ namespace DorveTo.Model.Services.SAT
                 // Reuses the id of any row already stored for this key in the month table.
                 _arqs.id = _arqs.RetoronaIDporChave(_nChave, _arqs.NomeTabela);
 
-                return _arqs.Gravar(pBaseBLL: true);
+                return _arqs.Gravar(true);
             }
             catch (Exception)
             {

@@ -92,7 +92,7 @@ namespace DorveTo.Model.Services.SAT
 
             _arqs.id = _arqs.RetoronaIDporChave(_nChave, _arqs.NomeTabela);
 
-            return _arqs.Gravar(pBaseBLL: true);
+            return _arqs.Gravar(true);
         }
 
         /// <summary>
