@@ -42,7 +42,16 @@ namespace EvneNex.Data
         {
             isNormal = 0,
             isAutoIncrement = 1,
-            isKey = 2
+            isKey = 2,
+            // Nomes com que o WSLinear (DorveTo) monta seus mapas
+            Normal = isNormal,
+            None = isNormal,
+            Nulo = isNormal,
+            PK = isKey,
+            PrimaryKey = isKey,
+            PrimaryKeyOrNormal = isKey,
+            AK = isAutoIncrement,
+            Primario_AutoIncremento = isAutoIncrement
         }
 
         public enum TipoDadoX
@@ -59,6 +68,15 @@ namespace EvneNex.Data
             blobArrayBytes_,
             blobLoadFile_,
             blobArrayBytesPath_,
+            // Nomes com que o WSLinear (DorveTo) monta seus mapas
+            String = string_,
+            VarChar = string_,
+            C = string_,
+            Int = int_,
+            Inteiro = int_,
+            N = int_,
+            DateTime = datetime_,
+            Blob = blobArrayBytes_,
         }
 
         /// <summary>

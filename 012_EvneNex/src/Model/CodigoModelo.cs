@@ -20,6 +20,10 @@ namespace EvneNex.Model
         /// <summary>
         /// Código do modelo 65 - Nota Fiscal Eletrônica de Consumidor (NFC-e)
         /// </summary>
-        NFCe = 65
+        NFCe = 65,
+        NFCE = NFCe,
+        NFC_e = NFCe,
+        ModeloNFCe = NFCe,
+        SAT = CFe
     }
 }

@@ -20,6 +20,13 @@ namespace EvneNex.Model
         /// <summary>
         /// Processamento automático disparado por outro processamento (lido pelo painel)
         /// </summary>
-        AutomaticoProcesso = 3
+        AutomaticoProcesso = 3,
+        Completo = 4,
+        TodasECF = 5,
+        ColetorDados = 6,
+        tpeExecutante = 7,
+        processamentoautomatico = Automatico,
+        ManualDiaMes = Manual,
+        ManualIntervalo = Manual
     }
 }

@@ -10,6 +10,10 @@ namespace EvneNex.Model
         RecriarXMLFaltante = 2,
         RecriarArquivoZenbeZo = 3,
         ImportacaoColetor = 4,
-        SalvarLogsPDV = 5
+        SalvarLogsPDV = 5,
+        Manutencao = ProcessamentoRegistros,
+        RecriarArquivo = RecriarArquivoZenbeZo,
+        importaColetor = ImportacaoColetor,
+        pdvlogs = SalvarLogsPDV
     }
 }

@@ -7,6 +7,8 @@ namespace DorveTo.Model.Validacoes.Restricoes
     {
         Desabilitado = 0,
         Bloquear = 1,
-        Avisar = 2
+        Avisar = 2,
+        block = Bloquear,
+        contingency = Avisar
     }
 }
