@@ -1,5 +1,3 @@
-using ZenriVan.UnidadeFederativa.Sefaz;
-using VelleTo.Retorno.Validacao;
 using TaltaBex;
 using Newtonsoft.Json;
 using System;
@@ -335,7 +333,7 @@ namespace DorveTo.Model
                 {
                     Util.VerificaErroCorrompimento(
                         ex2.Message,
-                        Marshal.GetExceptionCode(),
+                        ex2.HResult,
                         arquivoWebserviceArqs.NomeTabela);
                 }
             }

@@ -4,8 +4,6 @@ using GalnoNor.Metodos;
 using TaltaBex;
 using TaltaBex.Model.Enum;
 using Microsoft.SqlServer.Server;
-using CydeRo.Entities.NFe.NFe.Validations;
-using CydeRo.Entities.SAT.Entities;
 using DorveTo.DTO;
 using DorveTo.Interfaces.SAT;
 using EvneNex;
@@ -125,7 +123,7 @@ namespace DorveTo.Model.Services.SAT
                 // Reuses the id of any row already stored for this key in the month table.
                 _arqs.id = _arqs.RetoronaIDporChave(_nChave, _arqs.NomeTabela);
 
-                return _arqs.Gravar(pBaseBLL: true);
+                return _arqs.Gravar(true);
             }
             catch (Exception)
             {
