@@ -706,6 +706,10 @@ namespace LinearMonitorCommons.Model {
         [Description("Cresce Vendas")] CresceVendas = 1 << 17,
         [Description("iDever")] iDever = 1 << 18,
         [Description("POSControle")] POSControle = 1 << 19,
+        [Description("Interno")] Interno = 1 << 20,
+        [Description("Manutenção")] Manutencao = 1 << 21,
+        [Description("SGWeb")] SGWeb = 1 << 22,
+        [Description("Integrações")] Integracoes = 1 << 23,
     }
 
     public static class GrupoProcessamentoHelper {
