@@ -6,7 +6,6 @@ namespace NetFwTypeLib
 {
 	[Guid("f7898af5-cac4-4632-a2ec-da06e5111af2")]
 	[ComImport]
-	[TypeIdentifier]
 	public interface INetFwMgr
 	{
 		[DispId(1)]

@@ -5,7 +5,6 @@ using System.Runtime.InteropServices;
 namespace NetFwTypeLib
 {
 	[ComImport]
-	[TypeIdentifier]
 	[Guid("e0483ba0-47ff-4d9c-a6d6-7741d0b195f7")]
 	public interface INetFwOpenPort
 	{

@@ -13,7 +13,6 @@ namespace NetFwTypeLib
     /// </summary>
     [CompilerGenerated]
     [Guid("9C4C6277-5027-441E-AFAE-CA1F542DA009")]
-    [TypeIdentifier]
     [ComImport]
     public interface INetFwRules : IEnumerable
     {
@@ -40,7 +39,6 @@ namespace NetFwTypeLib
     /// type equivalence with other copies.
     /// </summary>
     [CompilerGenerated]
-    [TypeIdentifier("58fbcf7c-e7a9-467c-80b3-fc65e8fcca08", "NetFwTypeLib.NET_FW_IP_PROTOCOL_")]
     public enum NET_FW_IP_PROTOCOL_
     {
         /// <summary>
@@ -55,7 +53,6 @@ namespace NetFwTypeLib
     }
     [Guid("C0E9D7FA-E07E-430A-B19A-090CE82D92E2")]
     [CompilerGenerated]
-    [TypeIdentifier]
     [ComImport]
     public interface INetFwOpenPorts : IEnumerable
     {
@@ -70,7 +67,6 @@ namespace NetFwTypeLib
         [MethodImpl(MethodImplOptions.InternalCall)]
         void Add([In][MarshalAs(UnmanagedType.Interface)] INetFwOpenPort Port);
     }
-    [TypeIdentifier("58fbcf7c-e7a9-467c-80b3-fc65e8fcca08", "NetFwTypeLib.NET_FW_SCOPE_")]
     [CompilerGenerated]
     public enum NET_FW_SCOPE_
     {
@@ -82,7 +78,6 @@ namespace NetFwTypeLib
         NET_FW_SCOPE_CUSTOM,
         NET_FW_SCOPE_MAX
     }
-    [TypeIdentifier("58fbcf7c-e7a9-467c-80b3-fc65e8fcca08", "NetFwTypeLib.NET_FW_IP_VERSION_")]
     [CompilerGenerated]
     public enum NET_FW_IP_VERSION_
     {
@@ -99,7 +94,6 @@ namespace NetFwTypeLib
     /// </summary>
     [Guid("AF230D27-BABA-4E42-ACED-F524F22CFCE2")]
     [CompilerGenerated]
-    [TypeIdentifier]
     [ComImport]
     public interface INetFwRule
     {
@@ -125,7 +119,6 @@ namespace NetFwTypeLib
     }
     [Guid("174A0DDA-E9F9-449D-993B-21AB667CA456")]
     [CompilerGenerated]
-    [TypeIdentifier]
     [ComImport]
     public interface INetFwProfile
     {
@@ -150,7 +143,6 @@ namespace NetFwTypeLib
     /// </summary>
     [Guid("D46D2478-9AC9-4008-9DC7-5563CE5536CC")]
     [CompilerGenerated]
-    [TypeIdentifier]
     [ComImport]
     public interface INetFwPolicy
     {
@@ -173,7 +165,6 @@ namespace NetFwTypeLib
     }
     [Guid("98325047-C671-4174-8D81-DEFCD3F03186")]
     [CompilerGenerated]
-    [TypeIdentifier]
     [ComImport]
     public interface INetFwPolicy2
     {
