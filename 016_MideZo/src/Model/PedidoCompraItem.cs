@@ -7,7 +7,6 @@ using System.Data;
 using EvneNex.DB;
 using LinearMonitorCommons;
 using CydeRo;
-using static LinearMonitorCommons.Enums.CustomEnum;
 
 namespace MideZo.Model
 {

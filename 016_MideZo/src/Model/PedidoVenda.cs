@@ -3,7 +3,6 @@ using System;
 using System.Linq;
 using System.Reflection;
 using EvneNex.DB;
-using static LinearMonitorCommons.Enums.CustomEnumIntegracao;
 
 
 namespace MideZo.Model

@@ -7,7 +7,6 @@ using System.Linq;
 using System.Reflection;
 using System.Text;
 using EvneNex.DB;
-using static LinearMonitorCommons.Enums.CustomEnumIntegracao;
 
 namespace MideZo.Model
 {

@@ -5,7 +5,6 @@ using System.Collections.Generic;
 using LinearMonitorCommons.Model;
 using EvneNex.DB;
 using static LinearMonitorCommons.Helper;
-using static LinearMonitorCommons.Enums.CustomEnum;
 
 namespace MideZo.Model
 {

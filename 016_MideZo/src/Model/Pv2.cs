@@ -5,7 +5,6 @@ using System;
 using System.Collections.Generic;
 using EvneNex.DB;
 using static LinearMonitorCommons.Helper;
-using static LinearMonitorCommons.Enums.CustomEnum;
 
 namespace MideZo.Model
 {

@@ -4,7 +4,6 @@ using LinearMonitorCommons.Model;
 using System.Collections.Generic;
 using EvneNex.DB;
 using static LinearMonitorCommons.Helper;
-using static LinearMonitorCommons.Enums.CustomEnum;
 
 namespace MideZo.Model
 {

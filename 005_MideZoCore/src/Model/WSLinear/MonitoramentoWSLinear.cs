@@ -31,7 +31,7 @@ namespace MideZo.Core.Model.WSLinear
 
                 string json = Http.Get(url, new System.Collections.Generic.Dictionary<string, object>() { }, false);
 
-                return BaseModel.DeserializeJSon<MonitoramentoWSLinear>(json);
+                return LinearMonitorCommons.Model.BaseModel.DeserializeJSon<MonitoramentoWSLinear>(json);
             }
             catch (System.Exception e)
             {

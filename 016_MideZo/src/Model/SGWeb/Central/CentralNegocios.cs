@@ -8,7 +8,7 @@ using System.Linq;
 using System.Reflection;
 using System.Runtime.Serialization;
 using EvneNex.DB;
-using static MideZo.Model.SGWeb.CotacaoEletronica.Cotacao;
+using static MideZo.Model.SGWeb.Cotacao.Cotacao;
 
 namespace MideZo.Model.SGWeb.Central
 {

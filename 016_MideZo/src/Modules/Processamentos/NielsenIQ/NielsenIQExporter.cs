@@ -24,13 +24,6 @@ using System.Xml.Serialization;
 using EvneNex.DB;
 using DBHelper = EvneNex.DB.DBHelper;
 using static LinearMonitorCommons.DB.DBHelper;
-using static LinearMonitorCommons.DB.DBHelper.DadosComando;
-using static LinearMonitorCommons.DB.DBHelper.DadosConexao;
-using static LinearMonitorCommons.Model.AuxiliarClass;
-using static LinearMonitorCommons.Model.CompIntEntregaTotal.CompIntEntregaTotalClass.DadosIntegracao;
-using static LinearMonitorCommons.Model.Enums;
-using static EvneNex.ClassModel.ClassProcessamentos;
-using static EvneNex.ClassModel.ServeDelivery;
 
 namespace MideZo.Modules.Processamentos.NielsenIQ
 {

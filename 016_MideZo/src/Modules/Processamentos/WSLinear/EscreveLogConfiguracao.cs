@@ -4,7 +4,6 @@ using System;
 using DorveTo.Model;
 using EvneNex.Extensions;
 using EvneNex.Model;
-using static EvneNex.Constants;
 
 namespace MideZo.Modules.Processamentos.WSLinear
 {
