@@ -23,5 +23,10 @@ namespace DorveTo.Model.AnaliseNFCe
 
         public int NumeroCaixa { get; set; }
 
+        /// <summary>
+        /// A date read from a query, e.g. by MideZo.Util.RecuperaDataCorte.
+        /// </summary>
+        public System.DateTime CampoData { get; set; }
+
     }
 }
