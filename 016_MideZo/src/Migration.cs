@@ -383,7 +383,7 @@ namespace MideZo
                     // EXTENDED USE_FRM repair. A table failing all three does not stop startup;
                     // only exceptions do.
                     integro = DBHelper.TabelaSaudavel(tabela) ||
-                              DBHelper.RepararTabela(tabela) ||
+                              DBHelper.RepararTabela(tabela, "") ||
                               DBHelper.RepararTabela(tabela, " EXTENDED USE_FRM");
                 }
             }

@@ -618,7 +618,7 @@ $"                            index idx_clientes_epromo(cpf));";
             // decimal text and then encrypted, and the result is stored as text. Because script
             // 154 is built at runtime, its SQL depends on the current CriptografiaHelper output
             // and on the CNPJ returned by DBHelper.
-            string crypted = CriptografiaHelper.Criptografar(((int)GestorHGMan.LinearAppServiceEnvironment.Producao).ToString());
+            string crypted = CriptografiaHelper.Criptografar(((int)TpServiceEnvironment.Production).ToString());
             // Both values go through EscaparValor before being placed between quotes. Only rows
             // whose customer_id equals the current CNPJ are changed.
             sql = $"update help_gman set service_environment = '{EscaparValor(crypted)}' where customer_id = '{EscaparValor(DBHelper.RecuperaCnpj())}'";

@@ -13,6 +13,7 @@ using System.Runtime.Serialization.Json;
 using System.Text.RegularExpressions;
 using System.Threading.Tasks;
 using DorveTo;
+using DorveTo.Model.AnaliseNFCe;
 using EvneNex.DB;
 using EvneNex.Model;
 using static EvneNex.Repositorio;

@@ -232,7 +232,7 @@ namespace MideZo.Model
             var retorno = new List<Integracao>();
             var strSQL = new StringBuilder(
                 "select habilitado, filial, nome_integracao, username, pwd, observacao, base_url, client_id, client_secret, token, id , versao ");
-            strSQL.Append($"from integracao where id_integracao = {idIntegracao.GetEnumValueOrInt()}");
+            strSQL.Append($"from integracao where id_integracao = {LinearMonitorCommons.EnumHelper.ToNumber(idIntegracao)}");
 
             if (filial > 0)
             {

@@ -152,7 +152,7 @@ namespace MideZo.Model.Scudra.Estoque
             try
             {
                 string jsonRequest = LinearMonitorCommons.Model.BaseModel.ToJson(this);
-                var response = Http.Put(string.Format("{0}{1}", Http.BaseUrl, EndPoint.RecuperaRota(ENTIDADE)),  jsonRequest);
+                var response = Http.Put(string.Format("{0}{1}", Http.BaseUrl, Scudra.EndPoint.RecuperaRota(ENTIDADE)),  jsonRequest);
 
                 LogHttp.RegistrarLogEnvio(response, jsonRequest, ENTIDADE);
 
