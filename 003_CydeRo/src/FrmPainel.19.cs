@@ -275,7 +275,7 @@ namespace CydeRo
                 string sCaixaBD = lacuna.nCaixa.ToString("");
                 //Monta objeto
                 InutilizacaoDto oInutilizacao = new InutilizacaoDto();
-                oInutilizacao.Protocolo = lacuna.protocolo;
+                oInutilizacao.ProtocoloInut = lacuna.protocolo;
                 oInutilizacao.Loja = Convert.ToInt32(sLojaBD);
                 oInutilizacao.Caixa = Convert.ToInt32(sCaixaBD);
                 oInutilizacao.SerieNFCe = lacuna.iSerieNFCe.ToString("");
@@ -327,7 +327,7 @@ namespace CydeRo
                     // result now holds the reply from AtualizaTopWsAsync. The cStat tests further
                     // down read this object, not the SEFAZ reply.
                     result = await _wsProcessosService.AtualizaTopWsAsync(oTopWs, 0);
-                    CarregaPainel(sender, e);
+                    btnPesquisar_Click(sender, e);
                 }
                 else if (result.Response.infInut.cStat == "103")
                 {

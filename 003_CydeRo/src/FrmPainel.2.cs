@@ -165,7 +165,7 @@ namespace CydeRo
 
                 CydeRo.Model.clsGeralPainel.HabilitaTimer = true;
                 ThrTimer.Enabled = true;
-                clsgeralpainel.THDCydeRoStatusOperacional(1, 999);
+                clsgeralpainel.THDWsLinearStatusOperacional(1, 999, "", 0, true);
                 string sNomeComputador = System.Environment.MachineName;
 
                 // Decides bPainelAPI before any filter or grid is loaded.

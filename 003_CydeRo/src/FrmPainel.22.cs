@@ -10,6 +10,7 @@ namespace CydeRo
     using System.Threading.Tasks;
     using System.Windows.Forms;
     using CydeRo.Model;
+    using CydeRo.Properties;
     using EvneNex;
     using EvneNex.Model;
     using EvneNex.DB;

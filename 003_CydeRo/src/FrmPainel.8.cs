@@ -377,7 +377,7 @@ namespace CydeRo
             {
                 clsGeralPainel.FecharAguarde = true;
                 MessageBox.Show("Erro ao inutilizar numeração:\n" + ex.Message);
-                Util.CriarLog("Erro: " + ex.Message, "FrmPainel", "inutilizarNumeraçãoToolStripMenuItem_Click", false, isError: true);
+                Util.CriarLog("Erro: " + ex.Message, "FrmPainel", "inutilizarNumeraçãoToolStripMenuItem_Click", false, TrataErro: true);
             }
         }
 
@@ -419,7 +419,7 @@ namespace CydeRo
             {
                 clsGeralPainel.FecharAguarde = true;
                 tTimer.Enabled = true;
-                Util.CriarLog("Erro: " + ex.Message, "FrmPainel", "ResolverPendente_NFCe", false, isError: true);
+                Util.CriarLog("Erro: " + ex.Message, "FrmPainel", "ResolverPendente_NFCe", false, TrataErro: true);
             }
         }
 
@@ -449,7 +449,7 @@ namespace CydeRo
             {
                 clsGeralPainel.FecharAguarde = true;
                 tTimer.Enabled = true;
-                Util.CriarLog("Erro: " + ex.Message, "FrmPainel", "ConsultarStatus_NFCe", false, isError: true);
+                Util.CriarLog("Erro: " + ex.Message, "FrmPainel", "ConsultarStatus_NFCe", false, TrataErro: true);
             }
         }
 
@@ -488,7 +488,7 @@ namespace CydeRo
             {
                 clsGeralPainel.FecharAguarde = true;
                 tTimer.Enabled = true;
-                Util.CriarLog("Erro: " + ex.Message, "FrmPainel", "CancelarXML_NFCe", false, isError: true);
+                Util.CriarLog("Erro: " + ex.Message, "FrmPainel", "CancelarXML_NFCe", false, TrataErro: true);
             }
         }
 
@@ -541,7 +541,7 @@ namespace CydeRo
             catch (Exception ex)
             {
                 clsGeralPainel.FecharAguarde = true;
-                Util.CriarLog("Erro: " + ex.Message, "FrmPainel", "ReprocessarXML_NFCe", false, isError: true);
+                Util.CriarLog("Erro: " + ex.Message, "FrmPainel", "ReprocessarXML_NFCe", false, TrataErro: true);
             }
         }
 

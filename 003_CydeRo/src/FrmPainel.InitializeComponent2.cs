@@ -2,6 +2,8 @@ namespace CydeRo
 {
     partial class FrmPainel
     {
+        private System.ComponentModel.IContainer components = null;
+
         /// <summary>
         /// Abas principais (tbPages, tabGerente), filtros do monitor NFC-e, menus de ações,
         /// Inutilização e Exportação.

@@ -17,6 +17,13 @@ namespace CydeRo
             ExportarXML
         }
 
+        /// <summary>Como WSFiltros.numeroInicial/numeroFinal são lidos (tipoConsulta): por RV ou pelo número do documento.</summary>
+        public enum tipoPesquisa
+        {
+            porRV = 1,
+            porNumeroDocumento = 2
+        }
+
         /// <summary>
         /// Arquivo a recriar ou reprocessar (XML da NFC-e, RV ou TF do PDV); o valor vai em
         /// WSFiltros.tipoProcessamento e volta como tipoproc dos registros de recriação.

@@ -92,7 +92,7 @@ namespace CydeRo
             }
             catch (Exception ex)
             {
-                Util.CriarLog($"Erro: {ex.Message}", nameof(FrmPainel), nameof(btnExecutarExp_Click), false, true);
+                Util.CriarLog($"Erro: {ex.Message}", nameof(FrmPainel), nameof(ExportarXMLsInutilizadosNovo), false, true);
             }
         }
 
@@ -293,7 +293,7 @@ namespace CydeRo
             {
                 // Closed here as well, so an exception does not leave the wait message open.
                 Model.clsGeralPainel.FecharAguarde = true;
-                Util.CriarLog($"Erro: {ex.Message}", nameof(FrmPainel), nameof(btnExecutarExp_Click), false, true);
+                Util.CriarLog($"Erro: {ex.Message}", nameof(FrmPainel), nameof(ExportarXMLsInutilizadosAntigo), false, true);
             }
         }
 

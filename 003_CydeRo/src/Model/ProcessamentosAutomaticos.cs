@@ -355,7 +355,7 @@ namespace CydeRo.Model
                             strSQL += codigoColeta.ToString() + ",'" + EscaparTexto(dr["codigobarras"].ToString()) + "',";
                             strSQL += Util.FormataDecimalMysql(Convert.ToDecimal(dr["quant"])) + ",";
                             strSQL += Util.FormataDecimalMysql(Convert.ToDecimal(dr["vl_opr"])) + ",1,'";
-                            strSQL += Util.FormataData(DateTime.Now, Util.TipoFormato.MySql) + "',";
+                            strSQL += Util.FormataData(DateTime.Now, 0) + "',";
                             strSQL += filial.ToString() + ",0," + motivocoleta_id.ToString();
                             strSQL += "," + Convert.ToDouble(dr["codprod"]).ToString() + ")";
                         }
@@ -497,15 +497,15 @@ namespace CydeRo.Model
                                         xmlQrCode = @"<infNFeSupl><qrCode><![CDATA[" + cNfCe.GerarEndQRCodeXML(xmlIN,
                                        cNfCe.CalculaDigestValueXML(xmlIN, true),
                                        versaoLeiaute, "", "",
-                                       SefazService.GetUrl(EvneNex.Sefaz.TipoUrl.ConsultaNFCe, objEmpresa.UF.ToUpper(), 1)) + "]]></qrCode></infNFeSupl>";
+                                       SefazService.GetUrl(EvneNex.Sefaz.TipoUrl.QRCode, objEmpresa.UF.ToUpper(), 1)) + "]]></qrCode></infNFeSupl>";
                                         break;
 
                                     case "4.00":
                                         xmlQrCode = @"<infNFeSupl><qrCode><![CDATA[" + cNfCe.GerarEndQRCodeXML(xmlIN,
                                 cNfCe.CalculaDigestValueXML(xmlIN, true),
                                 versaoLeiaute, "", "",
-                                SefazService.GetUrl(EvneNex.Sefaz.TipoUrl.ConsultaNFCe, objEmpresa.UF.ToUpper(), 1)) + "]]></qrCode>" +
-                                    @"<urlChave>" + SefazService.GetUrl(EvneNex.Sefaz.TipoUrl.UrlConsulta, objEmpresa.UF.ToUpper(), 1) + "</urlChave></infNFeSupl>";
+                                SefazService.GetUrl(EvneNex.Sefaz.TipoUrl.QRCode, objEmpresa.UF.ToUpper(), 1)) + "]]></qrCode>" +
+                                    @"<urlChave>" + SefazService.GetUrl(EvneNex.Sefaz.TipoUrl.Chave, objEmpresa.UF.ToUpper(), 1) + "</urlChave></infNFeSupl>";
                                         break;
                                 }
 

@@ -16,6 +16,15 @@ namespace CydeRo.Model
         /// <summary>
         /// ShowDialog blocks the caller until the window is closed.
         /// </summary>
+        /// <summary>Tipos de ocorrência (status_arq; 11 = divergência NFC-e x RV).</summary>
+        public enum enPendentesRejeitadosNFCe
+        {
+            pendente = 3,
+            rejeitado = 5,
+            contingencia = 9,
+            ivergNfceRv = 11
+        }
+
         public static void ExibirAvisoManutencaoNFCe()
         {
             AvisoManutencoesNFCe _janela = new AvisoManutencoesNFCe();

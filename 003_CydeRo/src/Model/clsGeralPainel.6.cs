@@ -124,7 +124,7 @@ namespace CydeRo.Model
                 // Each store has its own pending folder, with the store number padded to three
                 // digits, e.g. store 7 gives LJ007.
                 string pathDestino = $"{clsGeralBM.RetornaDiretorioBaseINI()}CYDERO\\NFCe\\PendenteProcessamento\\LJ{loja.ToString("000")}";
-                Util.CriarLog("Pasta pendente processamento: " + pathDestino, "clsGeralPainel", "ProcessarSaltoUtilizado", false, false, false, false, TipoLog.Diario);
+                Util.CriarLog("Pasta pendente processamento: " + pathDestino, "clsGeralPainel", "ProcessarSaltoUtilizado", false, false, false, false, TipoLog.WSlinear);
 
                 int mes = int.Parse((Convert.ToDateTime(DateTime.Now)).ToString("MM"));
 
@@ -144,7 +144,7 @@ namespace CydeRo.Model
                             {
                                 //Busca dados pelo XML para pegar chave e para criar sequencia
                                 string strXMLNFCe = xmlStorage.Name;
-                                Util.CriarLog("Arquivo encontrado: " + strXMLNFCe, "clsGeralPainel", "ProcessarSaltoUtilizado", false, false, false, false, TipoLog.Diario);
+                                Util.CriarLog("Arquivo encontrado: " + strXMLNFCe, "clsGeralPainel", "ProcessarSaltoUtilizado", false, false, false, false, TipoLog.WSlinear);
 
                                 if (xmlStorage.Extension == ".xml")
                                 {
@@ -182,7 +182,7 @@ namespace CydeRo.Model
             catch (Exception ex)
             {
                 // Any failure is logged and swallowed, so the caller only sees false.
-                Util.CriarLog("Falha ao encontrar arquivo Salto: " + ex.Message + " / " + ex.StackTrace, "clsGeralPainel", "ProcessarSaltoUtilizado", false, false, false, false, TipoLog.Diario);
+                Util.CriarLog("Falha ao encontrar arquivo Salto: " + ex.Message + " / " + ex.StackTrace, "clsGeralPainel", "ProcessarSaltoUtilizado", false, false, false, false, TipoLog.WSlinear);
             }
 
             return bOK;
@@ -230,7 +230,7 @@ namespace CydeRo.Model
                 int mes = 0;
                 if (!string.IsNullOrEmpty(mesAno))
                 {
-                    mes = Convert.ToInt32(mesAno.Substring(0, mesAno.IndexOf("/"))) - 1;
+                    mes = Convert.ToInt32(mesAno.Substring(0, mesAno.IndexOf("-"))) - 1;
                 }
                 else
                 {
@@ -251,7 +251,7 @@ namespace CydeRo.Model
                     {
                         // ProcessarFalhaSequencia is called once per day, for this store and caixa
                         // only.
-                        clsWSNFCe.ProcessarFalhaSequencia(lacuna.LojaLA, dtIni.ToString("yyyy-MM-dd"), lacuna.nCaixa, 0);
+                        clsWSNFCe.ProcessarFalhaSequencia(lacuna.nLojaNFCe, dtIni.ToString("yyyy-MM-dd"), lacuna.nCaixa, 0);
 
                         dtIni = dtIni.AddDays(1);
                     }
@@ -274,14 +274,14 @@ namespace CydeRo.Model
                     form.Invoke(new Action(() =>
                     {
                         //Listar grid
-                        clsWSNFCe.GerenciarSequenciaNFCe(lacuna.LojaLA, $"{(DateTime.Now.Year).ToString()}-{(mesEscolhido).ToString("d2")}-01"); //Muda para mes anterior
+                        clsWSNFCe.GerenciarSequenciaNFCe(lacuna.nLojaNFCe, $"{(DateTime.Now.Year).ToString()}-{(mesEscolhido).ToString("d2")}-01"); //Muda para mes anterior
                     }
                     ));
                 }
                 else
                 {
                     //Listar grid
-                    clsWSNFCe.GerenciarSequenciaNFCe(lacuna.LojaLA, $"{(DateTime.Now.Year).ToString()}-{(mesEscolhido).ToString("d2")}-01"); //Muda para mes anterior
+                    clsWSNFCe.GerenciarSequenciaNFCe(lacuna.nLojaNFCe, $"{(DateTime.Now.Year).ToString()}-{(mesEscolhido).ToString("d2")}-01"); //Muda para mes anterior
                 }
 
                 Thread.Sleep(2000);

@@ -59,6 +59,12 @@ namespace CydeRo.Model
             }
             FrmWait.Show();
         }
+        /// <summary>Fecha o aviso aberto por MensagemAguarde.</summary>
+        public static void MensagemAguardeClose()
+        {
+            FecharAguarde = true;
+        }
+
         public static string FormatXML(string xml)
         {
             string result = "";
