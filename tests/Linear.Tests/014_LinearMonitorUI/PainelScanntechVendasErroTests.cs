@@ -1,0 +1,65 @@
+using System;
+using System.Globalization;
+using System.Linq;
+using System.Reflection;
+using System.Threading;
+using System.Windows.Forms;
+using EvneNex.DB;
+using LinearMonitorUI;
+using Xunit;
+
+namespace Linear.Tests.LinearMonitorUITests
+{
+    public class PainelScanntechVendasErroTests
+    {
+        private static void Executa(string sql, params (string nome, object valor)[] parametros)
+        {
+            using (var conexao = DBHelper.ConexaoBD(BancoConexao.velrivel))
+            using (var comando = conexao.CreateCommand())
+            {
+                comando.CommandText = sql;
+                foreach (var p in parametros)
+                {
+                    var par = comando.CreateParameter();
+                    par.ParameterName = p.nome;
+                    par.Value = p.valor;
+                    comando.Parameters.Add(par);
+                }
+                comando.ExecuteNonQuery();
+            }
+        }
+
+        [Fact]
+        public void AbreListandoVendasComErroEItensDaVendaEscolhida()
+        {
+            // The screen shows dates as dd/MM/yyyy and reads them back, as on the stores' pt-BR machines.
+            Thread.CurrentThread.CurrentCulture = new CultureInfo("pt-BR");
+            Assert.True(DBHelper.CarregaConfiguracoes());
+
+            var data = new DateTime(2026, 11, 23);
+            Executa("delete from scanntech_venda_logs where loja = '914'");
+            Executa("insert into scanntech_venda_logs (cupom, data, caixa, loja, venda_transmitida, msg_erro_venda) values ('140001', @d, '001', '914', 2, 'Erro 400 JSON:{}'), ('140002', @d, '001', '914', 1, null)", ("@d", data));
+            Executa("create table if not exists log914venda1126 (cupom varchar(6), caixa varchar(3), data date, item varchar(3), quant decimal(12,3), codprod varchar(14), codbusca varchar(14), desconto decimal(12,3), total decimal(12,3), prunit decimal(12,3), tipo char(1))");
+            Executa("delete from log914venda1126");
+            Executa("insert into log914venda1126 values ('140001', '001', @d, '001', 2, '91401', '7890000000017', 1, 10, 5, '1'), ('140001', '001', @d, '002', 1, '91402', '7890000000024', 0, 4, 4, '2')", ("@d", data));
+
+            using (var tela = new PainelScanntech_VendasErro())
+            {
+                var vendas = (DataGridView)tela.Controls.Find("grdVendasErro", true).Single();
+                var linha = vendas.Rows.Cast<DataGridViewRow>().Single(r => (string)r.Cells[3].Value == "914");
+                Assert.Equal("140001", linha.Cells[0].Value);
+                Assert.Equal("23/11/2026", linha.Cells[1].Value);
+                Assert.Equal("log914venda1126", linha.Cells[6].Value);
+
+                // Choosing the sale lists its items: gross 14, discount 1, cancelled item 4.
+                typeof(DataGridView).GetMethod("OnCellClick", BindingFlags.Instance | BindingFlags.NonPublic)
+                    .Invoke(vendas, new object[] { new DataGridViewCellEventArgs(0, linha.Index) });
+                var itens = (DataGridView)tela.Controls.Find("grdVenda", true).Single();
+                Assert.Equal(2, itens.Rows.Count);
+                Assert.Equal("SIM", itens.Rows[1].Cells[0].Value);
+                Assert.Equal("Erro 400 JSON:{}", tela.Controls.Find("txtDescricaoErro", true).Single().Text);
+                Assert.Equal("9,00", tela.Controls.Find("txtLiquido", true).Single().Text);
+            }
+        }
+    }
+}
