@@ -139,8 +139,10 @@ namespace System.Management
             if (!m.Success)
                 throw new ManagementException("Invalid query");
 
-            using (RegistryKey servicos = Registry.LocalMachine.CreateSubKey(ManagementObject.Servicos))
+            using (RegistryKey servicos = Registry.LocalMachine.OpenSubKey(ManagementObject.Servicos))
             {
+                if (servicos == null)
+                    return new ManagementObjectCollection(new List<ManagementObject>());
                 var nomes = servicos.GetSubKeyNames().Where(n => { using (var k = servicos.OpenSubKey(n)) return k?.GetValue("ImagePath") != null; });
                 if (m.Groups[1].Success)
                     nomes = nomes.Where(n => string.Equals(n, m.Groups[2].Value, StringComparison.OrdinalIgnoreCase));

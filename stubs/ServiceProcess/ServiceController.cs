@@ -33,10 +33,21 @@ namespace System.ServiceProcess
 
         public static ServiceController[] GetServices()
         {
-            using (RegistryKey servicos = Registry.LocalMachine.CreateSubKey(Servicos))
-                return servicos.GetSubKeyNames()
+            using (RegistryKey servicos = Registry.LocalMachine.OpenSubKey(Servicos))
+                return servicos == null ? new ServiceController[0] : servicos.GetSubKeyNames()
                     .Where(nome => { using (var k = servicos.OpenSubKey(nome)) return k?.GetValue("ImagePath") != null; })
-                    .Select(nome => new ServiceController(nome)).ToArray();
+                    .Select(nome => new ServiceController(NomeServico(servicos, nome))).ToArray();
+        }
+
+        // Mono's registry keeps key names in lower case: the name with its case is the
+        // DisplayName written when the service was registered.
+        private static string NomeServico(RegistryKey servicos, string chave)
+        {
+            using (RegistryKey k = servicos.OpenSubKey(chave))
+            {
+                string nome = k.GetValue("DisplayName") as string;
+                return nome != null && string.Equals(nome, chave, StringComparison.OrdinalIgnoreCase) ? nome : chave;
+            }
         }
 
         private RegistryKey Chave(bool gravar = false)

@@ -1,4 +1,4 @@
-using System.Diagnostics;
+using Microsoft.Win32;
 using System.Linq;
 using System.ServiceProcess;
 using EvneNex.DB;
@@ -8,11 +8,13 @@ namespace LinearServiceManager
 {
     /// <summary>
     /// Gerenciador do serviço do Linear Monitor: instala, habilita e consulta o serviço do Windows
-    /// cujo nome vem de DBHelper.RecuperaNomeServicoMonitor. As telas (ConfiguradorProcessamentos)
-    /// chamam estes membros; o programa LinearServiceManager.exe os usa pela linha de comando.
+    /// cujo nome vem de DBHelper.RecuperaNomeServicoMonitor. A tela de configuração
+    /// (ConfiguradorProcessamentos) chama estes membros.
     /// </summary>
     public static class Program
     {
+        private const string ChaveServicos = @"SYSTEM\CurrentControlSet\Services\";
+
         /// <summary>
         /// Indica se o serviço do Linear Monitor está registrado na máquina.
         /// </summary>
@@ -55,13 +57,28 @@ namespace LinearServiceManager
         }
 
         /// <summary>
-        /// Executa o serviço com a opção informada ("--install" ou "--uninstall"), com a qual ele
-        /// se registra ou se remove, e aguarda o término.
+        /// "--install" registra o executável informado como o serviço do Linear Monitor, de
+        /// início automático e conta do sistema, na chave de serviços do registro; "--uninstall"
+        /// remove o registro.
         /// </summary>
         public static void InstalarDesinstalarServico(string opcao, string executavelServico)
         {
-            using (Process processo = Process.Start(executavelServico, opcao))
-                processo.WaitForExit();
+            string nome = DBHelper.RecuperaNomeServicoMonitor();
+
+            if (opcao == "--uninstall")
+            {
+                Registry.LocalMachine.DeleteSubKeyTree(ChaveServicos + nome, false);
+                return;
+            }
+
+            using (RegistryKey chave = Registry.LocalMachine.CreateSubKey(ChaveServicos + nome))
+            {
+                chave.SetValue("DisplayName", nome);
+                chave.SetValue("ImagePath", "\"" + executavelServico + "\"", RegistryValueKind.ExpandString);
+                chave.SetValue("Start", 2);
+                chave.SetValue("Type", 16);
+                chave.SetValue("ObjectName", "LocalSystem");
+            }
         }
     }
 }
