@@ -399,7 +399,7 @@ namespace LinearMonitorUI
                 {
                     cboPeriodicidade.Enabled = habilitado;
                     // A one-time job has no interval, so the field stays disabled for it.
-                    if (cboPeriodicidade.SelectedIndex != (int)Periodicidade.UmaVez)
+                    if (cboPeriodicidade.SelectedIndex != (int)Periodicidade.Diaria)
                         txtIntervalo.Enabled = habilitado;
 
                     txtDataProximaExecucao.Enabled = habilitado;
@@ -586,16 +586,16 @@ namespace LinearMonitorUI
                 // A key type that matches no case leaves the previous text in txtTipoAtivacao.
                 switch (config.ServerkeyType)
                 {
-                    case (int)TipoKey.CPU://CPU
+                    case ServerKeyTypes.CPU://CPU
                         txtTipoAtivacao.Text = "CPU";
                         break;
-                    case (int)TipoKey.HD: //HD
+                    case ServerKeyTypes.HD: //HD
                         txtTipoAtivacao.Text = "Serial do HD";
                         break;
-                    case (int)TipoKey.MAC://MAC
+                    case ServerKeyTypes.PlacaMae://MAC
                         txtTipoAtivacao.Text = "Placa Mãe";
                         break;
-                    case (int)TipoKey.Registro://Registro
+                    case ServerKeyTypes.RegEdit://Registro
                         txtTipoAtivacao.Text = "Registro do Windows";
                         break;
                 }
