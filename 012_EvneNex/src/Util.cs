@@ -41,7 +41,15 @@ namespace EvneNex
         /// 1 -> "HH:mm:ss"  (Exibindo: 11:30:31)
         /// 2 -> "yyyy-MM-dd HH:mm:ss" (Exibindo:  2009-12-01 11:30:31)
         /// <returns></returns>
-        public static string FormataData(DateTime date, int formato)
+        /// <summary>Formats of <see cref="FormataData(DateTime, int)"/> by name.</summary>
+        public enum TipoData { Data = 0, Hora = 1, DataHora = 2 }
+
+        public static string FormataData(DateTime date, TipoData tipo)
+        {
+            return FormataData(date, (int)tipo);
+        }
+
+        public static string FormataData(DateTime date, int formato = 0)
         {
             string datafut = "";
             try
@@ -689,18 +697,21 @@ namespace EvneNex
         /// <param name="Rejeicao"></param>
         /// <param name="LogSG"></param>
         /// <param name="TipoLog">Por sistema de origem</param>
-        public static void CriarLog(string texto, string Classe = "", string Metodo = "", bool Principal = false, bool TrataErro = false, bool Rejeicao = false, bool LogSG = false, EvneNex.Model.TipoLog TipoLog = EvneNex.Model.TipoLog.WSlinear)
+        public static void CriarLog(string texto, string nomeClasse = "", string Metodo = "", bool Principal = false, bool TrataErro = false, bool Rejeicao = false, bool LogSG = false, EvneNex.Model.TipoLog TipoLog = EvneNex.Model.TipoLog.WSlinear,
+            bool err = false, bool warning = false, bool isLogEmArquivo = false)
         {
             try
             {
                 GalnoNor.Models.TipoLog tipoLog = (GalnoNor.Models.TipoLog)TipoLog;
 
+                // err marks the entry as an error, like TrataErro; warning and isLogEmArquivo
+                // entries are written like any other (every entry goes to the log file).
                 GalnoNor.Services.StructuredLogger.CriarLog(
                     texto,
-                    Classe: Classe,
+                    Classe: nomeClasse,
                     Metodo: Metodo,
                     Principal: Principal,
-                    TrataErro: TrataErro,
+                    TrataErro: TrataErro || err,
                     Rejeicao: Rejeicao,
                     LogSG: LogSG,
                     TipoLog: tipoLog);

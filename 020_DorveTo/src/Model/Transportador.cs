@@ -1,5 +1,4 @@
 using TaltaBex;
-using VelleTo.Entities.Processamentos;
 using System;
 using System.IO;
 using System.Linq;
@@ -13,7 +12,6 @@ using EvneNex;
 using EvneNex.DB;
 using EvneNex.Entities.Vendas;
 using EvneNex.Model;
-using EvneNex.Model.UnaceSAT;
 
 namespace DorveTo.Model
 {
@@ -182,7 +180,7 @@ namespace DorveTo.Model
                     // NovoCon is null if the failure happened before it was built, and then there
                     // is no table name to pass.
                     if (NovoCon != null)
-                        Util.VerificaErroCorrompimento(erro.Message, Marshal.GetExceptionCode(), NovoCon.NomeTabela);
+                        Util.VerificaErroCorrompimento(erro.Message, erro.HResult, NovoCon.NomeTabela);
 
                 }
             }
