@@ -68,10 +68,11 @@ namespace EvneNex.Data
             blobArrayBytes_,
             blobLoadFile_,
             blobArrayBytesPath_,
-            // Nomes com que o WSLinear (DorveTo) monta seus mapas
-            String = string_,
-            VarChar = string_,
-            C = string_,
+            // Nomes com que o WSLinear (DorveTo) monta seus mapas; os de texto recebem também
+            // números e datas, que auto_ formata pelo tipo do valor
+            String = auto_,
+            VarChar = auto_,
+            C = auto_,
             Int = int_,
             Inteiro = int_,
             N = int_,
