@@ -123,3 +123,11 @@ CREATE TABLE IF NOT EXISTS cm11_ac1 (
 );
 CREATE TABLE IF NOT EXISTS cg2 (cg2_cod int NOT NULL DEFAULT 0 PRIMARY KEY);
 ALTER TABLE cg2 ADD COLUMN IF NOT EXISTS cg2_cgc varchar(20) NOT NULL DEFAULT '';
+
+-- PUT api/Integracao
+CREATE TABLE IF NOT EXISTS Integracao_Logs (
+  id int(10) NOT NULL AUTO_INCREMENT, nome_integracao varchar(25) NOT NULL DEFAULT '', data date DEFAULT NULL,
+  hora varchar(25) NOT NULL DEFAULT '', filial int(3) NOT NULL DEFAULT 0, origem varchar(25) NOT NULL DEFAULT '',
+  id_origem varchar(25) NOT NULL DEFAULT '', url varchar(255) NOT NULL DEFAULT '', retorno longtext, payload longtext,
+  status int(1) NOT NULL DEFAULT 0, PRIMARY KEY (id)
+);

@@ -3,7 +3,9 @@ using System.Linq;
 using System.Net;
 using System.Net.Http;
 using System.Web.Http;
+using DorveTo.Controllers.Integracoes;
 using DorveTo.Controllers.NFCe;
+using DorveTo.Model.Integracoes;
 using DorveTo.Model.Seguranca;
 using DorveTo.Seguranca.Controllers;
 using EvneNex.DB;
@@ -88,6 +90,25 @@ namespace Linear.Tests.DorveToApi
             var zz = urls.Single(u => u.Estado == "ZZ" && u.Ambiente == 9);
             Assert.Equal("http://127.0.0.1/qrcode-020", zz.UrlQrcode);
             Assert.Equal("http://127.0.0.1/consulta-020", zz.UrlConsulta);
+        }
+
+        [Fact]
+        public void Integracao_GravaRegistroNaoEnviadoComRetorno_ERecusaOsDemais()
+        {
+            var aceito = Controlador(new IntegracaoController()).Put(new Integracao_logs
+            {
+                nome_integracao = "TESTE020", data = "2025-07-10", hora = "10:00", filial = 1, origem = "PDV",
+                id_origem = "7", url = "http://127.0.0.1/", retorno = "timeout", payload = "{}", status = "0"
+            }).ExecuteAsync(default).Result;
+            var recusado = Controlador(new IntegracaoController()).Put(new Integracao_logs
+            {
+                nome_integracao = "TESTE020", data = "2025-07-10", filial = 1, status = "1"
+            }).ExecuteAsync(default).Result;
+
+            Assert.Equal(HttpStatusCode.Created, aceito.StatusCode);
+            long id = (long)JObject.Parse(aceito.Content.ReadAsStringAsync().Result)["id_transaction"];
+            Assert.Equal(1, Conta("select count(*) from integracao_logs where id = @i and nome_integracao = 'TESTE020' and retorno = 'timeout'", ("@i", id)));
+            Assert.Equal(HttpStatusCode.NotAcceptable, recusado.StatusCode);
         }
     }
 }
