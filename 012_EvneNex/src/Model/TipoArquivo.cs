@@ -32,6 +32,26 @@ namespace EvneNex.Model
         /// <summary>
         /// Identifica arquivo com contigência
         /// </summary>
-        Contingencia = 9
+        Contingencia = 9,
+        // Names the WSLinear (DorveTo) uses: the pending-folder files (-procNFe, -ContOff,
+        // -Pendente, -CancNFe, as RetornarTipoArquivo reads them back), the received documents
+        // and the GED events
+        XML_DISTRIBUICAO_NFCE = Autorizacao,
+        XML_PROCESSAMENTO_CENTRALIZADO = Contingencia,
+        XML_PROCESSAMENTO_PENDENTE = Pendente,
+        XML_CANCELAMENTO_NFCE_PENDENTE = CancelamentoPendente,
+        XML = Autorizacao,
+        XML_NORMAL = Autorizacao,
+        NFCe = Autorizacao,
+        NFCeCancelamento = Cancelamento,
+        CancelamentoHomologado = Cancelamento,
+        AUTORIZACAO = Autorizacao,
+        CANCEL = Cancelamento,
+        INUTIL = Inutilizacao,
+        TipoArquivoNFe = Autorizacao,
+        TipoArquivoCancelamento = Cancelamento,
+        TipoArquivoInutilizacao = Inutilizacao,
+        TipoArquivoContingencia = Contingencia,
+        TipoArquivoSubstituta = 10
     }
 }

@@ -44,6 +44,29 @@ namespace EvneNex.Model
         /// <summary>
         /// Values run contiguously from 0 to 17, so a new kind would take 18.
         /// </summary>
-        ReprocRVLogVendaxLogfin = 17
+        ReprocRVLogVendaxLogfin = 17,
+        // Names with which the WSLinear (DorveTo) selects the routines above in manual runs
+        EncontrarDivergencias = ContFaltWSArqLogCFe,
+        IncluirRegsLogECFs = RegFaltWSArq,
+        IncluirRegsLogCfe = RegFaltLogCFe,
+        RegistrosFaltantesLogCfe = RegFaltLogCFe,
+        Contingencia = ContTrans,
+        Pendentes = PendTrans,
+        ProcessarDivergenciasStatus = DivergStatus,
+        DivergenciaStatusNFCe = DivergStatus,
+        DivergenciaVlrCFeXTribPis = DivergValor,
+        CorrigirChavesDuplicadas = CorrigChaveDuplicada,
+        ProcessarRejeicao539 = RegStatusRejeitado,
+        DivergenciasEmpresa = DivergenciaXMLEmpresa,
+        RVSemRelacaoNFCe = RVSemRelacionamentoNFCe,
+        CorrigirRegistrosDuplicado = CorrigRegistroDuplicado,
+        CorrigirDataIncorreta = CorrigDataIncorreta,
+        ReverterCasoSIANparaEfetivo = XMLCanceladoRVEfetivo,
+        BuscaRVDuplicados = Contingencia539NaoRemovido,
+        BuscaDuplicados = 18,
+        CancelamentoIndevido = 19,
+        LoteInutilizado = 20,
+        // processamento_id of the collector import in wslinear_processamento_dados
+        ImportacaoTabelaColetor = 4
     }
 }

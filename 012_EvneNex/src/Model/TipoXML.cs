@@ -24,6 +24,19 @@ namespace EvneNex.Model
         /// <summary>
         /// Identifica o arquivo como XML denegado, contendo dados de NF-e
         /// </summary>
-        DenegNFe = 4
+        DenegNFe = 4,
+        // Kinds the WSLinear (DorveTo) records by (XMLPendenteBDMysql.GravarWSArqs): an issued
+        // receipt, the sent batch, an event (cancellation) and a voided range
+        procNFe = 5,
+        NFe = 6,
+        enviNFe = 7,
+        procEvento = 8,
+        ProcInutNFe = 9,
+        retInutNFe = ProcInutNFe,
+        NFCe = procNFe,
+        retAutoriza = procNFe,
+        Contingencia = procNFe,
+        Denegado = procNFe,
+        Processamento = procNFe
     }
 }

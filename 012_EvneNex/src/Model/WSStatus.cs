@@ -41,5 +41,19 @@ namespace EvneNex.Model
         /// Arquivo denegado
         /// </summary>
         Denegado = 10,
+        // Names the WSLinear (DorveTo) checks protocols and signatures under
+        WSAutorizado = Autorizacao,
+        Autorizada = Autorizacao,
+        NFeAutorizacao = Autorizacao,
+        Normal = Autorizacao,
+        Retransmitir = Autorizacao,
+        Status = Autorizacao,
+        Ok = Autorizacao,
+        WSCancelado = Cancelamento,
+        Cancelado = Cancelamento,
+        NFeCancelamento = Cancelamento,
+        WsInutilizado = Inutilizacao,
+        Inutilizada = Inutilizacao,
+        NFeInutilizacao = Inutilizacao,
     }
 }
