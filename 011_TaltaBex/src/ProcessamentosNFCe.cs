@@ -47,7 +47,7 @@ namespace TaltaBex
             // protNFe default of ProcessarXMLLogs.
             NFCe = protNFe, NFCeNormal = protNFe, retAutoriza = protNFe, NFe = protNFe,
             retInutNFe = InutNFe, Inutilizacao = InutNFe, Cancelamento = CancNFe,
-            NFCeDeAlguemContingencia = ContNFe, Denegado = DenegNFe, Denegacao = DenegNFe,
+            NFCeDeAlguemContingencia = ContNFe, Denegado = DenegNFe, Denegacao = DenegNFe, Pendente = protNFe,
             Pre_Venda = 5, Venda_SEFAZ, Customizar, SAT };
         Random random = new Random();        
 
