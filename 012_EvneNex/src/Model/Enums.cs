@@ -12,13 +12,26 @@ namespace EvneNex.Model
             Inutilizacao,
             Denegado,
             Logs,
-            Logs_Dia_Anterior
+            Logs_Dia_Anterior,
+            // Names the WSLinear (DorveTo) resolves its folders by: document folders, and the
+            // dated log folder for the SEFAZ traffic and returns
+            procNFe = Normal,
+            ProcNFe = Normal,
+            NFCe = Normal,
+            Compartilhado = Normal,
+            nProt = Cancelamento,
+            proc_Inutilizacao = Inutilizacao,
+            proc_Denegacao = Denegado,
+            Retorno = Logs,
+            xml = Logs
         }
 
         public enum TipoDocumento
         {
             NFCe,
-            CFe
+            CFe,
+            NFe,
+            XmlRecebidoWS
         }
     }
 }
