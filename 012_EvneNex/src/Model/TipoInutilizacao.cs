@@ -12,7 +12,12 @@ namespace EvneNex.Model
         /// <summary>
         /// Pendente
         /// </summary>
-        Pendentes = 1
+        Pendentes = 1,
+        // Names the WSLinear (DorveTo) uses: a pending-folder void goes the pending way; a
+        // requested void is either a plain range or a number after a sale
+        NFCe = Pendentes,
+        FaixaNormal = 2,
+        NumeroAposNegocio = 3
 
     }
 }
