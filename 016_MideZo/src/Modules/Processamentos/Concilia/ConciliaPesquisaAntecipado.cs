@@ -51,9 +51,7 @@ namespace MideZo.Modules.Processamentos.Concilia
                 {
 
                     dynamic objLinearWeb;
-                    // Method calls on this dynamic COM object are resolved only at call time. A
-                    // missing ProgID makes CreateInstance throw.
-                    objLinearWeb = Activator.CreateInstance(Type.GetTypeFromProgID("SCLinearWeb.clsSClinearWeb"));
+                    objLinearWeb = Microsoft.VisualBasic.Interaction.CreateObject("SCLinearWeb.clsSClinearWeb");
                     
                     objLinearWeb.ImportarAntecipadoGeral();
 

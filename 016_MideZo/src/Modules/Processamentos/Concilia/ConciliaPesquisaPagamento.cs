@@ -51,9 +51,7 @@ namespace MideZo.Modules.Processamentos.Concilia
                 {
 
                     dynamic objLinearWeb;
-                    // The component is late-bound through its COM ProgID. If that ProgID is not
-                    // registered, GetTypeFromProgID returns null and CreateInstance throws.
-                    objLinearWeb = Activator.CreateInstance(Type.GetTypeFromProgID("SCLinearWeb.clsSClinearWeb"));
+                    objLinearWeb = Microsoft.VisualBasic.Interaction.CreateObject("SCLinearWeb.clsSClinearWeb");
                     
 
                     objLinearWeb.ImportarPagamentoGeral();

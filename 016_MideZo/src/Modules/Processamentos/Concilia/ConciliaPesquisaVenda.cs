@@ -40,7 +40,7 @@ namespace MideZo.Modules.Processamentos.Concilia
 
                     // Late-bound COM creation by ProgID; members called on SCLinear are resolved
                     // only at runtime.
-                    SCLinear = Activator.CreateInstance(Type.GetTypeFromProgID("SCLinearWeb.clsSClinearWeb"));
+                    SCLinear = Microsoft.VisualBasic.Interaction.CreateObject("SCLinearWeb.clsSClinearWeb");
 
                     SCLinear.ImportarVendaGeral();
 

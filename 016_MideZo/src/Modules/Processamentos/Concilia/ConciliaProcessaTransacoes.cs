@@ -52,9 +52,7 @@ namespace MideZo.Modules.Processamentos.Concilia
                 if (LinearMonitorCommons.Helper.RecuperarParametro<int>("CTRL_CARTOES_PROCESSADORAVAN") == 4)
                 {
                     dynamic scConexao = null;
-                    // GetTypeFromProgID returns null when the ProgID is not registered, and
-                    // CreateInstance then throws.
-                    scConexao = Activator.CreateInstance(Type.GetTypeFromProgID("SCLinearWeb.clsSClinearWeb"));
+                    scConexao = Microsoft.VisualBasic.Interaction.CreateObject("SCLinearWeb.clsSClinearWeb");
                     scConexao.ConciliarTransacoes();
 
                     // The status is read once, straight after the call, with no waiting. Anything

@@ -50,7 +50,7 @@ namespace MideZo.Modules.Processamentos.Concilia
                 if (LinearMonitorCommons.Helper.RecuperarParametro<int>("CTRL_CARTOES_PROCESSADORAVAN") == 4)
                 {
                     dynamic scConexao = null;
-                    scConexao = Activator.CreateInstance(Type.GetTypeFromProgID("SCLinearWeb.clsSClinearWeb"));
+                    scConexao = Microsoft.VisualBasic.Interaction.CreateObject("SCLinearWeb.clsSClinearWeb");
                     scConexao.VerificarProcessamentoVenda();
 
                     // Polls with no pause until the status leaves "processando", so the job

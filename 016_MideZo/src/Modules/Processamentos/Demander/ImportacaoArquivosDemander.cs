@@ -78,9 +78,7 @@ namespace MideZo.Modules.Processamentos.Demander
         {
             try
             {
-                // A new COM instance is created on every run. An unregistered ProgID makes
-                // CreateInstance throw ArgumentNullException.
-                dynamic linearUtil = Activator.CreateInstance(Type.GetTypeFromProgID("Linearlib.clsLinear"));
+                dynamic linearUtil = Microsoft.VisualBasic.Interaction.CreateObject("Linearlib.clsLinear");
 
                 linearUtil.Demander_Importa_VendaDAV();
 

@@ -71,11 +71,8 @@ namespace MideZo.Modules.Processamentos.Ecommerce
             dynamic linearIntegSite = null;
             try
             {
-                // GetTypeFromProgID returns null when the ProgID is not registered, and
-                // CreateInstance then throws ArgumentNullException.
-                Type dynamicType = Type.GetTypeFromProgID("LinearIntegraEcommerce.clsIntegVip");
 
-                linearIntegSite = Activator.CreateInstance(dynamicType);
+                linearIntegSite = Microsoft.VisualBasic.Interaction.CreateObject("LinearIntegraEcommerce.clsIntegVip");
 
                 // setup must run before the import, using the server, database and port from Ini.
                 linearIntegSite.setup(EvneNex.Repositorio.Ini.Servidor, EvneNex.Repositorio.Ini.NomeBanco, EvneNex.Repositorio.Ini.PortaBanco);

@@ -65,7 +65,7 @@ namespace MideZo.Modules.Processamentos.VipCommerce
                     throw new MonitorException("Parâmetro " + chave + " diferente de 2", MonitorExceptionEnum.Types.Erro);
                 }
 
-                dynamic vip = Activator.CreateInstance(Type.GetTypeFromProgID("LinearIntegraEcommerce.clsIntegVip"));
+                dynamic vip = Microsoft.VisualBasic.Interaction.CreateObject("LinearIntegraEcommerce.clsIntegVip");
 
                 // Each run creates a fresh COM instance, so setup with server, database and port
                 // is called on it before every export.

@@ -53,7 +53,7 @@ namespace MideZo.Modules.Processamentos.VipCommerce
             {
                 // Late-bound, so a misspelled or absent method surfaces only at run time, not at
                 // build.
-                dynamic vip = Activator.CreateInstance(Type.GetTypeFromProgID("LinearIntegraEcommerce.clsIntegVip"));
+                dynamic vip = Microsoft.VisualBasic.Interaction.CreateObject("LinearIntegraEcommerce.clsIntegVip");
 
                 vip.setup(Ini.Servidor, Ini.NomeBanco, Ini.PortaBanco);
                 // Called on the same instance after setup, so it uses the Ini server, database and

@@ -51,7 +51,7 @@ namespace MideZo.Modules.Processamentos.VipCommerce
             try
             {
                 // Throws if the LinearIntegraEcommerce COM class is not registered.
-                dynamic vip = Activator.CreateInstance(Type.GetTypeFromProgID("LinearIntegraEcommerce.clsIntegVip"));
+                dynamic vip = Microsoft.VisualBasic.Interaction.CreateObject("LinearIntegraEcommerce.clsIntegVip");
 
                 // Connection values come from Ini and are passed to a new instance on every run.
                 vip.setup(Ini.Servidor, Ini.NomeBanco, Ini.PortaBanco);

@@ -53,7 +53,7 @@ namespace MideZo.Modules.Processamentos.VipCommerce
             {
                 // A new COM instance is created on every run, and setup runs before
                 // Exporta_ProdParcial each time.
-                dynamic vip = Activator.CreateInstance(Type.GetTypeFromProgID("LinearIntegraEcommerce.clsIntegVip"));
+                dynamic vip = Microsoft.VisualBasic.Interaction.CreateObject("LinearIntegraEcommerce.clsIntegVip");
 
                 vip.setup(Ini.Servidor, Ini.NomeBanco, Ini.PortaBanco);
                 vip.Exporta_ProdParcial();

@@ -52,9 +52,7 @@ namespace MideZo.Modules.Processamentos.VipCommerce
 		{
 			try
 			{
-				// If the ProgID is not registered, GetTypeFromProgID returns null and
-				// CreateInstance throws, so the job fails before anything is exported.
-				dynamic objEcommerce = Activator.CreateInstance(Type.GetTypeFromProgID("LinearIntegraEcommerce.clsIntegVip"));
+				dynamic objEcommerce = Microsoft.VisualBasic.Interaction.CreateObject("LinearIntegraEcommerce.clsIntegVip");
 				// setup has to run before the export call; it receives the server, database name
 				// and port from Ini.
 				objEcommerce.setup(Ini.Servidor, Ini.NomeBanco, Ini.PortaBanco);

@@ -51,7 +51,7 @@ namespace MideZo.Modules.Processamentos.VipCommerce
 			{
 				// Same COM component and setup as the other XML jobs; only the export call
 				// differs.
-				dynamic objEcommerce = Activator.CreateInstance(Type.GetTypeFromProgID("LinearIntegraEcommerce.clsIntegVip"));
+				dynamic objEcommerce = Microsoft.VisualBasic.Interaction.CreateObject("LinearIntegraEcommerce.clsIntegVip");
 				objEcommerce.setup(Ini.Servidor, Ini.NomeBanco, Ini.PortaBanco);
 				objEcommerce.Exporta_RegrasPreco();
 				return true;

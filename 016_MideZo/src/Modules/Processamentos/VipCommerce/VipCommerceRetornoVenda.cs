@@ -50,9 +50,7 @@ namespace MideZo.Modules.Processamentos.VipCommerce
 		{
 			try
 			{
-				// An unregistered ProgID makes CreateInstance throw; the exception reaches the
-				// caller unchanged.
-				dynamic objEcommerce = Activator.CreateInstance(Type.GetTypeFromProgID("LinearIntegraEcommerce.clsIntegVip"));
+				dynamic objEcommerce = Microsoft.VisualBasic.Interaction.CreateObject("LinearIntegraEcommerce.clsIntegVip");
 				objEcommerce.setup(Ini.Servidor, Ini.NomeBanco, Ini.PortaBanco);
 				// setup must come before this call, as in the other jobs built on clsIntegVip.
 				objEcommerce.Exporta_RetornoVendaLinearMonitor();

@@ -39,10 +39,7 @@ namespace MideZo.Modules.Processamentos.WmsQuebec
                 StatusIntegracao.ReiniciarStatus();
                 StatusIntegracao.RegistrarAtividade(StatusIntegracao.TipoAtividade.inicio);
 
-                // GetTypeFromProgID returns null when the ProgID is not registered, and
-                // CreateInstance then throws. Methods on the dynamic object are bound only at run
-                // time.
-                dynamic linear = Activator.CreateInstance(Type.GetTypeFromProgID("Linearlib.clsLinear"));
+                dynamic linear = Microsoft.VisualBasic.Interaction.CreateObject("Linearlib.clsLinear");
                 linear.ExportarWmsQuebec();
 
                 // Reached only if the export did not throw, so "concluido" is never recorded after

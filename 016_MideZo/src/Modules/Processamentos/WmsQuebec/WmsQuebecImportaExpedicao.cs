@@ -40,7 +40,7 @@ namespace MideZo.Modules.Processamentos.WmsQuebec
                 // therefore still leaves a started status with no "concluido".
                 StatusIntegracao.ReiniciarStatus();
                 StatusIntegracao.RegistrarAtividade(StatusIntegracao.TipoAtividade.inicio);
-                dynamic linear = Activator.CreateInstance(Type.GetTypeFromProgID("Linearlib.clsLinear"));
+                dynamic linear = Microsoft.VisualBasic.Interaction.CreateObject("Linearlib.clsLinear");
                 linear.ImportarExpedicao();
                 // Skipped when ImportarExpedicao throws. The exception reaches BaseQuebec, which
                 // records the failure.

@@ -42,7 +42,7 @@ namespace MideZo.Modules.Processamentos.WmsQuebec
 
                 // A new COM instance is created on every run. The ProgID must be registered on the
                 // host, or creation throws.
-                dynamic linear = Activator.CreateInstance(Type.GetTypeFromProgID("Linearlib.clsLinear"));
+                dynamic linear = Microsoft.VisualBasic.Interaction.CreateObject("Linearlib.clsLinear");
                 linear.ImportarRecebimento();
 
                 // Recorded only after ImportarRecebimento returns normally.
