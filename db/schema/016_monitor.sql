@@ -82,3 +82,7 @@ CREATE TABLE IF NOT EXISTS help_gman (
   version VARCHAR(50) NOT NULL DEFAULT '0',
   PRIMARY KEY (id)
 ) COLLATE='latin1_swedish_ci';
+
+-- ERP tables the monitor's jobs read (columns as the code reads them).
+-- LinearMonitorCommons.Helper.RecuperarParametro filters on controle = 0.
+ALTER TABLE parametro ADD COLUMN IF NOT EXISTS controle smallint(1) NOT NULL DEFAULT 0;

@@ -785,15 +785,15 @@ namespace MideZo.Core.Model
             mapEntidade.Add("hora_prevista_execucao", this.DataProximaExecucao.TimeOfDay, Map.TipoDadoX.time_);
             mapEntidade.Add("data_proxima_execucao", this.DataProximaExecucao,  Map.TipoDadoX.datetime_);
             mapEntidade.Add("referencia_classe", this.ReferenciaClasse,  Map.TipoDadoX.string_);
-            mapEntidade.Add("possui_erro", false,  Map.TipoDadoX.string_);
+            mapEntidade.Add("possui_erro", false,  Map.TipoDadoX.bool_);
             mapEntidade.Add("msg", "",  Map.TipoDadoX.string_);
             mapEntidade.Add("data_hora_erro", "null", Map.TipoDadoX.null_);
-            mapEntidade.Add("intervalo", this.SegundosIntervalo,  Map.TipoDadoX.string_);
-            mapEntidade.Add("habilitado", this.Habilitado,  Map.TipoDadoX.string_);
-            mapEntidade.Add("intervalo_erro", this.SegundosIntervaloErro,  Map.TipoDadoX.string_);
-            mapEntidade.Add("continuo", this.Continuo,  Map.TipoDadoX.string_);
-            mapEntidade.Add("configuravel", this.Configuravel, Map.TipoDadoX.string_);
-            mapEntidade.Add("executa_em_paralelo", this.ExecutaEmParalelo,  Map.TipoDadoX.string_);
+            mapEntidade.Add("intervalo", this.SegundosIntervalo,  Map.TipoDadoX.int_);
+            mapEntidade.Add("habilitado", this.Habilitado,  Map.TipoDadoX.bool_);
+            mapEntidade.Add("intervalo_erro", this.SegundosIntervaloErro,  Map.TipoDadoX.int_);
+            mapEntidade.Add("continuo", this.Continuo,  Map.TipoDadoX.bool_);
+            mapEntidade.Add("configuravel", this.Configuravel, Map.TipoDadoX.bool_);
+            mapEntidade.Add("executa_em_paralelo", this.ExecutaEmParalelo,  Map.TipoDadoX.bool_);
 
             mapEntidade.Salvar("monitor_processamentos");
         }

@@ -1,0 +1,97 @@
+using System;
+using System.Linq;
+using EvneNex.DB;
+using LinearMonitorCommons.Model;
+using MideZo.Core;
+using MideZo.Core.Model;
+using Xunit;
+
+namespace Linear.Tests.MideZo
+{
+    /// <summary>
+    /// The monitor's discovery and its dispatcher path (FabricaProcessamento.TentarInstanciar, then
+    /// BaseProcessamento.Executar on the monitor_processamentos row), against the local MariaDB.
+    /// The licence gates of GerenciaProcessos are not passed: jobs are tried from behind them.
+    /// </summary>
+    [Collection("MideZo monitor")]
+    public class MonitorJobsTests
+    {
+        public MonitorJobsTests()
+        {
+            Assert.True(DBHelper.CarregaConfiguracoes());
+            new FabricaGrupos().Construir();
+            new FabricaProcessamento().Construir();
+        }
+
+        private static Processamento Linha(int id) => Processamento.RecuperarProcessamentos(id).Single();
+
+        private static void Parametro(string chave, string valor) =>
+            BaseModel.ExecutaQuery($"replace into parametro (empresa, pr_chave, pr_valor) values (9999, '{chave}', '{valor}')");
+
+        /// <summary>Runs the row as the dispatcher's ExecutarPrimario does and reads it back.</summary>
+        private static Processamento Executar(int id)
+        {
+            var processamento = Linha(id);
+            var job = FabricaProcessamento.TentarInstanciar(processamento.ReferenciaClasse);
+            processamento.SetarEmExecucao();
+            job.Executar(processamento);
+            return Linha(id);
+        }
+
+        [Fact]
+        public void Descoberta_GravaCadaJobSeladoComClasseEGrupo()
+        {
+            // Every sealed job gets a row whose encrypted class name decrypts back to its type, and a
+            // link to its group.
+            var limpar = Linha(84);
+            Assert.Equal(typeof(global::MideZo.Modules.Processamentos.LimparPedidosParciais).FullName, limpar.ReferenciaClasse);
+            Assert.NotNull(FabricaProcessamento.TentarInstanciar(limpar.ReferenciaClasse));
+
+            var concilia = Linha(IdDe<global::MideZo.Modules.Processamentos.Concilia.ConciliaProcessaTransacoes>());
+            Assert.Equal(typeof(global::MideZo.Modules.Processamentos.Concilia.ConciliaProcessaTransacoes).FullName, concilia.ReferenciaClasse);
+
+            int grupo = GrupoProcessamento.Concilia.Id();
+            using (var conexao = DBHelper.ConexaoBD())
+            using (var reader = DBHelper.RecuperaReader($"select count(*) from relacao_grupo_processamento_monitor_processamento where id_processamento = {concilia.IdProcessamento} and id_grupo_processamento = {grupo}", conexao))
+            {
+                Assert.True(reader.Read());
+                Assert.True(reader.GetInt64(0) >= 1);
+            }
+            Assert.Contains(Processamento.RecuperarProcessamentos(), p => p.IdProcessamento == (int)Processamento.Lista.RenovacaoLicenca);
+        }
+
+        private static int IdDe<T>() where T : global::MideZo.Core.Modules.Processamentos.BaseProcessamento, new() => new T().Id();
+
+        [Fact]
+        public void Concilia_ComProcessadoraQuatro_ConciliaPeloServidorCom_SemErro()
+        {
+            int id = IdDe<global::MideZo.Modules.Processamentos.Concilia.ConciliaProcessaTransacoes>();
+            Parametro("CTRL_CARTOES_PROCESSADORAVAN", "4");
+            var linha = Executar(id);
+            Assert.False(linha.PossuiErro, linha.MensagemErro);
+            Assert.False(linha.EmExecucao);
+        }
+
+        [Fact]
+        public void Concilia_ComOutraProcessadora_FechaSemErroOuRegistraFalha()
+        {
+            // A gate thrown with code -987654321 counts as a finished run that keeps its message;
+            // a gate thrown without it is recorded as a failure.
+            Parametro("CTRL_CARTOES_PROCESSADORAVAN", "1");
+            try
+            {
+                var pagamento = Executar(IdDe<global::MideZo.Modules.Processamentos.Concilia.ConciliaPesquisaPagamento>());
+                Assert.False(pagamento.PossuiErro);
+                Assert.Contains("CTRL_CARTOES_PROCESSADORAVAN", pagamento.MensagemErro);
+
+                var transacoes = Executar(IdDe<global::MideZo.Modules.Processamentos.Concilia.ConciliaProcessaTransacoes>());
+                Assert.True(transacoes.PossuiErro);
+                Assert.Contains("CTRL_CARTOES_PROCESSADORAVAN", transacoes.MensagemErro);
+            }
+            finally { Parametro("CTRL_CARTOES_PROCESSADORAVAN", "4"); }
+        }
+    }
+
+    [CollectionDefinition("MideZo monitor", DisableParallelization = true)]
+    public class MonitorCollection { }
+}
