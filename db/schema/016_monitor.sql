@@ -86,3 +86,21 @@ CREATE TABLE IF NOT EXISTS help_gman (
 -- ERP tables the monitor's jobs read (columns as the code reads them).
 -- LinearMonitorCommons.Helper.RecuperarParametro filters on controle = 0.
 ALTER TABLE parametro ADD COLUMN IF NOT EXISTS controle smallint(1) NOT NULL DEFAULT 0;
+-- ProcessarRegistroEstoque (83) copies these es1 columns into the monthly diarioMMyy table.
+ALTER TABLE es1 ADD COLUMN IF NOT EXISTS es2_qatu decimal(16,3) NOT NULL DEFAULT 0;
+ALTER TABLE es1 ADD COLUMN IF NOT EXISTS es1_prcompra decimal(16,3) NOT NULL DEFAULT 0;
+ALTER TABLE es1 ADD COLUMN IF NOT EXISTS es1_prcusto decimal(16,3) NOT NULL DEFAULT 0;
+ALTER TABLE es1 ADD COLUMN IF NOT EXISTS es1_prvarejo decimal(16,3) NOT NULL DEFAULT 0;
+ALTER TABLE es1 ADD COLUMN IF NOT EXISTS es1_prcustomedio decimal(16,3) NOT NULL DEFAULT 0;
+ALTER TABLE es1 ADD COLUMN IF NOT EXISTS es1_ativo char(1) NOT NULL DEFAULT '1';
+ALTER TABLE es1 ADD COLUMN IF NOT EXISTS es1_suspenso int(1) NOT NULL DEFAULT 0;
+-- WMS Quebec jobs (28-30) mark their steps here; the row ids are StatusIntegracao.TipoAtividade.
+CREATE TABLE IF NOT EXISTS quebec_status_integracao (
+  id int NOT NULL PRIMARY KEY,
+  descricao varchar(60) NOT NULL DEFAULT '',
+  executado smallint(1) NOT NULL DEFAULT 0,
+  entidade_atual varchar(100) NOT NULL DEFAULT ''
+);
+INSERT IGNORE INTO quebec_status_integracao (id, descricao) VALUES
+  (1, 'inicio'), (2, 'selecionandoIntegracao'), (3, 'linearWmsQuebecServicesDll'), (4, 'enviadoQuebec'),
+  (5, 'importadoBancoDados'), (6, 'atualizadoFila'), (7, 'concluido');

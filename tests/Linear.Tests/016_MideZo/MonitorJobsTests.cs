@@ -90,6 +90,45 @@ namespace Linear.Tests.MideZo
             }
             finally { Parametro("CTRL_CARTOES_PROCESSADORAVAN", "4"); }
         }
+
+        private static object Valor(string sql)
+        {
+            using (var conexao = DBHelper.ConexaoBD())
+            using (var reader = DBHelper.RecuperaReader(sql, conexao))
+                return reader.Read() ? reader.GetValue(0) : null;
+        }
+
+        [Fact]
+        public void FechamentoRegistroEstoque_CopiaEs1ParaODiarioDoMes()
+        {
+            // ERP closing 83 passes the daily-closing gate with MONITOR_FECHAMENTO_DIARIO = 1 and
+            // copies each es1 row into diarioMMyy for today.
+            Parametro("MONITOR_FECHAMENTO_DIARIO", "1");
+            BaseModel.ExecutaQuery("replace into es1 (es1_cod, es1_empresa, es2_qatu, es1_prcusto) values (990161, 61, 12.5, 3.25)");
+            try
+            {
+                var linha = Executar(83);
+                Assert.False(linha.PossuiErro, linha.MensagemErro);
+                string tabela = "diario" + DateTime.Now.ToString("MMyy");
+                Assert.Equal(12.5m, Convert.ToDecimal(Valor($"select es2_qatu from {tabela} where es1_cod = 990161 and es1_empresa = 61 and data = curdate()")));
+            }
+            finally { BaseModel.ExecutaQuery("delete from es1 where es1_cod = 990161"); }
+        }
+
+        [Fact]
+        public void WmsQuebec_Exportar_ChamaOServidorComEMarcaConcluido()
+        {
+            int id = IdDe<global::MideZo.Modules.Processamentos.WmsQuebec.WmsQuebecExportar>();
+            Parametro("WMS_INTEGRACAO_EXTERNA", "1");
+            BaseModel.ExecutaQuery("update quebec_status_integracao set executado = 0");
+            var linha = Executar(id);
+            Assert.False(linha.PossuiErro, linha.MensagemErro);
+            Assert.Equal(1, Convert.ToInt32(Valor("select executado from quebec_status_integracao where id = 7")));
+
+            Parametro("WMS_INTEGRACAO_EXTERNA", "0");
+            try { Assert.True(Executar(id).PossuiErro); }
+            finally { Parametro("WMS_INTEGRACAO_EXTERNA", "1"); }
+        }
     }
 
     [CollectionDefinition("MideZo monitor", DisableParallelization = true)]
