@@ -69,10 +69,10 @@ namespace EvneNex.Model
         private static string GetVersionFromRegistry()
         {
             string strVersaoDotNet = "";
-            // An empty machine name opens the local machine's hive.
-            using (RegistryKey ndpKey = RegistryKey.OpenRemoteBaseKey(RegistryHive.LocalMachine, "").OpenSubKey("SOFTWARE\\Microsoft\\NET Framework Setup\\NDP\\"))
+            // The local machine hive; on Mono the key is absent and no version is listed.
+            using (RegistryKey ndpKey = Registry.LocalMachine.OpenSubKey("SOFTWARE\\Microsoft\\NET Framework Setup\\NDP\\"))
             {
-                foreach (string strVersionKeyName in ndpKey.GetSubKeyNames())
+                foreach (string strVersionKeyName in ndpKey?.GetSubKeyNames() ?? new string[0])
                 {
                     if (strVersionKeyName.StartsWith("v"))
                     {
