@@ -46,6 +46,7 @@ namespace CydeRo
             // tabNFCe
             // 
             this.tabNFCe.Controls.Add(this.grpFiltros);
+            this.tabNFCe.Controls.Add(this.groupBox1);
             this.tabNFCe.UseVisualStyleBackColor = true;
             this.tabNFCe.Location = new System.Drawing.Point(4, 22);
             this.tabNFCe.Name = "tabNFCe";
