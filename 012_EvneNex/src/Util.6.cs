@@ -530,6 +530,16 @@ namespace EvneNex
             }
         }
 
+        /// <summary>
+        /// The same document without its xml declaration node.
+        /// </summary>
+        public static XmlDocument RemoveXMLDeclaration(XmlDocument xmlDoc)
+        {
+            if (xmlDoc?.FirstChild is XmlDeclaration declaracao)
+                xmlDoc.RemoveChild(declaracao);
+            return xmlDoc;
+        }
+
         public static string RemoveXMLDeclaration(string strXML)
         {
 
