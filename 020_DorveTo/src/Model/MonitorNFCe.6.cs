@@ -100,7 +100,7 @@ namespace DorveTo.Model
                             XmlNFCe3.Load(sFile);
                             ProcessamentosNFCe ProcessaNFCe3 = new ProcessamentosNFCe();
 
-                            ProcessaNFCe3.Processar_NFCe(RemoveXMLDeclaration(XmlNFCe3.InnerXml), TipoXML.Pendente, nota.lNRV, Convert.ToInt32(nota.nLojaNFCe), Convert.ToInt32(nota.nCaixa), nota.strDataRec, "00", true);
+                            ProcessaNFCe3.Processar_NFCe(RemoveXMLDeclaration(XmlNFCe3.InnerXml), ProcessamentosNFCe.TipoXML.Pendente, nota.lNRV, Convert.ToInt32(nota.nLojaNFCe), Convert.ToInt32(nota.nCaixa), nota.strDataRec, "00", true);
                         }
                     }
                 }
@@ -299,7 +299,7 @@ namespace DorveTo.Model
                                 // The store number is the folder name after "LJ", so "LJ007" gives
                                 // 7. The register is read by Right(f2.Name, 3) from the
                                 // three-digit suffix written as ToString("000").
-                                ProcessaNFCe.Processar_NFCe(xDoc.InnerXml, TipoXML.Pendente, lNRV, Convert.ToInt32(d1.Name.Substring(2)), Convert.ToInt32(Right(f2.Name, 3)), "", "00", true);
+                                ProcessaNFCe.Processar_NFCe(xDoc.InnerXml, ProcessamentosNFCe.TipoXML.Pendente, lNRV, Convert.ToInt32(d1.Name.Substring(2)), Convert.ToInt32(EvneNex.Util.Right(f2.Name, 3)), "", "00", true);
 
                                 // The file is deleted only after Processar_NFCe has returned
                                 // without throwing.

@@ -85,8 +85,8 @@ namespace DorveTo.Model
             {
                 var retorno = "";
 
-                var result = (sefazService.wsInutNFCe(empresa, out TopWsResponseDto<retInutNFe> response, modelo: "65",
-                    serie: dadosTX.SerieNFCe, dadosTX.Data.ToString("yy"), dadosTX.NumINI.ToString(),
+                var result = (sefazService.wsInutNFCe(empresa, out TopWsResponseDto<retInutNFe> response, "65",
+                    dadosTX.SerieNFCe, dadosTX.Data.ToString("yy"), dadosTX.NumINI.ToString(),
                     dadosTX.NumFIM.ToString(), dadosTX.MotivoInut, layoutNFCe));
                 // When the authority call fails, the response is returned without any file or
                 // database work.

@@ -162,7 +162,7 @@ namespace DorveTo.Controllers.ConcentradorNet
         [SwaggerResponse(HttpStatusCode.OK, "Atualiza a tabela com erros do processo.", typeof(bool))]
         public HttpResponseMessage AtualizaStatusArquivos(int tipoDiretorio)
         {
-            EnumTipoDiretorio tipo = tipoDiretorio == 0 ? EnumTipoDiretorio.Recepcao : EnumTipoDiretorio.Envio;
+            EnumTipoDiretorio tipo = tipoDiretorio == 0 ? EnumTipoDiretorio.Recepcao : EnumTipoDiretorio.Transmissao;
             var json = Request.Content.ReadAsStringAsync().Result;
             IList<MIntegracaoArquivoItem> lista = JsonConvert.DeserializeObject<IList<MIntegracaoArquivoItem>>(json);
             return PrepararResult(() => _integracaoArquivoController.AtualizaStatusArquivos(lista, tipo));

@@ -45,7 +45,7 @@ namespace DorveTo.Model.Processamentos
                 }
 
 
-                if (GravarWSArqs(typeof(XMLPendenteBDMysql), TipoXML.retInutNFe, _xmlDoc, _strXML, _objXML, _arquivo, ref _wsArqs, _codigo_modelo, ref _erros))
+                if (GravarWSArqs(TipoXML.retInutNFe, _xmlDoc, _strXML, _objXML, _arquivo, ref _wsArqs, _codigo_modelo, ref _erros))
                 {
                     // Runs only after a successful save; Data must hold a value.
                     _processarNFCe.Processar_NFCe(_strXML, ProcessamentosNFCe.TipoXML.retInutNFe, _wsArqs.Rv, _wsArqs.Loja, _wsArqs.Caixa, _wsArqs.Data.Value.ToString("yyyy-MM-dd"), _codigo_modelo);

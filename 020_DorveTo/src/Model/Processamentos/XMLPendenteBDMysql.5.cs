@@ -46,7 +46,7 @@ namespace DorveTo.Model.Processamentos
                 }
                 // The record is stored first. If storing fails, the method returns false and the
                 // invoice is not handed on.
-                if (!GravarWSArqs(typeof(XMLPendenteBDMysql), EvneNex.Model.TipoXML.Denegado, _xmlDoc, _strXML, _objXML, _arquivo, ref _wsArqs, tipoNF, ref _erros))
+                if (!GravarWSArqs(EvneNex.Model.TipoXML.Denegado, _xmlDoc, _strXML, _objXML, _arquivo, ref _wsArqs, tipoNF, ref _erros))
                 {
                     return false;
                 }
