@@ -131,7 +131,7 @@ namespace DorveTo.Model
 
                 // The DNS lookup and the DLL version are only produced for ParametroConsulta "1";
                 // any other value reports internet "false" and an empty version.
-                if (Consulta.ParametroConsulta == "1")
+                if (Convert.ToString(Consulta.ParametroConsulta) == "1")
                 {
                     blninternet = IsConectedToHost(new Uri("http://www.google.com"));
                 }
@@ -156,7 +156,7 @@ namespace DorveTo.Model
                 // Dictionary.Add throws on a duplicate key, so data must not already contain any
                 // of these keys or the call ends in the catch and returns false.
                 data.Add("status", "OK");
-                if (Consulta.ParametroConsulta == "1")
+                if (Convert.ToString(Consulta.ParametroConsulta) == "1")
                 {
                     data.Add("internet", blninternet.ToString());
                     data.Add("VersaoVelleTo", clsNFCe_.VersaoDLL());
@@ -199,7 +199,7 @@ namespace DorveTo.Model
 
             try
             {
-                if (Consulta.ParametroConsulta == "1")
+                if (Convert.ToString(Consulta.ParametroConsulta) == "1")
                 {
                     // A failure here reaches the outer catch, which logs it and returns empty
                     // data/hora/datetime with false.
@@ -236,7 +236,7 @@ namespace DorveTo.Model
                 }
 
                 // A ParametroConsulta other than "1" or "2" adds no keys and returns true.
-                if (Consulta.ParametroConsulta == "2")
+                if (Convert.ToString(Consulta.ParametroConsulta) == "2")
                 {
                     dtOferta = ExecutaQueryDT("select CURRENT_DATE() as dataserv, CURRENT_TIME() as horaserv");
 
