@@ -34,7 +34,7 @@ namespace DorveTo.Model
         /// directory the type initializer fails and every member of clsGeral throws
         /// TypeInitializationException, not just RecuperaVersaoAPI.
         /// </summary>
-        private static AssemblyName assemblyname = Assembly.LoadFile(AppDomain.CurrentDomain.BaseDirectory + "DorveTo.exe").GetName();
+        private static AssemblyName assemblyname = Assembly.LoadFile(System.IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "DorveTo.exe")).GetName();
         public static Dictionary<int, clsToken> token = null;
 
         public static int QtdMaxRejeicoes = 10;
