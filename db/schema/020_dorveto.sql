@@ -131,3 +131,8 @@ CREATE TABLE IF NOT EXISTS Integracao_Logs (
   id_origem varchar(25) NOT NULL DEFAULT '', url varchar(255) NOT NULL DEFAULT '', retorno longtext, payload longtext,
   status int(1) NOT NULL DEFAULT 0, PRIMARY KEY (id)
 );
+
+-- GET api/Sgr/Carga/Data/{cnpj}: the date of the last SGR load per company
+CREATE TABLE IF NOT EXISTS carga_sgr (
+  empresa varchar(20) NOT NULL DEFAULT '', data_exportacao datetime NULL, PRIMARY KEY (empresa)
+);
