@@ -1,0 +1,165 @@
+using System;
+using System.Collections.Generic;
+using System.Linq;
+using System.Net;
+using System.Net.Http;
+using System.Web.Http;
+using DorveTo.Controllers;
+using DorveTo.Controllers.Scudra;
+using DorveTo.Model;
+using DorveTo.Model.Scudra;
+using EvneNex.DB;
+using Xunit;
+
+namespace Linear.Tests.DorveToRotas
+{
+    /// <summary>
+    /// PDV query routes of the WSLinear API through their controllers, on rows seeded in the local
+    /// MariaDB (each test uses its own keys).
+    /// </summary>
+    public class RotasConsultasTests
+    {
+        private static void Executa(string sql, params (string nome, object valor)[] parametros)
+        {
+            using (var conexao = DBHelper.ConexaoBD(BancoConexao.velrivel))
+            using (var comando = conexao.CreateCommand())
+            {
+                comando.CommandText = sql;
+                foreach (var p in parametros)
+                {
+                    var par = comando.CreateParameter();
+                    par.ParameterName = p.nome;
+                    par.Value = p.valor;
+                    comando.Parameters.Add(par);
+                }
+                comando.ExecuteNonQuery();
+            }
+        }
+
+        private static object Valor(string sql, params (string nome, object valor)[] parametros)
+        {
+            using (var conexao = DBHelper.ConexaoBD(BancoConexao.velrivel))
+            using (var comando = conexao.CreateCommand())
+            {
+                comando.CommandText = sql;
+                foreach (var p in parametros)
+                {
+                    var par = comando.CreateParameter();
+                    par.ParameterName = p.nome;
+                    par.Value = p.valor;
+                    comando.Parameters.Add(par);
+                }
+                return comando.ExecuteScalar();
+            }
+        }
+
+        private static T Controlador<T>(T controlador) where T : ApiController
+        {
+            controlador.Request = new HttpRequestMessage();
+            controlador.Configuration = new HttpConfiguration();
+            return controlador;
+        }
+
+        [Fact]
+        public void ConsultasSG_DespachaPeloTipoDeArquivo()
+        {
+            var controlador = Controlador(new ConsultasSGController());
+
+            // WS_DATAHORA option "2" answers the database server's date and time
+            var dataHora = controlador.upload(new ConsultasSGController.DadosConsulta
+            { Caixa = "1", Loja = "921", TipoArquivo = "WS_DATAHORA", ParametroConsulta = new string(new[] { '2' }) });
+            // WS_STATUSOPERACIONAL records the checkout's heartbeat
+            Executa("delete from wslinear_cxlive where loja = 921");
+            Executa("replace into parametro (empresa, pr_chave, pr_valor) values (9999, 'PDV_NFCE_TIPO_AMBIENTE', '2')");
+            var status = controlador.upload(new ConsultasSGController.DadosConsulta
+            { Caixa = "3", Loja = "921", TipoArquivo = "WS_STATUSOPERACIONAL", IpCaixa = "127.0.0.1", ParametroConsulta = "0", dataContigenciaAuto = "15" });
+            // an unknown kind adds nothing
+            var desconhecido = controlador.upload(new ConsultasSGController.DadosConsulta
+            { Caixa = "1", Loja = "921", TipoArquivo = "NAO_EXISTE", ParametroConsulta = "" });
+
+            var hoje = Convert.ToDateTime(Valor("select current_date()"));
+            Assert.Equal(hoje.ToShortDateString(), dataHora["data"]);
+            Assert.StartsWith(hoje.ToShortDateString() + " ", (string)dataHora["datetime"]);
+            Assert.Equal("OK", status["status"]);
+            Assert.Equal("false", status["internet"]);
+            Assert.Equal("127.0.0.1", Valor("select IpCaixa from wslinear_cxlive where loja = 921 and caixa = 3"));
+            Assert.Empty(desconhecido);
+        }
+
+        [Fact]
+        public void TitulosCliente_ListaOsTitulosEmAbertoDoClienteComMultaDosVencidos()
+        {
+            Executa("delete from fn1 where cg1_cod = 920001");
+            Executa("delete from parametro where pr_chave in ('FIN_MULTA','FIN_VALOR_MULTA','FIN_TIPO_MULTA','FIN_CARENCIA','FIN_JUROS')");
+            // one open title past due, one open title ahead, one already paid
+            Executa("insert into fn1 (fn1_num, fn1_empresa, cg1_cod, fn1_doc, fn1_tipo, fn1_parc, fn1_emissao, fn1_venc, fn1_vencreal, fn1_valor) values " +
+                    "(9200011, 1, 920001, 'DOC-A', '1', 1, '2025-01-01', '2025-02-01', '2025-02-01', 100), " +
+                    "(9200012, 1, 920001, 'DOC-B', '1', 2, '2025-01-01', '2099-02-01', '2099-02-01', 50), " +
+                    "(9200013, 1, 920001, 'DOC-C', '1', 3, '2025-01-01', '2025-03-01', '2025-03-01', 70)");
+            Executa("update fn1 set fn1_dtbaixa = '2025-03-01' where fn1_num = 9200013");
+
+            var titulos = Controlador(new TitulosClienteController()).Get(920001L);
+
+            Assert.Equal(new[] { "DOC-A", "DOC-B" }, titulos.Select(t => t.fn1_doc).ToArray());
+            Assert.Equal(1, titulos[0].vencido);
+            Assert.Equal(0, titulos[1].vencido);
+            Assert.Equal(100, titulos[0].liquido);
+            Assert.Equal(50, titulos[1].liquido);
+        }
+
+        [Fact]
+        public void ConsultaPedido_ListaPedidosAbertosDaFilialComONumeroDoDavOuPreVenda()
+        {
+            Executa("delete from pv1 where pv1_empresa = 922");
+            Executa("replace into cg1 (cg1_cod, cg1_nome, cg1_cgc) values (922001, 'CLIENTE 922', '')");
+            Executa("replace into fn4 (fn4_cod, fn4_desc) values (922, 'A VISTA 922')");
+            Executa("insert into pv1 (pv1_cod, pv1_empresa, pv1_prevenda, pv1_dav, pv1_tipo, pv1_status, pv1_data, pv1_dtentrega, pv1_total, cg1_cod, fn4_cod) values " +
+                    "(1200, 922, 57, 0, 0, 'Aberto', '2025-07-10', '2025-07-11', 12.5, 922001, 922), " +
+                    "(1201, 922, 0, 0, 1, 'Aberto', '2025-07-10', '2025-07-11', 9, 922001, 922), " +
+                    "(1202, 922, 0, 0, 0, 'Fechado', '2025-07-10', '2025-07-11', 9, 922001, 922)");
+
+            var pedidos = Controlador(new ConsultaPedidoController()).Get(922, "2025-07-01");
+
+            var pedido = Assert.Single(pedidos);
+            Assert.Equal(57, pedido.pv1_cod);
+            Assert.Equal("PRE.V", pedido.tipo);
+            Assert.Equal("A VISTA 922", pedido.fn4_desc);
+            Assert.StartsWith("CLIENTE 922", pedido.cliente);
+        }
+
+        [Fact]
+        public void LogErro_GravaOsErrosEnviadosPeloPdv()
+        {
+            Executa("delete from logerro where nomecomputador = 'PDV-TESTE-021'");
+
+            var gravados = Controlador(new LogErroController()).upload(new List<LogErro>
+            {
+                new LogErro { numero = "91", descricao = "Falha 021", linha = 12, modulo = "Venda", rotina = "Fechar", usuario = 3,
+                              data = "07/07/2025", hora = "10:00:00", nomecomputador = "PDV-TESTE-021", versao = "1.0", obs = "" }
+            });
+
+            Assert.Single(gravados);
+            Assert.Equal("Falha 021", Valor("select descricao from logerro where nomecomputador = 'PDV-TESTE-021'"));
+        }
+
+        [Fact]
+        public void Scudra_ExcluiPedidoPendente_RecusaBaixadoEDesconhecido()
+        {
+            Executa("delete from cm11 where cm11_num in (923001, 923002)");
+            Executa("delete from cm11a where cm11_num in (923001, 923002)");
+            Executa("insert into cm11 (cm11_num, cm11_empresa) values (923001, 1), (923002, 1)");
+            Executa("insert into cm11a (cm11_num, cm11_empresa, cm11_item, es1_cod) values (923001, 1, 1, 5)");
+            Executa("update cm11 set cmd_num = 'Baixado' where cm11_num = 923002");
+
+            var excluido = Controlador(new PedidoController()).Delete(923001);
+            var baixado = Controlador(new PedidoController()).Delete(923002);
+            var desconhecido = Controlador(new PedidoController()).Delete(923999);
+
+            Assert.Equal(HttpStatusCode.OK, excluido.StatusCode);
+            Assert.Equal(0L, Convert.ToInt64(Valor("select count(*) from cm11a where cm11_num = 923001")));
+            Assert.Equal(0L, Convert.ToInt64(Valor("select count(*) from cm11 where cm11_num = 923001")));
+            Assert.Equal(HttpStatusCode.BadRequest, baixado.StatusCode);
+            Assert.Equal(HttpStatusCode.NotFound, desconhecido.StatusCode);
+        }
+    }
+}
