@@ -54,3 +54,11 @@ ALTER TABLE pv1 ADD COLUMN IF NOT EXISTS pv1_obs varchar(255) NOT NULL DEFAULT '
 ALTER TABLE pv1 ADD COLUMN IF NOT EXISTS cg1_cod bigint NOT NULL DEFAULT 0;
 ALTER TABLE pv1 ADD COLUMN IF NOT EXISTS fn4_cod int NOT NULL DEFAULT 0;
 ALTER TABLE empresa ADD COLUMN IF NOT EXISTS emp_id varchar(20) NOT NULL DEFAULT '';
+
+-- PDV log requests (api/PdvLogs): columns the monitor's migration adds (016 Scripts)
+ALTER TABLE wslinear_processamento ADD COLUMN IF NOT EXISTS pdv_logs_procs varchar(150) NULL DEFAULT '';
+ALTER TABLE wslinear_processamento ADD COLUMN IF NOT EXISTS email_destinatario varchar(200) NULL DEFAULT '';
+
+-- collector import (api/importacaocoletor): the column order is the one the grouped insert fills
+CREATE TABLE IF NOT EXISTS coletor_produto (codigo bigint NOT NULL DEFAULT 0, codBarra varchar(20) NOT NULL DEFAULT '', Quantidade decimal(16,3) NOT NULL DEFAULT 0, valor decimal(16,4) NOT NULL DEFAULT 0, Usuario int NOT NULL DEFAULT 0, DataDigitacao datetime NULL, Filial int NOT NULL DEFAULT 0, Importado int NOT NULL DEFAULT 0, motivocoleta_id int NOT NULL DEFAULT 0, es1_cod bigint NOT NULL DEFAULT 0, id int NOT NULL AUTO_INCREMENT, PRIMARY KEY (id));
+CREATE TABLE IF NOT EXISTS st_motivocoleta (tab_cod int NOT NULL AUTO_INCREMENT, tab_desc varchar(60) NOT NULL DEFAULT '', tab_exibegiro int NOT NULL DEFAULT 0, PRIMARY KEY (tab_cod));
