@@ -139,9 +139,9 @@ namespace DorveTo.Controllers.Integracoes.MercaFácil
         [HttpPost]
         [Route("iniciar/{loja}/{versaoPdv}/{caixa}/{rv}")]
         [SwaggerResponse(HttpStatusCode.OK, "Iniciar Transacao", typeof(MensageriaResponse))]
-        public HttpResponseMessage Start([FromBody] Cliente cliente, int loja, string versaoPdv, string caixa, string rv)
+        public async Task<HttpResponseMessage> Start([FromBody] Cliente cliente, int loja, string versaoPdv, string caixa, string rv)
         {
-            return PrepararResult(async () => await new MercaFacilTransacoesService(loja).StartTransaction(loja, versaoPdv, cliente, caixa, rv));
+            return await PrepararResultAsync(() => new MercaFacilTransacoesService(loja).StartTransaction(loja, versaoPdv, cliente, caixa, rv));
         }
 
 
