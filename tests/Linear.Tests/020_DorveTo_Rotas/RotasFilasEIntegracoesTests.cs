@@ -1,0 +1,93 @@
+using System;
+using System.Collections.Generic;
+using System.Linq;
+using System.Net;
+using System.Net.Http;
+using System.Text;
+using System.Web.Http;
+using DorveTo.Controllers.ConcentradorNet;
+using DorveTo.Controllers.Integracoes.MercaFácil;
+using DorveTo.Controllers.PrinterNet;
+using Linear.Tests.ZenriVanIntegracoes;
+using Newtonsoft.Json.Linq;
+using Xunit;
+
+namespace Linear.Tests.DorveToRotas
+{
+    /// <summary>
+    /// Label and report printing queues and the Mercafacil transactions of the WSLinear API,
+    /// through their controllers; the integration's host is a 127.0.0.1 listener named in its
+    /// `integracao` row.
+    /// </summary>
+    public class RotasFilasEIntegracoesTests
+    {
+        private static T Controlador<T>(T controlador, HttpContent corpo = null) where T : ApiController
+        {
+            controlador.Request = new HttpRequestMessage { Content = corpo };
+            controlador.Configuration = new HttpConfiguration();
+            return controlador;
+        }
+
+        private static long Id(string sql) => Convert.ToInt64(Banco.Ler(sql).Single().Values.First());
+
+        [Fact]
+        public void FilaEtiquetas_ListaMarcaImpressaEExclui()
+        {
+            Banco.Executar("delete from filaetiquetas where filial = 926");
+            Banco.Executar("replace into es1p (es1_cod, es1_desc) values (926001, 'PRODUTO 926')");
+            Banco.Executar("insert into filaetiquetas (es1_cod, filial, texto, datahoralog, impressora) values (926001, 926, 'A', now(), 1), (926001, 926, 'B', now(), 1)");
+            long primeira = Id("select min(id) from filaetiquetas where filial = 926");
+            long segunda = Id("select max(id) from filaetiquetas where filial = 926");
+
+            var fila = Controlador(new EtiquetaController()).GetFilaImpressao("and a.filial = 926");
+            var marcada = Controlador(new EtiquetaController(), new StringContent("[" + primeira + "]", Encoding.UTF8, "application/json")).PostImpresso();
+            var excluida = Controlador(new EtiquetaController()).ExcluirEtiquetas(segunda.ToString());
+
+            Assert.Equal(HttpStatusCode.OK, fila.StatusCode);
+            var itens = JArray.Parse(fila.Content.ReadAsStringAsync().Result);
+            Assert.Equal(2, itens.Count);
+            Assert.All(itens, i => Assert.Equal("PRODUTO 926", (string)i["Es1_Desc"]));
+            Assert.True(bool.Parse(marcada.Content.ReadAsStringAsync().Result));
+            Assert.True(bool.Parse(excluida.Content.ReadAsStringAsync().Result));
+            var restantes = Banco.Ler("select id, impresso from filaetiquetas where filial = 926");
+            var restante = Assert.Single(restantes);
+            Assert.Equal(primeira, Convert.ToInt64(restante["id"]));
+            Assert.Equal(1, Convert.ToInt32(restante["impresso"]));
+        }
+
+        [Fact]
+        public void FilaRelatorios_ListaEAtualizaOStatusDaImpressao()
+        {
+            Banco.Executar("delete from filarelatorios where impressora = 'IMP-927'");
+            Banco.Executar("insert into filarelatorios (datahoralog, impressora, nomearquivo, arquivo) values (now(), 'IMP-927', 'rel927.pdf', 'PDF')");
+            long id = Id("select id from filarelatorios where impressora = 'IMP-927'");
+
+            var fila = Controlador(new ImpressaoRelatorioController()).GetFilaImpresao("a.impressora = 'IMP-927'");
+            var atualizada = Controlador(new ImpressaoRelatorioController()).PutStatusImpressao(id.ToString(), "2");
+
+            var itens = JArray.Parse(fila.Content.ReadAsStringAsync().Result);
+            Assert.Equal("rel927.pdf", (string)Assert.Single(itens)["NomeArquivo"]);
+            Assert.True(bool.Parse(atualizada.Content.ReadAsStringAsync().Result));
+            Assert.Equal(2, Convert.ToInt32(Banco.Ler("select statusimpressao from filarelatorios where id = @id", ("@id", id)).Single()["statusimpressao"]));
+        }
+
+        [Fact]
+        public void Mercafacil_IniciarTransacao_RespondeOsDadosDaTransacao()
+        {
+            const int filial = 928;
+            using (var servidor = new ServidorLocal("{\"transaction_id\":\"mf-928\",\"should_display_message\":true}"))
+            {
+                Banco.Integracao("MERCAFACIL", filial, "2.2", servidor.BaseUrl, "", "token-928");
+
+                var resposta = Controlador(new MercaFacilTransacoesController(null, null))
+                    .Start(new ZenriVan.Models.Mercafacil.Cliente { Cpf = "12345678909", Telefone = "11999990000" }, filial, "3.1", "007", "000928").Result;
+
+                Assert.Equal(HttpStatusCode.OK, resposta.StatusCode);
+                var corpo = JObject.Parse(resposta.Content.ReadAsStringAsync().Result);
+                Assert.Equal("mf-928", (string)corpo["transaction_id"]);
+                Assert.True((bool)corpo["should_display_message"]);
+                Assert.Equal("/api/v2.2/transaction/start", Assert.Single(servidor.Recebidas).Caminho);
+            }
+        }
+    }
+}
