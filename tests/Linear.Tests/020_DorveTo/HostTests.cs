@@ -2,6 +2,8 @@ using System;
 using System.Net;
 using System.Net.Http;
 using System.Net.Sockets;
+using System.Text;
+using EvneNex.DB;
 using Microsoft.Owin.Hosting;
 using Newtonsoft.Json.Linq;
 using Xunit;
@@ -37,6 +39,22 @@ namespace Linear.Tests.DorveToApi
                 Assert.Equal(EvneNex.Repositorio.Ini.NomeBanco, (string)json["nomeBanco"]);
                 Assert.True((double)json["horasEmExecucao"] >= 0);
             }
+        }
+
+        [Fact]
+        public void VendasDesconto_GravaPeloServicoDoContainerNaTabelaDoMesDaLoja()
+        {
+            int porta = PortaLivre();
+            int rv = new Random().Next(100000, 999999);
+            string corpo = "{\"loja\":97,\"rv\":" + rv + ",\"nitem\":1,\"data\":\"2019-01-15T10:00:00\",\"caixa\":\"001\",\"cod_prod\":1001," +
+                           "\"valor\":1.5,\"serie\":\"1\",\"codbarra\":\"789\",\"codigo_desconto_integracao\":\"\"}";
+            using (WebApp.Start<DorveTo.Startup>(new StartOptions { Urls = { $"http://127.0.0.1:{porta}/" } }))
+            using (var http = new HttpClient())
+            {
+                var resposta = http.PostAsync($"http://127.0.0.1:{porta}/api/Vendas/desconto", new StringContent(corpo, Encoding.UTF8, "application/json")).Result;
+                Assert.True(resposta.StatusCode == HttpStatusCode.OK, resposta.Content.ReadAsStringAsync().Result);
+            }
+            Assert.Equal("1", DBHelper.LerNome("log097descontos0119", "rv = " + rv, "count(*)", "C"));
         }
     }
 }
