@@ -5,6 +5,9 @@ using System.Net.Http;
 using System.Web.Http;
 using DorveTo.Controllers.Integracoes;
 using DorveTo.Controllers.NFCe;
+using DorveTo.Controllers.Scudra;
+using DorveTo.Model.Scudra;
+using System.Collections.Generic;
 using DorveTo.Model.Integracoes;
 using DorveTo.Model.Seguranca;
 using DorveTo.Seguranca.Controllers;
@@ -109,6 +112,35 @@ namespace Linear.Tests.DorveToApi
             long id = (long)JObject.Parse(aceito.Content.ReadAsStringAsync().Result)["id_transaction"];
             Assert.Equal(1, Conta("select count(*) from integracao_logs where id = @i and nome_integracao = 'TESTE020' and retorno = 'timeout'", ("@i", id)));
             Assert.Equal(HttpStatusCode.NotAcceptable, recusado.StatusCode);
+        }
+
+        [Fact]
+        public void Scudra_GravaPedidoDeCompraComItensPrecificados_EExcluiPeloNumero()
+        {
+            long numero = new Random().Next(800000, 899999);
+            var pedido = new PedidoCompraScudra
+            {
+                BillingDate = "2025-07-10", BillingDays = 5, BuyerId = 3, CreatedOn = "2025-07-10T09:00:00", FormOfPaymentId = 2,
+                SupplierId = 44, DeliveryType = "unified", Transfers = new List<Transfer>(),
+                ItemUnitPriceMap = new List<ItemUnitPriceMap> { new ItemUnitPriceMap { Sku = 1001, UnitPrice = 2.5m } },
+                Deliveries = new List<Delivery> { new Delivery { OrderId = numero, RecipientId = 1, Items = new List<Item> { new Item { Sku = 1001, Quant = 4 } } } }
+            };
+
+            // The ERP writes decimals as the store's machine does (pt-BR regional settings).
+            var cultura = System.Threading.Thread.CurrentThread.CurrentCulture;
+            System.Threading.Thread.CurrentThread.CurrentCulture = new System.Globalization.CultureInfo("pt-BR");
+            HttpResponseMessage gravado;
+            try { gravado = Controlador(new OperacaoController()).Put(pedido).ExecuteAsync(default).Result; }
+            finally { System.Threading.Thread.CurrentThread.CurrentCulture = cultura; }
+
+            Assert.Equal(HttpStatusCode.Created, gravado.StatusCode);
+            Assert.Equal(1, Conta("select count(*) from cm11 where cm11_num = @n and cm11_empresa = 1 and cg2_cod = 44 and cm11_total = 10 and cm11_dtfat = '2025-07-15'", ("@n", numero)));
+            Assert.Equal(1, Conta("select count(*) from cm11a where cm11_num = @n and es1_cod = 1001 and cm11_quant = 4 and cm11_prcompra = 2.5", ("@n", numero)));
+
+            var excluido = Controlador(new PedidoController()).Delete((int)numero);
+
+            Assert.Equal(HttpStatusCode.OK, excluido.StatusCode);
+            Assert.Equal(0, Conta("select count(*) from cm11 where cm11_num = @n", ("@n", numero)) + Conta("select count(*) from cm11a where cm11_num = @n", ("@n", numero)));
         }
     }
 }
