@@ -1,4 +1,3 @@
-using System.Xml;
 using System.Xml.Serialization;
 using LinearEstruturaXML.NFE.BaseNF.Informacoes;
 using LinearEstruturaXML.NFE.BaseNF.Protocolo;
@@ -11,18 +10,6 @@ namespace LinearEstruturaXML.NFE.BaseNF
     public class NFe
     {
         public infNFe infNFe { get; set; }
-        public infNFeSupl infNFeSupl { get; set; }
-
-        [XmlAnyElement("Signature", Namespace = "http://www.w3.org/2000/09/xmldsig#")]
-        public XmlElement Signature { get; set; }
-    }
-
-    /// <summary>Informações suplementares da NFC-e (QR-Code).</summary>
-    [XmlType(Namespace = "http://www.portalfiscal.inf.br/nfe")]
-    public class infNFeSupl
-    {
-        public string qrCode { get; set; }
-        public string urlChave { get; set; }
     }
 
     /// <summary>NF-e processada: a nota com o seu protocolo de autorização.</summary>

@@ -1,5 +1,4 @@
 using System.Collections.Generic;
-using System.Xml;
 using System.Xml.Serialization;
 using LinearEstruturaXML.Model.SatFiscal.BaseCFe.Informacoes.Detalhes;
 
@@ -17,17 +16,10 @@ namespace LinearEstruturaXML.Model.SatFiscal.BaseCFe
     public class CFe
     {
         public infCFe infCFe { get; set; }
-
-        [XmlAnyElement("Signature", Namespace = "http://www.w3.org/2000/09/xmldsig#")]
-        public XmlElement Signature { get; set; }
     }
 
     public class infCFe
     {
-        [XmlAttribute]
-        public string versaoSB { get; set; }
-        [XmlAttribute]
-        public string versaoDadosEnt { get; set; }
         [XmlAttribute]
         public string versao { get; set; }
         [XmlAttribute]
@@ -47,9 +39,6 @@ namespace LinearEstruturaXML.Model.SatFiscal.BaseCFe
     public class CFeCanc
     {
         public infCFeCanc infCFe { get; set; }
-
-        [XmlAnyElement("Signature", Namespace = "http://www.w3.org/2000/09/xmldsig#")]
-        public XmlElement Signature { get; set; }
     }
 
     public class infCFeCanc
@@ -61,32 +50,19 @@ namespace LinearEstruturaXML.Model.SatFiscal.BaseCFe
 
         public ide ide { get; set; }
         public emit emit { get; set; }
-        public totalCanc total { get; set; }
     }
 
     public class ide
     {
-        public string cUF { get; set; }
-        public string cNF { get; set; }
         public string mod { get; set; }
         public string nserieSAT { get; set; }
         public string nCFe { get; set; }
         public string dEmi { get; set; }
-        public string hEmi { get; set; }
-        public string cDV { get; set; }
-        public string tpAmb { get; set; }
-        public string CNPJ { get; set; }
-        public string signAC { get; set; }
-        public string assinaturaQRCODE { get; set; }
-        public string numeroCaixa { get; set; }
     }
 
     public class emit
     {
         public string CNPJ { get; set; }
-        public string xNome { get; set; }
-        public string xFant { get; set; }
-        public string IE { get; set; }
     }
 
     public class total
@@ -97,11 +73,6 @@ namespace LinearEstruturaXML.Model.SatFiscal.BaseCFe
         public decimal vNFTot { get; set; }
     }
 
-    public class totalCanc
-    {
-        public decimal vCFe { get; set; }
-    }
-
     public class ICMSTot
     {
         public decimal vICMS { get; set; }
@@ -109,8 +80,6 @@ namespace LinearEstruturaXML.Model.SatFiscal.BaseCFe
         public decimal vDesc { get; set; }
         public decimal vPIS { get; set; }
         public decimal vCOFINS { get; set; }
-        public decimal vPISST { get; set; }
-        public decimal vCOFINSST { get; set; }
         public decimal vOutro { get; set; }
     }
 

@@ -23,7 +23,6 @@ namespace LinearEstruturaXML.NFE.BaseNF.Informacoes
         public List<det> det { get; set; }
 
         public total total { get; set; }
-        public transp transp { get; set; }
         public pag pag { get; set; }
         public infAdic infAdic { get; set; }
     }
@@ -31,39 +30,19 @@ namespace LinearEstruturaXML.NFE.BaseNF.Informacoes
     [XmlType(Namespace = "http://www.portalfiscal.inf.br/nfe")]
     public class ide
     {
-        public string cUF { get; set; }
-        public string cNF { get; set; }
-        public string natOp { get; set; }
         public string mod { get; set; }
         public string serie { get; set; }
         public string nNF { get; set; }
         public string dhEmi { get; set; }
         public string dEmi { get; set; }
-        public string tpNF { get; set; }
-        public string idDest { get; set; }
-        public string cMunFG { get; set; }
-        public string tpImp { get; set; }
         public string tpEmis { get; set; }
-        public string cDV { get; set; }
-        public string tpAmb { get; set; }
-        public string finNFe { get; set; }
-        public string indFinal { get; set; }
-        public string indPres { get; set; }
-        public string procEmi { get; set; }
         public string verProc { get; set; }
-        public string dhCont { get; set; }
-        public string xJust { get; set; }
     }
 
     [XmlType(Namespace = "http://www.portalfiscal.inf.br/nfe")]
     public class emit
     {
         public string CNPJ { get; set; }
-        public string CPF { get; set; }
-        public string xNome { get; set; }
-        public string xFant { get; set; }
-        public string IE { get; set; }
-        public string CRT { get; set; }
     }
 
     [XmlType(Namespace = "http://www.portalfiscal.inf.br/nfe")]
@@ -71,9 +50,6 @@ namespace LinearEstruturaXML.NFE.BaseNF.Informacoes
     {
         public string CNPJ { get; set; }
         public string CPF { get; set; }
-        public string idEstrangeiro { get; set; }
-        public string xNome { get; set; }
-        public string indIEDest { get; set; }
     }
 
     [XmlType(Namespace = "http://www.portalfiscal.inf.br/nfe")]
@@ -91,22 +67,14 @@ namespace LinearEstruturaXML.NFE.BaseNF.Informacoes
         public decimal vICMS { get; set; }
         public decimal vICMSDeson { get; set; }
         public decimal? vFCP { get; set; }
-        public decimal vBCST { get; set; }
-        public decimal vST { get; set; }
-        public decimal vFCPST { get; set; }
-        public decimal vFCPSTRet { get; set; }
         public decimal vProd { get; set; }
         public decimal vFrete { get; set; }
         public decimal vSeg { get; set; }
         public decimal vDesc { get; set; }
-        public decimal vII { get; set; }
-        public decimal vIPI { get; set; }
-        public decimal vIPIDevol { get; set; }
         public decimal vPIS { get; set; }
         public decimal vCOFINS { get; set; }
         public decimal vOutro { get; set; }
         public decimal vNF { get; set; }
-        public decimal vTotTrib { get; set; }
 
         public bool ShouldSerializevFCP() => vFCP.HasValue;
     }
@@ -141,31 +109,19 @@ namespace LinearEstruturaXML.NFE.BaseNF.Informacoes
     [XmlType(Namespace = "http://www.portalfiscal.inf.br/nfe")]
     public class gIBSUFTot
     {
-        public decimal vDif { get; set; }
-        public decimal vDevTrib { get; set; }
         public decimal vIBSUF { get; set; }
     }
 
     [XmlType(Namespace = "http://www.portalfiscal.inf.br/nfe")]
     public class gIBSMunTot
     {
-        public decimal vDif { get; set; }
-        public decimal vDevTrib { get; set; }
         public decimal vIBSMun { get; set; }
     }
 
     [XmlType(Namespace = "http://www.portalfiscal.inf.br/nfe")]
     public class gCBSTot
     {
-        public decimal vDif { get; set; }
-        public decimal vDevTrib { get; set; }
         public decimal vCBS { get; set; }
-    }
-
-    [XmlType(Namespace = "http://www.portalfiscal.inf.br/nfe")]
-    public class transp
-    {
-        public string modFrete { get; set; }
     }
 
     [XmlType(Namespace = "http://www.portalfiscal.inf.br/nfe")]
@@ -181,14 +137,12 @@ namespace LinearEstruturaXML.NFE.BaseNF.Informacoes
     public class detPag
     {
         public string indPag { get; set; }
-        public string tPag { get; set; }
         public decimal vPag { get; set; }
     }
 
     [XmlType(Namespace = "http://www.portalfiscal.inf.br/nfe")]
     public class infAdic
     {
-        public string infAdFisco { get; set; }
         public string infCpl { get; set; }
     }
 }

@@ -13,7 +13,6 @@ namespace LinearEstruturaXML.NFE.BaseNF.Informacoes.Detalhes
         public prod prod { get; set; }
         public imposto imposto { get; set; }
         public decimal vItem { get; set; }
-        public string infAdProd { get; set; }
     }
 
     [XmlType(Namespace = "http://www.portalfiscal.inf.br/nfe")]
@@ -21,7 +20,6 @@ namespace LinearEstruturaXML.NFE.BaseNF.Informacoes.Detalhes
     {
         public string cProd { get; set; }
         public string cEAN { get; set; }
-        public string xProd { get; set; }
         public string NCM { get; set; }
         public string CEST { get; set; }
         public string CFOP { get; set; }
@@ -29,21 +27,14 @@ namespace LinearEstruturaXML.NFE.BaseNF.Informacoes.Detalhes
         public decimal qCom { get; set; }
         public decimal vUnCom { get; set; }
         public decimal vProd { get; set; }
-        public string cEANTrib { get; set; }
-        public string uTrib { get; set; }
-        public decimal qTrib { get; set; }
-        public decimal vUnTrib { get; set; }
         public decimal vFrete { get; set; }
-        public decimal vSeg { get; set; }
         public decimal vDesc { get; set; }
         public decimal vOutro { get; set; }
-        public string indTot { get; set; }
     }
 
     [XmlType(Namespace = "http://www.portalfiscal.inf.br/nfe")]
     public class imposto
     {
-        public decimal vTotTrib { get; set; }
         public ICMS ICMS { get; set; }
         public IBSCBS IBSCBS { get; set; }
     }

@@ -18,25 +18,20 @@ namespace LinearEstruturaXML.Model.SatFiscal.BaseCFe.Informacoes.Detalhes
     {
         public string cProd { get; set; }
         public string cEAN { get; set; }
-        public string xProd { get; set; }
         public string NCM { get; set; }
         public string CEST { get; set; }
         public string CFOP { get; set; }
         public string uCom { get; set; }
         public decimal qCom { get; set; }
-        public decimal vUnCom { get; set; }
         public decimal vProd { get; set; }
-        public string indRegra { get; set; }
         public decimal vDesc { get; set; }
         public decimal vOutro { get; set; }
-        public decimal vItem { get; set; }
         public decimal vRatDesc { get; set; }
         public decimal vRatAcr { get; set; }
     }
 
     public class imposto
     {
-        public decimal vItem12741 { get; set; }
         public ICMS ICMS { get; set; }
         public IBSCBS IBSCBS { get; set; }
     }

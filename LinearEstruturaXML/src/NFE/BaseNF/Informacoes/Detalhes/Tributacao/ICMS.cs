@@ -33,7 +33,6 @@ namespace LinearEstruturaXML.NFE.BaseNF.Informacoes.Detalhes.Tributacao
     {
         public string orig { get; set; }
         public string CST { get; set; }
-        public string modBC { get; set; }
         public decimal vBC { get; set; }
         public decimal pICMS { get; set; }
         public decimal vICMS { get; set; }
@@ -49,11 +48,9 @@ namespace LinearEstruturaXML.NFE.BaseNF.Informacoes.Detalhes.Tributacao
     {
         public string orig { get; set; }
         public string CST { get; set; }
-        public string modBC { get; set; }
         public decimal vBC { get; set; }
         public decimal pICMS { get; set; }
         public decimal vICMS { get; set; }
-        public string modBCST { get; set; }
         public decimal vBCST { get; set; }
         public decimal vICMSST { get; set; }
     }
@@ -63,7 +60,6 @@ namespace LinearEstruturaXML.NFE.BaseNF.Informacoes.Detalhes.Tributacao
     {
         public string orig { get; set; }
         public string CST { get; set; }
-        public string modBC { get; set; }
         public decimal vBC { get; set; }
         public decimal pICMS { get; set; }
         public decimal vICMS { get; set; }
@@ -79,7 +75,6 @@ namespace LinearEstruturaXML.NFE.BaseNF.Informacoes.Detalhes.Tributacao
     {
         public string orig { get; set; }
         public string CST { get; set; }
-        public string modBCST { get; set; }
         public decimal vBCST { get; set; }
         public decimal vICMSST { get; set; }
     }
@@ -96,7 +91,6 @@ namespace LinearEstruturaXML.NFE.BaseNF.Informacoes.Detalhes.Tributacao
     {
         public string orig { get; set; }
         public string CST { get; set; }
-        public string modBC { get; set; }
         public decimal? vBC { get; set; }
         public decimal? pICMS { get; set; }
         public decimal? vICMS { get; set; }
@@ -126,11 +120,9 @@ namespace LinearEstruturaXML.NFE.BaseNF.Informacoes.Detalhes.Tributacao
     {
         public string orig { get; set; }
         public string CST { get; set; }
-        public string modBC { get; set; }
         public decimal vBC { get; set; }
         public decimal pICMS { get; set; }
         public decimal vICMS { get; set; }
-        public string modBCST { get; set; }
         public decimal vBCST { get; set; }
         public decimal vICMSST { get; set; }
     }
@@ -140,11 +132,9 @@ namespace LinearEstruturaXML.NFE.BaseNF.Informacoes.Detalhes.Tributacao
     {
         public string orig { get; set; }
         public string CST { get; set; }
-        public string modBC { get; set; }
         public decimal? vBC { get; set; }
         public decimal? pICMS { get; set; }
         public decimal? vICMS { get; set; }
-        public string modBCST { get; set; }
         public decimal? vBCST { get; set; }
         public decimal? vICMSST { get; set; }
 
