@@ -6,36 +6,15 @@ using EvneNex;
 using RenveLio;
 using VelleTo;
 using TaltaBex;
-using VelleTo.Objetos;
 using EvneNex.Model;
-using CydeRo.Entities.Vendas;
-using EvneNex.Entities.Empresa;
 using System.Xml;
-using LinearEstruturaXML.Classes.Fiscal;
-using CydeRo.Entities.Glob;
-using LinearEstruturaXML.Classes.Fiscal.enviNFe;
-using EvneNex.Entities.Monitor;
 using System.Data.SqlClient;
-using CydeRo.Entities.Seguranca;
-using EvneNex.Entities.Seguranca;
-using EvneNex.Entities.Vendas.ItensEcf;
 using System.Reflection;
-using ZenriVan.Classes.Monitor;
 using MideZo.Models;
-using LinearEstruturaXML.Classes.Fiscal.retConsReciNFe;
 using CyviVia;
 using EvneNex.Entities;
 using System.Transactions;
-using LinearEstruturaXML.Classes.Fiscal.evento;
-using EvneNex.Entities.Vendas.NFCePayment;
 using System.Windows.Forms;
-using LinearEstruturaXML.Classes.Fiscal.cancEvento;
-using LinearEstruturaXML.Classes.Fiscal.Proc;
-using EvneNex.Pdv.Data;
-using EvneNex.Model.Servidor;
-using EvneNex.Entities.Vendas.TransportadorEntities;
-using EvneNex.Model.Transportador;
-using EvneNex.Entities.Seguranca.Usuario;
 
 namespace DorveTo.Model
 {
@@ -165,9 +144,9 @@ namespace DorveTo.Model
             try
             {
                 // Date priority is dhEmi, then Arquivo.DataXml, then the current day.
-                if (data.Trim() != "" && data.Trim().IsDate())
+                if (data.Trim() != "" && Util.IsDate(data.Trim()))
                     dataHora_temp = Convert.ToDateTime(data.Trim()).ToString("yyyy-MM-dd");
-                else if (Arquivo.DataXml.Trim() != null && Arquivo.DataXml.Trim() != "" && Arquivo.DataXml.Trim().Substring(0, 10).IsDate())
+                else if (Arquivo.DataXml.Trim() != null && Arquivo.DataXml.Trim() != "" && Util.IsDate(Arquivo.DataXml.Trim().Substring(0, 10)))
                     dataHora_temp = Convert.ToDateTime(Arquivo.DataXml).ToString("yyyy-MM-dd");
                 else //Para casos que está retornando vazio
                     dataHora_temp = DateTime.Now.ToString("yyyy-MM-dd");
