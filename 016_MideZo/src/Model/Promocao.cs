@@ -98,8 +98,8 @@ namespace MideZo.Model
         {
             campos.Clear();
 
-            campos.Add(new Campo("empresa", EmpresaCodigo, Dados.Integer));
-            campos.Add(new Campo("data", DataCadastro, Dados.Date));
+            campos.Add(new Campo("empresa", EmpresaCodigo, TipoDadoCampo.Inteiro));
+            campos.Add(new Campo("data", DataCadastro, TipoDadoCampo.Data));
 
             if (string.IsNullOrEmpty(Descricao))
             {
@@ -112,8 +112,8 @@ namespace MideZo.Model
                 campos.Add(new Campo("descricao", LinearMonitorCommons.DB.DBHelper.TrataCaracteresEspeciaisBD(Descricao.Substring(0, (Descricao.Length > 255) ? 255 : Descricao.Length))));
             }
 
-            campos.Add(new Campo("data_inicio", InicioVigencia, Dados.Date));
-            campos.Add(new Campo("data_final", FimVigencia, Dados.Date));
+            campos.Add(new Campo("data_inicio", InicioVigencia, TipoDadoCampo.Data));
+            campos.Add(new Campo("data_final", FimVigencia, TipoDadoCampo.Data));
 
             // A gap of at least 2 between the quantity to take and the quantity to pay forces tipo
             // 4 with scanntech_tipo "0". Take 3 pay 1 gives 3 - 1 = 2, so tipo 4; take 3 pay 2
@@ -121,20 +121,20 @@ namespace MideZo.Model
             // or more also gives tipo 4.
             if (this.QuantidadeCondicao - this.QtdePagar >= 2)
             {
-                campos.Add(new Campo("tipo", 4, Dados.Integer));
+                campos.Add(new Campo("tipo", 4, TipoDadoCampo.Inteiro));
                 campos.Add(new Campo("scanntech_tipo", "0"));
             }
             else
             {
-                campos.Add(new Campo("tipo", Tipo, Dados.Integer));
+                campos.Add(new Campo("tipo", Tipo, TipoDadoCampo.Inteiro));
                 campos.Add(new Campo("scanntech_tipo", NomePromocaoScanntech));
             }
 
             campos.Add(new Campo("qtde_max", LimitePorCupom));
-            campos.Add(new Campo("id_promocao_scanntech", IdPromocaoScanntech, Dados.Integer));
+            campos.Add(new Campo("id_promocao_scanntech", IdPromocaoScanntech, TipoDadoCampo.Inteiro));
 
             Codigo = Util.ProximoCodigo(NomeTabela, NomeCampoId);
-            campos.Add(new Campo("codigo", Codigo, Dados.Integer));
+            campos.Add(new Campo("codigo", Codigo, TipoDadoCampo.Inteiro));
 
             if (Itens.Count > 0 && !JaPossuiScanntech)
             {

@@ -79,18 +79,18 @@ namespace MideZo.Model
         {
             campos.Clear();
 
-            campos.Add(new Campo("es1_cod", ProdutoCodigo, Dados.Integer));
-            campos.Add(new Campo("es1_empresa", EmpresaCodigo, Dados.Integer));
-            campos.Add(new Campo("es1_dtini", InicioVigencia, Dados.Date));
-            campos.Add(new Campo("es1_dtfim", FimVigencia, Dados.Date));
-            campos.Add(new Campo("es1_valor", PrecoProduto, Dados.Decimal));
-            campos.Add(new Campo("dtcad", DataCadastro, Dados.Date));
-            campos.Add(new Campo("id_promocao_scanntech", IdPromocaoScanntech, Dados.Integer));
-            campos.Add(new Campo("es1b_qtde_max", QtdeMaximaPorCupom, Dados.Integer));
+            campos.Add(new Campo("es1_cod", ProdutoCodigo, TipoDadoCampo.Inteiro));
+            campos.Add(new Campo("es1_empresa", EmpresaCodigo, TipoDadoCampo.Inteiro));
+            campos.Add(new Campo("es1_dtini", InicioVigencia, TipoDadoCampo.Data));
+            campos.Add(new Campo("es1_dtfim", FimVigencia, TipoDadoCampo.Data));
+            campos.Add(new Campo("es1_valor", PrecoProduto, TipoDadoCampo.Decimal));
+            campos.Add(new Campo("dtcad", DataCadastro, TipoDadoCampo.Data));
+            campos.Add(new Campo("id_promocao_scanntech", IdPromocaoScanntech, TipoDadoCampo.Inteiro));
+            campos.Add(new Campo("es1b_qtde_max", QtdeMaximaPorCupom, TipoDadoCampo.Inteiro));
 
             // A new es1_num is allocated for every row written.
             PromocaoCodigo = Util.ProximoCodigo(NomeTabela, NomeCampoId);
-            campos.Add(new Campo("es1_num", PromocaoCodigo, Dados.Integer));
+            campos.Add(new Campo("es1_num", PromocaoCodigo, TipoDadoCampo.Inteiro));
 
             base.Salvar(this);
 

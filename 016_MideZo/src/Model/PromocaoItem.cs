@@ -39,18 +39,18 @@ namespace MideZo.Model
         {
             campos.Clear();
 
-            campos.Add(new Campo("codigo", PromocaoCodigo, Dados.Integer));
-            campos.Add(new Campo("empresa", EmpresaCodigo, Dados.Integer));
-            campos.Add(new Campo("es1_cod", ProdutoCodigo, Dados.Integer));
+            campos.Add(new Campo("codigo", PromocaoCodigo, TipoDadoCampo.Inteiro));
+            campos.Add(new Campo("empresa", EmpresaCodigo, TipoDadoCampo.Inteiro));
+            campos.Add(new Campo("es1_cod", ProdutoCodigo, TipoDadoCampo.Inteiro));
             campos.Add(new Campo("es1_codbarra", CodigoBarra));
-            campos.Add(new Campo("quantidade", Quantidade, Dados.Decimal));
-            campos.Add(new Campo("qtdmax", QtdeMaximaPorCupom, Dados.Decimal));
-            campos.Add(new Campo("valorcombo", ValorCombo, Dados.Decimal));
-            campos.Add(new Campo("valor", Valor, Dados.Decimal));
+            campos.Add(new Campo("quantidade", Quantidade, TipoDadoCampo.Decimal));
+            campos.Add(new Campo("qtdmax", QtdeMaximaPorCupom, TipoDadoCampo.Decimal));
+            campos.Add(new Campo("valorcombo", ValorCombo, TipoDadoCampo.Decimal));
+            campos.Add(new Campo("valor", Valor, TipoDadoCampo.Decimal));
             campos.Add(new Campo("premio", Premio));
             campos.Add(new Campo("controle", Controle));
-            campos.Add(new Campo("desconto", Desconto, Dados.Decimal));
-            campos.Add(new Campo("desconto_tipo", DescontoTipo, Dados.Integer));
+            campos.Add(new Campo("desconto", Desconto, TipoDadoCampo.Decimal));
+            campos.Add(new Campo("desconto_tipo", DescontoTipo, TipoDadoCampo.Inteiro));
 
             base.Salvar(this);
 

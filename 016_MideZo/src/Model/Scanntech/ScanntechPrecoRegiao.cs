@@ -84,7 +84,7 @@ namespace MideZo.Model.Scanntech
         /// <returns></returns>
         public static string CriaTabelaTemporariaPrecoRegiao()
         {
-            string nomeTabela = LinearMonitorCommons.Model.Util.CriarCopiaTabela(
+            string nomeTabela = MideZo.Util.CriarCopiaTabela(
                     "scanntech_precos_regiao",
                     "id_regiao_loja, barcode, description, price_avg, price_median, price_min, price_max, price_mode, quantity_avg, data_processamento",
                     "1 = 1",

@@ -106,21 +106,21 @@ namespace MideZo.Model.Scanntech
                         {
                             p.CodigoProduto = 999999;
                             p.Descricao = "Produto nao definido";
-                            p.PrecoUnitario = global::MideZo.Model.Util.FormataValorDecimal(reader.GetDecimal(reader.GetOrdinal("prunit")));
+                            p.PrecoUnitario = global::MideZo.Util.FormataValorDecimal(reader.GetDecimal(reader.GetOrdinal("prunit")));
                         }
                         else
                         {
                             p.CodigoProduto = Convert.ToInt64(reader.GetValue(reader.GetOrdinal("es1_cod")));
                             p.Descricao = reader.GetString(reader.GetOrdinal("es1_desc")).Trim();
-                            p.PrecoUnitario = global::MideZo.Model.Util.FormataValorDecimal(reader.GetDecimal(reader.GetOrdinal("preco_unitario")));
+                            p.PrecoUnitario = global::MideZo.Util.FormataValorDecimal(reader.GetDecimal(reader.GetOrdinal("preco_unitario")));
                         }
 
                         p.CodigoBarra = reader.GetString(reader.GetOrdinal("codigo_barra"));
 
-                        p.Quantidade = global::MideZo.Model.Util.FormataValorDecimal(reader.GetDecimal(reader.GetOrdinal("quant")));
+                        p.Quantidade = global::MideZo.Util.FormataValorDecimal(reader.GetDecimal(reader.GetOrdinal("quant")));
                         decimal precoUnitarioProdVenda = reader.GetDecimal(reader.GetOrdinal("prunit"));
 
-                        p.Acrescimo = global::MideZo.Model.Util.FormataValorDecimal(reader.GetDecimal(reader.GetOrdinal("acrescimo")));
+                        p.Acrescimo = global::MideZo.Util.FormataValorDecimal(reader.GetDecimal(reader.GetOrdinal("acrescimo")));
 
                         long codigoPromocao = 0;
                         // Only promotion type 5 carries a promoter in promo_retroativo that maps
@@ -162,8 +162,8 @@ namespace MideZo.Model.Scanntech
                                 p.PrecoUnitario = precoUnitarioProdVenda;
                             }                            
                         
-                            p.Desconto = MideZo.Model.Util.FormataValorDecimal(desconto);
-                            p.ValorTotal = global::MideZo.Model.Util.FormataValorDecimal(vlrTotalItemNaoPromocional);
+                            p.Desconto = MideZo.Util.FormataValorDecimal(desconto);
+                            p.ValorTotal = global::MideZo.Util.FormataValorDecimal(vlrTotalItemNaoPromocional);
 
                             if(desconto > 0)
                             {
@@ -178,7 +178,7 @@ namespace MideZo.Model.Scanntech
                                     p.ClassificacaoDesconto.CodigoPromocaoScanntech = codigoPromocao;
                                     if (!reader.IsDBNull(reader.GetOrdinal("qtde_promocao")))
                                     {
-                                        p.ClassificacaoDesconto.Quantidade = global::MideZo.Model.Util.FormataValorDecimal(reader.GetDecimal(reader.GetOrdinal("qtde_promocao")));
+                                        p.ClassificacaoDesconto.Quantidade = global::MideZo.Util.FormataValorDecimal(reader.GetDecimal(reader.GetOrdinal("qtde_promocao")));
                                     }
                                     p.ClassificacaoDesconto.Desconto = Util.FormataValorDecimal(desconto);
                                 }
@@ -190,8 +190,8 @@ namespace MideZo.Model.Scanntech
 
                             decimal vlrTotalItemSemDesconto = 0;
                             vlrTotalItemSemDesconto = reader.GetDecimal(reader.GetOrdinal("total")) - reader.GetDecimal(reader.GetOrdinal("desconto"));
-                            p.Desconto = global::MideZo.Model.Util.FormataValorDecimal(reader.GetDecimal(reader.GetOrdinal("desconto")));
-                            p.ValorTotal = global::MideZo.Model.Util.FormataValorDecimal(vlrTotalItemSemDesconto);
+                            p.Desconto = global::MideZo.Util.FormataValorDecimal(reader.GetDecimal(reader.GetOrdinal("desconto")));
+                            p.ValorTotal = global::MideZo.Util.FormataValorDecimal(vlrTotalItemSemDesconto);
                         }
 
                         

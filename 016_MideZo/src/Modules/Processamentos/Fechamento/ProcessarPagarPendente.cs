@@ -84,7 +84,7 @@ namespace MideZo.Modules.Processamentos.Fechamento
                 // The hyphens are literal, so the text does not depend on the current culture.
                 string dataStr = dataHora.ToString("yyyy-MM-dd");
 
-                ContasPagar[] titulos = ContasPagar.ExecutarBusca(query + dataStr + "'");
+                ContasPagar[] titulos = ContasPagar.ExecutarBusca(query + dataStr + "'").ToArray();
 
                 foreach (ContasPagar titulo in titulos)
                 {

@@ -76,7 +76,7 @@ namespace MideZo.Modules.Processamentos.Interno
                 return LinearMonitorCommons.Model.BaseModel.DeserializeJSon<MideZo.Model.Oauth>(
                 MideZo.Modules.Tarefas.HttpRequest.Post(url,
                 "{\"username\" : \"app_service\", \"password\" : \"YOUR_PASSWORD\"}",
-                MideZo.Modules.Tarefas.HttpRequest.LinearXmlHeaders()));
+                MideZo.Modules.Tarefas.HttpRequest.LinearXmlHeaders(null)));
             }
             catch (Exception)
             {
