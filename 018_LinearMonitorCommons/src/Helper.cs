@@ -927,5 +927,11 @@ namespace LinearMonitorCommons
         public static void EscreverLogScanntech(string log_, string tipoLog_)
         {
         }
+
+        /// <summary>Formata o texto com os argumentos (string.Format).</summary>
+        public static string F(this string formato, params object[] args) => string.Format(formato, args);
+
+        /// <summary>Converte o JSON do texto no objeto (BaseModel.DeserializeJSon).</summary>
+        public static T DeserializeJSon<T>(this string json) => Model.BaseModel.DeserializeJSon<T>(json);
     }
 }
