@@ -77,7 +77,7 @@ namespace MideZo.Modules.Tarefas
                     return shouldExecute;
                 }
                 string requestUri = string.Format(
-                    ApiURL.CheckServerRegisterUri(),
+                    MideZo.Core.ApiURL.CheckServerRegisterUri(),
                     Uri.EscapeDataString(DBHelper.RecuperaCnpj()),
                     Uri.EscapeDataString((shouldExecute.ServerKey)));
                 // Unlike the other calls, this request carries no X-Auth-Token header.

@@ -107,7 +107,7 @@ namespace MideZo.Services.IntegracaoCartaz
         {
             switch (tipoIntegracao)
             {
-                case EnumIntegracao.DS_CARTAZ:
+                case EnumIntegracao.IntegracaoDsCartaz:
 
                     foreach (var cadastroIntegracao in cadastrosIntegracao)
                     {

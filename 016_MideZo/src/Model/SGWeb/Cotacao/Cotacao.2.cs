@@ -102,7 +102,7 @@ namespace MideZo.Model.SGWeb.Cotacao
             {
                 var postarItensPara = $"{Http.BaseUrl}/terceiros/cotacoes-etl/empresas/{Empresa.ObterCnpj(empresa_)}/cotacoes/{ codigoCotacao_}/itens/incluir";
                 var json = JsonConvert.SerializeObject(itensCotacao_);
-                var httpResponseMessage = Http.Post(postarItensPara, json, usarTokenEmpresa_: true);
+                var httpResponseMessage = Http.Post(postarItensPara, json, autenticar: true);
 
                 if (httpResponseMessage.IsSuccessStatusCode)
                 {
@@ -143,7 +143,7 @@ namespace MideZo.Model.SGWeb.Cotacao
            
                     var postarItensPara = $"{Http.BaseUrl}/terceiros/cotacoes-etl/empresas/{Empresa.ObterCnpj(empresa_)}/cotacoes/{ codigoCotacao_}/itens/excluir";
                 var json = JsonConvert.SerializeObject(itensCotacao_);
-                var httpResponseMessage = Http.Post(postarItensPara, json, usarTokenEmpresa_: true);
+                var httpResponseMessage = Http.Post(postarItensPara, json, autenticar: true);
 
                 if (httpResponseMessage.IsSuccessStatusCode)
                 {

@@ -73,7 +73,7 @@ namespace MideZo.Model.SGWeb.Cotacao
                 String sql = "select c.ctc_cod, c.ctc_empresa, e.emp_cgc from cotacao c " +
                 $"inner join empresa e on e.emp_codigo = c.ctc_empresa " +
                 $"where c.status = 0 and c.integrada = 3 " +
-                $"and c.ctc_dtfim >= '{Helper.FormataData(dataFim, FormatoData.FormataUS)}' " +
+                $"and c.ctc_dtfim >= '{Helper.FormataData(dataFim, Helper.FormatoData.FormataUS)}' " +
                 $"group by c.ctc_cod, c.ctc_empresa";
 
                 using (IDbConnection conexao = DBHelper.ConexaoBD())

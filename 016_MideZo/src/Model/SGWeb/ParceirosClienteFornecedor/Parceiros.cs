@@ -50,10 +50,10 @@ namespace MideZo.Model.SGWeb.ParceirosClienteFornecedor
                                 if (parceiro.IdCliente != 0 || parceiro.IdFornecedor != 0)
                                 {
                                     if (parceiro.IdCliente > 0)
-                                        parceiro.Caracteristicas.Add((int)CaracteristicaSGWeb.Cliente);
+                                        parceiro.Caracteristicas.Add((int)Caracteristica.Cliente);
 
                                     if (parceiro.IdFornecedor > 0)
-                                        parceiro.Caracteristicas.Add((int)CaracteristicaSGWeb.Fornecedor);
+                                        parceiro.Caracteristicas.Add((int)Caracteristica.Fornecedor);
 
                                     parceiro.Email = dados.GetString(dados.GetOrdinal("email"));
                                     parceiro.Telefone = dados.GetString(dados.GetOrdinal("telefone"));
@@ -150,13 +150,13 @@ namespace MideZo.Model.SGWeb.ParceirosClienteFornecedor
                                 if (parceiro.IdContatoCliente != 0 || parceiro.IdContatoFornecedor != 0)
                                 {
                                     if (parceiro.IdContatoCliente > 0 || parceiro.IdContatoFornecedor > 0)
-                                        parceiro.Caracteristicas.Add((int)CaracteristicaSGWeb.Contato);
+                                        parceiro.Caracteristicas.Add((int)Caracteristica.Contato);
 
                                     if (parceiro.IdCliente > 0)
-                                        parceiro.Caracteristicas.Add((int)CaracteristicaSGWeb.Cliente);
+                                        parceiro.Caracteristicas.Add((int)Caracteristica.Cliente);
 
                                     if (parceiro.IdFornecedor > 0)
-                                        parceiro.Caracteristicas.Add((int)CaracteristicaSGWeb.Fornecedor);
+                                        parceiro.Caracteristicas.Add((int)Caracteristica.Fornecedor);
 
                                     parceiro.Email = dados.GetString(dados.GetOrdinal("email"));
                                     parceiro.Telefone = dados.GetString(dados.GetOrdinal("telefone"));

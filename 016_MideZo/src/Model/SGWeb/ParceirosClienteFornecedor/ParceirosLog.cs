@@ -167,7 +167,7 @@ namespace MideZo.Model.SGWeb.ParceirosClienteFornecedor
             try
             {
                 String query = $"delete from {NomeTabela}" +
-                    $" where data_hora_integracao < '{Helper.FormataData(DateTime.Now.AddDays(-90), FormatoData.FormataUS)}'";
+                    $" where data_hora_integracao < '{Helper.FormataData(DateTime.Now.AddDays(-90), Helper.FormatoData.FormataUS)}'";
 
                 BaseModel.ExecutaQuery(query);
 

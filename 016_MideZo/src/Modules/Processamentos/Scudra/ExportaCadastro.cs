@@ -37,7 +37,7 @@ namespace MideZo.Modules.Processamentos.Scudra
             base.OnConfigure();
             Habilitado = false;
             Continuo = false;
-            Periodicidade = Periodicidade.Segundos;
+            Periodicidade = Core.Model.Periodicidade.Segundos;
             Configuravel = true;
             Intervalo = 900;
             IntervaloErro = 0;

@@ -108,9 +108,9 @@ namespace MideZo.Modules.Processamentos.Scudra
                 }
                 else
                 {
-                    throw new MonitorException(
+                    throw new LinearMonitorCommons.MonitorException(
                         "{\"mensagem\": \"Dados para login na integração com a SCUDRA não configurados.\"}",
-                        MonitorExceptionEnum.Types.Alerta, -987651234);
+                        LinearMonitorCommons.MonitorExceptionEnum.Types.Alerta, -987651234);
                 }
             }
             catch (Exception)

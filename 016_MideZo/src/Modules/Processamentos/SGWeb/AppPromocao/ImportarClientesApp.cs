@@ -41,7 +41,7 @@ namespace MideZo.Modules.Processamentos.SGWeb.AppPromocao
             base.OnConfigure();
             Habilitado = false;
             Continuo = false;
-            Periodicidade = Periodicidade.Segundos;
+            Periodicidade = Core.Model.Periodicidade.Segundos;
             Configuravel = true;
             Intervalo = 7200;
             IntervaloErro = 0;

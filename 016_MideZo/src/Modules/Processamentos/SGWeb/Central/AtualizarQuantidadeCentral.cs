@@ -32,7 +32,7 @@ namespace MideZo.Modules.Processamentos.SGWeb.Central
             base.OnConfigure();
             Habilitado = false;
             Continuo = false;
-            Periodicidade = Periodicidade.Segundos;
+            Periodicidade = Core.Model.Periodicidade.Segundos;
             Configuravel = true;
             Intervalo = 60;
             IntervaloErro = 0;

@@ -33,7 +33,7 @@ namespace MideZo.Modules.Processamentos.SGWeb.Central
             base.OnConfigure();
             Habilitado = false;
             Continuo = false;
-            Periodicidade = Periodicidade.Segundos;
+            Periodicidade = Core.Model.Periodicidade.Segundos;
             Configuravel = true;
             Intervalo = 20;
             IntervaloErro = 0;

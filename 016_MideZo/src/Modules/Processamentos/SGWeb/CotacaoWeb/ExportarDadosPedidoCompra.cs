@@ -96,7 +96,7 @@ namespace MideZo.Modules.Processamentos.SGWeb.CotacaoWeb
                 // the loop and fails the whole run.
                 foreach (var fila in FilaSGWeb.IntegracoesPendentes("pedido_compra"))
                 {
-                    var item = fila.Json.DeserializeJSon<PedidoCompra>();
+                    var item = fila.Json.DeserializeJSon<MideZo.Model.SGWeb.Cotacao.PedidoCompra>();
                     // The item data must be loaded from the queue entry before Integrar is called.
                     item.CarregarItem(fila);
                     item.Integrar(fila);

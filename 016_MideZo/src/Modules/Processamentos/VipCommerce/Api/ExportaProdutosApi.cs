@@ -162,8 +162,8 @@ namespace MideZo.Modules.Processamentos.VipCommerce.Api
 				}
 				else
 				{
-					throw new MonitorException("Não existe configuração para a API VipCommerce em Utilitários> Integrações> Cadastro de Configuração.",
-						MonitorExceptionEnum.Types.Alerta,
+					throw new LinearMonitorCommons.MonitorException("Não existe configuração para a API VipCommerce em Utilitários> Integrações> Cadastro de Configuração.",
+						LinearMonitorCommons.MonitorExceptionEnum.Types.Alerta,
 						-987654321);
 				}
 			}
