@@ -545,7 +545,7 @@ namespace MideZo.Model.Scanntech
                     jsonVenda = jsonData;
                 }
 
-                response = HttpRequest.Request(postUrl, jsonData, HttpRequest.ScanntechHeaders(config));
+                response = HttpRequest.Request(postUrl, jsonData, HttpRequest.ScanntechHeaders(config), "POST");
 
                 GravarJsonVenda(jsonData, idScanntech);
 

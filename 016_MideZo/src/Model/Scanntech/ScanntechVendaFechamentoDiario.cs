@@ -104,7 +104,7 @@ namespace MideZo.Model.Scanntech
             try
             {
                 using (IDataReader rdSelFechamento = DBHelper.RecuperaReader(
-                    SQL: "select total_liquido from scanntech_fechamentos " +
+                    query_: "select total_liquido from scanntech_fechamentos " +
                           $"where data_fechamento = '{DBHelper.TrataCaracteresEspeciaisBD(data_)}' and filial = {filial_} and caixa = '{DBHelper.TrataCaracteresEspeciaisBD(caixa_)}'",
                     conexao_: conexao_))
                 {

@@ -114,7 +114,7 @@ namespace MideZo.Services.Wms
                         true,
                         false,
                         false,
-                        observacaoInterna: descricao ?? ""
+                        sDescricaoDetalhada: descricao ?? ""
                         ).GetAwaiter().GetResult();
 
                     // The flag is set only after the deduction request has returned.
@@ -148,7 +148,7 @@ namespace MideZo.Services.Wms
                        1,
                        false,
                        null,
-                       observacaoInterna: descricao ?? ""
+                       sDescricaoDetalhada: descricao ?? ""
                        ).GetAwaiter().GetResult();
 
                     BaseModel.ExecutaQuery(string.Format("update itemtransf set reserva_estoque = 1 where codprod = {0} and codTransf = {1} and codempresa = {2}",

@@ -1,0 +1,39 @@
+-- 016_MideZo monitor, integration jobs (Site Mercado, SGWeb, Scudra, Scanntech, Kaizen, Cartaz...):
+-- the ERP and queue tables they read, as the jobs read them. Loaded after 016_monitor.sql.
+
+-- Site Mercado (ExportarProdutos): product queue and the product's classification tables.
+CREATE TABLE IF NOT EXISTS integracao_sitemercado_produtointegracao (
+  id INT(11) NOT NULL AUTO_INCREMENT,
+  es1_cod BIGINT NOT NULL DEFAULT 0,
+  es1_empresa INT(11) NOT NULL DEFAULT 0,
+  possui_erro SMALLINT(1) NOT NULL DEFAULT 0,
+  mensagem_erro TEXT NULL,
+  data_hora_erro DATETIME NULL,
+  http_codigo_retorno INT(11) NULL,
+  uri_erro VARCHAR(500) NULL,
+  verbo_http_erro VARCHAR(10) NULL,
+  PRIMARY KEY (id)
+);
+
+CREATE TABLE IF NOT EXISTS st_familia (tab_cod INT(11) NOT NULL, tab_desc VARCHAR(60) NOT NULL DEFAULT '', PRIMARY KEY (tab_cod));
+CREATE TABLE IF NOT EXISTS st_departamento (tab_cod INT(11) NOT NULL, tab_desc VARCHAR(60) NOT NULL DEFAULT '', PRIMARY KEY (tab_cod));
+CREATE TABLE IF NOT EXISTS st_secao (tab_cod INT(11) NOT NULL, tab_desc VARCHAR(60) NOT NULL DEFAULT '', PRIMARY KEY (tab_cod));
+
+ALTER TABLE es1 ADD COLUMN IF NOT EXISTS es1_lojavirtual SMALLINT(1) NOT NULL DEFAULT 0;
+ALTER TABLE es1p ADD COLUMN IF NOT EXISTS es1_familia INT(11) NOT NULL DEFAULT 0;
+ALTER TABLE es1p ADD COLUMN IF NOT EXISTS es1_departamento INT(11) NOT NULL DEFAULT 0;
+ALTER TABLE es1p ADD COLUMN IF NOT EXISTS es1_secao INT(11) NOT NULL DEFAULT 0;
+
+-- Promotional prices by product and branch.
+CREATE TABLE IF NOT EXISTS es1b (
+  id INT(11) NOT NULL AUTO_INCREMENT,
+  es1_cod BIGINT NOT NULL DEFAULT 0,
+  es1_empresa INT(11) NOT NULL DEFAULT 0,
+  cod_finalizadora INT(11) NOT NULL DEFAULT 0,
+  es1_dtini DATE NULL,
+  es1_dtfim DATE NULL,
+  tipo SMALLINT(1) NOT NULL DEFAULT 0,
+  es1b_ativo SMALLINT(1) NOT NULL DEFAULT 1,
+  es1_valor DECIMAL(15,4) NOT NULL DEFAULT 0,
+  PRIMARY KEY (id)
+);
