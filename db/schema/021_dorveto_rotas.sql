@@ -1,0 +1,64 @@
+-- 020_DorveTo routes (after 020_dorveto.sql): ERP tables the PDV query routes read.
+-- Columns as the code reads them. logerro is created by the code (012).
+
+-- receivables (api/TitulosCliente)
+CREATE TABLE IF NOT EXISTS fn1 (fn1_num bigint NOT NULL DEFAULT 0, fn1_empresa int NOT NULL DEFAULT 0, PRIMARY KEY (fn1_num, fn1_empresa));
+ALTER TABLE fn1 ADD COLUMN IF NOT EXISTS cg1_cod bigint NOT NULL DEFAULT 0;
+ALTER TABLE fn1 ADD COLUMN IF NOT EXISTS fn1_doc varchar(30) NOT NULL DEFAULT '';
+ALTER TABLE fn1 ADD COLUMN IF NOT EXISTS fn1_tipo varchar(10) NOT NULL DEFAULT '';
+ALTER TABLE fn1 ADD COLUMN IF NOT EXISTS fn1_parc int NOT NULL DEFAULT 0;
+ALTER TABLE fn1 ADD COLUMN IF NOT EXISTS fn1_emissao date NULL;
+ALTER TABLE fn1 ADD COLUMN IF NOT EXISTS fn1_venc date NULL;
+ALTER TABLE fn1 ADD COLUMN IF NOT EXISTS fn1_vencreal date NULL;
+ALTER TABLE fn1 ADD COLUMN IF NOT EXISTS fn1_valor decimal(16,2) NOT NULL DEFAULT 0;
+ALTER TABLE fn1 ADD COLUMN IF NOT EXISTS fa7_vdesc decimal(16,2) NOT NULL DEFAULT 0;
+ALTER TABLE fn1 ADD COLUMN IF NOT EXISTS fn1_desconto decimal(16,2) NOT NULL DEFAULT 0;
+ALTER TABLE fn1 ADD COLUMN IF NOT EXISTS fn1_multa decimal(16,2) NOT NULL DEFAULT 0;
+ALTER TABLE fn1 ADD COLUMN IF NOT EXISTS fn1_juros decimal(16,2) NOT NULL DEFAULT 0;
+ALTER TABLE fn1 ADD COLUMN IF NOT EXISTS fn1_vmulta decimal(16,2) NOT NULL DEFAULT 0;
+ALTER TABLE fn1 ADD COLUMN IF NOT EXISTS fn1_multabaixa decimal(16,2) NOT NULL DEFAULT 0;
+ALTER TABLE fn1 ADD COLUMN IF NOT EXISTS fn1_recto decimal(16,2) NOT NULL DEFAULT 0;
+ALTER TABLE fn1 ADD COLUMN IF NOT EXISTS fn1_dtbaixa date NULL;
+ALTER TABLE fn1 ADD COLUMN IF NOT EXISTS fn1_hist varchar(255) NOT NULL DEFAULT '';
+ALTER TABLE fn1 ADD COLUMN IF NOT EXISTS fn1_hist2 varchar(255) NOT NULL DEFAULT '';
+ALTER TABLE fn1 ADD COLUMN IF NOT EXISTS fn1_motivo varchar(255) NOT NULL DEFAULT '';
+ALTER TABLE fn1 ADD COLUMN IF NOT EXISTS fn1_clfluxo varchar(20) NOT NULL DEFAULT '';
+ALTER TABLE fn1 ADD COLUMN IF NOT EXISTS fnb_cod varchar(20) NOT NULL DEFAULT '';
+ALTER TABLE fn1 ADD COLUMN IF NOT EXISTS cg1_contato int NOT NULL DEFAULT 0;
+ALTER TABLE fn1 ADD COLUMN IF NOT EXISTS cc_cod int NOT NULL DEFAULT 0;
+ALTER TABLE fn1 ADD COLUMN IF NOT EXISTS cg6_cod bigint NOT NULL DEFAULT 0;
+ALTER TABLE fn1 ADD COLUMN IF NOT EXISTS tes_num bigint NOT NULL DEFAULT 0;
+ALTER TABLE fn1 ADD COLUMN IF NOT EXISTS tes_carteira int NOT NULL DEFAULT 0;
+ALTER TABLE fn1 ADD COLUMN IF NOT EXISTS fa7_num bigint NOT NULL DEFAULT 0;
+ALTER TABLE fn1 ADD COLUMN IF NOT EXISTS pv1_cod bigint NOT NULL DEFAULT 0;
+ALTER TABLE fn1 ADD COLUMN IF NOT EXISTS fatura int NOT NULL DEFAULT 0;
+CREATE TABLE IF NOT EXISTS fn1_fn2 (fnx_num bigint NOT NULL DEFAULT 0, fnx_empresa int NOT NULL DEFAULT 0, num_titulo bigint NOT NULL DEFAULT 0, KEY (fnx_num, fnx_empresa));
+CREATE TABLE IF NOT EXISTS fn1_aux (fn1_num bigint NOT NULL DEFAULT 0, fn1_empresa int NOT NULL DEFAULT 0, KEY (fn1_num, fn1_empresa));
+CREATE TABLE IF NOT EXISTS st_tipotitulo (tab_cod varchar(10) NOT NULL, tab_desc varchar(60) NOT NULL DEFAULT '', PRIMARY KEY (tab_cod));
+
+-- open orders (api/ConsultaPedido): order, customer, payment terms
+CREATE TABLE IF NOT EXISTS cg1 (cg1_cod bigint NOT NULL, PRIMARY KEY (cg1_cod));
+ALTER TABLE cg1 ADD COLUMN IF NOT EXISTS cg1_nome varchar(100) NOT NULL DEFAULT '';
+ALTER TABLE cg1 ADD COLUMN IF NOT EXISTS cg1_cgc varchar(20) NOT NULL DEFAULT '';
+ALTER TABLE cg1 ADD COLUMN IF NOT EXISTS cg1_senha varchar(20) NOT NULL DEFAULT '';
+CREATE TABLE IF NOT EXISTS fn4 (fn4_cod int NOT NULL, fn4_desc varchar(60) NOT NULL DEFAULT '', PRIMARY KEY (fn4_cod));
+CREATE TABLE IF NOT EXISTS pv1 (pv1_cod int NOT NULL, pv1_empresa int NOT NULL DEFAULT 0, PRIMARY KEY (pv1_cod, pv1_empresa));
+ALTER TABLE pv1 ADD COLUMN IF NOT EXISTS pv1_prevenda int NOT NULL DEFAULT 0;
+ALTER TABLE pv1 ADD COLUMN IF NOT EXISTS pv1_dav int NOT NULL DEFAULT 0;
+ALTER TABLE pv1 ADD COLUMN IF NOT EXISTS pv1_tipo int NOT NULL DEFAULT 0;
+ALTER TABLE pv1 ADD COLUMN IF NOT EXISTS pv1_status varchar(20) NOT NULL DEFAULT '';
+ALTER TABLE pv1 ADD COLUMN IF NOT EXISTS pv1_data varchar(10) NOT NULL DEFAULT '';
+ALTER TABLE pv1 ADD COLUMN IF NOT EXISTS pv1_dtentrega varchar(10) NOT NULL DEFAULT '';
+ALTER TABLE pv1 ADD COLUMN IF NOT EXISTS pv1_total decimal(16,2) NOT NULL DEFAULT 0;
+ALTER TABLE pv1 ADD COLUMN IF NOT EXISTS pv1_obs varchar(255) NOT NULL DEFAULT '';
+ALTER TABLE pv1 ADD COLUMN IF NOT EXISTS cg1_cod bigint NOT NULL DEFAULT 0;
+ALTER TABLE pv1 ADD COLUMN IF NOT EXISTS fn4_cod int NOT NULL DEFAULT 0;
+ALTER TABLE empresa ADD COLUMN IF NOT EXISTS emp_id varchar(20) NOT NULL DEFAULT '';
+
+-- PDV log requests (api/PdvLogs): columns the monitor's migration adds (016 Scripts)
+ALTER TABLE wslinear_processamento ADD COLUMN IF NOT EXISTS pdv_logs_procs varchar(150) NULL DEFAULT '';
+ALTER TABLE wslinear_processamento ADD COLUMN IF NOT EXISTS email_destinatario varchar(200) NULL DEFAULT '';
+
+-- collector import (api/importacaocoletor): the column order is the one the grouped insert fills
+CREATE TABLE IF NOT EXISTS coletor_produto (codigo bigint NOT NULL DEFAULT 0, codBarra varchar(20) NOT NULL DEFAULT '', Quantidade decimal(16,3) NOT NULL DEFAULT 0, valor decimal(16,4) NOT NULL DEFAULT 0, Usuario int NOT NULL DEFAULT 0, DataDigitacao datetime NULL, Filial int NOT NULL DEFAULT 0, Importado int NOT NULL DEFAULT 0, motivocoleta_id int NOT NULL DEFAULT 0, es1_cod bigint NOT NULL DEFAULT 0, id int NOT NULL AUTO_INCREMENT, PRIMARY KEY (id));
+CREATE TABLE IF NOT EXISTS st_motivocoleta (tab_cod int NOT NULL AUTO_INCREMENT, tab_desc varchar(60) NOT NULL DEFAULT '', tab_exibegiro int NOT NULL DEFAULT 0, PRIMARY KEY (tab_cod));
