@@ -104,3 +104,15 @@ CREATE TABLE IF NOT EXISTS quebec_status_integracao (
 INSERT IGNORE INTO quebec_status_integracao (id, descricao) VALUES
   (1, 'inicio'), (2, 'selecionandoIntegracao'), (3, 'linearWmsQuebecServicesDll'), (4, 'enviadoQuebec'),
   (5, 'importadoBancoDados'), (6, 'atualizadoFila'), (7, 'concluido');
+-- The repository database (in a local install the "mysql" schema, BancoConexao.repositorio) keeps
+-- its own help_gman copy; Migration's integrity check reads it.
+CREATE TABLE IF NOT EXISTS mysql.help_gman LIKE help_gman;
+-- The repository's licence control row (MysqlControl / RenovacaoLicenca); Migration adds license.
+CREATE TABLE IF NOT EXISTS mysql.control (
+  mydate varchar(255) NOT NULL DEFAULT '',
+  mycontrol varchar(255) NOT NULL DEFAULT '',
+  mytable varchar(255) NOT NULL DEFAULT '',
+  mynum int NOT NULL DEFAULT 0
+);
+-- Empresa (016 model) reads the distribution-centre flag of each company.
+ALTER TABLE empresa ADD COLUMN IF NOT EXISTS emp_centdist smallint(1) NOT NULL DEFAULT 0;
