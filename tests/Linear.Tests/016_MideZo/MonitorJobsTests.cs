@@ -39,6 +39,18 @@ namespace Linear.Tests.MideZo
         }
 
         [Fact]
+        public void Migracao_RodaTodosOsScriptsNoMariaDB()
+        {
+            // The start's migration step: integrity checks, then every numbered script recorded in
+            // migration, with the integration tables the scripts create.
+            global::MideZo.Migration.Executar();
+            Assert.Equal(0L, Convert.ToInt64(Valor("select count(*) from migration where executado <> 1")));
+            Assert.True(Convert.ToInt64(Valor("select count(*) from migration")) >= new global::MideZo.Scripts().Collection.Select(s => s.Id).Distinct().Count());
+            Assert.True(DBHelper.TabelaExistente("scudra_entidades"));
+            Assert.True(DBHelper.TabelaExistente("wslinear_configuracoes"));
+        }
+
+        [Fact]
         public void Descoberta_GravaCadaJobSeladoComClasseEGrupo()
         {
             // Every sealed job gets a row whose encrypted class name decrypts back to its type, and a
