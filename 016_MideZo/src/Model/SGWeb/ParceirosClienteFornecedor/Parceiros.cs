@@ -346,7 +346,7 @@ namespace MideZo.Model.SGWeb.ParceirosClienteFornecedor
                         {
                             if (item.PessoaFisica != null)
                             {
-                                if (!Util.ValidaCPF(item.PessoaFisica.Cpf))
+                                if (!EvneNex.Util.ValidaCPF(item.PessoaFisica.Cpf))
                                     msgerro += $"O CPF:{item.PessoaFisica.Cpf} não é válido|";
 
                                 if (string.IsNullOrEmpty(item.PessoaFisica.Nome))
@@ -357,7 +357,7 @@ namespace MideZo.Model.SGWeb.ParceirosClienteFornecedor
                         {
                             if (item.PessoaJuridica != null)
                             {
-                                if (!Util.ValidaCNPJ(item.PessoaJuridica.Cnpj))
+                                if (!EvneNex.Util.ValidaCNPJ(item.PessoaJuridica.Cnpj))
                                     msgerro += $"O CNPJ: {item.PessoaJuridica.Cnpj} não é válido|";
 
                                 if (string.IsNullOrEmpty(item.PessoaJuridica.RazaoSocial))
