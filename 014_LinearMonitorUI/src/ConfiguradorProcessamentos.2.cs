@@ -216,7 +216,7 @@ namespace LinearMonitorUI
 
                 row.CreateCells(gridInformacoes);
                 row.Cells[0].Value = "Versão";
-                row.Cells[1].Value = MideZo.Util.VersaoAtualLinearMonitor(false);
+                row.Cells[1].Value = MideZo.Util.VersaoAtualMideZo(false);
 
                 gridInformacoes.Rows.Add(row);
 
@@ -241,7 +241,7 @@ namespace LinearMonitorUI
                 // The await returns control to the message loop, so this row may update after the
                 // method's caller has moved on. The "Processamentos Habilitados" row is added only
                 // once the check completes.
-                row.Cells[1].Value = await MideZo.Util.VersaoLinearMonitorAtualizada();
+                row.Cells[1].Value = await MideZo.Util.VersaoMideZoAtualizada();
 
                 if (row.Cells[1].Value.ToString() != "Sim")
                 {
@@ -410,7 +410,7 @@ namespace LinearMonitorUI
                     row.Cells[1].Value = "Conectando no Servidor de Atualização...";
                     gridDetalhesWsLinear.Rows.Add(row);
 
-                    row.Cells[1].Value = await MideZo.Util.VersaoLinearMonitorAtualizada();
+                    row.Cells[1].Value = await MideZo.Util.VersaoMideZoAtualizada();
 
                     if (row.Cells[1].Value.ToString() != "Sim")
                     {
