@@ -100,7 +100,7 @@ namespace EvneNex
                         // Stores sharing those eight characters map to the same file, so the last
                         // one written stays. A CNPJ shorter than eight characters throws into the
                         // catch below and the remaining stores are skipped.
-                        ValidaCert = clsNFCe.ValidaCert(Empresa, clsGeralBM.RetornaDiretorioBase() + "\\" + "File" + Empresa.CNPJ.Substring(0, 8) + ".pfx");
+                        ValidaCert = clsNFCe.ValidaCert(Empresa, clsGeralBM.RetornaDiretorioBase() + "\\" + "file" + Empresa.CNPJ.Substring(0, 8) + ".pfx");
                         dt.Rows.Add(Empresa.Emp_Codigo, Empresa.emp_razao, Empresa.CNPJ, Empresa.CSC, Empresa.IDToken, ValidaCert, Empresa.emp_fantasia, Empresa.UF);
                         CriarLog("Loja " + Convert.ToInt32(Empresa.Emp_Codigo).ToString("000") + " - Certificado localizado. Data de Validade: " + ValidaCert, "", "");
 
@@ -109,7 +109,7 @@ namespace EvneNex
                         if (!somenteValidar)
                         {
                             //Efetua o BKP dos arquivos usados
-                            FileFromBytes(Empresa.CER_A1, "File" + Empresa.CNPJ.Substring(0, 8) + ".pfx");
+                            FileFromBytes(Empresa.CER_A1, "file" + Empresa.CNPJ.Substring(0, 8) + ".pfx");
                         }
                     }
                     else
