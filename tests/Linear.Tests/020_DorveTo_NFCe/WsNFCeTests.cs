@@ -38,6 +38,23 @@ namespace Linear.Tests.DorveToNFCe
             }
         }
 
+        internal static long Conta(string sql, params (string nome, object valor)[] parametros)
+        {
+            using (var conexao = DBHelper.ConexaoBD(BancoConexao.velrivel))
+            using (var comando = conexao.CreateCommand())
+            {
+                comando.CommandText = sql;
+                foreach (var p in parametros)
+                {
+                    var par = comando.CreateParameter();
+                    par.ParameterName = p.nome;
+                    par.Value = p.valor;
+                    comando.Parameters.Add(par);
+                }
+                return Convert.ToInt64(comando.ExecuteScalar());
+            }
+        }
+
         internal static int PortaLivre()
         {
             var l = new System.Net.Sockets.TcpListener(IPAddress.Loopback, 0);
@@ -138,6 +155,42 @@ namespace Linear.Tests.DorveToNFCe
                     Assert.Single(sefaz.Recebidos);
                     Assert.Contains("<xServ>STATUS</xServ>", sefaz.Recebidos[0]);
                     Assert.Contains("<cUF>13</cUF>", sefaz.Recebidos[0]);
+                }
+            }
+        }
+
+        /// <summary>An access key of store 93 issued this month, with the number given.</summary>
+        internal static string Chave(int numero) =>
+            "13" + DateTime.Now.ToString("yyMM") + Cnpj + "65" + "001" + numero.ToString("000000000") + "1" + "12345678" + "0";
+
+        [Fact]
+        public void ConsultaChave_AutorizadaNaSefaz_MarcaOArquivoEOLogComoAutorizados()
+        {
+            int numero = new Random().Next(100000, 999999);
+            string chave = Chave(numero);
+            string tabela = "wslinear" + DateTime.Now.ToString("MMyy") + "_arqs";
+            string logCfe = "log093cfe" + DateTime.Now.ToString("yyMM");
+            new EvneNex.Entities.Vendas.wsLinear_arqs().CriarTabelaWsLinear(DateTime.Now);
+            Executa("create table if not exists " + logCfe + " (chv_cfe varchar(44) NOT NULL DEFAULT '', cod_sit varchar(2) NOT NULL DEFAULT '')");
+            Executa("insert into " + tabela + " (loja, chavenfe, status_arq) values (@l, @c, 5)", ("@l", Loja), ("@c", chave));
+            Executa("insert into " + logCfe + " (chv_cfe, cod_sit) values (@c, '99')", ("@c", chave));
+
+            using (var sefaz = new SefazLocal(p =>
+                "<retConsSitNFe versao=\"4.00\" xmlns=\"http://www.portalfiscal.inf.br/nfe\"><tpAmb>2</tpAmb><verAplic>AM4.00</verAplic><cStat>100</cStat>" +
+                "<xMotivo>Autorizado o uso da NF-e</xMotivo><cUF>13</cUF><dhRecbto>2025-07-10T10:00:00-04:00</dhRecbto><chNFe>" + chave + "</chNFe>" +
+                "<protNFe versao=\"4.00\"><infProt><tpAmb>2</tpAmb><verAplic>AM4.00</verAplic><chNFe>" + chave + "</chNFe><dhRecbto>2025-07-10T10:00:00-04:00</dhRecbto>" +
+                "<nProt>113250000012345</nProt><digVal>AAAA</digVal><cStat>100</cStat><xMotivo>Autorizado o uso da NF-e</xMotivo></infProt></protNFe></retConsSitNFe>"))
+            {
+                SemearLoja(sefaz.Url);
+                int porta = PortaLivre();
+                using (WebApp.Start<DorveTo.Startup>(new StartOptions { Urls = { $"http://127.0.0.1:{porta}/" } }))
+                {
+                    var r = Enviar(porta, new { Loja = Loja.ToString(), Caixa = "001", TipoArquivo = "XML_CONSULTACHAVE", ChaveNFCe = chave });
+
+                    Assert.True(((string)r["xmlRetorno"]).Contains("<cStat>100</cStat>"), r.ToString());
+                    Assert.Contains("<chNFe>" + chave + "</chNFe>", sefaz.Recebidos[0]);
+                    Assert.Equal(1, Conta("select count(*) from " + tabela + " where chavenfe = @c and wscstat = 100 and status_arq = 1 and wsNProt_trans = '113250000012345'", ("@c", chave)));
+                    Assert.Equal(1, Conta("select count(*) from " + logCfe + " where chv_cfe = @c and cod_sit = '00'", ("@c", chave)));
                 }
             }
         }
