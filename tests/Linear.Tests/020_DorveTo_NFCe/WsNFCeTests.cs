@@ -16,8 +16,14 @@ namespace Linear.Tests.DorveToNFCe
     /// POST api/WsNFCe through the running host, against the local MariaDB, with the SEFAZ
     /// web services of the store's state pointed (webservices_nfce) at a local SOAP 1.2 listener.
     /// </summary>
-    public class WsNFCeTests
+    public class WsNFCeTests : IDisposable
     {
+        /// <summary>The pfx the start writes from empresa_cert goes away with each test.</summary>
+        public void Dispose()
+        {
+            File.Delete(EvneNex.Model.clsGeralBM.RetornaDiretorioBase() + "\\file" + Cnpj.Substring(0, 8) + ".pfx");
+        }
+
         internal const int Loja = 93;
         internal const string Cnpj = "93930001000193";
 
@@ -191,6 +197,46 @@ namespace Linear.Tests.DorveToNFCe
                     Assert.Contains("<chNFe>" + chave + "</chNFe>", sefaz.Recebidos[0]);
                     Assert.Equal(1, Conta("select count(*) from " + tabela + " where chavenfe = @c and wscstat = 100 and status_arq = 1 and wsNProt_trans = '113250000012345'", ("@c", chave)));
                     Assert.Equal(1, Conta("select count(*) from " + logCfe + " where chv_cfe = @c and cod_sit = '00'", ("@c", chave)));
+                }
+            }
+        }
+
+        /// <summary>An unsigned NFC-e of store 93 as the PDV sends it.</summary>
+        internal static string NFCe(string chave) =>
+            "<NFe xmlns=\"http://www.portalfiscal.inf.br/nfe\"><infNFe Id=\"NFe" + chave + "\" versao=\"4.00\"><ide><cUF>13</cUF><cNF>12345678</cNF><natOp>VENDA</natOp>" +
+            "<mod>65</mod><serie>1</serie><nNF>" + int.Parse(chave.Substring(25, 9)) + "</nNF><dhEmi>" + DateTime.Now.ToString("yyyy-MM-ddTHH:mm:ss") + "-04:00</dhEmi><tpNF>1</tpNF><idDest>1</idDest>" +
+            "<cMunFG>1302603</cMunFG><tpImp>4</tpImp><tpEmis>1</tpEmis><cDV>" + chave.Substring(43) + "</cDV><tpAmb>2</tpAmb><finNFe>1</finNFe><indFinal>1</indFinal><indPres>1</indPres>" +
+            "<procEmi>0</procEmi><verProc>1.0</verProc></ide><emit><CNPJ>" + Cnpj + "</CNPJ><xNome>LOJA TESTE 93</xNome><enderEmit><xLgr>RUA A</xLgr><nro>1</nro><xBairro>CENTRO</xBairro>" +
+            "<cMun>1302603</cMun><xMun>MANAUS</xMun><UF>AM</UF><CEP>69000000</CEP></enderEmit><IE>123456789</IE><CRT>3</CRT></emit>" +
+            "<det nItem=\"1\"><prod><cProd>1001</cProd><cEAN>SEM GTIN</cEAN><xProd>NOTA FISCAL EMITIDA EM AMBIENTE DE HOMOLOGACAO - SEM VALOR FISCAL</xProd><NCM>22021000</NCM><CFOP>5102</CFOP>" +
+            "<uCom>UN</uCom><qCom>1.0000</qCom><vUnCom>2.50</vUnCom><vProd>2.50</vProd><cEANTrib>SEM GTIN</cEANTrib><uTrib>UN</uTrib><qTrib>1.0000</qTrib><vUnTrib>2.50</vUnTrib><indTot>1</indTot></prod>" +
+            "<imposto><ICMS><ICMS00><orig>0</orig><CST>00</CST><modBC>3</modBC><vBC>2.50</vBC><pICMS>18.00</pICMS><vICMS>0.45</vICMS></ICMS00></ICMS></imposto></det>" +
+            "<total><ICMSTot><vBC>2.50</vBC><vICMS>0.45</vICMS><vICMSDeson>0.00</vICMSDeson><vFCP>0.00</vFCP><vBCST>0.00</vBCST><vST>0.00</vST><vFCPST>0.00</vFCPST><vFCPSTRet>0.00</vFCPSTRet>" +
+            "<vProd>2.50</vProd><vFrete>0.00</vFrete><vSeg>0.00</vSeg><vDesc>0.00</vDesc><vII>0.00</vII><vIPI>0.00</vIPI><vIPIDevol>0.00</vIPIDevol><vPIS>0.00</vPIS><vCOFINS>0.00</vCOFINS>" +
+            "<vOutro>0.00</vOutro><vNF>2.50</vNF></ICMSTot></total><transp><modFrete>9</modFrete></transp><pag><detPag><tPag>01</tPag><vPag>2.50</vPag></detPag></pag></infNFe></NFe>";
+
+        [Fact]
+        public void Autorizacao_AssinaETransmiteANota_EDevolveOProtocolo()
+        {
+            int numero = new Random().Next(100000, 999999);
+            string chave = Chave(numero);
+            using (var sefaz = new SefazLocal(p =>
+                "<retEnviNFe versao=\"4.00\" xmlns=\"http://www.portalfiscal.inf.br/nfe\"><tpAmb>2</tpAmb><verAplic>AM4.00</verAplic><cStat>104</cStat><xMotivo>Lote processado</xMotivo>" +
+                "<cUF>13</cUF><dhRecbto>2025-07-10T10:00:00-04:00</dhRecbto><protNFe versao=\"4.00\"><infProt><tpAmb>2</tpAmb><verAplic>AM4.00</verAplic><chNFe>" + chave + "</chNFe>" +
+                "<dhRecbto>2025-07-10T10:00:00-04:00</dhRecbto><nProt>113250000054321</nProt><digVal>AAAA</digVal><cStat>100</cStat><xMotivo>Autorizado o uso da NF-e</xMotivo></infProt></protNFe></retEnviNFe>"))
+            {
+                SemearLoja(sefaz.Url);
+                int porta = PortaLivre();
+                using (WebApp.Start<DorveTo.Startup>(new StartOptions { Urls = { $"http://127.0.0.1:{porta}/" } }))
+                {
+                    var r = Enviar(porta, new { Loja = Loja.ToString(), Caixa = "001", TipoArquivo = "XML_NORMAL", ChaveNFCe = chave, XMLEnvio = NFCe(chave) });
+
+                    Assert.True((string)r["tipoRetorno"] == "1", r.ToString());
+                    Assert.Contains("<nProt>113250000054321</nProt>", (string)r["xmlRetorno"]);
+                    string enviado = sefaz.Recebidos.Find(x => x.Contains("enviNFe"));
+                    Assert.NotNull(enviado);
+                    Assert.Contains("<SignatureValue>", enviado);
+                    Assert.Contains("<qrCode>", enviado);
                 }
             }
         }
