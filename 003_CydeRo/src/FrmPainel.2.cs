@@ -107,8 +107,8 @@ namespace CydeRo
 
             cboData.Value = _parametrosIniciais.DataInicio;
             cboDataFim.Value = _parametrosIniciais.DataFim;
-            cboData.Text = cboData.Value.ToString();
-            cboDataFim.Text = cboDataFim.Value.ToString();
+            cboData.Text = cboData.Value.ToShortDateString();
+            cboDataFim.Text = cboDataFim.Value.ToShortDateString();
 
             if (_parametrosIniciais.NumNfceInicio.ToString() != "" && _parametrosIniciais.NumNfceFim.ToString() != "")
             {
