@@ -41,7 +41,7 @@ namespace MideZo.Modules.Processamentos.Concilia
 
                     // Late-bound COM creation by ProgID; members called on SCLinear are resolved
                     // only at runtime.
-                    SCLinear = Activator.CreateInstance(Type.GetTypeFromProgID("SCLinearWeb.clsSClinearWeb"));
+                    SCLinear = Microsoft.VisualBasic.Interaction.CreateObject("SCLinearWeb.clsSClinearWeb");
 
                     SCLinear.EnviarVenda();
 
@@ -66,7 +66,7 @@ namespace MideZo.Modules.Processamentos.Concilia
                 }
 
                 // Reached for every parameter value except 4, without creating the component.
-                throw new MonitorException("Parâmetro CTRL_CARTOES_PROCESSADORAVAN diferente de 4", errorNumber: -987654321);
+                throw new MonitorException("Parâmetro CTRL_CARTOES_PROCESSADORAVAN diferente de 4", MonitorExceptionEnum.Types.Erro, -987654321);
 
             }
             catch (Exception)
