@@ -149,7 +149,7 @@ namespace MideZo.Model
 						int empCodigo = reader.GetInt32(reader.GetOrdinal("emp_codigo"));
 						int status = reader.GetInt32(reader.GetOrdinal("status"));
 						int tipo_carga = reader.GetInt32(reader.GetOrdinal("tipo_carga"));
-						string caixaEnvio = DBHelper.RecuperaCampoReader(reader, "caixas_envio");
+						string caixaEnvio = (string)DBHelper.RecuperaCampoReader(reader, "caixas_envio");
 						int arquivo_tamanho = reader.GetInt32(reader.GetOrdinal("arquivo_tamanho"));
 						byte[] arquivo = (byte[])reader["arquivo"];
 						string arquivo_hash = reader.GetString(reader.GetOrdinal("arquivo_hash"));

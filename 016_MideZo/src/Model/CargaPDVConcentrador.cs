@@ -12,7 +12,7 @@ namespace MideZo.Model
 		public static void AtualizaProcessamento(int empresaCodigo)
 		{
 			string Query = "replace into carga_pdv_concentradores (emp_codigo, data_hora_ultimo_processamento)" +
-				$" values ({empresaCodigo},'{Helper.FormataData(System.DateTime.Now, Helper.TipoMask.DataHora)}')";
+				$" values ({empresaCodigo},'{Helper.FormataData(System.DateTime.Now, Helper.FormatoData.DataHora)}')";
 
 			BaseModel.ExecutaQuery(Query);
 		}

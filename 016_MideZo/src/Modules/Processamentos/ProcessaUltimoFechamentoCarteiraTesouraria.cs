@@ -36,7 +36,7 @@ namespace MideZo.Modules.Processamentos
             Configuravel = true;
             Intervalo = 0;
             IntervaloErro = 0;
-            PrevisaoExecucao = Helper.SetTime(DateTime.Now.AddDays(1), 1, 0, 0);
+            PrevisaoExecucao = LinearMonitorCommons.Helper.SetTime(DateTime.Now.AddDays(1), 1, 0, 0);
         }
 
         public override bool Processar()
