@@ -110,7 +110,7 @@ namespace MideZo.Modules.Processamentos.WSLinear
                         : DateTime.Now.AddMonths(-1);
 
                     erros.Add($"Competência {dataCompetencia:MM/yyyy}: {ex.Message}");
-                    Util.CriarLog($"Processamento 103 - Erro geral na competência {dataCompetencia:MM/yyyy}: {ex.Message}\nStack: {ex.StackTrace}", "GerarDadosAnalise", "Processar", false, false, false, false, TipoLog.LinearProcessamento);
+                    EvneNex.Util.CriarLog($"Processamento 103 - Erro geral na competência {dataCompetencia:MM/yyyy}: {ex.Message}\nStack: {ex.StackTrace}", "GerarDadosAnalise", "Processar", false, false, false, false, TipoLog.LinearProcessamento);
                 }
             }
 
@@ -140,21 +140,21 @@ namespace MideZo.Modules.Processamentos.WSLinear
             {
 
                 var  dataCompetencia = new DateTime(DateTime.Now.AddMonths(-1).Year, DateTime.Now.AddMonths(-1).Month, 1);
-                dataAtual = new DateTime(dataCompetencia.Year, dataCompetencia.Month, dataCompetencia.UltimoDiaMes().Day);
+                dataAtual = new DateTime(dataCompetencia.Year, dataCompetencia.Month, Util.UltimoDiaMes(dataCompetencia).Day);
             }
 
-            Util.CriarLog($"Processamento 103 - Iniciando competência {dataAtual:MM/yyyy}.", "GerarDadosAnalise", "ProcessarDadosAnalise", false, false, false, false, TipoLog.LinearProcessamento);
+            EvneNex.Util.CriarLog($"Processamento 103 - Iniciando competência {dataAtual:MM/yyyy}.", "GerarDadosAnalise", "ProcessarDadosAnalise", false, false, false, false, TipoLog.LinearProcessamento);
 
 
             // Caixas da Tabela Cadecf, trazendo os PDVs que não estão cessados.
-            var caixaCessado = DBHelper.LerNome("cadecf", "ecf_cessado = 0", "group_concat(CONVERT(caixa, CHAR(8)))", compara: "C");
+            var caixaCessado = DBHelper.LerNome("cadecf", "ecf_cessado = 0", "group_concat(CONVERT(caixa, CHAR(8)))", sTipo: "C");
 
             // Recuperar as empresas/Lojas ativas na tabela de empresas
             var empresas = DBHelper.LerNome(
                 "empresa",
                 "emp_ativa = 1",
                 "group_concat(CONVERT(emp_codigo, CHAR(8)) order by emp_codigo asc)",
-                compara: "C"
+                sTipo: "C"
             );
 
             // A blank list throws here. Processar records the error for this month only.
@@ -175,11 +175,11 @@ namespace MideZo.Modules.Processamentos.WSLinear
 
                     // Modelo que contém os dados
                     var dados = new PainelAnaliseNFCe(dataAtual, emp_codigo)
-                        .RetornaDadosNFCE(caixaCessado, manual: false);
+                        .RetornaDadosNFCE(caixaCessado, false);
 
                     SalvarDadosAnalise(dataAtual, emp_codigo, dados);
 
-                    Util.CriarLog(
+                    EvneNex.Util.CriarLog(
                         $"Processamento 103 - Filial {emp_codigo}, competência {dataAtual:MM/yyyy}, concluída em {(DateTime.Now - inicioFilial).TotalSeconds:N1}s. "
                         + $"Produtos={dados.CadastroProdutos}, Rejeitadas={dados.Rejeitados}, Contingências={dados.Contingencias}, "
                         + $"Pendentes={dados.Pendentes}, Divergências={dados.DivergenciasVendas}, Saltos={dados.SaltosNumeracao}, GED={dados.PendentesGED}.",
@@ -189,7 +189,7 @@ namespace MideZo.Modules.Processamentos.WSLinear
                 {
                     var mensagem = $"Filial {emp_codigo}, competência {dataAtual:MM/yyyy}: {ex.Message}";
                     erros.Add(mensagem);
-                    Util.CriarLog($"Processamento 103 - {mensagem}\nStack: {ex.StackTrace}", "GerarDadosAnalise", "ProcessarDadosAnalise", false, false, false, false, TipoLog.LinearProcessamento);
+                    EvneNex.Util.CriarLog($"Processamento 103 - {mensagem}\nStack: {ex.StackTrace}", "GerarDadosAnalise", "ProcessarDadosAnalise", false, false, false, false, TipoLog.LinearProcessamento);
                 }
             }
 

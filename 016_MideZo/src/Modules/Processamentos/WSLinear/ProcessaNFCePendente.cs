@@ -92,7 +92,7 @@ namespace MideZo.Modules.Processamentos.WSLinear
                             // whole run.
                             dadosProcessamento.Loja = int.Parse(emp_codigo.Emp_Codigo);
        
-                            new RegStatusRejeitado(TipoLog.LinearProcessamento).Executar(dadosProcessamento, manual:true);
+                            new RegStatusRejeitado(TipoLog.LinearProcessamento).Executar(dadosProcessamento, true);
                         }
                     }
                 }
