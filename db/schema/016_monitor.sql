@@ -116,3 +116,5 @@ CREATE TABLE IF NOT EXISTS mysql.control (
 );
 -- Empresa (016 model) reads the distribution-centre flag of each company.
 ALTER TABLE empresa ADD COLUMN IF NOT EXISTS emp_centdist smallint(1) NOT NULL DEFAULT 0;
+-- The ERP's full version (dots dropped it is compared with versao_minima_dorvatro by the dispatcher).
+ALTER TABLE versao ADD COLUMN IF NOT EXISTS versao_completa varchar(20) NOT NULL DEFAULT '0';
