@@ -116,5 +116,24 @@ CREATE TABLE IF NOT EXISTS mysql.control (
 );
 -- Empresa (016 model) reads the distribution-centre flag of each company.
 ALTER TABLE empresa ADD COLUMN IF NOT EXISTS emp_centdist smallint(1) NOT NULL DEFAULT 0;
--- The ERP's full version (dots dropped it is compared with versao_minima_dorvatro by the dispatcher).
+-- The ERP's full version; without its dots it is compared with versao_minima_dorvatro by the dispatcher.
 ALTER TABLE versao ADD COLUMN IF NOT EXISTS versao_completa varchar(20) NOT NULL DEFAULT '0';
+-- ApagaMovPreco (34) keeps the latest MOVPRECO_DIAS dates of price movements.
+CREATE TABLE IF NOT EXISTS movpreco (
+  id int NOT NULL AUTO_INCREMENT PRIMARY KEY,
+  es1_cod int NOT NULL DEFAULT 0,
+  es1_empresa smallint(3) NOT NULL DEFAULT 1,
+  data date NOT NULL,
+  prvarejo_ant decimal(16,3) NOT NULL DEFAULT 0,
+  prvarejo decimal(16,3) NOT NULL DEFAULT 0
+);
+-- LimparPedidosParciais (84) drops partial orders recovered more than a day ago.
+CREATE TABLE IF NOT EXISTS pedidos_recuperados (
+  id int NOT NULL AUTO_INCREMENT PRIMARY KEY,
+  ultima_atualizacao datetime NULL
+);
+CREATE TABLE IF NOT EXISTS pedido_recuperado_dados (
+  id int NOT NULL AUTO_INCREMENT PRIMARY KEY,
+  id_pedido_recuperado int NOT NULL DEFAULT 0,
+  dados longtext NULL
+);

@@ -141,6 +141,39 @@ namespace Linear.Tests.MideZo
             try { Assert.True(Executar(id).PossuiErro); }
             finally { Parametro("WMS_INTEGRACAO_EXTERNA", "1"); }
         }
+
+        [Fact]
+        public void ApagaMovPreco_MantemAsUltimasDatasDoParametro()
+        {
+            // Internal job 34: with MOVPRECO_DIAS = 2 only the two most recent dates stay.
+            Parametro("MOVPRECO_DIAS", "2");
+            BaseModel.ExecutaQuery("delete from movpreco where es1_cod = 990162");
+            foreach (var dia in new[] { "2001-01-01", "2001-01-02", "2001-01-03" })
+                BaseModel.ExecutaQuery($"insert into movpreco (es1_cod, es1_empresa, data) values (990162, 62, '{dia}')");
+            BaseModel.ExecutaQuery("delete from movpreco where es1_cod <> 990162");
+
+            var linha = Executar(34);
+            Assert.False(linha.PossuiErro, linha.MensagemErro);
+            Assert.Equal(2L, Convert.ToInt64(Valor("select count(*) from movpreco where es1_cod = 990162")));
+            Assert.Null(Valor("select id from movpreco where data = '2001-01-01'"));
+        }
+
+        [Fact]
+        public void LimparPedidosParciais_ApagaPedidoAntigoComSeusDados()
+        {
+            // ERP maintenance 84: recovered orders older than yesterday go with their data rows.
+            BaseModel.ExecutaQuery("insert into pedidos_recuperados (ultima_atualizacao) values ('2001-01-01 10:00:00')");
+            long antigo = Convert.ToInt64(Valor("select max(id) from pedidos_recuperados"));
+            BaseModel.ExecutaQuery($"insert into pedido_recuperado_dados (id_pedido_recuperado, dados) values ({antigo}, 'x')");
+            BaseModel.ExecutaQuery("insert into pedidos_recuperados (ultima_atualizacao) values (now())");
+            long atual = Convert.ToInt64(Valor("select max(id) from pedidos_recuperados"));
+
+            var linha = Executar(84);
+            Assert.False(linha.PossuiErro, linha.MensagemErro);
+            Assert.Null(Valor($"select id from pedidos_recuperados where id = {antigo}"));
+            Assert.Null(Valor($"select id from pedido_recuperado_dados where id_pedido_recuperado = {antigo}"));
+            Assert.NotNull(Valor($"select id from pedidos_recuperados where id = {atual}"));
+        }
     }
 
     [CollectionDefinition("MideZo monitor", DisableParallelization = true)]
