@@ -37,3 +37,31 @@ CREATE TABLE IF NOT EXISTS es1b (
   es1_valor DECIMAL(15,4) NOT NULL DEFAULT 0,
   PRIMARY KEY (id)
 );
+
+-- Cartaz (IntegracaoCartaz, DS): posters waiting to be sent (status 0) and their items.
+CREATE TABLE IF NOT EXISTS integracao_cartaz (
+  id INT(11) NOT NULL,
+  filial INT(11) NOT NULL DEFAULT 0,
+  titulo VARCHAR(100) NOT NULL DEFAULT '',
+  tipo_cartaz INT(11) NOT NULL DEFAULT 0,
+  status INT(11) NOT NULL DEFAULT 0,
+  data_integracao DATETIME NULL,
+  usuario_cadastro INT(11) NOT NULL DEFAULT 0,
+  data_cadastro DATETIME NULL,
+  usuario_alteracao INT(11) NOT NULL DEFAULT 0,
+  data_alteracao DATETIME NULL,
+  url VARCHAR(500) NULL,
+  PRIMARY KEY (id)
+);
+
+CREATE TABLE IF NOT EXISTS integracao_cartaz_itens (
+  id INT(11) NOT NULL,
+  id_cod_integracao BIGINT NOT NULL DEFAULT 0,
+  filial INT(11) NOT NULL DEFAULT 0,
+  cod_produto BIGINT NOT NULL DEFAULT 0,
+  cod_barra VARCHAR(14) NOT NULL DEFAULT '',
+  descricao_produto VARCHAR(100) NOT NULL DEFAULT '',
+  valor DECIMAL(15,2) NOT NULL DEFAULT 0,
+  valor_promocional DECIMAL(15,2) NOT NULL DEFAULT 0,
+  PRIMARY KEY (id)
+);

@@ -19,6 +19,8 @@ namespace Linear.Tests.MideZoIntegracoes
         public IntegracoesJobsTests()
         {
             Assert.True(DBHelper.CarregaConfiguracoes());
+            // The jobs' assembly is loaded before discovery, as the monitor's start does.
+            Assert.NotNull(typeof(global::MideZo.Modules.Processamentos.SiteMercado.ExportarProdutos).Assembly);
             new FabricaGrupos().Construir();
             new FabricaProcessamento().Construir();
         }
@@ -79,6 +81,40 @@ namespace Linear.Tests.MideZoIntegracoes
                 finally
                 {
                     Sql("delete from integracao where id_integracao = 5");
+                }
+            }
+        }
+
+        [Fact]
+        public void Cartaz_EnviaOCartazAguardandoAoDSEGravaOLinkDeRetorno()
+        {
+            using (var ds = new ServidorIntegracao(caminho => "{\"redirect_url\":\"http://127.0.0.1/cartaz/918\"}"))
+            {
+                Sql("delete from integracao where id_integracao = 25");
+                Sql($"insert into integracao (dtimplantacao, nome_integracao, filial, id_integracao, base_url, habilitado, client_id, username) values (curdate(), 'DS', 918, 25, '{ds.BaseUrl}ds', 1, '55', 'loja918@example.com')");
+                Sql("replace into empresa (emp_codigo, emp_razao, emp_fantasia, emp_cgc) values (918, 'LOJA 918', 'FANTASIA 918', '91800000000191')");
+                Sql("replace into integracao_cartaz (id, filial, titulo, tipo_cartaz, status) values (918, 918, 'OFERTAS 918', 3, 0)");
+                Sql("replace into integracao_cartaz_itens (id, id_cod_integracao, filial, cod_produto, descricao_produto, valor, valor_promocional) values (918, 918, 918, 918001, 'ARROZ 5KG', 25.90, 21.90)");
+                try
+                {
+                    var linha = Executar<global::MideZo.Modules.Processamentos.IntegracaoCartaz.IntegracaoCartaz>();
+
+                    Assert.False(linha.PossuiErro, linha.MensagemErro);
+                    var envio = ds.Recebidas.Single();
+                    Assert.Equal("/ds/", envio.Caminho);
+                    Assert.Contains("ARROZ 5KG", envio.Corpo);
+                    Assert.Contains("91800000000191", envio.Corpo);
+                    using (var conexao = DBHelper.ConexaoBD())
+                    using (var reader = DBHelper.RecuperaReader("select status, url from integracao_cartaz where id = 918", conexao))
+                    {
+                        Assert.True(reader.Read());
+                        Assert.Equal(1, Convert.ToInt32(reader.GetValue(0)));
+                        Assert.Equal("http://127.0.0.1/cartaz/918", reader.GetString(1));
+                    }
+                }
+                finally
+                {
+                    Sql("delete from integracao where id_integracao = 25");
                 }
             }
         }
