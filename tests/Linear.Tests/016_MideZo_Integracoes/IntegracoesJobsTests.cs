@@ -86,6 +86,38 @@ namespace Linear.Tests.MideZoIntegracoes
         }
 
         [Fact]
+        public void Scudra_ExportaCadastro_EnviaAFilaDeProdutosComTokenEApagaAsLinhasEnviadas()
+        {
+            if (!BaseModel.TabelaExiste("scudra_logs")) global::MideZo.Migration.Executar();
+            using (var scudra = new ServidorIntegracao(caminho =>
+                caminho.EndsWith("v1/auth") ? "{\"token\":\"tk-scudra\",\"expires_in\":7200}" : "{}"))
+            {
+                Sql("delete from integracao where id_integracao = 8");
+                Sql($"insert into integracao (dtimplantacao, nome_integracao, filial, id_integracao, base_url, habilitado, username, pwd) values (curdate(), 'SCUDRA', 919, 8, '{scudra.BaseUrl}', 1, 'loja919', 'senha919')");
+                // The registration is read once per process (Integracao's cached instance): read it again.
+                typeof(global::MideZo.Model.Integracao).GetField("integracaoScudra", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Static)
+                    .SetValue(null, new global::MideZo.Model.Integracao(global::MideZo.Model.Integracao.IdIntegracao.SCUDRA));
+                Sql("delete from scudra_logs where entidade_empresa = 919");
+                Sql("insert into scudra_logs (operacao, entidade_codigo, entidade_empresa, json, entidade) values (1, 919001, 919, '{\"code\":\"919001\",\"name\":\"FEIJAO 1KG\"}', 1)");
+                try
+                {
+                    var linha = Executar<global::MideZo.Modules.Processamentos.Scudra.ExportaCadastro>();
+
+                    Assert.False(linha.PossuiErro, linha.MensagemErro);
+                    var envio = scudra.Recebidas.Single(r => r.Corpo.Contains("FEIJAO 1KG"));
+                    Assert.Equal("POST", envio.Metodo);
+                    Assert.Equal("/v1/items", envio.Caminho);
+                    Assert.Equal("Bearer tk-scudra", envio.Autorizacao);
+                    Assert.Equal(0, Contar("select count(*) from scudra_logs where entidade_empresa = 919"));
+                }
+                finally
+                {
+                    Sql("delete from integracao where id_integracao = 8");
+                }
+            }
+        }
+
+        [Fact]
         public void Cartaz_EnviaOCartazAguardandoAoDSEGravaOLinkDeRetorno()
         {
             using (var ds = new ServidorIntegracao(caminho => "{\"redirect_url\":\"http://127.0.0.1/cartaz/918\"}"))
