@@ -65,3 +65,36 @@ CREATE TABLE IF NOT EXISTS integracao_cartaz_itens (
   valor_promocional DECIMAL(15,2) NOT NULL DEFAULT 0,
   PRIMARY KEY (id)
 );
+
+-- Scanntech: the account (one row), the stores mapped to Scanntech locations, and the PDV
+-- version the requests carry (cadecf_dados.ver_pdvdll).
+CREATE TABLE IF NOT EXISTS scanntech_config (
+  codigo_empresa INT(11) NOT NULL DEFAULT 0,
+  usuario VARCHAR(100) NOT NULL DEFAULT '',
+  senha VARCHAR(100) NOT NULL DEFAULT '',
+  usuario_stock VARCHAR(100) NOT NULL DEFAULT '',
+  senha_stock VARCHAR(100) NOT NULL DEFAULT '',
+  base_url VARCHAR(255) NOT NULL DEFAULT '',
+  versao_api VARCHAR(4) NULL DEFAULT 'v2.0',
+  time_out INT NULL DEFAULT 120,
+  quantidade_vendas INT NULL DEFAULT 3000,
+  quantidade_tentativas_vendas INT NULL DEFAULT 60,
+  limite_dias_envio INT NOT NULL DEFAULT 60,
+  estoque_habilitado SMALLINT(1) NOT NULL DEFAULT 0,
+  api_precos_habilitado SMALLINT(1) NOT NULL DEFAULT 0,
+  versaopdv VARCHAR(20) NOT NULL DEFAULT '',
+  log_envio SMALLINT(1) NOT NULL DEFAULT 0
+);
+
+CREATE TABLE IF NOT EXISTS scanntech_locais (
+  emp_codigo INT(5) NOT NULL,
+  codigo_local_scanntech INT(5) NOT NULL,
+  ativo SMALLINT(1) NOT NULL DEFAULT 1,
+  PRIMARY KEY (emp_codigo)
+);
+
+CREATE TABLE IF NOT EXISTS cadecf_dados (
+  id INT(11) NOT NULL AUTO_INCREMENT,
+  ver_pdvdll VARCHAR(15) NOT NULL DEFAULT '',
+  PRIMARY KEY (id)
+);

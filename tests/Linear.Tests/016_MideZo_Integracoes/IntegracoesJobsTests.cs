@@ -38,6 +38,12 @@ namespace Linear.Tests.MideZoIntegracoes
             return Processamento.RecuperarProcessamentos(id).Single();
         }
 
+        /// <summary>The job's own tables are made by the monitor's migration, run at its start.</summary>
+        private static void Migrar(string tabela)
+        {
+            if (!BaseModel.TabelaExiste(tabela)) global::MideZo.Migration.Executar();
+        }
+
         private static long Contar(string sql)
         {
             using (var conexao = DBHelper.ConexaoBD())
@@ -88,7 +94,7 @@ namespace Linear.Tests.MideZoIntegracoes
         [Fact]
         public void Scudra_ExportaCadastro_EnviaAFilaDeProdutosComTokenEApagaAsLinhasEnviadas()
         {
-            if (!BaseModel.TabelaExiste("scudra_logs")) global::MideZo.Migration.Executar();
+            Migrar("scudra_logs");
             using (var scudra = new ServidorIntegracao(caminho =>
                 caminho.EndsWith("v1/auth") ? "{\"token\":\"tk-scudra\",\"expires_in\":7200}" : "{}"))
             {
@@ -113,6 +119,39 @@ namespace Linear.Tests.MideZoIntegracoes
                 finally
                 {
                     Sql("delete from integracao where id_integracao = 8");
+                }
+            }
+        }
+
+        [Fact]
+        public void Scanntech_ConsultaReenvio_MarcaAsVendasPedidasParaReenvio()
+        {
+            Migrar("scanntech_venda_logs");
+            using (var scanntech = new ServidorIntegracao(caminho =>
+                caminho.EndsWith("/locales/920/solicitudes/movimientos") ? "[{\"fecha\":\"2026-01-10\",\"codigoCaja\":1,\"tipo\":\"MOVIMIENTOS\"}]" : "[]"))
+            {
+                Sql("replace into parametro (empresa, pr_chave, pr_valor) values (9999, 'SCANNTECH_HABILITADO', '1')");
+                Sql("delete from scanntech_config");
+                Sql($"insert into scanntech_config (codigo_empresa, usuario, senha, base_url, versao_api) values (77, 'usr920', 'pwd920', '{scanntech.BaseUrl.TrimEnd('/')}', 'v3.0')");
+                Sql("replace into scanntech_locais (emp_codigo, codigo_local_scanntech, ativo) values (920, 920, 1)");
+                Sql("delete from scanntech_venda_logs where loja = '920'");
+                Sql("insert into scanntech_venda_logs (cupom, data, caixa, loja, venda_transmitida, fechamento_diario_transmitido, jsonvenda) values ('920001', '2026-01-10', '001', '920', 1, 1, '{}'), ('920002', '2026-01-10', '002', '920', 1, 1, '{}')");
+                try
+                {
+                    var linha = Executar<global::MideZo.Modules.Processamentos.Scanntech.ScanntechConsultaReenvio>();
+
+                    Assert.False(linha.PossuiErro, linha.MensagemErro);
+                    var consulta = scanntech.Recebidas.First(r => r.Caminho.EndsWith("movimientos"));
+                    Assert.Equal("/api-minoristas/api/v2/minoristas/77/locales/920/solicitudes/movimientos", consulta.Caminho);
+                    Assert.Equal("Basic " + Convert.ToBase64String(System.Text.Encoding.UTF8.GetBytes("usr920:pwd920")), consulta.Autorizacao);
+                    // Only the register the partner asked for goes back to the sending queue.
+                    Assert.Equal(1, Contar("select count(*) from scanntech_venda_logs where loja = '920' and caixa = '001' and venda_transmitida = 0 and fechamento_diario_transmitido = 0"));
+                    Assert.Equal(1, Contar("select count(*) from scanntech_venda_logs where loja = '920' and caixa = '002' and venda_transmitida = 1"));
+                }
+                finally
+                {
+                    Sql("delete from scanntech_locais where emp_codigo = 920");
+                    Sql("delete from scanntech_config");
                 }
             }
         }
