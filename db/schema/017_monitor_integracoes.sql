@@ -98,3 +98,39 @@ CREATE TABLE IF NOT EXISTS cadecf_dados (
   ver_pdvdll VARCHAR(15) NOT NULL DEFAULT '',
   PRIMARY KEY (id)
 );
+
+-- SGWeb (cotação web, central de negócios, parceiros, E-Promo): the login row (one), the
+-- purchase quotations and the suppliers' quoted prices.
+CREATE TABLE IF NOT EXISTS login_sgweb (
+  url_base VARCHAR(255) NOT NULL DEFAULT '',
+  usuario VARCHAR(100) NOT NULL DEFAULT '',
+  senha VARCHAR(100) NOT NULL DEFAULT '',
+  usa_epromo INT(1) NOT NULL DEFAULT 0,
+  usa_cotacao_web INT(1) NOT NULL DEFAULT 0,
+  usa_central_de_negocios INT(1) NOT NULL DEFAULT 0,
+  usa_cadastro_parceiros INT(1) NOT NULL DEFAULT 0,
+  dias_atualiza_preco SMALLINT(2) NOT NULL DEFAULT 7
+);
+
+CREATE TABLE IF NOT EXISTS cotacao (
+  ctc_cod INT(11) NOT NULL,
+  ctc_empresa INT(11) NOT NULL DEFAULT 1,
+  ctc_dtfim DATE NULL,
+  status SMALLINT(1) NOT NULL DEFAULT 0,
+  integrada SMALLINT(1) NOT NULL DEFAULT 0,
+  PRIMARY KEY (ctc_cod, ctc_empresa)
+);
+
+CREATE TABLE IF NOT EXISTS cotacao_forn (
+  ctc_cod INT(11) NOT NULL,
+  ctc_empresa INT(11) NOT NULL DEFAULT 1,
+  cg2_cod INT(11) NOT NULL DEFAULT 0,
+  es1_cod BIGINT NOT NULL DEFAULT 0,
+  ctc_preco DECIMAL(15,4) NOT NULL DEFAULT 0,
+  ctc_qemb DECIMAL(15,3) NOT NULL DEFAULT 0,
+  acrescimo DECIMAL(15,4) NOT NULL DEFAULT 0,
+  observacao VARCHAR(255) NOT NULL DEFAULT '',
+  PRIMARY KEY (ctc_cod, ctc_empresa, cg2_cod, es1_cod)
+);
+
+ALTER TABLE cg2 ADD COLUMN IF NOT EXISTS cg2_acrescimocotacao DECIMAL(7,2) NOT NULL DEFAULT 0;

@@ -157,6 +157,53 @@ namespace Linear.Tests.MideZoIntegracoes
         }
 
         [Fact]
+        public void SGWeb_AtualizarPrecoCotacao_GravaOPrecoDoFornecedorComAcrescimoEDevolveOsItensIntegrados()
+        {
+            int consultas = 0;
+            const string item = "{\"cnpjEmpresa\":\"92100000000191\",\"numeroCotacao\":921001,\"cnpjFornecedor\":\"92199999000199\",\"codigoInternoProduto\":921500,\"preco\":10.00,\"quantidadeEmbalagem\":6,\"observacao\":\"PRAZO 28\"}";
+            using (var sgweb = new ServidorIntegracao(caminho =>
+                caminho.EndsWith("token-api") ? "{\"content\":{\"token\":\"tk-sgweb\",\"validoDe\":\"2026-01-01T00:00:00\",\"validoAte\":\"2026-01-02T00:00:00\",\"expiraEm\":60}}" :
+                caminho.EndsWith("nao-integrado") ? (++consultas == 1 ? "{\"content\":{\"items\":[" + item + "],\"pagination\":{}}}" : "{\"content\":{\"items\":[],\"pagination\":{}}}") : "{}"))
+            {
+                Sql("replace into parametro (empresa, pr_chave, pr_valor) values (9999, 'COTACAO_DIGITACAO_WEB', '1')");
+                Sql("delete from login_sgweb");
+                Sql($"insert into login_sgweb (url_base, usuario, senha, usa_cotacao_web, dias_atualiza_preco) values ('{sgweb.BaseUrl}', '0123456789abcdef0123456789abcdef0123921', 'senha921', 1, 7)");
+                Sql("replace into empresa (emp_codigo, emp_razao, emp_fantasia, emp_cgc) values (921, 'LOJA 921', 'LOJA 921', '92100000000191')");
+                Sql("replace into cg2 (cg2_cod, cg2_cgc, cg2_acrescimocotacao) values (921, '92199999000199', 10)");
+                Sql("replace into cotacao (ctc_cod, ctc_empresa, ctc_dtfim, status, integrada) values (921001, 921, date_add(curdate(), interval 5 day), 0, 3)");
+                Sql("replace into cotacao_forn (ctc_cod, ctc_empresa, cg2_cod, es1_cod) values (921001, 921, 921, 921500)");
+                var cultura = System.Threading.Thread.CurrentThread.CurrentCulture;
+                // The store's machines run in pt-BR, which the job's number formatting relies on.
+                System.Threading.Thread.CurrentThread.CurrentCulture = new System.Globalization.CultureInfo("pt-BR");
+                try
+                {
+                    var linha = Executar<global::MideZo.Modules.Processamentos.SGWeb.CotacaoWeb.AtualizarPrecoCotacao>();
+
+                    Assert.False(linha.PossuiErro, linha.MensagemErro);
+                    using (var conexao = DBHelper.ConexaoBD())
+                    using (var reader = DBHelper.RecuperaReader("select ctc_preco, ctc_qemb, acrescimo, observacao from cotacao_forn where ctc_cod = 921001 and ctc_empresa = 921", conexao))
+                    {
+                        Assert.True(reader.Read());
+                        Assert.Equal(11.00m, reader.GetDecimal(0));
+                        Assert.Equal(6m, reader.GetDecimal(1));
+                        Assert.Equal(1.00m, reader.GetDecimal(2));
+                        Assert.Equal("PRAZO 28", reader.GetString(3));
+                    }
+                    var devolvidos = sgweb.Recebidas.Single(r => r.Metodo == "PUT");
+                    Assert.EndsWith("/lancamentos/status/integrado", devolvidos.Caminho);
+                    Assert.Equal("Bearer tk-sgweb", devolvidos.Autorizacao);
+                    Assert.Contains("921500", devolvidos.Corpo);
+                }
+                finally
+                {
+                    System.Threading.Thread.CurrentThread.CurrentCulture = cultura;
+                    Sql("delete from cotacao where ctc_empresa = 921");
+                    Sql("delete from login_sgweb");
+                }
+            }
+        }
+
+        [Fact]
         public void Cartaz_EnviaOCartazAguardandoAoDSEGravaOLinkDeRetorno()
         {
             using (var ds = new ServidorIntegracao(caminho => "{\"redirect_url\":\"http://127.0.0.1/cartaz/918\"}"))
