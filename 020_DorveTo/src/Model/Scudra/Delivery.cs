@@ -35,7 +35,7 @@ namespace DorveTo.Model.Scudra
             Items = new List<Item>();
         }
 
-        public bool Gravar(string dataFaturamento, int comprador, int formaPagamento, int fornecedor, List<ItemUnitPriceMap> precos, PedidoCompraScudra.TipoPedido tipoPedido, decimal custoFrete, string tipoFrete, Subsidy subsidio)
+        public bool Gravar(string dataFaturamento, int comprador, int formaPagamento, long fornecedor, List<ItemUnitPriceMap> precos, PedidoCompraScudra.TipoPedido tipoPedido, decimal custoFrete, string tipoFrete, Subsidy subsidio)
         {
             return Gravar(dataFaturamento, comprador, formaPagamento, fornecedor, precos, tipoPedido, null, custoFrete, tipoFrete, subsidio);
         }
@@ -45,7 +45,7 @@ namespace DorveTo.Model.Scudra
         /// an origin order (rateado/unificado), each item is also recorded as a transfer from it
         /// (cm11b). A subsidy is written against the new order.
         /// </summary>
-        public bool Gravar(string dataFaturamento, int comprador, int formaPagamento, int fornecedor, List<ItemUnitPriceMap> precos, PedidoCompraScudra.TipoPedido tipoPedido, Delivery pedidoOrigem, decimal custoFrete, string tipoFrete, Subsidy subsidio)
+        public bool Gravar(string dataFaturamento, int comprador, int formaPagamento, long fornecedor, List<ItemUnitPriceMap> precos, PedidoCompraScudra.TipoPedido tipoPedido, Delivery pedidoOrigem, decimal custoFrete, string tipoFrete, Subsidy subsidio)
         {
             if (OrderId == 0)
                 OrderId = Util.ProxCod("cm11 where cm11_empresa = " + RecipientId, "cm11_num");
@@ -171,16 +171,6 @@ namespace DorveTo.Model.Scudra
             if (string.Equals(Situacao, "Baixado", StringComparison.OrdinalIgnoreCase))
                 Inconsistencias.Add("Pedido " + IdPedidoDorvaTro + " já baixado, não pode ser excluído.");
             return Inconsistencias.Count == 0;
-        }
-    }
-
-    /// <summary>Supplier (cg2) lookups of the Scudra orders.</summary>
-    public static class Fornecedor
-    {
-        /// <summary>The supplier code whose cg2_cgc is the CNPJ; 0 when none.</summary>
-        public static int RecuperaCodigoPeloCnpj(string cnpj)
-        {
-            return Convert.ToInt32(EvneNex.DB.DBHelper.LerNome("cg2", "cg2_cgc = '" + (cnpj ?? "").Replace("'", "''") + "'", "cg2_cod", "N"));
         }
     }
 }
