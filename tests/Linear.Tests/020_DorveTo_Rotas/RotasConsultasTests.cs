@@ -161,5 +161,39 @@ namespace Linear.Tests.DorveToRotas
             Assert.Equal(HttpStatusCode.BadRequest, baixado.StatusCode);
             Assert.Equal(HttpStatusCode.NotFound, desconhecido.StatusCode);
         }
+
+        [Fact]
+        public void Scudra_GravaPedidoDeCompraUnificado_ERecusaPedidoSemComprador()
+        {
+            Executa("delete from cm11 where cm11_num = 931001");
+            Executa("delete from cm11a where cm11_num = 931001");
+            PedidoCompraScudra Pedido(int comprador) => new PedidoCompraScudra
+            {
+                BillingDate = "2025-07-10", BuyerId = comprador, CreatedOn = "2025-07-10T10:00:00", DeliveryType = "unified",
+                FormOfPaymentId = 3, SupplierId = 7, Transfers = new List<Transfer>(),
+                Deliveries = new List<Delivery> { new Delivery { OrderId = 931001, RecipientId = 1, Items = new List<Item> { new Item { Sku = 5, Quant = 2 }, new Item { Sku = 6, Quant = 1 } } } },
+                ItemUnitPriceMap = new List<ItemUnitPriceMap> { new ItemUnitPriceMap { Sku = 5, UnitPrice = 2.5m }, new ItemUnitPriceMap { Sku = 6, UnitPrice = 4m } }
+            };
+            var cultura = System.Threading.Thread.CurrentThread.CurrentCulture;
+            System.Threading.Thread.CurrentThread.CurrentCulture = new System.Globalization.CultureInfo("pt-BR");
+            HttpResponseMessage gravado, recusado;
+            try
+            {
+                gravado = Controlador(new OperacaoController()).Put(Pedido(12)).ExecuteAsync(default).Result;
+                recusado = Controlador(new OperacaoController()).Put(Pedido(0)).ExecuteAsync(default).Result;
+            }
+            finally
+            {
+                System.Threading.Thread.CurrentThread.CurrentCulture = cultura;
+            }
+
+            Assert.Equal(HttpStatusCode.Created, gravado.StatusCode);
+            Assert.Equal(9m, Convert.ToDecimal(Valor("select cm11_total from cm11 where cm11_num = 931001 and cm11_empresa = 1")));
+            Assert.Equal(7, Convert.ToInt32(Valor("select cg2_cod from cm11 where cm11_num = 931001")));
+            Assert.Equal(2L, Convert.ToInt64(Valor("select count(*) from cm11a where cm11_num = 931001")));
+            Assert.Equal(2.5m, Convert.ToDecimal(Valor("select cm11_prcompra from cm11a where cm11_num = 931001 and es1_cod = 5")));
+            Assert.Equal(HttpStatusCode.BadRequest, recusado.StatusCode);
+            Assert.Contains("comprador", recusado.Content.ReadAsStringAsync().Result);
+        }
     }
 }
