@@ -68,3 +68,7 @@ CREATE TABLE IF NOT EXISTS filaetiquetas (id bigint NOT NULL AUTO_INCREMENT, es1
 CREATE TABLE IF NOT EXISTS impressora_de_etiqueta (id bigint NOT NULL AUTO_INCREMENT, descricao varchar(60) NOT NULL DEFAULT '', porta varchar(60) NOT NULL DEFAULT '', PRIMARY KEY (id));
 CREATE TABLE IF NOT EXISTS filarelatorios (id bigint NOT NULL AUTO_INCREMENT, datahoralog datetime NULL, userlog int NOT NULL DEFAULT 0, impressora varchar(100) NOT NULL DEFAULT '', arquivo longblob NULL, nomearquivo varchar(255) NOT NULL DEFAULT '', statusimpressao int NOT NULL DEFAULT 0, PRIMARY KEY (id));
 CREATE TABLE IF NOT EXISTS impressora_de_relatorio (id int NOT NULL AUTO_INCREMENT, hostnamemaquina varchar(100) NOT NULL DEFAULT '', nomeimpressora varchar(100) NOT NULL DEFAULT '', ativo tinyint NOT NULL DEFAULT 1, descricao varchar(100) NOT NULL DEFAULT '', ultimostatus varchar(100) NOT NULL DEFAULT '', PRIMARY KEY (id));
+
+-- integration rows as the WSLinear reads them (GED, CupomVerde, Bonds: RenneTra.Integracao)
+ALTER TABLE integracao ADD COLUMN IF NOT EXISTS alias varchar(60) NOT NULL DEFAULT '';
+ALTER TABLE integracao ADD COLUMN IF NOT EXISTS cnpjMatriz varchar(20) NOT NULL DEFAULT '';
