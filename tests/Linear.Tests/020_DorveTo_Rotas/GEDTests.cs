@@ -1,0 +1,72 @@
+using System;
+using System.IO;
+using System.IdentityModel.Tokens.Jwt;
+using System.Linq;
+using System.Security.Claims;
+using System.Text;
+using DorveTo.RenneTra;
+using Linear.Tests.ZenriVanIntegracoes;
+using Microsoft.IdentityModel.Tokens;
+using Newtonsoft.Json.Linq;
+using Xunit;
+
+namespace Linear.Tests.DorveToRotas
+{
+    /// <summary>
+    /// GED (the electronic-document keeper): token, then the XML upload, to a 127.0.0.1 listener
+    /// named in the store's RENNETRA `integracao` row. The token is checked against the row's
+    /// password and the XML's CNPJ before anything is sent.
+    /// </summary>
+    public class GEDTests
+    {
+        private const string Senha = "senha-ged-de-teste-com-32-bytes!!";
+        private const string Xml = "<NFe><infNFe><emit><CNPJ>12345678000199</CNPJ></emit></infNFe></NFe>";
+
+        private static string Resposta(string cnpj)
+        {
+            var chave = new SymmetricSecurityKey(Encoding.ASCII.GetBytes(Senha));
+            var jwt = new JwtSecurityTokenHandler().WriteToken(new JwtSecurityToken(
+                claims: new[] { new Claim("_usr", "{\"cnpj\":\"" + cnpj + "\"}"), new Claim("scope", "DOCUMENTOS_ELETRONICOS") },
+                expires: DateTime.UtcNow.AddHours(1), signingCredentials: new SigningCredentials(chave, SecurityAlgorithms.HmacSha256)));
+            // one reply for both calls: the token's content and the sent document's protocol
+            return "{\"content\":{\"token\":\"" + jwt + "\",\"validoAte\":\"" + DateTime.UtcNow.AddHours(1).ToString("o") + "\",\"protocolo\":\"P-1\"}}";
+        }
+
+        private static void Integracao(int filial, string baseUrl) =>
+            Banco.Executar("replace into integracao (nome_integracao, filial, id_integracao, base_url, habilitado, client_id, client_secret, token, username, pwd, versao, observacao) " +
+                           "values ('RENNETRA', @f, 0, @u, 1, '', '', '', 'ged-user', @p, '', '')", ("@f", filial), ("@u", baseUrl), ("@p", Senha));
+
+        [Fact]
+        public void GED_ObtemTokenEEnviaOXml_ESoGuardaComoErroQuandoOCnpjNaoConfere()
+        {
+            using (var ged = new ServidorLocal(Resposta("12345678000199")))
+            using (var outroCnpj = new ServidorLocal(Resposta("99999999000199")))
+            {
+                Integracao(933, ged.BaseUrl);
+                Integracao(934, outroCnpj.BaseUrl);
+                object retorno = null, retornoRecusado = null;
+
+                bool enviado = new clsGED().GED_ProcessarEnvioDados(TipoEventoGED.Contingencia, "NFe933-ContOff.xml.001", Xml, 933, ref retorno);
+                bool recusado = new clsGED().GED_ProcessarEnvioDados(TipoEventoGED.Contingencia, "NFe934-ContOff.xml.001", Xml, 934, ref retornoRecusado);
+
+                string pendentes = Path.Combine(EvneNex.Model.clsGeralBM.RetornaDiretorioBase(), "NFCe", "PendenteEnvioGED", "LJ934");
+                bool guardadoComoErro = Directory.Exists(pendentes) && Directory.GetFiles(pendentes, "NFe934-ContOff.xml.001", SearchOption.AllDirectories).Any(f => f.Contains("400"));
+                if (Directory.Exists(pendentes)) Directory.Delete(pendentes, true);
+
+                Assert.True(enviado);
+                Assert.Equal(new[] { "/seguranca/autenticacao/token-api", "/documentos-eletronicos/notas-fiscais" }, ged.Recebidas.Select(r => r.Caminho).ToArray());
+                Assert.Equal("ged-user", ged.Recebidas[0].Cabecalhos["Linear-CodigoAcesso"]);
+                var envio = ged.Recebidas[1];
+                Assert.StartsWith("eyJ", envio.Cabecalhos["Authorization"]);
+                var corpo = JObject.Parse(envio.Corpo);
+                Assert.Equal((int)TipoEventoGED.Contingencia, (int)corpo["evento"]);
+                Assert.Equal(Xml, (string)corpo["conteudoXML"]);
+                Assert.Equal("P-1", ((RenneTraRetProt)retorno).content.protocolo);
+
+                Assert.False(recusado);
+                Assert.Single(outroCnpj.Recebidas);   // the token only: nothing uploaded
+                Assert.True(guardadoComoErro);
+            }
+        }
+    }
+}
