@@ -73,6 +73,18 @@ namespace Linear.Tests.DorveToRotas
             Executa("replace into parametro (empresa, pr_chave, pr_valor) values (9999, 'PDV_NFCE_TIPO_AMBIENTE', '2')");
             var status = controlador.upload(new ConsultasSGController.DadosConsulta
             { Caixa = "3", Loja = "921", TipoArquivo = "WS_STATUSOPERACIONAL", IpCaixa = "127.0.0.1", ParametroConsulta = "0", dataContigenciaAuto = "15" });
+            // INTEGRACAO_BONDS posts the form to the e-commerce host of the store's BONDS row; IpCaixa names the action
+            Dictionary<string, object> bonds;
+            using (var ecommerce = new Linear.Tests.ZenriVanIntegracoes.ServidorLocal("{\"success\":true,\"result\":\"tok-921\"}"))
+            {
+                Executa("replace into integracao (nome_integracao, filial, id_integracao, base_url, habilitado, client_id, client_secret, token, username, pwd, versao, observacao) " +
+                        "values ('BONDS', 921, 0, @u, 1, '', '', '', 'loja921', 'senha921', '', '')", ("@u", ecommerce.BaseUrl));
+                bonds = controlador.upload(new ConsultasSGController.DadosConsulta
+                { Caixa = "003", Loja = "921", TipoArquivo = "INTEGRACAO_BONDS", IpCaixa = "getToken", ParametroConsulta = "action=getToken&username={0}&password={1}" });
+                var envio = Assert.Single(ecommerce.Recebidas);
+                Assert.Equal("/api/ecommerce.php", envio.Caminho);
+                Assert.Equal("action=getToken&username=loja921&password=senha921", envio.Corpo);
+            }
             // an unknown kind adds nothing
             var desconhecido = controlador.upload(new ConsultasSGController.DadosConsulta
             { Caixa = "1", Loja = "921", TipoArquivo = "NAO_EXISTE", ParametroConsulta = "" });
@@ -83,6 +95,8 @@ namespace Linear.Tests.DorveToRotas
             Assert.Equal("OK", status["status"]);
             Assert.Equal("false", status["internet"]);
             Assert.Equal("127.0.0.1", Valor("select IpCaixa from wslinear_cxlive where loja = 921 and caixa = 3"));
+            Assert.Equal("true", Convert.ToString(bonds["success"]).ToLower());
+            Assert.Equal("tok-921", bonds["result"]);
             Assert.Empty(desconhecido);
         }
 

@@ -34,8 +34,8 @@ namespace Linear.Tests.DorveToRotas
         public void FilaEtiquetas_ListaMarcaImpressaEExclui()
         {
             Banco.Executar("delete from filaetiquetas where filial = 926");
-            Banco.Executar("replace into es1p (es1_cod, es1_desc) values (926001, 'PRODUTO 926')");
-            Banco.Executar("insert into filaetiquetas (es1_cod, filial, texto, datahoralog, impressora) values (926001, 926, 'A', now(), 1), (926001, 926, 'B', now(), 1)");
+            // es1_cod -1: a label of a list of products (texto), listed without the product join
+            Banco.Executar("insert into filaetiquetas (es1_cod, filial, texto, datahoralog, impressora) values (-1, 926, '5,6', now(), 1), (-1, 926, '7', now(), 1)");
             long primeira = Id("select min(id) from filaetiquetas where filial = 926");
             long segunda = Id("select max(id) from filaetiquetas where filial = 926");
 
@@ -46,7 +46,7 @@ namespace Linear.Tests.DorveToRotas
             Assert.Equal(HttpStatusCode.OK, fila.StatusCode);
             var itens = JArray.Parse(fila.Content.ReadAsStringAsync().Result);
             Assert.Equal(2, itens.Count);
-            Assert.All(itens, i => Assert.Equal("PRODUTO 926", (string)i["Es1_Desc"]));
+            Assert.All(itens, i => Assert.Equal("LISTA DE PRODUTO(S)", (string)i["Es1_Desc"]));
             Assert.True(bool.Parse(marcada.Content.ReadAsStringAsync().Result));
             Assert.True(bool.Parse(excluida.Content.ReadAsStringAsync().Result));
             var restantes = Banco.Ler("select id, impresso from filaetiquetas where filial = 926");
