@@ -72,3 +72,22 @@ CREATE TABLE IF NOT EXISTS impressora_de_relatorio (id int NOT NULL AUTO_INCREME
 -- integration rows as the WSLinear reads them (GED, CupomVerde, Bonds: RenneTra.Integracao)
 ALTER TABLE integracao ADD COLUMN IF NOT EXISTS alias varchar(60) NOT NULL DEFAULT '';
 ALTER TABLE integracao ADD COLUMN IF NOT EXISTS cnpjMatriz varchar(20) NOT NULL DEFAULT '';
+
+-- receivables payment (POST api/TitulosCliente): settled and split titles, extra fee, payment record, customer release
+ALTER TABLE fn1 ADD COLUMN IF NOT EXISTS caixa varchar(3) NOT NULL DEFAULT '';
+ALTER TABLE fn1 ADD COLUMN IF NOT EXISTS operador int NOT NULL DEFAULT 0;
+ALTER TABLE fn1 ADD COLUMN IF NOT EXISTS controle int NOT NULL DEFAULT 0;
+ALTER TABLE fn1 ADD COLUMN IF NOT EXISTS controle_fn1 bigint NOT NULL DEFAULT 0;
+ALTER TABLE fn1 ADD COLUMN IF NOT EXISTS controle_fn1_emp int NOT NULL DEFAULT 0;
+ALTER TABLE fn1_aux ADD COLUMN IF NOT EXISTS datahora_inclusao datetime NULL;
+ALTER TABLE fn1_aux ADD COLUMN IF NOT EXISTS usuario_inclusao int NOT NULL DEFAULT 0;
+ALTER TABLE fn1_aux ADD COLUMN IF NOT EXISTS datahora_baixa datetime NULL;
+ALTER TABLE fn1_aux ADD COLUMN IF NOT EXISTS operador_baixa int NOT NULL DEFAULT 0;
+ALTER TABLE fn1_aux ADD COLUMN IF NOT EXISTS caixa_baixa int NOT NULL DEFAULT 0;
+ALTER TABLE fn1_aux ADD COLUMN IF NOT EXISTS codfin_baixa int NOT NULL DEFAULT 0;
+ALTER TABLE fn1_aux ADD COLUMN IF NOT EXISTS nomefin_baixa varchar(60) NOT NULL DEFAULT '';
+CREATE TABLE IF NOT EXISTS fn1_taxaextra (fn1_num bigint NOT NULL DEFAULT 0, fn1_empresa int NOT NULL DEFAULT 0, cod_taxa varchar(10) NOT NULL DEFAULT '', vlr_taxa decimal(16,2) NOT NULL DEFAULT 0, per_taxa decimal(10,3) NOT NULL DEFAULT 0, aplicado_na_baixa int NOT NULL DEFAULT 0, KEY (fn1_num, fn1_empresa));
+ALTER TABLE finalizadoras ADD COLUMN IF NOT EXISTS empresa int NOT NULL DEFAULT 999;
+ALTER TABLE finalizadoras ADD COLUMN IF NOT EXISTS nome varchar(60) NOT NULL DEFAULT '';
+ALTER TABLE cg1 ADD COLUMN IF NOT EXISTS cg1_ativo int NOT NULL DEFAULT 0;
+CREATE TABLE IF NOT EXISTS cg1_bloqueio (cg1_cod bigint NOT NULL DEFAULT 0, data date NULL, tipo int NOT NULL DEFAULT 0, motivo varchar(255) NOT NULL DEFAULT '', KEY (cg1_cod));

@@ -122,6 +122,34 @@ namespace Linear.Tests.DorveToRotas
         }
 
         [Fact]
+        public void TitulosCliente_PagamentoQuitaOPrimeiroEDesdobraOQueOValorNaoCobre()
+        {
+            Executa("delete from fn1 where cg1_cod = 920002");
+            Executa("delete from fn1_aux where fn1_num = 9200021");
+            Executa("insert into fn1 (fn1_num, fn1_empresa, cg1_cod, fn1_doc, fn1_tipo, fn1_parc, fn1_emissao, fn1_venc, fn1_vencreal, fn1_valor) values " +
+                    "(9200021, 1, 920002, 'TIT-P', '1', 1, '2025-01-01', '2025-02-01', '2025-02-01', 100), " +
+                    "(9200022, 1, 920002, 'TIT-Q', '1', 2, '2025-01-01', '2099-02-01', '2099-02-01', 50)");
+            var titulos = Controlador(new TitulosClienteController()).Get(920002L);
+            titulos.ForEach(t => t.marcado = 1);
+
+            var pagos = Controlador(new TitulosClienteController()).upload(new DadosTX
+            {
+                CodigoCliente = "920002", VlrPagamento = "120", CodFinalizadora = "1", Caixa = "4", OperadorID = "9",
+                JsonTitulosBaixar = Newtonsoft.Json.JsonConvert.SerializeObject(titulos)
+            });
+
+            // TIT-P settled whole; 20 of TIT-Q paid in a split title, 30 left open in another
+            Assert.Equal(new[] { "TIT-P", "D TIT-Q" }, pagos.Select(t => t.fn1_doc).ToArray());
+            Assert.Equal(20, pagos[1].liquido);
+            Assert.NotNull(Valor("select fn1_dtbaixa from fn1 where fn1_num = 9200021"));
+            Assert.Equal(4, Convert.ToInt32(Valor("select caixa_baixa from fn1_aux where fn1_num = 9200021 and operador_baixa = 9")));
+            var abertos = Controlador(new TitulosClienteController()).Get(920002L);
+            var aberto = Assert.Single(abertos);
+            Assert.Equal("D TIT-Q", aberto.fn1_doc);
+            Assert.Equal(30, aberto.bruto);
+        }
+
+        [Fact]
         public void ConsultaPedido_ListaPedidosAbertosDaFilialComONumeroDoDavOuPreVenda()
         {
             Executa("delete from pv1 where pv1_empresa = 922");
