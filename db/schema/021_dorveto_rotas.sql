@@ -91,3 +91,7 @@ ALTER TABLE finalizadoras ADD COLUMN IF NOT EXISTS empresa int NOT NULL DEFAULT 
 ALTER TABLE finalizadoras ADD COLUMN IF NOT EXISTS nome varchar(60) NOT NULL DEFAULT '';
 ALTER TABLE cg1 ADD COLUMN IF NOT EXISTS cg1_ativo int NOT NULL DEFAULT 0;
 CREATE TABLE IF NOT EXISTS cg1_bloqueio (cg1_cod bigint NOT NULL DEFAULT 0, data date NULL, tipo int NOT NULL DEFAULT 0, motivo varchar(255) NOT NULL DEFAULT '', KEY (cg1_cod));
+
+-- centralized PDV loads (api/cargacentralizada)
+CREATE TABLE IF NOT EXISTS carga_pdv (controle bigint NOT NULL AUTO_INCREMENT, emp_codigo int NOT NULL DEFAULT 0, status int NOT NULL DEFAULT 0, tipo_carga int NOT NULL DEFAULT 0, caixas_envio varchar(255) NOT NULL DEFAULT '', arquivo_nome varchar(255) NOT NULL DEFAULT '', arquivo longblob NULL, arquivo_hash varchar(64) NOT NULL DEFAULT '', arquivo_tamanho int unsigned NOT NULL DEFAULT 0, data_hora_carga datetime NULL, data_hora_cadastro datetime NULL, mensagem varchar(255) NOT NULL DEFAULT '', PRIMARY KEY (controle));
+CREATE TABLE IF NOT EXISTS carga_pdv_concentradores (emp_codigo int NOT NULL, data_hora_ultimo_processamento datetime NULL, PRIMARY KEY (emp_codigo));

@@ -56,6 +56,32 @@ namespace Linear.Tests.DorveToRotas
         }
 
         [Fact]
+        public void CargaCentralizada_ListaAsCargasPendentesDaLoja_ERegistraExecucaoEFalha()
+        {
+            Banco.Executar("delete from carga_pdv where emp_codigo = 935");
+            Banco.Executar("insert into carga_pdv (emp_codigo, status, tipo_carga, caixas_envio, arquivo_nome, arquivo, arquivo_hash, data_hora_carga, data_hora_cadastro) values " +
+                           "(935, 1, 2, '1,2', 'carga-a.zip', 'ZIP', 'h1', now() - interval 1 minute, now()), " +
+                           "(935, 1, 3, '1', 'carga-b.zip', 'ZIP', 'h2', now() - interval 1 minute, now()), " +
+                           "(935, 1, 2, '1', 'futura.zip', 'ZIP', 'h3', now() + interval 1 day, now()), " +   // not due yet
+                           "(935, 1, 2, '1', 'sem-arquivo.zip', null, 'h4', now() - interval 1 minute, now())");
+
+            var pendentes = Controlador(new DistribuicaoCargaController()).GetCargasPendentes("935", "2,3");
+            var itens = JArray.Parse(pendentes.Content.ReadAsStringAsync().Result);
+            Assert.Equal(new[] { "carga-a.zip", "carga-b.zip" }, itens.Select(i => (string)i["Arquivo_Nome"]).OrderBy(n => n).ToArray());
+            long a = itens.Where(i => (string)i["Arquivo_Nome"] == "carga-a.zip").Select(i => (long)i["Controle"]).Single();
+            long b = itens.Where(i => (string)i["Arquivo_Nome"] == "carga-b.zip").Select(i => (long)i["Controle"]).Single();
+
+            Controlador(new DistribuicaoCargaController()).PostRegistrarExecucao(a, 2);
+            Controlador(new DistribuicaoCargaController()).PostRegistrarFalha(b, "caixa desligado");
+
+            var executada = Banco.Ler("select status, arquivo from carga_pdv where controle = @c", ("@c", a)).Single();
+            Assert.Equal(2, Convert.ToInt32(executada["status"]));
+            Assert.Equal(DBNull.Value, executada["arquivo"]);
+            var falha = Banco.Ler("select mensagem from carga_pdv where controle = @c", ("@c", b)).Single();
+            Assert.Equal("caixa desligado", falha["mensagem"]);
+        }
+
+        [Fact]
         public void FilaRelatorios_ListaEAtualizaOStatusDaImpressao()
         {
             Banco.Executar("delete from filarelatorios where impressora = 'IMP-927'");
