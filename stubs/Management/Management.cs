@@ -1,9 +1,13 @@
 // Stand-in for WMI (System.Management), which Mono leaves unimplemented. Written from the callers
-// in 014_LinearMonitorUI: it serves the Win32_Service class only, from the service keys of Mono's
-// registry (HKLM\SYSTEM\CurrentControlSet\Services\<name>, account in ObjectName as on Windows),
-// and its Change method, of which the service account (StartName) is kept.
+// in 014_LinearMonitorUI and 005_MideZoCore (CoreHelper). It serves:
+// - Win32_Service, from the service keys of Mono's registry (HKLM\SYSTEM\CurrentControlSet\
+//   Services\<name>, account in ObjectName as on Windows), and its Change method, of which the
+//   service account (StartName) is kept;
+// - Win32_DiskDrive, Win32_BaseBoard and Win32_Processor, with the serial numbers Linux shows
+//   under /sys (a property is null where the machine shows none).
 using System.Collections;
 using System.Collections.Generic;
+using System.IO;
 using System.Linq;
 using System.Text.RegularExpressions;
 using Microsoft.Win32;
@@ -68,6 +72,12 @@ namespace System.Management
             Carregar();
         }
 
+        internal ManagementObject(IDictionary<string, object> valores)
+        {
+            foreach (var valor in valores)
+                this[valor.Key] = valor.Value;
+        }
+
         private void Carregar()
         {
             using (RegistryKey chave = Registry.LocalMachine.OpenSubKey(Servicos + @"\" + nome))
@@ -113,13 +123,15 @@ namespace System.Management
 
     public class ManagementObjectCollection : IEnumerable, IDisposable
     {
-        private readonly List<ManagementObject> objetos;
+        private readonly List<ManagementBaseObject> objetos;
 
-        internal ManagementObjectCollection(List<ManagementObject> objetos) { this.objetos = objetos; }
+        internal ManagementObjectCollection(IEnumerable<ManagementObject> objetos) { this.objetos = objetos.Cast<ManagementBaseObject>().ToList(); }
 
         public int Count => objetos.Count;
 
-        public IEnumerator GetEnumerator() => objetos.GetEnumerator();
+        public List<ManagementBaseObject>.Enumerator GetEnumerator() => objetos.GetEnumerator();
+
+        IEnumerator IEnumerable.GetEnumerator() => objetos.GetEnumerator();
 
         public void Dispose() { }
     }
@@ -130,11 +142,18 @@ namespace System.Management
 
         public ManagementObjectSearcher(SelectQuery query) { consulta = query; }
 
+        public ManagementObjectSearcher(string queryString) : this(new SelectQuery(queryString)) { }
+
         /// <summary>
-        /// Answers "select ... from Win32_Service [where name = '...']".
+        /// Answers "select ... from Win32_Service [where name = '...']" and "select ... from" one of
+        /// the hardware classes.
         /// </summary>
         public ManagementObjectCollection Get()
         {
+            Match h = Regex.Match(consulta.QueryString, @"from\s+(\w+)\s*$", RegexOptions.IgnoreCase);
+            if (h.Success && !h.Groups[1].Value.Equals("Win32_Service", StringComparison.OrdinalIgnoreCase))
+                return new ManagementClass(h.Groups[1].Value).GetInstances();
+
             Match m = Regex.Match(consulta.QueryString, @"from\s+Win32_Service(\s+where\s+name\s*=\s*'([^']*)')?\s*$", RegexOptions.IgnoreCase);
             if (!m.Success)
                 throw new ManagementException("Invalid query");
@@ -148,6 +167,53 @@ namespace System.Management
                     nomes = nomes.Where(n => string.Equals(n, m.Groups[2].Value, StringComparison.OrdinalIgnoreCase));
                 return new ManagementObjectCollection(nomes.Select(n => new ManagementObject(n, true)).ToList());
             }
+        }
+
+        public void Dispose() { }
+    }
+
+    public class ManagementClass : IDisposable
+    {
+        private readonly string classe;
+
+        public ManagementClass(string path) { classe = path; }
+
+        private static string Ler(string arquivo)
+        {
+            try
+            {
+                string valor = File.Exists(arquivo) ? File.ReadAllText(arquivo).Trim() : "";
+                return valor == "" ? null : valor;
+            }
+            catch (IOException) { return null; }
+            catch (UnauthorizedAccessException) { return null; }
+        }
+
+        public ManagementObjectCollection GetInstances()
+        {
+            var instancias = new List<ManagementObject>();
+            switch (classe.ToLowerInvariant())
+            {
+                case "win32_diskdrive":
+                    // Whole disks only: loop and compressed-memory devices are no drives.
+                    if (Directory.Exists("/sys/block"))
+                        foreach (string disco in Directory.GetDirectories("/sys/block").Where(d => File.Exists(Path.Combine(d, "device", "type")) || Directory.Exists(Path.Combine(d, "device"))))
+                            instancias.Add(new ManagementObject(new Dictionary<string, object>
+                            {
+                                ["Name"] = "/dev/" + Path.GetFileName(disco),
+                                ["SerialNumber"] = Ler(Path.Combine(disco, "device", "serial")) ?? Ler(Path.Combine(disco, "serial"))
+                            }));
+                    break;
+                case "win32_baseboard":
+                    instancias.Add(new ManagementObject(new Dictionary<string, object> { ["SerialNumber"] = Ler("/sys/class/dmi/id/board_serial") }));
+                    break;
+                case "win32_processor":
+                    instancias.Add(new ManagementObject(new Dictionary<string, object> { ["UniqueId"] = null, ["ProcessorId"] = null }));
+                    break;
+                default:
+                    throw new ManagementException("Invalid class " + classe);
+            }
+            return new ManagementObjectCollection(instancias);
         }
 
         public void Dispose() { }
