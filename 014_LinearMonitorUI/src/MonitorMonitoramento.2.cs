@@ -11,6 +11,8 @@ using LinearMonitorCommons.Model;
 using EvneNex;
 using MideZo.Model.Scanntech;
 using System.Drawing;
+using MonitorException = LinearMonitorCommons.MonitorException;
+using Util = MideZo.Util;
 
 namespace LinearMonitorUI
 {
@@ -296,7 +298,7 @@ namespace LinearMonitorUI
                 Col6.AutoSizeMode = DataGridViewAutoSizeColumnMode.Fill;
                 // The message column is hidden outside the error situation, but the message is
                 // still stored in cell 6 and read on selection.
-                Col6.Visible = situacao == ScanntechVenda.Situacoes.ENVIO_COM_ERRO;
+                Col6.Visible = situacao == ScanntechVenda.Situacoes.ComErros;
 
                 grid.Columns.AddRange(new DataGridViewColumn[] { Col0, Col1, Col2, Col3, Col4, Col5, Col6 });
             }
@@ -400,12 +402,12 @@ namespace LinearMonitorUI
                     if (Convert.ToBoolean(row.Cells[0].Value) == true)
                     {
                         ScanntechVenda venda = ((ScanntechVenda)row.Tag);
-                        venda.LimparErro(ScanntechVenda.TipoErros.ENVIA_INTEGRACAO);
+                        venda.LimparErro(ScanntechVenda.TipoErros.EnvioVendas);
                     }
                 }
 
                 // Reloads the same grid with no filter and the error situation.
-                CarregaVendas(grid, string.Empty, ScanntechVenda.Situacoes.ENVIO_COM_ERRO);
+                CarregaVendas(grid, string.Empty, ScanntechVenda.Situacoes.ComErros);
                 MessageBox.Show("As vendas foram adicionadas na Fila de Integração.", "DorvaTro", MessageBoxButtons.OK, MessageBoxIcon.Asterisk);
             }
             catch (Exception)
@@ -581,7 +583,7 @@ namespace LinearMonitorUI
                         this.CarregaProdutosErros();
                         break;
                     case "tabVendas":
-                        this.CarregaVendas(this.gridVendaErros, string.Empty, ScanntechVenda.Situacoes.ENVIO_COM_ERRO);
+                        this.CarregaVendas(this.gridVendaErros, string.Empty, ScanntechVenda.Situacoes.ComErros);
                         break;
                     case "tabFechamentoDiario":
                         this.CarregaFechamentoDiarioComErro();
@@ -641,9 +643,9 @@ namespace LinearMonitorUI
                     // The table name joins "log", the padded branch, "venda" and the month plus
                     // two-digit year. Example: loja "007" gives "log007vendaMMyy".
                     this._filtro = new MideZo.Model.Filtros() { Data = data, Caixa = caixa, Loja = loja, Tabela = "log" + loja + "venda" + data.ToString("MMyy") };
-                    string comandoSql = string.Format("data = '{0}' and caixa = '{1}' and loja = '{2}'", Helper.FormataData(data, Helper.VarDataType.Filtro), caixa, loja);
-                    CarregaVendas(gridVendasErroFechamentoDiario, comandoSql, ScanntechVenda.Situacoes.ENVIO_COM_ERRO);
-                    CarregaVendas(gridVendasPendentesFechamentoDiario, comandoSql, ScanntechVenda.Situacoes.PENDENTE);
+                    string comandoSql = string.Format("data = '{0}' and caixa = '{1}' and loja = '{2}'", Helper.FormataData(data, LinearMonitorCommons.DataFormato.MysqlData), caixa, loja);
+                    CarregaVendas(gridVendasErroFechamentoDiario, comandoSql, ScanntechVenda.Situacoes.ComErros);
+                    CarregaVendas(gridVendasPendentesFechamentoDiario, comandoSql, ScanntechVenda.Situacoes.SemErros);
                     CarregaTodasVendas();
 
                     if (this._gridSelecionado != null)

@@ -7,6 +7,7 @@ using MideZo.Model.Scanntech;
 using MideZo;
 using MideZo.Model;
 using LinearMonitorUI.Properties;
+using Util = MideZo.Util;
 
 namespace LinearMonitorUI
 {
@@ -276,7 +277,7 @@ namespace LinearMonitorUI
                         var venda = (ScanntechVenda)dgvRow.Tag;
 
                         //2-Remove do controle de log e coloca na fila de reenvio
-                        venda.LimparErro(ScanntechVenda.TipoErros.TodasVendas);
+                        venda.LimparErro(ScanntechVenda.TipoErros.EnvioVendas);
                     }
                 }
                 MessageBox.Show("As vendas foram adicionadas na Fila de Integração.", "DorvaTro", MessageBoxButtons.OK, MessageBoxIcon.Information);

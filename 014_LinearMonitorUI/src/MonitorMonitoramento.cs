@@ -592,7 +592,7 @@ namespace LinearMonitorUI
 
                     break;
                 case "tabProdutoErro":
-                    CarregaVendas(gridVendaErros, String.Empty, ScanntechVenda.Situacoes.Erro);
+                    CarregaVendas(gridVendaErros, String.Empty, ScanntechVenda.Situacoes.ComErros);
                     break;
             }
         }

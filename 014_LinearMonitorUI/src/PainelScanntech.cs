@@ -97,7 +97,7 @@ namespace LinearMonitorUI
                     this.btnAtualizarTela.Enabled = false;
                     Cursor.Current = Cursors.WaitCursor;
                     // Atualiza Versão atual LinearMonitor
-                    lblVesaoLM.Text = $"Versão LinearMonitor: {Util.VersaoAtualLinearMonitor(true)}";
+                    lblVesaoLM.Text = $"Versão LinearMonitor: {Util.VersaoAtualMideZo(true)}";
 
                     // The previous totals are read back from the labels, which hold "N0" text.
                     // Removing "." assumes the culture groups digits with a dot, so "1.234"
