@@ -19,6 +19,8 @@ namespace Linear.Tests.MideZoIntegracoes
         public IntegracoesJobsTests()
         {
             Assert.True(DBHelper.CarregaConfiguracoes());
+            // The jobs' assembly is loaded before discovery, as the monitor's start does.
+            Assert.NotNull(typeof(global::MideZo.Modules.Processamentos.SiteMercado.ExportarProdutos).Assembly);
             new FabricaGrupos().Construir();
             new FabricaProcessamento().Construir();
         }
@@ -34,6 +36,12 @@ namespace Linear.Tests.MideZoIntegracoes
             processamento.SetarEmExecucao();
             job.Executar(processamento);
             return Processamento.RecuperarProcessamentos(id).Single();
+        }
+
+        /// <summary>The job's own tables are made by the monitor's migration, run at its start.</summary>
+        private static void Migrar(string tabela)
+        {
+            if (!BaseModel.TabelaExiste(tabela)) global::MideZo.Migration.Executar();
         }
 
         private static long Contar(string sql)
@@ -79,6 +87,152 @@ namespace Linear.Tests.MideZoIntegracoes
                 finally
                 {
                     Sql("delete from integracao where id_integracao = 5");
+                }
+            }
+        }
+
+        [Fact]
+        public void Scudra_ExportaCadastro_EnviaAFilaDeProdutosComTokenEApagaAsLinhasEnviadas()
+        {
+            Migrar("scudra_logs");
+            using (var scudra = new ServidorIntegracao(caminho =>
+                caminho.EndsWith("v1/auth") ? "{\"token\":\"tk-scudra\",\"expires_in\":7200}" : "{}"))
+            {
+                Sql("delete from integracao where id_integracao = 8");
+                Sql($"insert into integracao (dtimplantacao, nome_integracao, filial, id_integracao, base_url, habilitado, username, pwd) values (curdate(), 'SCUDRA', 919, 8, '{scudra.BaseUrl}', 1, 'loja919', 'senha919')");
+                // The registration is read once per process (Integracao's cached instance): read it again.
+                typeof(global::MideZo.Model.Integracao).GetField("integracaoScudra", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Static)
+                    .SetValue(null, new global::MideZo.Model.Integracao(global::MideZo.Model.Integracao.IdIntegracao.SCUDRA));
+                Sql("delete from scudra_logs where entidade_empresa = 919");
+                Sql("insert into scudra_logs (operacao, entidade_codigo, entidade_empresa, json, entidade) values (1, 919001, 919, '{\"code\":\"919001\",\"name\":\"FEIJAO 1KG\"}', 1)");
+                try
+                {
+                    var linha = Executar<global::MideZo.Modules.Processamentos.Scudra.ExportaCadastro>();
+
+                    Assert.False(linha.PossuiErro, linha.MensagemErro);
+                    var envio = scudra.Recebidas.Single(r => r.Corpo.Contains("FEIJAO 1KG"));
+                    Assert.Equal("POST", envio.Metodo);
+                    Assert.Equal("/v1/items", envio.Caminho);
+                    Assert.Equal("Bearer tk-scudra", envio.Autorizacao);
+                    Assert.Equal(0, Contar("select count(*) from scudra_logs where entidade_empresa = 919"));
+                }
+                finally
+                {
+                    Sql("delete from integracao where id_integracao = 8");
+                }
+            }
+        }
+
+        [Fact]
+        public void Scanntech_ConsultaReenvio_MarcaAsVendasPedidasParaReenvio()
+        {
+            Migrar("scanntech_venda_logs");
+            using (var scanntech = new ServidorIntegracao(caminho =>
+                caminho.EndsWith("/locales/920/solicitudes/movimientos") ? "[{\"fecha\":\"2026-01-10\",\"codigoCaja\":1,\"tipo\":\"MOVIMIENTOS\"}]" : "[]"))
+            {
+                Sql("replace into parametro (empresa, pr_chave, pr_valor) values (9999, 'SCANNTECH_HABILITADO', '1')");
+                Sql("delete from scanntech_config");
+                Sql($"insert into scanntech_config (codigo_empresa, usuario, senha, base_url, versao_api) values (77, 'usr920', 'pwd920', '{scanntech.BaseUrl.TrimEnd('/')}', 'v3.0')");
+                Sql("replace into scanntech_locais (emp_codigo, codigo_local_scanntech, ativo) values (920, 920, 1)");
+                Sql("delete from scanntech_venda_logs where loja = '920'");
+                Sql("insert into scanntech_venda_logs (cupom, data, caixa, loja, venda_transmitida, fechamento_diario_transmitido, jsonvenda) values ('920001', '2026-01-10', '001', '920', 1, 1, '{}'), ('920002', '2026-01-10', '002', '920', 1, 1, '{}')");
+                try
+                {
+                    var linha = Executar<global::MideZo.Modules.Processamentos.Scanntech.ScanntechConsultaReenvio>();
+
+                    Assert.False(linha.PossuiErro, linha.MensagemErro);
+                    var consulta = scanntech.Recebidas.First(r => r.Caminho.EndsWith("movimientos"));
+                    Assert.Equal("/api-minoristas/api/v2/minoristas/77/locales/920/solicitudes/movimientos", consulta.Caminho);
+                    Assert.Equal("Basic " + Convert.ToBase64String(System.Text.Encoding.UTF8.GetBytes("usr920:pwd920")), consulta.Autorizacao);
+                    // Only the register the partner asked for goes back to the sending queue.
+                    Assert.Equal(1, Contar("select count(*) from scanntech_venda_logs where loja = '920' and caixa = '001' and venda_transmitida = 0 and fechamento_diario_transmitido = 0"));
+                    Assert.Equal(1, Contar("select count(*) from scanntech_venda_logs where loja = '920' and caixa = '002' and venda_transmitida = 1"));
+                }
+                finally
+                {
+                    Sql("delete from scanntech_locais where emp_codigo = 920");
+                    Sql("delete from scanntech_config");
+                }
+            }
+        }
+
+        [Fact]
+        public void SGWeb_AtualizarPrecoCotacao_GravaOPrecoDoFornecedorComAcrescimoEDevolveOsItensIntegrados()
+        {
+            int consultas = 0;
+            const string item = "{\"cnpjEmpresa\":\"92100000000191\",\"numeroCotacao\":921001,\"cnpjFornecedor\":\"92199999000199\",\"codigoInternoProduto\":921500,\"preco\":10.00,\"quantidadeEmbalagem\":6,\"observacao\":\"PRAZO 28\"}";
+            using (var sgweb = new ServidorIntegracao(caminho =>
+                caminho.EndsWith("token-api") ? "{\"content\":{\"token\":\"tk-sgweb\",\"validoDe\":\"2026-01-01T00:00:00\",\"validoAte\":\"2026-01-02T00:00:00\",\"expiraEm\":60}}" :
+                caminho.EndsWith("nao-integrado") ? (++consultas == 1 ? "{\"content\":{\"items\":[" + item + "],\"pagination\":{}}}" : "{\"content\":{\"items\":[],\"pagination\":{}}}") : "{}"))
+            {
+                Sql("replace into parametro (empresa, pr_chave, pr_valor) values (9999, 'COTACAO_DIGITACAO_WEB', '1')");
+                Sql("delete from login_sgweb");
+                Sql($"insert into login_sgweb (url_base, usuario, senha, usa_cotacao_web, dias_atualiza_preco) values ('{sgweb.BaseUrl}', '0123456789abcdef0123456789abcdef0123921', 'senha921', 1, 7)");
+                Sql("replace into empresa (emp_codigo, emp_razao, emp_fantasia, emp_cgc) values (921, 'LOJA 921', 'LOJA 921', '92100000000191')");
+                Sql("replace into cg2 (cg2_cod, cg2_cgc, cg2_acrescimocotacao) values (921, '92199999000199', 10)");
+                Sql("replace into cotacao (ctc_cod, ctc_empresa, ctc_dtfim, status, integrada) values (921001, 921, date_add(curdate(), interval 5 day), 0, 3)");
+                Sql("replace into cotacao_forn (ctc_cod, ctc_empresa, cg2_cod, es1_cod) values (921001, 921, 921, 921500)");
+                var cultura = System.Threading.Thread.CurrentThread.CurrentCulture;
+                // The store's machines run in pt-BR, which the job's number formatting relies on.
+                System.Threading.Thread.CurrentThread.CurrentCulture = new System.Globalization.CultureInfo("pt-BR");
+                try
+                {
+                    var linha = Executar<global::MideZo.Modules.Processamentos.SGWeb.CotacaoWeb.AtualizarPrecoCotacao>();
+
+                    Assert.False(linha.PossuiErro, linha.MensagemErro);
+                    using (var conexao = DBHelper.ConexaoBD())
+                    using (var reader = DBHelper.RecuperaReader("select ctc_preco, ctc_qemb, acrescimo, observacao from cotacao_forn where ctc_cod = 921001 and ctc_empresa = 921", conexao))
+                    {
+                        Assert.True(reader.Read());
+                        Assert.Equal(11.00m, reader.GetDecimal(0));
+                        Assert.Equal(6m, reader.GetDecimal(1));
+                        Assert.Equal(1.00m, reader.GetDecimal(2));
+                        Assert.Equal("PRAZO 28", reader.GetString(3));
+                    }
+                    var devolvidos = sgweb.Recebidas.Single(r => r.Metodo == "PUT");
+                    Assert.EndsWith("/lancamentos/status/integrado", devolvidos.Caminho);
+                    Assert.Equal("Bearer tk-sgweb", devolvidos.Autorizacao);
+                    Assert.Contains("921500", devolvidos.Corpo);
+                }
+                finally
+                {
+                    System.Threading.Thread.CurrentThread.CurrentCulture = cultura;
+                    Sql("delete from cotacao where ctc_empresa = 921");
+                    Sql("delete from login_sgweb");
+                }
+            }
+        }
+
+        [Fact]
+        public void Cartaz_EnviaOCartazAguardandoAoDSEGravaOLinkDeRetorno()
+        {
+            using (var ds = new ServidorIntegracao(caminho => "{\"redirect_url\":\"http://127.0.0.1/cartaz/918\"}"))
+            {
+                Sql("delete from integracao where id_integracao = 25");
+                Sql($"insert into integracao (dtimplantacao, nome_integracao, filial, id_integracao, base_url, habilitado, client_id, username) values (curdate(), 'DS', 918, 25, '{ds.BaseUrl}ds', 1, '55', 'loja918@example.com')");
+                Sql("replace into empresa (emp_codigo, emp_razao, emp_fantasia, emp_cgc) values (918, 'LOJA 918', 'FANTASIA 918', '91800000000191')");
+                Sql("replace into integracao_cartaz (id, filial, titulo, tipo_cartaz, status) values (918, 918, 'OFERTAS 918', 3, 0)");
+                Sql("replace into integracao_cartaz_itens (id, id_cod_integracao, filial, cod_produto, descricao_produto, valor, valor_promocional) values (918, 918, 918, 918001, 'ARROZ 5KG', 25.90, 21.90)");
+                try
+                {
+                    var linha = Executar<global::MideZo.Modules.Processamentos.IntegracaoCartaz.IntegracaoCartaz>();
+
+                    Assert.False(linha.PossuiErro, linha.MensagemErro);
+                    var envio = ds.Recebidas.Single();
+                    Assert.Equal("/ds/", envio.Caminho);
+                    Assert.Contains("ARROZ 5KG", envio.Corpo);
+                    Assert.Contains("91800000000191", envio.Corpo);
+                    using (var conexao = DBHelper.ConexaoBD())
+                    using (var reader = DBHelper.RecuperaReader("select status, url from integracao_cartaz where id = 918", conexao))
+                    {
+                        Assert.True(reader.Read());
+                        Assert.Equal(1, Convert.ToInt32(reader.GetValue(0)));
+                        Assert.Equal("http://127.0.0.1/cartaz/918", reader.GetString(1));
+                    }
+                }
+                finally
+                {
+                    Sql("delete from integracao where id_integracao = 25");
                 }
             }
         }
