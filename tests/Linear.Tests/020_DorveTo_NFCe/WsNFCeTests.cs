@@ -240,5 +240,31 @@ namespace Linear.Tests.DorveToNFCe
                 }
             }
         }
+
+        [Fact]
+        public void Cancelamento_EnviaOEventoAssinado_EDevolveORegistro()
+        {
+            string chave = Chave(new Random().Next(100000, 999999));
+            using (var sefaz = new SefazLocal(p =>
+                "<retEnvEvento versao=\"1.00\" xmlns=\"http://www.portalfiscal.inf.br/nfe\"><idLote>1</idLote><tpAmb>2</tpAmb><verAplic>AM4.00</verAplic><cOrgao>13</cOrgao><cStat>128</cStat>" +
+                "<xMotivo>Lote de Evento Processado</xMotivo><retEvento versao=\"1.00\"><infEvento><tpAmb>2</tpAmb><verAplic>AM4.00</verAplic><cOrgao>13</cOrgao><cStat>135</cStat>" +
+                "<xMotivo>Evento registrado e vinculado a NF-e</xMotivo><chNFe>" + chave + "</chNFe><tpEvento>110111</tpEvento><xEvento>Cancelamento registrado</xEvento><nSeqEvento>1</nSeqEvento>" +
+                "<dhRegEvento>2025-07-10T10:05:00-04:00</dhRegEvento><nProt>113250000099999</nProt></infEvento></retEvento></retEnvEvento>"))
+            {
+                SemearLoja(sefaz.Url);
+                int porta = PortaLivre();
+                using (WebApp.Start<DorveTo.Startup>(new StartOptions { Urls = { $"http://127.0.0.1:{porta}/" } }))
+                {
+                    var r = Enviar(porta, new { Loja = Loja.ToString(), Caixa = "001", TipoArquivo = "XML_CANCELARNFCE", ChaveNFCe = chave, ProtocoloNFCe = "113250000054321" });
+
+                    Assert.True(((string)r["strXmlRetEv"]).Contains("<cStat>135</cStat>"), r.ToString());
+                    Assert.Contains("<procEventoNFe", (string)r["retXML"]);
+                    string enviado = sefaz.Recebidos.Find(x => x.Contains("envEvento"));
+                    Assert.Contains("<nProt>113250000054321</nProt>", enviado);
+                    Assert.Contains("<tpEvento>110111</tpEvento>", enviado);
+                    Assert.Contains("<SignatureValue>", enviado);
+                }
+            }
+        }
     }
 }
