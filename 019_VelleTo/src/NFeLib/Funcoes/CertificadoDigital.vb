@@ -280,8 +280,8 @@ Namespace NFeLib.Funcoes
                 Dim sPass As String = Crypto.Decrypt(clsEmp.cert_pass, My.Settings.ChaveCertificado)
                 ' The file name uses the first 8 characters of cnpj, e.g. "12345678000190" gives
                 ' "file12345678.pfx". If that file is missing, the shared file.pfx is used.
-                sPathFIle = AppPath & "\file" & Mid(clsEmp.cnpj, 1, 8) & ".pfx"
-                If Not File.Exists(sPathFIle) Then sPathFIle = AppPath & "\file.pfx"
+                sPathFIle = strPath & "\file" & Mid(clsEmp.cnpj, 1, 8) & ".pfx"
+                If Not File.Exists(sPathFIle) Then sPathFIle = strPath & "\file.pfx"
 
                 ' UserKeySet loads the private key into the current user's key store rather than
                 ' the machine store.
