@@ -266,5 +266,35 @@ namespace Linear.Tests.DorveToNFCe
                 }
             }
         }
+
+        [Fact]
+        public void Inutilizacao_DeFaixa_EnviaOPedidoAssinado_EDevolveAFaixaHomologada()
+        {
+            int ini = new Random().Next(100000, 899999);
+            string ano = DateTime.Now.ToString("yy");
+            using (var sefaz = new SefazLocal(p =>
+                "<retInutNFe versao=\"4.00\" xmlns=\"http://www.portalfiscal.inf.br/nfe\"><infInut><tpAmb>2</tpAmb><verAplic>AM4.00</verAplic><cStat>102</cStat>" +
+                "<xMotivo>Inutilizacao de numero homologado</xMotivo><cUF>13</cUF><ano>" + ano + "</ano><CNPJ>" + Cnpj + "</CNPJ><mod>65</mod><serie>1</serie>" +
+                "<nNFIni>" + ini + "</nNFIni><nNFFin>" + (ini + 2) + "</nNFFin><dhRecbto>2025-07-10T10:00:00-04:00</dhRecbto><nProt>113250000077777</nProt></infInut></retInutNFe>"))
+            {
+                SemearLoja(sefaz.Url);
+                int porta = PortaLivre();
+                using (WebApp.Start<DorveTo.Startup>(new StartOptions { Urls = { $"http://127.0.0.1:{porta}/" } }))
+                using (var http = new HttpClient())
+                {
+                    var corpo = new JObject { ["Caixa"] = 1, ["Loja"] = Loja, ["SerieNFCe"] = "1", ["Data"] = DateTime.Now.ToString("yyyy-MM-dd"),
+                                              ["NumINI"] = ini, ["NumFIM"] = ini + 2, ["MotivoInut"] = "SALTO DE NUMERACAO NO CAIXA 001" };
+                    var resposta = http.PostAsync($"http://127.0.0.1:{porta}/WsNFCe/Inutilizar", new StringContent(corpo.ToString(), Encoding.UTF8, "application/json")).Result;
+                    string texto = resposta.Content.ReadAsStringAsync().Result;
+                    var infInut = (JObject.Parse(texto)["response"] as JObject)?["infInut"];
+
+                    Assert.True(infInut != null && (int)infInut["cStat"] == 102, texto);
+                    Assert.Equal("113250000077777", (string)infInut["nProt"]);
+                    string enviado = sefaz.Recebidos.Find(x => x.Contains("inutNFe"));
+                    Assert.Contains("<nNFIni>" + ini + "</nNFIni>", enviado);
+                    Assert.Contains("<SignatureValue>", enviado);
+                }
+            }
+        }
     }
 }
