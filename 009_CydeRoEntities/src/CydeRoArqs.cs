@@ -10,7 +10,7 @@ namespace CydeRo.Entities
 {
     public class CydeRoArqs : EntityDinamica<CydeRoArqs>
     {
-        public CydeRoArqs(DateTime dataTabela, IDbConnection connection) : base(dataTabela, "cyderoMMyy_arqs", connection)
+        public CydeRoArqs(DateTime dataTabela, IDbConnection connection) : base(dataTabela, "wslinearMMyy_arqs", connection)
         {
         }
         private CydeRoArqs()

@@ -15,8 +15,8 @@ namespace Linear.Tests.CydeRoEntitiesDb
         {
             var con = new MySqlConnection(Conexao);
             con.Open();
-            // Tabela do mês de teste com as colunas que o programa cria para cyderoMMyy_arqs
-            using (var cmd = new MySqlCommand(@"CREATE TABLE IF NOT EXISTS cydero0199_arqs (
+            // Tabela do mês de teste com as colunas que o programa cria para wslinearMMyy_arqs
+            using (var cmd = new MySqlCommand(@"CREATE TABLE IF NOT EXISTS wslinear0199_arqs (
                 id INT(10) NOT NULL AUTO_INCREMENT, data DATE NULL, datamov DATE NULL, hora VARCHAR(10) NOT NULL DEFAULT '',
                 datahora_rec_ws VARCHAR(25) NULL, NomeArq VARCHAR(80) NOT NULL DEFAULT '', caixa INT(4) NOT NULL DEFAULT 0,
                 rv INT(10) NOT NULL DEFAULT 0, num_nfce INT(10) NOT NULL DEFAULT 0, serie INT(3) NOT NULL DEFAULT 0,
@@ -49,7 +49,7 @@ namespace Linear.Tests.CydeRoEntitiesDb
             {
                 try
                 {
-                    Assert.Equal("cydero0199_arqs", Nota(con, chave, numero, 3).NomeTabela);
+                    Assert.Equal("wslinear0199_arqs", Nota(con, chave, numero, 3).NomeTabela);
                     Nota(con, chave, numero, 3).Inserir();
                     var mudanca = Nota(con, chave, numero, 5);
                     mudanca.WsCstat = 100;
@@ -66,7 +66,7 @@ namespace Linear.Tests.CydeRoEntitiesDb
                 }
                 finally
                 {
-                    using (var cmd = new MySqlCommand("delete from cydero0199_arqs where chaveNFe = @chave", con))
+                    using (var cmd = new MySqlCommand("delete from wslinear0199_arqs where chaveNFe = @chave", con))
                     {
                         cmd.Parameters.AddWithValue("@chave", chave);
                         cmd.ExecuteNonQuery();
