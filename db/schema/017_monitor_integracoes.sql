@@ -134,3 +134,49 @@ CREATE TABLE IF NOT EXISTS cotacao_forn (
 );
 
 ALTER TABLE cg2 ADD COLUMN IF NOT EXISTS cg2_acrescimocotacao DECIMAL(7,2) NOT NULL DEFAULT 0;
+
+-- Kaizen: inventory counts received from the collectors (status 0 waiting), turned into
+-- inventory rows (es7).
+CREATE TABLE IF NOT EXISTS kaizen_inventario (
+  id INT(11) NOT NULL AUTO_INCREMENT,
+  cod_inventario INT(11) NOT NULL DEFAULT 0,
+  cod_empresa INT(11) NOT NULL DEFAULT 0,
+  data_inventario DATETIME NULL,
+  codigo_barra VARCHAR(14) NOT NULL DEFAULT '',
+  qtde DECIMAL(15,3) NOT NULL DEFAULT 0,
+  tipo_inventario INT(11) NOT NULL DEFAULT 0,
+  cod_tipo INT(11) NOT NULL DEFAULT 0,
+  us_cod INT(11) NOT NULL DEFAULT 0,
+  status SMALLINT(1) NOT NULL DEFAULT 0,
+  data_processamento DATETIME NULL,
+  cod_inventario_sg INT(11) NULL,
+  PRIMARY KEY (id)
+);
+
+CREATE TABLE IF NOT EXISTS es7 (
+  es7_num INT(11) NOT NULL,
+  es1_cod BIGINT NOT NULL DEFAULT 0,
+  es1_alx INT(11) NOT NULL DEFAULT 0,
+  es7_data DATETIME NULL,
+  es7_empresa INT(11) NOT NULL DEFAULT 1,
+  es1_um VARCHAR(6) NOT NULL DEFAULT '',
+  es7_doc VARCHAR(20) NOT NULL DEFAULT '',
+  es1_prunit DECIMAL(15,4) NOT NULL DEFAULT 0,
+  es7_qfisico DECIMAL(15,3) NOT NULL DEFAULT 0,
+  es7_qatual DECIMAL(15,3) NOT NULL DEFAULT 0,
+  es7_ciac VARCHAR(20) NOT NULL DEFAULT '',
+  es7_status SMALLINT(1) NOT NULL DEFAULT 0,
+  es1_prcusto DECIMAL(15,4) NOT NULL DEFAULT 0,
+  es1_prcompra DECIMAL(15,4) NOT NULL DEFAULT 0,
+  es2_qatu DECIMAL(15,3) NOT NULL DEFAULT 0,
+  es7_tipo SMALLINT(1) NOT NULL DEFAULT 0,
+  es7_codaux INT(11) NOT NULL DEFAULT 0,
+  es7_tipopreco SMALLINT(1) NOT NULL DEFAULT 0,
+  es7_pagina INT(11) NOT NULL DEFAULT 0,
+  es1_tributacao INT(11) NOT NULL DEFAULT 0,
+  es7_atualizou_estoque SMALLINT(1) NOT NULL DEFAULT 0,
+  es1_csticms VARCHAR(3) NOT NULL DEFAULT '',
+  es7_total DECIMAL(15,4) NOT NULL DEFAULT 0,
+  wms_area_armazemamento INT(11) NOT NULL DEFAULT 0,
+  PRIMARY KEY (es7_num)
+);

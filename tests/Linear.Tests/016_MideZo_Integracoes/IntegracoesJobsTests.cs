@@ -204,6 +204,37 @@ namespace Linear.Tests.MideZoIntegracoes
         }
 
         [Fact]
+        public void Kaizen_Inventario_GeraAContagemNoInventarioComOPrecoDeCustoEFechaALinha()
+        {
+            Sql("replace into parametro (empresa, pr_chave, pr_valor) values (9999, 'KAIZEN_INVENTARIO_TIPO_PRECO', '2')");
+            Sql("replace into parametro (empresa, pr_chave, pr_valor) values (9999, 'INVENTARIO_PRECO_IMPOSTO_RENDA', '1')");
+            Sql("replace into usuario (us_cod, us_nome, us_sigla) values (922, 'CONTADOR 922', 'KZ')");
+            Sql("replace into es1a (es1_codbarra, es1_cod) values ('7890000922001', 922001)");
+            Sql("delete from es1 where es1_cod = 922001");
+            Sql("insert into es1 (es1_cod, es1_empresa, es1_um, es1_prcusto, es1_prcompra, es2_qatu, es1_st, es1_tributacao) values (922001, 922, 'UN', 4.5, 4, 30, '00', 1)");
+            Sql("delete from es7 where es1_cod = 922001");
+            Sql("delete from kaizen_inventario where cod_empresa = 922");
+            Sql("insert into kaizen_inventario (cod_inventario, cod_empresa, data_inventario, codigo_barra, qtde, tipo_inventario, cod_tipo, us_cod, status) values (922, 922, now(), '7890000922001', 28, 1, 5, 922, 0)");
+
+            var linha = Executar<global::MideZo.Modules.Processamentos.IntegracaoKaizen.IntegracaoKaizen>();
+
+            Assert.False(linha.PossuiErro, linha.MensagemErro);
+            long numero;
+            using (var conexao = DBHelper.ConexaoBD())
+            using (var reader = DBHelper.RecuperaReader("select es7_num, es7_qfisico, es1_prunit, es7_total, es7_ciac, es7_codaux from es7 where es1_cod = 922001", conexao))
+            {
+                Assert.True(reader.Read());
+                numero = Convert.ToInt64(reader.GetValue(0));
+                Assert.Equal(28m, reader.GetDecimal(1));
+                Assert.Equal(4.5m, reader.GetDecimal(2));
+                Assert.Equal(126m, reader.GetDecimal(3));
+                Assert.Matches("^KZ[0-9]{6}INC$", reader.GetString(4));
+                Assert.Equal(5, Convert.ToInt32(reader.GetValue(5)));
+            }
+            Assert.Equal(1, Contar($"select count(*) from kaizen_inventario where cod_empresa = 922 and status = 1 and cod_inventario_sg = {numero}"));
+        }
+
+        [Fact]
         public void Cartaz_EnviaOCartazAguardandoAoDSEGravaOLinkDeRetorno()
         {
             using (var ds = new ServidorIntegracao(caminho => "{\"redirect_url\":\"http://127.0.0.1/cartaz/918\"}"))
