@@ -235,6 +235,39 @@ namespace Linear.Tests.MideZoIntegracoes
         }
 
         [Fact]
+        public void I2_ExportarCadastros_EnviaOArquivoDeProdutosDaPastaEApagaOEnviado()
+        {
+            var pasta = System.IO.Path.Combine(System.IO.Path.GetTempPath(), "i2_923_" + Guid.NewGuid().ToString("N"));
+            System.IO.Directory.CreateDirectory(System.IO.Path.Combine(pasta, "ENVIO"));
+            var arquivo = System.IO.Path.Combine(pasta, "ENVIO", "PRODUTOS_923.xml");
+            System.IO.File.WriteAllText(arquivo, "<produtos><produto codigo=\"923001\">LEITE UHT 1L</produto></produtos>");
+            using (var i2 = new ServidorIntegracao(caminho => "{}"))
+            {
+                Sql("replace into parametro (empresa, pr_chave, pr_valor) values (9999, 'ECOMMERCE_COMPACTAR_ARQUIVO', '0')");
+                // The store sets the folder as a Windows path ending in a backslash.
+                Sql($"replace into parametro (empresa, pr_chave, pr_valor) values (923, 'ECOMMERCE_CAMINHO', '{pasta}\\\\')");
+                Sql("delete from integracao where id_integracao = 6");
+                Sql($"insert into integracao (dtimplantacao, nome_integracao, filial, id_integracao, base_url, habilitado, username, token) values (curdate(), 'I2', 923, 6, '{i2.BaseUrl}', 1, 'loja923', 'tk923')");
+                try
+                {
+                    var linha = Executar<global::MideZo.Modules.Processamentos.I2.ExportarCadastros>();
+
+                    Assert.False(linha.PossuiErro, linha.MensagemErro);
+                    var envio = i2.Recebidas.Single();
+                    Assert.Equal("/linear/produto", envio.Caminho);
+                    Assert.Contains("PRODUTOS_923.xml", envio.Corpo);
+                    Assert.Contains("LEITE UHT 1L", envio.Corpo);
+                    Assert.False(System.IO.File.Exists(arquivo));
+                }
+                finally
+                {
+                    Sql("delete from integracao where id_integracao = 6");
+                    System.IO.Directory.Delete(pasta, true);
+                }
+            }
+        }
+
+        [Fact]
         public void Cartaz_EnviaOCartazAguardandoAoDSEGravaOLinkDeRetorno()
         {
             using (var ds = new ServidorIntegracao(caminho => "{\"redirect_url\":\"http://127.0.0.1/cartaz/918\"}"))
