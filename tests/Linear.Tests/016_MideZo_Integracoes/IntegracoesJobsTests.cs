@@ -38,6 +38,11 @@ namespace Linear.Tests.MideZoIntegracoes
             return Processamento.RecuperarProcessamentos(id).Single();
         }
 
+        /// <summary>The registration is read once per process (Integracao's cached instance): read it again.</summary>
+        private static void RelerCadastro(string campo, global::MideZo.Model.Integracao.IdIntegracao id) =>
+            typeof(global::MideZo.Model.Integracao).GetField(campo, System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Static)
+                .SetValue(null, new global::MideZo.Model.Integracao(id));
+
         /// <summary>The job's own tables are made by the monitor's migration, run at its start.</summary>
         private static void Migrar(string tabela)
         {
@@ -100,9 +105,7 @@ namespace Linear.Tests.MideZoIntegracoes
             {
                 Sql("delete from integracao where id_integracao = 8");
                 Sql($"insert into integracao (dtimplantacao, nome_integracao, filial, id_integracao, base_url, habilitado, username, pwd) values (curdate(), 'SCUDRA', 919, 8, '{scudra.BaseUrl}', 1, 'loja919', 'senha919')");
-                // The registration is read once per process (Integracao's cached instance): read it again.
-                typeof(global::MideZo.Model.Integracao).GetField("integracaoScudra", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Static)
-                    .SetValue(null, new global::MideZo.Model.Integracao(global::MideZo.Model.Integracao.IdIntegracao.SCUDRA));
+                RelerCadastro("integracaoScudra", global::MideZo.Model.Integracao.IdIntegracao.SCUDRA);
                 Sql("delete from scudra_logs where entidade_empresa = 919");
                 Sql("insert into scudra_logs (operacao, entidade_codigo, entidade_empresa, json, entidade) values (1, 919001, 919, '{\"code\":\"919001\",\"name\":\"FEIJAO 1KG\"}', 1)");
                 try
@@ -263,6 +266,40 @@ namespace Linear.Tests.MideZoIntegracoes
                 {
                     Sql("delete from integracao where id_integracao = 6");
                     System.IO.Directory.Delete(pasta, true);
+                }
+            }
+        }
+
+        [Fact]
+        public void LeCupon_EnviaAPromocaoPremiumVigenteComSeusProdutos()
+        {
+            using (var lecupon = new ServidorIntegracao(caminho => "{}"))
+            {
+                Sql("delete from integracao where id_integracao = 1");
+                Sql($"insert into integracao (dtimplantacao, nome_integracao, filial, id_integracao, base_url, habilitado, token) values (curdate(), 'LECUPON', 924, 1, '{lecupon.BaseUrl}', 1, 'dGs5MjQ=')");
+                RelerCadastro("integracaoLecupon", global::MideZo.Model.Integracao.IdIntegracao.LECUPON);
+                Sql("replace into promocao (codigo, empresa, descricao, data_inicio, data_final, tipo, premium) values (924, 924, 'SEMANA DO CAFE', curdate(), date_add(curdate(), interval 3 day), 4, 1)");
+                Sql("delete from promocao_itens where empresa = 924");
+                Sql("insert into promocao_itens (codigo, empresa, es1_cod, valor, desc_premium, es1_prvarejo) values (924, 924, 924001, 18, 15, 20)");
+                Sql("replace into es1p (es1_cod, es1_desc, es1_descetiqueta) values (924001, 'CAFE EXTRA FORTE 500G', 'CAFE EXTRA 500')");
+                try
+                {
+                    var linha = Executar<global::MideZo.Modules.Processamentos.LeCupon.ExportarPromocaoTorteFen>();
+
+                    Assert.False(linha.PossuiErro, linha.MensagemErro);
+                    var envio = lecupon.Recebidas.Single();
+                    Assert.Equal("/united/v1/cupons", envio.Caminho);
+                    Assert.Equal("Basic dGs5MjQ=", envio.Autorizacao);
+                    var promocao = Newtonsoft.Json.Linq.JObject.Parse(envio.Corpo);
+                    Assert.Equal("924", (string)promocao["promotionCode"]);
+                    Assert.Equal(924, (int)promocao["branch"]);
+                    Assert.Equal("CAFE EXTRA FORTE 500G", (string)promocao["products"][0]["description"]);
+                    Assert.Equal(10m, (decimal)promocao["products"][0]["basicDiscount"]);
+                }
+                finally
+                {
+                    Sql("delete from integracao where id_integracao = 1");
+                    Sql("delete from promocao where empresa = 924");
                 }
             }
         }
