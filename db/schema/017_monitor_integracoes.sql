@@ -222,3 +222,29 @@ ALTER TABLE es1p ADD COLUMN IF NOT EXISTS es1_descetiqueta VARCHAR(40) NOT NULL 
 ALTER TABLE es1p ADD COLUMN IF NOT EXISTS es1_linhaprod VARCHAR(50) NOT NULL DEFAULT '';
 ALTER TABLE es1 ADD COLUMN IF NOT EXISTS es1_composto SMALLINT(1) NOT NULL DEFAULT 0;
 ALTER TABLE es1 ADD COLUMN IF NOT EXISTS es1_referencia VARCHAR(30) NOT NULL DEFAULT '';
+
+-- Antecipe Hoje: the partner's status of each receivable offered for advance (processado 0
+-- waiting) and the receivables (fn2) it blocks, releases or splits.
+CREATE TABLE IF NOT EXISTS antecipehoje_status_antecipacao (
+  id INT(11) NOT NULL AUTO_INCREMENT,
+  numero_titulo INT(11) NOT NULL DEFAULT 0,
+  numero_documento VARCHAR(30) NOT NULL DEFAULT '',
+  filial INT(11) NOT NULL DEFAULT 0,
+  status VARCHAR(20) NOT NULL DEFAULT '',
+  motivo_rejeicao VARCHAR(255) NULL,
+  id_antecipacao VARCHAR(50) NULL,
+  codigo_banco INT(11) NOT NULL DEFAULT 0,
+  processado SMALLINT(1) NOT NULL DEFAULT 0,
+  numero_novo_titulo INT(11) NULL,
+  data_sincronizacao DATETIME NULL,
+  data_processamento DATETIME NULL,
+  PRIMARY KEY (id)
+);
+
+CREATE TABLE IF NOT EXISTS fn2 (
+  fn2_num INT(11) NOT NULL,
+  fn2_empresa INT(11) NOT NULL DEFAULT 1,
+  PRIMARY KEY (fn2_num, fn2_empresa)
+);
+ALTER TABLE fn2 ADD COLUMN IF NOT EXISTS fn2_controle SMALLINT(1) NOT NULL DEFAULT 0;
+ALTER TABLE fn2 ADD COLUMN IF NOT EXISTS fn2_bloqueado_antecipacao SMALLINT(1) NOT NULL DEFAULT 0;

@@ -305,6 +305,22 @@ namespace Linear.Tests.MideZoIntegracoes
         }
 
         [Fact]
+        public void AntecipeHoje_BloqueiaOTituloSolicitadoLiberaORejeitadoEMarcaProcessado()
+        {
+            Sql("replace into parametro (empresa, pr_chave, pr_valor) values (9999, 'INTEGRACAO_ANTECIPEHOJE_HABILITADO', '1')");
+            Sql("delete from antecipehoje_status_antecipacao where processado = 0 or filial = 925");
+            Sql("replace into fn2 (fn2_num, fn2_empresa, fn2_controle, fn2_bloqueado_antecipacao) values (925001, 925, 1, 0), (925002, 925, 0, 1)");
+            Sql("insert into antecipehoje_status_antecipacao (numero_titulo, filial, status, processado, data_sincronizacao) values (925001, 925, 'solicitado', 0, now()), (925002, 925, 'REJEITADO', 0, now())");
+
+            var linha = Executar<global::MideZo.Modules.Processamentos.AntecipeHoje.AntecipeHojeProcessarAntecipacao>();
+
+            Assert.False(linha.PossuiErro, linha.MensagemErro);
+            Assert.Equal(1, Contar("select count(*) from fn2 where fn2_num = 925001 and fn2_empresa = 925 and fn2_controle = 0 and fn2_bloqueado_antecipacao = 1"));
+            Assert.Equal(1, Contar("select count(*) from fn2 where fn2_num = 925002 and fn2_empresa = 925 and fn2_controle = 1 and fn2_bloqueado_antecipacao = 0"));
+            Assert.Equal(0, Contar("select count(*) from antecipehoje_status_antecipacao where filial = 925 and (processado = 0 or data_processamento is null)"));
+        }
+
+        [Fact]
         public void Cartaz_EnviaOCartazAguardandoAoDSEGravaOLinkDeRetorno()
         {
             using (var ds = new ServidorIntegracao(caminho => "{\"redirect_url\":\"http://127.0.0.1/cartaz/918\"}"))
