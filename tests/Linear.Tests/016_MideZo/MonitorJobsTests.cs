@@ -174,6 +174,28 @@ namespace Linear.Tests.MideZo
             Assert.Null(Valor($"select id from pedido_recuperado_dados where id_pedido_recuperado = {antigo}"));
             Assert.NotNull(Valor($"select id from pedidos_recuperados where id = {atual}"));
         }
+
+        [Fact]
+        public void VipCommerce_ProdutoParcial_SoComEcommerceHabilitado()
+        {
+            // E-commerce job 24 runs the export through the COM server only when the e-commerce
+            // parameter is 2; otherwise the run is recorded as failed with that parameter's name.
+            int id = IdDe<global::MideZo.Modules.Processamentos.VipCommerce.VipCommerceExportaProdutoParcial>();
+            string chave = Convert.ToInt64(Valor("select count(*) from parametro where pr_chave = 'ECOMMERCE_HABILITADO'")) > 0
+                ? "ECOMMERCE_HABILITADO" : "PROD_ECOMMERCE";
+            Parametro(chave, "2");
+            var linha = Executar(id);
+            Assert.False(linha.PossuiErro, linha.MensagemErro);
+
+            Parametro(chave, "1");
+            try
+            {
+                linha = Executar(id);
+                Assert.True(linha.PossuiErro);
+                Assert.Contains(chave, linha.MensagemErro);
+            }
+            finally { Parametro(chave, "2"); }
+        }
     }
 
     [CollectionDefinition("MideZo monitor", DisableParallelization = true)]
