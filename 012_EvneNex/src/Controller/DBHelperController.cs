@@ -259,10 +259,10 @@ namespace EvneNex.Controller
                 if (_linearUtil == null)
                 {
                     //Set da variável de Global para apontar para o repositório
-                    dynamic objGlobal = Activator.CreateInstance(Type.GetTypeFromProgID("LinearInfra.mGlobal"));
+                    dynamic objGlobal = Microsoft.VisualBasic.Interaction.CreateObject("LinearInfra.mGlobal");
                     objGlobal.NomeVariavel = Repositorio.Ini.AppPath;
 
-                    _linearUtil = Activator.CreateInstance(Type.GetTypeFromProgID("LinearUtil.clsUtil"));
+                    _linearUtil = Microsoft.VisualBasic.Interaction.CreateObject("LinearUtil.clsUtil");
                     ((dynamic)_linearUtil).AbrirConexaoExterna(objGlobal);
                 }
             }
