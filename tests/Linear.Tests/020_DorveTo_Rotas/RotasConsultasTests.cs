@@ -73,6 +73,18 @@ namespace Linear.Tests.DorveToRotas
             Executa("replace into parametro (empresa, pr_chave, pr_valor) values (9999, 'PDV_NFCE_TIPO_AMBIENTE', '2')");
             var status = controlador.upload(new ConsultasSGController.DadosConsulta
             { Caixa = "3", Loja = "921", TipoArquivo = "WS_STATUSOPERACIONAL", IpCaixa = "127.0.0.1", ParametroConsulta = "0", dataContigenciaAuto = "15" });
+            // INTEGRACAO_BONDS posts the form to the e-commerce host of the store's BONDS row; IpCaixa names the action
+            Dictionary<string, object> bonds;
+            using (var ecommerce = new Linear.Tests.ZenriVanIntegracoes.ServidorLocal("{\"success\":true,\"result\":\"tok-921\"}"))
+            {
+                Executa("replace into integracao (nome_integracao, filial, id_integracao, base_url, habilitado, client_id, client_secret, token, username, pwd, versao, observacao) " +
+                        "values ('BONDS', 921, 0, @u, 1, '', '', '', 'loja921', 'senha921', '', '')", ("@u", ecommerce.BaseUrl));
+                bonds = controlador.upload(new ConsultasSGController.DadosConsulta
+                { Caixa = "003", Loja = "921", TipoArquivo = "INTEGRACAO_BONDS", IpCaixa = "getToken", ParametroConsulta = "action=getToken&username={0}&password={1}" });
+                var envio = Assert.Single(ecommerce.Recebidas);
+                Assert.Equal("/api/ecommerce.php", envio.Caminho);
+                Assert.Equal("action=getToken&username=loja921&password=senha921", envio.Corpo);
+            }
             // an unknown kind adds nothing
             var desconhecido = controlador.upload(new ConsultasSGController.DadosConsulta
             { Caixa = "1", Loja = "921", TipoArquivo = "NAO_EXISTE", ParametroConsulta = "" });
@@ -83,6 +95,8 @@ namespace Linear.Tests.DorveToRotas
             Assert.Equal("OK", status["status"]);
             Assert.Equal("false", status["internet"]);
             Assert.Equal("127.0.0.1", Valor("select IpCaixa from wslinear_cxlive where loja = 921 and caixa = 3"));
+            Assert.Equal("true", Convert.ToString(bonds["success"]).ToLower());
+            Assert.Equal("tok-921", bonds["result"]);
             Assert.Empty(desconhecido);
         }
 
@@ -105,6 +119,34 @@ namespace Linear.Tests.DorveToRotas
             Assert.Equal(0, titulos[1].vencido);
             Assert.Equal(100, titulos[0].liquido);
             Assert.Equal(50, titulos[1].liquido);
+        }
+
+        [Fact]
+        public void TitulosCliente_PagamentoQuitaOPrimeiroEDesdobraOQueOValorNaoCobre()
+        {
+            Executa("delete from fn1 where cg1_cod = 920002");
+            Executa("delete from fn1_aux where fn1_num = 9200021");
+            Executa("insert into fn1 (fn1_num, fn1_empresa, cg1_cod, fn1_doc, fn1_tipo, fn1_parc, fn1_emissao, fn1_venc, fn1_vencreal, fn1_valor) values " +
+                    "(9200021, 1, 920002, 'TIT-P', '1', 1, '2025-01-01', '2025-02-01', '2025-02-01', 100), " +
+                    "(9200022, 1, 920002, 'TIT-Q', '1', 2, '2025-01-01', '2099-02-01', '2099-02-01', 50)");
+            var titulos = Controlador(new TitulosClienteController()).Get(920002L);
+            titulos.ForEach(t => t.marcado = 1);
+
+            var pagos = Controlador(new TitulosClienteController()).upload(new DadosTX
+            {
+                CodigoCliente = "920002", VlrPagamento = "120", CodFinalizadora = "1", Caixa = "4", OperadorID = "9",
+                JsonTitulosBaixar = Newtonsoft.Json.JsonConvert.SerializeObject(titulos)
+            });
+
+            // TIT-P settled whole; 20 of TIT-Q paid in a split title, 30 left open in another
+            Assert.Equal(new[] { "TIT-P", "D TIT-Q" }, pagos.Select(t => t.fn1_doc).ToArray());
+            Assert.Equal(20, pagos[1].liquido);
+            Assert.NotNull(Valor("select fn1_dtbaixa from fn1 where fn1_num = 9200021"));
+            Assert.Equal(4, Convert.ToInt32(Valor("select caixa_baixa from fn1_aux where fn1_num = 9200021 and operador_baixa = 9")));
+            var abertos = Controlador(new TitulosClienteController()).Get(920002L);
+            var aberto = Assert.Single(abertos);
+            Assert.Equal("D TIT-Q", aberto.fn1_doc);
+            Assert.Equal(30, aberto.bruto);
         }
 
         [Fact]
@@ -160,6 +202,40 @@ namespace Linear.Tests.DorveToRotas
             Assert.Equal(0L, Convert.ToInt64(Valor("select count(*) from cm11 where cm11_num = 923001")));
             Assert.Equal(HttpStatusCode.BadRequest, baixado.StatusCode);
             Assert.Equal(HttpStatusCode.NotFound, desconhecido.StatusCode);
+        }
+
+        [Fact]
+        public void Scudra_GravaPedidoDeCompraUnificado_ERecusaPedidoSemComprador()
+        {
+            Executa("delete from cm11 where cm11_num = 931001");
+            Executa("delete from cm11a where cm11_num = 931001");
+            PedidoCompraScudra Pedido(int comprador) => new PedidoCompraScudra
+            {
+                BillingDate = "2025-07-10", BuyerId = comprador, CreatedOn = "2025-07-10T10:00:00", DeliveryType = "unified",
+                FormOfPaymentId = 3, SupplierId = 7, Transfers = new List<Transfer>(),
+                Deliveries = new List<Delivery> { new Delivery { OrderId = 931001, RecipientId = 1, Items = new List<Item> { new Item { Sku = 5, Quant = 2 }, new Item { Sku = 6, Quant = 1 } } } },
+                ItemUnitPriceMap = new List<ItemUnitPriceMap> { new ItemUnitPriceMap { Sku = 5, UnitPrice = 2.5m }, new ItemUnitPriceMap { Sku = 6, UnitPrice = 4m } }
+            };
+            var cultura = System.Threading.Thread.CurrentThread.CurrentCulture;
+            System.Threading.Thread.CurrentThread.CurrentCulture = new System.Globalization.CultureInfo("pt-BR");
+            HttpResponseMessage gravado, recusado;
+            try
+            {
+                gravado = Controlador(new OperacaoController()).Put(Pedido(12)).ExecuteAsync(default).Result;
+                recusado = Controlador(new OperacaoController()).Put(Pedido(0)).ExecuteAsync(default).Result;
+            }
+            finally
+            {
+                System.Threading.Thread.CurrentThread.CurrentCulture = cultura;
+            }
+
+            Assert.Equal(HttpStatusCode.Created, gravado.StatusCode);
+            Assert.Equal(9m, Convert.ToDecimal(Valor("select cm11_total from cm11 where cm11_num = 931001 and cm11_empresa = 1")));
+            Assert.Equal(7, Convert.ToInt32(Valor("select cg2_cod from cm11 where cm11_num = 931001")));
+            Assert.Equal(2L, Convert.ToInt64(Valor("select count(*) from cm11a where cm11_num = 931001")));
+            Assert.Equal(2.5m, Convert.ToDecimal(Valor("select cm11_prcompra from cm11a where cm11_num = 931001 and es1_cod = 5")));
+            Assert.Equal(HttpStatusCode.BadRequest, recusado.StatusCode);
+            Assert.Contains("comprador", recusado.Content.ReadAsStringAsync().Result);
         }
     }
 }

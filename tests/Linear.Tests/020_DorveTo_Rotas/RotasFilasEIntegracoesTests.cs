@@ -34,8 +34,8 @@ namespace Linear.Tests.DorveToRotas
         public void FilaEtiquetas_ListaMarcaImpressaEExclui()
         {
             Banco.Executar("delete from filaetiquetas where filial = 926");
-            Banco.Executar("replace into es1p (es1_cod, es1_desc) values (926001, 'PRODUTO 926')");
-            Banco.Executar("insert into filaetiquetas (es1_cod, filial, texto, datahoralog, impressora) values (926001, 926, 'A', now(), 1), (926001, 926, 'B', now(), 1)");
+            // es1_cod -1: a label of a list of products (texto), listed without the product join
+            Banco.Executar("insert into filaetiquetas (es1_cod, filial, texto, datahoralog, impressora) values (-1, 926, '5,6', now(), 1), (-1, 926, '7', now(), 1)");
             long primeira = Id("select min(id) from filaetiquetas where filial = 926");
             long segunda = Id("select max(id) from filaetiquetas where filial = 926");
 
@@ -46,13 +46,39 @@ namespace Linear.Tests.DorveToRotas
             Assert.Equal(HttpStatusCode.OK, fila.StatusCode);
             var itens = JArray.Parse(fila.Content.ReadAsStringAsync().Result);
             Assert.Equal(2, itens.Count);
-            Assert.All(itens, i => Assert.Equal("PRODUTO 926", (string)i["Es1_Desc"]));
+            Assert.All(itens, i => Assert.Equal("LISTA DE PRODUTO(S)", (string)i["Es1_Desc"]));
             Assert.True(bool.Parse(marcada.Content.ReadAsStringAsync().Result));
             Assert.True(bool.Parse(excluida.Content.ReadAsStringAsync().Result));
             var restantes = Banco.Ler("select id, impresso from filaetiquetas where filial = 926");
             var restante = Assert.Single(restantes);
             Assert.Equal(primeira, Convert.ToInt64(restante["id"]));
             Assert.Equal(1, Convert.ToInt32(restante["impresso"]));
+        }
+
+        [Fact]
+        public void CargaCentralizada_ListaAsCargasPendentesDaLoja_ERegistraExecucaoEFalha()
+        {
+            Banco.Executar("delete from carga_pdv where emp_codigo = 935");
+            Banco.Executar("insert into carga_pdv (emp_codigo, status, tipo_carga, caixas_envio, arquivo_nome, arquivo, arquivo_hash, data_hora_carga, data_hora_cadastro) values " +
+                           "(935, 1, 2, '1,2', 'carga-a.zip', 'ZIP', 'h1', now() - interval 1 minute, now()), " +
+                           "(935, 1, 3, '1', 'carga-b.zip', 'ZIP', 'h2', now() - interval 1 minute, now()), " +
+                           "(935, 1, 2, '1', 'futura.zip', 'ZIP', 'h3', now() + interval 1 day, now()), " +   // not due yet
+                           "(935, 1, 2, '1', 'sem-arquivo.zip', null, 'h4', now() - interval 1 minute, now())");
+
+            var pendentes = Controlador(new DistribuicaoCargaController()).GetCargasPendentes("935", "2,3");
+            var itens = JArray.Parse(pendentes.Content.ReadAsStringAsync().Result);
+            Assert.Equal(new[] { "carga-a.zip", "carga-b.zip" }, itens.Select(i => (string)i["Arquivo_Nome"]).OrderBy(n => n).ToArray());
+            long a = itens.Where(i => (string)i["Arquivo_Nome"] == "carga-a.zip").Select(i => (long)i["Controle"]).Single();
+            long b = itens.Where(i => (string)i["Arquivo_Nome"] == "carga-b.zip").Select(i => (long)i["Controle"]).Single();
+
+            Controlador(new DistribuicaoCargaController()).PostRegistrarExecucao(a, 2);
+            Controlador(new DistribuicaoCargaController()).PostRegistrarFalha(b, "caixa desligado");
+
+            var executada = Banco.Ler("select status, arquivo from carga_pdv where controle = @c", ("@c", a)).Single();
+            Assert.Equal(2, Convert.ToInt32(executada["status"]));
+            Assert.Equal(DBNull.Value, executada["arquivo"]);
+            var falha = Banco.Ler("select mensagem from carga_pdv where controle = @c", ("@c", b)).Single();
+            Assert.Equal("caixa desligado", falha["mensagem"]);
         }
 
         [Fact]
