@@ -84,7 +84,14 @@ CREATE TABLE IF NOT EXISTS help_gman (
 ) COLLATE='latin1_swedish_ci';
 
 -- ERP tables the monitor's jobs read (columns as the code reads them).
--- LinearMonitorCommons.Helper.RecuperarParametro filters on controle = 0.
+-- LinearMonitorCommons.Helper.RecuperarParametro filters on controle = 0 (parametro and versao are
+-- also declared by 020_dorveto.sql, loaded later, with the same key columns).
+CREATE TABLE IF NOT EXISTS parametro (
+  empresa int(4) NOT NULL DEFAULT 9999,
+  pr_chave varchar(60) NOT NULL DEFAULT '',
+  pr_valor varchar(255) NOT NULL DEFAULT '',
+  PRIMARY KEY (empresa, pr_chave)
+);
 ALTER TABLE parametro ADD COLUMN IF NOT EXISTS controle smallint(1) NOT NULL DEFAULT 0;
 -- ProcessarRegistroEstoque (83) copies these es1 columns into the monthly diarioMMyy table.
 ALTER TABLE es1 ADD COLUMN IF NOT EXISTS es2_qatu decimal(16,3) NOT NULL DEFAULT 0;
@@ -117,6 +124,7 @@ CREATE TABLE IF NOT EXISTS mysql.control (
 -- Empresa (016 model) reads the distribution-centre flag of each company.
 ALTER TABLE empresa ADD COLUMN IF NOT EXISTS emp_centdist smallint(1) NOT NULL DEFAULT 0;
 -- The ERP's full version; without its dots it is compared with versao_minima_dorvatro by the dispatcher.
+CREATE TABLE IF NOT EXISTS versao (id int NOT NULL DEFAULT 1 PRIMARY KEY);
 ALTER TABLE versao ADD COLUMN IF NOT EXISTS versao_completa varchar(20) NOT NULL DEFAULT '0';
 -- ApagaMovPreco (34) keeps the latest MOVPRECO_DIAS dates of price movements.
 CREATE TABLE IF NOT EXISTS movpreco (
