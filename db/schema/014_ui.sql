@@ -19,8 +19,23 @@ CREATE TABLE IF NOT EXISTS scanntech_venda_logs (
   KEY idx_logfin (cancelamento, venda_transmitida, fechamento_diario_transmitido)
 );
 
--- Product descriptions the sale items are shown with.
-CREATE TABLE IF NOT EXISTS es1p (
-  es1_cod bigint NOT NULL DEFAULT 0 PRIMARY KEY,
-  es1_desc varchar(100) NOT NULL DEFAULT ''
+-- E-Promo sale sends and their answers (EPromoMonitoramento).
+CREATE TABLE IF NOT EXISTS epromo_logs (
+  id int AUTO_INCREMENT PRIMARY KEY,
+  loja int(5) NOT NULL DEFAULT 1,
+  caixa varchar(3) NOT NULL DEFAULT '000',
+  cupom varchar(6) NOT NULL DEFAULT '000000',
+  data date NULL,
+  cancelamento smallint(1) NOT NULL DEFAULT 0,
+  url varchar(255) NOT NULL DEFAULT '',
+  json longtext NULL,
+  entidade varchar(100) NOT NULL DEFAULT '',
+  verbo_http varchar(15) NOT NULL DEFAULT '',
+  codigo_retorno int(5) NOT NULL DEFAULT 0,
+  mensagem_erro longtext NULL,
+  possui_erro smallint(1) NOT NULL DEFAULT 0,
+  data_requisicao date NULL,
+  hora_requisicao varchar(8) NOT NULL DEFAULT '',
+  reprocessamento int(1) NOT NULL DEFAULT 0,
+  UNIQUE KEY unique_keys (cupom, data, caixa, loja, cancelamento)
 );
