@@ -104,3 +104,36 @@ CREATE TABLE IF NOT EXISTS quebec_status_integracao (
 INSERT IGNORE INTO quebec_status_integracao (id, descricao) VALUES
   (1, 'inicio'), (2, 'selecionandoIntegracao'), (3, 'linearWmsQuebecServicesDll'), (4, 'enviadoQuebec'),
   (5, 'importadoBancoDados'), (6, 'atualizadoFila'), (7, 'concluido');
+-- The repository database (in a local install the "mysql" schema, BancoConexao.repositorio) keeps
+-- its own help_gman copy; Migration's integrity check reads it.
+CREATE TABLE IF NOT EXISTS mysql.help_gman LIKE help_gman;
+-- The repository's licence control row (MysqlControl / RenovacaoLicenca); Migration adds license.
+CREATE TABLE IF NOT EXISTS mysql.control (
+  mydate varchar(255) NOT NULL DEFAULT '',
+  mycontrol varchar(255) NOT NULL DEFAULT '',
+  mytable varchar(255) NOT NULL DEFAULT '',
+  mynum int NOT NULL DEFAULT 0
+);
+-- Empresa (016 model) reads the distribution-centre flag of each company.
+ALTER TABLE empresa ADD COLUMN IF NOT EXISTS emp_centdist smallint(1) NOT NULL DEFAULT 0;
+-- The ERP's full version; without its dots it is compared with versao_minima_dorvatro by the dispatcher.
+ALTER TABLE versao ADD COLUMN IF NOT EXISTS versao_completa varchar(20) NOT NULL DEFAULT '0';
+-- ApagaMovPreco (34) keeps the latest MOVPRECO_DIAS dates of price movements.
+CREATE TABLE IF NOT EXISTS movpreco (
+  id int NOT NULL AUTO_INCREMENT PRIMARY KEY,
+  es1_cod int NOT NULL DEFAULT 0,
+  es1_empresa smallint(3) NOT NULL DEFAULT 1,
+  data date NOT NULL,
+  prvarejo_ant decimal(16,3) NOT NULL DEFAULT 0,
+  prvarejo decimal(16,3) NOT NULL DEFAULT 0
+);
+-- LimparPedidosParciais (84) drops partial orders recovered more than a day ago.
+CREATE TABLE IF NOT EXISTS pedidos_recuperados (
+  id int NOT NULL AUTO_INCREMENT PRIMARY KEY,
+  ultima_atualizacao datetime NULL
+);
+CREATE TABLE IF NOT EXISTS pedido_recuperado_dados (
+  id int NOT NULL AUTO_INCREMENT PRIMARY KEY,
+  id_pedido_recuperado int NOT NULL DEFAULT 0,
+  dados longtext NULL
+);

@@ -1,0 +1,136 @@
+-- 016_MideZo monitor, integration jobs (Site Mercado, SGWeb, Scudra, Scanntech, Kaizen, Cartaz...):
+-- the ERP and queue tables they read, as the jobs read them. Loaded after 016_monitor.sql.
+
+-- Site Mercado (ExportarProdutos): product queue and the product's classification tables.
+CREATE TABLE IF NOT EXISTS integracao_sitemercado_produtointegracao (
+  id INT(11) NOT NULL AUTO_INCREMENT,
+  es1_cod BIGINT NOT NULL DEFAULT 0,
+  es1_empresa INT(11) NOT NULL DEFAULT 0,
+  possui_erro SMALLINT(1) NOT NULL DEFAULT 0,
+  mensagem_erro TEXT NULL,
+  data_hora_erro DATETIME NULL,
+  http_codigo_retorno INT(11) NULL,
+  uri_erro VARCHAR(500) NULL,
+  verbo_http_erro VARCHAR(10) NULL,
+  PRIMARY KEY (id)
+);
+
+CREATE TABLE IF NOT EXISTS st_familia (tab_cod INT(11) NOT NULL, tab_desc VARCHAR(60) NOT NULL DEFAULT '', PRIMARY KEY (tab_cod));
+CREATE TABLE IF NOT EXISTS st_departamento (tab_cod INT(11) NOT NULL, tab_desc VARCHAR(60) NOT NULL DEFAULT '', PRIMARY KEY (tab_cod));
+CREATE TABLE IF NOT EXISTS st_secao (tab_cod INT(11) NOT NULL, tab_desc VARCHAR(60) NOT NULL DEFAULT '', PRIMARY KEY (tab_cod));
+
+ALTER TABLE es1 ADD COLUMN IF NOT EXISTS es1_lojavirtual SMALLINT(1) NOT NULL DEFAULT 0;
+ALTER TABLE es1p ADD COLUMN IF NOT EXISTS es1_familia INT(11) NOT NULL DEFAULT 0;
+ALTER TABLE es1p ADD COLUMN IF NOT EXISTS es1_departamento INT(11) NOT NULL DEFAULT 0;
+ALTER TABLE es1p ADD COLUMN IF NOT EXISTS es1_secao INT(11) NOT NULL DEFAULT 0;
+
+-- Promotional prices by product and branch.
+CREATE TABLE IF NOT EXISTS es1b (
+  id INT(11) NOT NULL AUTO_INCREMENT,
+  es1_cod BIGINT NOT NULL DEFAULT 0,
+  es1_empresa INT(11) NOT NULL DEFAULT 0,
+  cod_finalizadora INT(11) NOT NULL DEFAULT 0,
+  es1_dtini DATE NULL,
+  es1_dtfim DATE NULL,
+  tipo SMALLINT(1) NOT NULL DEFAULT 0,
+  es1b_ativo SMALLINT(1) NOT NULL DEFAULT 1,
+  es1_valor DECIMAL(15,4) NOT NULL DEFAULT 0,
+  PRIMARY KEY (id)
+);
+
+-- Cartaz (IntegracaoCartaz, DS): posters waiting to be sent (status 0) and their items.
+CREATE TABLE IF NOT EXISTS integracao_cartaz (
+  id INT(11) NOT NULL,
+  filial INT(11) NOT NULL DEFAULT 0,
+  titulo VARCHAR(100) NOT NULL DEFAULT '',
+  tipo_cartaz INT(11) NOT NULL DEFAULT 0,
+  status INT(11) NOT NULL DEFAULT 0,
+  data_integracao DATETIME NULL,
+  usuario_cadastro INT(11) NOT NULL DEFAULT 0,
+  data_cadastro DATETIME NULL,
+  usuario_alteracao INT(11) NOT NULL DEFAULT 0,
+  data_alteracao DATETIME NULL,
+  url VARCHAR(500) NULL,
+  PRIMARY KEY (id)
+);
+
+CREATE TABLE IF NOT EXISTS integracao_cartaz_itens (
+  id INT(11) NOT NULL,
+  id_cod_integracao BIGINT NOT NULL DEFAULT 0,
+  filial INT(11) NOT NULL DEFAULT 0,
+  cod_produto BIGINT NOT NULL DEFAULT 0,
+  cod_barra VARCHAR(14) NOT NULL DEFAULT '',
+  descricao_produto VARCHAR(100) NOT NULL DEFAULT '',
+  valor DECIMAL(15,2) NOT NULL DEFAULT 0,
+  valor_promocional DECIMAL(15,2) NOT NULL DEFAULT 0,
+  PRIMARY KEY (id)
+);
+
+-- Scanntech: the account (one row), the stores mapped to Scanntech locations, and the PDV
+-- version the requests carry (cadecf_dados.ver_pdvdll).
+CREATE TABLE IF NOT EXISTS scanntech_config (
+  codigo_empresa INT(11) NOT NULL DEFAULT 0,
+  usuario VARCHAR(100) NOT NULL DEFAULT '',
+  senha VARCHAR(100) NOT NULL DEFAULT '',
+  usuario_stock VARCHAR(100) NOT NULL DEFAULT '',
+  senha_stock VARCHAR(100) NOT NULL DEFAULT '',
+  base_url VARCHAR(255) NOT NULL DEFAULT '',
+  versao_api VARCHAR(4) NULL DEFAULT 'v2.0',
+  time_out INT NULL DEFAULT 120,
+  quantidade_vendas INT NULL DEFAULT 3000,
+  quantidade_tentativas_vendas INT NULL DEFAULT 60,
+  limite_dias_envio INT NOT NULL DEFAULT 60,
+  estoque_habilitado SMALLINT(1) NOT NULL DEFAULT 0,
+  api_precos_habilitado SMALLINT(1) NOT NULL DEFAULT 0,
+  versaopdv VARCHAR(20) NOT NULL DEFAULT '',
+  log_envio SMALLINT(1) NOT NULL DEFAULT 0
+);
+
+CREATE TABLE IF NOT EXISTS scanntech_locais (
+  emp_codigo INT(5) NOT NULL,
+  codigo_local_scanntech INT(5) NOT NULL,
+  ativo SMALLINT(1) NOT NULL DEFAULT 1,
+  PRIMARY KEY (emp_codigo)
+);
+
+CREATE TABLE IF NOT EXISTS cadecf_dados (
+  id INT(11) NOT NULL AUTO_INCREMENT,
+  ver_pdvdll VARCHAR(15) NOT NULL DEFAULT '',
+  PRIMARY KEY (id)
+);
+
+-- SGWeb (cotação web, central de negócios, parceiros, E-Promo): the login row (one), the
+-- purchase quotations and the suppliers' quoted prices.
+CREATE TABLE IF NOT EXISTS login_sgweb (
+  url_base VARCHAR(255) NOT NULL DEFAULT '',
+  usuario VARCHAR(100) NOT NULL DEFAULT '',
+  senha VARCHAR(100) NOT NULL DEFAULT '',
+  usa_epromo INT(1) NOT NULL DEFAULT 0,
+  usa_cotacao_web INT(1) NOT NULL DEFAULT 0,
+  usa_central_de_negocios INT(1) NOT NULL DEFAULT 0,
+  usa_cadastro_parceiros INT(1) NOT NULL DEFAULT 0,
+  dias_atualiza_preco SMALLINT(2) NOT NULL DEFAULT 7
+);
+
+CREATE TABLE IF NOT EXISTS cotacao (
+  ctc_cod INT(11) NOT NULL,
+  ctc_empresa INT(11) NOT NULL DEFAULT 1,
+  ctc_dtfim DATE NULL,
+  status SMALLINT(1) NOT NULL DEFAULT 0,
+  integrada SMALLINT(1) NOT NULL DEFAULT 0,
+  PRIMARY KEY (ctc_cod, ctc_empresa)
+);
+
+CREATE TABLE IF NOT EXISTS cotacao_forn (
+  ctc_cod INT(11) NOT NULL,
+  ctc_empresa INT(11) NOT NULL DEFAULT 1,
+  cg2_cod INT(11) NOT NULL DEFAULT 0,
+  es1_cod BIGINT NOT NULL DEFAULT 0,
+  ctc_preco DECIMAL(15,4) NOT NULL DEFAULT 0,
+  ctc_qemb DECIMAL(15,3) NOT NULL DEFAULT 0,
+  acrescimo DECIMAL(15,4) NOT NULL DEFAULT 0,
+  observacao VARCHAR(255) NOT NULL DEFAULT '',
+  PRIMARY KEY (ctc_cod, ctc_empresa, cg2_cod, es1_cod)
+);
+
+ALTER TABLE cg2 ADD COLUMN IF NOT EXISTS cg2_acrescimocotacao DECIMAL(7,2) NOT NULL DEFAULT 0;
