@@ -1,41 +1,19 @@
 using System;
-using System.Globalization;
 using System.Linq;
 using System.Reflection;
-using System.Threading;
 using System.Windows.Forms;
-using EvneNex.DB;
 using LinearMonitorUI;
 using Xunit;
+using static Linear.Tests.LinearMonitorUITests.Apoio;
 
 namespace Linear.Tests.LinearMonitorUITests
 {
     public class PainelScanntechVendasErroTests
     {
-        private static void Executa(string sql, params (string nome, object valor)[] parametros)
-        {
-            using (var conexao = DBHelper.ConexaoBD(BancoConexao.velrivel))
-            using (var comando = conexao.CreateCommand())
-            {
-                comando.CommandText = sql;
-                foreach (var p in parametros)
-                {
-                    var par = comando.CreateParameter();
-                    par.ParameterName = p.nome;
-                    par.Value = p.valor;
-                    comando.Parameters.Add(par);
-                }
-                comando.ExecuteNonQuery();
-            }
-        }
-
         [Fact]
         public void AbreListandoVendasComErroEItensDaVendaEscolhida()
         {
-            // The screen shows dates as dd/MM/yyyy and reads them back, as on the stores' pt-BR machines.
-            Thread.CurrentThread.CurrentCulture = new CultureInfo("pt-BR");
-            Assert.True(DBHelper.CarregaConfiguracoes());
-
+            Inicia();
             var data = new DateTime(2026, 11, 23);
             Executa("delete from scanntech_venda_logs where loja = '914'");
             Executa("insert into scanntech_venda_logs (cupom, data, caixa, loja, venda_transmitida, msg_erro_venda) values ('140001', @d, '001', '914', 2, 'Erro 400 JSON:{}'), ('140002', @d, '001', '914', 1, null)", ("@d", data));
@@ -45,7 +23,7 @@ namespace Linear.Tests.LinearMonitorUITests
 
             using (var tela = new PainelScanntech_VendasErro())
             {
-                var vendas = (DataGridView)tela.Controls.Find("grdVendasErro", true).Single();
+                var vendas = Controle<DataGridView>(tela, "grdVendasErro");
                 var linha = vendas.Rows.Cast<DataGridViewRow>().Single(r => (string)r.Cells[3].Value == "914");
                 Assert.Equal("140001", linha.Cells[0].Value);
                 Assert.Equal("23/11/2026", linha.Cells[1].Value);
@@ -54,11 +32,11 @@ namespace Linear.Tests.LinearMonitorUITests
                 // Choosing the sale lists its items: gross 14, discount 1, cancelled item 4.
                 typeof(DataGridView).GetMethod("OnCellClick", BindingFlags.Instance | BindingFlags.NonPublic)
                     .Invoke(vendas, new object[] { new DataGridViewCellEventArgs(0, linha.Index) });
-                var itens = (DataGridView)tela.Controls.Find("grdVenda", true).Single();
+                var itens = Controle<DataGridView>(tela, "grdVenda");
                 Assert.Equal(2, itens.Rows.Count);
                 Assert.Equal("SIM", itens.Rows[1].Cells[0].Value);
-                Assert.Equal("Erro 400 JSON:{}", tela.Controls.Find("txtDescricaoErro", true).Single().Text);
-                Assert.Equal("9,00", tela.Controls.Find("txtLiquido", true).Single().Text);
+                Assert.Equal("Erro 400 JSON:{}", Controle<TextBox>(tela, "txtDescricaoErro").Text);
+                Assert.Equal("9,00", Controle<TextBox>(tela, "txtLiquido").Text);
             }
         }
     }

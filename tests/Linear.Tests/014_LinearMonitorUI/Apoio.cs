@@ -1,0 +1,68 @@
+using System;
+using System.Globalization;
+using System.Linq;
+using System.Threading;
+using System.Windows.Forms;
+using EvneNex.DB;
+
+namespace Linear.Tests.LinearMonitorUITests
+{
+    /// <summary>
+    /// What the screens' tests share: the store's settings and culture, SQL on the test database,
+    /// controls found by name and message boxes answered as the user would.
+    /// </summary>
+    internal static class Apoio
+    {
+        public static void Inicia()
+        {
+            // The screens show and read dates as dd/MM/yyyy, as on the stores' pt-BR machines.
+            Thread.CurrentThread.CurrentCulture = new CultureInfo("pt-BR");
+            if (!DBHelper.CarregaConfiguracoes())
+                throw new InvalidOperationException("VelriVel.ini");
+        }
+
+        public static void Executa(string sql, params (string nome, object valor)[] parametros)
+        {
+            using (var conexao = DBHelper.ConexaoBD(BancoConexao.velrivel))
+            using (var comando = conexao.CreateCommand())
+            {
+                comando.CommandText = sql;
+                foreach (var p in parametros)
+                {
+                    var par = comando.CreateParameter();
+                    par.ParameterName = p.nome;
+                    par.Value = p.valor;
+                    comando.Parameters.Add(par);
+                }
+                comando.ExecuteNonQuery();
+            }
+        }
+
+        public static object Valor(string sql)
+        {
+            using (var conexao = DBHelper.ConexaoBD(BancoConexao.velrivel))
+            using (var comando = conexao.CreateCommand())
+            {
+                comando.CommandText = sql;
+                return comando.ExecuteScalar();
+            }
+        }
+
+        public static T Controle<T>(Control tela, string nome) where T : Control => (T)tela.Controls.Find(nome, true).Single();
+
+        /// <summary>
+        /// Answers every message box the screen opens with the given button until disposed.
+        /// </summary>
+        public static IDisposable RespondeMensagens(DialogResult resposta)
+        {
+            var timer = new System.Windows.Forms.Timer { Interval = 100 };
+            timer.Tick += (s, e) =>
+            {
+                foreach (var f in Application.OpenForms.Cast<Form>().Where(f => f.GetType().Name == "MessageBoxForm").ToList())
+                    f.DialogResult = resposta;
+            };
+            timer.Start();
+            return timer;
+        }
+    }
+}
