@@ -82,6 +82,25 @@ namespace Linear.Tests.DorveToRotas
         }
 
         [Fact]
+        public void IntegracaoArquivo_CadastraListaDiretoriosDaLojaEExcluiSemItens()
+        {
+            var salvo = Controlador(new IntegracaoArquivoController(), new StringContent("{\"Descricao\":\"BALANCA 936\",\"Extensao\":\"txt\",\"Ativo\":true}", Encoding.UTF8, "application/json")).Save();
+            long id = (long)JObject.Parse(salvo.Content.ReadAsStringAsync().Result)["Id"];
+            Banco.Executar("insert into integracao_arquivos_diretorios (id_integracao_arquivos, filial, diretorio, tipodiretorio) values (@i, 936, 'cøbalancaøenvio', 1)", ("@i", id));
+
+            var diretorios = JArray.Parse(Controlador(new IntegracaoArquivoController()).GetListDiretorios(936).Content.ReadAsStringAsync().Result);
+            var podeExcluir = Controlador(new IntegracaoArquivoController()).ValidaExclusao((int)id);
+            var excluido = Controlador(new IntegracaoArquivoController()).Delete(id);
+            Banco.Executar("delete from integracao_arquivos_diretorios where id_integracao_arquivos = @i", ("@i", id));
+
+            Assert.True(id > 0);
+            Assert.Equal(@"c\balanca\envio", (string)Assert.Single(diretorios)["Diretorio"]);
+            Assert.True(bool.Parse(podeExcluir.Content.ReadAsStringAsync().Result));
+            Assert.True(bool.Parse(excluido.Content.ReadAsStringAsync().Result));
+            Assert.Empty(Banco.Ler("select id from integracao_arquivos where id = @i", ("@i", id)));
+        }
+
+        [Fact]
         public void FilaRelatorios_ListaEAtualizaOStatusDaImpressao()
         {
             Banco.Executar("delete from filarelatorios where impressora = 'IMP-927'");
