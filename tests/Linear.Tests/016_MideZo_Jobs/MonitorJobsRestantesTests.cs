@@ -48,6 +48,57 @@ namespace Linear.Tests.MideZoJobs
         private static void Integracao(string nome, int id, int filial, string url, string versao) =>
             Sql($"replace into integracao (dtimplantacao, nome_integracao, filial, id_integracao, base_url, habilitado, client_id, token, versao) values (curdate(), '{nome}', {filial}, {id}, '{url}', 1, 'loja{filial}@teste', 'tk-{filial}', '{versao}')");
 
+        /// <summary>Sets an ERP parameter for the test and gives back a step that puts the old value back.</summary>
+        private static Action Parametro(string chave, string valor)
+        {
+            var antigo = Valor($"select pr_valor from parametro where empresa = 9999 and pr_chave = '{chave}'");
+            Sql($"replace into parametro (empresa, pr_chave, pr_valor) values (9999, '{chave}', '{valor}')");
+            return () => Sql(antigo == null
+                ? $"delete from parametro where empresa = 9999 and pr_chave = '{chave}'"
+                : $"replace into parametro (empresa, pr_chave, pr_valor) values (9999, '{chave}', '{antigo}')");
+        }
+
+        /// <summary>The stores with stock movement are kept a day in the process cache (Empresa): read them again.</summary>
+        private static void EsquecerEmpresasComMovimento()
+        {
+            var cache = Type.GetType("System.Runtime.Caching.MemoryCache, System.Runtime.Caching, Version=4.0.0.0, Culture=neutral, PublicKeyToken=b03f5f7f11d50a3a");
+            dynamic padrao = cache.GetProperty("Default").GetValue(null);
+            padrao.Remove("TodasComMovimentoEstoque", null);
+        }
+
+        [Fact]
+        public void Fechamento_MargemESugestao_GravamOsValoresDoLinearUtilNoProduto()
+        {
+            // Closings 39 and 40 run for each store with a stock movement table this month; the
+            // LinearUtil server works out the margin over cost and the suggested prices.
+            string mov = $"mov934estoque{DateTime.Now:MMyy}";
+            var restaurar = Parametro("MONITOR_FECHAMENTO_DIARIO", "1");
+            Sql("replace into empresa (emp_codigo, emp_razao, emp_fantasia) values ('934', 'LOJA 934', 'LOJA 934')");
+            Sql($"create table if not exists {mov} (id int)");
+            EsquecerEmpresasComMovimento();
+            Sql("delete from es1 where es1_cod = 934001");
+            Sql("insert into es1 (es1_cod, es1_empresa, es1_ativo, es1_prcusto, es1_prcustomedio, es1_prvarejo, es1_margemcom) values (934001, 934, 1, 10, 8, 15, 20)");
+            try
+            {
+                var margem = Executar<global::MideZo.Modules.Processamentos.Fechamento.CalculaMargemAplicada>();
+                Assert.False(margem.PossuiErro, margem.MensagemErro);
+                Assert.Equal(50m, Convert.ToDecimal(Valor("select es1_ultmargem from es1 where es1_cod = 934001 and es1_empresa = 934")));
+
+                var sugestao = Executar<global::MideZo.Modules.Processamentos.Fechamento.CalculaPrecoSugestao>();
+                Assert.False(sugestao.PossuiErro, sugestao.MensagemErro);
+                Assert.Equal(12m, Convert.ToDecimal(Valor("select es1_prsugestao from es1 where es1_cod = 934001 and es1_empresa = 934")));
+                Assert.Equal(9.6m, Convert.ToDecimal(Valor("select es1_prsugestaomedia from es1 where es1_cod = 934001 and es1_empresa = 934")));
+            }
+            finally
+            {
+                restaurar();
+                Sql("delete from es1 where es1_cod = 934001");
+                Sql($"drop table if exists {mov}");
+                Sql("delete from empresa where emp_codigo = '934'");
+                EsquecerEmpresasComMovimento();
+            }
+        }
+
         [Fact]
         public void CresceVendas_ExportaVendasTotal_EnviaOTotalDeOntemEGravaOControle()
         {
