@@ -26,3 +26,20 @@ ALTER TABLE es1
   ADD COLUMN IF NOT EXISTS es1_classeabc varchar(2) NOT NULL DEFAULT '',
   ADD COLUMN IF NOT EXISTS es1_classeabcqtde decimal(12,3) NOT NULL DEFAULT 0,
   ADD COLUMN IF NOT EXISTS es1_classeabcdata date NULL DEFAULT NULL;
+
+-- ERP maintenance: purchase suggestions settled after SUGESTAOCOMPRA_BAIXA_AUTO days (job 8) and the
+-- customer credit limit worked out from the income (job 13, CLI_LIMITE_AUTO).
+CREATE TABLE IF NOT EXISTS sugestaocompra (
+  id int(11) NOT NULL AUTO_INCREMENT,
+  data date NULL DEFAULT NULL,
+  es1_cod bigint(20) NOT NULL DEFAULT 0,
+  es1_empresa int(6) NOT NULL DEFAULT 0,
+  quantidade decimal(12,3) NOT NULL DEFAULT 0,
+  cm11_num varchar(10) NOT NULL DEFAULT '0',
+  PRIMARY KEY (id)
+);
+ALTER TABLE cg1
+  ADD COLUMN IF NOT EXISTS cg1_renda decimal(12,2) NULL DEFAULT NULL,
+  ADD COLUMN IF NOT EXISTS cg1_limite decimal(12,2) NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS cg1_limite2 decimal(12,3) NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS cg1_limiteseparado int(1) NOT NULL DEFAULT 0;

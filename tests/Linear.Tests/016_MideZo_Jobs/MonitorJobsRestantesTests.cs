@@ -100,6 +100,60 @@ namespace Linear.Tests.MideZoJobs
         }
 
         [Fact]
+        public void ManutencaoErp_BaixasValidadeELimite_AtualizamSoAsLinhasVencidas()
+        {
+            // Jobs 7, 8, 11 and 13: each one update driven by its parameter (days, months, percent);
+            // with the parameter at zero the run is recorded as failed with the parameter's name.
+            var restaurar = new[]
+            {
+                Parametro("PC_BAIXA_AUTO", "10"), Parametro("SUGESTAOCOMPRA_BAIXA_AUTO", "5"),
+                Parametro("FIDELIDADE_VALIDADE_PONTOS", "6"), Parametro("CLI_LIMITE_AUTO", "30"),
+            };
+            var antigo = DateTime.Today.AddYears(-1).ToString("yyyy-MM-dd");
+            var hoje = DateTime.Today.ToString("yyyy-MM-dd");
+            Sql("delete from cm11 where cm11_empresa = 935");
+            Sql($"insert into cm11 (cm11_num, cm11_empresa, cm11_dtentrega, cmd_num) values (935001, 935, '{antigo}', 'Aberto'), (935002, 935, '{hoje}', 'Parcial')");
+            Sql("delete from sugestaocompra where es1_empresa = 935");
+            Sql($"insert into sugestaocompra (data, es1_cod, es1_empresa, cm11_num) values ('{antigo}', 1, 935, '0'), ('{hoje}', 2, 935, '0')");
+            Sql("delete from fidelidade where fdl_empresa = 935");
+            Sql($"insert into fidelidade (fdl_cod, fdl_empresa, cg1_cod, fdl_data, fdl_pontos, fdl_ativo) values (935001, 935, 935001, '{antigo}', 10, 0), (935002, 935, 935001, '{hoje}', 10, 0)");
+            Sql("delete from cg1 where cg1_cod in (935001, 935002)");
+            Sql("insert into cg1 (cg1_cod, cg1_nome, cg1_renda, cg1_limite, cg1_limiteseparado) values (935001, 'CLIENTE 935', 2000, 0, 1), (935002, 'SEM RENDA 935', null, 77, 0)");
+            try
+            {
+                Assert.False(Executar<global::MideZo.Modules.Processamentos.BaixaAutomaticaPedidoCompra>().PossuiErro);
+                Assert.Equal("Baixado", Valor("select cmd_num from cm11 where cm11_num = 935001 and cm11_empresa = 935"));
+                Assert.Equal("Parcial", Valor("select cmd_num from cm11 where cm11_num = 935002 and cm11_empresa = 935"));
+
+                Assert.False(Executar<global::MideZo.Modules.Processamentos.BaixaAutomaticaSugestaoCompra>().PossuiErro);
+                Assert.Equal("999998", Valor("select cm11_num from sugestaocompra where es1_empresa = 935 and es1_cod = 1"));
+                Assert.Equal("0", Valor("select cm11_num from sugestaocompra where es1_empresa = 935 and es1_cod = 2"));
+
+                Assert.False(Executar<global::MideZo.Modules.Processamentos.FidelidadeValidadePontos>().PossuiErro);
+                Assert.Equal(1, Convert.ToInt32(Valor("select fdl_ativo from fidelidade where fdl_cod = 935001")));
+                Assert.Equal(0, Convert.ToInt32(Valor("select fdl_ativo from fidelidade where fdl_cod = 935002")));
+
+                Assert.False(Executar<global::MideZo.Modules.Processamentos.ProcessaLimiteCliente>().PossuiErro);
+                Assert.Equal(300m, Convert.ToDecimal(Valor("select cg1_limite from cg1 where cg1_cod = 935001")));
+                Assert.Equal(300m, Convert.ToDecimal(Valor("select cg1_limite2 from cg1 where cg1_cod = 935001")));
+                Assert.Equal(77m, Convert.ToDecimal(Valor("select cg1_limite from cg1 where cg1_cod = 935002")));
+
+                Parametro("PC_BAIXA_AUTO", "0");
+                var falha = Executar<global::MideZo.Modules.Processamentos.BaixaAutomaticaPedidoCompra>();
+                Assert.True(falha.PossuiErro);
+                Assert.Contains("PC_BAIXA_AUTO", falha.MensagemErro);
+            }
+            finally
+            {
+                foreach (var passo in Enumerable.Reverse(restaurar)) passo();
+                Sql("delete from cm11 where cm11_empresa = 935");
+                Sql("delete from sugestaocompra where es1_empresa = 935");
+                Sql("delete from fidelidade where fdl_empresa = 935");
+                Sql("delete from cg1 where cg1_cod in (935001, 935002)");
+            }
+        }
+
+        [Fact]
         public void CresceVendas_ExportaVendasTotal_EnviaOTotalDeOntemEGravaOControle()
         {
             var ontem = DateTime.Today.AddDays(-1);
