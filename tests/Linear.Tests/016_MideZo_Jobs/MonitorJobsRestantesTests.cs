@@ -154,6 +154,31 @@ namespace Linear.Tests.MideZoJobs
         }
 
         [Fact]
+        public void FracionaAuditoria_MoveOMesPassadoParaATabelaDoMesEMantemOAtual()
+        {
+            // Job 132: audit rows of past months go to auditoriaYYMM; this month's stay.
+            var passado = DateTime.Today.AddMonths(-1);
+            string tabela = $"auditoria{passado:yyMM}";
+            Sql($"insert into auditoria (data, hora, modulo, operacao, historico, empresa) values ('{passado:yyyy-MM-dd}', '10:00:00', 'TESTE 936', 'Passado', 'h936', 936)");
+            long antigo = Convert.ToInt64(Valor("select max(codigo) from auditoria where empresa = 936"));
+            Sql($"insert into auditoria (data, hora, modulo, operacao, historico, empresa) values (curdate(), '10:00:00', 'TESTE 936', 'Atual', 'h936', 936)");
+            long atual = Convert.ToInt64(Valor("select max(codigo) from auditoria where empresa = 936"));
+            try
+            {
+                var linha = Executar<global::MideZo.Modules.Processamentos.FracionaAuditoria.FracionaAuditoria>();
+                Assert.False(linha.PossuiErro, linha.MensagemErro);
+                Assert.Null(Valor($"select codigo from auditoria where codigo = {antigo}"));
+                Assert.Equal("Passado", Valor($"select operacao from {tabela} where codigo = {antigo}"));
+                Assert.NotNull(Valor($"select codigo from auditoria where codigo = {atual}"));
+            }
+            finally
+            {
+                Sql("delete from auditoria where empresa = 936");
+                if (BaseModel.TabelaExiste(tabela)) Sql($"delete from {tabela} where empresa = 936");
+            }
+        }
+
+        [Fact]
         public void CresceVendas_ExportaVendasTotal_EnviaOTotalDeOntemEGravaOControle()
         {
             var ontem = DateTime.Today.AddDays(-1);
