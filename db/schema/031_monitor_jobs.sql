@@ -43,3 +43,41 @@ ALTER TABLE cg1
   ADD COLUMN IF NOT EXISTS cg1_limite decimal(12,2) NOT NULL DEFAULT 0,
   ADD COLUMN IF NOT EXISTS cg1_limite2 decimal(12,3) NOT NULL DEFAULT 0,
   ADD COLUMN IF NOT EXISTS cg1_limiteseparado int(1) NOT NULL DEFAULT 0;
+
+-- POS control SmartTEF (jobs 125/133; SmartTEFAuth creates the same tables when missing).
+CREATE TABLE IF NOT EXISTS smarttef_auth (
+  filial smallint(3) NOT NULL DEFAULT 0,
+  auth longtext,
+  validade datetime,
+  PRIMARY KEY (filial)
+);
+CREATE TABLE IF NOT EXISTS smarttef_vendas (
+  id int(11) NOT NULL AUTO_INCREMENT,
+  cupom varchar(6) NOT NULL DEFAULT '',
+  data date NOT NULL,
+  caixa varchar(3) NOT NULL DEFAULT '',
+  filial smallint(3) NOT NULL DEFAULT 0,
+  valor decimal(16,3) NOT NULL DEFAULT 0,
+  status smallint(1) NOT NULL DEFAULT 0,
+  excluir smallint(1) NOT NULL DEFAULT 0,
+  cpf varchar(20) NOT NULL DEFAULT '',
+  nome varchar(255) NOT NULL DEFAULT '',
+  json_envio longtext,
+  json_envio_resposta longtext,
+  json_consulta_resposta longtext,
+  json_pagamentos longtext,
+  operador varchar(14) NOT NULL DEFAULT '',
+  PRIMARY KEY (id),
+  INDEX idx1 (cupom, data, caixa, filial)
+);
+CREATE TABLE IF NOT EXISTS smarttef_vendas_pagamentos (
+  id int(11) NOT NULL DEFAULT 0,
+  nsu varchar(40) NOT NULL DEFAULT '',
+  dtpagamento datetime,
+  teftipo varchar(40) NOT NULL DEFAULT '',
+  tefautorizacao varchar(40) NOT NULL DEFAULT '',
+  valor decimal(16,3) NOT NULL DEFAULT 0,
+  parcelas smallint(2) NOT NULL DEFAULT 0,
+  INDEX idx1 (id),
+  INDEX idx2 (dtpagamento)
+);

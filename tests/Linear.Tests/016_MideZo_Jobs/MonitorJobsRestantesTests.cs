@@ -179,6 +179,40 @@ namespace Linear.Tests.MideZoJobs
         }
 
         [Fact]
+        public void SmartTef_EnviaAVendaPendenteAoPosComOTokenEMarcaEnviada()
+        {
+            // Job 125: for each store with SmartTEF on, a token from the auth route, then each
+            // pending sale posted as a charge (register + receipt number) and marked sent.
+            using (var api = new ServidorIntegracao(c => c.EndsWith("auth/token") ? "{\"jwt\":\"tk937\"}" : "{\"ok\":true}"))
+            {
+                Sql("delete from integracao where filial = 937");
+                Sql($"insert into integracao (dtimplantacao, nome_integracao, filial, id_integracao, base_url, habilitado, username, pwd, token) values (curdate(), 'SMARTTEF', 937, 20, '{api.BaseUrl.TrimEnd('/')}', 1, 'pos937', 'senha937', 'chave937')");
+                Sql("delete from smarttef_auth where filial = 937");
+                Sql("delete from smarttef_vendas where filial = 937");
+                Sql("insert into smarttef_vendas (cupom, data, caixa, filial, valor, status) values ('123', curdate(), '7', 937, 25.5, 0)");
+                try
+                {
+                    var linha = Executar<global::MideZo.Modules.Processamentos.POSControle.SmartTEF>();
+                    Assert.False(linha.PossuiErro, linha.MensagemErro);
+
+                    var login = api.Recebidas.Single(r => r.Caminho.EndsWith("/v2/auth/token"));
+                    Assert.Equal("username=pos937&password=senha937", login.Corpo);
+                    var envio = api.Recebidas.Single(r => r.Caminho.EndsWith("/v3/smart-tef/newItem"));
+                    Assert.Contains("tk937", envio.Autorizacao);
+                    Assert.Contains("7123", envio.Corpo);
+                    Assert.Equal(1, Convert.ToInt32(Valor("select status from smarttef_vendas where filial = 937")));
+                    Assert.Equal("tk937", Valor("select auth from smarttef_auth where filial = 937"));
+                }
+                finally
+                {
+                    Sql("delete from integracao where filial = 937");
+                    Sql("delete from smarttef_auth where filial = 937");
+                    Sql("delete from smarttef_vendas where filial = 937");
+                }
+            }
+        }
+
+        [Fact]
         public void CresceVendas_ExportaVendasTotal_EnviaOTotalDeOntemEGravaOControle()
         {
             var ontem = DateTime.Today.AddDays(-1);
