@@ -716,7 +716,7 @@ namespace DorveTo.Model.AnaliseNFCe
                         "((me.codpdv = 'F' and coalesce(me.es1_csosn, '') <> '500') or " +
                         "(me.codpdv = 'I' and coalesce(me.es1_csosn, '') not in ('103', '300')) or " +
                         "(me.codpdv = 'N' and coalesce(me.es1_csosn, '') not in ('300', '400')) or " +
-                        "(me.codpdv not in ('F', 'I', 'N') and coalesce(me.es1_csosn, '') not in ('102', '201', '202', '900'))))))",
+                        "(me.codpdv not in ('F', 'I', 'N') and coalesce(me.es1_csosn, '') not in ('102', '201', '202', '900')))))",
                         conexao, false);
 
                     DBHelper.ExecutaInstrucaoSQL("update " + TabelaValidacaoProcessamento + " valida set valida.tributacao_cst = 1 where ((coalesce(valida.emp_regime, 3) in (2, 3) and " +
