@@ -81,3 +81,24 @@ CREATE TABLE IF NOT EXISTS smarttef_vendas_pagamentos (
   INDEX idx1 (id),
   INDEX idx2 (dtpagamento)
 );
+
+-- NCM check (job 131, the API's PainelAnaliseNFCe.ProcessarNCM): the federal NCM table, the
+-- CBS/IBS classification table and the product columns it copies.
+CREATE TABLE IF NOT EXISTS st_ncm_rfb (
+  ncm varchar(10) NOT NULL DEFAULT '',
+  descricao varchar(255) NOT NULL DEFAULT '',
+  inicio date NULL DEFAULT NULL,
+  termino date NULL DEFAULT NULL,
+  PRIMARY KEY (ncm)
+);
+CREATE TABLE IF NOT EXISTS st_cbsibs_classtrib (
+  cst varchar(3) NOT NULL DEFAULT '',
+  cclasstrib varchar(10) NOT NULL DEFAULT '',
+  indnfce tinyint(1) NOT NULL DEFAULT 0,
+  PRIMARY KEY (cst, cclasstrib)
+);
+ALTER TABLE es1p ADD COLUMN IF NOT EXISTS es1_semelhante int(9) NOT NULL DEFAULT 0;
+ALTER TABLE es1
+  ADD COLUMN IF NOT EXISTS es1_pdv tinyint(1) NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS es1_cstcbs varchar(3) NOT NULL DEFAULT '',
+  ADD COLUMN IF NOT EXISTS es1_cclasstrib varchar(10) NOT NULL DEFAULT '';

@@ -213,6 +213,29 @@ namespace Linear.Tests.MideZoJobs
         }
 
         [Fact]
+        public void ValidacaoNCM_ListaOProdutoComNCMForaDaTabelaDaReceita()
+        {
+            // Job 131 runs the API's NCM check in-process: a product whose NCM is not in the
+            // federal table comes out in es1_validancm flagged on the NCM.
+            Sql("replace into empresa (emp_codigo, emp_razao, emp_fantasia, emp_uf, emp_regime) values ('938', 'LOJA 938', 'LOJA 938', 'SP', 3)");
+            Sql("delete from es1 where es1_cod = 938001");
+            Sql("insert into es1 (es1_cod, es1_empresa, es1_ativo, es1_ncm, es1_st) values (938001, 938, 1, '99999999', '000')");
+            Sql("replace into es1p (es1_cod, es1_desc) values (938001, 'PRODUTO NCM 938')");
+            try
+            {
+                var linha = Executar<global::MideZo.Modules.Processamentos.ValidacaoNCM>();
+                Assert.False(linha.PossuiErro, linha.MensagemErro);
+                Assert.NotEqual(0, Convert.ToInt32(Valor("select ncm from es1_validancm where es1_cod = 938001 and es1_empresa = 938")));
+            }
+            finally
+            {
+                Sql("delete from es1 where es1_cod = 938001");
+                Sql("delete from es1p where es1_cod = 938001");
+                Sql("delete from empresa where emp_codigo = '938'");
+            }
+        }
+
+        [Fact]
         public void CresceVendas_ExportaVendasTotal_EnviaOTotalDeOntemEGravaOControle()
         {
             var ontem = DateTime.Today.AddDays(-1);
