@@ -101,6 +101,46 @@ namespace Linear.Tests.DorveToRotas
         }
 
         [Fact]
+        public void Fidelidade_ConsultaOsPontosEAsFaixas_EBaixaOResgateDosPontosMaisAntigos()
+        {
+            foreach (var (chave, valor) in new[] { ("FIDELIDADE_TIPO", "2"), ("PDV_FIDELIDADE_FORMA_RESGATE", "2"), ("FIDELIDADE_VALIDADE_PONTOS", "0") })
+                Executa("replace into parametro (empresa, pr_chave, pr_valor) values (9999, @c, @v)", ("@c", chave), ("@v", valor));
+            Executa("delete from fidelidade where cg1_cod = 937001");
+            Executa("delete from fidelidade_resgate where cg1_cod = 937001");
+            Executa("insert into fidelidade (fdl_cod, fdl_empresa, cg1_cod, fdl_data, fdl_pontoresto, fdl_ativo) values " +
+                    "(1, 937, 937001, '2025-01-10', 20, 0), (2, 937, 937001, '2025-03-10', 25, 0), (3, 937, 937001, '2024-01-10', 99, 1)");   // the last one expired
+            Executa("replace into fidelidade_resgate_faixas (fdl_codigo, fdl_descricao, fdl_pontos, fdl_valor, fdl_ativo) values (9371, 'VALE 10', 30, 10, 1)");
+            Executa("replace into fidelidade_resgate_faixas_filial (fdl_codigo, fdl_empresa) values (9371, 937)");
+            var controlador = Controlador(new ConsultasSGController());
+            Dictionary<string, object> Consulta(string tipo, string parametro) => controlador.upload(new ConsultasSGController.DadosConsulta
+            { Caixa = "2", Loja = "937", TipoArquivo = tipo, ParametroConsulta = parametro });
+
+            // the stores run Windows in pt-BR: the points left are written into the SQL as pt-BR text
+            var cultura = System.Threading.Thread.CurrentThread.CurrentCulture;
+            System.Threading.Thread.CurrentThread.CurrentCulture = new System.Globalization.CultureInfo("pt-BR");
+            Dictionary<string, object> consulta, baixa, depois;
+            try
+            {
+                consulta = Consulta("SG_FIDELIDADE_CONSULTARESGATE", "937001");
+                baixa = Consulta("SG_FIDELIDADE_BAIXARESGATE", "937001|000123|10/07/2025|10:15:00|30");
+                depois = Consulta("SG_FIDELIDADE_CONSULTARESGATE", "937001");
+            }
+            finally
+            {
+                System.Threading.Thread.CurrentThread.CurrentCulture = cultura;
+            }
+
+            Assert.Equal("45,00", consulta["fdl_pontosatual"]);
+            Assert.Equal("9371|VALE 10|30,00|10,00", consulta["fdl_faixas"]);
+            Assert.Equal("1", baixa["fdl_baixado"]);
+            // 30 points: the oldest purchase's 20, then 10 of the next
+            Assert.Equal(0m, Convert.ToDecimal(Valor("select fdl_pontoresto from fidelidade where cg1_cod = 937001 and fdl_cod = 1")));
+            Assert.Equal(15m, Convert.ToDecimal(Valor("select fdl_pontoresto from fidelidade where cg1_cod = 937001 and fdl_cod = 2")));
+            Assert.Equal(30m, Convert.ToDecimal(Valor("select pontosresgate from fidelidade_resgate where cg1_cod = 937001")));
+            Assert.Equal("15,00", depois["fdl_pontosatual"]);
+        }
+
+        [Fact]
         public void TitulosCliente_ListaOsTitulosEmAbertoDoClienteComMultaDosVencidos()
         {
             Executa("delete from fn1 where cg1_cod = 920001");
