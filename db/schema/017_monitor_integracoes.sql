@@ -248,3 +248,33 @@ CREATE TABLE IF NOT EXISTS fn2 (
 );
 ALTER TABLE fn2 ADD COLUMN IF NOT EXISTS fn2_controle SMALLINT(1) NOT NULL DEFAULT 0;
 ALTER TABLE fn2 ADD COLUMN IF NOT EXISTS fn2_bloqueado_antecipacao SMALLINT(1) NOT NULL DEFAULT 0;
+
+-- Kaizen goods receipt: received invoices (status 0 waiting) flag their entry invoice (cmd) as
+-- pending receipt.
+CREATE TABLE IF NOT EXISTS kaizen_recebimento_mercadoria (
+  cod_recebimento INT(11) NOT NULL AUTO_INCREMENT,
+  cod_empresa INT(11) NOT NULL DEFAULT 0,
+  nota_numero INT(11) NOT NULL DEFAULT 0,
+  nota_serie VARCHAR(3) NOT NULL DEFAULT '',
+  nota_modelo VARCHAR(2) NOT NULL DEFAULT '',
+  nota_empresa INT(11) NOT NULL DEFAULT 0,
+  fornecedor INT(11) NOT NULL DEFAULT 0,
+  data_emissao DATETIME NULL,
+  us_cod INT(11) NOT NULL DEFAULT 0,
+  status SMALLINT(1) NOT NULL DEFAULT 0,
+  data_processamento DATETIME NULL,
+  PRIMARY KEY (cod_recebimento)
+);
+
+CREATE TABLE IF NOT EXISTS cmd (
+  cmd_num INT(11) NOT NULL,
+  cmd_serie VARCHAR(3) NOT NULL DEFAULT '',
+  cmd_modelo VARCHAR(2) NOT NULL DEFAULT '',
+  cmd_empresa INT(11) NOT NULL DEFAULT 1,
+  cg2_cod INT(11) NOT NULL DEFAULT 0,
+  cmd_emissao DATETIME NOT NULL,
+  PRIMARY KEY (cmd_num, cmd_serie, cmd_modelo, cmd_empresa, cg2_cod, cmd_emissao)
+);
+ALTER TABLE cmd ADD COLUMN IF NOT EXISTS cmd_pendentereceb SMALLINT(1) NOT NULL DEFAULT 0;
+ALTER TABLE cmd ADD COLUMN IF NOT EXISTS cmd_tipo INT(11) NOT NULL DEFAULT 0;
+ALTER TABLE cmd ADD COLUMN IF NOT EXISTS cmd_controle SMALLINT(1) NOT NULL DEFAULT 0;

@@ -321,6 +321,23 @@ namespace Linear.Tests.MideZoIntegracoes
         }
 
         [Fact]
+        public void KaizenRecebimento_MarcaANotaDeEntradaComoPendenteDeRecebimentoEFechaARecepcao()
+        {
+            Sql("replace into parametro (empresa, pr_chave, pr_valor) values (9999, 'NFE_ENTRADA_PENDENTE', '1')");
+            Sql("delete from cmd where cmd_empresa = 926");
+            Sql("insert into cmd (cmd_num, cmd_serie, cmd_modelo, cmd_empresa, cg2_cod, cmd_emissao, cmd_pendentereceb) values (926001, '1', '55', 926, 926, '2026-01-10 08:30:00', 9), (926002, '1', '55', 926, 926, '2026-01-10 08:30:00', 9)");
+            Sql("delete from kaizen_recebimento_mercadoria where cod_empresa = 926 or status = 0");
+            Sql("insert into kaizen_recebimento_mercadoria (cod_empresa, nota_numero, nota_serie, nota_modelo, nota_empresa, fornecedor, data_emissao, us_cod, status) values (926, 926001, '1', '55', 926, 926, '2026-01-10 08:30:00', 1, 0)");
+
+            var linha = Executar<global::MideZo.Modules.Processamentos.KaizenRecebimentoMercadoria.IntegracaoKaizen>();
+
+            Assert.False(linha.PossuiErro, linha.MensagemErro);
+            Assert.Equal(1, Contar("select count(*) from cmd where cmd_empresa = 926 and cmd_num = 926001 and cmd_pendentereceb = 1"));
+            Assert.Equal(1, Contar("select count(*) from cmd where cmd_empresa = 926 and cmd_num = 926002 and cmd_pendentereceb = 9"));
+            Assert.Equal(1, Contar("select count(*) from kaizen_recebimento_mercadoria where cod_empresa = 926 and status = 1 and data_processamento is not null"));
+        }
+
+        [Fact]
         public void Cartaz_EnviaOCartazAguardandoAoDSEGravaOLinkDeRetorno()
         {
             using (var ds = new ServidorIntegracao(caminho => "{\"redirect_url\":\"http://127.0.0.1/cartaz/918\"}"))
