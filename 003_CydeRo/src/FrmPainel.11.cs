@@ -177,7 +177,7 @@ namespace CydeRo
         private void chkStatusCFe_CheckedChanged(object sender, EventArgs e)
         {
             // The log option is usable only while the status column is visible.
-            DtgMonitor.Columns["statuscfe"].Visible = chkStatusCFe.Checked;
+            DtgMonitor.Columns["StatusCFe"].Visible = chkStatusCFe.Checked;
             chkLogCFe.Enabled = chkStatusCFe.Checked;
         }
 

@@ -939,14 +939,14 @@ namespace CydeRo {
             // 
             this.data.FillWeight = 70F;
             this.data.HeaderText = "Data";
-            this.data.Name = "data";
+            this.data.Name = "Data";
             this.data.ReadOnly = true;
             this.data.Width = 80;
             // 
             // hora
             // 
             this.hora.HeaderText = "Hora";
-            this.hora.Name = "hora";
+            this.hora.Name = "Hora";
             this.hora.ReadOnly = true;
             this.hora.Width = 45;
             // 
@@ -963,7 +963,7 @@ namespace CydeRo {
             dataGridViewCellStyle5.Font = new System.Drawing.Font("Microsoft Sans Serif", 8.25F, System.Drawing.FontStyle.Bold, System.Drawing.GraphicsUnit.Point, ((byte)(0)));
             this.Statusreg.DefaultCellStyle = dataGridViewCellStyle5;
             this.Statusreg.HeaderText = "Status";
-            this.Statusreg.Name = "Statusreg";
+            this.Statusreg.Name = "StatusReg";
             this.Statusreg.ReadOnly = true;
             // 
             // StatusCFe
@@ -1034,7 +1034,7 @@ namespace CydeRo {
             // tipo_arq
             // 
             this.tipo_arq.HeaderText = "tipo_arq";
-            this.tipo_arq.Name = "tipo_arq";
+            this.tipo_arq.Name = "Tipo_arq";
             this.tipo_arq.ReadOnly = true;
             this.tipo_arq.Visible = false;
             this.tipo_arq.Width = 10;

@@ -501,7 +501,7 @@ namespace CydeRo
 
 
                 // Column name lookup ignores case, so "Statusreg" finds the StatusReg column.
-                if (e.ColumnIndex == DtgMonitor.Columns["Statusreg"].Index)
+                if (e.ColumnIndex == DtgMonitor.Columns["StatusReg"].Index)
                 {
                     switch (e.Value.ToString())
                     {
