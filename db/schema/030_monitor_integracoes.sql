@@ -278,3 +278,10 @@ CREATE TABLE IF NOT EXISTS cmd (
 ALTER TABLE cmd ADD COLUMN IF NOT EXISTS cmd_pendentereceb SMALLINT(1) NOT NULL DEFAULT 0;
 ALTER TABLE cmd ADD COLUMN IF NOT EXISTS cmd_tipo INT(11) NOT NULL DEFAULT 0;
 ALTER TABLE cmd ADD COLUMN IF NOT EXISTS cmd_controle SMALLINT(1) NOT NULL DEFAULT 0;
+
+-- Delivery apps (iPão 0, SuperOn 1) enabled for the store.
+CREATE TABLE IF NOT EXISTS integracao_delivery (
+  codigo_aplicativo SMALLINT(2) NOT NULL,
+  ativo SMALLINT(1) NOT NULL DEFAULT 0,
+  PRIMARY KEY (codigo_aplicativo)
+);
