@@ -236,6 +236,47 @@ namespace Linear.Tests.MideZoJobs
         }
 
         [Fact]
+        public void WSLinear_ApagaOsRegistrosAntigosSoComOWSLinearHabilitado()
+        {
+            // Jobs 79 and 74 run the API's clean-up in-process: processing rows older than 60 days
+            // and integration logs older than WSLINEAR_DIAS_LOGS_INTEGRACOES go; with the API's
+            // configuration off the run fails with that reason.
+            bool semConfiguracao = Valor("select id from cydero_configuracoes limit 1") == null;
+            var habilitado = semConfiguracao ? null : Valor("select habilitado from cydero_configuracoes limit 1");
+            if (semConfiguracao) Sql("insert into cydero_configuracoes (base_url, habilitado) values ('http://127.0.0.1:1/', 1)");
+            else Sql("update cydero_configuracoes set habilitado = 1");
+            var restaurar = Parametro("WSLINEAR_DIAS_LOGS_INTEGRACOES", "30");
+            Sql("delete from wslinear_processamento where loja = 939");
+            Sql("insert into wslinear_processamento (loja, rv, dhProcessamento) values (939, 1, now() - interval 100 day), (939, 2, now())");
+            Sql("delete from integracao_logs where nome_integracao = 'TESTE939'");
+            Sql("insert into integracao_logs (nome_integracao, data) values ('TESTE939', curdate() - interval 400 day), ('TESTE939', curdate())");
+            try
+            {
+                var processamentos = Executar<global::MideZo.Modules.Processamentos.WSLinear.ApagarRegistrosProcessamentos>();
+                Assert.False(processamentos.PossuiErro, processamentos.MensagemErro);
+                Assert.Equal(2L, Convert.ToInt64(Valor("select max(rv) from wslinear_processamento where loja = 939")));
+                Assert.Equal(1L, Convert.ToInt64(Valor("select count(*) from wslinear_processamento where loja = 939")));
+
+                var logs = Executar<global::MideZo.Modules.Processamentos.WSLinear.ApagarRegistrosLogs>();
+                Assert.False(logs.PossuiErro, logs.MensagemErro);
+                Assert.Equal(1L, Convert.ToInt64(Valor("select count(*) from integracao_logs where nome_integracao = 'TESTE939'")));
+
+                Sql("update cydero_configuracoes set habilitado = 0");
+                var desligado = Executar<global::MideZo.Modules.Processamentos.WSLinear.ApagarRegistrosLogs>();
+                Assert.True(desligado.PossuiErro);
+                Assert.Contains("WSLinear", desligado.MensagemErro);
+            }
+            finally
+            {
+                restaurar();
+                if (semConfiguracao) Sql("delete from cydero_configuracoes");
+                else Sql($"update cydero_configuracoes set habilitado = {Convert.ToInt32(habilitado)}");
+                Sql("delete from wslinear_processamento where loja = 939");
+                Sql("delete from integracao_logs where nome_integracao = 'TESTE939'");
+            }
+        }
+
+        [Fact]
         public void CresceVendas_ExportaVendasTotal_EnviaOTotalDeOntemEGravaOControle()
         {
             var ontem = DateTime.Today.AddDays(-1);
