@@ -102,3 +102,9 @@ ALTER TABLE es1
   ADD COLUMN IF NOT EXISTS es1_pdv tinyint(1) NOT NULL DEFAULT 0,
   ADD COLUMN IF NOT EXISTS es1_cstcbs varchar(3) NOT NULL DEFAULT '',
   ADD COLUMN IF NOT EXISTS es1_cclasstrib varchar(10) NOT NULL DEFAULT '';
+
+-- Closing 82 (ProcessarPagarPendente): payables past FIN_MAXIMO_DIAS_BAIXA days become pending.
+ALTER TABLE fn2
+  ADD COLUMN IF NOT EXISTS fn2_venc date NULL DEFAULT NULL,
+  ADD COLUMN IF NOT EXISTS fn2_dtbaixa date NULL DEFAULT NULL,
+  ADD COLUMN IF NOT EXISTS fn2_pendente int(1) NOT NULL DEFAULT 0;

@@ -29,7 +29,7 @@ namespace MideZo.Model
                 campos.Add(new Campo("fn2_empresa", EmpresaCodigo, "Integer"));
                 // The bool is written as an Integer column. ExecutarBusca treats only a stored 1
                 // as pending.
-                campos.Add(new Campo("fn2_pendente", Pendente, "Integer"));
+                campos.Add(new Campo("fn2_pendente", Pendente ? 1 : 0, "Integer"));
 
                 // The update is scoped to number and company together.
                 Salvar(this, String.Format("fn2_num = {0} and fn2_empresa = {1}", Numero, EmpresaCodigo));

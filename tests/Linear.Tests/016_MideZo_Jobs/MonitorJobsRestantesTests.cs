@@ -100,6 +100,37 @@ namespace Linear.Tests.MideZoJobs
         }
 
         [Fact]
+        public void FechamentoPagarPendente_MarcaSoOTituloVencidoHaMaisDosDiasDoParametro()
+        {
+            // Closing 82: open payables due more than FIN_MAXIMO_DIAS_BAIXA days ago become
+            // pending, each with an audit line; without the parameter the run fails.
+            var restaurar = new[] { Parametro("MONITOR_FECHAMENTO_DIARIO", "1"), Parametro("FIN_MAXIMO_DIAS_BAIXA", "10") };
+            Sql("delete from fn2 where fn2_empresa = 940");
+            Sql("insert into fn2 (fn2_num, fn2_empresa, fn2_venc, fn2_pendente) values (940001, 940, curdate() - interval 30 day, 0), (940002, 940, curdate() - interval 2 day, 0)");
+            Sql("insert into fn2 (fn2_num, fn2_empresa, fn2_venc, fn2_dtbaixa, fn2_pendente) values (940003, 940, curdate() - interval 30 day, curdate(), 0)");
+            try
+            {
+                var linha = Executar<global::MideZo.Modules.Processamentos.Fechamento.ProcessarPagarPendente>();
+                Assert.False(linha.PossuiErro, linha.MensagemErro);
+                Assert.Equal(1, Convert.ToInt32(Valor("select fn2_pendente from fn2 where fn2_num = 940001 and fn2_empresa = 940")));
+                Assert.Equal(0, Convert.ToInt32(Valor("select fn2_pendente from fn2 where fn2_num = 940002 and fn2_empresa = 940")));
+                Assert.Equal(0, Convert.ToInt32(Valor("select fn2_pendente from fn2 where fn2_num = 940003 and fn2_empresa = 940")));
+                Assert.NotNull(Valor("select codigo from auditoria where historico like 'Filial: 940 - Financeiro: 940001 %'"));
+
+                Parametro("FIN_MAXIMO_DIAS_BAIXA", "0");
+                var semParametro = Executar<global::MideZo.Modules.Processamentos.Fechamento.ProcessarPagarPendente>();
+                Assert.True(semParametro.PossuiErro);
+                Assert.Contains("FIN_MAXIMO_DIAS_BAIXA", semParametro.MensagemErro);
+            }
+            finally
+            {
+                foreach (var passo in Enumerable.Reverse(restaurar)) passo();
+                Sql("delete from fn2 where fn2_empresa = 940");
+                Sql("delete from auditoria where historico like 'Filial: 940 - %'");
+            }
+        }
+
+        [Fact]
         public void ManutencaoErp_BaixasValidadeELimite_AtualizamSoAsLinhasVencidas()
         {
             // Jobs 7, 8, 11 and 13: each one update driven by its parameter (days, months, percent);
