@@ -108,3 +108,17 @@ ALTER TABLE fn2
   ADD COLUMN IF NOT EXISTS fn2_venc date NULL DEFAULT NULL,
   ADD COLUMN IF NOT EXISTS fn2_dtbaixa date NULL DEFAULT NULL,
   ADD COLUMN IF NOT EXISTS fn2_pendente int(1) NOT NULL DEFAULT 0;
+
+-- Loyalty receipt exports (001 CupomRepository, iDever/Cresce Vendas): the cancellation kind of the
+-- PDV's cancellation log and the card authorizer/brand names of the TEF log.
+ALTER TABLE logcancel ADD COLUMN IF NOT EXISTS tipocancel int(1) NOT NULL DEFAULT 0;
+CREATE TABLE IF NOT EXISTS st_autorizadora_sitef (
+  tab_cod int(6) NOT NULL DEFAULT 0,
+  tab_desc varchar(60) NOT NULL DEFAULT '',
+  PRIMARY KEY (tab_cod)
+);
+CREATE TABLE IF NOT EXISTS st_bandeira_sitef (
+  tab_cod int(6) NOT NULL DEFAULT 0,
+  tab_desc varchar(60) NOT NULL DEFAULT '',
+  PRIMARY KEY (tab_cod)
+);

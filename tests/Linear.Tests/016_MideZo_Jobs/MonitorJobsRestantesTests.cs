@@ -341,6 +341,52 @@ namespace Linear.Tests.MideZoJobs
         }
 
         [Fact]
+        public void IDever_ExportaCupons_EnviaOCupomDeHojeComItensEPagamentoEGravaOControle()
+        {
+            // Job 120: today's receipts of the store (PDV logs of sales, SAT and payments) go to
+            // iDever's "cupons" route with the app credentials, and the control moves past them.
+            var hoje = DateTime.Today;
+            string venda = $"log941venda{hoje:MMyy}", cfe = $"log941cfe{hoje:yyMM}", fin = $"log941fin{hoje:yyMM}", tef = $"logtef{hoje:yyMM}";
+            using (var api = new ServidorIntegracao(c => "{\"statusCode\":200,\"message\":\"OK\",\"data\":[{}]}"))
+            {
+                Integracao("IDEVER", 16, 941, api.BaseUrl, "1");
+                foreach (var t in new[] { venda, cfe, fin }) Sql($"drop table if exists {t}");
+                Sql($"create table {venda} (cupom varchar(6), loja varchar(3), caixa varchar(3), data date, hora time, quant decimal(10,3), tipo int, reproccanc int default 0, total decimal(10,2), desconto decimal(10,2) default 0, acrescimo decimal(10,2) default 0, operador int, prunit decimal(10,2), codprod bigint, codbusca varchar(20))");
+                Sql($"insert into {venda} (cupom, loja, caixa, data, hora, quant, tipo, total, operador, prunit, codprod, codbusca) values ('55', '941', '3', curdate(), '00:00:01', 2, 1, 19.80, 7, 9.90, 941001, '7891000941001')");
+                Sql($"create table {cfe} (rv varchar(10), caixa varchar(3), num_cfe int, serie varchar(10), cod_mod varchar(3), chv_cfe varchar(60), nr_sat varchar(20), dt_doc date)");
+                Sql($"create table {fin} (caixa varchar(3), cupom varchar(6), valorliq decimal(10,2), codigo varchar(3), t_tef varchar(10), data date)");
+                Sql($"insert into {fin} values ('3', '55', 19.80, '1', '', curdate())");
+                Sql($"create table if not exists {tef} (empresa int, cupom varchar(6), caixa varchar(3), status int, mode int, instituicao varchar(20), autorizadora int, bandeira int, valor decimal(10,2), parcelas int, bin varchar(10))");
+                Sql("replace into es1p (es1_cod, es1_desc) values (941001, 'CAFE 941')");
+                Sql("delete from es1 where es1_cod = 941001");
+                Sql("insert into es1 (es1_cod, es1_empresa, es1_um, es1_ativo) values (941001, 941, 'UN', 1)");
+                Sql("create table if not exists idever_controle_cuponsdiario (filial int not null primary key, data_ultima_exportacao datetime, possui_erro smallint not null default 0, json_envio mediumtext, json_resposta mediumtext)");
+                Sql("delete from idever_controle_cuponsdiario where filial = 941");
+                string enviados = $"idever{hoje:MMyy}_cupons_enviados";
+                if (BaseModel.TabelaExiste(enviados)) Sql($"delete from {enviados} where loja = 941");
+                try
+                {
+                    var linha = Executar<global::MideZo.Modules.Processamentos.iDever.ExportaCupons>();
+                    Assert.False(linha.PossuiErro, linha.MensagemErro);
+
+                    var envio = api.Recebidas.Single(r => r.Caminho.EndsWith("/cupons"));
+                    Assert.Contains("CAFE 941", envio.Corpo);
+                    Assert.Contains("19.8", envio.Corpo);
+                    Assert.Equal(hoje.AddSeconds(2), Convert.ToDateTime(Valor("select data_ultima_exportacao from idever_controle_cuponsdiario where filial = 941")));
+                    Assert.Equal("55", Valor($"select cupom from {enviados} where loja = 941 and caixa = 3"));
+                }
+                finally
+                {
+                    foreach (var t in new[] { venda, cfe, fin }) Sql($"drop table if exists {t}");
+                    Sql($"delete from {enviados} where loja = 941");
+                    Sql("delete from es1 where es1_cod = 941001");
+                    Sql("delete from es1p where es1_cod = 941001");
+                    Sql("delete from integracao where filial = 941");
+                }
+            }
+        }
+
+        [Fact]
         public void MercaFacil_ExportaOperadores_EnviaOsOperadoresDaLojaComTokenEGravaOControle()
         {
             using (var api = new ServidorIntegracao(c => "{\"success\":true}"))
