@@ -122,3 +122,9 @@ CREATE TABLE IF NOT EXISTS st_bandeira_sitef (
   tab_desc varchar(60) NOT NULL DEFAULT '',
   PRIMARY KEY (tab_cod)
 );
+
+-- Supplier order XML import (job 116, PedidoCompraController): purchase order header columns.
+ALTER TABLE cm11
+  ADD COLUMN IF NOT EXISTS cm11_desconto decimal(10,2) NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS cm11_controle int(1) NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS cm11_usuarioinclusao int(6) NOT NULL DEFAULT 0;
