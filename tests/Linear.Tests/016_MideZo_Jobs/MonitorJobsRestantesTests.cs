@@ -100,6 +100,39 @@ namespace Linear.Tests.MideZoJobs
         }
 
         [Fact]
+        public void FechamentoEstoqueAbc_GravaMinimoEMaximoPeloGiroEOsDiasDaClasse()
+        {
+            // Closing 36: for each store with stock movement, minimum and maximum stock are the
+            // daily turnover times the store's days for the product's ABC class.
+            string mov = $"mov944estoque{DateTime.Now:MMyy}";
+            var restaurar = new[] { Parametro("MONITOR_FECHAMENTO_DIARIO", "1"), Parametro("PROD_CALCULA_ESTOQUE_MIM_MAX", "1") };
+            Sql("replace into parametro (empresa, pr_chave, pr_valor) values (944, 'PROD_CALCULA_ESTOQUE_MAX_DIAS', '30;20;10'), (944, 'PROD_CALCULA_ESTOQUE_MIM_DIAS', '10;5;2')");
+            Sql("replace into empresa (emp_codigo, emp_razao, emp_fantasia) values ('944', 'LOJA 944', 'LOJA 944')");
+            Sql($"create table if not exists {mov} (id int)");
+            EsquecerEmpresasComMovimento();
+            Sql("delete from es1 where es1_cod in (944001, 944002)");
+            Sql("insert into es1 (es1_cod, es1_empresa, es1_ativo, es1_giro, es1_classeabc) values (944001, 944, 1, 2, 'B'), (944002, 944, 1, 0.5, 'C2')");
+            try
+            {
+                var linha = Executar<global::MideZo.Modules.Processamentos.Fechamento.ProcessaEstoqueClassificacaoAbc>();
+                Assert.False(linha.PossuiErro, linha.MensagemErro);
+                Assert.Equal(40m, Convert.ToDecimal(Valor("select es1_estmaximo from es1 where es1_cod = 944001 and es1_empresa = 944")));
+                Assert.Equal(10m, Convert.ToDecimal(Valor("select es1_estminimo from es1 where es1_cod = 944001 and es1_empresa = 944")));
+                Assert.Equal(5m, Convert.ToDecimal(Valor("select es1_estmaximo from es1 where es1_cod = 944002 and es1_empresa = 944")));
+                Assert.Equal(1m, Convert.ToDecimal(Valor("select es1_estminimo from es1 where es1_cod = 944002 and es1_empresa = 944")));
+            }
+            finally
+            {
+                foreach (var passo in Enumerable.Reverse(restaurar)) passo();
+                Sql("delete from parametro where empresa = 944");
+                Sql("delete from es1 where es1_cod in (944001, 944002)");
+                Sql($"drop table if exists {mov}");
+                Sql("delete from empresa where emp_codigo = '944'");
+                EsquecerEmpresasComMovimento();
+            }
+        }
+
+        [Fact]
         public void FechamentoPagarPendente_MarcaSoOTituloVencidoHaMaisDosDiasDoParametro()
         {
             // Closing 82: open payables due more than FIN_MAXIMO_DIAS_BAIXA days ago become
