@@ -1,6 +1,11 @@
 using System;
 using System.Diagnostics;
+using System.IO;
 using System.Linq;
+using System.Net;
+using System.Net.Sockets;
+using System.Text;
+using System.Threading.Tasks;
 using System.Reflection;
 using System.Windows.Forms;
 using CydeRo;
@@ -70,6 +75,72 @@ namespace Linear.Tests.CydeRoPainel
                 {
                     clsGeralPainel.timerVerificaAPI?.Stop();
                     painel.Close();
+                }
+            }
+        }
+            [Fact]
+        public void ConsultaStatus_PedeAoServicoEDevolveOcStatDaSefaz()
+        {
+            var livre = new TcpListener(IPAddress.Loopback, 0);
+            livre.Start();
+            int porta = ((IPEndPoint)livre.LocalEndpoint).Port;
+            livre.Stop();
+            var servico = new HttpListener();
+            servico.Prefixes.Add($"http://127.0.0.1:{porta}/");
+            servico.Start();
+            string pedido = null;
+            Task atendimento = Task.Run(() =>
+            {
+                HttpListenerContext ctx = servico.GetContext();
+                pedido = ctx.Request.Url.AbsolutePath + " " + new StreamReader(ctx.Request.InputStream).ReadToEnd();
+                string xml = "<retConsSitNFe xmlns='http://www.portalfiscal.inf.br/nfe' versao='4.00'><cStat>100</cStat><xMotivo>Autorizado o uso da NF-e</xMotivo></retConsSitNFe>";
+                byte[] resposta = Encoding.UTF8.GetBytes(Newtonsoft.Json.JsonConvert.SerializeObject(new { TipoRetorno = "XML_CONSULTACHAVE", XmlRetorno = xml }));
+                ctx.Response.ContentType = "application/json";
+                ctx.Response.OutputStream.Write(resposta, 0, resposta.Length);
+                ctx.Response.Close();
+            });
+            string url = $"http://127.0.0.1:{porta}/";
+            BaseModel.ExecutaQueryDT("insert into wslinear_configuracoes (base_url, habilitado, porta_liberada_no_firewall) values ('" + url + "', 1, 1)");
+            try
+            {
+                object retWS = null;
+                string chave = "35250800000000000191659430000000071000000000";
+                Assert.True(clsGeralPainel.WsConsultarChaveNFCe(1, 943, chave, out global::LinearEstruturaXML.NFE.BaseNF.Servicos.ConsSitNFe.retConsSitNFe ret,
+                                                                 ref retWS, 7, 1, 7, "2025-08-13", 1, 1));
+                Assert.True(atendimento.Wait(TimeSpan.FromSeconds(30)));
+                Assert.Contains("/api/WsNFCe/upload", pedido);
+                Assert.Contains("\"TipoArquivo\":\"XML_CONSULTACHAVE\"", pedido);
+                Assert.Contains(chave, pedido);
+                Assert.Equal(100, ret.cStat);
+                Assert.Equal("Autorizado o uso da NF-e", ret.xMotivo);
+            }
+            finally
+            {
+                servico.Close();
+                BaseModel.ExecutaQueryDT("delete from wslinear_configuracoes where base_url = '" + url + "'");
+            }
+        }
+
+        [Fact]
+        public void CaixasAtivos_ListaOsCaixasQueFalaramNoUltimoMinuto()
+        {
+            Assert.True(DBHelper.CarregaConfiguracoes());
+            BaseModel.ExecutaQueryDT("replace into cadecf (filial, caixa, tipo, ecf_cessado) values (944, 3, 3, 0), (944, 4, 3, 0)");
+            BaseModel.ExecutaQueryDT("delete from wslinear_cxlive where loja = 944");
+            BaseModel.ExecutaQueryDT("insert into wslinear_cxlive (caixa, loja, datahora, IpCaixa) values (3, 944, now(), '127.0.0.3'), (4, 944, now() - interval 1 day, '127.0.0.4')");
+            using (var painel = new FrmPainel())
+            {
+                try
+                {
+                    Chama(painel, "Carregar_Caixas", 944, true);
+                    var caixas = Controle<ListView>(painel, "LstCaixas").Items.Cast<ListViewItem>().ToList();
+                    ListViewItem caixa = Assert.Single(caixas);
+                    Assert.Equal("Caixa: 3 || Filial: 944", caixa.Text);
+                    Assert.Equal("127.0.0.3", caixa.Tag);
+                }
+                finally
+                {
+                    clsGeralPainel.timerVerificaAPI?.Stop();
                 }
             }
         }
