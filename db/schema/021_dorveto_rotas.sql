@@ -95,3 +95,16 @@ CREATE TABLE IF NOT EXISTS cg1_bloqueio (cg1_cod bigint NOT NULL DEFAULT 0, data
 -- centralized PDV loads (api/cargacentralizada)
 CREATE TABLE IF NOT EXISTS carga_pdv (controle bigint NOT NULL AUTO_INCREMENT, emp_codigo int NOT NULL DEFAULT 0, status int NOT NULL DEFAULT 0, tipo_carga int NOT NULL DEFAULT 0, caixas_envio varchar(255) NOT NULL DEFAULT '', arquivo_nome varchar(255) NOT NULL DEFAULT '', arquivo longblob NULL, arquivo_hash varchar(64) NOT NULL DEFAULT '', arquivo_tamanho int unsigned NOT NULL DEFAULT 0, data_hora_carga datetime NULL, data_hora_cadastro datetime NULL, mensagem varchar(255) NOT NULL DEFAULT '', PRIMARY KEY (controle));
 CREATE TABLE IF NOT EXISTS carga_pdv_concentradores (emp_codigo int NOT NULL, data_hora_ultimo_processamento datetime NULL, PRIMARY KEY (emp_codigo));
+
+-- file integrations of the concentrator (api/integracaoarquivo)
+CREATE TABLE IF NOT EXISTS integracao_arquivos (id int NOT NULL AUTO_INCREMENT, descricao varchar(100) NOT NULL DEFAULT '', extensao varchar(20) NOT NULL DEFAULT '', ativo tinyint NOT NULL DEFAULT 1, PRIMARY KEY (id));
+CREATE TABLE IF NOT EXISTS integracao_arquivos_diretorios (id_integracao_arquivos int NOT NULL DEFAULT 0, filial int NOT NULL DEFAULT 0, diretorio varchar(255) NOT NULL DEFAULT '', tipodiretorio int NOT NULL DEFAULT 0, extensao varchar(20) NOT NULL DEFAULT '', KEY (id_integracao_arquivos, filial));
+CREATE TABLE IF NOT EXISTS integracao_arquivos_itens (id bigint NOT NULL AUTO_INCREMENT, filial int NOT NULL DEFAULT 0, id_integracao_arquivos int NOT NULL DEFAULT 0, nomearquivo varchar(255) NOT NULL DEFAULT '', arquivo longblob NULL, tipodiretorio int NOT NULL DEFAULT 0, hasharquivo varchar(64) NOT NULL DEFAULT '', erro varchar(255) NOT NULL DEFAULT '', status tinyint NOT NULL DEFAULT 0, datahoralog datetime NULL, PRIMARY KEY (id));
+
+-- loyalty points (ConsultasSG SG_FIDELIDADE_*)
+ALTER TABLE cg1 ADD COLUMN IF NOT EXISTS cg1_fdlpontos decimal(16,2) NOT NULL DEFAULT 0;
+CREATE TABLE IF NOT EXISTS fidelidade (fdl_cod int NOT NULL DEFAULT 0, fdl_empresa int NOT NULL DEFAULT 0, cg1_cod bigint NOT NULL DEFAULT 0, fdl_data date NULL, fdl_pontos decimal(16,2) NOT NULL DEFAULT 0, fdl_pontoresto decimal(16,2) NOT NULL DEFAULT 0, fdl_ativo int NOT NULL DEFAULT 0, KEY (cg1_cod));
+CREATE TABLE IF NOT EXISTS fidelidade_resgate (codresgate bigint NOT NULL DEFAULT 0, sequencial bigint NOT NULL DEFAULT 0, cg1_cod bigint NOT NULL DEFAULT 0, data date NULL, pontosresgate decimal(16,2) NOT NULL DEFAULT 0, codempresa int NOT NULL DEFAULT 0, KEY (cg1_cod));
+CREATE TABLE IF NOT EXISTS fidelidade_resgateitens (rsg_cod bigint NOT NULL DEFAULT 0, cg1_cod bigint NOT NULL DEFAULT 0, prm_cod int NOT NULL DEFAULT 0, rsg_pontos decimal(16,2) NOT NULL DEFAULT 0, rsg_data date NULL, rsg_hora varchar(20) NOT NULL DEFAULT '', rsg_quant int NOT NULL DEFAULT 0, codresgate bigint NOT NULL DEFAULT 0, codempresa int NOT NULL DEFAULT 0, KEY (cg1_cod));
+CREATE TABLE IF NOT EXISTS fidelidade_resgate_faixas (fdl_codigo int NOT NULL, fdl_descricao varchar(60) NOT NULL DEFAULT '', fdl_pontos decimal(16,2) NOT NULL DEFAULT 0, fdl_valor decimal(16,2) NOT NULL DEFAULT 0, fdl_ativo int NOT NULL DEFAULT 1, PRIMARY KEY (fdl_codigo));
+CREATE TABLE IF NOT EXISTS fidelidade_resgate_faixas_filial (fdl_codigo int NOT NULL, fdl_empresa int NOT NULL, PRIMARY KEY (fdl_codigo, fdl_empresa));
