@@ -144,5 +144,37 @@ namespace Linear.Tests.CydeRoPainel
                 }
             }
         }
+            [Fact]
+        public void Integracoes_MostraOsLogsDoDia()
+        {
+            Assert.True(DBHelper.CarregaConfiguracoes());
+            BaseModel.ExecutaQueryDT("delete from integracao_logs where id_origem = 'T945'");
+            BaseModel.ExecutaQueryDT("insert into integracao_logs (nome_integracao, data, hora, filial, origem, id_origem, url, retorno, payload, status) values "
+                                     + "('MELIUZ', '2025-08-13', '09:15:00', 945, 'PDV', 'T945', 'http://127.0.0.1/x', 'ok', '{}', 1)");
+            using (var painel = new FrmPainel())
+            {
+                painel.Show();
+                Application.DoEvents();
+                try
+                {
+                    painel.tbPages.SelectedTab = painel.tbPages.TabPages["tabSG"];
+                    Application.DoEvents();
+                    Controle<DateTimePicker>(painel, "dtIncio_int").Value = new DateTime(2025, 8, 13);
+                    Controle<CheckBox>(painel, "chkFilial").Checked = true;
+                    Controle<TextBox>(painel, "txtIDOrigem_int").Text = "T945";
+                    Chama(painel, "button10_Click", painel, EventArgs.Empty);
+
+                    DataGridViewRow log = Assert.Single(Controle<DataGridView>(painel, "dtgIntegracao").Rows.Cast<DataGridViewRow>());
+                    Assert.Equal("SUCESSO", log.Cells["int_status"].Value);
+                    Assert.Equal("MELIUZ", log.Cells["int_NomeItengracao"].Value);
+                    Assert.Equal("945", log.Cells["int_filial"].Value);
+                }
+                finally
+                {
+                    clsGeralPainel.timerVerificaAPI?.Stop();
+                    painel.Close();
+                }
+            }
+        }
     }
 }
