@@ -176,5 +176,45 @@ namespace Linear.Tests.CydeRoPainel
                 }
             }
         }
+            [Fact]
+        public void Inutilizacao_ListaOsNumerosDoSaltoDaFilial()
+        {
+            Assert.True(DBHelper.CarregaConfiguracoes());
+            var tabela = new wsLinear_arqs().CriarTabelaWsLinear(new DateTime(2025, 8, 15));
+            BaseModel.ExecutaQueryDT($"delete from {tabela} where loja = 946");
+            BaseModel.ExecutaQueryDT("insert ignore into empresa (emp_codigo, emp_uf) values ('946', 'SP')");
+            foreach (long numero in new long[] { 1, 2, 5, 6 })
+                new wsLinear_arqs
+                {
+                    NomeTabela = tabela, data = "2025-08-10", datamov = "2025-08-10", hora = "10:00:00", NomeArq = "NFCe946" + numero,
+                    loja = 946, caixa = 1, serie = 1, num_nfce = numero, rv = numero, tipo_arq = 1, status_arq = 1, WsCstat = 100,
+                    ChaveNFe = "3525080000000000019165946" + numero.ToString("0000000000000000000")
+                }.Gravar();
+            using (var painel = new FrmPainel())
+            {
+                painel.Show();
+                Application.DoEvents();
+                try
+                {
+                    var gerente = painel.tbPages.TabPages["tabDadosNFCe"].Controls.OfType<TabControl>().Single();
+                    gerente.SelectedTab = gerente.TabPages["tbInutilizacao"];
+                    Application.DoEvents();
+                    Controle<DateTimePicker>(painel, "dtMes").Value = new DateTime(2025, 8, 1);
+                    Controle<ComboBox>(painel, "cboFilialLacunas").SelectedItem = "946";
+                    Chama(painel, "button9_Click", painel, EventArgs.Empty);
+
+                    var saltos = Controle<DataGridView>(painel, "dtgSaltos");
+                    Assert.True(Espera(() => Controle<Label>(painel, "lblSaltosTotal").Text == "1"));
+                    Assert.Equal(new[] { "000000003", "000000004" }, saltos.Rows.Cast<DataGridViewRow>().Select(r => r.Cells["iniciolacuna"].Value));
+                    Assert.All(saltos.Rows.Cast<DataGridViewRow>(), r => Assert.Equal("Inutilizar", r.Cells["btnInutFaixa"].Value));
+                }
+                finally
+                {
+                    clsGeralPainel.FecharAguarde = true;
+                    clsGeralPainel.timerVerificaAPI?.Stop();
+                    painel.Close();
+                }
+            }
+        }
     }
 }
