@@ -216,5 +216,45 @@ namespace Linear.Tests.CydeRoPainel
                 }
             }
         }
+            [Fact]
+        public void Exportacao_ListaAsNFCeDoPeriodoDaFilial()
+        {
+            Assert.True(DBHelper.CarregaConfiguracoes());
+            var tabela = new wsLinear_arqs().CriarTabelaWsLinear(new DateTime(2025, 8, 15));
+            BaseModel.ExecutaQueryDT($"delete from {tabela} where loja = 947");
+            BaseModel.ExecutaQueryDT("insert ignore into empresa (emp_codigo, emp_uf) values ('947', 'SP')");
+            foreach (long numero in new long[] { 21, 22 })
+                new wsLinear_arqs
+                {
+                    NomeTabela = tabela, data = "2025-08-11", datamov = "2025-08-11", hora = "10:00:00", NomeArq = "NFCe947" + numero,
+                    loja = 947, caixa = 2, serie = 1, num_nfce = numero, rv = numero, tipo_arq = 1, status_arq = 1, WsCstat = 100,
+                    ChaveNFe = "3525080000000000019165947" + numero.ToString("0000000000000000000")
+                }.Gravar();
+            using (var painel = new FrmPainel())
+            {
+                painel.Show();
+                Application.DoEvents();
+                try
+                {
+                    var gerente = painel.tbPages.TabPages["tabDadosNFCe"].Controls.OfType<TabControl>().Single();
+                    gerente.SelectedTab = gerente.TabPages["tbExportacao"];
+                    Application.DoEvents();
+                    Controle<DateTimePicker>(painel, "dtInicialExp").Value = new DateTime(2025, 8, 1);
+                    Controle<DateTimePicker>(painel, "dtFinalExp").Value = new DateTime(2025, 8, 31);
+                    var filial = Controle<ComboBox>(painel, "cboFilialExp");
+                    filial.SelectedItem = filial.Items.Cast<object>().First(i => i.ToString() == "947");
+                    Chama(painel, "btnPesquisarExp_Click", painel, EventArgs.Empty);
+
+                    var grid = Controle<DataGridView>(painel, "dtgExportacaoXML");
+                    Assert.True(Espera(() => grid.Rows.Count == 2));
+                }
+                finally
+                {
+                    clsGeralPainel.FecharAguarde = true;
+                    clsGeralPainel.timerVerificaAPI?.Stop();
+                    painel.Close();
+                }
+            }
+        }
     }
 }
