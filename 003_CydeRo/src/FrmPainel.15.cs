@@ -69,7 +69,7 @@ namespace CydeRo
                     // 03 of a year ending 24 gives Log007venda0324, and days of a later month in
                     // the range are not touched.
                     tabelavenda = "Log" + Convert.ToInt32(cboFilialTrib.Text).ToString("000") + "venda" + Convert.ToDateTime(dtIniTrib.Text).ToString("MMyy");
-                    string tabelaws = "cydero" + Convert.ToDateTime(dtIniTrib.Text).ToString("MMyy") + "_arqs";
+                    string tabelaws = "wslinear" + Convert.ToDateTime(dtIniTrib.Text).ToString("MMyy") + "_arqs";
 
                     foreach (DataGridViewRow row in DtgItens.Rows)
                     {
@@ -159,7 +159,7 @@ namespace CydeRo
                 this.Invoke((MethodInvoker)delegate
                 {
                     NomeTabelaLog = "Log" + Convert.ToInt32(cboFilialTrib.Text).ToString("000") + "venda" + Convert.ToDateTime(dtIniTrib.Text).ToString("MMyy");
-                    NomeTabelaWS = "cydero" + Convert.ToDateTime(dtIniTrib.Text).ToString("MMyy") + "_arqs";
+                    NomeTabelaWS = "wslinear" + Convert.ToDateTime(dtIniTrib.Text).ToString("MMyy") + "_arqs";
                     dataIni = Convert.ToDateTime(dtIniTrib.Text).ToString("yyyy-MM-dd");
                     dataFim = Convert.ToDateTime(dtFimTrib.Text).ToString("yyyy-MM-dd");
                 });

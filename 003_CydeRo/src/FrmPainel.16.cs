@@ -73,7 +73,7 @@ namespace CydeRo
 
                     // A value of 2 in row 1 marks an automatic run in progress. A non-numeric
                     // value makes Convert.ToInt16 throw, which the catch below reports.
-                    if (Convert.ToInt16(DBHelper.LerNome("cydero_processamento_dados", "processamento_id = " + 1, "processamento_executado", "N")) == 2)
+                    if (Convert.ToInt16(DBHelper.LerNome("wslinear_processamento_dados", "processamento_id = " + 1, "processamento_executado", "N")) == 2)
                     {
                         if (MessageBox.Show("Há um processamento automático já sendo executado pelo LinearMonitor. Deseja realmente continuar a execução?", "Processamento de Registros", MessageBoxButtons.YesNo, MessageBoxIcon.Exclamation) == DialogResult.Yes)
                         {

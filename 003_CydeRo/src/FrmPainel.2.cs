@@ -911,9 +911,9 @@ namespace CydeRo
         {
             string Msg = "";
             // The table is chosen per month from cboData as MMyy; month 3 of year 25 gives
-            // cydeRo0325_arqs. This line is outside the try, so unparseable text in cboData
+            // wslinear0325_arqs. This line is outside the try, so unparseable text in cboData
             // throws to the caller.
-            string nomeTable = "cydeRo" + Convert.ToDateTime(cboData.Text).ToString("MMyy") + "_arqs";
+            string nomeTable = "wslinear" + Convert.ToDateTime(cboData.Text).ToString("MMyy") + "_arqs";
             string cmdSQLAux = "";
             cmdSQLAux = "SELECT ws.status_arq , count(ws.status_arq) as totalarq ";
             // Status codes 3, 5 and 9 match the "Pendente", "Rejeitado" and "Contingência" values

@@ -520,7 +520,7 @@ namespace CydeRo
                             // The monthly table comes only from _dataFinal in MMyy form, whatever
                             // _dataInicial is. Month 07 of a year ending in 25 gives
                             // cydero0725_arqs.
-                            string tableArqs = "cydero" + _dataFinal.ToString("MMyy") + "_arqs";
+                            string tableArqs = "wslinear" + _dataFinal.ToString("MMyy") + "_arqs";
                             // This is not awaited. LoadGrid goes on to its finally while the task
                             // runs, and exceptions thrown inside never reach the catch below.
                             Task.Run(() =>

@@ -90,7 +90,7 @@ namespace CydeRo
             {
                 // Only the three listed states update the monitor here. Any other value, including
                 // Finalizado, is handled in VerificarStatus.
-                int status = Convert.ToInt16(DBHelper.LerNome("cydero_processamento_dados", "processamento_id = " + (int)tipoManutencao, "processamento_executado", "N"));
+                int status = Convert.ToInt16(DBHelper.LerNome("wslinear_processamento_dados", "processamento_id = " + (int)tipoManutencao, "processamento_executado", "N"));
 
                 if (status == (int)TipoStatusProcessamento.EmExecucaoPainel)
                     ManutencaoRegistros_AtualizarMonitoramento(TipoStatusProcessamento.EmExecucaoPainel, tipoManutencao);
@@ -115,13 +115,13 @@ namespace CydeRo
 
                 // Both reads use the same filter, the newest non-pending row by id. One read gets
                 // the date and the other gets the time, and the two are joined into one timestamp.
-                strDataRegistro = DBHelper.LerNome("cydero_processamento", "processamento_id = " + (int)tipoManutencao +
+                strDataRegistro = DBHelper.LerNome("wslinear_processamento", "processamento_id = " + (int)tipoManutencao +
                                                                                                     " and status <> " + (int)Status.RegistroPendente +
                                                                                                     " order by id desc limit 1", "dhProcessamento", "C");
                 if (Util.IsDate(strDataRegistro))
                 {
                     strDataRegistro = Convert.ToDateTime(strDataRegistro).ToString("yyyy-MM-dd");
-                    strDataRegistro = strDataRegistro + " " + DBHelper.LerNome("cydero_processamento", "processamento_id = " + (int)tipoManutencao +
+                    strDataRegistro = strDataRegistro + " " + DBHelper.LerNome("wslinear_processamento", "processamento_id = " + (int)tipoManutencao +
                                                                                                     " and status <> " + (int)Status.RegistroPendente +
                                                                                                     " order by id desc limit 1", "horaProcessamento", "C");
                 }

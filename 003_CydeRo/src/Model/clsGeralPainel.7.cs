@@ -110,7 +110,7 @@ namespace CydeRo.Model
         public static bool ProcessarPendentesGED(ref object retorno, ref object retWS, DateTime data, int Filial = 0)
         {
             // The name holds the month and two-digit year, so it changes once a month.
-            string sArquivoData = "cydero" + data.ToString("MMyy") + "_arqs";
+            string sArquivoData = "wslinear" + data.ToString("MMyy") + "_arqs";
             try
             {
                 // Filial 0 means every active branch, archived one at a time.
