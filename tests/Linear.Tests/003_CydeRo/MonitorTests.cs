@@ -256,5 +256,46 @@ namespace Linear.Tests.CydeRoPainel
                 }
             }
         }
+            [Fact]
+        public void PainelAnalitico_DesenhaOsStatusDoPeriodo()
+        {
+            Assert.True(DBHelper.CarregaConfiguracoes());
+            var tabela = new wsLinear_arqs().CriarTabelaWsLinear(new DateTime(2025, 8, 15));
+            BaseModel.ExecutaQueryDT($"delete from {tabela} where loja = 948");
+            BaseModel.ExecutaQueryDT("insert ignore into empresa (emp_codigo, emp_uf) values ('948', 'SP')");
+            foreach (var (numero, status) in new[] { (31L, 1), (32L, 1), (33L, 5) })
+                new wsLinear_arqs
+                {
+                    NomeTabela = tabela, data = "2025-08-12", datamov = "2025-08-12", hora = "10:00:00", NomeArq = "NFCe948" + numero,
+                    loja = 948, caixa = 1, serie = 1, num_nfce = numero, rv = numero, tipo_arq = 1, status_arq = status, WsCstat = 100,
+                    ChaveNFe = "3525080000000000019165948" + numero.ToString("0000000000000000000")
+                }.Gravar();
+            using (var painel = new FrmPainel())
+            {
+                painel.Show();
+                Application.DoEvents();
+                try
+                {
+                    painel.tbPages.SelectedTab = painel.tbPages.TabPages["tbGraphs"];
+                    Application.DoEvents();
+                    Controle<DateTimePicker>(painel, "dtInicioAnalitico").Value = new DateTime(2025, 8, 1);
+                    Controle<DateTimePicker>(painel, "dtFimAnalitico").Value = new DateTime(2025, 8, 31);
+                    var filial = Controle<ComboBox>(painel, "cboFilialAnalitico");
+                    filial.SelectedItem = filial.Items.Cast<object>().First(i => i.ToString() == "948");
+                    Chama(painel, "btnPesquisarAnalitico_Click", painel, EventArgs.Empty);
+
+                    dynamic grafico = painel.Controls.Find("grafWSStatus", true).Single();
+                    Assert.True(Espera(() => (int)grafico.Series[0].Points.Count == 2));
+                    Assert.Equal(new[] { "Normal (2)", "Rejeitado (1)" },
+                                 ((System.Collections.IEnumerable)grafico.Series[0].Points).Cast<dynamic>().Select(p => (string)p.LegendText));
+                }
+                finally
+                {
+                    clsGeralPainel.FecharAguarde = true;
+                    clsGeralPainel.timerVerificaAPI?.Stop();
+                    painel.Close();
+                }
+            }
+        }
     }
 }
