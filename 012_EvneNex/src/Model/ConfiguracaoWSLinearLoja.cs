@@ -107,7 +107,7 @@ namespace EvneNex.Model
                 foreach(Empresa configLoja in configLojas)
                 {
                     // An id of 0 from this lookup means the store has no row yet.
-                    if(Convert.ToInt32(DBHelper.LerNome(this.NomeTabela, "loja = " + configLoja.Emp_Codigo, "id")) == 0)
+                    if(Convert.ToInt32(DBHelper.LerNome(this.NomeTabela, "loja = " + configLoja.Emp_Codigo, "id", "N")) == 0)
                     {
                         Inserir(Convert.ToInt32(configLoja.Emp_Codigo));
                     }
