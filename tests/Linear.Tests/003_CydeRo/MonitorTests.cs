@@ -297,5 +297,28 @@ namespace Linear.Tests.CydeRoPainel
                 }
             }
         }
+            [Fact]
+        public void Configuracoes_ListaAPastaRXDeCadaLoja()
+        {
+            Assert.True(DBHelper.CarregaConfiguracoes());
+            BaseModel.ExecutaQueryDT("delete from wslinear_configuracoes_lojas where loja = 949");
+            BaseModel.ExecutaQueryDT("insert into wslinear_configuracoes_lojas (loja, rx) values (949, '/tmp/rx949')");
+            using (var painel = new FrmPainel())
+            {
+                try
+                {
+                    Chama(painel, "Carregar_Configuracoes_Empresa");
+                    DataGridViewRow loja = Assert.Single(Controle<DataGridView>(painel, "grdConfigEmpresa").Rows.Cast<DataGridViewRow>()
+                                                         .Where(r => Convert.ToString(r.Cells[1].Value) == "949"));
+                    Assert.Equal("/tmp/rx949", loja.Cells[2].Value);
+                    Assert.Equal("RX", loja.Cells[2].Tag);
+                }
+                finally
+                {
+                    clsGeralPainel.timerVerificaAPI?.Stop();
+                    BaseModel.ExecutaQueryDT("delete from wslinear_configuracoes_lojas where loja = 949");
+                }
+            }
+        }
     }
 }
