@@ -79,7 +79,7 @@ namespace CydeRo
                         {
                             // Resets the flag to 0 once the user confirms, so the manual run can
                             // proceed.
-                            sql = "update cydero_processamento_dados set processamento_executado = 0 where processamento_id = " + 1;
+                            sql = "update wslinear_processamento_dados set processamento_executado = 0 where processamento_id = " + 1;
                             BaseModel.ExecutaQuery(sql);
                             executarManutencaoRegistros = false;
                         }

@@ -76,7 +76,7 @@ namespace CydeRo
             {
                 // Exceptions from the three steps below are logged here and not rethrown, so the
                 // panel stays open.
-                Util.CriarLog("Falha ao exibir registros da tabela cydero_processamento - Erro: " + e.Message + " / Linha: " + e.StackTrace, "frmPainel", "ManutencaoRegistros_ExibirRegistros");
+                Util.CriarLog("Falha ao exibir registros da tabela wslinear_processamento - Erro: " + e.Message + " / Linha: " + e.StackTrace, "frmPainel", "ManutencaoRegistros_ExibirRegistros");
             }
             finally
             {
@@ -138,7 +138,7 @@ namespace CydeRo
                 /*Verifica se o processamento da manutenção foi finalizada ou não, se sim ele exibi a mensagem.*/
                 if (executarManutencaoRegistros || executarRecriarXMLsFaltantes)
                 {
-                    csql = "select processamento_executado, processamento_erro, processamento_qtdregistros from cydero_processamento_dados where processamento_id = " + (int)tipoManutencao;
+                    csql = "select processamento_executado, processamento_erro, processamento_qtdregistros from wslinear_processamento_dados where processamento_id = " + (int)tipoManutencao;
                     using (DataTable dt = BaseModel.ExecutaQueryDT(csql))
                     {
                         if (dt != null && dt.Rows.Count > 0)
@@ -330,7 +330,7 @@ namespace CydeRo
                 string fSQL;
 
                 csql = "SELECT id, status, loja, data, caixa, serie, num_nfce, rv, tipoproc, situacao, dhProcessamento, horaProcessamento, TipoExecucao, CodRej, processamento_id " +
-                        "FROM cydero_processamento ws WHERE ";
+                        "FROM wslinear_processamento ws WHERE ";
                 // With chkFiltroData checked, the range applies to the processing timestamp,
                 // covering whole days from 00:00:00 to 23:59:59. Otherwise it applies to the
                 // record date.
