@@ -320,5 +320,44 @@ namespace Linear.Tests.CydeRoPainel
                 }
             }
         }
+            [Fact]
+        public void Utilitarios_ManutencaoDeRegistrosListaOsProcessamentosDaFilial()
+        {
+            Assert.True(DBHelper.CarregaConfiguracoes());
+            BaseModel.ExecutaQueryDT("delete from wslinear_processamento where loja = 950");
+            BaseModel.ExecutaQueryDT("insert ignore into empresa (emp_codigo, emp_uf) values ('950', 'SP')");
+            BaseModel.ExecutaQueryDT("insert into wslinear_processamento (status, loja, data, caixa, serie, num_nfce, rv, tipoproc, situacao, dhProcessamento, processamento_id) values "
+                                     + "(1, 950, '2025-08-05', 2, 1, 41, 41, 1, 'Corrigido', '2025-08-05', 1), (0, 950, '2025-08-05', 2, 1, 42, 42, 1, '', '2025-08-05', 1)");
+            using (var painel = new FrmPainel())
+            {
+                painel.Show();
+                Application.DoEvents();
+                try
+                {
+                    painel.tbPages.SelectedTab = painel.tbPages.TabPages["tabADM"];
+                    var grid = Controle<DataGridView>(painel, "grdProc");
+                    Control pagina = grid;
+                    while (!(pagina is TabPage)) pagina = pagina.Parent;
+                    ((TabControl)pagina.Parent).SelectedTab = (TabPage)pagina;
+                    Application.DoEvents();
+                    Controle<DateTimePicker>(painel, "dtProcInicio").Value = new DateTime(2025, 8, 1);
+                    Controle<DateTimePicker>(painel, "dtProcFinal").Value = new DateTime(2025, 8, 31);
+                    var filial = Controle<ComboBox>(painel, "cboFilialProc");
+                    filial.SelectedItem = filial.Items.Cast<object>().First(i => i.ToString() == "950");
+                    Controle<CheckBox>(painel, "chkProcAtu").Checked = true;
+                    MethodInfo carregar = typeof(FrmPainel).GetMethod("ManutencaoRegistros_CarregarGRID", BindingFlags.Instance | BindingFlags.NonPublic);
+                    carregar.Invoke(painel, new[] { Enum.ToObject(carregar.GetParameters()[0].ParameterType, 1) });
+
+                    Assert.Equal("2", Controle<Label>(painel, "lblProcTotal").Text);
+                    Assert.Equal(new[] { "000000041", "000000042" },
+                                 grid.Rows.Cast<DataGridViewRow>().Select(r => r.Cells["ProcNFCe"].Value).OrderBy(v => v));
+                }
+                finally
+                {
+                    clsGeralPainel.timerVerificaAPI?.Stop();
+                    painel.Close();
+                }
+            }
+        }
     }
 }
