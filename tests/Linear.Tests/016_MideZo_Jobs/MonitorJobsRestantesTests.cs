@@ -100,6 +100,37 @@ namespace Linear.Tests.MideZoJobs
         }
 
         [Fact]
+        public void FechamentoPagarPendente_MarcaSoOTituloVencidoHaMaisDosDiasDoParametro()
+        {
+            // Closing 82: open payables due more than FIN_MAXIMO_DIAS_BAIXA days ago become
+            // pending, each with an audit line; without the parameter the run fails.
+            var restaurar = new[] { Parametro("MONITOR_FECHAMENTO_DIARIO", "1"), Parametro("FIN_MAXIMO_DIAS_BAIXA", "10") };
+            Sql("delete from fn2 where fn2_empresa = 940");
+            Sql("insert into fn2 (fn2_num, fn2_empresa, fn2_venc, fn2_pendente) values (940001, 940, curdate() - interval 30 day, 0), (940002, 940, curdate() - interval 2 day, 0)");
+            Sql("insert into fn2 (fn2_num, fn2_empresa, fn2_venc, fn2_dtbaixa, fn2_pendente) values (940003, 940, curdate() - interval 30 day, curdate(), 0)");
+            try
+            {
+                var linha = Executar<global::MideZo.Modules.Processamentos.Fechamento.ProcessarPagarPendente>();
+                Assert.False(linha.PossuiErro, linha.MensagemErro);
+                Assert.Equal(1, Convert.ToInt32(Valor("select fn2_pendente from fn2 where fn2_num = 940001 and fn2_empresa = 940")));
+                Assert.Equal(0, Convert.ToInt32(Valor("select fn2_pendente from fn2 where fn2_num = 940002 and fn2_empresa = 940")));
+                Assert.Equal(0, Convert.ToInt32(Valor("select fn2_pendente from fn2 where fn2_num = 940003 and fn2_empresa = 940")));
+                Assert.NotNull(Valor("select codigo from auditoria where historico like 'Filial: 940 - Financeiro: 940001 %'"));
+
+                Parametro("FIN_MAXIMO_DIAS_BAIXA", "0");
+                var semParametro = Executar<global::MideZo.Modules.Processamentos.Fechamento.ProcessarPagarPendente>();
+                Assert.True(semParametro.PossuiErro);
+                Assert.Contains("FIN_MAXIMO_DIAS_BAIXA", semParametro.MensagemErro);
+            }
+            finally
+            {
+                foreach (var passo in Enumerable.Reverse(restaurar)) passo();
+                Sql("delete from fn2 where fn2_empresa = 940");
+                Sql("delete from auditoria where historico like 'Filial: 940 - %'");
+            }
+        }
+
+        [Fact]
         public void ManutencaoErp_BaixasValidadeELimite_AtualizamSoAsLinhasVencidas()
         {
             // Jobs 7, 8, 11 and 13: each one update driven by its parameter (days, months, percent);
@@ -154,6 +185,174 @@ namespace Linear.Tests.MideZoJobs
         }
 
         [Fact]
+        public void ImportacaoCCB_GeraOPedidoDeCompraDoXmlDaPastaEMoveOArquivo()
+        {
+            // Job 116: each supplier order XML in the store's folder becomes a purchase order for
+            // the supplier of its CNPJ, with the store's buyer, and the file goes to Processados.
+            string pasta = System.IO.Path.Combine(System.IO.Path.GetTempPath(), "ccb942_" + Guid.NewGuid().ToString("N"));
+            System.IO.Directory.CreateDirectory(pasta);
+            System.IO.File.WriteAllText(System.IO.Path.Combine(pasta, "pedido942.xml"),
+                "<pedido><CNPJ>94200000000142</CNPJ><IDEMPRESA>942</IDEMPRESA><cPed>P942</cPed><dEmit>2026-01-10</dEmit><cPagto>30DD942</cPagto>" +
+                "<det><prod><cEAN>7891000942001</cEAN><qPed>3</qPed><vUnit>4</vUnit><xProd>ARROZ 942</xProd></prod></det></pedido>");
+            var restaurar = Parametro("PC_CONDICAO_PAGAMENTO_IMPORTACAO_CCB", "942");
+            Sql($"replace into parametro (empresa, pr_chave, pr_valor) values (942, 'PC_CAMINHO_XML_IMPORTACAO_CCB', '{pasta}'), (942, 'PC_COMPRADOR_IMPORTACAO_CCB', '942')");
+            Sql("replace into cg2 (cg2_cod, cg2_cgc) values (942, '94200000000142')");
+            Sql("replace into cg9 (cg9_cod, cg9_nome, cg9_ativo) values (942, 'COMPRADOR 942', 0)");
+            Sql("replace into fn4 (fn4_cod, fn4_desc, fn4_cond, fn4_ativo) values (942, '30 DIAS', '30DD942', 1)");
+            Sql("delete from es1 where es1_cod = 942001");
+            Sql("insert into es1 (es1_cod, es1_empresa, es1_ativo, es1_um) values (942001, 942, 1, 'UN')");
+            Sql("delete from es1a where es1_cod = 942001");
+            Sql("insert into es1a (es1_codbarra, es1_cod) values ('7891000942001', 942001)");
+            Sql("delete from cm11 where cm11_empresa = 942");
+            Sql("delete from cm11a where cm11_empresa = 942");
+            try
+            {
+                var linha = Executar<global::MideZo.Modules.Processamentos.Importacoes.ImportacaoCCBXml>();
+                Assert.False(linha.PossuiErro, linha.MensagemErro);
+                Assert.Equal(942L, Convert.ToInt64(Valor("select cg2_cod from cm11 where cm11_empresa = 942")));
+                Assert.Equal(942L, Convert.ToInt64(Valor("select cg9_cod from cm11 where cm11_empresa = 942")));
+                Assert.Equal(12m, Convert.ToDecimal(Valor("select cm11_total from cm11 where cm11_empresa = 942")));
+                Assert.Equal(3m, Convert.ToDecimal(Valor("select cm11_quant from cm11a where cm11_empresa = 942 and es1_cod = 942001")));
+                Assert.Equal("ok", Valor("select erro from importacaoccb where filial = 942 order by id desc limit 1"));
+                Assert.True(System.IO.File.Exists(System.IO.Path.Combine(pasta, "Processados", "pedido942.xml")));
+            }
+            finally
+            {
+                restaurar();
+                Sql("delete from parametro where empresa = 942");
+                Sql("delete from cm11 where cm11_empresa = 942");
+                Sql("delete from cm11a where cm11_empresa = 942");
+                Sql("delete from importacaoccb where filial = 942");
+                Sql("delete from es1 where es1_cod = 942001");
+                Sql("delete from es1a where es1_cod = 942001");
+                System.IO.Directory.Delete(pasta, true);
+            }
+        }
+
+        [Fact]
+        public void FracionaAuditoria_MoveOMesPassadoParaATabelaDoMesEMantemOAtual()
+        {
+            // Job 132: audit rows of past months go to auditoriaYYMM; this month's stay.
+            var passado = DateTime.Today.AddMonths(-1);
+            string tabela = $"auditoria{passado:yyMM}";
+            Sql($"insert into auditoria (data, hora, modulo, operacao, historico, empresa) values ('{passado:yyyy-MM-dd}', '10:00:00', 'TESTE 936', 'Passado', 'h936', 936)");
+            long antigo = Convert.ToInt64(Valor("select max(codigo) from auditoria where empresa = 936"));
+            Sql($"insert into auditoria (data, hora, modulo, operacao, historico, empresa) values (curdate(), '10:00:00', 'TESTE 936', 'Atual', 'h936', 936)");
+            long atual = Convert.ToInt64(Valor("select max(codigo) from auditoria where empresa = 936"));
+            try
+            {
+                var linha = Executar<global::MideZo.Modules.Processamentos.FracionaAuditoria.FracionaAuditoria>();
+                Assert.False(linha.PossuiErro, linha.MensagemErro);
+                Assert.Null(Valor($"select codigo from auditoria where codigo = {antigo}"));
+                Assert.Equal("Passado", Valor($"select operacao from {tabela} where codigo = {antigo}"));
+                Assert.NotNull(Valor($"select codigo from auditoria where codigo = {atual}"));
+            }
+            finally
+            {
+                Sql("delete from auditoria where empresa = 936");
+                if (BaseModel.TabelaExiste(tabela)) Sql($"delete from {tabela} where empresa = 936");
+            }
+        }
+
+        [Fact]
+        public void SmartTef_EnviaAVendaPendenteAoPosComOTokenEMarcaEnviada()
+        {
+            // Job 125: for each store with SmartTEF on, a token from the auth route, then each
+            // pending sale posted as a charge (register + receipt number) and marked sent.
+            using (var api = new ServidorIntegracao(c => c.EndsWith("auth/token") ? "{\"jwt\":\"tk937\"}" : "{\"ok\":true}"))
+            {
+                Sql("delete from integracao where filial = 937");
+                Sql($"insert into integracao (dtimplantacao, nome_integracao, filial, id_integracao, base_url, habilitado, username, pwd, token) values (curdate(), 'SMARTTEF', 937, 20, '{api.BaseUrl.TrimEnd('/')}', 1, 'pos937', 'senha937', 'chave937')");
+                Sql("delete from smarttef_auth where filial = 937");
+                Sql("delete from smarttef_vendas where filial = 937");
+                Sql("insert into smarttef_vendas (cupom, data, caixa, filial, valor, status) values ('123', curdate(), '7', 937, 25.5, 0)");
+                try
+                {
+                    var linha = Executar<global::MideZo.Modules.Processamentos.POSControle.SmartTEF>();
+                    Assert.False(linha.PossuiErro, linha.MensagemErro);
+
+                    var login = api.Recebidas.Single(r => r.Caminho.EndsWith("/v2/auth/token"));
+                    Assert.Equal("username=pos937&password=senha937", login.Corpo);
+                    var envio = api.Recebidas.Single(r => r.Caminho.EndsWith("/v3/smart-tef/newItem"));
+                    Assert.Contains("tk937", envio.Autorizacao);
+                    Assert.Contains("7123", envio.Corpo);
+                    Assert.Equal(1, Convert.ToInt32(Valor("select status from smarttef_vendas where filial = 937")));
+                    Assert.Equal("tk937", Valor("select auth from smarttef_auth where filial = 937"));
+                }
+                finally
+                {
+                    Sql("delete from integracao where filial = 937");
+                    Sql("delete from smarttef_auth where filial = 937");
+                    Sql("delete from smarttef_vendas where filial = 937");
+                }
+            }
+        }
+
+        [Fact]
+        public void ValidacaoNCM_ListaOProdutoComNCMForaDaTabelaDaReceita()
+        {
+            // Job 131 runs the API's NCM check in-process: a product whose NCM is not in the
+            // federal table comes out in es1_validancm flagged on the NCM.
+            Sql("replace into empresa (emp_codigo, emp_razao, emp_fantasia, emp_uf, emp_regime) values ('938', 'LOJA 938', 'LOJA 938', 'SP', 3)");
+            Sql("delete from es1 where es1_cod = 938001");
+            Sql("insert into es1 (es1_cod, es1_empresa, es1_ativo, es1_ncm, es1_st) values (938001, 938, 1, '99999999', '000')");
+            Sql("replace into es1p (es1_cod, es1_desc) values (938001, 'PRODUTO NCM 938')");
+            try
+            {
+                var linha = Executar<global::MideZo.Modules.Processamentos.ValidacaoNCM>();
+                Assert.False(linha.PossuiErro, linha.MensagemErro);
+                Assert.NotEqual(0, Convert.ToInt32(Valor("select ncm from es1_validancm where es1_cod = 938001 and es1_empresa = 938")));
+            }
+            finally
+            {
+                Sql("delete from es1 where es1_cod = 938001");
+                Sql("delete from es1p where es1_cod = 938001");
+                Sql("delete from empresa where emp_codigo = '938'");
+            }
+        }
+
+        [Fact]
+        public void WSLinear_ApagaOsRegistrosAntigosSoComOWSLinearHabilitado()
+        {
+            // Jobs 79 and 74 run the API's clean-up in-process: processing rows older than 60 days
+            // and integration logs older than WSLINEAR_DIAS_LOGS_INTEGRACOES go; with the API's
+            // configuration off the run fails with that reason.
+            bool semConfiguracao = Valor("select id from cydero_configuracoes limit 1") == null;
+            var habilitado = semConfiguracao ? null : Valor("select habilitado from cydero_configuracoes limit 1");
+            if (semConfiguracao) Sql("insert into cydero_configuracoes (base_url, habilitado) values ('http://127.0.0.1:1/', 1)");
+            else Sql("update cydero_configuracoes set habilitado = 1");
+            var restaurar = Parametro("WSLINEAR_DIAS_LOGS_INTEGRACOES", "30");
+            Sql("delete from wslinear_processamento where loja = 939");
+            Sql("insert into wslinear_processamento (loja, rv, dhProcessamento) values (939, 1, now() - interval 100 day), (939, 2, now())");
+            Sql("delete from integracao_logs where nome_integracao = 'TESTE939'");
+            Sql("insert into integracao_logs (nome_integracao, data) values ('TESTE939', curdate() - interval 400 day), ('TESTE939', curdate())");
+            try
+            {
+                var processamentos = Executar<global::MideZo.Modules.Processamentos.WSLinear.ApagarRegistrosProcessamentos>();
+                Assert.False(processamentos.PossuiErro, processamentos.MensagemErro);
+                Assert.Equal(2L, Convert.ToInt64(Valor("select max(rv) from wslinear_processamento where loja = 939")));
+                Assert.Equal(1L, Convert.ToInt64(Valor("select count(*) from wslinear_processamento where loja = 939")));
+
+                var logs = Executar<global::MideZo.Modules.Processamentos.WSLinear.ApagarRegistrosLogs>();
+                Assert.False(logs.PossuiErro, logs.MensagemErro);
+                Assert.Equal(1L, Convert.ToInt64(Valor("select count(*) from integracao_logs where nome_integracao = 'TESTE939'")));
+
+                Sql("update cydero_configuracoes set habilitado = 0");
+                var desligado = Executar<global::MideZo.Modules.Processamentos.WSLinear.ApagarRegistrosLogs>();
+                Assert.True(desligado.PossuiErro);
+                Assert.Contains("WSLinear", desligado.MensagemErro);
+            }
+            finally
+            {
+                restaurar();
+                if (semConfiguracao) Sql("delete from cydero_configuracoes");
+                else Sql($"update cydero_configuracoes set habilitado = {Convert.ToInt32(habilitado)}");
+                Sql("delete from wslinear_processamento where loja = 939");
+                Sql("delete from integracao_logs where nome_integracao = 'TESTE939'");
+            }
+        }
+
+        [Fact]
         public void CresceVendas_ExportaVendasTotal_EnviaOTotalDeOntemEGravaOControle()
         {
             var ontem = DateTime.Today.AddDays(-1);
@@ -182,6 +381,52 @@ namespace Linear.Tests.MideZoJobs
                 {
                     Sql($"drop table if exists {tabela}");
                     Sql("delete from integracao where filial = 931");
+                }
+            }
+        }
+
+        [Fact]
+        public void IDever_ExportaCupons_EnviaOCupomDeHojeComItensEPagamentoEGravaOControle()
+        {
+            // Job 120: today's receipts of the store (PDV logs of sales, SAT and payments) go to
+            // iDever's "cupons" route with the app credentials, and the control moves past them.
+            var hoje = DateTime.Today;
+            string venda = $"log941venda{hoje:MMyy}", cfe = $"log941cfe{hoje:yyMM}", fin = $"log941fin{hoje:yyMM}", tef = $"logtef{hoje:yyMM}";
+            using (var api = new ServidorIntegracao(c => "{\"statusCode\":200,\"message\":\"OK\",\"data\":[{}]}"))
+            {
+                Integracao("IDEVER", 16, 941, api.BaseUrl, "1");
+                foreach (var t in new[] { venda, cfe, fin }) Sql($"drop table if exists {t}");
+                Sql($"create table {venda} (cupom varchar(6), loja varchar(3), caixa varchar(3), data date, hora time, quant decimal(10,3), tipo int, reproccanc int default 0, total decimal(10,2), desconto decimal(10,2) default 0, acrescimo decimal(10,2) default 0, operador int, prunit decimal(10,2), codprod bigint, codbusca varchar(20))");
+                Sql($"insert into {venda} (cupom, loja, caixa, data, hora, quant, tipo, total, operador, prunit, codprod, codbusca) values ('55', '941', '3', curdate(), '00:00:01', 2, 1, 19.80, 7, 9.90, 941001, '7891000941001')");
+                Sql($"create table {cfe} (rv varchar(10), caixa varchar(3), num_cfe int, serie varchar(10), cod_mod varchar(3), chv_cfe varchar(60), nr_sat varchar(20), dt_doc date)");
+                Sql($"create table {fin} (caixa varchar(3), cupom varchar(6), valorliq decimal(10,2), codigo varchar(3), t_tef varchar(10), data date)");
+                Sql($"insert into {fin} values ('3', '55', 19.80, '1', '', curdate())");
+                Sql($"create table if not exists {tef} (empresa int, cupom varchar(6), caixa varchar(3), status int, mode int, instituicao varchar(20), autorizadora int, bandeira int, valor decimal(10,2), parcelas int, bin varchar(10))");
+                Sql("replace into es1p (es1_cod, es1_desc) values (941001, 'CAFE 941')");
+                Sql("delete from es1 where es1_cod = 941001");
+                Sql("insert into es1 (es1_cod, es1_empresa, es1_um, es1_ativo) values (941001, 941, 'UN', 1)");
+                Sql("create table if not exists idever_controle_cuponsdiario (filial int not null primary key, data_ultima_exportacao datetime, possui_erro smallint not null default 0, json_envio mediumtext, json_resposta mediumtext)");
+                Sql("delete from idever_controle_cuponsdiario where filial = 941");
+                string enviados = $"idever{hoje:MMyy}_cupons_enviados";
+                if (BaseModel.TabelaExiste(enviados)) Sql($"delete from {enviados} where loja = 941");
+                try
+                {
+                    var linha = Executar<global::MideZo.Modules.Processamentos.iDever.ExportaCupons>();
+                    Assert.False(linha.PossuiErro, linha.MensagemErro);
+
+                    var envio = api.Recebidas.Single(r => r.Caminho.EndsWith("/cupons"));
+                    Assert.Contains("CAFE 941", envio.Corpo);
+                    Assert.Contains("19.8", envio.Corpo);
+                    Assert.Equal(hoje.AddSeconds(2), Convert.ToDateTime(Valor("select data_ultima_exportacao from idever_controle_cuponsdiario where filial = 941")));
+                    Assert.Equal("55", Valor($"select cupom from {enviados} where loja = 941 and caixa = 3"));
+                }
+                finally
+                {
+                    foreach (var t in new[] { venda, cfe, fin }) Sql($"drop table if exists {t}");
+                    Sql($"delete from {enviados} where loja = 941");
+                    Sql("delete from es1 where es1_cod = 941001");
+                    Sql("delete from es1p where es1_cod = 941001");
+                    Sql("delete from integracao where filial = 941");
                 }
             }
         }
