@@ -1,0 +1,88 @@
+-- 016_MideZo monitor, the remaining integration groups (Kaizen transfer/loss and shipment
+-- differences, ...): the tables their jobs read and write.
+
+-- Stock transfer/loss header and items (written by TransferenciaPerdaService).
+CREATE TABLE IF NOT EXISTS transfprod (
+  codigo INT(11) NOT NULL,
+  codempresa INT(11) NOT NULL DEFAULT 0,
+  codusu INT(11) NOT NULL DEFAULT 0,
+  ccusto INT(11) NOT NULL DEFAULT 0,
+  codmotivo INT(11) NOT NULL DEFAULT 0,
+  data DATE NULL,
+  total DECIMAL(15,2) NOT NULL DEFAULT 0,
+  data_digit DATE NULL,
+  fnb_cod VARCHAR(20) NULL,
+  obs VARCHAR(255) NULL,
+  PRIMARY KEY (codigo)
+);
+
+CREATE TABLE IF NOT EXISTS itemtransf (
+  codigo INT(11) NOT NULL,
+  codtransf INT(11) NOT NULL DEFAULT 0,
+  codempresa INT(11) NOT NULL DEFAULT 0,
+  codprod BIGINT NOT NULL DEFAULT 0,
+  qtde DECIMAL(15,3) NOT NULL DEFAULT 0,
+  prunit DECIMAL(15,4) NOT NULL DEFAULT 0,
+  atuestoque SMALLINT(1) NOT NULL DEFAULT 0,
+  reserva_estoque SMALLINT(1) NOT NULL DEFAULT 0,
+  prcompra DECIMAL(15,4) NOT NULL DEFAULT 0,
+  prcusto DECIMAL(15,4) NOT NULL DEFAULT 0,
+  qatu DECIMAL(15,3) NOT NULL DEFAULT 0,
+  us_cod INT(11) NOT NULL DEFAULT 0,
+  codmotivo INT(11) NOT NULL DEFAULT 0,
+  cg9_cod INT(11) NOT NULL DEFAULT 0,
+  PRIMARY KEY (codigo)
+);
+
+CREATE TABLE IF NOT EXISTS st_motivotransf (
+  tab_cod INT(11) NOT NULL,
+  tab_desc VARCHAR(60) NOT NULL DEFAULT '',
+  comporgiro SMALLINT(1) NOT NULL DEFAULT 0,
+  PRIMARY KEY (tab_cod)
+);
+
+-- Kaizen: transfers/losses and shipment differences from the collectors (status 0 waiting).
+CREATE TABLE IF NOT EXISTS kaizen_transferencia_perda (
+  codigo INT(11) NOT NULL,
+  cod_transferencia INT(11) NOT NULL DEFAULT 0,
+  cod_empresa INT(11) NOT NULL DEFAULT 0,
+  codigo_barra VARCHAR(14) NOT NULL DEFAULT '',
+  qtde DECIMAL(15,3) NOT NULL DEFAULT 0,
+  data_transferencia DATETIME NULL,
+  cod_motivo INT(11) NOT NULL DEFAULT 0,
+  us_cod INT(11) NOT NULL DEFAULT 0,
+  cc_cod INT(11) NOT NULL DEFAULT 0,
+  status SMALLINT(1) NOT NULL DEFAULT 0,
+  data_processamento DATETIME NULL,
+  cod_transfprod INT(11) NOT NULL DEFAULT 0,
+  PRIMARY KEY (codigo)
+);
+
+CREATE TABLE IF NOT EXISTS kaizen_diferenca_expedicao (
+  codigo INT(11) NOT NULL,
+  expedicao_numero INT(11) NOT NULL DEFAULT 0,
+  expedicao_empresa INT(11) NOT NULL DEFAULT 0,
+  codigo_barra VARCHAR(14) NOT NULL DEFAULT '',
+  cod_motivo INT(11) NOT NULL DEFAULT 0,
+  qtde DECIMAL(15,3) NOT NULL DEFAULT 0,
+  data_lancamento DATETIME NULL,
+  us_cod INT(11) NOT NULL DEFAULT 0,
+  cc_cod INT(11) NOT NULL DEFAULT 0,
+  status SMALLINT(1) NOT NULL DEFAULT 0,
+  data_processamento DATETIME NULL,
+  cod_pedido_residual INT(11) NOT NULL DEFAULT 0,
+  cod_transfprod INT(11) NOT NULL DEFAULT 0,
+  PRIMARY KEY (codigo)
+);
+
+CREATE TABLE IF NOT EXISTS kaizen_expedicao (
+  cod_expedicao INT(11) NOT NULL,
+  cod_empresa INT(11) NOT NULL DEFAULT 0,
+  pedido_numero INT(11) NOT NULL DEFAULT 0,
+  pedido_empresa VARCHAR(10) NOT NULL DEFAULT '',
+  finalizado SMALLINT(1) NOT NULL DEFAULT 0,
+  us_cod INT(11) NOT NULL DEFAULT 0,
+  excluido SMALLINT(1) NOT NULL DEFAULT 0,
+  data_processamento DATETIME NULL,
+  PRIMARY KEY (cod_expedicao, cod_empresa, pedido_numero)
+);

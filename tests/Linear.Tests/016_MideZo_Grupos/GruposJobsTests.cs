@@ -1,0 +1,84 @@
+using System;
+using System.Linq;
+using EvneNex.DB;
+using LinearMonitorCommons.Model;
+using MideZo.Core;
+using MideZo.Core.Model;
+using Xunit;
+
+namespace Linear.Tests.MideZoGrupos
+{
+    /// <summary>
+    /// The monitor's remaining integration groups through the dispatcher path
+    /// (FabricaProcessamento.TentarInstanciar, then BaseProcessamento.Executar on the
+    /// monitor_processamentos row), on seeded rows of their own.
+    /// </summary>
+    [Collection("MideZo monitor")]
+    public class GruposJobsTests
+    {
+        public GruposJobsTests()
+        {
+            Assert.True(DBHelper.CarregaConfiguracoes());
+            // The jobs' assembly is loaded before discovery, as the monitor's start does.
+            Assert.NotNull(typeof(global::MideZo.Modules.Processamentos.IntegracaoKaizen.KaizenTransfPerda).Assembly);
+            new FabricaGrupos().Construir();
+            new FabricaProcessamento().Construir();
+        }
+
+        private static void Sql(string sql) => BaseModel.ExecutaQuery(sql);
+
+        private static Processamento Executar<T>() where T : global::MideZo.Core.Modules.Processamentos.BaseProcessamento, new()
+        {
+            int id = new T().Id();
+            var processamento = Processamento.RecuperarProcessamentos(id).Single();
+            var job = FabricaProcessamento.TentarInstanciar(processamento.ReferenciaClasse);
+            Assert.IsType<T>(job);
+            processamento.SetarEmExecucao();
+            job.Executar(processamento);
+            return Processamento.RecuperarProcessamentos(id).Single();
+        }
+
+        private static object Ler(string sql)
+        {
+            using (var conexao = DBHelper.ConexaoBD())
+            using (var reader = DBHelper.RecuperaReader(sql, conexao))
+                return reader.Read() ? reader.GetValue(0) : null;
+        }
+
+        [Fact]
+        public void Kaizen_TransfPerdaEDiferencaExpedicao_GravamATransferenciaComItensETotalEFechamAsLinhas()
+        {
+            Sql("replace into es1p (es1_cod, es1_desc, es1_codbarra) values (931001, 'ARROZ 5KG', '7890000931001')");
+            Sql("delete from es1 where es1_cod = 931001");
+            Sql("insert into es1 (es1_cod, es1_empresa, es1_um, es1_prvarejo, es1_prcusto, es1_prcompra, es2_qatu, es1_ativo) values (931001, 931, 'UN', 2.50, 1.80, 1.70, 40, 1)");
+            Sql("delete from kaizen_transferencia_perda where cod_empresa = 931");
+            Sql("insert into kaizen_transferencia_perda (codigo, cod_transferencia, cod_empresa, codigo_barra, qtde, data_transferencia, cod_motivo, us_cod, status) values (931001, 93101, 931, '7890000931001', 4, now(), 2, 1, 0)");
+            Sql("delete from kaizen_diferenca_expedicao where expedicao_empresa = 931");
+            Sql("insert into kaizen_diferenca_expedicao (codigo, expedicao_numero, expedicao_empresa, codigo_barra, cod_motivo, qtde, data_lancamento, us_cod, status) values (931001, 93102, 931, '7890000931001', 1, 3, now(), 1, 0), (931002, 93102, 931, '7890000931001', 1, 2, now(), 1, 0)");
+            try
+            {
+                var linha = Executar<global::MideZo.Modules.Processamentos.IntegracaoKaizen.KaizenTransfPerda>();
+                Assert.False(linha.PossuiErro, linha.MensagemErro);
+                var transf = Convert.ToInt32(Ler("select cod_transfprod from kaizen_transferencia_perda where codigo = 931001 and status = 1"));
+                Assert.Equal(10m, Convert.ToDecimal(Ler($"select total from transfprod where codigo = {transf} and codempresa = 931")));
+                Assert.Equal(4m, Convert.ToDecimal(Ler($"select qtde from itemtransf where codtransf = {transf} and codprod = 931001")));
+
+                linha = Executar<global::MideZo.Modules.Processamentos.IntegracaoKaizen.KaizenDiferencaExpedicao>();
+                Assert.False(linha.PossuiErro, linha.MensagemErro);
+                // The two rows of the same barcode make one item of 5, priced at 2.50.
+                var perda = Convert.ToInt32(Ler("select max(cod_transfprod) from kaizen_diferenca_expedicao where expedicao_empresa = 931 and status = 1 having count(*) = 2"));
+                Assert.Equal(12.5m, Convert.ToDecimal(Ler($"select total from transfprod where codigo = {perda}")));
+                Assert.Equal(5m, Convert.ToDecimal(Ler($"select qtde from itemtransf where codtransf = {perda} and codprod = 931001")));
+            }
+            finally
+            {
+                Sql("delete from itemtransf where codempresa = 931");
+                Sql("delete from transfprod where codempresa = 931");
+                Sql("delete from kaizen_transferencia_perda where cod_empresa = 931");
+                Sql("delete from kaizen_diferenca_expedicao where expedicao_empresa = 931");
+                Sql("delete from es1 where es1_cod = 931001");
+                Sql("delete from es1p where es1_cod = 931001");
+            }
+        }
+    }
+}
