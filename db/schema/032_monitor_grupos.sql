@@ -86,3 +86,51 @@ CREATE TABLE IF NOT EXISTS kaizen_expedicao (
   data_processamento DATETIME NULL,
   PRIMARY KEY (cod_expedicao, cod_empresa, pedido_numero)
 );
+
+-- VipCommerce API: the web shop's merchandise tree, units and product sheet, read by the
+-- export job (what was sent is kept in the *_enviados_api_vipcommerce tables the job creates).
+CREATE TABLE IF NOT EXISTS st_departamento_web (
+  codigo INT(11) NOT NULL,
+  descricao VARCHAR(50) NOT NULL DEFAULT '',
+  ativo SMALLINT(1) NOT NULL DEFAULT 1,
+  PRIMARY KEY (codigo)
+);
+
+CREATE TABLE IF NOT EXISTS st_secao_web (
+  codigo INT(11) NOT NULL,
+  descricao VARCHAR(50) NOT NULL DEFAULT '',
+  ativo SMALLINT(1) NOT NULL DEFAULT 1,
+  PRIMARY KEY (codigo)
+);
+
+CREATE TABLE IF NOT EXISTS st_categoria_web (
+  codigo INT(11) NOT NULL,
+  descricao VARCHAR(50) NOT NULL DEFAULT '',
+  ativo SMALLINT(1) NOT NULL DEFAULT 1,
+  PRIMARY KEY (codigo)
+);
+
+CREATE TABLE IF NOT EXISTS st_um (
+  tab_cod VARCHAR(2) NOT NULL,
+  tab_desc VARCHAR(50) NOT NULL DEFAULT '',
+  PRIMARY KEY (tab_cod)
+);
+
+CREATE TABLE IF NOT EXISTS es1_web (
+  es1_cod BIGINT NOT NULL,
+  es1_empresa INT(11) NOT NULL DEFAULT 0,
+  descricao VARCHAR(120) NOT NULL DEFAULT '',
+  inf TEXT NULL,
+  situacao SMALLINT(1) NOT NULL DEFAULT 1,
+  qtd_dias INT(11) NULL,
+  dt_alt DATE NULL,
+  hr_alt TIME NULL,
+  codigo_sec INT(11) NOT NULL DEFAULT 0,
+  PRIMARY KEY (es1_cod, es1_empresa)
+);
+
+ALTER TABLE es1 ADD COLUMN IF NOT EXISTS es1_observacao VARCHAR(255) NOT NULL DEFAULT '';
+ALTER TABLE es1 ADD COLUMN IF NOT EXISTS es1_pesavel SMALLINT(1) NOT NULL DEFAULT 0;
+ALTER TABLE es1 ADD COLUMN IF NOT EXISTS es1_pesol DECIMAL(15,3) NOT NULL DEFAULT 0;
+ALTER TABLE es1 ADD COLUMN IF NOT EXISTS es1_pesob DECIMAL(15,3) NOT NULL DEFAULT 0;
+ALTER TABLE es1p ADD COLUMN IF NOT EXISTS es1_convun DECIMAL(15,3) NULL;

@@ -80,5 +80,37 @@ namespace Linear.Tests.MideZoGrupos
                 Sql("delete from es1p where es1_cod = 931001");
             }
         }
+            [Fact]
+        public void VipCommerceApi_ExportaProdutos_EnviaODepartamentoPendenteComChaveEGravaOCodigoDevolvido()
+        {
+            using (var vip = new global::Linear.Tests.MideZoIntegracoes.ServidorIntegracao(caminho =>
+                caminho.EndsWith("importacao/departamentos") ? "{\"success\":true,\"data\":{\"id\":5932}}" : "{}"))
+            {
+                Sql("delete from integracao where id_integracao = 9");
+                Sql($"insert into integracao (dtimplantacao, nome_integracao, filial, id_integracao, base_url, habilitado, username, pwd, observacao) values (curdate(), 'VipCommerceApi', 932, 9, '{vip.BaseUrl}', 1, 'usr932', 'pwd932', 'dom-932')");
+                Sql("replace into empresa (emp_codigo, emp_razao, emp_fantasia) values (932, 'LOJA 932', 'LOJA 932')");
+                typeof(global::MideZo.Model.Integracao).GetField("integracaoVipCommerce", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Static)
+                    .SetValue(null, new global::MideZo.Model.Integracao(global::MideZo.Model.Integracao.IdIntegracao.VipCommerceApi));
+                Sql("replace into st_departamento_web (codigo, descricao, ativo) values (932, 'HORTIFRUTI', 1)");
+                try
+                {
+                    var linha = Executar<global::MideZo.Modules.Processamentos.VipCommerce.Api.ExportaProdutosApi>();
+
+                    Assert.False(linha.PossuiErro, linha.MensagemErro);
+                    var envio = vip.Recebidas.Single(r => r.Corpo.Contains("HORTIFRUTI"));
+                    Assert.Equal("POST", envio.Metodo);
+                    Assert.Equal("/importacao/departamentos", envio.Caminho);
+                    Assert.Equal("Basic " + Convert.ToBase64String(System.Text.Encoding.UTF8.GetBytes("usr932:pwd932")), envio.Autorizacao);
+                    Assert.Equal(5932, Convert.ToInt32(Ler("select codigo_vipcommerce from departamentos_enviados_api_vipcommerce where codigo = 932 and descricao = 'HORTIFRUTI'")));
+                }
+                finally
+                {
+                    Sql("delete from integracao where id_integracao = 9");
+                    Sql("delete from st_departamento_web where codigo = 932");
+                    if (BaseModel.TabelaExiste("departamentos_enviados_api_vipcommerce"))
+                        Sql("delete from departamentos_enviados_api_vipcommerce where codigo = 932");
+                }
+            }
+        }
     }
 }
