@@ -275,6 +275,9 @@ namespace EvneNex.Data
                 string valor_get = string.Empty;
                 string valorRetorno = string.Empty;
 
+                // string_ given a number, date or flag (as the purchase-order and CCB maps pass them) is formatted by the value's type
+                if (tipodado_ == TipoDadoX.string_ && valor_ != null && !(valor_ is string)) tipodado_ = TipoDadoX.auto_;
+
                 switch (tipodado_)
                 {
                     case TipoDadoX.blobLoadFile_:
