@@ -46,7 +46,7 @@ namespace Linear.Tests.MideZoGrupos
         }
 
         [Fact]
-        public void Kaizen_TransfPerdaEDiferencaExpedicao_GravamATransferenciaComItensETotalEFechamAsLinhas()
+        public void Kaizen_TransfPerdaEDiferencaExpedicao_GravamAPerdaEAjustamOPedidoComRemanescente()
         {
             Sql("replace into es1p (es1_cod, es1_desc, es1_codbarra) values (931001, 'ARROZ 5KG', '7890000931001')");
             Sql("delete from es1 where es1_cod = 931001");
@@ -54,7 +54,14 @@ namespace Linear.Tests.MideZoGrupos
             Sql("delete from kaizen_transferencia_perda where cod_empresa = 931");
             Sql("insert into kaizen_transferencia_perda (codigo, cod_transferencia, cod_empresa, codigo_barra, qtde, data_transferencia, cod_motivo, us_cod, status) values (931001, 93101, 931, '7890000931001', 4, now(), 2, 1, 0)");
             Sql("delete from kaizen_diferenca_expedicao where expedicao_empresa = 931");
-            Sql("insert into kaizen_diferenca_expedicao (codigo, expedicao_numero, expedicao_empresa, codigo_barra, cod_motivo, qtde, data_lancamento, us_cod, status) values (931001, 93102, 931, '7890000931001', 1, 3, now(), 1, 0), (931002, 93102, 931, '7890000931001', 1, 2, now(), 1, 0)");
+            Sql("insert into kaizen_diferenca_expedicao (codigo, expedicao_numero, expedicao_empresa, codigo_barra, cod_motivo, qtde, data_lancamento, us_cod, status) values (931001, 93102, 931, '7890000931001', 1, 3, now(), 1, 0), (931002, 93102, 931, '7890000931001', 1, 2, now(), 1, 0), (931003, 93103, 931, '7890000931001', 5, 4, now(), 1, 0)");
+            // Motive 5 on shipment 93103: its open order 931931 (10 units at 2.50) loses 4, which go to a remainder order.
+            Sql("delete from kaizen_expedicao where cod_empresa = 931");
+            Sql("insert into kaizen_expedicao (cod_expedicao, cod_empresa, pedido_numero, excluido) values (93103, 931, 931931, 0)");
+            Sql("delete from pv1 where pv1_empresa = 931"); Sql("delete from pv2 where pv1_empresa = 931"); Sql("delete from pv2_aux where pv1_empresa = 931");
+            Sql("insert into pv1 (pv1_cod, pv1_empresa, pv1_status, cg1_cod, fn4_cod, pv1_data, pv1_dtentrega, pv1_horaentrega) values (931931, 931, 'Aberto', 93, 1, curdate(), curdate(), now())");
+            Sql("insert into pv2 (pv1_cod, pv1_empresa, pv2_nitem, pv1_data, pv2_hora, es1_cod, es1_codbarra, pv2_vunit, pv2_quant, pv2_totitem, pv2_um, cg1_cod) values (931931, 931, 1, curdate(), curtime(), 931001, '7890000931001', 2.50, 10, 25, 'UN', 93)");
+            Sql("insert into pv2_aux (pv1_cod, pv1_empresa, pv2_nitem, pv2_status) values (931931, 931, 1, 1)");
             try
             {
                 var linha = Executar<global::MideZo.Modules.Processamentos.IntegracaoKaizen.KaizenTransfPerda>();
@@ -66,9 +73,14 @@ namespace Linear.Tests.MideZoGrupos
                 linha = Executar<global::MideZo.Modules.Processamentos.IntegracaoKaizen.KaizenDiferencaExpedicao>();
                 Assert.False(linha.PossuiErro, linha.MensagemErro);
                 // The two rows of the same barcode make one item of 5, priced at 2.50.
-                var perda = Convert.ToInt32(Ler("select max(cod_transfprod) from kaizen_diferenca_expedicao where expedicao_empresa = 931 and status = 1 having count(*) = 2"));
+                var perda = Convert.ToInt32(Ler("select max(cod_transfprod) from kaizen_diferenca_expedicao where expedicao_numero = 93102 and expedicao_empresa = 931 and status = 1 having count(*) = 2"));
                 Assert.Equal(12.5m, Convert.ToDecimal(Ler($"select total from transfprod where codigo = {perda}")));
                 Assert.Equal(5m, Convert.ToDecimal(Ler($"select qtde from itemtransf where codtransf = {perda} and codprod = 931001")));
+                Assert.Equal(6m, Convert.ToDecimal(Ler("select pv2_quant from pv2 where pv1_cod = 931931 and pv1_empresa = 931")));
+                Assert.Equal(15m, Convert.ToDecimal(Ler("select pv1_total from pv1 where pv1_cod = 931931 and pv1_empresa = 931")));
+                var resto = Convert.ToInt32(Ler("select cod_pedido_residual from kaizen_diferenca_expedicao where codigo = 931003 and status = 1"));
+                Assert.Equal(4m, Convert.ToDecimal(Ler($"select pv2_quant from pv2 where pv1_cod = {resto} and pv1_empresa = 931 and es1_cod = 931001")));
+                Assert.Equal(10m, Convert.ToDecimal(Ler($"select pv1_valor from pv1_cond where pv1_cod = {resto} and pv1_empresa = 931")));
             }
             finally
             {
@@ -76,6 +88,9 @@ namespace Linear.Tests.MideZoGrupos
                 Sql("delete from transfprod where codempresa = 931");
                 Sql("delete from kaizen_transferencia_perda where cod_empresa = 931");
                 Sql("delete from kaizen_diferenca_expedicao where expedicao_empresa = 931");
+                Sql("delete from kaizen_expedicao where cod_empresa = 931");
+                Sql("delete from auditoria where historico like '%Expedição número: 93103 %'");
+                Sql("delete from pv1 where pv1_empresa = 931"); Sql("delete from pv2 where pv1_empresa = 931"); Sql("delete from pv2_aux where pv1_empresa = 931"); Sql("delete from pv1_cond where pv1_empresa = 931");
                 Sql("delete from es1 where es1_cod = 931001");
                 Sql("delete from es1p where es1_cod = 931001");
             }
