@@ -139,7 +139,7 @@ namespace Linear.Tests.MideZo
 
             Parametro("WMS_INTEGRACAO_EXTERNA", "0");
             try { Assert.True(Executar(id).PossuiErro); }
-            finally { Parametro("WMS_INTEGRACAO_EXTERNA", "1"); }
+            finally { BaseModel.ExecutaQuery("delete from parametro where pr_chave = 'WMS_INTEGRACAO_EXTERNA'"); }
         }
 
         [Fact]
