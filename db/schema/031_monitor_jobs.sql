@@ -128,3 +128,11 @@ ALTER TABLE cm11
   ADD COLUMN IF NOT EXISTS cm11_desconto decimal(10,2) NOT NULL DEFAULT 0,
   ADD COLUMN IF NOT EXISTS cm11_controle int(1) NOT NULL DEFAULT 0,
   ADD COLUMN IF NOT EXISTS cm11_usuarioinclusao int(6) NOT NULL DEFAULT 0;
+
+-- ERP maintenance 9/10 (customers blocked for overdue titles / no purchases): the customer's
+-- auto-block flag and the block record's number, store and user.
+ALTER TABLE cg1 ADD COLUMN IF NOT EXISTS cg1_autobloqueio int(1) NOT NULL DEFAULT 0;
+ALTER TABLE cg1_bloqueio
+  ADD COLUMN IF NOT EXISTS numero int(11) NOT NULL AUTO_INCREMENT UNIQUE,
+  ADD COLUMN IF NOT EXISTS empresa int(4) NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS usuario varchar(30) NOT NULL DEFAULT '';

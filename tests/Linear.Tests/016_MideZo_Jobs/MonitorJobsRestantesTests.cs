@@ -263,6 +263,36 @@ namespace Linear.Tests.MideZoJobs
         }
 
         [Fact]
+        public void BloqueioClienteAtraso_BloqueiaSoOClienteComTituloVencidoHaMaisDosDias()
+        {
+            // Job 9: auto-block customers with an open receivable overdue by more than
+            // CLI_AUTO_BLOQUEIO_ATRASO days get a block record and are made inactive.
+            var restaurar = Parametro("CLI_AUTO_BLOQUEIO_ATRASO", "30");
+            Sql("delete from cg1 where cg1_cod in (945001, 945002)");
+            Sql("insert into cg1 (cg1_cod, cg1_nome, cg1_ativo, cg1_autobloqueio) values (945001, 'ATRASADO 945', 0, 1), (945002, 'EM DIA 945', 0, 1)");
+            Sql("delete from fn1 where fn1_empresa = 945");
+            Sql("insert into fn1 (fn1_num, fn1_empresa, cg1_cod, fn1_vencreal, fn1_valor) values (945001, 945, 945001, curdate() - interval 60 day, 10), (945002, 945, 945002, curdate() - interval 5 day, 10)");
+            Sql("delete from cg1_bloqueio where cg1_cod in (945001, 945002)");
+            try
+            {
+                var linha = Executar<global::MideZo.Modules.Processamentos.BloqueioClienteAtraso>();
+                Assert.False(linha.PossuiErro, linha.MensagemErro);
+                Assert.Equal(1, Convert.ToInt32(Valor("select cg1_ativo from cg1 where cg1_cod = 945001")));
+                Assert.Equal(0, Convert.ToInt32(Valor("select cg1_ativo from cg1 where cg1_cod = 945002")));
+                Assert.StartsWith("Bloqueio Autom", (string)Valor("select motivo from cg1_bloqueio where cg1_cod = 945001"));
+                Assert.Null(Valor("select motivo from cg1_bloqueio where cg1_cod = 945002"));
+            }
+            finally
+            {
+                restaurar();
+                Sql("delete from cg1 where cg1_cod in (945001, 945002)");
+                Sql("delete from fn1 where fn1_empresa = 945");
+                Sql("delete from cg1_bloqueio where cg1_cod in (945001, 945002)");
+                Sql("delete from auditoria where historico like 'Cliente 94500%'");
+            }
+        }
+
+        [Fact]
         public void FracionaAuditoria_MoveOMesPassadoParaATabelaDoMesEMantemOAtual()
         {
             // Job 132: audit rows of past months go to auditoriaYYMM; this month's stay.
