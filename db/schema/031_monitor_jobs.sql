@@ -123,12 +123,6 @@ CREATE TABLE IF NOT EXISTS st_bandeira_sitef (
   PRIMARY KEY (tab_cod)
 );
 
--- Supplier order XML import (job 116, PedidoCompraController): purchase order header columns.
-ALTER TABLE cm11
-  ADD COLUMN IF NOT EXISTS cm11_desconto decimal(10,2) NOT NULL DEFAULT 0,
-  ADD COLUMN IF NOT EXISTS cm11_controle int(1) NOT NULL DEFAULT 0,
-  ADD COLUMN IF NOT EXISTS cm11_usuarioinclusao int(6) NOT NULL DEFAULT 0;
-
 -- ERP maintenance 9/10 (customers blocked for overdue titles / no purchases): the customer's
 -- auto-block flag and the block record's number, store and user.
 ALTER TABLE cg1 ADD COLUMN IF NOT EXISTS cg1_autobloqueio int(1) NOT NULL DEFAULT 0;
