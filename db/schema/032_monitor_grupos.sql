@@ -223,3 +223,44 @@ CREATE TABLE IF NOT EXISTS pv1_cond (
   valentrada DECIMAL(16,2) NOT NULL DEFAULT 0,
   PRIMARY KEY (pv1_cod, pv1_empresa, pv1_tipo)
 );
+
+-- NAPP/SmartMob sales summaries: the invoices (fa7/fa8) and operation kinds (cgh) they add to
+-- the POS logs.
+CREATE TABLE IF NOT EXISTS cgh (
+  cgh_cod INT(11) NOT NULL,
+  cgh_desc VARCHAR(60) NOT NULL DEFAULT '',
+  cgh_venda SMALLINT(1) NOT NULL DEFAULT 0,
+  cgh_finan SMALLINT(1) NOT NULL DEFAULT 0,
+  PRIMARY KEY (cgh_cod)
+);
+
+CREATE TABLE IF NOT EXISTS fa7 (
+  fa7_num INT(11) NOT NULL,
+  fa7_serie VARCHAR(3) NOT NULL DEFAULT '',
+  fa7_empresa INT(11) NOT NULL DEFAULT 0,
+  fa7_emis DATE NULL,
+  fa7_horasaida VARCHAR(8) NULL,
+  fa7_status CHAR(1) NOT NULL DEFAULT '',
+  nfe_transmitida SMALLINT(1) NOT NULL DEFAULT 0,
+  nfe_chave VARCHAR(44) NOT NULL DEFAULT '',
+  PRIMARY KEY (fa7_num, fa7_serie, fa7_empresa)
+);
+
+CREATE TABLE IF NOT EXISTS fa8 (
+  fa7_num INT(11) NOT NULL,
+  fa7_serie VARCHAR(3) NOT NULL DEFAULT '',
+  fa7_empresa INT(11) NOT NULL DEFAULT 0,
+  fa8_item INT(11) NOT NULL DEFAULT 0,
+  fa8_data DATE NULL,
+  cgh_cod INT(11) NOT NULL DEFAULT 0,
+  es1_cod BIGINT NOT NULL DEFAULT 0,
+  fa8_quant DECIMAL(16,3) NOT NULL DEFAULT 0,
+  fa8_vtotaldesc DECIMAL(16,2) NOT NULL DEFAULT 0,
+  es1_prcompra DECIMAL(16,4) NOT NULL DEFAULT 0,
+  es1_prcusto DECIMAL(16,4) NOT NULL DEFAULT 0,
+  es1_pmz DECIMAL(16,4) NOT NULL DEFAULT 0,
+  fa8_margem DECIMAL(16,4) NOT NULL DEFAULT 0,
+  es1_tributacao VARCHAR(3) NOT NULL DEFAULT '',
+  es1_piscofins SMALLINT(2) NOT NULL DEFAULT 1,
+  PRIMARY KEY (fa7_num, fa7_serie, fa7_empresa, fa8_item)
+);
