@@ -1,5 +1,7 @@
 // Stand-in for the maker's COM server LinearSeguranca.clsInicializa (the daily "Senha Linear"
-// password, a licence check). It cannot be had here, so it always refuses: no password is given.
+// password, a licence check). It cannot be had here, so it always refuses: the password it answers
+// is a new random value each time, told to no one, so no typed password matches it (an error here
+// would be caught by the callers and taken as an empty password).
 using System;
 using System.Runtime.InteropServices;
 
@@ -22,7 +24,7 @@ namespace LinearSeguranca
     {
         public string SenhaLinear(DateTime data)
         {
-            throw new UnauthorizedAccessException("Senha Linear indisponível: licença não validada.");
+            return Guid.NewGuid().ToString("N");
         }
     }
 }
