@@ -277,9 +277,6 @@ namespace EvneNex.Data
                 // Callers pass numbers, dates and flags as string_: those are written by their own type.
                 if (tipodado_ == TipoDadoX.string_ && valor_ != null && !(valor_ is string)) tipodado_ = TipoDadoX.auto_;
 
-                // string_ given a number, date or flag (as the purchase-order and CCB maps pass them) is formatted by the value's type
-                if (tipodado_ == TipoDadoX.string_ && valor_ != null && !(valor_ is string)) tipodado_ = TipoDadoX.auto_;
-
                 switch (tipodado_)
                 {
                     case TipoDadoX.blobLoadFile_:
