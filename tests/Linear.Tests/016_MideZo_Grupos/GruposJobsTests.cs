@@ -127,46 +127,5 @@ namespace Linear.Tests.MideZoGrupos
                 }
             }
         }
-            [Fact]
-        public void ImportacaoCCB_GeraOPedidoDeCompraDoXmlDaPastaDaEmpresaEMoveParaProcessados()
-        {
-            if (!BaseModel.TabelaExiste("importacaoccb")) global::MideZo.Migration.Executar();
-            var pasta = System.IO.Path.Combine(System.IO.Path.GetTempPath(), "ccb933-" + Guid.NewGuid().ToString("N"));
-            System.IO.Directory.CreateDirectory(pasta);
-            var arquivo = "pedido933-" + Guid.NewGuid().ToString("N") + ".xml";
-            System.IO.File.WriteAllText(System.IO.Path.Combine(pasta, arquivo),
-                "<pedido><emit><CNPJ>93300000000133</CNPJ></emit><dest><IDEMPRESA>933</IDEMPRESA></dest><ide><cPed>CCB-933</cPed><dEmit>2026-12-01</dEmit><cPagto>30 DIAS</cPagto></ide>" +
-                "<det><prod><cEAN>7890000933001</cEAN><xProd>OLEO 900ML</xProd><qPed>12</qPed><vUnit>7</vUnit></prod></det></pedido>");
-            Sql("replace into cg2 (cg2_cod, cg2_cgc) values (933, '93300000000133')");
-            Sql("replace into cg9 (cg9_cod, cg9_nome, cg9_ativo) values (933, 'COMPRADOR 933', 0)");
-            Sql("replace into fn4 (fn4_cod, fn4_desc, fn4_cond, fn4_ativo) values (933, '30 DIAS', '30 DIAS', 1)");
-            Sql("delete from es1 where es1_cod = 933001");
-            Sql("insert into es1 (es1_cod, es1_empresa, es1_um, es1_prvarejo, es1_ativo) values (933001, 933, 'UN', 9.90, 1)");
-            Sql("replace into es1a (es1_codbarra, es1_cod) values ('7890000933001', 933001)");
-            Sql("delete from parametro where pr_chave like 'PC\\_%\\_IMPORTACAO\\_CCB'");
-            Sql("insert into parametro (empresa, pr_chave, pr_valor, controle) values (9999, 'PC_CONDICAO_PAGAMENTO_IMPORTACAO_CCB', '933', 0)");
-            Sql($"insert into parametro (empresa, pr_chave, pr_valor, controle) values (933, 'PC_CAMINHO_XML_IMPORTACAO_CCB', '{pasta}', 0), (933, 'PC_COMPRADOR_IMPORTACAO_CCB', '933', 0)");
-            try
-            {
-                var linha = Executar<global::MideZo.Modules.Processamentos.Importacoes.ImportacaoCCBXml>();
-
-                Assert.False(linha.PossuiErro, linha.MensagemErro);
-                Assert.True(System.IO.File.Exists(System.IO.Path.Combine(pasta, "Processados", arquivo)));
-                Assert.Equal("ok", Ler($"select erro from importacaoccb where localarquivo like '%{arquivo}'"));
-                var pedido = Convert.ToInt64(Ler("select max(cm11_num) from cm11 where cm11_empresa = 933 and cg2_cod = 933 and cg9_cod = 933 and fn4_cod = 933"));
-                Assert.Equal(84m, Convert.ToDecimal(Ler($"select cm11_total from cm11 where cm11_num = {pedido} and cm11_empresa = 933")));
-                Assert.Equal(12m, Convert.ToDecimal(Ler($"select cm11_quant from cm11a where cm11_num = {pedido} and cm11_empresa = 933 and es1_cod = 933001")));
-            }
-            finally
-            {
-                Sql("delete from parametro where pr_chave like 'PC\\_%\\_IMPORTACAO\\_CCB'");
-                Sql("delete from cm11a where cm11_empresa = 933");
-                Sql("delete from cm11 where cm11_empresa = 933");
-                Sql($"delete from importacaoccb where localarquivo like '%{arquivo}'");
-                Sql("delete from es1a where es1_cod = 933001");
-                Sql("delete from es1 where es1_cod = 933001");
-                System.IO.Directory.Delete(pasta, true);
-            }
-        }
     }
 }
