@@ -1,5 +1,6 @@
 using System;
 using System.Collections.Generic;
+using EvneNex.DB;
 using MySql.Data.MySqlClient;
 
 namespace Linear.Tests.ZenriVanIntegracoes
@@ -7,14 +8,14 @@ namespace Linear.Tests.ZenriVanIntegracoes
     /// <summary>Acesso direto ao velrivel local para preparar e conferir as linhas dos testes.</summary>
     internal static class Banco
     {
-        private const string Conexao = "server=127.0.0.1;port=3306;user id=linear;password=linear;database=velrivel;SslMode=None;AllowPublicKeyRetrieval=true";
+        // A conexão do programa (EvneNex), com servidor, porta, usuário e banco do VelriVel.ini do repositório.
+        private static MySqlConnection Abrir() => (MySqlConnection)DBHelper.ConexaoBD(BancoConexao.velrivel);
 
         public static int Executar(string sql, params (string, object)[] parametros)
         {
-            using (var con = new MySqlConnection(Conexao))
+            using (var con = Abrir())
             using (var cmd = new MySqlCommand(sql, con))
             {
-                con.Open();
                 foreach (var (nome, valor) in parametros) cmd.Parameters.AddWithValue(nome, valor);
                 return cmd.ExecuteNonQuery();
             }
@@ -23,10 +24,9 @@ namespace Linear.Tests.ZenriVanIntegracoes
         public static List<Dictionary<string, object>> Ler(string sql, params (string, object)[] parametros)
         {
             var linhas = new List<Dictionary<string, object>>();
-            using (var con = new MySqlConnection(Conexao))
+            using (var con = Abrir())
             using (var cmd = new MySqlCommand(sql, con))
             {
-                con.Open();
                 foreach (var (nome, valor) in parametros) cmd.Parameters.AddWithValue(nome, valor);
                 using (var r = cmd.ExecuteReader())
                     while (r.Read())

@@ -1,6 +1,7 @@
 using System;
 using System.Linq;
 using CydeRo.Entities;
+using EvneNex.DB;
 using MySql.Data.MySqlClient;
 using Xunit;
 
@@ -8,13 +9,12 @@ namespace Linear.Tests.CydeRoEntitiesDb
 {
     public class EntityTests
     {
-        private const string Conexao = "server=127.0.0.1;port=3306;user id=linear;password=linear;database=velrivel;SslMode=None;AllowPublicKeyRetrieval=true";
         private static readonly DateTime Mes = new DateTime(1999, 1, 15);
 
         private static MySqlConnection Abrir()
         {
-            var con = new MySqlConnection(Conexao);
-            con.Open();
+            // A conexão do programa (EvneNex), com servidor, porta, usuário e banco do VelriVel.ini do repositório.
+            var con = (MySqlConnection)DBHelper.ConexaoBD(BancoConexao.velrivel);
             // Tabela do mês de teste com as colunas que o programa cria para cyderoMMyy_arqs
             using (var cmd = new MySqlCommand(@"CREATE TABLE IF NOT EXISTS cydero0199_arqs (
                 id INT(10) NOT NULL AUTO_INCREMENT, data DATE NULL, datamov DATE NULL, hora VARCHAR(10) NOT NULL DEFAULT '',

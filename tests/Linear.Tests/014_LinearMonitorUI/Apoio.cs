@@ -21,6 +21,17 @@ namespace Linear.Tests.LinearMonitorUITests
                 throw new InvalidOperationException("VelriVel.ini");
         }
 
+        /// <summary>
+        /// The monitor service's discovery at its start: one monitor_processamentos row per job of
+        /// the monitor (MideZo), which the screens then schedule.
+        /// </summary>
+        public static void Processamentos()
+        {
+            _ = typeof(global::MideZo.Migration); // the monitor's jobs are found among the loaded assemblies
+            new global::MideZo.Core.FabricaGrupos().Construir();
+            new global::MideZo.Core.FabricaProcessamento().Construir();
+        }
+
         public static void Executa(string sql, params (string nome, object valor)[] parametros)
         {
             using (var conexao = DBHelper.ConexaoBD(BancoConexao.velrivel))

@@ -13,6 +13,7 @@ namespace Linear.Tests.LinearMonitorUITests
         public void ListaEnviosComErroETransmitirAgendaOProcessamento88()
         {
             Inicia();
+            Processamentos();
             Executa("delete from epromo_logs where loja = 916");
             Executa("insert into epromo_logs (loja, caixa, cupom, data, cancelamento, url, json, entidade, verbo_http, codigo_retorno, mensagem_erro, possui_erro, data_requisicao, hora_requisicao) values (916, '003', '160001', '2026-11-25', 0, 'http://127.0.0.1/vendas', '{}', 'vendas', 'POST', 500, 'Falha no servidor', 1, '2026-11-25', '10:11:12')");
             Executa("update monitor_processamentos set data_proxima_execucao = '2030-01-01' where id_processamento = 88");

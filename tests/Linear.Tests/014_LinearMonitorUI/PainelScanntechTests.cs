@@ -12,6 +12,7 @@ namespace Linear.Tests.LinearMonitorUITests
         public void TransmitirVendas_MarcaOProcessamento21ParaExecucaoImediata()
         {
             Inicia();
+            Processamentos();
             Executa("update monitor_processamentos set execucao_imediata = 0 where id_processamento = 21");
 
             using (RespondeMensagens(DialogResult.OK))

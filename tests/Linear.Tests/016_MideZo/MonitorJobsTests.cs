@@ -183,6 +183,7 @@ namespace Linear.Tests.MideZo
             int id = IdDe<global::MideZo.Modules.Processamentos.VipCommerce.VipCommerceExportaProdutoParcial>();
             string chave = Convert.ToInt64(Valor("select count(*) from parametro where pr_chave = 'ECOMMERCE_HABILITADO'")) > 0
                 ? "ECOMMERCE_HABILITADO" : "PROD_ECOMMERCE";
+            object antes = Valor($"select pr_valor from parametro where empresa = 9999 and pr_chave = '{chave}'");
             Parametro(chave, "2");
             var linha = Executar(id);
             Assert.False(linha.PossuiErro, linha.MensagemErro);
@@ -194,7 +195,13 @@ namespace Linear.Tests.MideZo
                 Assert.True(linha.PossuiErro);
                 Assert.Contains(chave, linha.MensagemErro);
             }
-            finally { Parametro(chave, "2"); }
+            finally
+            {
+                // The store's setting goes back as it was (a parameter left at 2 installs the
+                // e-commerce triggers at the next migration).
+                if (antes == null) BaseModel.ExecutaQuery($"delete from parametro where empresa = 9999 and pr_chave = '{chave}'");
+                else Parametro(chave, Convert.ToString(antes));
+            }
         }
     }
 

@@ -129,7 +129,7 @@ namespace Linear.Tests.MideZoIntegracoes
         [Fact]
         public void Scanntech_ConsultaReenvio_MarcaAsVendasPedidasParaReenvio()
         {
-            Migrar("scanntech_venda_logs");
+            Migrar("scanntech_fechamentos");
             using (var scanntech = new ServidorIntegracao(caminho =>
                 caminho.EndsWith("/locales/920/solicitudes/movimientos") ? "[{\"fecha\":\"2026-01-10\",\"codigoCaja\":1,\"tipo\":\"MOVIMIENTOS\"}]" : "[]"))
             {
@@ -244,8 +244,15 @@ namespace Linear.Tests.MideZoIntegracoes
             System.IO.Directory.CreateDirectory(System.IO.Path.Combine(pasta, "ENVIO"));
             var arquivo = System.IO.Path.Combine(pasta, "ENVIO", "PRODUTOS_923.xml");
             System.IO.File.WriteAllText(arquivo, "<produtos><produto codigo=\"923001\">LEITE UHT 1L</produto></produtos>");
+            // The e-commerce jobs run only with the store's e-commerce parameter at 2.
+            string chave = Contar("select count(*) from parametro where pr_chave = 'ECOMMERCE_HABILITADO'") > 0 ? "ECOMMERCE_HABILITADO" : "PROD_ECOMMERCE";
+            string antes;
+            using (var conexao = DBHelper.ConexaoBD())
+            using (var reader = DBHelper.RecuperaReader($"select pr_valor from parametro where empresa = 9999 and pr_chave = '{chave}'", conexao))
+                antes = reader.Read() ? Convert.ToString(reader.GetValue(0)) : null;
             using (var i2 = new ServidorIntegracao(caminho => "{}"))
             {
+                Sql($"replace into parametro (empresa, pr_chave, pr_valor) values (9999, '{chave}', '2')");
                 Sql("replace into parametro (empresa, pr_chave, pr_valor) values (9999, 'ECOMMERCE_COMPACTAR_ARQUIVO', '0')");
                 // The store sets the folder as a Windows path ending in a backslash.
                 Sql($"replace into parametro (empresa, pr_chave, pr_valor) values (923, 'ECOMMERCE_CAMINHO', '{pasta}\\\\')");
@@ -265,6 +272,8 @@ namespace Linear.Tests.MideZoIntegracoes
                 finally
                 {
                     Sql("delete from integracao where id_integracao = 6");
+                    Sql(antes == null ? $"delete from parametro where empresa = 9999 and pr_chave = '{chave}'"
+                                      : $"replace into parametro (empresa, pr_chave, pr_valor) values (9999, '{chave}', '{antes}')");
                     System.IO.Directory.Delete(pasta, true);
                 }
             }

@@ -25,7 +25,9 @@ namespace Linear.Tests.DorveToRotas
         [Fact]
         public void ReceberXMLSAT_GravaOCupomAutorizadoNaTabelaDoMes_ERecusaOIlegivel()
         {
-            Banco.Executar("delete from wslinear0725_arqs where chaveNFe = @c", ("@c", Chave));
+            // the month's table is made by the route itself on the first coupon of that month
+            if (Banco.Ler("select 1 from information_schema.tables where table_schema = database() and table_name = 'wslinear0725_arqs'").Count > 0)
+                Banco.Executar("delete from wslinear0725_arqs where chaveNFe = @c", ("@c", Chave));
             // the CF-e log processing (011) is left off for this store
             Banco.Executar("replace into parametro (empresa, pr_chave, pr_valor) values (@l, 'NFCE_APLICACAO_PROCESSA_XML', '2')", ("@l", Loja));
             var cultura = CultureInfo.CurrentCulture;
