@@ -11,6 +11,9 @@ namespace Linear.Tests.LinearMonitorUITests
     {
         private static void Semeia()
         {
+            // The screen runs the monitor's migration when shown; its first run empties the job-group
+            // links, so it runs before the rows of the test are seeded, as on a monitor already started.
+            global::MideZo.Migration.Executar();
             // The screen opens only on the server: the update host setting names this machine.
             Executa("replace into parametro (empresa, pr_chave, pr_valor) values (1, 'ATU_CAMINHO_SERVIDOR', @v)", ("@v", "http://" + Environment.MachineName.ToLower() + "/atualizacao"));
             Executa("delete from monitor_processamentos where id_processamento = 91401");
