@@ -1,6 +1,11 @@
 using System;
 using System.Diagnostics;
+using System.IO;
 using System.Linq;
+using System.Net;
+using System.Net.Sockets;
+using System.Text;
+using System.Threading.Tasks;
 using System.Reflection;
 using System.Windows.Forms;
 using CydeRo;
@@ -65,6 +70,287 @@ namespace Linear.Tests.CydeRoPainel
                     Assert.True(Espera(() => grid.Rows.Cast<DataGridViewRow>().Count(r => Convert.ToString(r.Cells["Filial"].Value) == "941") == 2));
                     Assert.Equal(new[] { "000000011", "000000012" },
                         grid.Rows.Cast<DataGridViewRow>().Where(r => Convert.ToString(r.Cells["Filial"].Value) == "941").Select(r => r.Cells["NumNFCe"].Value));
+                }
+                finally
+                {
+                    clsGeralPainel.timerVerificaAPI?.Stop();
+                    painel.Close();
+                }
+            }
+        }
+            [Fact]
+        public void ConsultaStatus_PedeAoServicoEDevolveOcStatDaSefaz()
+        {
+            var livre = new TcpListener(IPAddress.Loopback, 0);
+            livre.Start();
+            int porta = ((IPEndPoint)livre.LocalEndpoint).Port;
+            livre.Stop();
+            var servico = new HttpListener();
+            servico.Prefixes.Add($"http://127.0.0.1:{porta}/");
+            servico.Start();
+            string pedido = null;
+            Task atendimento = Task.Run(() =>
+            {
+                HttpListenerContext ctx = servico.GetContext();
+                pedido = ctx.Request.Url.AbsolutePath + " " + new StreamReader(ctx.Request.InputStream).ReadToEnd();
+                string xml = "<retConsSitNFe xmlns='http://www.portalfiscal.inf.br/nfe' versao='4.00'><cStat>100</cStat><xMotivo>Autorizado o uso da NF-e</xMotivo></retConsSitNFe>";
+                byte[] resposta = Encoding.UTF8.GetBytes(Newtonsoft.Json.JsonConvert.SerializeObject(new { TipoRetorno = "XML_CONSULTACHAVE", XmlRetorno = xml }));
+                ctx.Response.ContentType = "application/json";
+                ctx.Response.OutputStream.Write(resposta, 0, resposta.Length);
+                ctx.Response.Close();
+            });
+            string url = $"http://127.0.0.1:{porta}/";
+            BaseModel.ExecutaQueryDT("insert into wslinear_configuracoes (base_url, habilitado, porta_liberada_no_firewall) values ('" + url + "', 1, 1)");
+            try
+            {
+                object retWS = null;
+                string chave = "35250800000000000191659430000000071000000000";
+                Assert.True(clsGeralPainel.WsConsultarChaveNFCe(1, 943, chave, out global::LinearEstruturaXML.NFE.BaseNF.Servicos.ConsSitNFe.retConsSitNFe ret,
+                                                                 ref retWS, 7, 1, 7, "2025-08-13", 1, 1));
+                Assert.True(atendimento.Wait(TimeSpan.FromSeconds(30)));
+                Assert.Contains("/api/WsNFCe/upload", pedido);
+                Assert.Contains("\"TipoArquivo\":\"XML_CONSULTACHAVE\"", pedido);
+                Assert.Contains(chave, pedido);
+                Assert.Equal(100, ret.cStat);
+                Assert.Equal("Autorizado o uso da NF-e", ret.xMotivo);
+            }
+            finally
+            {
+                servico.Close();
+                BaseModel.ExecutaQueryDT("delete from wslinear_configuracoes where base_url = '" + url + "'");
+            }
+        }
+
+        [Fact]
+        public void CaixasAtivos_ListaOsCaixasQueFalaramNoUltimoMinuto()
+        {
+            Assert.True(DBHelper.CarregaConfiguracoes());
+            BaseModel.ExecutaQueryDT("replace into cadecf (filial, caixa, tipo, ecf_cessado) values (944, 3, 3, 0), (944, 4, 3, 0)");
+            BaseModel.ExecutaQueryDT("delete from wslinear_cxlive where loja = 944");
+            BaseModel.ExecutaQueryDT("insert into wslinear_cxlive (caixa, loja, datahora, IpCaixa) values (3, 944, now(), '127.0.0.3'), (4, 944, now() - interval 1 day, '127.0.0.4')");
+            using (var painel = new FrmPainel())
+            {
+                try
+                {
+                    Chama(painel, "Carregar_Caixas", 944, true);
+                    var caixas = Controle<ListView>(painel, "LstCaixas").Items.Cast<ListViewItem>().ToList();
+                    ListViewItem caixa = Assert.Single(caixas);
+                    Assert.Equal("Caixa: 3 || Filial: 944", caixa.Text);
+                    Assert.Equal("127.0.0.3", caixa.Tag);
+                }
+                finally
+                {
+                    clsGeralPainel.timerVerificaAPI?.Stop();
+                }
+            }
+        }
+            [Fact]
+        public void Integracoes_MostraOsLogsDoDia()
+        {
+            Assert.True(DBHelper.CarregaConfiguracoes());
+            BaseModel.ExecutaQueryDT("delete from integracao_logs where id_origem = 'T945'");
+            BaseModel.ExecutaQueryDT("insert into integracao_logs (nome_integracao, data, hora, filial, origem, id_origem, url, retorno, payload, status) values "
+                                     + "('MELIUZ', '2025-08-13', '09:15:00', 945, 'PDV', 'T945', 'http://127.0.0.1/x', 'ok', '{}', 1)");
+            using (var painel = new FrmPainel())
+            {
+                painel.Show();
+                Application.DoEvents();
+                try
+                {
+                    painel.tbPages.SelectedTab = painel.tbPages.TabPages["tabSG"];
+                    Application.DoEvents();
+                    Controle<DateTimePicker>(painel, "dtIncio_int").Value = new DateTime(2025, 8, 13);
+                    Controle<CheckBox>(painel, "chkFilial").Checked = true;
+                    Controle<TextBox>(painel, "txtIDOrigem_int").Text = "T945";
+                    Chama(painel, "button10_Click", painel, EventArgs.Empty);
+
+                    DataGridViewRow log = Assert.Single(Controle<DataGridView>(painel, "dtgIntegracao").Rows.Cast<DataGridViewRow>());
+                    Assert.Equal("SUCESSO", log.Cells["int_status"].Value);
+                    Assert.Equal("MELIUZ", log.Cells["int_NomeItengracao"].Value);
+                    Assert.Equal("945", log.Cells["int_filial"].Value);
+                }
+                finally
+                {
+                    clsGeralPainel.timerVerificaAPI?.Stop();
+                    painel.Close();
+                }
+            }
+        }
+            [Fact]
+        public void Inutilizacao_ListaOsNumerosDoSaltoDaFilial()
+        {
+            Assert.True(DBHelper.CarregaConfiguracoes());
+            var tabela = new wsLinear_arqs().CriarTabelaWsLinear(new DateTime(2025, 8, 15));
+            BaseModel.ExecutaQueryDT($"delete from {tabela} where loja = 946");
+            BaseModel.ExecutaQueryDT("insert ignore into empresa (emp_codigo, emp_uf) values ('946', 'SP')");
+            foreach (long numero in new long[] { 1, 2, 5, 6 })
+                new wsLinear_arqs
+                {
+                    NomeTabela = tabela, data = "2025-08-10", datamov = "2025-08-10", hora = "10:00:00", NomeArq = "NFCe946" + numero,
+                    loja = 946, caixa = 1, serie = 1, num_nfce = numero, rv = numero, tipo_arq = 1, status_arq = 1, WsCstat = 100,
+                    ChaveNFe = "3525080000000000019165946" + numero.ToString("0000000000000000000")
+                }.Gravar();
+            using (var painel = new FrmPainel())
+            {
+                painel.Show();
+                Application.DoEvents();
+                try
+                {
+                    var gerente = painel.tbPages.TabPages["tabDadosNFCe"].Controls.OfType<TabControl>().Single();
+                    gerente.SelectedTab = gerente.TabPages["tbInutilizacao"];
+                    Application.DoEvents();
+                    Controle<DateTimePicker>(painel, "dtMes").Value = new DateTime(2025, 8, 1);
+                    Controle<ComboBox>(painel, "cboFilialLacunas").SelectedItem = "946";
+                    Chama(painel, "button9_Click", painel, EventArgs.Empty);
+
+                    var saltos = Controle<DataGridView>(painel, "dtgSaltos");
+                    Assert.True(Espera(() => Controle<Label>(painel, "lblSaltosTotal").Text == "1"));
+                    Assert.Equal(new[] { "000000003", "000000004" }, saltos.Rows.Cast<DataGridViewRow>().Select(r => r.Cells["iniciolacuna"].Value));
+                    Assert.All(saltos.Rows.Cast<DataGridViewRow>(), r => Assert.Equal("Inutilizar", r.Cells["btnInutFaixa"].Value));
+                }
+                finally
+                {
+                    clsGeralPainel.FecharAguarde = true;
+                    clsGeralPainel.timerVerificaAPI?.Stop();
+                    painel.Close();
+                }
+            }
+        }
+            [Fact]
+        public void Exportacao_ListaAsNFCeDoPeriodoDaFilial()
+        {
+            Assert.True(DBHelper.CarregaConfiguracoes());
+            var tabela = new wsLinear_arqs().CriarTabelaWsLinear(new DateTime(2025, 8, 15));
+            BaseModel.ExecutaQueryDT($"delete from {tabela} where loja = 947");
+            BaseModel.ExecutaQueryDT("insert ignore into empresa (emp_codigo, emp_uf) values ('947', 'SP')");
+            foreach (long numero in new long[] { 21, 22 })
+                new wsLinear_arqs
+                {
+                    NomeTabela = tabela, data = "2025-08-11", datamov = "2025-08-11", hora = "10:00:00", NomeArq = "NFCe947" + numero,
+                    loja = 947, caixa = 2, serie = 1, num_nfce = numero, rv = numero, tipo_arq = 1, status_arq = 1, WsCstat = 100,
+                    ChaveNFe = "3525080000000000019165947" + numero.ToString("0000000000000000000")
+                }.Gravar();
+            using (var painel = new FrmPainel())
+            {
+                painel.Show();
+                Application.DoEvents();
+                try
+                {
+                    var gerente = painel.tbPages.TabPages["tabDadosNFCe"].Controls.OfType<TabControl>().Single();
+                    gerente.SelectedTab = gerente.TabPages["tbExportacao"];
+                    Application.DoEvents();
+                    Controle<DateTimePicker>(painel, "dtInicialExp").Value = new DateTime(2025, 8, 1);
+                    Controle<DateTimePicker>(painel, "dtFinalExp").Value = new DateTime(2025, 8, 31);
+                    var filial = Controle<ComboBox>(painel, "cboFilialExp");
+                    filial.SelectedItem = filial.Items.Cast<object>().First(i => i.ToString() == "947");
+                    Chama(painel, "btnPesquisarExp_Click", painel, EventArgs.Empty);
+
+                    var grid = Controle<DataGridView>(painel, "dtgExportacaoXML");
+                    Assert.True(Espera(() => grid.Rows.Count == 2));
+                }
+                finally
+                {
+                    clsGeralPainel.FecharAguarde = true;
+                    clsGeralPainel.timerVerificaAPI?.Stop();
+                    painel.Close();
+                }
+            }
+        }
+            [Fact]
+        public void PainelAnalitico_DesenhaOsStatusDoPeriodo()
+        {
+            Assert.True(DBHelper.CarregaConfiguracoes());
+            var tabela = new wsLinear_arqs().CriarTabelaWsLinear(new DateTime(2025, 8, 15));
+            BaseModel.ExecutaQueryDT($"delete from {tabela} where loja = 948");
+            BaseModel.ExecutaQueryDT("insert ignore into empresa (emp_codigo, emp_uf) values ('948', 'SP')");
+            foreach (var (numero, status) in new[] { (31L, 1), (32L, 1), (33L, 5) })
+                new wsLinear_arqs
+                {
+                    NomeTabela = tabela, data = "2025-08-12", datamov = "2025-08-12", hora = "10:00:00", NomeArq = "NFCe948" + numero,
+                    loja = 948, caixa = 1, serie = 1, num_nfce = numero, rv = numero, tipo_arq = 1, status_arq = status, WsCstat = 100,
+                    ChaveNFe = "3525080000000000019165948" + numero.ToString("0000000000000000000")
+                }.Gravar();
+            using (var painel = new FrmPainel())
+            {
+                painel.Show();
+                Application.DoEvents();
+                try
+                {
+                    painel.tbPages.SelectedTab = painel.tbPages.TabPages["tbGraphs"];
+                    Application.DoEvents();
+                    Controle<DateTimePicker>(painel, "dtInicioAnalitico").Value = new DateTime(2025, 8, 1);
+                    Controle<DateTimePicker>(painel, "dtFimAnalitico").Value = new DateTime(2025, 8, 31);
+                    var filial = Controle<ComboBox>(painel, "cboFilialAnalitico");
+                    filial.SelectedItem = filial.Items.Cast<object>().First(i => i.ToString() == "948");
+                    Chama(painel, "btnPesquisarAnalitico_Click", painel, EventArgs.Empty);
+
+                    dynamic grafico = painel.Controls.Find("grafWSStatus", true).Single();
+                    Assert.True(Espera(() => (int)grafico.Series[0].Points.Count == 2));
+                    Assert.Equal(new[] { "Normal (2)", "Rejeitado (1)" },
+                                 ((System.Collections.IEnumerable)grafico.Series[0].Points).Cast<dynamic>().Select(p => (string)p.LegendText));
+                }
+                finally
+                {
+                    clsGeralPainel.FecharAguarde = true;
+                    clsGeralPainel.timerVerificaAPI?.Stop();
+                    painel.Close();
+                }
+            }
+        }
+            [Fact]
+        public void Configuracoes_ListaAPastaRXDeCadaLoja()
+        {
+            Assert.True(DBHelper.CarregaConfiguracoes());
+            BaseModel.ExecutaQueryDT("delete from wslinear_configuracoes_lojas where loja = 949");
+            BaseModel.ExecutaQueryDT("insert into wslinear_configuracoes_lojas (loja, rx) values (949, '/tmp/rx949')");
+            using (var painel = new FrmPainel())
+            {
+                try
+                {
+                    Chama(painel, "Carregar_Configuracoes_Empresa");
+                    DataGridViewRow loja = Assert.Single(Controle<DataGridView>(painel, "grdConfigEmpresa").Rows.Cast<DataGridViewRow>()
+                                                         .Where(r => Convert.ToString(r.Cells[1].Value) == "949"));
+                    Assert.Equal("/tmp/rx949", loja.Cells[2].Value);
+                    Assert.Equal("RX", loja.Cells[2].Tag);
+                }
+                finally
+                {
+                    clsGeralPainel.timerVerificaAPI?.Stop();
+                    BaseModel.ExecutaQueryDT("delete from wslinear_configuracoes_lojas where loja = 949");
+                }
+            }
+        }
+            [Fact]
+        public void Utilitarios_ManutencaoDeRegistrosListaOsProcessamentosDaFilial()
+        {
+            Assert.True(DBHelper.CarregaConfiguracoes());
+            BaseModel.ExecutaQueryDT("delete from wslinear_processamento where loja = 950");
+            BaseModel.ExecutaQueryDT("insert ignore into empresa (emp_codigo, emp_uf) values ('950', 'SP')");
+            BaseModel.ExecutaQueryDT("insert into wslinear_processamento (status, loja, data, caixa, serie, num_nfce, rv, tipoproc, situacao, dhProcessamento, processamento_id) values "
+                                     + "(1, 950, '2025-08-05', 2, 1, 41, 41, 1, 'Corrigido', '2025-08-05', 1), (0, 950, '2025-08-05', 2, 1, 42, 42, 1, '', '2025-08-05', 1)");
+            using (var painel = new FrmPainel())
+            {
+                painel.Show();
+                Application.DoEvents();
+                try
+                {
+                    painel.tbPages.SelectedTab = painel.tbPages.TabPages["tabADM"];
+                    var grid = Controle<DataGridView>(painel, "grdProc");
+                    Control pagina = grid;
+                    while (!(pagina is TabPage)) pagina = pagina.Parent;
+                    ((TabControl)pagina.Parent).SelectedTab = (TabPage)pagina;
+                    Application.DoEvents();
+                    Controle<DateTimePicker>(painel, "dtProcInicio").Value = new DateTime(2025, 8, 1);
+                    Controle<DateTimePicker>(painel, "dtProcFinal").Value = new DateTime(2025, 8, 31);
+                    var filial = Controle<ComboBox>(painel, "cboFilialProc");
+                    filial.SelectedItem = filial.Items.Cast<object>().First(i => i.ToString() == "950");
+                    Controle<CheckBox>(painel, "chkProcAtu").Checked = true;
+                    MethodInfo carregar = typeof(FrmPainel).GetMethod("ManutencaoRegistros_CarregarGRID", BindingFlags.Instance | BindingFlags.NonPublic);
+                    carregar.Invoke(painel, new[] { Enum.ToObject(carregar.GetParameters()[0].ParameterType, 1) });
+
+                    Assert.Equal("2", Controle<Label>(painel, "lblProcTotal").Text);
+                    Assert.Equal(new[] { "000000041", "000000042" },
+                                 grid.Rows.Cast<DataGridViewRow>().Select(r => r.Cells["ProcNFCe"].Value).OrderBy(v => v));
                 }
                 finally
                 {
