@@ -218,6 +218,51 @@ namespace Linear.Tests.MideZoJobs
         }
 
         [Fact]
+        public void ImportacaoCCB_GeraOPedidoDeCompraDoXmlDaPastaEMoveOArquivo()
+        {
+            // Job 116: each supplier order XML in the store's folder becomes a purchase order for
+            // the supplier of its CNPJ, with the store's buyer, and the file goes to Processados.
+            string pasta = System.IO.Path.Combine(System.IO.Path.GetTempPath(), "ccb942_" + Guid.NewGuid().ToString("N"));
+            System.IO.Directory.CreateDirectory(pasta);
+            System.IO.File.WriteAllText(System.IO.Path.Combine(pasta, "pedido942.xml"),
+                "<pedido><CNPJ>94200000000142</CNPJ><IDEMPRESA>942</IDEMPRESA><cPed>P942</cPed><dEmit>2026-01-10</dEmit><cPagto>30DD942</cPagto>" +
+                "<det><prod><cEAN>7891000942001</cEAN><qPed>3</qPed><vUnit>4</vUnit><xProd>ARROZ 942</xProd></prod></det></pedido>");
+            var restaurar = Parametro("PC_CONDICAO_PAGAMENTO_IMPORTACAO_CCB", "942");
+            Sql($"replace into parametro (empresa, pr_chave, pr_valor) values (942, 'PC_CAMINHO_XML_IMPORTACAO_CCB', '{pasta}'), (942, 'PC_COMPRADOR_IMPORTACAO_CCB', '942')");
+            Sql("replace into cg2 (cg2_cod, cg2_cgc) values (942, '94200000000142')");
+            Sql("replace into cg9 (cg9_cod, cg9_nome, cg9_ativo) values (942, 'COMPRADOR 942', 0)");
+            Sql("replace into fn4 (fn4_cod, fn4_desc, fn4_cond, fn4_ativo) values (942, '30 DIAS', '30DD942', 1)");
+            Sql("delete from es1 where es1_cod = 942001");
+            Sql("insert into es1 (es1_cod, es1_empresa, es1_ativo, es1_um) values (942001, 942, 1, 'UN')");
+            Sql("delete from es1a where es1_cod = 942001");
+            Sql("insert into es1a (es1_codbarra, es1_cod) values ('7891000942001', 942001)");
+            Sql("delete from cm11 where cm11_empresa = 942");
+            Sql("delete from cm11a where cm11_empresa = 942");
+            try
+            {
+                var linha = Executar<global::MideZo.Modules.Processamentos.Importacoes.ImportacaoCCBXml>();
+                Assert.False(linha.PossuiErro, linha.MensagemErro);
+                Assert.Equal(942L, Convert.ToInt64(Valor("select cg2_cod from cm11 where cm11_empresa = 942")));
+                Assert.Equal(942L, Convert.ToInt64(Valor("select cg9_cod from cm11 where cm11_empresa = 942")));
+                Assert.Equal(12m, Convert.ToDecimal(Valor("select cm11_total from cm11 where cm11_empresa = 942")));
+                Assert.Equal(3m, Convert.ToDecimal(Valor("select cm11_quant from cm11a where cm11_empresa = 942 and es1_cod = 942001")));
+                Assert.Equal("ok", Valor("select erro from importacaoccb where filial = 942 order by id desc limit 1"));
+                Assert.True(System.IO.File.Exists(System.IO.Path.Combine(pasta, "Processados", "pedido942.xml")));
+            }
+            finally
+            {
+                restaurar();
+                Sql("delete from parametro where empresa = 942");
+                Sql("delete from cm11 where cm11_empresa = 942");
+                Sql("delete from cm11a where cm11_empresa = 942");
+                Sql("delete from importacaoccb where filial = 942");
+                Sql("delete from es1 where es1_cod = 942001");
+                Sql("delete from es1a where es1_cod = 942001");
+                System.IO.Directory.Delete(pasta, true);
+            }
+        }
+
+        [Fact]
         public void BloqueioClienteAtraso_BloqueiaSoOClienteComTituloVencidoHaMaisDosDias()
         {
             // Job 9: auto-block customers with an open receivable overdue by more than
