@@ -274,6 +274,8 @@ namespace EvneNex.Data
 
                 string valor_get = string.Empty;
                 string valorRetorno = string.Empty;
+                // Callers pass numbers, dates and flags as string_: those are written by their own type.
+                if (tipodado_ == TipoDadoX.string_ && valor_ != null && !(valor_ is string)) tipodado_ = TipoDadoX.auto_;
 
                 switch (tipodado_)
                 {
