@@ -130,3 +130,17 @@ ALTER TABLE cg1_bloqueio
   ADD COLUMN IF NOT EXISTS numero int(11) NOT NULL AUTO_INCREMENT UNIQUE,
   ADD COLUMN IF NOT EXISTS empresa int(4) NOT NULL DEFAULT 0,
   ADD COLUMN IF NOT EXISTS usuario varchar(30) NOT NULL DEFAULT '';
+
+-- ERP maintenance 15 (ProcessaUltimoFechamentoCarteiraTesouraria): treasury wallets closed by
+-- period (tipovencimento 9), with their last closing date (closing 35 joins them by store and
+-- automatic settlement flag).
+CREATE TABLE IF NOT EXISTS carteiras (
+  codigo int(6) NOT NULL DEFAULT 0,
+  empresa int(4) NOT NULL DEFAULT 0,
+  baixa_automatica int(1) NOT NULL DEFAULT 0,
+  descricao varchar(60) NOT NULL DEFAULT '',
+  tipovencimento int(2) NOT NULL DEFAULT 0,
+  meses int(4) NOT NULL DEFAULT 0,
+  ultimofechamento date NULL DEFAULT NULL,
+  PRIMARY KEY (codigo)
+);

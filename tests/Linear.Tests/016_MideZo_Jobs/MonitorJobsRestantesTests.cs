@@ -293,6 +293,22 @@ namespace Linear.Tests.MideZoJobs
         }
 
         [Fact]
+        public void FechamentoCarteira_AvancaOUltimoFechamentoQuandoOPeriodoJaPassou()
+        {
+            // Job 15: a wallet closed by period moves its last closing one period on once that
+            // period has ended; one whose period is still running keeps its date.
+            Sql("replace into carteiras (codigo, descricao, tipovencimento, meses, ultimofechamento) values (946, 'SEMANAL 946', 9, 1, curdate() - interval 10 day), (947, 'QUINZENAL 947', 9, 2, curdate() - interval 10 day)");
+            try
+            {
+                var linha = Executar<global::MideZo.Modules.Processamentos.ProcessaUltimoFechamentoCarteiraTesouraria>();
+                Assert.False(linha.PossuiErro, linha.MensagemErro);
+                Assert.Equal(DateTime.Today.AddDays(-3), Convert.ToDateTime(Valor("select ultimofechamento from carteiras where codigo = 946")));
+                Assert.Equal(DateTime.Today.AddDays(-10), Convert.ToDateTime(Valor("select ultimofechamento from carteiras where codigo = 947")));
+            }
+            finally { Sql("delete from carteiras where codigo in (946, 947)"); }
+        }
+
+        [Fact]
         public void FracionaAuditoria_MoveOMesPassadoParaATabelaDoMesEMantemOAtual()
         {
             // Job 132: audit rows of past months go to auditoriaYYMM; this month's stay.
