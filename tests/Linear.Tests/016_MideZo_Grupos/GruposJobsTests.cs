@@ -104,6 +104,10 @@ namespace Linear.Tests.MideZoGrupos
                 Sql("delete from integracao where id_integracao = 9");
                 Sql($"insert into integracao (dtimplantacao, nome_integracao, filial, id_integracao, base_url, habilitado, username, pwd, observacao) values (curdate(), 'VipCommerceApi', 932, 9, '{vip.BaseUrl}', 1, 'usr932', 'pwd932', 'dom-932')");
                 Sql("replace into empresa (emp_codigo, emp_razao, emp_fantasia) values (932, 'LOJA 932', 'LOJA 932')");
+                // The e-commerce jobs run only with the store's e-commerce parameter at 2.
+                string chave = Ler("select pr_chave from parametro where pr_chave = 'ECOMMERCE_HABILITADO' limit 1") != null ? "ECOMMERCE_HABILITADO" : "PROD_ECOMMERCE";
+                var antes = Ler($"select pr_valor from parametro where empresa = 9999 and pr_chave = '{chave}'");
+                Sql($"replace into parametro (empresa, pr_chave, pr_valor) values (9999, '{chave}', '2')");
                 typeof(global::MideZo.Model.Integracao).GetField("integracaoVipCommerce", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Static)
                     .SetValue(null, new global::MideZo.Model.Integracao(global::MideZo.Model.Integracao.IdIntegracao.VipCommerceApi));
                 Sql("replace into st_departamento_web (codigo, descricao, ativo) values (932, 'HORTIFRUTI', 1)");
@@ -121,6 +125,8 @@ namespace Linear.Tests.MideZoGrupos
                 finally
                 {
                     Sql("delete from integracao where id_integracao = 9");
+                    Sql(antes == null ? $"delete from parametro where empresa = 9999 and pr_chave = '{chave}'"
+                                      : $"replace into parametro (empresa, pr_chave, pr_valor) values (9999, '{chave}', '{antes}')");
                     Sql("delete from st_departamento_web where codigo = 932");
                     if (BaseModel.TabelaExiste("departamentos_enviados_api_vipcommerce"))
                         Sql("delete from departamentos_enviados_api_vipcommerce where codigo = 932");

@@ -227,6 +227,8 @@ namespace Linear.Tests.MideZoJobs
             System.IO.File.WriteAllText(System.IO.Path.Combine(pasta, "pedido942.xml"),
                 "<pedido><CNPJ>94200000000142</CNPJ><IDEMPRESA>942</IDEMPRESA><cPed>P942</cPed><dEmit>2026-01-10</dEmit><cPagto>30DD942</cPagto>" +
                 "<det><prod><cEAN>7891000942001</cEAN><qPed>3</qPed><vUnit>4</vUnit><xProd>ARROZ 942</xProd></prod></det></pedido>");
+            // The job's log table is made by the monitor's migration, run at its start.
+            if (!BaseModel.TabelaExiste("importacaoccb")) global::MideZo.Migration.Executar();
             var restaurar = Parametro("PC_CONDICAO_PAGAMENTO_IMPORTACAO_CCB", "942");
             Sql($"replace into parametro (empresa, pr_chave, pr_valor) values (942, 'PC_CAMINHO_XML_IMPORTACAO_CCB', '{pasta}'), (942, 'PC_COMPRADOR_IMPORTACAO_CCB', '942')");
             Sql("replace into cg2 (cg2_cod, cg2_cgc) values (942, '94200000000142')");
