@@ -139,7 +139,7 @@ namespace Linear.Tests.MideZo
 
             Parametro("WMS_INTEGRACAO_EXTERNA", "0");
             try { Assert.True(Executar(id).PossuiErro); }
-            finally { Parametro("WMS_INTEGRACAO_EXTERNA", "1"); }
+            finally { BaseModel.ExecutaQuery("delete from parametro where pr_chave = 'WMS_INTEGRACAO_EXTERNA'"); }
         }
 
         [Fact]
@@ -173,6 +173,35 @@ namespace Linear.Tests.MideZo
             Assert.Null(Valor($"select id from pedidos_recuperados where id = {antigo}"));
             Assert.Null(Valor($"select id from pedido_recuperado_dados where id_pedido_recuperado = {antigo}"));
             Assert.NotNull(Valor($"select id from pedidos_recuperados where id = {atual}"));
+        }
+
+        [Fact]
+        public void VipCommerce_ProdutoParcial_SoComEcommerceHabilitado()
+        {
+            // E-commerce job 24 runs the export through the COM server only when the e-commerce
+            // parameter is 2; otherwise the run is recorded as failed with that parameter's name.
+            int id = IdDe<global::MideZo.Modules.Processamentos.VipCommerce.VipCommerceExportaProdutoParcial>();
+            string chave = Convert.ToInt64(Valor("select count(*) from parametro where pr_chave = 'ECOMMERCE_HABILITADO'")) > 0
+                ? "ECOMMERCE_HABILITADO" : "PROD_ECOMMERCE";
+            object antes = Valor($"select pr_valor from parametro where empresa = 9999 and pr_chave = '{chave}'");
+            Parametro(chave, "2");
+            var linha = Executar(id);
+            Assert.False(linha.PossuiErro, linha.MensagemErro);
+
+            Parametro(chave, "1");
+            try
+            {
+                linha = Executar(id);
+                Assert.True(linha.PossuiErro);
+                Assert.Contains(chave, linha.MensagemErro);
+            }
+            finally
+            {
+                // The store's setting goes back as it was (a parameter left at 2 installs the
+                // e-commerce triggers at the next migration).
+                if (antes == null) BaseModel.ExecutaQuery($"delete from parametro where empresa = 9999 and pr_chave = '{chave}'");
+                else Parametro(chave, Convert.ToString(antes));
+            }
         }
     }
 

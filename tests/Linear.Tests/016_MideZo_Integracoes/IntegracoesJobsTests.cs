@@ -38,6 +38,11 @@ namespace Linear.Tests.MideZoIntegracoes
             return Processamento.RecuperarProcessamentos(id).Single();
         }
 
+        /// <summary>The registration is read once per process (Integracao's cached instance): read it again.</summary>
+        private static void RelerCadastro(string campo, global::MideZo.Model.Integracao.IdIntegracao id) =>
+            typeof(global::MideZo.Model.Integracao).GetField(campo, System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Static)
+                .SetValue(null, new global::MideZo.Model.Integracao(id));
+
         /// <summary>The job's own tables are made by the monitor's migration, run at its start.</summary>
         private static void Migrar(string tabela)
         {
@@ -100,9 +105,7 @@ namespace Linear.Tests.MideZoIntegracoes
             {
                 Sql("delete from integracao where id_integracao = 8");
                 Sql($"insert into integracao (dtimplantacao, nome_integracao, filial, id_integracao, base_url, habilitado, username, pwd) values (curdate(), 'SCUDRA', 919, 8, '{scudra.BaseUrl}', 1, 'loja919', 'senha919')");
-                // The registration is read once per process (Integracao's cached instance): read it again.
-                typeof(global::MideZo.Model.Integracao).GetField("integracaoScudra", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Static)
-                    .SetValue(null, new global::MideZo.Model.Integracao(global::MideZo.Model.Integracao.IdIntegracao.SCUDRA));
+                RelerCadastro("integracaoScudra", global::MideZo.Model.Integracao.IdIntegracao.SCUDRA);
                 Sql("delete from scudra_logs where entidade_empresa = 919");
                 Sql("insert into scudra_logs (operacao, entidade_codigo, entidade_empresa, json, entidade) values (1, 919001, 919, '{\"code\":\"919001\",\"name\":\"FEIJAO 1KG\"}', 1)");
                 try
@@ -126,7 +129,7 @@ namespace Linear.Tests.MideZoIntegracoes
         [Fact]
         public void Scanntech_ConsultaReenvio_MarcaAsVendasPedidasParaReenvio()
         {
-            Migrar("scanntech_venda_logs");
+            Migrar("scanntech_fechamentos");
             using (var scanntech = new ServidorIntegracao(caminho =>
                 caminho.EndsWith("/locales/920/solicitudes/movimientos") ? "[{\"fecha\":\"2026-01-10\",\"codigoCaja\":1,\"tipo\":\"MOVIMIENTOS\"}]" : "[]"))
             {
@@ -201,6 +204,146 @@ namespace Linear.Tests.MideZoIntegracoes
                     Sql("delete from login_sgweb");
                 }
             }
+        }
+
+        [Fact]
+        public void Kaizen_Inventario_GeraAContagemNoInventarioComOPrecoDeCustoEFechaALinha()
+        {
+            Sql("replace into parametro (empresa, pr_chave, pr_valor) values (9999, 'KAIZEN_INVENTARIO_TIPO_PRECO', '2')");
+            Sql("replace into parametro (empresa, pr_chave, pr_valor) values (9999, 'INVENTARIO_PRECO_IMPOSTO_RENDA', '1')");
+            Sql("replace into usuario (us_cod, us_nome, us_sigla) values (922, 'CONTADOR 922', 'KZ')");
+            Sql("replace into es1a (es1_codbarra, es1_cod) values ('7890000922001', 922001)");
+            Sql("delete from es1 where es1_cod = 922001");
+            Sql("insert into es1 (es1_cod, es1_empresa, es1_um, es1_prcusto, es1_prcompra, es2_qatu, es1_st, es1_tributacao) values (922001, 922, 'UN', 4.5, 4, 30, '00', 1)");
+            Sql("delete from es7 where es1_cod = 922001");
+            Sql("delete from kaizen_inventario where cod_empresa = 922");
+            Sql("insert into kaizen_inventario (cod_inventario, cod_empresa, data_inventario, codigo_barra, qtde, tipo_inventario, cod_tipo, us_cod, status) values (922, 922, now(), '7890000922001', 28, 1, 5, 922, 0)");
+
+            var linha = Executar<global::MideZo.Modules.Processamentos.IntegracaoKaizen.IntegracaoKaizen>();
+
+            Assert.False(linha.PossuiErro, linha.MensagemErro);
+            long numero;
+            using (var conexao = DBHelper.ConexaoBD())
+            using (var reader = DBHelper.RecuperaReader("select es7_num, es7_qfisico, es1_prunit, es7_total, es7_ciac, es7_codaux from es7 where es1_cod = 922001", conexao))
+            {
+                Assert.True(reader.Read());
+                numero = Convert.ToInt64(reader.GetValue(0));
+                Assert.Equal(28m, reader.GetDecimal(1));
+                Assert.Equal(4.5m, reader.GetDecimal(2));
+                Assert.Equal(126m, reader.GetDecimal(3));
+                Assert.Matches("^KZ[0-9]{6}INC$", reader.GetString(4));
+                Assert.Equal(5, Convert.ToInt32(reader.GetValue(5)));
+            }
+            Assert.Equal(1, Contar($"select count(*) from kaizen_inventario where cod_empresa = 922 and status = 1 and cod_inventario_sg = {numero}"));
+        }
+
+        [Fact]
+        public void I2_ExportarCadastros_EnviaOArquivoDeProdutosDaPastaEApagaOEnviado()
+        {
+            var pasta = System.IO.Path.Combine(System.IO.Path.GetTempPath(), "i2_923_" + Guid.NewGuid().ToString("N"));
+            System.IO.Directory.CreateDirectory(System.IO.Path.Combine(pasta, "ENVIO"));
+            var arquivo = System.IO.Path.Combine(pasta, "ENVIO", "PRODUTOS_923.xml");
+            System.IO.File.WriteAllText(arquivo, "<produtos><produto codigo=\"923001\">LEITE UHT 1L</produto></produtos>");
+            // The e-commerce jobs run only with the store's e-commerce parameter at 2.
+            string chave = Contar("select count(*) from parametro where pr_chave = 'ECOMMERCE_HABILITADO'") > 0 ? "ECOMMERCE_HABILITADO" : "PROD_ECOMMERCE";
+            string antes;
+            using (var conexao = DBHelper.ConexaoBD())
+            using (var reader = DBHelper.RecuperaReader($"select pr_valor from parametro where empresa = 9999 and pr_chave = '{chave}'", conexao))
+                antes = reader.Read() ? Convert.ToString(reader.GetValue(0)) : null;
+            using (var i2 = new ServidorIntegracao(caminho => "{}"))
+            {
+                Sql($"replace into parametro (empresa, pr_chave, pr_valor) values (9999, '{chave}', '2')");
+                Sql("replace into parametro (empresa, pr_chave, pr_valor) values (9999, 'ECOMMERCE_COMPACTAR_ARQUIVO', '0')");
+                // The store sets the folder as a Windows path ending in a backslash.
+                Sql($"replace into parametro (empresa, pr_chave, pr_valor) values (923, 'ECOMMERCE_CAMINHO', '{pasta}\\\\')");
+                Sql("delete from integracao where id_integracao = 6");
+                Sql($"insert into integracao (dtimplantacao, nome_integracao, filial, id_integracao, base_url, habilitado, username, token) values (curdate(), 'I2', 923, 6, '{i2.BaseUrl}', 1, 'loja923', 'tk923')");
+                try
+                {
+                    var linha = Executar<global::MideZo.Modules.Processamentos.I2.ExportarCadastros>();
+
+                    Assert.False(linha.PossuiErro, linha.MensagemErro);
+                    var envio = i2.Recebidas.Single();
+                    Assert.Equal("/linear/produto", envio.Caminho);
+                    Assert.Contains("PRODUTOS_923.xml", envio.Corpo);
+                    Assert.Contains("LEITE UHT 1L", envio.Corpo);
+                    Assert.False(System.IO.File.Exists(arquivo));
+                }
+                finally
+                {
+                    Sql("delete from integracao where id_integracao = 6");
+                    Sql(antes == null ? $"delete from parametro where empresa = 9999 and pr_chave = '{chave}'"
+                                      : $"replace into parametro (empresa, pr_chave, pr_valor) values (9999, '{chave}', '{antes}')");
+                    System.IO.Directory.Delete(pasta, true);
+                }
+            }
+        }
+
+        [Fact]
+        public void LeCupon_EnviaAPromocaoPremiumVigenteComSeusProdutos()
+        {
+            using (var lecupon = new ServidorIntegracao(caminho => "{}"))
+            {
+                Sql("delete from integracao where id_integracao = 1");
+                Sql($"insert into integracao (dtimplantacao, nome_integracao, filial, id_integracao, base_url, habilitado, token) values (curdate(), 'LECUPON', 924, 1, '{lecupon.BaseUrl}', 1, 'dGs5MjQ=')");
+                RelerCadastro("integracaoLecupon", global::MideZo.Model.Integracao.IdIntegracao.LECUPON);
+                Sql("replace into promocao (codigo, empresa, descricao, data_inicio, data_final, tipo, premium) values (924, 924, 'SEMANA DO CAFE', curdate(), date_add(curdate(), interval 3 day), 4, 1)");
+                Sql("delete from promocao_itens where empresa = 924");
+                Sql("insert into promocao_itens (codigo, empresa, es1_cod, valor, desc_premium, es1_prvarejo) values (924, 924, 924001, 18, 15, 20)");
+                Sql("replace into es1p (es1_cod, es1_desc, es1_descetiqueta) values (924001, 'CAFE EXTRA FORTE 500G', 'CAFE EXTRA 500')");
+                try
+                {
+                    var linha = Executar<global::MideZo.Modules.Processamentos.LeCupon.ExportarPromocaoTorteFen>();
+
+                    Assert.False(linha.PossuiErro, linha.MensagemErro);
+                    var envio = lecupon.Recebidas.Single();
+                    Assert.Equal("/united/v1/cupons", envio.Caminho);
+                    Assert.Equal("Basic dGs5MjQ=", envio.Autorizacao);
+                    var promocao = Newtonsoft.Json.Linq.JObject.Parse(envio.Corpo);
+                    Assert.Equal("924", (string)promocao["promotionCode"]);
+                    Assert.Equal(924, (int)promocao["branch"]);
+                    Assert.Equal("CAFE EXTRA FORTE 500G", (string)promocao["products"][0]["description"]);
+                    Assert.Equal(10m, (decimal)promocao["products"][0]["basicDiscount"]);
+                }
+                finally
+                {
+                    Sql("delete from integracao where id_integracao = 1");
+                    Sql("delete from promocao where empresa = 924");
+                }
+            }
+        }
+
+        [Fact]
+        public void AntecipeHoje_BloqueiaOTituloSolicitadoLiberaORejeitadoEMarcaProcessado()
+        {
+            Sql("replace into parametro (empresa, pr_chave, pr_valor) values (9999, 'INTEGRACAO_ANTECIPEHOJE_HABILITADO', '1')");
+            Sql("delete from antecipehoje_status_antecipacao where processado = 0 or filial = 925");
+            Sql("replace into fn2 (fn2_num, fn2_empresa, fn2_controle, fn2_bloqueado_antecipacao) values (925001, 925, 1, 0), (925002, 925, 0, 1)");
+            Sql("insert into antecipehoje_status_antecipacao (numero_titulo, filial, status, processado, data_sincronizacao) values (925001, 925, 'solicitado', 0, now()), (925002, 925, 'REJEITADO', 0, now())");
+
+            var linha = Executar<global::MideZo.Modules.Processamentos.AntecipeHoje.AntecipeHojeProcessarAntecipacao>();
+
+            Assert.False(linha.PossuiErro, linha.MensagemErro);
+            Assert.Equal(1, Contar("select count(*) from fn2 where fn2_num = 925001 and fn2_empresa = 925 and fn2_controle = 0 and fn2_bloqueado_antecipacao = 1"));
+            Assert.Equal(1, Contar("select count(*) from fn2 where fn2_num = 925002 and fn2_empresa = 925 and fn2_controle = 1 and fn2_bloqueado_antecipacao = 0"));
+            Assert.Equal(0, Contar("select count(*) from antecipehoje_status_antecipacao where filial = 925 and (processado = 0 or data_processamento is null)"));
+        }
+
+        [Fact]
+        public void KaizenRecebimento_MarcaANotaDeEntradaComoPendenteDeRecebimentoEFechaARecepcao()
+        {
+            Sql("replace into parametro (empresa, pr_chave, pr_valor) values (9999, 'NFE_ENTRADA_PENDENTE', '1')");
+            Sql("delete from cmd where cmd_empresa = 926");
+            Sql("insert into cmd (cmd_num, cmd_serie, cmd_modelo, cmd_empresa, cg2_cod, cmd_emissao, cmd_pendentereceb) values (926001, '1', '55', 926, 926, '2026-01-10 08:30:00', 9), (926002, '1', '55', 926, 926, '2026-01-10 08:30:00', 9)");
+            Sql("delete from kaizen_recebimento_mercadoria where cod_empresa = 926 or status = 0");
+            Sql("insert into kaizen_recebimento_mercadoria (cod_empresa, nota_numero, nota_serie, nota_modelo, nota_empresa, fornecedor, data_emissao, us_cod, status) values (926, 926001, '1', '55', 926, 926, '2026-01-10 08:30:00', 1, 0)");
+
+            var linha = Executar<global::MideZo.Modules.Processamentos.KaizenRecebimentoMercadoria.IntegracaoKaizen>();
+
+            Assert.False(linha.PossuiErro, linha.MensagemErro);
+            Assert.Equal(1, Contar("select count(*) from cmd where cmd_empresa = 926 and cmd_num = 926001 and cmd_pendentereceb = 1"));
+            Assert.Equal(1, Contar("select count(*) from cmd where cmd_empresa = 926 and cmd_num = 926002 and cmd_pendentereceb = 9"));
+            Assert.Equal(1, Contar("select count(*) from kaizen_recebimento_mercadoria where cod_empresa = 926 and status = 1 and data_processamento is not null"));
         }
 
         [Fact]
