@@ -145,3 +145,9 @@ CREATE TABLE IF NOT EXISTS pedido_recuperado_dados (
   id_pedido_recuperado int NOT NULL DEFAULT 0,
   dados longtext NULL
 );
+
+-- Columns the monitor's scripts 314, 338 and 339 add to WSLinear's voided-number table; the
+-- panel's export and gap tabs read them.
+ALTER TABLE wslinear_fxinut ADD COLUMN IF NOT EXISTS mes_salto varchar(10) NULL DEFAULT NULL;
+ALTER TABLE wslinear_fxinut ADD COLUMN IF NOT EXISTS statusGed int(1) NOT NULL DEFAULT 0;
+ALTER TABLE wslinear_fxinut ADD COLUMN IF NOT EXISTS idGED decimal(16,3) NOT NULL DEFAULT 0;
