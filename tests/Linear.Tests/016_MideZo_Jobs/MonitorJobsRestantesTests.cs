@@ -466,7 +466,7 @@ namespace Linear.Tests.MideZoJobs
             }
         }
 
-        [Fact(Skip = "Passes alone; after other tests in the same run it finds no sent coupon (state left by another test, still to find)")]
+        [Fact]
         public void IDever_ExportaCupons_EnviaOCupomDeHojeComItensEPagamentoEGravaOControle()
         {
             // Job 120: today's receipts of the store (PDV logs of sales, SAT and payments) go to
@@ -488,6 +488,10 @@ namespace Linear.Tests.MideZoJobs
                 Sql("insert into es1 (es1_cod, es1_empresa, es1_um, es1_ativo) values (941001, 941, 'UN', 1)");
                 Sql("create table if not exists idever_controle_cuponsdiario (filial int not null primary key, data_ultima_exportacao datetime, possui_erro smallint not null default 0, json_envio mediumtext, json_resposta mediumtext)");
                 Sql("delete from idever_controle_cuponsdiario where filial = 941");
+                // The mapper is built once per process (ZenriVan.Setup), bound to the container that
+                // first asked for it (another test's API host may be gone by now): build it again for
+                // the monitor's container.
+                typeof(ZenriVan.Setup).GetProperty("_mapper", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Static).SetValue(null, null);
                 string enviados = $"idever{hoje:MMyy}_cupons_enviados";
                 if (BaseModel.TabelaExiste(enviados)) Sql($"delete from {enviados} where loja = 941");
                 try
