@@ -517,6 +517,32 @@ namespace Linear.Tests.MideZoJobs
         }
 
         [Fact]
+        public void Demander_AtualizaVendedores_GravaOsVendedoresDaFilialDoCnpjDevolvido()
+        {
+            // Job 78 asks the Demander host (DEMANDER_HOST points it here) for the salesman count of
+            // the monitor's CNPJ and keeps each answer under the branch of the CNPJ returned.
+            using (var api = new ServidorIntegracao(c => "[{\"company_id\":\"94300000000191\",\"salesman_count\":7}]"))
+            {
+                Sql("replace into empresa (emp_codigo, emp_razao, emp_fantasia, emp_cgc) values ('943', 'LOJA 943', 'LOJA 943', '94300000000191')");
+                Sql("delete from control_sallesman where id_branch = 943");
+                Environment.SetEnvironmentVariable("DEMANDER_HOST", new Uri(api.BaseUrl).Authority);
+                try
+                {
+                    var linha = Executar<global::MideZo.Modules.Processamentos.Demander.AtualizaVendedores>();
+                    Assert.False(linha.PossuiErro, linha.MensagemErro);
+                    Assert.Contains(api.Recebidas, r => r.Metodo == "GET" && r.Caminho.StartsWith("/api/v1/customer_salesman_count/"));
+                    Assert.Equal(7, Convert.ToInt32(Valor("select count_sallesman from control_sallesman where id_branch = 943")));
+                }
+                finally
+                {
+                    Environment.SetEnvironmentVariable("DEMANDER_HOST", null);
+                    Sql("delete from control_sallesman where id_branch = 943");
+                    Sql("delete from empresa where emp_codigo = '943'");
+                }
+            }
+        }
+
+        [Fact]
         public void MercaFacil_ExportaOperadores_EnviaOsOperadoresDaLojaComTokenEGravaOControle()
         {
             using (var api = new ServidorIntegracao(c => "{\"success\":true}"))

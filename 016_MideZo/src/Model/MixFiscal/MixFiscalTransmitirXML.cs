@@ -408,7 +408,7 @@ namespace MideZo.Model.MixFiscal
                 var xmlJson = JsonConvert.SerializeObject(xmlEnvio);
                 StringContent content = new StringContent(xmlJson, Encoding.UTF8, "application/json");
 
-                String url = "http://integracao.mixfiscal.com.br/v1/coletor/xml";
+                String url = $"http://{Environment.GetEnvironmentVariable("MIXFISCAL_HOST") ?? "integracao.mixfiscal.com.br"}/v1/coletor/xml";
 
                 HttpClient httpClient = new HttpClient();
                 var response = httpClient.PostAsync(url, content).Result;

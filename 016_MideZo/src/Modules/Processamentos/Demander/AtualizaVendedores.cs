@@ -67,7 +67,7 @@ namespace MideZo.Modules.Processamentos.Demander
                 // The request is keyed by the CNPJ from DBHelper.RecuperaCnpj, and the JSON array
                 // is deserialized into a list before saving. A body of "null" passes null to
                 // Gravar. HTTP and parse errors propagate to the caller.
-                LicencaDemander.Gravar(JsonConvert.DeserializeObject<List<LicencaDemander>>(HttpRequest.Get($"http://vendas.example/api/v1/customer_salesman_count/{LinearMonitorCommons.DB.DBHelper.RecuperaCnpj()}")));
+                LicencaDemander.Gravar(JsonConvert.DeserializeObject<List<LicencaDemander>>(HttpRequest.Get($"http://{System.Environment.GetEnvironmentVariable("DEMANDER_HOST") ?? "vendas.example"}/api/v1/customer_salesman_count/{LinearMonitorCommons.DB.DBHelper.RecuperaCnpj()}")));
                
                 return true;
             }
