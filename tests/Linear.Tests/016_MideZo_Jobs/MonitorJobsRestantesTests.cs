@@ -434,6 +434,45 @@ namespace Linear.Tests.MideZoJobs
         }
 
         [Fact]
+        public void WSLinear_ProtocolosGED_GravaODocumentoDoProtocoloEntregueNaNotaDoMes()
+        {
+            // Job 87 runs the API's GED step in-process: for each store with RENNETRA on, a token
+            // from the GED, then each note of the month waiting on its protocol (StatusGED 1) is
+            // asked for; status 5 marks it delivered (2) under the document id returned.
+            using (var ged = new ServidorIntegracao(c => c.EndsWith("token-api")
+                ? "{\"content\":{\"token\":\"tk945\",\"validoAte\":\"2099-01-01T00:00:00\"}}"
+                : "{\"content\":{\"status\":5,\"documentoId\":945777}}"))
+            {
+                bool semConfiguracao = Valor("select id from cydero_configuracoes limit 1") == null;
+                var habilitado = semConfiguracao ? null : Valor("select habilitado from cydero_configuracoes limit 1");
+                if (semConfiguracao) Sql("insert into cydero_configuracoes (base_url, habilitado) values ('http://127.0.0.1:1/', 1)");
+                else Sql("update cydero_configuracoes set habilitado = 1");
+                Sql("delete from integracao where filial = 945");
+                Sql($"insert into integracao (dtimplantacao, nome_integracao, filial, base_url, habilitado, username, pwd) values (curdate(), 'RENNETRA', 945, '{ged.BaseUrl}', 1, 'ged945', 'senha945')");
+                // The GED reads every text column of its registration: none may be null.
+                Sql("update integracao set token = '', observacao = '', alias = '', cnpjMatriz = '', client_id = '', client_secret = '' where filial = 945");
+                string tabela = new EvneNex.Entities.Vendas.wsLinear_arqs().CriarTabelaWsLinear(DateTime.Now);
+                Sql($"delete from {tabela} where loja = 945");
+                Sql($"insert into {tabela} (loja, chavenfe, StatusGED, idged) values (945, '35261294500000000191650010000009451000009450', 1, 9451)");
+                try
+                {
+                    var linha = Executar<global::MideZo.Modules.Processamentos.WSLinear.ProcessarProtocolosGED>();
+                    Assert.False(linha.PossuiErro, linha.MensagemErro);
+                    Assert.Contains(ged.Recebidas, r => r.Caminho.EndsWith("/protocolos-entregas/9451") && r.Autorizacao == "tk945");
+                    Assert.Equal(2, Convert.ToInt32(Valor($"select StatusGED from {tabela} where loja = 945")));
+                    Assert.Equal(945777L, Convert.ToInt64(Valor($"select idged from {tabela} where loja = 945")));
+                }
+                finally
+                {
+                    if (semConfiguracao) Sql("delete from cydero_configuracoes");
+                    else Sql($"update cydero_configuracoes set habilitado = {Convert.ToInt32(habilitado)}");
+                    Sql("delete from integracao where filial = 945");
+                    Sql($"delete from {tabela} where loja = 945");
+                }
+            }
+        }
+
+        [Fact]
         public void CresceVendas_ExportaVendasTotal_EnviaOTotalDeOntemEGravaOControle()
         {
             var ontem = DateTime.Today.AddDays(-1);
