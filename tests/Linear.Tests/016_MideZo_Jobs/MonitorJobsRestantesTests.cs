@@ -66,6 +66,19 @@ namespace Linear.Tests.MideZoJobs
             padrao.Remove("TodasComMovimentoEstoque", null);
         }
 
+        /// <summary>
+        /// The month's TEF log (shared by every store) with the columns the PDV gives it; a copy
+        /// made earlier with fewer columns gets the missing ones.
+        /// </summary>
+        private static string LogTefDoMes()
+        {
+            const string colunas = "status smallint(1) not null default 0, caixa varchar(3) not null default '', cupom varchar(6) not null default '', empresa smallint(3) not null default 1, emissao date, hora time null default null, nsu varchar(40) not null default '', nsusitef varchar(15) not null default '', valor decimal(16,3) not null default 0, parcelas smallint(2) not null default '1', bin varchar(6) not null default '', tipo smallint(1) not null default 0, mode smallint(4) not null default 0, modedesc varchar(100) not null default '', bandeira int(5) not null default 0, instituicao varchar(100) not null default '', autorizadora int(5) not null default 0, operador int(6) not null default 0, cupom_tef varchar(6) not null default '', dtcancel date null default null, origem smallint(1) not null default 0, carteira smallint(3) not null default 0, dttransacao date null default null, autorizacao varchar(100) null default '', cod_estabelecimento varchar(50) null default '', num_cartao_fatura varchar(20) not null default 0, num_fatura varchar(6) not null default 0, cg1_cod int(10) not null default 0, cpf_cod varchar(14) not null default 0, ultimos_digitos_cartao varchar(4) not null default ''";
+            string tef = $"logtef{DateTime.Today:yyMM}";
+            Sql($"create table if not exists {tef} ({colunas}, seq int(11) not null auto_increment, primary key (caixa, empresa, emissao, nsu, carteira), unique index seq (seq))");
+            Sql($"alter table {tef} " + string.Join(", ", colunas.Split(new[] { ", " }, StringSplitOptions.None).Select(c => "add column if not exists " + c)));
+            return tef;
+        }
+
         [Fact]
         public void Fechamento_MargemESugestao_GravamOsValoresDoLinearUtilNoProduto()
         {
@@ -370,6 +383,42 @@ namespace Linear.Tests.MideZoJobs
         }
 
         [Fact]
+        public void SmartTefConsultaRecebimentos_GravaOPagamentoDaCobrancaPagaEFechaAVenda()
+        {
+            // Job 133: each sale already sent (status 1) is asked for by register + receipt; a
+            // paid charge (21) has its payments written and the sale closes (2).
+            string pagamentos = "[{\\\"NameBase\\\":\\\"Dinheiro\\\",\\\"TEFNSUHost\\\":\\\"NSU946\\\",\\\"TEFDataHora\\\":\\\"" + DateTime.Today.ToString("yyyy-MM-dd") + "T10:00:00\\\",\\\"TEFAutorizacao\\\":\\\"AUT946\\\",\\\"PaidAmount\\\":\\\"25.50\\\"}]";
+            using (var api = new ServidorIntegracao(c => c.EndsWith("auth/token") ? "{\"jwt\":\"tk946\"}"
+                : "{\"ResponseCode\":\"200\",\"Data\":{\"ComandaStatus\":\"21\",\"Pagamentos\":\"" + pagamentos + "\"}}"))
+            {
+                Sql("delete from integracao where filial = 946");
+                Sql($"insert into integracao (dtimplantacao, nome_integracao, filial, id_integracao, base_url, habilitado, username, pwd, token) values (curdate(), 'SMARTTEF', 946, 20, '{api.BaseUrl.TrimEnd('/')}', 1, 'pos946', 'senha946', 'chave946')");
+                Sql("delete from smarttef_auth where filial = 946");
+                Sql("delete from smarttef_vendas where filial = 946");
+                Sql("insert into smarttef_vendas (cupom, data, caixa, filial, valor, status, operador) values ('946', curdate(), '8', 946, 25.5, 1, '5')");
+                LogTefDoMes();
+                var id = Convert.ToInt32(Valor("select id from smarttef_vendas where filial = 946"));
+                try
+                {
+                    var linha = Executar<global::MideZo.Modules.Processamentos.POSControle.SmartTefConsultaRecebimentos>();
+                    Assert.False(linha.PossuiErro, linha.MensagemErro);
+
+                    var consulta = api.Recebidas.Single(r => r.Caminho.EndsWith("/v3/smart-tef/get-status"));
+                    Assert.Contains("8946", consulta.Corpo);
+                    Assert.Equal(25.5m, Convert.ToDecimal(Valor($"select valor from smarttef_vendas_pagamentos where id = {id} and teftipo = 'DINHEIRO'")));
+                    Assert.Equal(2, Convert.ToInt32(Valor("select status from smarttef_vendas where filial = 946")));
+                }
+                finally
+                {
+                    Sql("delete from integracao where filial = 946");
+                    Sql("delete from smarttef_auth where filial = 946");
+                    Sql("delete from smarttef_vendas where filial = 946");
+                    Sql($"delete from smarttef_vendas_pagamentos where id = {id}");
+                }
+            }
+        }
+
+        [Fact]
         public void ValidacaoNCM_ListaOProdutoComNCMForaDaTabelaDaReceita()
         {
             // Job 131 runs the API's NCM check in-process: a product whose NCM is not in the
@@ -511,7 +560,7 @@ namespace Linear.Tests.MideZoJobs
             // Job 120: today's receipts of the store (PDV logs of sales, SAT and payments) go to
             // iDever's "cupons" route with the app credentials, and the control moves past them.
             var hoje = DateTime.Today;
-            string venda = $"log941venda{hoje:MMyy}", cfe = $"log941cfe{hoje:yyMM}", fin = $"log941fin{hoje:yyMM}", tef = $"logtef{hoje:yyMM}";
+            string venda = $"log941venda{hoje:MMyy}", cfe = $"log941cfe{hoje:yyMM}", fin = $"log941fin{hoje:yyMM}";
             using (var api = new ServidorIntegracao(c => "{\"statusCode\":200,\"message\":\"OK\",\"data\":[{}]}"))
             {
                 Integracao("IDEVER", 16, 941, api.BaseUrl, "1");
@@ -521,7 +570,7 @@ namespace Linear.Tests.MideZoJobs
                 Sql($"create table {cfe} (rv varchar(10), caixa varchar(3), num_cfe int, serie varchar(10), cod_mod varchar(3), chv_cfe varchar(60), nr_sat varchar(20), dt_doc date)");
                 Sql($"create table {fin} (caixa varchar(3), cupom varchar(6), valorliq decimal(10,2), codigo varchar(3), t_tef varchar(10), data date)");
                 Sql($"insert into {fin} values ('3', '55', 19.80, '1', '', curdate())");
-                Sql($"create table if not exists {tef} (empresa int, cupom varchar(6), caixa varchar(3), status int, mode int, instituicao varchar(20), autorizadora int, bandeira int, valor decimal(10,2), parcelas int, bin varchar(10))");
+                LogTefDoMes();
                 Sql("replace into es1p (es1_cod, es1_desc) values (941001, 'CAFE 941')");
                 Sql("delete from es1 where es1_cod = 941001");
                 Sql("insert into es1 (es1_cod, es1_empresa, es1_um, es1_ativo) values (941001, 941, 'UN', 1)");
