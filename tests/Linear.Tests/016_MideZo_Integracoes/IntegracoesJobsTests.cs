@@ -69,9 +69,9 @@ namespace Linear.Tests.MideZoIntegracoes
                 Sql("delete from integracao where id_integracao = 5");
                 Sql($"insert into integracao (dtimplantacao, nome_integracao, filial, id_integracao, base_url, habilitado, client_id, client_secret) values (curdate(), 'SITEMERCADO', 917, 5, '{api.BaseUrl}', 1, 'cli-917', 'seg-917')");
                 Sql("replace into empresa (emp_codigo, emp_razao, emp_fantasia, emp_cgc) values (917, 'LOJA 917', 'LOJA 917', '91700000000191')");
-                Sql("replace into st_familia values (917, 'MERCEARIA')");
-                Sql("replace into st_departamento values (917, 'MATINAIS')");
-                Sql("replace into st_secao values (917, 'CAFES')");
+                Sql("replace into st_familia (tab_cod, tab_desc) values (917, 'MERCEARIA')");
+                Sql("replace into st_departamento (tab_cod, tab_desc) values (917, 'MATINAIS')");
+                Sql("replace into st_secao (tab_cod, tab_desc) values (917, 'CAFES')");
                 Sql("replace into es1p (es1_cod, es1_desc, es1_codbarra, es1_familia, es1_departamento, es1_secao) values (917001, 'CAFE TORRADO 500G', '7891000917001', 917, 917, 917)");
                 Sql("delete from es1 where es1_cod = 917001");
                 Sql("insert into es1 (es1_cod, es1_empresa, es1_um, es1_prvarejo, es2_qatu, es1_ativo, es1_lojavirtual) values (917001, 917, 'UN', 19.90, 12, 1, 1)");

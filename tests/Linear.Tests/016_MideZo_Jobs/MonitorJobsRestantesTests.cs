@@ -113,6 +113,44 @@ namespace Linear.Tests.MideZoJobs
         }
 
         [Fact]
+        public void FechamentoEstoqueProduto_GravaEstoqueIdealECriticoMinimoMaximoPelaSecao()
+        {
+            // Closing 41: the LinearUtil server gives each product of a store with stock movement
+            // its daily turnover; then every active product with turnover and turnover days gets
+            // its ideal stock (days x turnover) and its critical, minimum and maximum stock as its
+            // section's share of it.
+            string mov = $"mov947estoque{DateTime.Now:MMyy}";
+            var restaurar = Parametro("MONITOR_FECHAMENTO_DIARIO", "1");
+            Sql("replace into empresa (emp_codigo, emp_razao, emp_fantasia) values ('947', 'LOJA 947', 'LOJA 947')");
+            Sql($"create table if not exists {mov} (id int)");
+            EsquecerEmpresasComMovimento();
+            Sql("replace into st_secao (tab_cod, tab_desc, estoque_critico, estoque_minimo, estoque_maximo) values (947, 'SECAO 947', 20, 50, 150)");
+            Sql("replace into es1p (es1_cod, es1_desc, es1_secao) values (947001, 'PRODUTO 947', 947), (947002, 'PRODUTO 948', 947)");
+            Sql("delete from es1 where es1_cod in (947001, 947002)");
+            Sql("insert into es1 (es1_cod, es1_empresa, es1_ativo, es1_giro, es1_diasgiro) values (947001, 947, 1, 4, 10), (947002, 948, 1, 2, 15)");
+            try
+            {
+                var linha = Executar<global::MideZo.Modules.Processamentos.Fechamento.ProcessaEstoqueProduto>();
+                Assert.False(linha.PossuiErro, linha.MensagemErro);
+                // Store 948 has no movement table: its turnover stays and drives the stock levels.
+                Assert.Equal(30m, Convert.ToDecimal(Valor("select es1_es from es1 where es1_cod = 947002 and es1_empresa = 948")));
+                Assert.Equal(6m, Convert.ToDecimal(Valor("select es1_estcritico from es1 where es1_cod = 947002 and es1_empresa = 948")));
+                Assert.Equal(15m, Convert.ToDecimal(Valor("select es1_estminimo from es1 where es1_cod = 947002 and es1_empresa = 948")));
+                Assert.Equal(45m, Convert.ToDecimal(Valor("select es1_estmaximo from es1 where es1_cod = 947002 and es1_empresa = 948")));
+            }
+            finally
+            {
+                restaurar();
+                Sql("delete from es1 where es1_cod in (947001, 947002)");
+                Sql("delete from es1p where es1_cod in (947001, 947002)");
+                Sql("delete from st_secao where tab_cod = 947");
+                Sql($"drop table if exists {mov}");
+                Sql("delete from empresa where emp_codigo = '947'");
+                EsquecerEmpresasComMovimento();
+            }
+        }
+
+        [Fact]
         public void FechamentoEstoqueAbc_GravaMinimoEMaximoPeloGiroEOsDiasDaClasse()
         {
             // Closing 36: for each store with stock movement, minimum and maximum stock are the
