@@ -669,6 +669,64 @@ namespace Linear.Tests.MideZoJobs
         }
 
         [Fact]
+        public void MixFiscal_EnviaOXmlDaNotaDeOntemEGravaOEnvioDoDia()
+        {
+            // Job 121: for each store group with INTEGRACAO_FISCAL = 2, each day since the last
+            // send up to yesterday: the store's transmitted invoices of the week have their XML
+            // (gzip) posted to MixFiscal (MIXFISCAL_HOST points it here), each key is kept as
+            // sent, and the day is recorded.
+            var ontem = DateTime.Today.AddDays(-1);
+            string chave = "35261294900000000191550010009490011009490015";
+            string xml = "<NFe><infNFe Id=\"NFe" + chave + "\"><emit>LOJA 949</emit></infNFe></NFe>";
+            string gzip;
+            using (var saida = new System.IO.MemoryStream())
+            {
+                using (var zip = new System.IO.Compression.GZipStream(saida, System.IO.Compression.CompressionMode.Compress))
+                {
+                    var bytes = System.Text.Encoding.UTF8.GetBytes(xml);
+                    zip.Write(bytes, 0, bytes.Length);
+                }
+                gzip = Convert.ToBase64String(saida.ToArray());
+            }
+            using (var api = new ServidorIntegracao(c => "{}"))
+            {
+                Sql("insert into integracaomixfiscal (dias, envioxml) values (60, 1)");
+                var integracao = Convert.ToInt64(Valor("select max(id) from integracaomixfiscal"));
+                Sql("replace into empresa (emp_codigo, emp_razao, emp_fantasia, emp_perfilfigura) values ('949', 'LOJA 949', 'LOJA 949', 949)");
+                Sql("replace into parametro (empresa, pr_chave, pr_valor) values (949, 'INTEGRACAO_FISCAL', '2')");
+                Sql("delete from fa7 where fa7_empresa = 949");
+                Sql($"insert into fa7 (fa7_num, fa7_serie, fa7_modelo, fa7_empresa, fa7_emis, fa7_status, nfe_transmitida, nfe_chave) values (949001, '1', '55', 949, '{ontem:yyyy-MM-dd}', 'A', 1, '{chave}')");
+                Sql("delete from nfelog where fa7_empresa = 949");
+                Sql($"insert into nfelog (fa7_num, fa7_serie, fa7_modelo, fa7_empresa, fa7_emis, arquivoxml) values (949001, '1', '55', 949, '{ontem:yyyy-MM-dd}', '{gzip}')");
+                Sql($"delete from mxf_envio_xml_nfe where chavenfe = '{chave}'");
+                Sql("delete from mxf_envio_xml where es1_empresa = 949");
+                Environment.SetEnvironmentVariable("MIXFISCAL_HOST", new Uri(api.BaseUrl).Authority);
+                try
+                {
+                    var linha = Executar<global::MideZo.Modules.Processamentos.MixFiscal.MixFiscalEnvioXML>();
+                    Assert.False(linha.PossuiErro, linha.MensagemErro);
+
+                    var envio = api.Recebidas.Single(r => r.Caminho == "/v1/coletor/xml");
+                    Assert.Equal("POST", envio.Metodo);
+                    Assert.Contains("LOJA 949", envio.Corpo);
+                    Assert.NotNull(Valor($"select dataenvio from mxf_envio_xml_nfe where chavenfe = '{chave}'"));
+                    Assert.Equal(ontem, Convert.ToDateTime(Valor("select max(data) from mxf_envio_xml where es1_empresa = 949")));
+                }
+                finally
+                {
+                    Environment.SetEnvironmentVariable("MIXFISCAL_HOST", null);
+                    Sql($"delete from integracaomixfiscal where id = {integracao}");
+                    Sql("delete from parametro where empresa = 949 and pr_chave = 'INTEGRACAO_FISCAL'");
+                    Sql("delete from fa7 where fa7_empresa = 949");
+                    Sql("delete from nfelog where fa7_empresa = 949");
+                    Sql($"delete from mxf_envio_xml_nfe where chavenfe = '{chave}'");
+                    Sql("delete from mxf_envio_xml where es1_empresa = 949");
+                    Sql("delete from empresa where emp_codigo = '949'");
+                }
+            }
+        }
+
+        [Fact]
         public void MercaFacil_ExportaOperadores_EnviaOsOperadoresDaLojaComTokenEGravaOControle()
         {
             using (var api = new ServidorIntegracao(c => "{\"success\":true}"))
