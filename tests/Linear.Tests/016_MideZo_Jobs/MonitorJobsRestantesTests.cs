@@ -668,6 +668,46 @@ namespace Linear.Tests.MideZoJobs
             }
         }
 
+        [Fact(Skip = "Passes on a database without foreign sales logs; the NAPP routine reads every store's log of the last three months, and 014's PainelScanntechVendasErroTests leaves log914venda1126 without the PDV's columns (es1_prcompra...)")]
+        public void Napp_ApuraAVendaDoCupomDoLogDoPdvNoResumoDaNapp()
+        {
+            // Job 72 calls the NAPP routine: the SmartMob summaries are rebuilt from every store's
+            // PDV logs of the last three months (sales, payments), and the NAPP summary gives one
+            // line per receipt (register-receipt) with its net total and time.
+            // The routines come from the monitor's start (CriarTriggers); here only the NAPP ones
+            // are made, without the tables' triggers, which the other tests' rows would fire.
+            if (!global::MideZo.Util.ExisteProcedure("sm_Proc_Executa_Rotinas_Napp"))
+            {
+                global::MideZo.MysqlTriggers.CriarProcedureSmartMobAtuaResVendaFinalizadoras();
+                global::MideZo.MysqlTriggers.CriarProcedureSmartMobAtuaResVendaProdutos(1);
+                global::MideZo.MysqlTriggers.CriarProcedureSmartMobAtuaResVendaProdutos(2);
+                global::MideZo.MysqlTriggers.CriarProcedureSmartMobExecutaRotinas();
+                global::MideZo.MysqlTriggers.CriarProcedureNappExecutaRotinas();
+            }
+            var hoje = DateTime.Today;
+            string venda = $"log950venda{hoje:MMyy}", fin = $"log950fin{hoje:yyMM}";
+            Sql($"drop table if exists {venda}");
+            Sql($"drop table if exists {fin}");
+            Sql($"create table {venda} (cupom varchar(6), loja varchar(3), caixa varchar(3), data date, hora time, item int, codprod bigint, codbusca varchar(14), quant decimal(12,3), total decimal(12,2), desconto decimal(12,2), prunit decimal(12,2), es1_prcompra decimal(12,3), es1_prcusto decimal(12,3), cmv decimal(12,3), margem decimal(12,3), tributo varchar(3), promo int, es1_piscofins smallint, tipo int, reproccanc int default 0)");
+            Sql($"insert into {venda} (cupom, loja, caixa, data, hora, item, codprod, codbusca, quant, total, desconto, prunit, es1_prcompra, es1_prcusto, cmv, margem, tributo, promo, es1_piscofins, tipo) values ('950', '950', '2', curdate(), '10:15:00', 1, 950001, '7891000950001', 3, 30, 2, 10, 6, 6.5, 6.5, 30, 'T18', 0, 1, 1)");
+            Sql($"create table {fin} (caixa varchar(3), cupom varchar(6), data date, hora time, codigo varchar(2), descricao varchar(20), valor decimal(12,2), valorliq decimal(12,2), operador int, tipo int)");
+            Sql($"insert into {fin} values ('2', '950', curdate(), '10:15:00', '1', 'DINHEIRO', 28, 28, 7, 3)");
+            try
+            {
+                var linha = Executar<global::MideZo.Modules.Processamentos.NAPP.ProcessaVendas>();
+                Assert.False(linha.PossuiErro, linha.MensagemErro);
+                Assert.Equal(28m, Convert.ToDecimal(Valor("select total_venda from sm_view_vendasnapp where empresa = 950 and id_venda = '2-000000950'")));
+                Assert.Equal(hoje.AddHours(10).AddMinutes(15), Convert.ToDateTime(Valor("select data from napp_resumo_vendas where empresa = 950 and id_venda = '2-000000950'")));
+            }
+            finally
+            {
+                Sql($"drop table if exists {venda}");
+                Sql($"drop table if exists {fin}");
+                foreach (var t in new[] { "sm_resumo_vendas_produtos", "sm_resumo_vendas_produtos_cancelados", "sm_resumo_vendas_finalizadoras" })
+                    if (BaseModel.TabelaExiste(t)) Sql($"delete from {t} where empresa = 950");
+            }
+        }
+
         [Fact]
         public void MixFiscal_EnviaOXmlDaNotaDeOntemEGravaOEnvioDoDia()
         {
