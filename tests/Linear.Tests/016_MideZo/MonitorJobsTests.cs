@@ -5,6 +5,7 @@ using LinearMonitorCommons.Model;
 using MideZo.Core;
 using MideZo.Core.Model;
 using Xunit;
+using static Linear.Tests.MideZo.MonitorTestes;
 
 namespace Linear.Tests.MideZo
 {
@@ -18,25 +19,11 @@ namespace Linear.Tests.MideZo
     {
         public MonitorJobsTests()
         {
-            Assert.True(DBHelper.CarregaConfiguracoes());
-            new FabricaGrupos().Construir();
-            new FabricaProcessamento().Construir();
+            Iniciar();
         }
-
-        private static Processamento Linha(int id) => Processamento.RecuperarProcessamentos(id).Single();
 
         private static void Parametro(string chave, string valor) =>
             BaseModel.ExecutaQuery($"replace into parametro (empresa, pr_chave, pr_valor) values (9999, '{chave}', '{valor}')");
-
-        /// <summary>Runs the row as the dispatcher's ExecutarPrimario does and reads it back.</summary>
-        private static Processamento Executar(int id)
-        {
-            var processamento = Linha(id);
-            var job = FabricaProcessamento.TentarInstanciar(processamento.ReferenciaClasse);
-            processamento.SetarEmExecucao();
-            job.Executar(processamento);
-            return Linha(id);
-        }
 
         [Fact]
         public void Migracao_RodaTodosOsScriptsNoMariaDB()
@@ -101,13 +88,6 @@ namespace Linear.Tests.MideZo
                 Assert.Contains("CTRL_CARTOES_PROCESSADORAVAN", transacoes.MensagemErro);
             }
             finally { Parametro("CTRL_CARTOES_PROCESSADORAVAN", "4"); }
-        }
-
-        private static object Valor(string sql)
-        {
-            using (var conexao = DBHelper.ConexaoBD())
-            using (var reader = DBHelper.RecuperaReader(sql, conexao))
-                return reader.Read() ? reader.GetValue(0) : null;
         }
 
         [Fact]

@@ -5,6 +5,7 @@ using LinearMonitorCommons.Model;
 using MideZo.Core;
 using MideZo.Core.Model;
 using Xunit;
+using static Linear.Tests.MideZo.MonitorTestes;
 
 namespace Linear.Tests.MideZoGrupos
 {
@@ -18,31 +19,7 @@ namespace Linear.Tests.MideZoGrupos
     {
         public GruposJobsTests()
         {
-            Assert.True(DBHelper.CarregaConfiguracoes());
-            // The jobs' assembly is loaded before discovery, as the monitor's start does.
-            Assert.NotNull(typeof(global::MideZo.Modules.Processamentos.IntegracaoKaizen.KaizenTransfPerda).Assembly);
-            new FabricaGrupos().Construir();
-            new FabricaProcessamento().Construir();
-        }
-
-        private static void Sql(string sql) => BaseModel.ExecutaQuery(sql);
-
-        private static Processamento Executar<T>() where T : global::MideZo.Core.Modules.Processamentos.BaseProcessamento, new()
-        {
-            int id = new T().Id();
-            var processamento = Processamento.RecuperarProcessamentos(id).Single();
-            var job = FabricaProcessamento.TentarInstanciar(processamento.ReferenciaClasse);
-            Assert.IsType<T>(job);
-            processamento.SetarEmExecucao();
-            job.Executar(processamento);
-            return Processamento.RecuperarProcessamentos(id).Single();
-        }
-
-        private static object Ler(string sql)
-        {
-            using (var conexao = DBHelper.ConexaoBD())
-            using (var reader = DBHelper.RecuperaReader(sql, conexao))
-                return reader.Read() ? reader.GetValue(0) : null;
+            Iniciar();
         }
 
         [Fact]
@@ -66,21 +43,21 @@ namespace Linear.Tests.MideZoGrupos
             {
                 var linha = Executar<global::MideZo.Modules.Processamentos.IntegracaoKaizen.KaizenTransfPerda>();
                 Assert.False(linha.PossuiErro, linha.MensagemErro);
-                var transf = Convert.ToInt32(Ler("select cod_transfprod from kaizen_transferencia_perda where codigo = 931001 and status = 1"));
-                Assert.Equal(10m, Convert.ToDecimal(Ler($"select total from transfprod where codigo = {transf} and codempresa = 931")));
-                Assert.Equal(4m, Convert.ToDecimal(Ler($"select qtde from itemtransf where codtransf = {transf} and codprod = 931001")));
+                var transf = Convert.ToInt32(Valor("select cod_transfprod from kaizen_transferencia_perda where codigo = 931001 and status = 1"));
+                Assert.Equal(10m, Convert.ToDecimal(Valor($"select total from transfprod where codigo = {transf} and codempresa = 931")));
+                Assert.Equal(4m, Convert.ToDecimal(Valor($"select qtde from itemtransf where codtransf = {transf} and codprod = 931001")));
 
                 linha = Executar<global::MideZo.Modules.Processamentos.IntegracaoKaizen.KaizenDiferencaExpedicao>();
                 Assert.False(linha.PossuiErro, linha.MensagemErro);
                 // The two rows of the same barcode make one item of 5, priced at 2.50.
-                var perda = Convert.ToInt32(Ler("select max(cod_transfprod) from kaizen_diferenca_expedicao where expedicao_numero = 93102 and expedicao_empresa = 931 and status = 1 having count(*) = 2"));
-                Assert.Equal(12.5m, Convert.ToDecimal(Ler($"select total from transfprod where codigo = {perda}")));
-                Assert.Equal(5m, Convert.ToDecimal(Ler($"select qtde from itemtransf where codtransf = {perda} and codprod = 931001")));
-                Assert.Equal(6m, Convert.ToDecimal(Ler("select pv2_quant from pv2 where pv1_cod = 931931 and pv1_empresa = 931")));
-                Assert.Equal(15m, Convert.ToDecimal(Ler("select pv1_total from pv1 where pv1_cod = 931931 and pv1_empresa = 931")));
-                var resto = Convert.ToInt32(Ler("select cod_pedido_residual from kaizen_diferenca_expedicao where codigo = 931003 and status = 1"));
-                Assert.Equal(4m, Convert.ToDecimal(Ler($"select pv2_quant from pv2 where pv1_cod = {resto} and pv1_empresa = 931 and es1_cod = 931001")));
-                Assert.Equal(10m, Convert.ToDecimal(Ler($"select pv1_valor from pv1_cond where pv1_cod = {resto} and pv1_empresa = 931")));
+                var perda = Convert.ToInt32(Valor("select max(cod_transfprod) from kaizen_diferenca_expedicao where expedicao_numero = 93102 and expedicao_empresa = 931 and status = 1 having count(*) = 2"));
+                Assert.Equal(12.5m, Convert.ToDecimal(Valor($"select total from transfprod where codigo = {perda}")));
+                Assert.Equal(5m, Convert.ToDecimal(Valor($"select qtde from itemtransf where codtransf = {perda} and codprod = 931001")));
+                Assert.Equal(6m, Convert.ToDecimal(Valor("select pv2_quant from pv2 where pv1_cod = 931931 and pv1_empresa = 931")));
+                Assert.Equal(15m, Convert.ToDecimal(Valor("select pv1_total from pv1 where pv1_cod = 931931 and pv1_empresa = 931")));
+                var resto = Convert.ToInt32(Valor("select cod_pedido_residual from kaizen_diferenca_expedicao where codigo = 931003 and status = 1"));
+                Assert.Equal(4m, Convert.ToDecimal(Valor($"select pv2_quant from pv2 where pv1_cod = {resto} and pv1_empresa = 931 and es1_cod = 931001")));
+                Assert.Equal(10m, Convert.ToDecimal(Valor($"select pv1_valor from pv1_cond where pv1_cod = {resto} and pv1_empresa = 931")));
             }
             finally
             {
@@ -105,8 +82,8 @@ namespace Linear.Tests.MideZoGrupos
                 Sql($"insert into integracao (dtimplantacao, nome_integracao, filial, id_integracao, base_url, habilitado, username, pwd, observacao) values (curdate(), 'VipCommerceApi', 932, 9, '{vip.BaseUrl}', 1, 'usr932', 'pwd932', 'dom-932')");
                 Sql("replace into empresa (emp_codigo, emp_razao, emp_fantasia) values (932, 'LOJA 932', 'LOJA 932')");
                 // The e-commerce jobs run only with the store's e-commerce parameter at 2.
-                string chave = Ler("select pr_chave from parametro where pr_chave = 'ECOMMERCE_HABILITADO' limit 1") != null ? "ECOMMERCE_HABILITADO" : "PROD_ECOMMERCE";
-                var antes = Ler($"select pr_valor from parametro where empresa = 9999 and pr_chave = '{chave}'");
+                string chave = Valor("select pr_chave from parametro where pr_chave = 'ECOMMERCE_HABILITADO' limit 1") != null ? "ECOMMERCE_HABILITADO" : "PROD_ECOMMERCE";
+                var antes = Valor($"select pr_valor from parametro where empresa = 9999 and pr_chave = '{chave}'");
                 Sql($"replace into parametro (empresa, pr_chave, pr_valor) values (9999, '{chave}', '2')");
                 typeof(global::MideZo.Model.Integracao).GetField("integracaoVipCommerce", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Static)
                     .SetValue(null, new global::MideZo.Model.Integracao(global::MideZo.Model.Integracao.IdIntegracao.VipCommerceApi));
@@ -120,7 +97,7 @@ namespace Linear.Tests.MideZoGrupos
                     Assert.Equal("POST", envio.Metodo);
                     Assert.Equal("/importacao/departamentos", envio.Caminho);
                     Assert.Equal("Basic " + Convert.ToBase64String(System.Text.Encoding.UTF8.GetBytes("usr932:pwd932")), envio.Autorizacao);
-                    Assert.Equal(5932, Convert.ToInt32(Ler("select codigo_vipcommerce from departamentos_enviados_api_vipcommerce where codigo = 932 and descricao = 'HORTIFRUTI'")));
+                    Assert.Equal(5932, Convert.ToInt32(Valor("select codigo_vipcommerce from departamentos_enviados_api_vipcommerce where codigo = 932 and descricao = 'HORTIFRUTI'")));
                 }
                 finally
                 {

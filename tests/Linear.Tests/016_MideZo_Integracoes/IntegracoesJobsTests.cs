@@ -5,6 +5,7 @@ using LinearMonitorCommons.Model;
 using MideZo.Core;
 using MideZo.Core.Model;
 using Xunit;
+using static Linear.Tests.MideZo.MonitorTestes;
 
 namespace Linear.Tests.MideZoIntegracoes
 {
@@ -18,24 +19,7 @@ namespace Linear.Tests.MideZoIntegracoes
     {
         public IntegracoesJobsTests()
         {
-            Assert.True(DBHelper.CarregaConfiguracoes());
-            // The jobs' assembly is loaded before discovery, as the monitor's start does.
-            Assert.NotNull(typeof(global::MideZo.Modules.Processamentos.SiteMercado.ExportarProdutos).Assembly);
-            new FabricaGrupos().Construir();
-            new FabricaProcessamento().Construir();
-        }
-
-        private static void Sql(string sql) => BaseModel.ExecutaQuery(sql);
-
-        private static Processamento Executar<T>() where T : global::MideZo.Core.Modules.Processamentos.BaseProcessamento, new()
-        {
-            int id = new T().Id();
-            var processamento = Processamento.RecuperarProcessamentos(id).Single();
-            var job = FabricaProcessamento.TentarInstanciar(processamento.ReferenciaClasse);
-            Assert.IsType<T>(job);
-            processamento.SetarEmExecucao();
-            job.Executar(processamento);
-            return Processamento.RecuperarProcessamentos(id).Single();
+            Iniciar();
         }
 
         /// <summary>The registration is read once per process (Integracao's cached instance): read it again.</summary>

@@ -6,6 +6,7 @@ using MideZo.Core;
 using MideZo.Core.Model;
 using Linear.Tests.MideZoIntegracoes;
 using Xunit;
+using static Linear.Tests.MideZo.MonitorTestes;
 
 namespace Linear.Tests.MideZoJobs
 {
@@ -19,30 +20,7 @@ namespace Linear.Tests.MideZoJobs
     {
         public MonitorJobsRestantesTests()
         {
-            Assert.True(DBHelper.CarregaConfiguracoes());
-            Assert.NotNull(typeof(global::MideZo.Modules.Processamentos.LimparPedidosParciais).Assembly);
-            new FabricaGrupos().Construir();
-            new FabricaProcessamento().Construir();
-        }
-
-        private static void Sql(string sql) => BaseModel.ExecutaQuery(sql);
-
-        private static Processamento Executar<T>() where T : global::MideZo.Core.Modules.Processamentos.BaseProcessamento, new()
-        {
-            int id = new T().Id();
-            var processamento = Processamento.RecuperarProcessamentos(id).Single();
-            var job = FabricaProcessamento.TentarInstanciar(processamento.ReferenciaClasse);
-            Assert.IsType<T>(job);
-            processamento.SetarEmExecucao();
-            job.Executar(processamento);
-            return Processamento.RecuperarProcessamentos(id).Single();
-        }
-
-        private static object Valor(string sql)
-        {
-            using (var conexao = DBHelper.ConexaoBD())
-            using (var reader = DBHelper.RecuperaReader(sql, conexao))
-                return reader.Read() ? reader.GetValue(0) : null;
+            Iniciar();
         }
 
         private static void Integracao(string nome, int id, int filial, string url, string versao) =>

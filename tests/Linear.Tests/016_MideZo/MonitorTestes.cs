@@ -1,0 +1,54 @@
+using System.Linq;
+using EvneNex.DB;
+using LinearMonitorCommons.Model;
+using MideZo.Core;
+using MideZo.Core.Model;
+using Xunit;
+
+namespace Linear.Tests.MideZo
+{
+    /// <summary>
+    /// What the monitor's job tests share: the start (settings, the jobs' assembly loaded, then
+    /// discovery), a run of a job's monitor_processamentos row as the dispatcher does it
+    /// (FabricaProcessamento.TentarInstanciar, then BaseProcessamento.Executar), and SQL on the
+    /// local MariaDB.
+    /// </summary>
+    internal static class MonitorTestes
+    {
+        public static void Iniciar()
+        {
+            Assert.True(DBHelper.CarregaConfiguracoes());
+            Assert.NotNull(typeof(global::MideZo.Modules.Processamentos.LimparPedidosParciais).Assembly);
+            new FabricaGrupos().Construir();
+            new FabricaProcessamento().Construir();
+        }
+
+        public static void Sql(string sql) => BaseModel.ExecutaQuery(sql);
+
+        public static Processamento Linha(int id) => Processamento.RecuperarProcessamentos(id).Single();
+
+        /// <summary>Runs the row as the dispatcher's ExecutarPrimario does and reads it back.</summary>
+        public static Processamento Executar(int id)
+        {
+            var processamento = Linha(id);
+            var job = FabricaProcessamento.TentarInstanciar(processamento.ReferenciaClasse);
+            processamento.SetarEmExecucao();
+            job.Executar(processamento);
+            return Linha(id);
+        }
+
+        public static Processamento Executar<T>() where T : global::MideZo.Core.Modules.Processamentos.BaseProcessamento, new()
+        {
+            int id = new T().Id();
+            Assert.IsType<T>(FabricaProcessamento.TentarInstanciar(Linha(id).ReferenciaClasse));
+            return Executar(id);
+        }
+
+        public static object Valor(string sql)
+        {
+            using (var conexao = DBHelper.ConexaoBD())
+            using (var reader = DBHelper.RecuperaReader(sql, conexao))
+                return reader.Read() ? reader.GetValue(0) : null;
+        }
+    }
+}
