@@ -19,8 +19,18 @@ namespace Linear.Tests.MideZo
         {
             Assert.True(DBHelper.CarregaConfiguracoes());
             Assert.NotNull(typeof(global::MideZo.Modules.Processamentos.LimparPedidosParciais).Assembly);
-            new FabricaGrupos().Construir();
-            new FabricaProcessamento().Construir();
+            // Another test process discovering on the same new database may add a row between the
+            // look-up and the insert: a second pass finds it.
+            for (int passo = 1; ; passo++)
+            {
+                try
+                {
+                    new FabricaGrupos().Construir();
+                    new FabricaProcessamento().Construir();
+                    return;
+                }
+                catch (MySql.Data.MySqlClient.MySqlException) when (passo < 3) { }
+            }
         }
 
         public static void Sql(string sql) => BaseModel.ExecutaQuery(sql);
