@@ -44,3 +44,54 @@ CREATE TABLE IF NOT EXISTS nfelog (
 );
 ALTER TABLE fa7 ADD COLUMN IF NOT EXISTS fa7_modelo VARCHAR(2) NOT NULL DEFAULT '55';
 ALTER TABLE empresa ADD COLUMN IF NOT EXISTS emp_perfilfigura INT NOT NULL DEFAULT 0;
+
+-- Treasury closing 35 (BaixaAutomaticaTesouraria) and cheque batches 14 (ProcessaLotes): extra
+-- fees, the treasury cash rows of a title, the bank/cash movements with their control row, and
+-- the title's cheque fields.
+CREATE TABLE IF NOT EXISTS st_taxas (
+  tab_cod INT NOT NULL,
+  tab_desc VARCHAR(60) NOT NULL DEFAULT '',
+  tp_operacao CHAR(1) NOT NULL DEFAULT '-',
+  PRIMARY KEY (tab_cod)
+);
+CREATE TABLE IF NOT EXISTS tes_caixa (
+  numero INT NOT NULL AUTO_INCREMENT,
+  codempresa INT NOT NULL DEFAULT 0,
+  fn1_num BIGINT NOT NULL DEFAULT 0,
+  fn5_num BIGINT NOT NULL DEFAULT 0,
+  PRIMARY KEY (numero),
+  KEY idx_fn1 (fn1_num, codempresa)
+);
+CREATE TABLE IF NOT EXISTS fn5 (
+  fn5_num BIGINT NOT NULL,
+  fn5_empresa INT NOT NULL DEFAULT 0,
+  cg6_cod BIGINT NOT NULL DEFAULT 0,
+  fn5_doc VARCHAR(30) NOT NULL DEFAULT '',
+  fn5_data DATETIME NULL,
+  fn5_recpag CHAR(1) NOT NULL DEFAULT '',
+  fn5_hist VARCHAR(255) NOT NULL DEFAULT '',
+  fn5_valor DECIMAL(16,2) NOT NULL DEFAULT 0,
+  fnb_cod VARCHAR(20) NOT NULL DEFAULT '',
+  fn5_tipo VARCHAR(2) NOT NULL DEFAULT '',
+  fn5_dtdoc DATE NULL,
+  fn1_num BIGINT NOT NULL DEFAULT 0,
+  fn1_parc INT NOT NULL DEFAULT 0,
+  cc_cod INT NOT NULL DEFAULT 0,
+  fn5_dtdigitacao DATE NULL,
+  PRIMARY KEY (fn5_num),
+  KEY idx_fn1 (fn1_num, fn5_empresa)
+);
+CREATE TABLE IF NOT EXISTS fn5_aux (
+  fn5_num BIGINT NOT NULL,
+  fn5_empresa INT NOT NULL DEFAULT 0,
+  datahora_inclusao DATETIME NULL,
+  datahora_alteracao DATETIME NULL,
+  usuario_inclusao INT NOT NULL DEFAULT 0,
+  usuario_alteracao INT NULL,
+  origem INT NOT NULL DEFAULT 0,
+  PRIMARY KEY (fn5_num)
+);
+ALTER TABLE fn1
+  ADD COLUMN IF NOT EXISTS fn1_cheque VARCHAR(20) NOT NULL DEFAULT '',
+  ADD COLUMN IF NOT EXISTS fn1_dtcheque DATETIME NULL,
+  ADD COLUMN IF NOT EXISTS fn1_devcheque DATE NULL;

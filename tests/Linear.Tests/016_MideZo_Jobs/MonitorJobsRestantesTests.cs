@@ -162,6 +162,48 @@ namespace Linear.Tests.MideZoJobs
         }
 
         [Fact]
+        public void FechamentoTesouraria_BaixaOTituloDeHojeDaCarteiraAutomaticaComOValorLiquidoNoCaixaBanco()
+        {
+            // Closing 35: each open receivable due today in a wallet with automatic settlement is
+            // settled; its net value (less its extra fees) goes to a new bank/cash movement with
+            // its control row, and the title's treasury cash row points at that movement.
+            var restaurar = Parametro("MONITOR_FECHAMENTO_DIARIO", "1");
+            Sql("replace into carteiras (codigo, empresa, baixa_automatica, descricao) values (952, 952, 1, 'CARTEIRA 952')");
+            Sql("replace into st_taxas (tab_cod, tab_desc, tp_operacao) values (9521, 'TAXA 952', '-')");
+            Sql("delete from fn1 where fn1_empresa = 952");
+            Sql("insert into fn1 (fn1_num, fn1_empresa, fn1_doc, fn1_parc, fn1_vencreal, fn1_valor, cg6_cod, tes_carteira, fnb_cod, fn1_hist) values " +
+                "(952001, 952, 'DOC952', 1, curdate(), 100, 5, 952, '11', 'TITULO 952'), (952002, 952, 'DOC952B', 1, curdate() + interval 1 day, 50, 5, 952, '11', 'AMANHA 952')");
+            Sql("delete from fn1_taxaextra where fn1_empresa = 952");
+            Sql("insert into fn1_taxaextra (fn1_num, fn1_empresa, cod_taxa, vlr_taxa) values (952001, 952, 9521, 2.5)");
+            Sql("delete from tes_caixa where codempresa = 952");
+            Sql("insert into tes_caixa (codempresa, fn1_num) values (952, 952001)");
+            try
+            {
+                var linha = Executar<global::MideZo.Modules.Processamentos.Fechamento.BaixaAutomaticaTesouraria>();
+                Assert.False(linha.PossuiErro, linha.MensagemErro);
+
+                Assert.Equal(DateTime.Today, Convert.ToDateTime(Valor("select fn1_dtbaixa from fn1 where fn1_num = 952001 and fn1_empresa = 952")));
+                Assert.Equal(DBNull.Value, Valor("select fn1_dtbaixa from fn1 where fn1_num = 952002 and fn1_empresa = 952"));
+                var caixaBanco = Convert.ToInt64(Valor("select fn5_num from fn5 where fn1_num = 952001 and fn5_empresa = 952"));
+                Assert.Equal(97.5m, Convert.ToDecimal(Valor($"select fn5_valor from fn5 where fn5_num = {caixaBanco}")));
+                Assert.Equal("Baixa Automática pelo MideZo", Valor($"select fn5_hist from fn5 where fn5_num = {caixaBanco}"));
+                Assert.Equal(1, Convert.ToInt32(Valor($"select origem from fn5_aux where fn5_num = {caixaBanco}")));
+                Assert.Equal(caixaBanco, Convert.ToInt64(Valor("select fn5_num from tes_caixa where codempresa = 952")));
+            }
+            finally
+            {
+                restaurar();
+                Sql("delete from fn5_aux where fn5_num in (select fn5_num from fn5 where fn5_empresa = 952)");
+                Sql("delete from fn5 where fn5_empresa = 952");
+                Sql("delete from tes_caixa where codempresa = 952");
+                Sql("delete from fn1_taxaextra where fn1_empresa = 952");
+                Sql("delete from fn1 where fn1_empresa = 952");
+                Sql("delete from st_taxas where tab_cod = 9521");
+                Sql("delete from carteiras where codigo = 952 and empresa = 952");
+            }
+        }
+
+        [Fact]
         public void FechamentoPagarPendente_MarcaSoOTituloVencidoHaMaisDosDiasDoParametro()
         {
             // Closing 82: open payables due more than FIN_MAXIMO_DIAS_BAIXA days ago become
