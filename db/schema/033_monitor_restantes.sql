@@ -95,3 +95,22 @@ ALTER TABLE fn1
   ADD COLUMN IF NOT EXISTS fn1_cheque VARCHAR(20) NOT NULL DEFAULT '',
   ADD COLUMN IF NOT EXISTS fn1_dtcheque DATETIME NULL,
   ADD COLUMN IF NOT EXISTS fn1_devcheque DATE NULL;
+CREATE TABLE IF NOT EXISTS lote (
+  lot_num INT NOT NULL,
+  lot_empresa INT NOT NULL DEFAULT 0,
+  lot_data DATE NULL,
+  lot_deposito DATE NULL,
+  cg6_cod INT NOT NULL DEFAULT 0,
+  lot_total DECIMAL(16,2) NOT NULL DEFAULT 0,
+  lot_status SMALLINT NOT NULL DEFAULT 0,
+  lot_portador VARCHAR(60) NOT NULL DEFAULT '',
+  PRIMARY KEY (lot_num, lot_empresa)
+);
+CREATE TABLE IF NOT EXISTS lote_item (
+  lot_num INT NOT NULL,
+  lot_empresa INT NOT NULL DEFAULT 0,
+  fn1_num BIGINT NOT NULL,
+  fn1_empresa INT NOT NULL DEFAULT 0,
+  status SMALLINT NOT NULL DEFAULT 0,
+  PRIMARY KEY (lot_num, lot_empresa, fn1_num, fn1_empresa)
+);

@@ -204,6 +204,44 @@ namespace Linear.Tests.MideZoJobs
         }
 
         [Fact]
+        public void ProcessaLotes_BaixaOChequeDoLoteDepositadoNoBancoDoLoteELancaNoCaixaBanco()
+        {
+            // Job 14 (FIN_LOTE_PROCESSAR = SIM): each cheque of a batch deposited before the grace days is settled into
+            // the batch's bank with the deposit date; with FIN_CHQ_GERACAIXABANCO = SIM it also gets
+            // a bank/cash movement, only once.
+            var restaurar = new[] { Parametro("FIN_LOTE_PROCESSAR", "SIM"), Parametro("FIN_LOTE_CARENCIA", "2"), Parametro("FIN_CHQ_GERACAIXABANCO", "SIM") };
+            Sql("delete from lote where lot_empresa = 953");
+            Sql("insert into lote (lot_num, lot_empresa, lot_deposito, cg6_cod) values (953001, 953, curdate() - interval 5 day, 77), (953002, 953, curdate(), 77)");
+            Sql("delete from lote_item where lot_empresa = 953");
+            Sql("insert into lote_item (lot_num, lot_empresa, fn1_num, fn1_empresa, status) values (953001, 953, 953001, 953, 0), (953002, 953, 953002, 953, 0)");
+            Sql("delete from fn1 where fn1_empresa = 953");
+            Sql("insert into fn1 (fn1_num, fn1_empresa, fn1_doc, fn1_parc, fn1_vencreal, fn1_valor, cg6_cod, fnb_cod, fn1_cheque, fn1_tipo) values " +
+                "(953001, 953, 'CHQ953', 1, curdate(), 80, 5, '11', '000953', 'CH'), (953002, 953, 'CHQ953B', 1, curdate(), 40, 5, '11', '000954', 'CH')");
+            try
+            {
+                var linha = Executar<global::MideZo.Modules.Processamentos.ProcessaLotes>();
+                Assert.False(linha.PossuiErro, linha.MensagemErro);
+                Assert.Equal(DateTime.Today, Convert.ToDateTime(Valor("select fn1_dtbaixa from fn1 where fn1_num = 953001 and fn1_empresa = 953")));
+                Assert.Equal(77L, Convert.ToInt64(Valor("select cg6_cod from fn1 where fn1_num = 953001 and fn1_empresa = 953")));
+                Assert.Equal(DateTime.Today.AddDays(-5), Convert.ToDateTime(Valor("select fn1_dtcheque from fn1 where fn1_num = 953001 and fn1_empresa = 953")));
+                Assert.Equal(80m, Convert.ToDecimal(Valor("select fn5_valor from fn5 where fn1_num = 953001 and fn5_empresa = 953")));
+                Assert.Equal(DBNull.Value, Valor("select fn1_dtbaixa from fn1 where fn1_num = 953002 and fn1_empresa = 953"));
+
+                Assert.False(Executar<global::MideZo.Modules.Processamentos.ProcessaLotes>().PossuiErro);
+                Assert.Equal(1L, Convert.ToInt64(Valor("select count(*) from fn5 where fn1_num = 953001 and fn5_empresa = 953")));
+            }
+            finally
+            {
+                foreach (var passo in Enumerable.Reverse(restaurar)) passo();
+                Sql("delete from fn5_aux where fn5_num in (select fn5_num from fn5 where fn5_empresa = 953)");
+                Sql("delete from fn5 where fn5_empresa = 953");
+                Sql("delete from fn1 where fn1_empresa = 953");
+                Sql("delete from lote_item where lot_empresa = 953");
+                Sql("delete from lote where lot_empresa = 953");
+            }
+        }
+
+        [Fact]
         public void FechamentoPagarPendente_MarcaSoOTituloVencidoHaMaisDosDiasDoParametro()
         {
             // Closing 82: open payables due more than FIN_MAXIMO_DIAS_BAIXA days ago become
