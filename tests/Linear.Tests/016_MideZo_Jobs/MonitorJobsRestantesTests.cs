@@ -129,6 +129,57 @@ namespace Linear.Tests.MideZoJobs
         }
 
         [Fact]
+        public void FechamentoReposicao_PedeAoCentroDeDistribuicaoOQueFaltaAteOEstoqueMaximo()
+        {
+            // Closing 37: for each store with stock movement that is not the distribution centre,
+            // a central product below its minimum stock (counting open orders) is ordered from
+            // the centre's supplier up to its maximum, with the buyer of the parameter.
+            string mov = $"mov955estoque{DateTime.Now:MMyy}";
+            var restaurar = new[]
+            {
+                Parametro("MONITOR_FECHAMENTO_DIARIO", "1"), Parametro("PC_CENTRAL_DISTRIBUICAO_REP_AUTO", "1"),
+                Parametro("PC_CENTRAL_DISTRIBUICAO_REP_AUTO_COMPRADOR", "955"),
+            };
+            Sql("replace into empresa (emp_codigo, emp_razao, emp_fantasia, emp_cgc, emp_centdist) values ('954', 'CD 954', 'CD 954', '95400000000154', 1), ('955', 'LOJA 955', 'LOJA 955', '95500000000155', 0)");
+            Sql($"create table if not exists {mov} (id int)");
+            EsquecerEmpresasComMovimento();
+            Sql("replace into cg2 (cg2_cod, cg2_cgc, cg2_nome, cg2_codcondpag) values (954, '95400000000154', 'CD 954', 954)");
+            Sql("replace into fn4 (fn4_cod, fn4_desc, fn4_cond, fn4_ativo) values (954, '28 DIAS', '28DD954', 1)");
+            Sql("replace into cg9 (cg9_cod, cg9_nome, cg9_ativo) values (955, 'COMPRADOR 955', 1)");
+            Sql("replace into es1p (es1_cod, es1_desc, es1_pd_central) values (955001, 'ARROZ 955', 1), (955002, 'FEIJAO 955', 1)");
+            Sql("delete from es1 where es1_cod in (955001, 955002)");
+            Sql("insert into es1 (es1_cod, es1_empresa, es1_ativo, es1_suspenso, es2_qatu, es1_estminimo, es1_estmaximo, es1_qembc, es1_prvarejo, es1_prcompra, es1_um, es1_um2, es1_hrpralterado) values " +
+                "(955001, 955, 1, 0, 2, 5, 20, 1, 10, 6, 'UN', 'UN', '08:00:00'), (955002, 955, 1, 0, 8, 5, 20, 1, 10, 6, 'UN', 'UN', '08:00:00')");
+            Sql("delete from cm11 where cm11_empresa = 955");
+            Sql("delete from cm11a where cm11_empresa = 955");
+            try
+            {
+                var linha = Executar<global::MideZo.Modules.Processamentos.Fechamento.ReposicaoAutomaticaMercadoria>();
+                Assert.False(linha.PossuiErro, linha.MensagemErro);
+
+                Assert.Equal(954L, Convert.ToInt64(Valor("select cg2_cod from cm11 where cm11_empresa = 955")));
+                Assert.Equal(955L, Convert.ToInt64(Valor("select cg9_cod from cm11 where cm11_empresa = 955")));
+                Assert.Equal(18m, Convert.ToDecimal(Valor("select cm11_quant from cm11a where cm11_empresa = 955 and es1_cod = 955001")));
+                Assert.Null(Valor("select cm11_quant from cm11a where cm11_empresa = 955 and es1_cod = 955002"));
+            }
+            finally
+            {
+                foreach (var passo in Enumerable.Reverse(restaurar)) passo();
+                Sql("delete from cm11 where cm11_empresa = 955");
+                Sql("delete from cm11a where cm11_empresa = 955");
+                Sql("delete from auditoria where historico like '%CD 954%'");
+                Sql("delete from es1 where es1_cod in (955001, 955002)");
+                Sql("delete from es1p where es1_cod in (955001, 955002)");
+                Sql("delete from cg9 where cg9_cod = 955");
+                Sql("delete from fn4 where fn4_cod = 954");
+                Sql("delete from cg2 where cg2_cod = 954");
+                Sql($"drop table if exists {mov}");
+                Sql("delete from empresa where emp_codigo in ('954', '955')");
+                EsquecerEmpresasComMovimento();
+            }
+        }
+
+        [Fact]
         public void FechamentoEstoqueAbc_GravaMinimoEMaximoPeloGiroEOsDiasDaClasse()
         {
             // Closing 36: for each store with stock movement, minimum and maximum stock are the
