@@ -98,7 +98,7 @@ namespace DorveTo.Model
 
                 // The new block starts one past the highest final already issued in this branch
                 // and series.
-                Inicio = Int64.Parse(DBHelper.LerNome("cadecf_faixa", "filial = " + iFilial + " and serie = " + Serie + " order by final desc limit 1", "final"));
+                Inicio = Int64.Parse(DBHelper.LerNome("cadecf_faixa", "filial = " + iFilial + " and serie = " + Serie + " order by final desc limit 1", "final", "N"));
                 if(Inicio.Equals(0))
                     Inicio = 1;
 
@@ -139,24 +139,24 @@ namespace DorveTo.Model
                         // Otherwise the candidate is rejected and the block advances. The four
                         // checks cover every way the candidate can overlap a range of the same
                         // series in this branch, for any register.
-                        if (Int32.Parse(DBHelper.LerNome("cadecf_faixa", where, "id")).Equals(0))
+                        if (Int32.Parse(DBHelper.LerNome("cadecf_faixa", where, "id", "N")).Equals(0))
                         {
                             where = "filial = " + iFilial +
                                     " and serie = '" + Serie + "' and " + Inicio + " between inicial and final";
 
-                            if (Int32.Parse(DBHelper.LerNome("cadecf_faixa", where, "id")).Equals(0))
+                            if (Int32.Parse(DBHelper.LerNome("cadecf_faixa", where, "id", "N")).Equals(0))
                             {
                                 where = "filial = " + iFilial +
                                         " and serie = '" + Serie + "' and " + Final + " between inicial and final";
-                                if (Int32.Parse(DBHelper.LerNome("cadecf_faixa", where, "id")).Equals(0))
+                                if (Int32.Parse(DBHelper.LerNome("cadecf_faixa", where, "id", "N")).Equals(0))
                                 {
                                     where = "filial = " + iFilial +
                                             " and serie = '" + Serie + "' and inicial between " + Inicio + " and " + Final;
-                                    if (Int32.Parse(DBHelper.LerNome("cadecf_faixa", where, "id")).Equals(0))
+                                    if (Int32.Parse(DBHelper.LerNome("cadecf_faixa", where, "id", "N")).Equals(0))
                                     {
                                         where = "filial = " + iFilial +
                                                 " and serie = '" + Serie + "' and final between " + Inicio + " and " + Final;
-                                        if (Int32.Parse(DBHelper.LerNome("cadecf_faixa", where, "id")).Equals(0))
+                                        if (Int32.Parse(DBHelper.LerNome("cadecf_faixa", where, "id", "N")).Equals(0))
                                         {
                                             faixaAdequada = true;
                                         }
