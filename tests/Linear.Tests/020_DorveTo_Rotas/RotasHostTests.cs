@@ -79,5 +79,117 @@ namespace Linear.Tests.DorveToRotas
             Assert.Equal(new[] { "2:2", "102:2" }, faixas.Select(f => f["inicial"] + ":" + f["status"]).ToArray());
             Assert.Equal("1", Valor("select nfce_serie from empresa where emp_codigo = '971'"));
         }
+
+        [Fact]
+        public void Cadastros_EmpresaClientePeloCpfEProdutoIncluidoAlteradoPesquisadoEExcluido()
+        {
+            Banco.Executar("replace into empresa (emp_codigo, emp_cgc, emp_fantasia) values ('972', '97200000000172', 'LOJA 972')");
+            Banco.Executar("replace into cg1 (cg1_cod, cg1_nome, cg1_cpf, cg1_end, cg1_numero, cg1_bairro, cg1_cidade, cg1_uf, cg1_cep, cg1_ibge, cg1_email) values " +
+                           "(972001, 'CLIENTE 972', '97200000172', 'RUA A', '10', 'CENTRO', 'SANTOS', 'SP', '11000000', '3548500', 'c972@x')");
+            Banco.Executar("delete from es1p where es1_cod = 972501");
+            using (var api = new Api())
+            {
+                var empresa = api.Get("api/Empresa/972");
+                var cliente = api.Get("api/DadosCliente?cpfcnpj=97200000172&filial=972");
+                var incluido = api.Chamar(HttpMethod.Post, "api/Produtos", "{\"codigo\":972501,\"descricao\":\"ARROZ 972\"}");
+                var alterado = api.Chamar(HttpMethod.Put, "api/Produtos/972501", "{\"codigo\":972501,\"descricao\":\"ARROZ TIPO 1 972\"}");
+                var lido = api.Get("api/Produtos/972501");
+                var pesquisado = api.Chamar(HttpMethod.Post, "api/Produtos/PesquisarPorCriterio", "[{\"Nome\":\"es1_desc\",\"Valor\":\"'ARROZ TIPO 1 972'\",\"Operador\":\"=\"}]");
+                var excluido = api.Chamar(HttpMethod.Delete, "api/Produtos/972501");
+                var inexistente = api.Chamar(HttpMethod.Delete, "api/Produtos/972501");
+
+                Assert.Equal("97200000000172", (string)empresa["emp_cgc"]);
+                Assert.Equal("97200000172|CLIENTE 972|RUA A|10||CENTRO|3548500|SANTOS|SP|11000000|1058|Brasil||c972@x", (string)cliente["linha"]);
+                Assert.Equal(HttpStatusCode.OK, incluido.status);
+                Assert.Equal(HttpStatusCode.OK, alterado.status);
+                Assert.Equal("ARROZ TIPO 1 972", (string)lido["descricao"]);
+                Assert.Equal(972501L, (long)Assert.Single(JArray.Parse(pesquisado.corpo))["codigo"]);
+                Assert.Equal(HttpStatusCode.OK, excluido.status);
+                Assert.Equal(HttpStatusCode.NotFound, inexistente.status);
+            }
+            Assert.Empty(Banco.Ler("select es1_cod from es1p where es1_cod = 972501"));
+        }
+
+        [Fact]
+        public void LiberacaoRemota_GravaOPedidoDoCaixa_ERespondeOSupervisorQueLiberouOuZeroSeRecusou()
+        {
+            Banco.Executar("delete from liberacaopdv where empresa = 973");
+            using (var api = new Api())
+            {
+                const string consulta = "api/LiberacaoRemota?empresa=973&caixa=2&datahora=2025-07-10%2010:00:00&cupom=";
+                var enviada = api.Get("api/LiberacaoRemota?empresa=973&operador=8&caixa=2&observacao=desconto%20d'agua&datahora=2025-07-10%2010:00:00&cupom=55&codtipoliberacao=3");
+                var pendente = api.Get(consulta + "55");
+                Banco.Executar("update liberacaopdv set status = 1, usuariolibera = 42 where empresa = 973 and cupom = 55");
+                var liberada = api.Get(consulta + "55");
+                Banco.Executar("update liberacaopdv set status = 2 where empresa = 973 and cupom = 55");
+                var recusada = api.Get(consulta + "55");
+
+                Assert.True((bool)enviada);
+                Assert.Equal("desconto d'agua", Valor("select observacao from liberacaopdv where empresa = 973 and caixa = 2 and cupom = 55 and operador = 8 and codtipoliberacao = 3"));
+                Assert.Equal("", (string)pendente);
+                Assert.Equal("42", (string)liberada);
+                Assert.Equal("0", (string)recusada);
+            }
+        }
+
+        [Fact]
+        public void Biometria_ListaOperadoresDaFilial_GravaEExcluiADigital()
+        {
+            Banco.Executar("delete from operador where empresa = 974");
+            Banco.Executar("delete from operador_biometria where filial = 974");
+            Banco.Executar("insert into operador (numero, nome, empresa) values (974001, 'OPERADOR 974', 974)");
+            Banco.Executar("replace into parametro (empresa, pr_chave, pr_valor) values (974, 'PDV_QUANTIDADE_DIGITAIS_LIBERACAO', '3')");
+            using (var api = new Api())
+            {
+                var operadores = api.Get("api/Biometria?filial=974");
+                var quantidade = api.Get("api/Biometria?filial=974&filtro=1&tipo=1");
+                var gravada = api.Get("api/Biometria?filial=974&key=k974&opr=974001&biFIR=FIR974&template=T974&MarcaModelo=2");
+                Assert.Equal("FIR974", Valor("select template from operador_biometria where filial = 974 and id_opr = 974001 and idmarcamodelo = 2"));
+                Assert.Equal(1, Convert.ToInt32(Valor("select biometria from operador where numero = 974001")));
+                var excluida = api.Get("api/Biometria?filial=974&opr=974001&MarcaModelo=2");
+
+                var operador = Assert.Single(operadores);
+                Assert.Equal("974001", (string)operador["codigo"]);
+                Assert.Equal("OPERADOR 974", (string)operador["nome"]);
+                Assert.Equal(3, (int)Assert.Single(quantidade)["pr_valor"]);
+                Assert.True((bool)gravada);
+                Assert.True((bool)excluida);
+            }
+            Assert.Empty(Banco.Ler("select id from operador_biometria where filial = 974"));
+        }
+
+        [Fact]
+        public void Sgr_ExportaOPedidoDaLojaDoCnpj_ASuaUltimaCargaEAsUnidades()
+        {
+            const string cnpj = "97500000000175";
+            Banco.Executar("replace into empresa (emp_codigo, emp_cgc) values ('975', @c)", ("@c", cnpj));
+            Banco.Executar("replace into cg1 (cg1_cod, cg1_nome) values (975001, 'CLIENTE 975')");
+            Banco.Executar("replace into es1p (es1_cod, es1_desc, es1_codbarra) values (975501, 'FEIJAO 975', '789975'), (975502, 'OLEO 975', '789976')");
+            Banco.Executar("delete from pv1 where pv1_empresa = 975");
+            Banco.Executar("delete from pv2 where pv1_empresa = 975");
+            Banco.Executar("delete from pv1_ifood where pv1_empresa = 975");
+            Banco.Executar("insert into pv1 (pv1_cod, pv1_empresa, pv1_prevenda, pv1_dav, cg1_cod) values (9751, 975, 57, 0, 975001), (9752, 975, 58, 0, 975001)");
+            Banco.Executar("insert into pv2 (pv1_cod, pv1_empresa, pv2_nitem, es1_cod, pv2_quant, pv2_vunit, pv2_totitem) values " +
+                           "(9751, 975, 1, 975501, 2, 5, 10), (9751, 975, 2, 975502, 1, 8, 8), (9752, 975, 1, 975501, 1, 5, 5)");
+            Banco.Executar("insert into pv1_ifood (pv1_cod, pv1_empresa, pv1_frete) values (9751, 975, 6.5)");
+            long ifood = Convert.ToInt64(Valor("select id from pv1_ifood where pv1_empresa = 975"));
+            Banco.Executar("delete from pv2_ifood where id_order = @i", ("@i", ifood));
+            Banco.Executar("insert into pv2_ifood (id_order, es1_cod, ordenacao, ifood_observacoes) values (@i, 975502, 1, 'sem sal')", ("@i", ifood));
+            Banco.Executar("replace into carga_sgr (empresa, data_exportacao) values ('975', '2025-07-10 08:30:00')");
+            Banco.Executar("replace into st_um (tab_cod, tab_desc, tab_valor) values ('Z5', 'FARDO 975', '1,5')");
+            using (var api = new Api())
+            {
+                var pedido = ((JObject)api.Get("api/Sgr/Pedido/57/" + cnpj + "/3")).Properties().Single().Value;
+                var carga = ((JObject)api.Get("api/Sgr/Carga/Data/" + cnpj)).Properties().Single().Value;
+                var unidades = ((JObject)api.Get("api/Sgr/Carga/TipoCarga/st_um/" + cnpj)).Properties().Single().Value;
+
+                Assert.Equal(new[] { "FEIJAO 975:10.00:", "OLEO 975:8.00:sem sal" },
+                             pedido.Select(i => (string)i["es1_desc"] + ":" + ((decimal)i["pv2_TotItem"]).ToString("0.00", System.Globalization.CultureInfo.InvariantCulture) + ":" + (string)i["ifood_observacoes"]).OrderBy(x => x).ToArray());
+                Assert.All(pedido, i => Assert.Equal(6.5m, (decimal)i["pv1_frete"]));
+                Assert.Equal("975", (string)Assert.Single(carga)["empresa"]);
+                var fardo = unidades.Single(u => (string)u["tab_cod"] == "Z5");
+                Assert.Equal("1.5", (string)((JObject)fardo).Properties().Last().Value);
+            }
+        }
     }
 }

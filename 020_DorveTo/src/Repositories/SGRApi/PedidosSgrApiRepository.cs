@@ -47,8 +47,11 @@ namespace DorveTo.Repositories.SGRApi
 
                     using (IDataReader reader = DBHelper.RecuperaReader(sql, connection))
                     {
+                        // Filled row by row: DataTable.Load keys the table on the order's key columns
+                        // and would keep one item per order.
                         DataTable table = new DataTable();
-                        table.Load(reader);
+                        for (int i = 0; i < reader.FieldCount; i++) table.Columns.Add(reader.GetName(i), reader.GetFieldType(i));
+                        while (reader.Read()) { var valores = new object[reader.FieldCount]; reader.GetValues(valores); table.Rows.Add(valores); }
                         dataSet.Tables.Add(table);
                     }
                 }
