@@ -103,7 +103,7 @@ namespace Linear.Tests.CyviVia
         }
 
         /// <summary>Integration row of the store pointing at the provider, and the register's client id.</summary>
-        private static void Cadastrar(int loja, string caixa, string baseUrl)
+        internal static void Cadastrar(int loja, string caixa, string baseUrl)
         {
             Executar("plu.db3", "create table if not exists integracao (nome_integracao text, filial int, client_id text, client_secret text, base_url text)");
             Executar("plu.db3", "create table if not exists cadecf (caixa text, filial int, client_id_shipay text)");

@@ -191,5 +191,87 @@ namespace Linear.Tests.DorveToRotas
                 Assert.Equal("1.5", (string)((JObject)fardo).Properties().Last().Value);
             }
         }
+
+        [Fact]
+        public void CresceVendas_IniciaATransacaoNoServidorDaLoja_EDevolveARecusaComOStatusDele()
+        {
+            var shopId = Guid.NewGuid().ToString();
+            using (var aceita = new ServidorLocal("{\"response\":{\"shop_id\":\"" + shopId + "\",\"discounts\":{\"products\":[],\"subtotal\":10.5}}}"))
+            using (var recusa = new ServidorLocal("{\"errors\":\"loja invalida\"}", 422))
+            using (var api = new Api())
+            {
+                const string carrinho = "{\"Registro\":\"12345678909\",\"Itens\":[]}";
+                Banco.Integracao("CRESCEVENDAS", 976, "2", aceita.BaseUrl, "loja976@teste.local", "token-976");
+                var iniciada = api.Chamar(HttpMethod.Post, "api/CresceVendas/CresceVendasTransacoes/iniciar/976/000123/007", carrinho);
+                Banco.Integracao("CRESCEVENDAS", 976, "2", recusa.BaseUrl, "loja976@teste.local", "token-976");
+                var recusada = api.Chamar(HttpMethod.Post, "api/CresceVendas/CresceVendasTransacoes/iniciar/976/000124/007", carrinho);
+
+                Assert.True(iniciada.status == HttpStatusCode.OK, iniciada.corpo);
+                Assert.True(shopId == (string)JObject.Parse(iniciada.corpo)["shop_id"], iniciada.corpo);
+                Assert.Equal("/admin/api/v2/shops", Assert.Single(aceita.Recebidas).Caminho);
+                Assert.Equal((HttpStatusCode)422, recusada.status);
+                Assert.Equal("loja invalida", (string)JObject.Parse(recusada.corpo)["errors"]);
+            }
+        }
+
+        [Fact]
+        public void IDever_IdentificaOClientePeloCpfNoServidorDaLoja()
+        {
+            using (var servidor = new ServidorLocal("{\"statusCode\":200,\"message\":\"ok\",\"data\":{\"nomeRazao\":\"Cliente 977\",\"cpfCnpj\":\"12345678909\",\"idPessoa\":977}}"))
+            using (var api = new Api())
+            {
+                Banco.Integracao("IDEVER", 977, "1", servidor.BaseUrl, "app-977", "segredo-977");
+
+                var pessoa = api.Get("api/idever/ideverTransacoes/identificar/12345678909/977/000789/007/" + Guid.NewGuid());
+
+                Assert.Equal(977, (int)pessoa["data"]["idPessoa"]);
+                Assert.Equal("/pessoa/cpf/12345678909?appid=app-977&appsecret=segredo-977", Assert.Single(servidor.Recebidas).Caminho);
+            }
+        }
+
+        [Fact]
+        public void SmartTefENps_GravamVendaCanceladaEAvaliacaoDaLoja()
+        {
+            Banco.Executar("delete from smarttef_vendas where filial = 978");
+            var guid = Guid.NewGuid().ToString();
+            string venda = "{\"Filial\":978,\"Cupom\":\"978\",\"Caixa\":\"007\",\"ValorTotalVenda\":\"15.90\",\"StatusTransacao\":1,\"Data\":\"" + DateTime.Today.ToString("yyyy-MM-dd") + "\",\"Operador\":\"12\"}";
+            using (var api = new Api())
+            {
+                var concluida = api.Chamar(HttpMethod.Post, "api/SmartTef/Transacoes/Concluir", venda);
+                var cancelada = api.Chamar(HttpMethod.Post, "api/SmartTef/Transacoes/Cancelar", venda.Replace("\"Operador\"", "\"CancelarTransacao\":true,\"Operador\""));
+                var avaliada = api.Chamar(HttpMethod.Post, "api/NpsFrenteDeLoja/Concluir", "[{\"Guid\":\"" + guid + "\",\"Loja\":978,\"Data\":\"" + DateTime.Today.ToString("yyyy-MM-dd") +
+                                          "\",\"Cupom\":\"000321\",\"Caixa\":\"007\",\"Descricao\":\"Atendimento\",\"PontuacaoEscolhida\":9,\"PontuacaoNps\":8.5,\"NomeAplicacao\":\"PDV\"}]");
+
+                Assert.Equal("true", concluida.corpo);
+                Assert.Equal("true", cancelada.corpo);
+                Assert.Equal("true", avaliada.corpo);
+            }
+            var linha = Assert.Single(Banco.Ler("select valor, excluir from smarttef_vendas where filial = 978 and cupom = '000978'"));
+            Assert.Equal(15.9m, Convert.ToDecimal(linha["valor"]));
+            Assert.Equal(1, Convert.ToInt32(linha["excluir"]));
+            Assert.Equal(8.5m, Convert.ToDecimal(Valor("select pontuacao_nps from nps_frentedeloja_dados where id = @id", ("@id", guid))));
+        }
+
+        [Fact]
+        public void Shipay_PagamentoDoCaixaNoProvedor_EPedidoDesconhecidoComoErroDeNegocio()
+        {
+            using (var provedor = new Linear.Tests.CyviVia.ProvedorLocal())
+            using (var api = new Api())
+            {
+                Linear.Tests.CyviVia.ShipayTransacoesTests.Cadastrar(979, "T79", provedor.Url);
+                provedor.Rotas["POST /pdvauth"] = (200, "{\"access_token\":\"tok-979\",\"refresh_token\":\"ref-979\"}");
+                provedor.Rotas["POST /order"] = (201, "{\"order_id\":\"ord-979\",\"status\":\"pending\",\"qr_code_text\":\"000201pix979\",\"wallet\":\"pix\"}");
+                provedor.Rotas["GET /order/nao-existe"] = (404, "{}");
+
+                var pago = api.Chamar(HttpMethod.Post, "api/Shipay/Transacoes/Pagamento/979/T79",
+                                      "{\"order_ref\":\"RV979\",\"total\":10.5,\"wallet\":\"pix\",\"items\":[{\"item_title\":\"ARROZ\",\"quantity\":1,\"unit_price\":10.5,\"sku\":\"1\",\"ean\":\"789\"}]}");
+                var desconhecido = api.Chamar(HttpMethod.Get, "api/Shipay/Transacoes/Pagamento/979/T79/nao-existe");
+
+                Assert.True(pago.status == HttpStatusCode.OK, pago.corpo);
+                Assert.Contains("000201pix979", pago.corpo);
+                Assert.Contains("\"order_ref\":\"RV979\"", provedor.Recebidos.Single(r => r.Rota == "POST /order").Corpo);
+                Assert.Equal(HttpStatusCode.BadRequest, desconhecido.status);
+            }
+        }
     }
 }

@@ -34,7 +34,7 @@ namespace DorveTo.Controllers.Integracoes.CresceVendas
         [Route("iniciar/{loja}/{rv}/{caixa}")]
         public HttpResponseMessage Iniciar([FromBody]CarrinhoDto carrinho, int loja, string rv, string caixa)
         {
-            var response = PrepararResult(() => _transacoesService.IniciarTransacao(carrinho, rv, caixa, loja));
+            var response = PrepararResult(() => _transacoesService.IniciarTransacao(carrinho, rv, caixa, loja).GetAwaiter().GetResult());
 
             return response;
         }
@@ -54,7 +54,7 @@ namespace DorveTo.Controllers.Integracoes.CresceVendas
         [Route("ConsultarSaldo/{loja}/{id}")]
         public HttpResponseMessage ConsultarSaldo([FromBody]Saldo saldo, int loja, string id)
         {
-            var response = PrepararResult(() => _transacoesService.ConsultarSaldo(saldo, id, loja));
+            var response = PrepararResult(() => _transacoesService.ConsultarSaldo(saldo, id, loja).GetAwaiter().GetResult());
 
             return response;
         }
@@ -64,7 +64,7 @@ namespace DorveTo.Controllers.Integracoes.CresceVendas
         [Route("sincrono")]
         public HttpResponseMessage EnviarCompra([FromBody] Cupom cupom)
         {
-            return PrepararResult(() => _transacoesService.ProcessarExportacaoManualCupom(cupom, TipoExportacaoDados.Compra));
+            return PrepararResult(() => _transacoesService.ProcessarExportacaoManualCupom(cupom, TipoExportacaoDados.Compra).GetAwaiter().GetResult());
         }
 
         private HttpResponseMessage PrepararResult<T>(Func<T> action)

@@ -152,7 +152,7 @@ namespace DorveTo.Controllers.Integracoes.iDever
         [SwaggerResponse(HttpStatusCode.OK, "Envio de Compras", typeof(TopResponse))]
         public HttpResponseMessage EnviarCompra([FromBody]Cupom cupom)
         {
-            return PrepararResult(() => _cupomIdeverService.ProcessarExportacaoManualCupom(cupom, TipoExportacaoDados.Insert));
+            return PrepararResult(() => _cupomIdeverService.ProcessarExportacaoManualCupom(cupom, TipoExportacaoDados.Insert).GetAwaiter().GetResult());
         }
 
 
