@@ -273,5 +273,35 @@ namespace Linear.Tests.DorveToRotas
                 Assert.Equal(HttpStatusCode.BadRequest, desconhecido.status);
             }
         }
+
+        [Fact]
+        public void LinearTransportador_SalvaAsConfiguracoesLidasDepois_EPedeReinicio()
+        {
+            var anterior = Banco.Ler("select habilitado, identificador, habilitar_todos_pdvs from wstransportador_configuracoes where id = 1").SingleOrDefault();
+            try
+            {
+                using (var api = new Api())
+                {
+                    var salva = api.Chamar(HttpMethod.Post, "api/LinearTransportador/SalvarConfiguracoes",
+                                           "{\"Habilitado\":false,\"Identificador\":\"LOJA-979'A\",\"HabilitarTodosPdvs\":true}");
+                    var configuracoes = api.Get("api/LinearTransportador/Configuracoes");
+                    var reiniciar = api.Get("api/LinearTransportador/ReinicializacaoNecessaria");
+
+                    Assert.Equal("true", salva.corpo);
+                    Assert.False((bool)configuracoes["habilitado"]);
+                    Assert.Equal("LOJA-979'A", (string)configuracoes["identificador"]);
+                    Assert.True((bool)configuracoes["habilitarTodosPdvs"]);
+                    Assert.True((bool)reiniciar);
+                }
+            }
+            finally
+            {
+                if (anterior == null)
+                    Banco.Executar("delete from wstransportador_configuracoes where id = 1");
+                else
+                    Banco.Executar("update wstransportador_configuracoes set habilitado = @h, identificador = @i, habilitar_todos_pdvs = @t where id = 1",
+                                   ("@h", anterior["habilitado"]), ("@i", anterior["identificador"]), ("@t", anterior["habilitar_todos_pdvs"]));
+            }
+        }
     }
 }
