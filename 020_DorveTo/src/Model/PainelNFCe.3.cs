@@ -252,7 +252,7 @@ namespace DorveTo.Model
 						// Each one must pass validation as Cancelado.
 						if (nStatus == 2)
 						{
-							strPath = EvneNex.Util.ResolverPathLogXML(Convert.ToInt32(Empresa.Emp_Codigo), TipoPath.nProt, tipoDoc, strChaveNFe);
+							strPathCanc = strPath = EvneNex.Util.ResolverPathLogXML(Convert.ToInt32(Empresa.Emp_Codigo), TipoPath.nProt, tipoDoc, strChaveNFe);
 
 							if (strPath.Trim() == "")
 							{
@@ -405,7 +405,7 @@ namespace DorveTo.Model
 						// rebuilt nor validated, so an existing file is enough.
 						if (nStatus == 4)
 						{
-							strPath = EvneNex.Util.ResolverPathLogXML(Convert.ToInt32(Empresa.Emp_Codigo), TipoPath.proc_Inutilizacao, tipoDoc, strChaveNFe);
+							strPathInut = strPath = EvneNex.Util.ResolverPathLogXML(Convert.ToInt32(Empresa.Emp_Codigo), TipoPath.proc_Inutilizacao, tipoDoc, strChaveNFe);
 							
 
 							if (strPath.Trim() == "")

@@ -303,5 +303,43 @@ namespace Linear.Tests.DorveToRotas
                                    ("@h", anterior["habilitado"]), ("@i", anterior["identificador"]), ("@t", anterior["habilitar_todos_pdvs"]));
             }
         }
+
+        [Fact]
+        public void Painel_DevolveOsXmlsGuardadosDaNotaDenegadaEDaNumeracaoInutilizada()
+        {
+            Banco.Executar("replace into empresa (emp_codigo, emp_cgc) values ('973', '97300000000173')");
+            const string denegada = "35250797300000000173650010000000011000000011", inutilizada = "35250797300000000173650010000000021000000021";
+            string arquivoDenegada = EvneNex.Util.ResolverPathLogXML(973, EvneNex.Model.Enums.TipoPath.proc_Denegacao, EvneNex.Model.Enums.TipoDocumento.NFCe, denegada);
+            string arquivoInutilizada = EvneNex.Util.ResolverPathLogXML(973, EvneNex.Model.Enums.TipoPath.proc_Inutilizacao, EvneNex.Model.Enums.TipoDocumento.NFCe, inutilizada);
+            foreach (var (arquivo, xml) in new[] { (arquivoDenegada, "<denegada973/>"), (arquivoInutilizada, "<inutilizada973/>") })
+            {
+                System.IO.Directory.CreateDirectory(System.IO.Path.GetDirectoryName(arquivo.Replace('\\', '/')));
+                System.IO.File.WriteAllText(arquivo, xml);
+            }
+            string Linha(string chave, int status) => "{\"strDataRec\":\"" + DateTime.Today.ToString("yyyy-MM-dd") + "\",\"StrChaveNFe\":\"" + chave + "\",\"nCaixa\":7,\"nStatus\":" + status +
+                                                     ",\"nLojaNFCe\":973,\"iSerieNFCe\":1,\"lNumNFCe\":1,\"lNRV\":1,\"Status_arq\":" + status + ",\"modelo\":65}";
+            try
+            {
+                using (var api = new Api())
+                {
+                    var resposta = api.Chamar(HttpMethod.Post, "api/Painel", new JObject
+                    {
+                        ["TipoArquivo"] = "XML_RECRIAR",
+                        ["Rows"] = "[" + Linha(denegada, 10) + "," + Linha(inutilizada, 4) + "]"
+                    }.ToString());
+
+                    Assert.True(resposta.status == HttpStatusCode.OK, resposta.corpo);
+                    var arquivos = JArray.Parse(resposta.corpo);
+                    Assert.Equal(new[] { "<denegada973/>", "<inutilizada973/>" }, arquivos.Select(a => (string)a["file"]).ToArray());
+                    Assert.All(arquivos, a => Assert.EndsWith(".007", (string)a["fileName"]));
+                    Assert.Contains(denegada, (string)arquivos[0]["fileName"]);
+                }
+            }
+            finally
+            {
+                System.IO.File.Delete(arquivoDenegada);
+                System.IO.File.Delete(arquivoInutilizada);
+            }
+        }
     }
 }
