@@ -74,8 +74,19 @@ namespace Linear.Tests.DorveToRotas
                 Assert.Equal(102L, (long)promovida["inicio"]);
                 Assert.True((bool)encerrada);
                 Assert.False((bool)invalida);
+
+                // The checkout's RV behind the last exported one: a new range after the series' last, RV moved past the exported one
+                string tabela = new EvneNex.Entities.Vendas.wsLinear_arqs().CriarTabelaWsLinear(new DateTime(2025, 7, 10));
+                Banco.Executar("delete from " + tabela + " where loja = 971");
+                Banco.Executar("insert into " + tabela + " (data, datamov, caixa, rv, num_nfce, serie, loja) values ('2025-07-10', now(), 6, 500, 500, 1, 971)");
+                var atrasado = Assert.Single(api.Get("api/ConsutaSGFaixaRV/buscar/971/6/1/2025-07-10/400"));
+                var emDia = Assert.Single(api.Get("api/ConsutaSGFaixaRV/buscar/971/6/1/2025-07-10/600"));
+                Assert.InRange((int)atrasado["rv"], 500, 10499);
+                Assert.Equal(5001, (int)atrasado["faixanumercaoinicial"]);
+                Assert.Equal("5001:7000:1", Banco.Ler("select inicial, final, status from cadecf_faixa where filial = 971 and caixa = 6").Select(f => f["inicial"] + ":" + f["final"] + ":" + f["status"]).Single());
+                Assert.Equal(600, (int)emDia["rv"]);
             }
-            var faixas = Banco.Ler("select inicial, status from cadecf_faixa where filial = 971 order by inicial");
+            var faixas = Banco.Ler("select inicial, status from cadecf_faixa where filial = 971 and caixa = 4 order by inicial");
             Assert.Equal(new[] { "2:2", "102:2" }, faixas.Select(f => f["inicial"] + ":" + f["status"]).ToArray());
             Assert.Equal("1", Valor("select nfce_serie from empresa where emp_codigo = '971'"));
         }
