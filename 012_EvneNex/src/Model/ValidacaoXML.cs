@@ -167,7 +167,7 @@ namespace EvneNex.Model
                 {
                     _nodes = Util.SerializarXML(TipoArquivo.Cancelamento, ref _strXML, ref _xml);
 
-                    if (_nodes.retEnvEvento != null && _nodes.retEnvEvento[0].retEvento != null && _nodes.retEnvEvento[0].retEvento.infEvento != null && !String.IsNullOrEmpty(_nodes.retEnvEvento[0].retEvento.infEvento.nProt))
+                    if (_nodes.retEnvEvento != null && _nodes.retEnvEvento.retEvento[0] != null && _nodes.retEnvEvento.retEvento[0].infEvento != null && !String.IsNullOrEmpty(_nodes.retEnvEvento.retEvento[0].infEvento.nProt))
                         retorno = true;
                     else
                         retorno = false;
