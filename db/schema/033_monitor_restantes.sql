@@ -149,3 +149,25 @@ CREATE TABLE IF NOT EXISTS es1h (
   es1_um VARCHAR(6) NOT NULL DEFAULT '',
   PRIMARY KEY (es1_cod, es1_empresa, cg2_cod)
 );
+
+-- Expiry-lot settlement 80 (BaixaAutomaticaLotesValidade): the product lots with their expiry,
+-- the ERP's daily closings, and the date stamps of the monitor's daily jobs.
+CREATE TABLE IF NOT EXISTS es1v (
+  es1v_id INT NOT NULL AUTO_INCREMENT,
+  es1_cod INT NOT NULL DEFAULT 0,
+  es1_empresa INT NOT NULL DEFAULT 0,
+  es1v_quant DECIMAL(16,3) NOT NULL DEFAULT 0,
+  es1v_dtvalidade DATE NULL,
+  es1v_status SMALLINT(1) NOT NULL DEFAULT 0,
+  PRIMARY KEY (es1v_id),
+  KEY idx_produto (es1_cod, es1_empresa)
+);
+CREATE TABLE IF NOT EXISTS fechamento (
+  data DATE NOT NULL,
+  PRIMARY KEY (data)
+);
+CREATE TABLE IF NOT EXISTS versao_data (
+  auditoria DATETIME NULL,
+  movpreco DATETIME NULL,
+  baixa_validadeProd DATETIME NULL
+);

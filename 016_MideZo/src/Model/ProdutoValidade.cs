@@ -40,7 +40,7 @@ namespace MideZo.Model
             campos.Add(new Campo("es1v_id", Id, "Integer"));
             campos.Add(new Campo("es1_cod", IdProduto, "Integer"));
             campos.Add(new Campo("es1_empresa", IdEmpresa, "Integer"));
-            campos.Add(new Campo("es1v_status", Fechado, "Integer"));
+            campos.Add(new Campo("es1v_status", Fechado ? 1 : 0, "Integer"));
             campos.Add(new Campo("es1v_dtvalidade", DataValidade, "Date"));
             campos.Add(new Campo("es1v_quant", Quantidade, "Decimal"));
 
