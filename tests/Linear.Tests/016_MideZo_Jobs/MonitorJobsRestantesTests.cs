@@ -44,6 +44,16 @@ namespace Linear.Tests.MideZoJobs
             padrao.Remove("TodasComMovimentoEstoque", null);
         }
 
+        /// <summary>Turns the API's configuration (WSLinear) on and gives back a step that puts it back.</summary>
+        private static Action WSLinearHabilitado()
+        {
+            bool semConfiguracao = Valor("select id from cydero_configuracoes limit 1") == null;
+            var habilitado = semConfiguracao ? null : Valor("select habilitado from cydero_configuracoes limit 1");
+            if (semConfiguracao) Sql("insert into cydero_configuracoes (base_url, habilitado) values ('http://127.0.0.1:1/', 1)");
+            else Sql("update cydero_configuracoes set habilitado = 1");
+            return () => Sql(semConfiguracao ? "delete from cydero_configuracoes" : $"update cydero_configuracoes set habilitado = {Convert.ToInt32(habilitado)}");
+        }
+
         /// <summary>
         /// The month's TEF log (shared by every store) with the columns the PDV gives it; a copy
         /// made earlier with fewer columns gets the missing ones.
@@ -633,10 +643,7 @@ namespace Linear.Tests.MideZoJobs
             // Jobs 79 and 74 run the API's clean-up in-process: processing rows older than 60 days
             // and integration logs older than WSLINEAR_DIAS_LOGS_INTEGRACOES go; with the API's
             // configuration off the run fails with that reason.
-            bool semConfiguracao = Valor("select id from cydero_configuracoes limit 1") == null;
-            var habilitado = semConfiguracao ? null : Valor("select habilitado from cydero_configuracoes limit 1");
-            if (semConfiguracao) Sql("insert into cydero_configuracoes (base_url, habilitado) values ('http://127.0.0.1:1/', 1)");
-            else Sql("update cydero_configuracoes set habilitado = 1");
+            var wsLinear = WSLinearHabilitado();
             var restaurar = Parametro("WSLINEAR_DIAS_LOGS_INTEGRACOES", "30");
             Sql("delete from wslinear_processamento where loja = 939");
             Sql("insert into wslinear_processamento (loja, rv, dhProcessamento) values (939, 1, now() - interval 100 day), (939, 2, now())");
@@ -661,10 +668,43 @@ namespace Linear.Tests.MideZoJobs
             finally
             {
                 restaurar();
-                if (semConfiguracao) Sql("delete from cydero_configuracoes");
-                else Sql($"update cydero_configuracoes set habilitado = {Convert.ToInt32(habilitado)}");
+                wsLinear();
                 Sql("delete from wslinear_processamento where loja = 939");
                 Sql("delete from integracao_logs where nome_integracao = 'TESTE939'");
+            }
+        }
+
+        [Fact]
+        public void WSLinear_ApagarArquivosLogs_ApagaAsPastasEOsLogsDeAntesDosDiasDoParametro()
+        {
+            // Job 73 runs the API's log clean-up in-process: under the program's log folder, the
+            // year, month and day folders and the dated log files older than WSLINEAR_DIAS_LOGS go.
+            var wsLinear = WSLinearHabilitado();
+            var restaurar = Parametro("WSLINEAR_DIAS_LOGS", "30");
+            string logs = EvneNex.Model.clsGeralBM.RetornaDiretorioBase().Replace('\\', '/').TrimEnd('/') + "/Logs/";
+            var antes = DateTime.Now.AddDays(-30).AddMonths(-1);
+            string anoAntigo = logs + "2019/07", mesAntigo = logs + $"{antes:yyyy}/{antes:MM}/{antes:dd}";
+            string logAntigo = logs + "m5teste 2019-07-01.log", logDeHoje = logs + $"m5teste {DateTime.Today:yyyy-MM-dd}.log";
+            System.IO.Directory.CreateDirectory(anoAntigo);
+            System.IO.File.WriteAllText(anoAntigo + "/m5teste.log", "x");
+            System.IO.Directory.CreateDirectory(mesAntigo);
+            System.IO.File.WriteAllText(mesAntigo + "/m5teste.log", "x");
+            System.IO.File.WriteAllText(logAntigo, "x");
+            System.IO.File.WriteAllText(logDeHoje, "x");
+            try
+            {
+                var linha = Executar<global::MideZo.Modules.Processamentos.WSLinear.ApagarArquivosLogs>();
+                Assert.False(linha.PossuiErro, linha.MensagemErro);
+                Assert.False(System.IO.Directory.Exists(anoAntigo));
+                Assert.False(System.IO.Directory.Exists(mesAntigo));
+                Assert.False(System.IO.File.Exists(logAntigo));
+                Assert.True(System.IO.File.Exists(logDeHoje));
+            }
+            finally
+            {
+                restaurar();
+                wsLinear();
+                System.IO.File.Delete(logDeHoje);
             }
         }
 
@@ -678,10 +718,7 @@ namespace Linear.Tests.MideZoJobs
                 ? "{\"content\":{\"token\":\"tk945\",\"validoAte\":\"2099-01-01T00:00:00\"}}"
                 : "{\"content\":{\"status\":5,\"documentoId\":945777}}"))
             {
-                bool semConfiguracao = Valor("select id from cydero_configuracoes limit 1") == null;
-                var habilitado = semConfiguracao ? null : Valor("select habilitado from cydero_configuracoes limit 1");
-                if (semConfiguracao) Sql("insert into cydero_configuracoes (base_url, habilitado) values ('http://127.0.0.1:1/', 1)");
-                else Sql("update cydero_configuracoes set habilitado = 1");
+                var wsLinear = WSLinearHabilitado();
                 Sql("delete from integracao where filial = 945");
                 Sql($"insert into integracao (dtimplantacao, nome_integracao, filial, base_url, habilitado, username, pwd) values (curdate(), 'RENNETRA', 945, '{ged.BaseUrl}', 1, 'ged945', 'senha945')");
                 // The GED reads every text column of its registration: none may be null.
@@ -699,8 +736,7 @@ namespace Linear.Tests.MideZoJobs
                 }
                 finally
                 {
-                    if (semConfiguracao) Sql("delete from cydero_configuracoes");
-                    else Sql($"update cydero_configuracoes set habilitado = {Convert.ToInt32(habilitado)}");
+                    wsLinear();
                     Sql("delete from integracao where filial = 945");
                     Sql($"delete from {tabela} where loja = 945");
                 }
