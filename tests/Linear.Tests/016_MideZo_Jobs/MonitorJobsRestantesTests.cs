@@ -709,6 +709,47 @@ namespace Linear.Tests.MideZoJobs
         }
 
         [Fact]
+        public void WSLinear_RecuperaCertificado_GravaOA1DaLojaNoArquivoDoCnpj()
+        {
+            // Job 69 runs the API's certificate step in-process: each store's A1 certificate kept in
+            // the database becomes the pfx file of its CNPJ root in the program's folder.
+            string pasta = System.IO.Path.Combine(System.IO.Path.GetTempPath(), "cert959_" + Guid.NewGuid().ToString("N"));
+            System.IO.Directory.CreateDirectory(pasta);
+            System.Diagnostics.Process.Start(new System.Diagnostics.ProcessStartInfo("sh",
+                "-c \"openssl req -x509 -newkey rsa:2048 -nodes -days 30 -subj '/CN=LOJA 959:95900000000159' -keyout k.pem -out c.pem 2>/dev/null" +
+                " && openssl pkcs12 -export -keypbe PBE-SHA1-3DES -certpbe PBE-SHA1-3DES -macalg sha1 -passout pass: -inkey k.pem -in c.pem -out c.pfx\"") { WorkingDirectory = pasta, UseShellExecute = false }).WaitForExit();
+            byte[] pfx = System.IO.File.ReadAllBytes(System.IO.Path.Combine(pasta, "c.pfx"));
+            System.IO.Directory.Delete(pasta, true);
+            string arquivo = EvneNex.Model.clsGeralBM.RetornaDiretorioBase().Replace('\\', '/').TrimEnd('/') + "/file95900000.pfx";
+            System.IO.File.Delete(arquivo);
+            var wsLinear = WSLinearHabilitado();
+            Sql("replace into empresa (emp_codigo, emp_razao, emp_fantasia, emp_cgc, emp_uf) values ('959', 'LOJA 959', 'LOJA 959', '95900000000159', 'SP')");
+            using (var conexao = DBHelper.ConexaoBD())
+            using (var comando = conexao.CreateCommand())
+            {
+                comando.CommandText = "replace into empresa_cert (emp_codigo, cer_pass, cer_a1) values (959, '', @a1)";
+                var a1 = comando.CreateParameter();
+                a1.ParameterName = "@a1";
+                a1.Value = pfx;
+                comando.Parameters.Add(a1);
+                comando.ExecuteNonQuery();
+            }
+            try
+            {
+                var linha = Executar<global::MideZo.Modules.Processamentos.WSLinear.RecuperaCertificado>();
+                Assert.False(linha.PossuiErro, linha.MensagemErro);
+                Assert.Equal(pfx, System.IO.File.ReadAllBytes(arquivo));
+            }
+            finally
+            {
+                wsLinear();
+                System.IO.File.Delete(arquivo);
+                Sql("delete from empresa_cert where emp_codigo = 959");
+                Sql("delete from empresa where emp_codigo = '959'");
+            }
+        }
+
+        [Fact]
         public void WSLinear_ProtocolosGED_GravaODocumentoDoProtocoloEntregueNaNotaDoMes()
         {
             // Job 87 runs the API's GED step in-process: for each store with RENNETRA on, a token
