@@ -359,7 +359,7 @@ namespace ConsomeWS
                         "dt_doc", "N", "", "", (IDbConnection)null);
                     // A "0" from LerNome keeps the previous dataDoc. A date found for one gap
                     // therefore carries over to later gaps that find none.
-                    dataDoc = dtDoc != "0" ? dtDoc : dataDoc;
+                    dataDoc = dtDoc != "0" ? Convert.ToDateTime(dtDoc).ToString("yyyy-MM-dd") : dataDoc;
                     for (long numero = salto.lNumNFCeIni; numero <= salto.lNumNFCeFin; numero++)
                     {
                         sql = $"insert into {tabela} (caixa, num_cfe,serie, filial, dt_doc) " +
