@@ -293,6 +293,8 @@ namespace ConsomeWS
                 // RegistrosInutilizacao must run first. It sets the progress maximum and creates
                 // the form that InutilizarTodos runs on.
                 frmWait.PgrWait.Maximum = RegistrosInutilizacao(strdata, Filial);
+                // The gap form stays hidden, and InutilizarSalto voids only through a form that has its window.
+                _ = _formInutilizacao.Handle;
                 frmWait.Show();
                 var pgrwait = frmWait.PgrWait;
                 _formInutilizacao.InutilizarTodos(false, pgrwait, frmWait.lblQtd);

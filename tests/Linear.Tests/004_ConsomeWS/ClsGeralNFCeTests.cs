@@ -164,6 +164,34 @@ namespace Linear.Tests.ConsomeWSTests
         }
 
         [Fact]
+        public void ProcessarTodasInutilizacoes_PedeAoServicoAInutilizacaoDosSaltos()
+        {
+            // The gaps are listed for the month given; InutilizarSalto voids those of the month
+            // before it in the current year.
+            foreach (var mes in new[] { new DateTime(2025, 2, 1), new DateTime(DateTime.Today.Year, 1, 1) })
+            {
+                string tabela = Mes(mes, 988);
+                foreach (long numero in new long[] { 1, 2, 5, 6 }) Nfce(tabela, 988, numero, 1, data: mes.AddDays(9).ToString("yyyy-MM-dd"));
+            }
+            dynamic nfce = CriaNFCe();
+            using (var ws = new WsLocal(c => "{\"Xml\":\"\",\"Response\":{\"infInut\":{\"cStat\":102,\"xMotivo\":\"Inutilizacao de numero homologado\",\"nProt\":\"135250000000988\"}}}"))
+            using (Linear.Tests.LinearMonitorUITests.Apoio.RespondeMensagens(DialogResult.OK))
+            {
+                nfce.ProcessarTodasInutilizacoes("2025-02-01", 988);
+
+                // The voiding runs in the background: wait until the requests stop coming.
+                int vistos = -1;
+                var relogio = Stopwatch.StartNew();
+                while (relogio.Elapsed.TotalSeconds < 60 && (vistos == 0 || vistos != ws.Corpos("/WsNFCe/Inutilizar").Length))
+                {
+                    vistos = ws.Corpos("/WsNFCe/Inutilizar").Length;
+                    for (int i = 0; i < 150; i++) { Application.DoEvents(); System.Threading.Thread.Sleep(20); }
+                }
+                Assert.Contains(ws.Corpos("/WsNFCe/Inutilizar"), c => c.Contains("\"Loja\":988") && c.Contains("\"NumINI\":3") && c.Contains("\"NumFIM\":4"));
+            }
+        }
+
+        [Fact]
         public void TabelaInutilizacao_SemIntervalo_GravaUmaLinhaPorNumeroComADataDoLog()
         {
             string tabela = Mes(new DateTime(2025, 8, 1), 986);
