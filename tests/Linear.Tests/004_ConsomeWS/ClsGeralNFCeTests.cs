@@ -224,9 +224,11 @@ namespace Linear.Tests.ConsomeWSTests
                 UseShellExecute = false,
                 RedirectStandardOutput = true,
                 RedirectStandardError = true,
+                StandardOutputEncoding = System.Text.Encoding.UTF8,
                 WorkingDirectory = Path.GetDirectoryName(exe)
             };
             inicio.EnvironmentVariables["MONO_IOMAP"] = "all";
+            inicio.EnvironmentVariables["LANG"] = "C.UTF-8"; // the host prints its answer in UTF-8
             using (Process processo = Process.Start(inicio))
             {
                 var erro = processo.StandardError.ReadToEndAsync();
