@@ -255,6 +255,18 @@ namespace Linear.Tests.ConsomeWSTests
         }
 
         [Fact]
+        public void ProcessarPendentesGed_RespostaComCStatEhFalha()
+        {
+            dynamic nfce = CriaNFCe();
+            using (new WsLocal(c => "{\"XmlRetorno\":\"<retEnviNFe><cStat>999</cStat><xMotivo>Servico GED parado</xMotivo></retEnviNFe>\"}"))
+            {
+                string retorno = "";
+                Assert.False(nfce.ProcessarPendentesGed("2025-08-01", 989, ref retorno));
+                Assert.Equal("Não foi possível executar o comando.\nRetorno: 999 - Servico GED parado", retorno);
+            }
+        }
+
+        [Fact]
         public void Host_InutilizarSaltos_CaixaInativoNaoVaiAoServico()
         {
             Executa("delete from cadecf where filial = 987");
