@@ -1175,7 +1175,7 @@ namespace TaltaBex
                             }
                         }
                         EvneNex.Util.VerificaErroCorrompimento(ex.Message,
-                            Marshal.GetExceptionCode(), "", logcfe.NomeTabela);
+                            ex.HResult, "", logcfe.NomeTabela);
                     }
                 }
                 // Every pass ends here, including after the catch. Only the continue above loops,
