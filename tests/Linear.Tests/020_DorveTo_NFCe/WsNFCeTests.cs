@@ -71,7 +71,7 @@ namespace Linear.Tests.DorveToNFCe
         }
 
         /// <summary>Store 93 (AM, homologation) with an A1 certificate made here (empty password).</summary>
-        internal static void SemearLoja(string urlSefaz)
+        internal static void SemearLoja(string urlSefaz, int Loja = Loja, string Cnpj = Cnpj)
         {
             string pasta = Path.Combine(Path.GetTempPath(), "cert020_" + Guid.NewGuid().ToString("N"));
             Directory.CreateDirectory(pasta);
@@ -166,7 +166,7 @@ namespace Linear.Tests.DorveToNFCe
         }
 
         /// <summary>An access key of store 93 issued this month, with the number given.</summary>
-        internal static string Chave(int numero) =>
+        internal static string Chave(int numero, string Cnpj = Cnpj) =>
             "13" + DateTime.Now.ToString("yyMM") + Cnpj + "65" + "001" + numero.ToString("000000000") + "1" + "12345678" + "0";
 
         [Fact]
@@ -206,7 +206,7 @@ namespace Linear.Tests.DorveToNFCe
             "<NFe xmlns=\"http://www.portalfiscal.inf.br/nfe\"><infNFe Id=\"NFe" + chave + "\" versao=\"4.00\"><ide><cUF>13</cUF><cNF>12345678</cNF><natOp>VENDA</natOp>" +
             "<mod>65</mod><serie>1</serie><nNF>" + int.Parse(chave.Substring(25, 9)) + "</nNF><dhEmi>" + DateTime.Now.ToString("yyyy-MM-ddTHH:mm:ss") + "-04:00</dhEmi><tpNF>1</tpNF><idDest>1</idDest>" +
             "<cMunFG>1302603</cMunFG><tpImp>4</tpImp><tpEmis>1</tpEmis><cDV>" + chave.Substring(43) + "</cDV><tpAmb>2</tpAmb><finNFe>1</finNFe><indFinal>1</indFinal><indPres>1</indPres>" +
-            "<procEmi>0</procEmi><verProc>1.0</verProc></ide><emit><CNPJ>" + Cnpj + "</CNPJ><xNome>LOJA TESTE 93</xNome><enderEmit><xLgr>RUA A</xLgr><nro>1</nro><xBairro>CENTRO</xBairro>" +
+            "<procEmi>0</procEmi><verProc>1.0</verProc></ide><emit><CNPJ>" + chave.Substring(6, 14) + "</CNPJ><xNome>LOJA TESTE 93</xNome><enderEmit><xLgr>RUA A</xLgr><nro>1</nro><xBairro>CENTRO</xBairro>" +
             "<cMun>1302603</cMun><xMun>MANAUS</xMun><UF>AM</UF><CEP>69000000</CEP></enderEmit><IE>123456789</IE><CRT>3</CRT></emit>" +
             "<det nItem=\"1\"><prod><cProd>1001</cProd><cEAN>SEM GTIN</cEAN><xProd>NOTA FISCAL EMITIDA EM AMBIENTE DE HOMOLOGACAO - SEM VALOR FISCAL</xProd><NCM>22021000</NCM><CFOP>5102</CFOP>" +
             "<uCom>UN</uCom><qCom>1.0000</qCom><vUnCom>2.50</vUnCom><vProd>2.50</vProd><cEANTrib>SEM GTIN</cEANTrib><uTrib>UN</uTrib><qTrib>1.0000</qTrib><vUnTrib>2.50</vUnTrib><indTot>1</indTot></prod>" +
