@@ -338,7 +338,7 @@ namespace DorveTo.Model
                     case "INTEGRACAO_BONDS":
                         IntegracoesSG integracoes = new IntegracoesSG();
 
-                        integracoes.EnviaRequisicaoPOST(Convert.ToString(Consulta.ParametroConsulta), ref data, Consulta.IpCaixa, Convert.ToInt32(Consulta.Loja));
+                        integracoes.EnviaRequisicaoPOST(Convert.ToString(Consulta.ParametroConsulta), ref data, Consulta.IpCaixa, Convert.ToInt32(Consulta.Loja), Consulta.Caixa);
                         
                         break;
                     case "SG_FIDELIDADE_CONSULTARESGATE":

@@ -179,7 +179,7 @@ namespace DorveTo.Model.Integracoes
     [DataContract]
     public class IntegracoesSG : BaseModel
     {
-        public bool EnviaRequisicaoPOST(string dadosPOST, ref Dictionary<string, dynamic> data, string Bonds_ACTION, int Filial)
+        public bool EnviaRequisicaoPOST(string dadosPOST, ref Dictionary<string, dynamic> data, string Bonds_ACTION, int Filial, string Caixa = "")
         {
            
                 Integracao_logs RegIntegracao = new Integracao_logs();
@@ -276,10 +276,10 @@ namespace DorveTo.Model.Integracoes
                     RegIntegracao.nome_integracao = "BONDSCLUB";
                     RegIntegracao.data = DateTime.Now.ToString("yyyy-MM-dd");
                     RegIntegracao.hora = DateTime.Now.ToShortTimeString();
-                    RegIntegracao.filial = data["loja"];
+                    RegIntegracao.filial = Filial;
                     RegIntegracao.url = http.RequestUri.ToString();
                     RegIntegracao.origem = "ZenbeZo(WSLinear)";
-                    RegIntegracao.id_origem = data["Caixa"];
+                    RegIntegracao.id_origem = Caixa;
                     RegIntegracao.retorno = retorno;
 
                     if (!ok)
