@@ -1,6 +1,14 @@
 using System;
+using System.IO;
+using System.IO.Compression;
+using System.Linq;
+using System.Net;
+using System.Net.Http;
+using System.Text;
 using DorveTo.Controllers;
 using Linear.Tests.ZenriVanIntegracoes;
+using Microsoft.Owin.Hosting;
+using Newtonsoft.Json.Linq;
 using Xunit;
 using static Linear.Tests.DorveToNFCe.WsNFCeTests;
 
@@ -30,6 +38,146 @@ namespace Linear.Tests.DorveToArquivos
                 Assert.Equal("action=registerPurchase&username=usr962&password=pwd962&price=10", bonds.Recebidas[0].Corpo);
                 Assert.Equal(1, Conta("select count(*) from integracao_logs where filial = @f and nome_integracao = 'BONDSCLUB' and id_origem = '007' and status = 1", ("@f", loja)));
             }
+        }
+    
+        private static IDisposable Host(out int porta)
+        {
+            porta = PortaLivre();
+            return WebApp.Start<DorveTo.Startup>(new StartOptions { Urls = { $"http://127.0.0.1:{porta}/" } });
+        }
+
+        private static string Get(int porta, string rota)
+        {
+            using (var http = new HttpClient())
+            {
+                var resposta = http.GetAsync($"http://127.0.0.1:{porta}/{rota}").Result;
+                string texto = resposta.Content.ReadAsStringAsync().Result;
+                Assert.True(resposta.StatusCode == HttpStatusCode.OK, texto);
+                return texto;
+            }
+        }
+
+        private static long Valor(JToken obj, string nome) => (long)((JObject)obj).GetValue(nome, StringComparison.OrdinalIgnoreCase);
+
+        [Fact]
+        public void PdvLogs_ListaOPedidoDoCaixa_EOZipRecebidoEEmpacotadoEConcluiOPedido()
+        {
+            const int loja = 963;
+            Executa("delete from wslinear_processamento where loja = @l", ("@l", loja));
+            Executa("insert into wslinear_processamento (status, loja, caixa, data, processamento_id, pdv_logs_procs, email_destinatario) values (2, @l, 1, curdate(), 5, '15', 'suporte963@localhost')", ("@l", loja));
+            long id = Conta("select max(id) from wslinear_processamento where loja = @l", ("@l", loja));
+
+            using (Host(out int porta))
+            using (var http = new HttpClient())
+            {
+                var pedidos = JArray.Parse(Get(porta, "api/PdvLogs?filial=963&caixa=1"));
+                Assert.Equal(id, Valor(pedidos.Single(), "id"));
+
+                var zipPdv = new MemoryStream();
+                using (var z = new ZipArchive(zipPdv, ZipArchiveMode.Create, true))
+                using (var w = new StreamWriter(z.CreateEntry("pdv.log").Open())) w.Write("log do caixa 1");
+                var corpo = new MultipartFormDataContent { { new StringContent(id.ToString()), "numero" }, { new ByteArrayContent(zipPdv.ToArray()), "arquivo", "logs.zip" } };
+                var resposta = http.PostAsync($"http://127.0.0.1:{porta}/api/PdvLogs/arquivo", corpo).Result;
+                Assert.True(resposta.StatusCode == HttpStatusCode.OK, resposta.Content.ReadAsStringAsync().Result);
+            }
+
+            // The PDV's zip goes, with the day's API logs, into one package named by date and request.
+            string pacote = EvneNex.Util.BuscarCaminhoLogsBase() + "PdvLogs\\" + DateTime.Now.ToString("yyyy-MM-dd") + "-" + id + ".zip";
+            try
+            {
+                using (var z = ZipFile.OpenRead(pacote))
+                    Assert.Contains(z.Entries, e => e.FullName.Replace('\\', '/').EndsWith("/" + id + ".zip"));
+            }
+            finally { File.Delete(pacote); }
+            Assert.Equal(1, Conta("select count(*) from wslinear_processamento where id = @i and status = 1 and situacao like 'Arquivo salvo%'", ("@i", id)));
+        }
+
+        [Fact]
+        public void RecriarArquivo_ListaOsPedidosPendentesDoCaixa()
+        {
+            const int loja = 964;
+            Executa("delete from wslinear_processamento where loja = @l", ("@l", loja));
+            Executa("insert into wslinear_processamento (status, loja, caixa, data, processamento_id, num_nfce) values (2, @l, 2, curdate(), 3, 4321), (1, @l, 2, curdate(), 3, 4322), (2, @l, 3, curdate(), 3, 4323)", ("@l", loja));
+
+            using (Host(out int porta))
+            {
+                var pedidos = JArray.Parse(Get(porta, "api/RecriarArquivo?filial=964&caixa=2"));
+                Assert.Equal(4321, Valor(pedidos.Single(), "numeroNFCe"));
+            }
+        }
+
+        [Fact]
+        public void Contingencia539_AchaANumeracaoRejeitada_ERemoveAPedidoDoPdv()
+        {
+            const int loja = 965;
+            int numero = new Random().Next(100000, 999999);
+            string hoje = DateTime.Now.ToString("yyyy-MM-dd");
+            string tabela = "wslinear" + DateTime.Now.ToString("MMyy") + "_arqs";
+            new EvneNex.Entities.Vendas.wsLinear_arqs().CriarTabelaWsLinear(DateTime.Now);
+            TaltaBex.Model.clsGeralProcXml.CriarTabelasLog(1, loja, "log965cfe" + DateTime.Now.ToString("yyMM"));
+            Executa("create table if not exists log965fin" + DateTime.Now.ToString("yyMM") + " (empresa int NOT NULL DEFAULT 0, caixa int NOT NULL DEFAULT 0, cupom int NOT NULL DEFAULT 0, data date NULL)");
+            Executa("delete from " + tabela + " where loja = @l", ("@l", loja));
+            Executa("insert into " + tabela + " (loja, caixa, serie, num_nfce, rv, data, status_arq, wscstat, chavenfe) values (@l, 1, 1, @n, 77, @d, 5, 539, @c)", ("@l", loja), ("@n", numero), ("@d", hoje), ("@c", "965-" + numero));
+
+            using (Host(out int porta))
+            using (var http = new HttpClient())
+            {
+                var achados = JArray.Parse(Get(porta, $"api/Contingencia539?filial=965&caixa=1&datareg={hoje}&num_nfce={numero}"));
+                Assert.Single(achados);
+
+                var pedido = new JObject { ["Caixa"] = "1", ["Loja"] = "965", ["TipoArquivo"] = "CONTINGENCIA539_DADOSREMOVER", ["ParametroConsulta"] = $"965|1|1|0|{numero}|0|77|{hoje}" };
+                var resposta = http.PostAsync($"http://127.0.0.1:{porta}/api/Contingencia539", new StringContent(pedido.ToString(), Encoding.UTF8, "application/json")).Result;
+                string texto = resposta.Content.ReadAsStringAsync().Result;
+                Assert.Equal("1", (string)JObject.Parse(texto).GetValue("retorno", StringComparison.OrdinalIgnoreCase));
+            }
+            Assert.Equal(0, Conta("select count(*) from " + tabela + " where loja = @l and num_nfce = @n", ("@l", loja), ("@n", numero)));
+        }
+
+        [Fact]
+        public void DadosNFCe_ContaRejeitadasEContingenciasDaLojaNoMes()
+        {
+            const int loja = 966;
+            var dia = new DateTime(DateTime.Now.Year, DateTime.Now.Month, 1).AddMonths(-1);
+            string tabela = "wslinear" + dia.ToString("MMyy") + "_arqs";
+            new EvneNex.Entities.Vendas.wsLinear_arqs().CriarTabelaWsLinear(dia);
+            Executa("delete from " + tabela + " where loja = @l", ("@l", loja));
+            Executa("insert into " + tabela + " (loja, caixa, serie, num_nfce, data, status_arq, chavenfe) values (@l, 1, 1, 1, @d, 5, '966-1'), (@l, 1, 1, 2, @d, 5, '966-2'), (@l, 1, 1, 3, @d, 9, '966-3'), (@l, 1, 1, 4, @d, 1, '966-4')", ("@l", loja), ("@d", dia.ToString("yyyy-MM-dd")));
+
+            using (Host(out int porta))
+            {
+                var dados = JObject.Parse(Get(porta, "api/DadosNFCe/966/" + dia.ToString("yyyy-MM-dd") + "/001"));
+                Assert.Equal(2, Valor(dados, "rejeitados"));
+                Assert.Equal(1, Valor(dados, "contingencias"));
+            }
+        }
+
+        [Fact]
+        public void ImportacaoColetor_LevaOsItensDoCupomParaAColeta()
+        {
+            const int loja = 967;
+            long rv = new Random().Next(100000, 999999);
+            string tabela = "log967venda" + DateTime.Now.ToString("MMyy");
+            Executa("create table if not exists " + tabela + " (data date NULL, caixa varchar(3) NOT NULL DEFAULT '', cupom varchar(6) NOT NULL DEFAULT '', item int NOT NULL DEFAULT 0, " +
+                    "codbusca varchar(20) NOT NULL DEFAULT '', codprod bigint NOT NULL DEFAULT 0, quant decimal(16,3) NOT NULL DEFAULT 0, total decimal(16,2) NOT NULL DEFAULT 0, desconto decimal(16,2) NOT NULL DEFAULT 0, tipo int NOT NULL DEFAULT 1)");
+            Executa("insert into " + tabela + " (data, caixa, cupom, item, codbusca, codprod, quant, total, desconto, tipo) values (curdate(), '004', @rv, 1, '7890000009671', 9671, 2, 10, 1, 1)", ("@rv", rv.ToString("000000")));
+            Executa("delete from coletor_produto where filial = @l", ("@l", loja));
+
+            // The ERP writes decimals as the store's machine does (pt-BR regional settings).
+            var cultura = System.Globalization.CultureInfo.DefaultThreadCurrentCulture;
+            System.Globalization.CultureInfo.DefaultThreadCurrentCulture = new System.Globalization.CultureInfo("pt-BR");
+            try
+            {
+                using (Host(out int porta))
+                using (var http = new HttpClient())
+                {
+                    var corpo = new JObject { ["dadosImportacaoColetor"] = new JArray(new JObject { ["Loja"] = loja, ["Data"] = DateTime.Now.ToString("yyyy-MM-dd"), ["Caixa"] = 4, ["RV"] = rv, ["ValorTotal"] = 9 }) };
+                    var resposta = http.PostAsync($"http://127.0.0.1:{porta}/api/importacaocoletor", new StringContent(corpo.ToString(), Encoding.UTF8, "application/json")).Result;
+                    string texto = resposta.Content.ReadAsStringAsync().Result;
+                    Assert.True(resposta.StatusCode == HttpStatusCode.OK && texto != "null", texto);
+                }
+            }
+            finally { System.Globalization.CultureInfo.DefaultThreadCurrentCulture = cultura; }
+            Assert.Equal(1, Conta("select count(*) from coletor_produto where filial = @l and es1_cod = 9671 and codbarra = '7890000009671' and quantidade = 2 and valor = 9", ("@l", loja)));
         }
     }
 }

@@ -25,7 +25,8 @@ namespace DorveTo.Services.Email
                 // model.
                 email.EmailEnvio = "avisos@empresa.example";
                 email.SenhaEmail = "<SMTP_PASSWORD>";
-                using (SmtpClient smtp = new SmtpClient("smtp.office365.com", 587))
+                // The server comes from the model's ServidorSmtp/PortaEnvio; unset, this machine on 587.
+                using (SmtpClient smtp = new SmtpClient(string.IsNullOrEmpty(email.ServidorSmtp) ? "127.0.0.1" : email.ServidorSmtp, string.IsNullOrEmpty(email.PortaEnvio) ? 587 : Convert.ToInt32(email.PortaEnvio)))
                 {
                     smtp.Credentials = new NetworkCredential(email.EmailEnvio, email.SenhaEmail);
                     smtp.EnableSsl = true;
