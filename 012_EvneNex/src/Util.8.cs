@@ -218,7 +218,8 @@ namespace EvneNex
                 // Substituição de barras por compatibilidade de sistema Windows e linux
                 PathReceived = PathReceived.Replace("/","\\");
                 PathReceived = PathReceived.Replace('/', Path.DirectorySeparatorChar);
-                if(Left(PathReceived, 3) != @"\\" && Left(PathReceived, 1) == @"\")
+                // On Mono a rooted path comes as \dir\... (AjustaPath): only Windows takes a lone leading \ for a share.
+                if(Left(PathReceived, 3) != @"\\" && Left(PathReceived, 1) == @"\" && Path.DirectorySeparatorChar == '\\')
                 {
                     PathReceived = @"\" + PathReceived;
                 }
@@ -272,7 +273,7 @@ namespace EvneNex
                 // Substituição de barras por compatibilidade de sistema Windows e linux
                 PathReceived = PathReceived.Replace("/", "\\");
                 PathReceived = PathReceived.Replace('/', Path.DirectorySeparatorChar);
-                if (Left(PathReceived, 3) != @"\\" && Left(PathReceived, 1) == @"\")
+                if (Left(PathReceived, 3) != @"\\" && Left(PathReceived, 1) == @"\" && Path.DirectorySeparatorChar == '\\')
                 {
                     PathReceived = @"\" + PathReceived;
                 }
