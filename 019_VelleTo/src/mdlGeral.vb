@@ -895,8 +895,8 @@ ByVal FileSystemNameSize As Integer) As Long
 
             End If
 
-            ' verifica se existe 
-            If Len(Dir(Mid(caminho, 1, i - 1), vbDirectory)) = 0 Then
+            ' verifica se existe (Directory.Exists: under Mono, Dir misses a folder at the root, as \work)
+            If Not IO.Directory.Exists(Mid(caminho, 1, i - 1)) Then
                 ' cria o mesmo pq n existe
                 MkDir(Mid(caminho, 1, i - 1))
             End If
