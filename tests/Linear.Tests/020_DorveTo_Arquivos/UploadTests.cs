@@ -66,6 +66,7 @@ namespace Linear.Tests.DorveToArquivos
                 string parado = EvneNex.Model.clsGeralBM.RetornaDiretorioBase() + "NFCe\\PendenteProcessamento\\LJ961\\NFe" + chave + "-ContOff.xml.001";
                 Aguarda(() => File.Exists(parado) ? 1 : 0);
                 File.Delete(parado);
+                File.Delete(EvneNex.Util.GetPathPastaCONT() + "\\LJ961\\NFe" + chave + "-nfe.xml.001");
                 Assert.Equal(1, Conta("select count(*) from log961cfe" + DateTime.Now.ToString("yyMM") + " where chv_cfe = @c and cod_sit = '09' and caixa = '001'", ("@c", chave)));
             }
         }
