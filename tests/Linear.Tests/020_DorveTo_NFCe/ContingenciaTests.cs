@@ -18,7 +18,7 @@ namespace Linear.Tests.DorveToNFCe
         public void Dispose() => File.Delete(EvneNex.Model.clsGeralBM.RetornaDiretorioBase() + "\\file" + Cnpj968.Substring(0, 8) + ".pfx");
 
         [Fact]
-        public void Recriar_ArquivoEmContingencia_ETransmitidoERegistradoComoAutorizado()
+        public void Recriar_ArquivoEmContingenciaETransmitidoERegistradoComoAutorizado_EReprocessarGravaONoLogDaLoja()
         {
             int numero = new Random().Next(100000, 999999);
             string chave = Chave(numero, Cnpj968);
@@ -45,6 +45,17 @@ namespace Linear.Tests.DorveToNFCe
                     Assert.Contains("<SignatureValue>", enviado);
                     Assert.Equal(1, Conta("select count(*) from wslinear" + DateTime.Now.ToString("MMyy") + "_arqs where chavenfe = @c and loja = 968 and status_arq = 1 and wscstat = 100 and wsNProt_trans = '113250000068968'", ("@c", chave)));
                     Assert.False(File.Exists(arquivo), "o arquivo continua na pasta de contingência");
+
+                    // The authorized NFC-e goes to the store's log on a thread of its own; once there, the log row is
+                    // dropped so that reprocessing, which recreates the NFC-e from the database, must write it again.
+                    string logCfe = "log968cfe" + DateTime.Now.ToString("yyMM");
+                    Assert.Equal(1, Linear.Tests.DorveToArquivos.UploadTests.Aguarda(() => Conta("select count(*) from " + logCfe + " where chv_cfe = @c", ("@c", chave))));
+                    System.Threading.Thread.Sleep(1000);
+                    Executa("delete from " + logCfe + " where chv_cfe = @c", ("@c", chave));
+
+                    var r = Enviar(porta, new { Loja = Loja968.ToString(), Caixa = "001", TipoArquivo = "XML_REPROCESSAR", ChaveNFCe = chave, SerieNFCe = "1", NumINI = numero.ToString(),
+                                                iTipoArq = 1, strData = DateTime.Now.ToString("yyyy-MM-dd") });
+                    Assert.True(Conta("select count(*) from " + logCfe + " where chv_cfe = @c and cod_sit = '00' and num_cfe = @n", ("@c", chave), ("@n", numero)) == 1, r.ToString());
                 }
             }
         }
