@@ -88,7 +88,11 @@ namespace Linear.Tests.DorveToArquivos
                 using (var z = ZipFile.OpenRead(pacote))
                     Assert.Contains(z.Entries, e => e.FullName.Replace('\\', '/').EndsWith("/" + id + ".zip"));
             }
-            finally { File.Delete(pacote); }
+            finally
+            {
+                File.Delete(pacote);
+                Directory.Delete(EvneNex.Util.BuscarCaminhoLogsBase() + "PdvLogs\\PdvWSLogs\\" + DateTime.Now.ToString("yyyy-MM-dd") + "-" + id, true);
+            }
             Assert.Equal(1, Conta("select count(*) from wslinear_processamento where id = @i and status = 1 and situacao like 'Arquivo salvo%'", ("@i", id)));
         }
 
