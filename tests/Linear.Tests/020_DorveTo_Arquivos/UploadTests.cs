@@ -46,7 +46,7 @@ namespace Linear.Tests.DorveToArquivos
         {
             string chave = Chave(new Random().Next(100000, 999999), Cnpj96);
             string tabela = "wslinear" + DateTime.Now.ToString("MMyy") + "_arqs";
-            SemearLoja("http://127.0.0.1:9/", Loja96, Cnpj96);
+            SemearLoja(null, Loja96, Cnpj96);
             int porta = PortaLivre();
             using (WebApp.Start<DorveTo.Startup>(new StartOptions { Urls = { $"http://127.0.0.1:{porta}/" } }))
             {

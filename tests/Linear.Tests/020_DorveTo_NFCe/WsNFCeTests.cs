@@ -87,7 +87,8 @@ namespace Linear.Tests.DorveToNFCe
             Executa("replace into empresa_cert (emp_codigo, cer_pass, cer_a1) values (@c, '', @a1)", ("@c", Loja.ToString()), ("@a1", pfx));
             foreach (var p in new[] { ("PDV_NFCE_TIPO_AMBIENTE", "2"), ("PDV_NFCE_TIMEOUT_WS", "10000"), ("NFCE_APLICACAO_PROCESSA_XML", "3"), ("PDV_NFCE_VERSAO_LAYOUT", "4.00"), ("PDV_NFCE_FORCAR_CONTINGENCIA", "0") })
                 Executa("replace into parametro (empresa, pr_chave, pr_valor) values (@e, @k, @v)", ("@e", Loja), ("@k", p.Item1), ("@v", p.Item2));
-            for (int servico = 1; servico <= 6; servico++)
+            // The URLs are the state's (shared by its stores): a test that reaches no SEFAZ leaves them alone.
+            for (int servico = 1; urlSefaz != null && servico <= 6; servico++)
                 Executa("replace into webservices_nfce (autorizador, versao, modelo, ambiente, servico_id, url) values ('AM', 4, '65', 2, @s, @u)",
                         ("@s", servico), ("@u", urlSefaz + "servico" + servico));
             // As the start's ParametrosWS does: the stores' A1 certificates go from the database to pfx files.
