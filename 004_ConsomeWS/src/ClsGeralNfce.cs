@@ -293,6 +293,8 @@ namespace ConsomeWS
                 // RegistrosInutilizacao must run first. It sets the progress maximum and creates
                 // the form that InutilizarTodos runs on.
                 frmWait.PgrWait.Maximum = RegistrosInutilizacao(strdata, Filial);
+                // The gap form stays hidden, and InutilizarSalto voids only through a form that has its window.
+                _ = _formInutilizacao.Handle;
                 frmWait.Show();
                 var pgrwait = frmWait.PgrWait;
                 _formInutilizacao.InutilizarTodos(false, pgrwait, frmWait.lblQtd);
@@ -359,7 +361,7 @@ namespace ConsomeWS
                         "dt_doc", "N", "", "", (IDbConnection)null);
                     // A "0" from LerNome keeps the previous dataDoc. A date found for one gap
                     // therefore carries over to later gaps that find none.
-                    dataDoc = dtDoc != "0" ? dtDoc : dataDoc;
+                    dataDoc = dtDoc != "0" ? Convert.ToDateTime(dtDoc).ToString("yyyy-MM-dd") : dataDoc;
                     for (long numero = salto.lNumNFCeIni; numero <= salto.lNumNFCeFin; numero++)
                     {
                         sql = $"insert into {tabela} (caixa, num_cfe,serie, filial, dt_doc) " +
