@@ -277,10 +277,10 @@ namespace MideZo
             // Se no db1 não possuir nenhum registro e existir registro no db2, faz o scrip selecionando no db1 e popula com base no db2.
             if (PossuiRegistroHelpGmanMySql())
             {
-                 // The id is not copied: the repository is shared by the server's databases, so its
-                 // id may already be taken here. Columns not listed take their defaults.
-                 var scriptH1 = $@"INSERT INTO help_gman(token, server_key, active, running, server_name, permissions, enabled, customer_id, serverkey_type, service_environment)
-                                SELECT token, server_key, active, running, server_name, permissions, enabled, customer_id, serverkey_type, service_environment 
+                 // The id is copied too, so both tables hold the row under the same id. Columns
+                 // not listed take their defaults.
+                 var scriptH1 = $@"INSERT INTO help_gman(id, token, server_key, active, running, server_name, permissions, enabled, customer_id, serverkey_type, service_environment)
+                                SELECT id, token, server_key, active, running, server_name, permissions, enabled, customer_id, serverkey_type, service_environment 
                                 FROM {EvneNex.Repositorio.Ini.NomeBancoRepositorio}.help_gman 
                                 WHERE customer_id = '{DBHelper.RecuperaCnpj()}'";
 
