@@ -893,7 +893,7 @@ namespace Linear.Tests.MideZoJobs
             }
         }
 
-        [Fact(Skip = "Passes on a database without foreign sales logs; the NAPP routine reads every store's log of the last three months, and 014's PainelScanntechVendasErroTests leaves log914venda1126 without the PDV's columns (es1_prcompra...)")]
+        [Fact]
         public void Napp_ApuraAVendaDoCupomDoLogDoPdvNoResumoDaNapp()
         {
             // Job 72 calls the NAPP routine: the SmartMob summaries are rebuilt from every store's

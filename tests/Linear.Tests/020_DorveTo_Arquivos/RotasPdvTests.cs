@@ -119,20 +119,30 @@ namespace Linear.Tests.DorveToArquivos
             string tabela = "wslinear" + DateTime.Now.ToString("MMyy") + "_arqs";
             new EvneNex.Entities.Vendas.wsLinear_arqs().CriarTabelaWsLinear(DateTime.Now);
             TaltaBex.Model.clsGeralProcXml.CriarTabelasLog(1, loja, "log965cfe" + DateTime.Now.ToString("yyMM"));
-            Executa("create table if not exists log965fin" + DateTime.Now.ToString("yyMM") + " (empresa int NOT NULL DEFAULT 0, caixa int NOT NULL DEFAULT 0, cupom int NOT NULL DEFAULT 0, data date NULL)");
+            string fin = "log965fin" + DateTime.Now.ToString("yyMM");
+            Executa("create table if not exists " + fin + " (empresa int NOT NULL DEFAULT 0, caixa int NOT NULL DEFAULT 0, cupom int NOT NULL DEFAULT 0, data date NULL)");
             Executa("delete from " + tabela + " where loja = @l", ("@l", loja));
             Executa("insert into " + tabela + " (loja, caixa, serie, num_nfce, rv, data, status_arq, wscstat, chavenfe) values (@l, 1, 1, @n, 77, @d, 5, 539, @c)", ("@l", loja), ("@n", numero), ("@d", hoje), ("@c", "965-" + numero));
 
-            using (Host(out int porta))
-            using (var http = new HttpClient())
+            try
             {
-                var achados = JArray.Parse(Get(porta, $"api/Contingencia539?filial=965&caixa=1&datareg={hoje}&num_nfce={numero}"));
-                Assert.Single(achados);
+                using (Host(out int porta))
+                using (var http = new HttpClient())
+                {
+                    var achados = JArray.Parse(Get(porta, $"api/Contingencia539?filial=965&caixa=1&datareg={hoje}&num_nfce={numero}"));
+                    Assert.Single(achados);
 
-                var pedido = new JObject { ["Caixa"] = "1", ["Loja"] = "965", ["TipoArquivo"] = "CONTINGENCIA539_DADOSREMOVER", ["ParametroConsulta"] = $"965|1|1|0|{numero}|0|77|{hoje}" };
-                var resposta = http.PostAsync($"http://127.0.0.1:{porta}/api/Contingencia539", new StringContent(pedido.ToString(), Encoding.UTF8, "application/json")).Result;
-                string texto = resposta.Content.ReadAsStringAsync().Result;
-                Assert.Equal("1", (string)JObject.Parse(texto).GetValue("retorno", StringComparison.OrdinalIgnoreCase));
+                    var pedido = new JObject { ["Caixa"] = "1", ["Loja"] = "965", ["TipoArquivo"] = "CONTINGENCIA539_DADOSREMOVER", ["ParametroConsulta"] = $"965|1|1|0|{numero}|0|77|{hoje}" };
+                    var resposta = http.PostAsync($"http://127.0.0.1:{porta}/api/Contingencia539", new StringContent(pedido.ToString(), Encoding.UTF8, "application/json")).Result;
+                    string texto = resposta.Content.ReadAsStringAsync().Result;
+                    Assert.Equal("1", (string)JObject.Parse(texto).GetValue("retorno", StringComparison.OrdinalIgnoreCase));
+                }
+            }
+            finally
+            {
+                // The monitor's NAPP job reads every store's payment log of the month: this one has
+                // only the columns the route reads.
+                Executa("drop table if exists " + fin);
             }
             Assert.Equal(0, Conta("select count(*) from " + tabela + " where loja = @l and num_nfce = @n", ("@l", loja), ("@n", numero)));
         }
@@ -180,7 +190,13 @@ namespace Linear.Tests.DorveToArquivos
                     Assert.True(resposta.StatusCode == HttpStatusCode.OK && texto != "null", texto);
                 }
             }
-            finally { System.Globalization.CultureInfo.DefaultThreadCurrentCulture = cultura; }
+            finally
+            {
+                System.Globalization.CultureInfo.DefaultThreadCurrentCulture = cultura;
+                // The monitor's NAPP job reads every store's sales log of the last months: this
+                // one has only the columns the route reads.
+                Executa("drop table if exists " + tabela);
+            }
             Assert.Equal(1, Conta("select count(*) from coletor_produto where filial = @l and es1_cod = 9671 and codbarra = '7890000009671' and quantidade = 2 and valor = 9", ("@l", loja)));
         }
     }
