@@ -230,7 +230,8 @@ namespace CydeRo.Model
                 int mes = 0;
                 if (!string.IsNullOrEmpty(mesAno))
                 {
-                    mes = Convert.ToInt32(mesAno.Substring(0, mesAno.IndexOf("-"))) - 1;
+                    mes = Convert.ToInt32(mesAno.Substring(0, mesAno.IndexOf("-")));
+                    year = 2000 + Convert.ToInt32(mesAno.Substring(mesAno.IndexOf("-") + 1));
                 }
                 else
                 {

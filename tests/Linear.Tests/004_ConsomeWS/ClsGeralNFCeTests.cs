@@ -166,13 +166,10 @@ namespace Linear.Tests.ConsomeWSTests
         [Fact]
         public void ProcessarTodasInutilizacoes_PedeAoServicoAInutilizacaoDosSaltos()
         {
-            // The gaps are listed for the month given; InutilizarSalto voids those of the month
-            // before it in the current year.
-            foreach (var mes in new[] { new DateTime(2025, 2, 1), new DateTime(DateTime.Today.Year, 1, 1) })
-            {
-                string tabela = Mes(mes, 988);
-                foreach (long numero in new long[] { 1, 2, 5, 6 }) Nfce(tabela, 988, numero, 1, data: mes.AddDays(9).ToString("yyyy-MM-dd"));
-            }
+            // The gaps of the month given are listed and voided.
+            var mes = new DateTime(2025, 2, 1);
+            string tabela = Mes(mes, 988);
+            foreach (long numero in new long[] { 1, 2, 5, 6 }) Nfce(tabela, 988, numero, 1, data: mes.AddDays(9).ToString("yyyy-MM-dd"));
             dynamic nfce = CriaNFCe();
             using (var ws = new WsLocal(c => "{\"Xml\":\"\",\"Response\":{\"infInut\":{\"cStat\":102,\"xMotivo\":\"Inutilizacao de numero homologado\",\"nProt\":\"135250000000988\"}}}"))
             using (Linear.Tests.LinearMonitorUITests.Apoio.RespondeMensagens(DialogResult.OK))
