@@ -37,6 +37,31 @@ namespace Linear.Tests.CydeRoPainel
             return condicao();
         }
 
+        /// <summary>
+        /// Brings the screen's awaits back to this test's thread, which pumps them in Espera, until
+        /// disposed. Mono's WindowsFormsSynchronizationContext posts to one control made by the
+        /// thread that first used it, which after other tests in the run is a thread that no longer
+        /// pumps, and it installs itself on each new control unless AutoInstall is off.
+        /// </summary>
+        internal sealed class ContextoDaTela : System.Threading.SynchronizationContext, IDisposable
+        {
+            private readonly Control tela;
+            private readonly System.Threading.SynchronizationContext anterior = Current;
+            public ContextoDaTela(Control tela)
+            {
+                this.tela = tela;
+                WindowsFormsSynchronizationContext.AutoInstall = false;
+                SetSynchronizationContext(this);
+            }
+            public override void Post(System.Threading.SendOrPostCallback d, object state) => tela.BeginInvoke(d, state);
+            public override void Send(System.Threading.SendOrPostCallback d, object state) => tela.Invoke(d, state);
+            public void Dispose()
+            {
+                SetSynchronizationContext(anterior);
+                WindowsFormsSynchronizationContext.AutoInstall = true;
+            }
+        }
+
         [Fact]
         public void Pesquisa_MostraAsNFCeDoDiaNoGrid()
         {
@@ -56,6 +81,7 @@ namespace Linear.Tests.CydeRoPainel
             {
                 painel.Show();
                 Application.DoEvents();
+                using (new ContextoDaTela(painel))
                 try
                 {
                     Controle<CheckBox>(painel, "chkPeriodo").Checked = true;
@@ -176,7 +202,7 @@ namespace Linear.Tests.CydeRoPainel
                 }
             }
         }
-            [Fact(Skip = "Passes alone; after other tests in the same run the gap count never shows (state left by another test, still to find)")]
+            [Fact]
         public void Inutilizacao_ListaOsNumerosDoSaltoDaFilial()
         {
             Assert.True(DBHelper.CarregaConfiguracoes());
@@ -194,6 +220,7 @@ namespace Linear.Tests.CydeRoPainel
             {
                 painel.Show();
                 Application.DoEvents();
+                using (new ContextoDaTela(painel))
                 try
                 {
                     var gerente = painel.tbPages.TabPages["tabDadosNFCe"].Controls.OfType<TabControl>().Single();
@@ -274,6 +301,7 @@ namespace Linear.Tests.CydeRoPainel
             {
                 painel.Show();
                 Application.DoEvents();
+                using (new ContextoDaTela(painel))
                 try
                 {
                     painel.tbPages.SelectedTab = painel.tbPages.TabPages["tbGraphs"];
@@ -356,6 +384,41 @@ namespace Linear.Tests.CydeRoPainel
                 {
                     clsGeralPainel.timerVerificaAPI?.Stop();
                     painel.Close();
+                }
+            }
+        }
+    
+
+        [Fact]
+        public void ImportacaoColetor_ListaORVSemCFeEntreDoisCFeSeguidos()
+        {
+            Assert.True(DBHelper.CarregaConfiguracoes());
+            BaseModel.ExecutaQueryDT("insert ignore into empresa (emp_codigo, emp_uf) values ('951', 'SP')");
+            BaseModel.ExecutaQueryDT("drop table if exists log951fin2508, log951cfe2508");
+            BaseModel.ExecutaQueryDT("create table log951fin2508 (data date, caixa varchar(3), cupom varchar(6), valor decimal(10,2), tipo int)");
+            BaseModel.ExecutaQueryDT("create table log951cfe2508 (rv varchar(10), caixa varchar(3), num_cfe int, dt_doc date)");
+            BaseModel.ExecutaQueryDT("insert into log951fin2508 values ('2025-08-05', '005', '000119', 10, 3), ('2025-08-05', '005', '000120', 12.5, 3), ('2025-08-05', '005', '000121', 8, 3)");
+            BaseModel.ExecutaQueryDT("insert into log951cfe2508 values ('000119', '005', 4410, '2025-08-05'), ('000121', '005', 4411, '2025-08-05')");
+            using (var painel = new FrmPainel())
+            using (var selecao = new ImportacaoColetorSelecionado(painel))
+            {
+                selecao.Show();
+                try
+                {
+                    selecao.cboImportacaoFilial.SelectedItem = selecao.cboImportacaoFilial.Items.Cast<object>().First(i => i.ToString() == "951");
+                    selecao.dtImportacaoInicio.Value = selecao.dtImportacaoFim.Value = new DateTime(2025, 8, 5);
+                    using (Linear.Tests.LinearMonitorUITests.Apoio.RespondeMensagens(DialogResult.OK))
+                        selecao.btnIncluir.PerformClick();
+
+                    DataGridViewRow venda = Assert.Single(selecao.dgImportacaoColetorSelecionado.Rows.Cast<DataGridViewRow>());
+                    Assert.Equal("000120", venda.Cells["importacaoRV"].Value);
+                    Assert.Equal("005", venda.Cells["importacaoCaixa"].Value);
+                }
+                finally
+                {
+                    clsGeralPainel.timerVerificaAPI?.Stop();
+                    selecao.Close();
+                    BaseModel.ExecutaQueryDT("drop table if exists log951fin2508, log951cfe2508");
                 }
             }
         }

@@ -28,7 +28,7 @@ namespace CydeRo.Model.Processamentos.ProcessamentoRegistros.ImportacaoColetor
             csql = "create table if not exists " + nomeTabelaTemp + "(" +
                    "select lf.data,lf.caixa, lf.cupom, sum(lf.valor) as total, wp.codControle from " + filtros.nomeTabelaLogFin + " " +
                               "lf left join " + filtros.nomeTabelaLogCFe + " lc on lf.data = lc.dt_doc and lf.cupom = lc.rv and lf.caixa = lc.caixa " +
-                              "left join cydero_processamento wp on wp.loja = " + filtros.loja + " and wp.data = lf.data and wp.rv = lf.cupom and wp.caixa = lf.caixa " +
+                              "left join wslinear_processamento wp on wp.loja = " + filtros.loja + " and wp.data = lf.data and wp.rv = lf.cupom and wp.caixa = lf.caixa " +
                               "where lc.rv is null and lf.tipo = 3" + filtros.csqlFiltroLogFin +
                               " GROUP BY lf.data,lf.caixa,lf.cupom)";
 
