@@ -18,7 +18,7 @@ using Xunit;
 namespace Linear.Tests.CydeRoPainel
 {
     [Collection("EvneNex banco")]
-    public class MonitorTests
+    public partial class MonitorTests
     {
         private static T Controle<T>(Form painel, string nome) where T : Control
             => painel.Controls.Find(nome, true).OfType<T>().Single();

@@ -1,0 +1,146 @@
+using System;
+using System.Collections.Concurrent;
+using System.Collections.Generic;
+using System.IO;
+using System.Linq;
+using System.Net;
+using System.Text;
+using System.Threading.Tasks;
+using System.Windows.Forms;
+using CydeRo;
+using CydeRo.Model;
+using EvneNex.DB;
+using EvneNex.Entities.Vendas;
+using EvneNex.Model;
+using Linear.Tests.LinearMonitorUITests;
+using Xunit;
+
+namespace Linear.Tests.CydeRoPainel
+{
+    /// <summary>
+    /// The NFC-e monitor's row actions: a store's note found by the search, ticked in the grid and
+    /// sent through the row menu, its dialogs answered as the user would, the WS calls answered by
+    /// a local stand-in for the API.
+    /// </summary>
+    public partial class MonitorTests
+    {
+        /// <summary>
+        /// The API on a free local port, set as the panel's WS address (the last row of
+        /// wslinear_configuracoes) until disposed; answers each request with resposta(path, body).
+        /// </summary>
+        private sealed class ApiLocal : IDisposable
+        {
+            private readonly HttpListener servico = new HttpListener();
+            public readonly string Url;
+            public readonly ConcurrentQueue<string> Pedidos = new ConcurrentQueue<string>();
+
+            public ApiLocal(Func<string, string, string> resposta)
+            {
+                Url = $"http://127.0.0.1:{Linear.Tests.DorveToApi.HostTests.PortaLivre()}";
+                servico.Prefixes.Add(Url + "/");
+                servico.Start();
+                Task.Run(() =>
+                {
+                    while (servico.IsListening)
+                    {
+                        HttpListenerContext ctx;
+                        try { ctx = servico.GetContext(); } catch (Exception) { return; }
+                        string corpo = new StreamReader(ctx.Request.InputStream).ReadToEnd();
+                        Pedidos.Enqueue(ctx.Request.Url.AbsolutePath + " " + corpo);
+                        byte[] saida = Encoding.UTF8.GetBytes(resposta(ctx.Request.Url.AbsolutePath, corpo) ?? "null");
+                        ctx.Response.ContentType = "application/json";
+                        ctx.Response.OutputStream.Write(saida, 0, saida.Length);
+                        ctx.Response.Close();
+                    }
+                });
+                Apoio.Executa("insert into wslinear_configuracoes (base_url, habilitado, porta_liberada_no_firewall) values (@u, 1, 1)", ("@u", Url));
+            }
+
+            public string Pedido(string contem) => Pedidos.FirstOrDefault(p => p.Contains(contem));
+
+            public void Dispose()
+            {
+                servico.Close();
+                Apoio.Executa("delete from wslinear_configuracoes where base_url = @u", ("@u", Url));
+            }
+        }
+
+        private static readonly DateTime DiaDasAcoes = new DateTime(2025, 8, 19);
+
+        internal static string ChaveDaLoja(int loja, long numero) => $"3525080000000000019165000{loja:000}{numero:0000000000000000}";
+
+        /// <summary>
+        /// Seeds the store's NFC-e (caixa 9, serie 1) on DiaDasAcoes, finds it with the monitor's
+        /// search, ticks its row and hands the panel and row to acao.
+        /// </summary>
+        private static void ComANotaMarcada(int loja, long numero, Action<FrmPainel, DataGridViewRow> acao, int status = 1, string protocolo = "")
+        {
+            var cultura = System.Threading.Thread.CurrentThread.CurrentCulture;
+            Apoio.Inicia();
+            var tabela = new wsLinear_arqs().CriarTabelaWsLinear(DiaDasAcoes);
+            Apoio.Executa($"delete from {tabela} where loja = @l", ("@l", loja));
+            Apoio.Executa("insert ignore into empresa (emp_codigo, emp_uf) values (@l, 'SP')", ("@l", loja.ToString()));
+            new wsLinear_arqs
+            {
+                NomeTabela = tabela, data = DiaDasAcoes.ToString("yyyy-MM-dd"), datamov = DiaDasAcoes.ToString("yyyy-MM-dd"), hora = "11:00:00",
+                NomeArq = "NFCe" + ChaveDaLoja(loja, numero), loja = loja, caixa = 9, serie = 1, num_nfce = numero, rv = numero, tipo_arq = 1,
+                status_arq = status, WsCstat = 100, WsNProt_trans = protocolo, ChaveNFe = ChaveDaLoja(loja, numero)
+            }.Gravar();
+
+            using (var painel = new FrmPainel())
+            {
+                painel.Show();
+                Application.DoEvents();
+                using (new ContextoDaTela(painel))
+                try
+                {
+                    Controle<CheckBox>(painel, "chkPeriodo").Checked = true;
+                    Controle<DateTimePicker>(painel, "cboData").Value = DiaDasAcoes;
+                    Controle<DateTimePicker>(painel, "cboDataFim").Value = DiaDasAcoes;
+                    Controle<CheckBox>(painel, "chkFilial").Checked = true;
+                    Controle<ComboBox>(painel, "cboCaixa").Text = "9";
+                    Controle<TextBox>(painel, "txtRegistros").Text = "25";
+                    Chama(painel, "btnPesquisar_Click", painel, EventArgs.Empty);
+
+                    var grid = Controle<DataGridView>(painel, "DtgMonitor");
+                    Assert.True(Espera(() => grid.Rows.Cast<DataGridViewRow>().Any(r => Convert.ToString(r.Cells["Filial"].Value) == loja.ToString())));
+                    DataGridViewRow linha = grid.Rows.Cast<DataGridViewRow>().Single(r => Convert.ToString(r.Cells["Filial"].Value) == loja.ToString());
+                    linha.Cells["Selecionados"].Value = true;
+                    grid.CurrentCell = linha.Cells["Filial"];
+                    acao(painel, linha);
+                }
+                finally
+                {
+                    clsGeralPainel.FecharAguarde = true;
+                    clsGeralPainel.timerVerificaAPI?.Stop();
+                    painel.Close();
+                    System.Threading.Thread.CurrentThread.CurrentCulture = cultura;
+                }
+            }
+        }
+
+        /// <summary>Clicks an item of the grid's row menu (it acts on the current row).</summary>
+        private static void Menu(FrmPainel painel, string item)
+            => Controle<DataGridView>(painel, "DtgMonitor").ContextMenuStrip.Items[item].PerformClick();
+
+        [Fact]
+        public void AcaoStatus_ConsultaAChaveDaLinhaNoServico()
+        {
+            string xml = "<retConsSitNFe xmlns='http://www.portalfiscal.inf.br/nfe' versao='4.00'><cStat>100</cStat><xMotivo>Autorizado o uso da NF-e</xMotivo></retConsSitNFe>";
+            using (var api = new ApiLocal((caminho, corpo) => Newtonsoft.Json.JsonConvert.SerializeObject(new { TipoRetorno = "XML_CONSULTACHAVE", XmlRetorno = xml })))
+                ComANotaMarcada(952, 61, (painel, linha) =>
+                {
+                    using (Apoio.RespondeMensagens(DialogResult.Yes))
+                    {
+                        Menu(painel, "mnuStatusSefaz");
+                        Assert.True(Espera(() => api.Pedido(ChaveDaLoja(952, 61)) != null));
+                    }
+                    string pedido = api.Pedido(ChaveDaLoja(952, 61));
+                    Assert.StartsWith("/api/WsNFCe/upload ", pedido);
+                    Assert.Contains("\"TipoArquivo\":\"XML_CONSULTACHAVE\"", pedido);
+                    Assert.Contains("\"strData\":\"2025-08-19\"", pedido);
+                    Assert.Contains("\"RV\":\"61\"", pedido);
+                });
+        }
+    }
+}
