@@ -123,6 +123,20 @@ namespace Linear.Tests.CydeRoPainel
         private static void Menu(FrmPainel painel, string item)
             => Controle<DataGridView>(painel, "DtgMonitor").ContextMenuStrip.Items[item].PerformClick();
 
+        /// <summary>Fills in a dialog of type T once, when the screen opens it, until disposed.</summary>
+        private static IDisposable QuandoAbrir<T>(Action<T> preencher) where T : Form
+        {
+            var feitos = new HashSet<Form>();
+            var timer = new Timer { Interval = 100 };
+            timer.Tick += (s, e) =>
+            {
+                foreach (T f in Application.OpenForms.OfType<T>().Where(f => f.Visible && feitos.Add(f)).ToList())
+                    preencher(f);
+            };
+            timer.Start();
+            return timer;
+        }
+
         [Fact]
         public void AcaoStatus_ConsultaAChaveDaLinhaNoServico()
         {
@@ -141,6 +155,49 @@ namespace Linear.Tests.CydeRoPainel
                     Assert.Contains("\"strData\":\"2025-08-19\"", pedido);
                     Assert.Contains("\"RV\":\"61\"", pedido);
                 });
+        }
+
+        [Fact]
+        public void AcaoCancelar_PedeLiberacaoDoUsuarioEEnviaOCancelamentoComUsuarioEMotivo()
+        {
+            // Usuário 95301 (senha "ab12", guardada deslocada em 71) ligado ao operador 95301, que pode cancelar cupom.
+            Apoio.Executa("replace into usuario (us_cod, us_nome, us_sigla, us_senha, operador, ativo) values (95301, 'TESTE 953', 'T953', @s, 95301, 1)", ("@s", "¨©xy"));
+            Apoio.Executa("replace into operador (numero, nome, permissao) values (95301, 'TESTE 953', '0000001')");
+            Apoio.Executa("replace into st_motivocancelamentopdv (tab_cod, tab_desc) values (953, 'TESTE 953 DESISTENCIA')");
+            string venda = EvneNex.Services.NomesTabelaService.TabelaLogVenda(953, DiaDasAcoes);
+            Apoio.Executa($"create table if not exists {venda} (cupom int, caixa int, loja int, data date)");
+            Apoio.Executa($"delete from {venda} where loja = 953");
+            Apoio.Executa($"insert into {venda} values (71, 9, 953, '2025-08-19')");
+            try
+            {
+                using (var api = new ApiLocal((caminho, corpo) => "null"))
+                    ComANotaMarcada(953, 71, (painel, linha) =>
+                    {
+                        using (Apoio.RespondeMensagens(DialogResult.Yes))
+                        using (QuandoAbrir<LiberacaoUsuario>(liberacao =>
+                        {
+                            var usuario = Controle<ComboBox>(liberacao, "cboUsuario");
+                            usuario.SelectedItem = usuario.Items.Cast<object>().First(i => i.ToString().StartsWith("TESTE 953"));
+                            var motivo = Controle<ComboBox>(liberacao, "cboMotivo");
+                            motivo.SelectedItem = motivo.Items.Cast<object>().First(i => i.ToString() == "TESTE 953 DESISTENCIA");
+                            Controle<TextBox>(liberacao, "txtSenha").Text = "ab12";
+                            Controle<Button>(liberacao, "btnConfirmar").PerformClick();
+                        }))
+                        {
+                            Menu(painel, "mnuCancelNFCe");
+                            Assert.True(Espera(() => api.Pedido(ChaveDaLoja(953, 71)) != null));
+                        }
+                        string pedido = api.Pedido(ChaveDaLoja(953, 71));
+                        Assert.Contains("\"TipoArquivo\":\"XML_CANCELARNFCE\"", pedido);
+                        Assert.Contains("\"ProtocoloNFCe\":\"135250000009531\"", pedido);
+                        Assert.Contains("\"UsuarioCancelamento\":\"95301\"", pedido);
+                        Assert.Contains("\"MotivoCancelamento\":\"953\"", pedido);
+                    }, protocolo: "135250000009531");
+            }
+            finally
+            {
+                Apoio.Executa($"delete from {venda} where loja = 953");
+            }
         }
     }
 }
