@@ -199,5 +199,23 @@ namespace Linear.Tests.CydeRoPainel
                 Apoio.Executa($"delete from {venda} where loja = 953");
             }
         }
+
+        [Fact]
+        public void AcaoResolverPendente_PedeAoServicoAVerificacaoDaChavePendente()
+        {
+            using (var api = new ApiLocal((caminho, corpo) => "null"))
+                ComANotaMarcada(954, 81, (painel, linha) =>
+                {
+                    using (Apoio.RespondeMensagens(DialogResult.Yes))
+                    {
+                        Menu(painel, "mnuPendentes");
+                        Assert.True(Espera(() => api.Pedido(ChaveDaLoja(954, 81)) != null));
+                    }
+                    string pedido = api.Pedido(ChaveDaLoja(954, 81));
+                    Assert.Contains("\"TipoArquivo\":\"XML_PEND_CHAVE\"", pedido);
+                    Assert.Contains("\"NumINI\":\"81\"", pedido);
+                    Assert.Contains("\"strData\":\"2025-08-19\"", pedido);
+                }, status: 3);
+        }
     }
 }
