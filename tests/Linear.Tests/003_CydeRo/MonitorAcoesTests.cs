@@ -217,5 +217,44 @@ namespace Linear.Tests.CydeRoPainel
                     Assert.Contains("\"strData\":\"2025-08-19\"", pedido);
                 }, status: 3);
         }
+
+        [Fact]
+        public void AcaoReprocessarRV_EnviaORVDaLinhaAoSupervisor()
+        {
+            using (var api = new ApiLocal((caminho, corpo) => "null"))
+                ComANotaMarcada(955, 91, (painel, linha) =>
+                {
+                    using (Apoio.RespondeMensagens(DialogResult.Yes))
+                    {
+                        Menu(painel, "reprocessarRVToolStripMenuItem");
+                        Assert.True(Espera(() => api.Pedido(ChaveDaLoja(955, 91)) != null));
+                    }
+                    string pedido = api.Pedido(ChaveDaLoja(955, 91));
+                    Assert.Contains("\"TipoArquivo\":\"RV_REPROCESSAR_SUPERVISOR\"", pedido);
+                    Assert.Contains("\"RV\":\"91\"", pedido);
+                    Assert.Contains("\"Caixa\":\"9\"", pedido);
+                });
+        }
+
+        [Fact]
+        public void AcaoRecriarXMLNoPDV_PedeARecriacaoDoNumeroAoCaixaAtivo()
+        {
+            // Caixa 9 da loja 956 ativo, com o driver numa versão que já recria arquivos (20.05.01 ou acima).
+            Apoio.Executa("replace into cadecf (filial, caixa, tipo, ecf_cessado) values (956, 9, 3, 0)");
+            Apoio.Executa("replace into wslinear_cxlive (caixa, loja, datahora, IpCaixa, ver_driverdll) values (9, 956, now(), '127.0.0.9', '20.06.00.01')");
+            using (var api = new ApiLocal((caminho, corpo) => "null"))
+                ComANotaMarcada(956, 95, (painel, linha) =>
+                {
+                    using (Apoio.RespondeMensagens(DialogResult.OK))
+                    {
+                        Menu(painel, "recriarXMLPDVToolStripMenuItem1");
+                        Assert.True(Espera(() => api.Pedido("RECRIARARQUIVO_INSERIR") != null));
+                    }
+                    string pedido = api.Pedido("RECRIARARQUIVO_INSERIR");
+                    Assert.StartsWith("/api/RecriarArquivo/upload ", pedido);
+                    Assert.Contains("\"numeroInicial\":95", pedido);
+                    Assert.Contains("\"dataInicio\":\"2025-08-19\"", pedido);
+                });
+        }
     }
 }
