@@ -119,9 +119,19 @@ namespace Linear.Tests.CydeRoPainel
             }
         }
 
-        /// <summary>Clicks an item of the grid's row menu (it acts on the current row).</summary>
+        /// <summary>
+        /// Right-clicks the current row (the pointer over it, the menu opening reads the row) and
+        /// clicks an item of the grid's row menu.
+        /// </summary>
         private static void Menu(FrmPainel painel, string item)
-            => Controle<DataGridView>(painel, "DtgMonitor").ContextMenuStrip.Items[item].PerformClick();
+        {
+            var grid = Controle<DataGridView>(painel, "DtgMonitor");
+            var celula = grid.GetCellDisplayRectangle(grid.CurrentCell.ColumnIndex, grid.CurrentRow.Index, false);
+            Cursor.Position = grid.PointToScreen(new System.Drawing.Point(celula.X + 2, celula.Y + 2));
+            Chama(painel, "ctxMenuDtg_Opening", grid.ContextMenuStrip, new System.ComponentModel.CancelEventArgs());
+            Assert.True(grid.ContextMenuStrip.Enabled);
+            grid.ContextMenuStrip.Items[item].PerformClick();
+        }
 
         /// <summary>Fills in a dialog of type T once, when the screen opens it, until disposed.</summary>
         private static IDisposable QuandoAbrir<T>(Action<T> preencher) where T : Form
@@ -254,6 +264,34 @@ namespace Linear.Tests.CydeRoPainel
                     Assert.StartsWith("/api/RecriarArquivo/upload ", pedido);
                     Assert.Contains("\"numeroInicial\":95", pedido);
                     Assert.Contains("\"dataInicio\":\"2025-08-19\"", pedido);
+                });
+        }
+
+        [Fact]
+        public void AcaoVisualizarXML_AbreOXMLQueOServicoDevolve()
+        {
+            string chave = ChaveDaLoja(958, 97);
+            string xml = "<nfeProc xmlns=\"http://www.portalfiscal.inf.br/nfe\"><NFe><infNFe Id=\"NFe" + chave + "\"><ide><nNF>97</nNF></ide></infNFe></NFe></nfeProc>";
+            using (var api = new ApiLocal((caminho, corpo) => Newtonsoft.Json.JsonConvert.SerializeObject(new[] {
+                       new { File = xml, FileName = "NFe" + chave + "-procNFe.xml.009", ContentType = "application/text" } })))
+                ComANotaMarcada(958, 97, (painel, linha) =>
+                {
+                    using (Apoio.RespondeMensagens(DialogResult.OK))
+                    {
+                        Menu(painel, "visualizarXMLToolStripMenuItem");
+                        Assert.True(Espera(() => Application.OpenForms.OfType<FrmVisualizarcs>().Any()));
+                    }
+                    FrmVisualizarcs visualizador = Application.OpenForms.OfType<FrmVisualizarcs>().Single();
+                    try
+                    {
+                        Assert.Contains("WSCONS_EXPORTNFCE", api.Pedido("/api/Painel/upload"));
+                        Assert.Contains("<nNF>97</nNF>", visualizador.txtConteudo.Text);
+                        Assert.EndsWith("NFe" + chave + "-procNFe.xml", visualizador.Text);
+                    }
+                    finally
+                    {
+                        visualizador.Close();
+                    }
                 });
         }
     }
