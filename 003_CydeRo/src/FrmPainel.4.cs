@@ -508,7 +508,7 @@ namespace CydeRo
                         case "Autorizada":
                             // An authorized receipt that arrived as tipo_arq 3 is painted red
                             // instead of green.
-                            if (DtgMonitor["tipo_arq", Convert.ToInt32(e.RowIndex.ToString())].Value.ToString() != "3")
+                            if (DtgMonitor["Tipo_arq", Convert.ToInt32(e.RowIndex.ToString())].Value.ToString() != "3")
                             {
                                 e.CellStyle.SelectionForeColor = Color.Green;
                                 e.CellStyle.ForeColor = Color.Green;

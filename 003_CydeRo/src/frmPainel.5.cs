@@ -789,7 +789,7 @@ namespace CydeRo
 
                     ncStat = Convert.ToInt32(DtgMonitor["cstat", DtgMonitor.CurrentRow.Index].Value);
                     nStatus = Convert.ToInt32(DtgMonitor["status_arq", DtgMonitor.CurrentRow.Index].Value);
-                    iTipoArq = Convert.ToInt32(DtgMonitor["tipo_arq", DtgMonitor.CurrentRow.Index].Value);
+                    iTipoArq = Convert.ToInt32(DtgMonitor["Tipo_arq", DtgMonitor.CurrentRow.Index].Value);
                     iSerieNFCe = Convert.ToInt32(DtgMonitor["Serie", DtgMonitor.CurrentRow.Index].Value);
                     lNumNFCe = Convert.ToInt64(DtgMonitor["NumNFCe", DtgMonitor.CurrentRow.Index].Value);
                     lNRV = Convert.ToInt64(DtgMonitor["RV", DtgMonitor.CurrentRow.Index].Value);

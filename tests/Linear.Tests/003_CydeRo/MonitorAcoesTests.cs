@@ -133,6 +133,10 @@ namespace Linear.Tests.CydeRoPainel
             grid.ContextMenuStrip.Items[item].PerformClick();
         }
 
+        /// <summary>Clicks an item of the monitor's "Ações Selecionados" menu (it acts on the ticked rows).</summary>
+        private static void Acoes(FrmPainel painel, string item)
+            => ((ToolStrip)Controle<Control>(painel, "tsMenu")).Items.OfType<ToolStripDropDownButton>().Single().DropDownItems[item].PerformClick();
+
         /// <summary>Fills in a dialog of type T once, when the screen opens it, until disposed.</summary>
         private static IDisposable QuandoAbrir<T>(Action<T> preencher) where T : Form
         {
@@ -194,7 +198,7 @@ namespace Linear.Tests.CydeRoPainel
                             Controle<Button>(liberacao, "btnConfirmar").PerformClick();
                         }))
                         {
-                            Menu(painel, "mnuCancelNFCe");
+                            Acoes(painel, "cancelarToolStripMenuItem");
                             Assert.True(Espera(() => api.Pedido(ChaveDaLoja(953, 71)) != null));
                         }
                         string pedido = api.Pedido(ChaveDaLoja(953, 71));
