@@ -81,6 +81,7 @@ namespace CydeRo
                         break;
                     case "--painelnfce-abrirtelacontroleged":
                         metodosNFCe.AbrirTelaControleGed();
+                        if (Application.OpenForms.Count > 0) Application.Run(Application.OpenForms[0]); // the screen is shown modeless: keep it up until closed
                         break;
                     case "--painelnfce-registrosinutilizacao":
                         if (Environment.OSVersion.Platform == PlatformID.Win32NT) AttachConsole(ATTACH_PARENT_PROCESS);

@@ -18,7 +18,7 @@ using Xunit;
 namespace Linear.Tests.CydeRoPainel
 {
     [Collection("EvneNex banco")]
-    public class PainelTests
+    public partial class PainelTests
     {
         private static void Executa(string sql, params (string nome, object valor)[] parametros)
         {
