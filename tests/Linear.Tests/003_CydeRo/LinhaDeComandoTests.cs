@@ -71,5 +71,22 @@ namespace Linear.Tests.CydeRoPainel
                 }
             }
         }
+
+        [Theory]
+        [InlineData("--painelnfce-registrosinutilizacao|2025-08-20|959", "1")]
+        [InlineData("--painelnfce-registrosdivergencia|2025-08-20|959|1|1|1|1|1|1|1", "0")]
+        [InlineData("--painelnfce-inutilizarsaltos", "")]
+        public void Chave_ExecutaOTrabalhoEImprimeAContagem(string argumento, string contagem)
+        {
+            SemeiaSaltoDeAgosto(959);
+            using (Process processo = Executa(argumento, saida: true))
+            {
+                string saida = processo.StandardOutput.ReadToEnd();
+                Assert.True(processo.WaitForExit(60000));
+                Assert.Equal(0, processo.ExitCode);
+                string[] linhas = saida.Split(new[] { '\n' }, StringSplitOptions.RemoveEmptyEntries).Select(l => l.Trim()).ToArray();
+                Assert.Equal(contagem, linhas.LastOrDefault(l => !l.StartsWith("Executando")) ?? "");
+            }
+        }
     }
 }
