@@ -298,5 +298,53 @@ namespace Linear.Tests.CydeRoPainel
                     }
                 });
         }
+
+        [Fact]
+        public void SenhaLinear_RecusadaNaoGravaAPastaRXDaLoja()
+        {
+            // Editing a store's setting asks the daily "Senha Linear" (a licence check): its
+            // stand-in refuses every password, so the old value stays on screen and in the table.
+            Apoio.Inicia();
+            Apoio.Executa("delete from wslinear_configuracoes_lojas where loja = 955");
+            Apoio.Executa("insert into wslinear_configuracoes_lojas (loja, rx) values (955, '/tmp/rx955')");
+            using (var painel = new FrmPainel())
+            {
+                painel.Show();
+                Application.DoEvents();
+                try
+                {
+                    var grid = Controle<DataGridView>(painel, "grdConfigEmpresa");
+                    for (Control pagina = grid; pagina.Parent != null; pagina = pagina.Parent)
+                        if (pagina is TabPage aba) ((TabControl)aba.Parent).SelectedTab = aba;
+                    Application.DoEvents();
+                    Chama(painel, "Carregar_Configuracoes_Empresa");
+                    DataGridViewRow loja = grid.Rows.Cast<DataGridViewRow>().First(r => Convert.ToString(r.Cells[1].Value) == "955");
+                    grid.CurrentCell = loja.Cells[2];
+                    Chama(painel, "grdConfigEmpresa_CellClick", grid, new DataGridViewCellEventArgs(2, loja.Index));
+                    painel.bPainelAPI = true; // the panel on the server, where settings may be changed
+
+                    bool pedida = false;
+                    using (Apoio.RespondeMensagens(DialogResult.OK))
+                    using (QuandoAbrir<Form>(senha =>
+                    {
+                        if (senha.Text != "WSLinear") return;
+                        pedida = true;
+                        senha.Controls.OfType<TextBox>().Single().Text = "123456";
+                        senha.Controls.OfType<Button>().Single(b => b.DialogResult == DialogResult.OK).PerformClick();
+                    }))
+                        loja.Cells[2].Value = "/tmp/outra955";
+
+                    Assert.True(pedida);
+                    Assert.Equal("/tmp/rx955", loja.Cells[2].Value);
+                    Assert.Equal("/tmp/rx955", Apoio.Valor("select rx from wslinear_configuracoes_lojas where loja = 955"));
+                }
+                finally
+                {
+                    clsGeralPainel.timerVerificaAPI?.Stop();
+                    painel.Close();
+                    Apoio.Executa("delete from wslinear_configuracoes_lojas where loja = 955");
+                }
+            }
+        }
     }
 }
