@@ -6,6 +6,7 @@ using MideZo.Core;
 using MideZo.Core.Model;
 using Linear.Tests.MideZoIntegracoes;
 using Xunit;
+using static Linear.Tests.MideZo.MonitorTestes;
 
 namespace Linear.Tests.MideZoJobs
 {
@@ -19,30 +20,7 @@ namespace Linear.Tests.MideZoJobs
     {
         public MonitorJobsRestantesTests()
         {
-            Assert.True(DBHelper.CarregaConfiguracoes());
-            Assert.NotNull(typeof(global::MideZo.Modules.Processamentos.LimparPedidosParciais).Assembly);
-            new FabricaGrupos().Construir();
-            new FabricaProcessamento().Construir();
-        }
-
-        private static void Sql(string sql) => BaseModel.ExecutaQuery(sql);
-
-        private static Processamento Executar<T>() where T : global::MideZo.Core.Modules.Processamentos.BaseProcessamento, new()
-        {
-            int id = new T().Id();
-            var processamento = Processamento.RecuperarProcessamentos(id).Single();
-            var job = FabricaProcessamento.TentarInstanciar(processamento.ReferenciaClasse);
-            Assert.IsType<T>(job);
-            processamento.SetarEmExecucao();
-            job.Executar(processamento);
-            return Processamento.RecuperarProcessamentos(id).Single();
-        }
-
-        private static object Valor(string sql)
-        {
-            using (var conexao = DBHelper.ConexaoBD())
-            using (var reader = DBHelper.RecuperaReader(sql, conexao))
-                return reader.Read() ? reader.GetValue(0) : null;
+            Iniciar();
         }
 
         private static void Integracao(string nome, int id, int filial, string url, string versao) =>
@@ -64,6 +42,29 @@ namespace Linear.Tests.MideZoJobs
             var cache = Type.GetType("System.Runtime.Caching.MemoryCache, System.Runtime.Caching, Version=4.0.0.0, Culture=neutral, PublicKeyToken=b03f5f7f11d50a3a");
             dynamic padrao = cache.GetProperty("Default").GetValue(null);
             padrao.Remove("TodasComMovimentoEstoque", null);
+        }
+
+        /// <summary>Turns the API's configuration (WSLinear) on and gives back a step that puts it back.</summary>
+        private static Action WSLinearHabilitado()
+        {
+            bool semConfiguracao = Valor("select id from cydero_configuracoes limit 1") == null;
+            var habilitado = semConfiguracao ? null : Valor("select habilitado from cydero_configuracoes limit 1");
+            if (semConfiguracao) Sql("insert into cydero_configuracoes (base_url, habilitado) values ('http://127.0.0.1:1/', 1)");
+            else Sql("update cydero_configuracoes set habilitado = 1");
+            return () => Sql(semConfiguracao ? "delete from cydero_configuracoes" : $"update cydero_configuracoes set habilitado = {Convert.ToInt32(habilitado)}");
+        }
+
+        /// <summary>
+        /// The month's TEF log (shared by every store) with the columns the PDV gives it; a copy
+        /// made earlier with fewer columns gets the missing ones.
+        /// </summary>
+        private static string LogTefDoMes()
+        {
+            const string colunas = "status smallint(1) not null default 0, caixa varchar(3) not null default '', cupom varchar(6) not null default '', empresa smallint(3) not null default 1, emissao date, hora time null default null, nsu varchar(40) not null default '', nsusitef varchar(15) not null default '', valor decimal(16,3) not null default 0, parcelas smallint(2) not null default '1', bin varchar(6) not null default '', tipo smallint(1) not null default 0, mode smallint(4) not null default 0, modedesc varchar(100) not null default '', bandeira int(5) not null default 0, instituicao varchar(100) not null default '', autorizadora int(5) not null default 0, operador int(6) not null default 0, cupom_tef varchar(6) not null default '', dtcancel date null default null, origem smallint(1) not null default 0, carteira smallint(3) not null default 0, dttransacao date null default null, autorizacao varchar(100) null default '', cod_estabelecimento varchar(50) null default '', num_cartao_fatura varchar(20) not null default 0, num_fatura varchar(6) not null default 0, cg1_cod int(10) not null default 0, cpf_cod varchar(14) not null default 0, ultimos_digitos_cartao varchar(4) not null default ''";
+            string tef = $"logtef{DateTime.Today:yyMM}";
+            Sql($"create table if not exists {tef} ({colunas}, seq int(11) not null auto_increment, primary key (caixa, empresa, emissao, nsu, carteira), unique index seq (seq))");
+            Sql($"alter table {tef} " + string.Join(", ", colunas.Split(new[] { ", " }, StringSplitOptions.None).Select(c => "add column if not exists " + c)));
+            return tef;
         }
 
         [Fact]
@@ -100,6 +101,95 @@ namespace Linear.Tests.MideZoJobs
         }
 
         [Fact]
+        public void FechamentoEstoqueProduto_GravaEstoqueIdealECriticoMinimoMaximoPelaSecao()
+        {
+            // Closing 41: the LinearUtil server gives each product of a store with stock movement
+            // its daily turnover; then every active product with turnover and turnover days gets
+            // its ideal stock (days x turnover) and its critical, minimum and maximum stock as its
+            // section's share of it.
+            string mov = $"mov947estoque{DateTime.Now:MMyy}";
+            var restaurar = Parametro("MONITOR_FECHAMENTO_DIARIO", "1");
+            Sql("replace into empresa (emp_codigo, emp_razao, emp_fantasia) values ('947', 'LOJA 947', 'LOJA 947')");
+            Sql($"create table if not exists {mov} (id int)");
+            EsquecerEmpresasComMovimento();
+            Sql("replace into st_secao (tab_cod, tab_desc, estoque_critico, estoque_minimo, estoque_maximo) values (947, 'SECAO 947', 20, 50, 150)");
+            Sql("replace into es1p (es1_cod, es1_desc, es1_secao) values (947001, 'PRODUTO 947', 947), (947002, 'PRODUTO 948', 947)");
+            Sql("delete from es1 where es1_cod in (947001, 947002)");
+            Sql("insert into es1 (es1_cod, es1_empresa, es1_ativo, es1_giro, es1_diasgiro) values (947001, 947, 1, 4, 10), (947002, 948, 1, 2, 15)");
+            try
+            {
+                var linha = Executar<global::MideZo.Modules.Processamentos.Fechamento.ProcessaEstoqueProduto>();
+                Assert.False(linha.PossuiErro, linha.MensagemErro);
+                // Store 948 has no movement table: its turnover stays and drives the stock levels.
+                Assert.Equal(30m, Convert.ToDecimal(Valor("select es1_es from es1 where es1_cod = 947002 and es1_empresa = 948")));
+                Assert.Equal(6m, Convert.ToDecimal(Valor("select es1_estcritico from es1 where es1_cod = 947002 and es1_empresa = 948")));
+                Assert.Equal(15m, Convert.ToDecimal(Valor("select es1_estminimo from es1 where es1_cod = 947002 and es1_empresa = 948")));
+                Assert.Equal(45m, Convert.ToDecimal(Valor("select es1_estmaximo from es1 where es1_cod = 947002 and es1_empresa = 948")));
+            }
+            finally
+            {
+                restaurar();
+                Sql("delete from es1 where es1_cod in (947001, 947002)");
+                Sql("delete from es1p where es1_cod in (947001, 947002)");
+                Sql("delete from st_secao where tab_cod = 947");
+                Sql($"drop table if exists {mov}");
+                Sql("delete from empresa where emp_codigo = '947'");
+                EsquecerEmpresasComMovimento();
+            }
+        }
+
+        [Fact]
+        public void FechamentoReposicao_PedeAoCentroDeDistribuicaoOQueFaltaAteOEstoqueMaximo()
+        {
+            // Closing 37: for each store with stock movement that is not the distribution centre,
+            // a central product below its minimum stock (counting open orders) is ordered from
+            // the centre's supplier up to its maximum, with the buyer of the parameter.
+            string mov = $"mov955estoque{DateTime.Now:MMyy}";
+            var restaurar = new[]
+            {
+                Parametro("MONITOR_FECHAMENTO_DIARIO", "1"), Parametro("PC_CENTRAL_DISTRIBUICAO_REP_AUTO", "1"),
+                Parametro("PC_CENTRAL_DISTRIBUICAO_REP_AUTO_COMPRADOR", "955"),
+            };
+            Sql("replace into empresa (emp_codigo, emp_razao, emp_fantasia, emp_cgc, emp_centdist) values ('954', 'CD 954', 'CD 954', '95400000000154', 1), ('955', 'LOJA 955', 'LOJA 955', '95500000000155', 0)");
+            Sql($"create table if not exists {mov} (id int)");
+            EsquecerEmpresasComMovimento();
+            Sql("replace into cg2 (cg2_cod, cg2_cgc, cg2_nome, cg2_codcondpag) values (954, '95400000000154', 'CD 954', 954)");
+            Sql("replace into fn4 (fn4_cod, fn4_desc, fn4_cond, fn4_ativo) values (954, '28 DIAS', '28DD954', 1)");
+            Sql("replace into cg9 (cg9_cod, cg9_nome, cg9_ativo) values (955, 'COMPRADOR 955', 1)");
+            Sql("replace into es1p (es1_cod, es1_desc, es1_pd_central) values (955001, 'ARROZ 955', 1), (955002, 'FEIJAO 955', 1)");
+            Sql("delete from es1 where es1_cod in (955001, 955002)");
+            Sql("insert into es1 (es1_cod, es1_empresa, es1_ativo, es1_suspenso, es2_qatu, es1_estminimo, es1_estmaximo, es1_qembc, es1_prvarejo, es1_prcompra, es1_um, es1_um2, es1_hrpralterado) values " +
+                "(955001, 955, 1, 0, 2, 5, 20, 1, 10, 6, 'UN', 'UN', '08:00:00'), (955002, 955, 1, 0, 8, 5, 20, 1, 10, 6, 'UN', 'UN', '08:00:00')");
+            Sql("delete from cm11 where cm11_empresa = 955");
+            Sql("delete from cm11a where cm11_empresa = 955");
+            try
+            {
+                var linha = Executar<global::MideZo.Modules.Processamentos.Fechamento.ReposicaoAutomaticaMercadoria>();
+                Assert.False(linha.PossuiErro, linha.MensagemErro);
+
+                Assert.Equal(954L, Convert.ToInt64(Valor("select cg2_cod from cm11 where cm11_empresa = 955")));
+                Assert.Equal(955L, Convert.ToInt64(Valor("select cg9_cod from cm11 where cm11_empresa = 955")));
+                Assert.Equal(18m, Convert.ToDecimal(Valor("select cm11_quant from cm11a where cm11_empresa = 955 and es1_cod = 955001")));
+                Assert.Null(Valor("select cm11_quant from cm11a where cm11_empresa = 955 and es1_cod = 955002"));
+            }
+            finally
+            {
+                foreach (var passo in Enumerable.Reverse(restaurar)) passo();
+                Sql("delete from cm11 where cm11_empresa = 955");
+                Sql("delete from cm11a where cm11_empresa = 955");
+                Sql("delete from auditoria where historico like '%CD 954%'");
+                Sql("delete from es1 where es1_cod in (955001, 955002)");
+                Sql("delete from es1p where es1_cod in (955001, 955002)");
+                Sql("delete from cg9 where cg9_cod = 955");
+                Sql("delete from fn4 where fn4_cod = 954");
+                Sql("delete from cg2 where cg2_cod = 954");
+                Sql($"drop table if exists {mov}");
+                Sql("delete from empresa where emp_codigo in ('954', '955')");
+                EsquecerEmpresasComMovimento();
+            }
+        }
+
+        [Fact]
         public void FechamentoEstoqueAbc_GravaMinimoEMaximoPeloGiroEOsDiasDaClasse()
         {
             // Closing 36: for each store with stock movement, minimum and maximum stock are the
@@ -129,6 +219,125 @@ namespace Linear.Tests.MideZoJobs
                 Sql($"drop table if exists {mov}");
                 Sql("delete from empresa where emp_codigo = '944'");
                 EsquecerEmpresasComMovimento();
+            }
+        }
+
+        [Fact]
+        public void FechamentoTesouraria_BaixaOTituloDeHojeDaCarteiraAutomaticaComOValorLiquidoNoCaixaBanco()
+        {
+            // Closing 35: each open receivable due today in a wallet with automatic settlement is
+            // settled; its net value (less its extra fees) goes to a new bank/cash movement with
+            // its control row, and the title's treasury cash row points at that movement.
+            var restaurar = Parametro("MONITOR_FECHAMENTO_DIARIO", "1");
+            Sql("replace into carteiras (codigo, empresa, baixa_automatica, descricao) values (952, 952, 1, 'CARTEIRA 952')");
+            Sql("replace into st_taxas (tab_cod, tab_desc, tp_operacao) values (9521, 'TAXA 952', '-')");
+            Sql("delete from fn1 where fn1_empresa = 952");
+            Sql("insert into fn1 (fn1_num, fn1_empresa, fn1_doc, fn1_parc, fn1_vencreal, fn1_valor, cg6_cod, tes_carteira, fnb_cod, fn1_hist) values " +
+                "(952001, 952, 'DOC952', 1, curdate(), 100, 5, 952, '11', 'TITULO 952'), (952002, 952, 'DOC952B', 1, curdate() + interval 1 day, 50, 5, 952, '11', 'AMANHA 952')");
+            Sql("delete from fn1_taxaextra where fn1_empresa = 952");
+            Sql("insert into fn1_taxaextra (fn1_num, fn1_empresa, cod_taxa, vlr_taxa) values (952001, 952, 9521, 2.5)");
+            Sql("delete from tes_caixa where codempresa = 952");
+            Sql("insert into tes_caixa (codempresa, fn1_num) values (952, 952001)");
+            try
+            {
+                var linha = Executar<global::MideZo.Modules.Processamentos.Fechamento.BaixaAutomaticaTesouraria>();
+                Assert.False(linha.PossuiErro, linha.MensagemErro);
+
+                Assert.Equal(DateTime.Today, Convert.ToDateTime(Valor("select fn1_dtbaixa from fn1 where fn1_num = 952001 and fn1_empresa = 952")));
+                Assert.Equal(DBNull.Value, Valor("select fn1_dtbaixa from fn1 where fn1_num = 952002 and fn1_empresa = 952"));
+                var caixaBanco = Convert.ToInt64(Valor("select fn5_num from fn5 where fn1_num = 952001 and fn5_empresa = 952"));
+                Assert.Equal(97.5m, Convert.ToDecimal(Valor($"select fn5_valor from fn5 where fn5_num = {caixaBanco}")));
+                Assert.Equal("Baixa Automática pelo MideZo", Valor($"select fn5_hist from fn5 where fn5_num = {caixaBanco}"));
+                Assert.Equal(1, Convert.ToInt32(Valor($"select origem from fn5_aux where fn5_num = {caixaBanco}")));
+                Assert.Equal(caixaBanco, Convert.ToInt64(Valor("select fn5_num from tes_caixa where codempresa = 952")));
+            }
+            finally
+            {
+                restaurar();
+                Sql("delete from fn5_aux where fn5_num in (select fn5_num from fn5 where fn5_empresa = 952)");
+                Sql("delete from fn5 where fn5_empresa = 952");
+                Sql("delete from tes_caixa where codempresa = 952");
+                Sql("delete from fn1_taxaextra where fn1_empresa = 952");
+                Sql("delete from fn1 where fn1_empresa = 952");
+                Sql("delete from st_taxas where tab_cod = 9521");
+                Sql("delete from carteiras where codigo = 952 and empresa = 952");
+            }
+        }
+
+        [Fact]
+        public void ProcessaLotes_BaixaOChequeDoLoteDepositadoNoBancoDoLoteELancaNoCaixaBanco()
+        {
+            // Job 14 (FIN_LOTE_PROCESSAR = SIM): each cheque of a batch deposited before the grace days is settled into
+            // the batch's bank with the deposit date; with FIN_CHQ_GERACAIXABANCO = SIM it also gets
+            // a bank/cash movement, only once.
+            var restaurar = new[] { Parametro("FIN_LOTE_PROCESSAR", "SIM"), Parametro("FIN_LOTE_CARENCIA", "2"), Parametro("FIN_CHQ_GERACAIXABANCO", "SIM") };
+            Sql("delete from lote where lot_empresa = 953");
+            Sql("insert into lote (lot_num, lot_empresa, lot_deposito, cg6_cod) values (953001, 953, curdate() - interval 5 day, 77), (953002, 953, curdate(), 77)");
+            Sql("delete from lote_item where lot_empresa = 953");
+            Sql("insert into lote_item (lot_num, lot_empresa, fn1_num, fn1_empresa, status) values (953001, 953, 953001, 953, 0), (953002, 953, 953002, 953, 0)");
+            Sql("delete from fn1 where fn1_empresa = 953");
+            Sql("insert into fn1 (fn1_num, fn1_empresa, fn1_doc, fn1_parc, fn1_vencreal, fn1_valor, cg6_cod, fnb_cod, fn1_cheque, fn1_tipo) values " +
+                "(953001, 953, 'CHQ953', 1, curdate(), 80, 5, '11', '000953', 'CH'), (953002, 953, 'CHQ953B', 1, curdate(), 40, 5, '11', '000954', 'CH')");
+            try
+            {
+                var linha = Executar<global::MideZo.Modules.Processamentos.ProcessaLotes>();
+                Assert.False(linha.PossuiErro, linha.MensagemErro);
+                Assert.Equal(DateTime.Today, Convert.ToDateTime(Valor("select fn1_dtbaixa from fn1 where fn1_num = 953001 and fn1_empresa = 953")));
+                Assert.Equal(77L, Convert.ToInt64(Valor("select cg6_cod from fn1 where fn1_num = 953001 and fn1_empresa = 953")));
+                Assert.Equal(DateTime.Today.AddDays(-5), Convert.ToDateTime(Valor("select fn1_dtcheque from fn1 where fn1_num = 953001 and fn1_empresa = 953")));
+                Assert.Equal(80m, Convert.ToDecimal(Valor("select fn5_valor from fn5 where fn1_num = 953001 and fn5_empresa = 953")));
+                Assert.Equal(DBNull.Value, Valor("select fn1_dtbaixa from fn1 where fn1_num = 953002 and fn1_empresa = 953"));
+
+                Assert.False(Executar<global::MideZo.Modules.Processamentos.ProcessaLotes>().PossuiErro);
+                Assert.Equal(1L, Convert.ToInt64(Valor("select count(*) from fn5 where fn1_num = 953001 and fn5_empresa = 953")));
+            }
+            finally
+            {
+                foreach (var passo in Enumerable.Reverse(restaurar)) passo();
+                Sql("delete from fn5_aux where fn5_num in (select fn5_num from fn5 where fn5_empresa = 953)");
+                Sql("delete from fn5 where fn5_empresa = 953");
+                Sql("delete from fn1 where fn1_empresa = 953");
+                Sql("delete from lote_item where lot_empresa = 953");
+                Sql("delete from lote where lot_empresa = 953");
+            }
+        }
+
+        [Fact]
+        public void BaixaLotesValidade_TiraAVendaDoMesDosLotesQueVencemPrimeiro()
+        {
+            // Closing 80 (CONTROLE_VALIDADE_BAIXA_AUTOMATICA = 1): the stock that left each product
+            // with open lots since the last closing comes off its lots in expiry order; a lot used
+            // up is closed, and each change has an audit line.
+            string mov = $"mov957estoque{DateTime.Now:MMyy}";
+            var restaurar = new[] { Parametro("MONITOR_FECHAMENTO_DIARIO", "1"), Parametro("CONTROLE_VALIDADE_BAIXA_AUTOMATICA", "1") };
+            Sql("replace into es1p (es1_cod, es1_desc) values (957001, 'IOGURTE 957')");
+            Sql("delete from es1v where es1_empresa = 957");
+            Sql("insert into es1v (es1_cod, es1_empresa, es1v_quant, es1v_dtvalidade, es1v_status) values " +
+                "(957001, 957, 3, curdate() + interval 5 day, 0), (957001, 957, 10, curdate() + interval 20 day, 0)");
+            // The movements count from the last daily closing (the ERP's): yesterday's.
+            bool fechamentoNosso = Valor("select data from fechamento where data = curdate() - interval 1 day") == null;
+            if (fechamentoNosso) Sql("insert into fechamento (data) values (curdate() - interval 1 day)");
+            Sql($"drop table if exists {mov}");
+            Sql($"create table {mov} (es1_cod int, es1_empresa int, data date, quant decimal(16,3), tipo char(1), hist varchar(60), modulo varchar(30))");
+            Sql($"insert into {mov} values (957001, 957, curdate(), 4, 'S', 'VENDA PDV', 'ECF'), (957001, 957, curdate(), 1, 'S', 'VENDA NF', 'FA7'), (957001, 957, curdate(), 9, 'S', 'Reserva pedido', 'PV')");
+            try
+            {
+                var linha = Executar<global::MideZo.Modules.Processamentos.Fechamento.BaixaAutomaticaLotesValidade>();
+                Assert.False(linha.PossuiErro, linha.MensagemErro);
+
+                Assert.Equal(1, Convert.ToInt32(Valor("select es1v_status from es1v where es1_empresa = 957 and es1v_dtvalidade = curdate() + interval 5 day")));
+                Assert.Equal(0m, Convert.ToDecimal(Valor("select es1v_quant from es1v where es1_empresa = 957 and es1v_dtvalidade = curdate() + interval 5 day")));
+                Assert.Equal(8m, Convert.ToDecimal(Valor("select es1v_quant from es1v where es1_empresa = 957 and es1v_dtvalidade = curdate() + interval 20 day")));
+                Assert.Equal(2L, Convert.ToInt64(Valor("select count(*) from auditoria where empresa = 957 and historico like 'Alteração Automática do Produto: 957001 %'")));
+            }
+            finally
+            {
+                foreach (var passo in Enumerable.Reverse(restaurar)) passo();
+                Sql("delete from es1v where es1_empresa = 957");
+                Sql("delete from es1p where es1_cod = 957001");
+                Sql("delete from auditoria where empresa = 957");
+                if (fechamentoNosso) Sql("delete from fechamento where data = curdate() - interval 1 day");
+                Sql($"drop table if exists {mov}");
             }
         }
 
@@ -370,6 +579,42 @@ namespace Linear.Tests.MideZoJobs
         }
 
         [Fact]
+        public void SmartTefConsultaRecebimentos_GravaOPagamentoDaCobrancaPagaEFechaAVenda()
+        {
+            // Job 133: each sale already sent (status 1) is asked for by register + receipt; a
+            // paid charge (21) has its payments written and the sale closes (2).
+            string pagamentos = "[{\\\"NameBase\\\":\\\"Dinheiro\\\",\\\"TEFNSUHost\\\":\\\"NSU946\\\",\\\"TEFDataHora\\\":\\\"" + DateTime.Today.ToString("yyyy-MM-dd") + "T10:00:00\\\",\\\"TEFAutorizacao\\\":\\\"AUT946\\\",\\\"PaidAmount\\\":\\\"25.50\\\"}]";
+            using (var api = new ServidorIntegracao(c => c.EndsWith("auth/token") ? "{\"jwt\":\"tk946\"}"
+                : "{\"ResponseCode\":\"200\",\"Data\":{\"ComandaStatus\":\"21\",\"Pagamentos\":\"" + pagamentos + "\"}}"))
+            {
+                Sql("delete from integracao where filial = 946");
+                Sql($"insert into integracao (dtimplantacao, nome_integracao, filial, id_integracao, base_url, habilitado, username, pwd, token) values (curdate(), 'SMARTTEF', 946, 20, '{api.BaseUrl.TrimEnd('/')}', 1, 'pos946', 'senha946', 'chave946')");
+                Sql("delete from smarttef_auth where filial = 946");
+                Sql("delete from smarttef_vendas where filial = 946");
+                Sql("insert into smarttef_vendas (cupom, data, caixa, filial, valor, status, operador) values ('946', curdate(), '8', 946, 25.5, 1, '5')");
+                LogTefDoMes();
+                var id = Convert.ToInt32(Valor("select id from smarttef_vendas where filial = 946"));
+                try
+                {
+                    var linha = Executar<global::MideZo.Modules.Processamentos.POSControle.SmartTefConsultaRecebimentos>();
+                    Assert.False(linha.PossuiErro, linha.MensagemErro);
+
+                    var consulta = api.Recebidas.Single(r => r.Caminho.EndsWith("/v3/smart-tef/get-status"));
+                    Assert.Contains("8946", consulta.Corpo);
+                    Assert.Equal(25.5m, Convert.ToDecimal(Valor($"select valor from smarttef_vendas_pagamentos where id = {id} and teftipo = 'DINHEIRO'")));
+                    Assert.Equal(2, Convert.ToInt32(Valor("select status from smarttef_vendas where filial = 946")));
+                }
+                finally
+                {
+                    Sql("delete from integracao where filial = 946");
+                    Sql("delete from smarttef_auth where filial = 946");
+                    Sql("delete from smarttef_vendas where filial = 946");
+                    Sql($"delete from smarttef_vendas_pagamentos where id = {id}");
+                }
+            }
+        }
+
+        [Fact]
         public void ValidacaoNCM_ListaOProdutoComNCMForaDaTabelaDaReceita()
         {
             // Job 131 runs the API's NCM check in-process: a product whose NCM is not in the
@@ -398,10 +643,7 @@ namespace Linear.Tests.MideZoJobs
             // Jobs 79 and 74 run the API's clean-up in-process: processing rows older than 60 days
             // and integration logs older than WSLINEAR_DIAS_LOGS_INTEGRACOES go; with the API's
             // configuration off the run fails with that reason.
-            bool semConfiguracao = Valor("select id from cydero_configuracoes limit 1") == null;
-            var habilitado = semConfiguracao ? null : Valor("select habilitado from cydero_configuracoes limit 1");
-            if (semConfiguracao) Sql("insert into cydero_configuracoes (base_url, habilitado) values ('http://127.0.0.1:1/', 1)");
-            else Sql("update cydero_configuracoes set habilitado = 1");
+            var wsLinear = WSLinearHabilitado();
             var restaurar = Parametro("WSLINEAR_DIAS_LOGS_INTEGRACOES", "30");
             Sql("delete from wslinear_processamento where loja = 939");
             Sql("insert into wslinear_processamento (loja, rv, dhProcessamento) values (939, 1, now() - interval 100 day), (939, 2, now())");
@@ -426,10 +668,119 @@ namespace Linear.Tests.MideZoJobs
             finally
             {
                 restaurar();
-                if (semConfiguracao) Sql("delete from cydero_configuracoes");
-                else Sql($"update cydero_configuracoes set habilitado = {Convert.ToInt32(habilitado)}");
+                wsLinear();
                 Sql("delete from wslinear_processamento where loja = 939");
                 Sql("delete from integracao_logs where nome_integracao = 'TESTE939'");
+            }
+        }
+
+        [Fact]
+        public void WSLinear_ApagarArquivosLogs_ApagaAsPastasEOsLogsDeAntesDosDiasDoParametro()
+        {
+            // Job 73 runs the API's log clean-up in-process: under the program's log folder, the
+            // year, month and day folders and the dated log files older than WSLINEAR_DIAS_LOGS go.
+            var wsLinear = WSLinearHabilitado();
+            var restaurar = Parametro("WSLINEAR_DIAS_LOGS", "30");
+            string logs = EvneNex.Model.clsGeralBM.RetornaDiretorioBase().Replace('\\', '/').TrimEnd('/') + "/Logs/";
+            var antes = DateTime.Now.AddDays(-30).AddMonths(-1);
+            string anoAntigo = logs + "2019/07", mesAntigo = logs + $"{antes:yyyy}/{antes:MM}/{antes:dd}";
+            string logAntigo = logs + "m5teste 2019-07-01.log", logDeHoje = logs + $"m5teste {DateTime.Today:yyyy-MM-dd}.log";
+            System.IO.Directory.CreateDirectory(anoAntigo);
+            System.IO.File.WriteAllText(anoAntigo + "/m5teste.log", "x");
+            System.IO.Directory.CreateDirectory(mesAntigo);
+            System.IO.File.WriteAllText(mesAntigo + "/m5teste.log", "x");
+            System.IO.File.WriteAllText(logAntigo, "x");
+            System.IO.File.WriteAllText(logDeHoje, "x");
+            try
+            {
+                var linha = Executar<global::MideZo.Modules.Processamentos.WSLinear.ApagarArquivosLogs>();
+                Assert.False(linha.PossuiErro, linha.MensagemErro);
+                Assert.False(System.IO.Directory.Exists(anoAntigo));
+                Assert.False(System.IO.Directory.Exists(mesAntigo));
+                Assert.False(System.IO.File.Exists(logAntigo));
+                Assert.True(System.IO.File.Exists(logDeHoje));
+            }
+            finally
+            {
+                restaurar();
+                wsLinear();
+                System.IO.File.Delete(logDeHoje);
+            }
+        }
+
+        [Fact]
+        public void WSLinear_RecuperaCertificado_GravaOA1DaLojaNoArquivoDoCnpj()
+        {
+            // Job 69 runs the API's certificate step in-process: each store's A1 certificate kept in
+            // the database becomes the pfx file of its CNPJ root in the program's folder.
+            string pasta = System.IO.Path.Combine(System.IO.Path.GetTempPath(), "cert959_" + Guid.NewGuid().ToString("N"));
+            System.IO.Directory.CreateDirectory(pasta);
+            System.Diagnostics.Process.Start(new System.Diagnostics.ProcessStartInfo("sh",
+                "-c \"openssl req -x509 -newkey rsa:2048 -nodes -days 30 -subj '/CN=LOJA 959:95900000000159' -keyout k.pem -out c.pem 2>/dev/null" +
+                " && openssl pkcs12 -export -keypbe PBE-SHA1-3DES -certpbe PBE-SHA1-3DES -macalg sha1 -passout pass: -inkey k.pem -in c.pem -out c.pfx\"") { WorkingDirectory = pasta, UseShellExecute = false }).WaitForExit();
+            byte[] pfx = System.IO.File.ReadAllBytes(System.IO.Path.Combine(pasta, "c.pfx"));
+            System.IO.Directory.Delete(pasta, true);
+            string arquivo = EvneNex.Model.clsGeralBM.RetornaDiretorioBase().Replace('\\', '/').TrimEnd('/') + "/file95900000.pfx";
+            System.IO.File.Delete(arquivo);
+            var wsLinear = WSLinearHabilitado();
+            Sql("replace into empresa (emp_codigo, emp_razao, emp_fantasia, emp_cgc, emp_uf) values ('959', 'LOJA 959', 'LOJA 959', '95900000000159', 'SP')");
+            using (var conexao = DBHelper.ConexaoBD())
+            using (var comando = conexao.CreateCommand())
+            {
+                comando.CommandText = "replace into empresa_cert (emp_codigo, cer_pass, cer_a1) values (959, '', @a1)";
+                var a1 = comando.CreateParameter();
+                a1.ParameterName = "@a1";
+                a1.Value = pfx;
+                comando.Parameters.Add(a1);
+                comando.ExecuteNonQuery();
+            }
+            try
+            {
+                var linha = Executar<global::MideZo.Modules.Processamentos.WSLinear.RecuperaCertificado>();
+                Assert.False(linha.PossuiErro, linha.MensagemErro);
+                Assert.Equal(pfx, System.IO.File.ReadAllBytes(arquivo));
+            }
+            finally
+            {
+                wsLinear();
+                System.IO.File.Delete(arquivo);
+                Sql("delete from empresa_cert where emp_codigo = 959");
+                Sql("delete from empresa where emp_codigo = '959'");
+            }
+        }
+
+        [Fact]
+        public void WSLinear_ProtocolosGED_GravaODocumentoDoProtocoloEntregueNaNotaDoMes()
+        {
+            // Job 87 runs the API's GED step in-process: for each store with RENNETRA on, a token
+            // from the GED, then each note of the month waiting on its protocol (StatusGED 1) is
+            // asked for; status 5 marks it delivered (2) under the document id returned.
+            using (var ged = new ServidorIntegracao(c => c.EndsWith("token-api")
+                ? "{\"content\":{\"token\":\"tk945\",\"validoAte\":\"2099-01-01T00:00:00\"}}"
+                : "{\"content\":{\"status\":5,\"documentoId\":945777}}"))
+            {
+                var wsLinear = WSLinearHabilitado();
+                Sql("delete from integracao where filial = 945");
+                Sql($"insert into integracao (dtimplantacao, nome_integracao, filial, base_url, habilitado, username, pwd) values (curdate(), 'RENNETRA', 945, '{ged.BaseUrl}', 1, 'ged945', 'senha945')");
+                // The GED reads every text column of its registration: none may be null.
+                Sql("update integracao set token = '', observacao = '', alias = '', cnpjMatriz = '', client_id = '', client_secret = '' where filial = 945");
+                string tabela = new EvneNex.Entities.Vendas.wsLinear_arqs().CriarTabelaWsLinear(DateTime.Now);
+                Sql($"delete from {tabela} where loja = 945");
+                Sql($"insert into {tabela} (loja, chavenfe, StatusGED, idged) values (945, '35261294500000000191650010000009451000009450', 1, 9451)");
+                try
+                {
+                    var linha = Executar<global::MideZo.Modules.Processamentos.WSLinear.ProcessarProtocolosGED>();
+                    Assert.False(linha.PossuiErro, linha.MensagemErro);
+                    Assert.Contains(ged.Recebidas, r => r.Caminho.EndsWith("/protocolos-entregas/9451") && r.Autorizacao == "tk945");
+                    Assert.Equal(2, Convert.ToInt32(Valor($"select StatusGED from {tabela} where loja = 945")));
+                    Assert.Equal(945777L, Convert.ToInt64(Valor($"select idged from {tabela} where loja = 945")));
+                }
+                finally
+                {
+                    wsLinear();
+                    Sql("delete from integracao where filial = 945");
+                    Sql($"delete from {tabela} where loja = 945");
+                }
             }
         }
 
@@ -466,13 +817,13 @@ namespace Linear.Tests.MideZoJobs
             }
         }
 
-        [Fact(Skip = "Passes alone; after other tests in the same run it finds no sent coupon (state left by another test, still to find)")]
+        [Fact]
         public void IDever_ExportaCupons_EnviaOCupomDeHojeComItensEPagamentoEGravaOControle()
         {
             // Job 120: today's receipts of the store (PDV logs of sales, SAT and payments) go to
             // iDever's "cupons" route with the app credentials, and the control moves past them.
             var hoje = DateTime.Today;
-            string venda = $"log941venda{hoje:MMyy}", cfe = $"log941cfe{hoje:yyMM}", fin = $"log941fin{hoje:yyMM}", tef = $"logtef{hoje:yyMM}";
+            string venda = $"log941venda{hoje:MMyy}", cfe = $"log941cfe{hoje:yyMM}", fin = $"log941fin{hoje:yyMM}";
             using (var api = new ServidorIntegracao(c => "{\"statusCode\":200,\"message\":\"OK\",\"data\":[{}]}"))
             {
                 Integracao("IDEVER", 16, 941, api.BaseUrl, "1");
@@ -482,12 +833,16 @@ namespace Linear.Tests.MideZoJobs
                 Sql($"create table {cfe} (rv varchar(10), caixa varchar(3), num_cfe int, serie varchar(10), cod_mod varchar(3), chv_cfe varchar(60), nr_sat varchar(20), dt_doc date)");
                 Sql($"create table {fin} (caixa varchar(3), cupom varchar(6), valorliq decimal(10,2), codigo varchar(3), t_tef varchar(10), data date)");
                 Sql($"insert into {fin} values ('3', '55', 19.80, '1', '', curdate())");
-                Sql($"create table if not exists {tef} (empresa int, cupom varchar(6), caixa varchar(3), status int, mode int, instituicao varchar(20), autorizadora int, bandeira int, valor decimal(10,2), parcelas int, bin varchar(10))");
+                LogTefDoMes();
                 Sql("replace into es1p (es1_cod, es1_desc) values (941001, 'CAFE 941')");
                 Sql("delete from es1 where es1_cod = 941001");
                 Sql("insert into es1 (es1_cod, es1_empresa, es1_um, es1_ativo) values (941001, 941, 'UN', 1)");
                 Sql("create table if not exists idever_controle_cuponsdiario (filial int not null primary key, data_ultima_exportacao datetime, possui_erro smallint not null default 0, json_envio mediumtext, json_resposta mediumtext)");
                 Sql("delete from idever_controle_cuponsdiario where filial = 941");
+                // The mapper is built once per process (ZenriVan.Setup), bound to the container that
+                // first asked for it (another test's API host may be gone by now): build it again for
+                // the monitor's container.
+                typeof(ZenriVan.Setup).GetProperty("_mapper", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Static).SetValue(null, null);
                 string enviados = $"idever{hoje:MMyy}_cupons_enviados";
                 if (BaseModel.TabelaExiste(enviados)) Sql($"delete from {enviados} where loja = 941");
                 try
@@ -508,6 +863,130 @@ namespace Linear.Tests.MideZoJobs
                     Sql("delete from es1 where es1_cod = 941001");
                     Sql("delete from es1p where es1_cod = 941001");
                     Sql("delete from integracao where filial = 941");
+                }
+            }
+        }
+
+        [Fact]
+        public void Demander_AtualizaVendedores_GravaOsVendedoresDaFilialDoCnpjDevolvido()
+        {
+            // Job 78 asks the Demander host (DEMANDER_HOST points it here) for the salesman count of
+            // the monitor's CNPJ and keeps each answer under the branch of the CNPJ returned.
+            using (var api = new ServidorIntegracao(c => "[{\"company_id\":\"94300000000191\",\"salesman_count\":7}]"))
+            {
+                Sql("replace into empresa (emp_codigo, emp_razao, emp_fantasia, emp_cgc) values ('943', 'LOJA 943', 'LOJA 943', '94300000000191')");
+                Sql("delete from control_sallesman where id_branch = 943");
+                Environment.SetEnvironmentVariable("DEMANDER_HOST", new Uri(api.BaseUrl).Authority);
+                try
+                {
+                    var linha = Executar<global::MideZo.Modules.Processamentos.Demander.AtualizaVendedores>();
+                    Assert.False(linha.PossuiErro, linha.MensagemErro);
+                    Assert.Contains(api.Recebidas, r => r.Metodo == "GET" && r.Caminho.StartsWith("/api/v1/customer_salesman_count/"));
+                    Assert.Equal(7, Convert.ToInt32(Valor("select count_sallesman from control_sallesman where id_branch = 943")));
+                }
+                finally
+                {
+                    Environment.SetEnvironmentVariable("DEMANDER_HOST", null);
+                    Sql("delete from control_sallesman where id_branch = 943");
+                    Sql("delete from empresa where emp_codigo = '943'");
+                }
+            }
+        }
+
+        [Fact]
+        public void Napp_ApuraAVendaDoCupomDoLogDoPdvNoResumoDaNapp()
+        {
+            // Job 72 calls the NAPP routine: the SmartMob summaries are rebuilt from every store's
+            // PDV logs of the last three months (sales, payments), and the NAPP summary gives one
+            // line per receipt (register-receipt) with its net total and time.
+            // The routines come from the monitor's start (CriarTriggers); here only the NAPP ones
+            // are made, without the tables' triggers, which the other tests' rows would fire.
+            if (!global::MideZo.Util.ExisteProcedure("sm_Proc_Executa_Rotinas_Napp"))
+            {
+                global::MideZo.MysqlTriggers.CriarProcedureSmartMobAtuaResVendaFinalizadoras();
+                global::MideZo.MysqlTriggers.CriarProcedureSmartMobAtuaResVendaProdutos(1);
+                global::MideZo.MysqlTriggers.CriarProcedureSmartMobAtuaResVendaProdutos(2);
+                global::MideZo.MysqlTriggers.CriarProcedureSmartMobExecutaRotinas();
+                global::MideZo.MysqlTriggers.CriarProcedureNappExecutaRotinas();
+            }
+            var hoje = DateTime.Today;
+            string venda = $"log950venda{hoje:MMyy}", fin = $"log950fin{hoje:yyMM}";
+            Sql($"drop table if exists {venda}");
+            Sql($"drop table if exists {fin}");
+            Sql($"create table {venda} (cupom varchar(6), loja varchar(3), caixa varchar(3), data date, hora time, item int, codprod bigint, codbusca varchar(14), quant decimal(12,3), total decimal(12,2), desconto decimal(12,2), prunit decimal(12,2), es1_prcompra decimal(12,3), es1_prcusto decimal(12,3), cmv decimal(12,3), margem decimal(12,3), tributo varchar(3), promo int, es1_piscofins smallint, tipo int, reproccanc int default 0)");
+            Sql($"insert into {venda} (cupom, loja, caixa, data, hora, item, codprod, codbusca, quant, total, desconto, prunit, es1_prcompra, es1_prcusto, cmv, margem, tributo, promo, es1_piscofins, tipo) values ('950', '950', '2', curdate(), '10:15:00', 1, 950001, '7891000950001', 3, 30, 2, 10, 6, 6.5, 6.5, 30, 'T18', 0, 1, 1)");
+            Sql($"create table {fin} (caixa varchar(3), cupom varchar(6), data date, hora time, codigo varchar(2), descricao varchar(20), valor decimal(12,2), valorliq decimal(12,2), operador int, tipo int)");
+            Sql($"insert into {fin} values ('2', '950', curdate(), '10:15:00', '1', 'DINHEIRO', 28, 28, 7, 3)");
+            try
+            {
+                var linha = Executar<global::MideZo.Modules.Processamentos.NAPP.ProcessaVendas>();
+                Assert.False(linha.PossuiErro, linha.MensagemErro);
+                Assert.Equal(28m, Convert.ToDecimal(Valor("select total_venda from sm_view_vendasnapp where empresa = 950 and id_venda = '2-000000950'")));
+                Assert.Equal(hoje.AddHours(10).AddMinutes(15), Convert.ToDateTime(Valor("select data from napp_resumo_vendas where empresa = 950 and id_venda = '2-000000950'")));
+            }
+            finally
+            {
+                Sql($"drop table if exists {venda}");
+                Sql($"drop table if exists {fin}");
+                foreach (var t in new[] { "sm_resumo_vendas_produtos", "sm_resumo_vendas_produtos_cancelados", "sm_resumo_vendas_finalizadoras" })
+                    if (BaseModel.TabelaExiste(t)) Sql($"delete from {t} where empresa = 950");
+            }
+        }
+
+        [Fact]
+        public void MixFiscal_EnviaOXmlDaNotaDeOntemEGravaOEnvioDoDia()
+        {
+            // Job 121: for each store group with INTEGRACAO_FISCAL = 2, each day since the last
+            // send up to yesterday: the store's transmitted invoices of the week have their XML
+            // (gzip) posted to MixFiscal (MIXFISCAL_HOST points it here), each key is kept as
+            // sent, and the day is recorded.
+            var ontem = DateTime.Today.AddDays(-1);
+            string chave = "35261294900000000191550010009490011009490015";
+            string xml = "<NFe><infNFe Id=\"NFe" + chave + "\"><emit>LOJA 949</emit></infNFe></NFe>";
+            string gzip;
+            using (var saida = new System.IO.MemoryStream())
+            {
+                using (var zip = new System.IO.Compression.GZipStream(saida, System.IO.Compression.CompressionMode.Compress))
+                {
+                    var bytes = System.Text.Encoding.UTF8.GetBytes(xml);
+                    zip.Write(bytes, 0, bytes.Length);
+                }
+                gzip = Convert.ToBase64String(saida.ToArray());
+            }
+            using (var api = new ServidorIntegracao(c => "{}"))
+            {
+                Sql("insert into integracaomixfiscal (dias, envioxml) values (60, 1)");
+                var integracao = Convert.ToInt64(Valor("select max(id) from integracaomixfiscal"));
+                Sql("replace into empresa (emp_codigo, emp_razao, emp_fantasia, emp_perfilfigura) values ('949', 'LOJA 949', 'LOJA 949', 949)");
+                Sql("replace into parametro (empresa, pr_chave, pr_valor) values (949, 'INTEGRACAO_FISCAL', '2')");
+                Sql("delete from fa7 where fa7_empresa = 949");
+                Sql($"insert into fa7 (fa7_num, fa7_serie, fa7_modelo, fa7_empresa, fa7_emis, fa7_status, nfe_transmitida, nfe_chave) values (949001, '1', '55', 949, '{ontem:yyyy-MM-dd}', 'A', 1, '{chave}')");
+                Sql("delete from nfelog where fa7_empresa = 949");
+                Sql($"insert into nfelog (fa7_num, fa7_serie, fa7_modelo, fa7_empresa, fa7_emis, arquivoxml) values (949001, '1', '55', 949, '{ontem:yyyy-MM-dd}', '{gzip}')");
+                Sql($"delete from mxf_envio_xml_nfe where chavenfe = '{chave}'");
+                Sql("delete from mxf_envio_xml where es1_empresa = 949");
+                Environment.SetEnvironmentVariable("MIXFISCAL_HOST", new Uri(api.BaseUrl).Authority);
+                try
+                {
+                    var linha = Executar<global::MideZo.Modules.Processamentos.MixFiscal.MixFiscalEnvioXML>();
+                    Assert.False(linha.PossuiErro, linha.MensagemErro);
+
+                    var envio = api.Recebidas.Single(r => r.Caminho == "/v1/coletor/xml");
+                    Assert.Equal("POST", envio.Metodo);
+                    Assert.Contains("LOJA 949", envio.Corpo);
+                    Assert.NotNull(Valor($"select dataenvio from mxf_envio_xml_nfe where chavenfe = '{chave}'"));
+                    Assert.Equal(ontem, Convert.ToDateTime(Valor("select max(data) from mxf_envio_xml where es1_empresa = 949")));
+                }
+                finally
+                {
+                    Environment.SetEnvironmentVariable("MIXFISCAL_HOST", null);
+                    Sql($"delete from integracaomixfiscal where id = {integracao}");
+                    Sql("delete from parametro where empresa = 949 and pr_chave = 'INTEGRACAO_FISCAL'");
+                    Sql("delete from fa7 where fa7_empresa = 949");
+                    Sql("delete from nfelog where fa7_empresa = 949");
+                    Sql($"delete from mxf_envio_xml_nfe where chavenfe = '{chave}'");
+                    Sql("delete from mxf_envio_xml where es1_empresa = 949");
+                    Sql("delete from empresa where emp_codigo = '949'");
                 }
             }
         }
