@@ -327,9 +327,10 @@ namespace Linear.Tests.CydeRoPainel
                     using (Apoio.RespondeMensagens(DialogResult.OK))
                     using (QuandoAbrir<Form>(senha =>
                     {
-                        if (senha.Text != "WSLinear") return;
+                        TextBox campo = senha.Controls.OfType<TextBox>().SingleOrDefault();
+                        if (senha.Text != "WSLinear" || campo == null) return; // the password prompt, not a message box
                         pedida = true;
-                        senha.Controls.OfType<TextBox>().Single().Text = "123456";
+                        campo.Text = "123456";
                         senha.Controls.OfType<Button>().Single(b => b.DialogResult == DialogResult.OK).PerformClick();
                     }))
                         loja.Cells[2].Value = "/tmp/outra955";
