@@ -16,7 +16,7 @@ namespace Linear.Tests.CydeRoPainel
     /// </summary>
     public partial class PainelTests
     {
-        private static Process Executa(string argumento, bool saida = false)
+        private static Process ExecutaChave(string argumento, bool saida = false)
         {
             string exe = typeof(FrmPainel).Assembly.Location;
             var inicio = new ProcessStartInfo("mono", $"\"{exe}\" \"{argumento}\"")
@@ -53,7 +53,7 @@ namespace Linear.Tests.CydeRoPainel
         [InlineData("--externostatussefaz|941", "Orvalho Informática")]
         public void Chave_AbreASuaTela(string argumento, string titulo)
         {
-            using (Process processo = Executa(argumento))
+            using (Process processo = ExecutaChave(argumento))
             {
                 try
                 {
@@ -79,7 +79,7 @@ namespace Linear.Tests.CydeRoPainel
         public void Chave_ExecutaOTrabalhoEImprimeAContagem(string argumento, string contagem)
         {
             SemeiaSaltoDeAgosto(959);
-            using (Process processo = Executa(argumento, saida: true))
+            using (Process processo = ExecutaChave(argumento, saida: true))
             {
                 string saida = processo.StandardOutput.ReadToEnd();
                 Assert.True(processo.WaitForExit(60000));

@@ -154,6 +154,9 @@ namespace Linear.Tests.DorveToArquivos
             var dia = new DateTime(DateTime.Now.Year, DateTime.Now.Month, 1).AddMonths(-1);
             string tabela = "wslinear" + dia.ToString("MMyy") + "_arqs";
             new EvneNex.Entities.Vendas.wsLinear_arqs().CriarTabelaWsLinear(dia);
+            // The product count reads the NCM check that the monitor's job 131 builds.
+            if (!EvneNex.Model.BaseModel.TabelaExiste("es1_validancm", null))
+                new DorveTo.Model.AnaliseNFCe.PainelAnaliseNFCe(DateTime.Now, 0).ProcessarNCM();
             Executa("delete from " + tabela + " where loja = @l", ("@l", loja));
             Executa("insert into " + tabela + " (loja, caixa, serie, num_nfce, data, status_arq, chavenfe) values (@l, 1, 1, 1, @d, 5, '966-1'), (@l, 1, 1, 2, @d, 5, '966-2'), (@l, 1, 1, 3, @d, 9, '966-3'), (@l, 1, 1, 4, @d, 1, '966-4')", ("@l", loja), ("@d", dia.ToString("yyyy-MM-dd")));
 
