@@ -11,9 +11,10 @@ namespace System.Runtime.CompilerServices
 namespace Linear.Tests
 {
     /// <summary>
-    /// The store whose server runs the programs: the monitor, its screens and the API take "the"
-    /// CNPJ from the company with the lowest code and keep it for the whole process. It is
-    /// registered before any test runs, so the companies the tests add never take its place.
+    /// The store's server as the tests find it: its own store is registered (the monitor, its
+    /// screens and the API take "the" CNPJ from the company with the lowest code and keep it for
+    /// the whole process, so the companies the tests add never take its place), and the monitor
+    /// service has run its migrations, whose scripts add the columns the API and the panel read.
     /// </summary>
     internal static class LojaDoServidor
     {
@@ -22,8 +23,10 @@ namespace Linear.Tests
         {
             try
             {
-                if (DBHelper.CarregaConfiguracoes())
-                    BaseModel.ExecutaQuery("insert ignore into empresa (emp_codigo, emp_razao, emp_fantasia, emp_cgc, emp_uf) values ('1', 'LOJA DO SERVIDOR', 'LOJA 1', '11000000000191', 'SP')");
+                if (!DBHelper.CarregaConfiguracoes())
+                    return;
+                BaseModel.ExecutaQuery("insert ignore into empresa (emp_codigo, emp_razao, emp_fantasia, emp_cgc, emp_uf) values ('1', 'LOJA DO SERVIDOR', 'LOJA 1', '11000000000191', 'SP')");
+                global::MideZo.Migration.Executar();
             }
             catch (Exception)
             {
