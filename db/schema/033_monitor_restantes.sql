@@ -171,3 +171,23 @@ CREATE TABLE IF NOT EXISTS versao_data (
   movpreco DATETIME NULL,
   baixa_validadeProd DATETIME NULL
 );
+
+-- Closing 42 (ClassificacaoAbc): the ABC result per product and store, the product's type, its
+-- supplier and buyer in the store, and the invoice's CFOP, customer and salesman.
+CREATE TABLE IF NOT EXISTS es1abc (
+  es1_cod INT NOT NULL,
+  es1_empresa INT NOT NULL DEFAULT 1,
+  es1_ranking INT NOT NULL DEFAULT 0,
+  es1_classe VARCHAR(2) NOT NULL DEFAULT '',
+  es1_classgrupo VARCHAR(1) NOT NULL DEFAULT '',
+  es1_rankinggrupo INT NOT NULL DEFAULT 0,
+  PRIMARY KEY (es1_cod, es1_empresa)
+);
+ALTER TABLE es1p ADD COLUMN IF NOT EXISTS es1_tipo CHAR(2) NOT NULL DEFAULT '';
+ALTER TABLE es1
+  ADD COLUMN IF NOT EXISTS cg2_cod INT NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS cg9_cod INT NOT NULL DEFAULT 0;
+ALTER TABLE fa7
+  ADD COLUMN IF NOT EXISTS fa7_cfop INT NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS cg1_cod INT NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS cgv_cod INT NOT NULL DEFAULT 0;

@@ -554,7 +554,7 @@ namespace MideZo.Model
             string queryUPDATE = "update es1";
             // Class and subclass are written as one string; the ABC batch list reads back only the
             // first character.
-            queryUPDATE = queryUPDATE + string.Format(" set es1_classeabcqtde = {0}, es1_classeabcdata = '{1}', es1_classeabc = '{2}{3}'", produto.Quantidade.ToString(System.Globalization.CultureInfo.InvariantCulture).Replace(".", "").Replace(',', '.'), LinearMonitorCommons.Helper.FormataData(LinearMonitorCommons.Helper.DataSistema(), 0), produto.Classificacao, produto.SubClasse);
+            queryUPDATE = queryUPDATE + string.Format(" set es1_classeabcqtde = {0}, es1_classeabcdata = '{1}', es1_classeabc = '{2}{3}'", produto.Quantidade.ToString(System.Globalization.CultureInfo.InvariantCulture).Replace(',', '.'), LinearMonitorCommons.Helper.FormataData(LinearMonitorCommons.Helper.DataSistema(), 0), produto.Classificacao, produto.SubClasse);
             queryUPDATE = queryUPDATE + string.Format(" where es1_empresa = {0} and es1_cod = {1} and (es1_classeabcdata <= '{2}' or es1_classeabcdata is null)", produto.CodigoEmpresaProduto, produto.CodigoProduto, LinearMonitorCommons.Helper.FormataData(dataPermissaoAtualizar, 0));
 
             EvneNex.DB.DBHelper.ExecutaInstrucaoSQL(queryUPDATE, false, null);

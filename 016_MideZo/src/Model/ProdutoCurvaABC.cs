@@ -122,7 +122,7 @@ namespace MideZo.Model
             {
                 var novaTemporaria = DBHelper.RetornaNomeTabelaTemporaria();
 
-                using (var cnn = DBHelper.ConexaoBD(BancoConexao.repositorio))
+                using (var cnn = DBHelper.ConexaoBD(BancoConexao.velrivel))
                 {
                     DBHelper.ExecutaInstrucaoSQL("create table " + novaTemporaria
                         + " (es1_cod int(10) not null default 0, es1_empresa int(3) not null default 1, cg2_cod int(10) not null default 0, cg9_cod int(10) not null default 0,"
@@ -180,7 +180,7 @@ namespace MideZo.Model
 
                 comando += "group by es1_cod,es1_empresa";
 
-                using (var cnn = DBHelper.ConexaoBD(BancoConexao.repositorio))
+                using (var cnn = DBHelper.ConexaoBD(BancoConexao.velrivel))
                 {
                     using (var rd = DBHelper.RecuperaReader(comando, cnn))
                     {
@@ -579,7 +579,7 @@ namespace MideZo.Model
                 string comando = "select es1_cod from es1abc";
                 comando += String.Format(" where es1_cod = {0} and es1_empresa = {1}", codigoProduto, codigoEmpresa);
 
-                using (var cnn = DBHelper.ConexaoBD(BancoConexao.repositorio))
+                using (var cnn = DBHelper.ConexaoBD(BancoConexao.velrivel))
                 {
                     using (var rd = DBHelper.RecuperaReader(comando, cnn))
                     {

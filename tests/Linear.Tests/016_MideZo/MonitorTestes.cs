@@ -1,3 +1,4 @@
+using System;
 using System.Linq;
 using EvneNex.DB;
 using LinearMonitorCommons.Model;
@@ -59,6 +60,34 @@ namespace Linear.Tests.MideZo
             using (var conexao = DBHelper.ConexaoBD())
             using (var reader = DBHelper.RecuperaReader(sql, conexao))
                 return reader.Read() ? reader.GetValue(0) : null;
+        }
+
+        /// <summary>Sets an ERP parameter for the test and gives back a step that puts the old value back.</summary>
+        public static Action Parametro(string chave, string valor)
+        {
+            var antigo = Valor($"select pr_valor from parametro where empresa = 9999 and pr_chave = '{chave}'");
+            Sql($"replace into parametro (empresa, pr_chave, pr_valor) values (9999, '{chave}', '{valor}')");
+            return () => Sql(antigo == null
+                ? $"delete from parametro where empresa = 9999 and pr_chave = '{chave}'"
+                : $"replace into parametro (empresa, pr_chave, pr_valor) values (9999, '{chave}', '{antigo}')");
+        }
+
+        /// <summary>The stores with stock movement are kept a day in the process cache (Empresa): read them again.</summary>
+        public static void EsquecerEmpresasComMovimento()
+        {
+            var cache = Type.GetType("System.Runtime.Caching.MemoryCache, System.Runtime.Caching, Version=4.0.0.0, Culture=neutral, PublicKeyToken=b03f5f7f11d50a3a");
+            dynamic padrao = cache.GetProperty("Default").GetValue(null);
+            padrao.Remove("TodasComMovimentoEstoque", null);
+        }
+
+        /// <summary>Turns the API's configuration (WSLinear) on and gives back a step that puts it back.</summary>
+        public static Action WSLinearHabilitado()
+        {
+            bool semConfiguracao = Valor("select id from cydero_configuracoes limit 1") == null;
+            var habilitado = semConfiguracao ? null : Valor("select habilitado from cydero_configuracoes limit 1");
+            if (semConfiguracao) Sql("insert into cydero_configuracoes (base_url, habilitado) values ('http://127.0.0.1:1/', 1)");
+            else Sql("update cydero_configuracoes set habilitado = 1");
+            return () => Sql(semConfiguracao ? "delete from cydero_configuracoes" : $"update cydero_configuracoes set habilitado = {Convert.ToInt32(habilitado)}");
         }
     }
 }

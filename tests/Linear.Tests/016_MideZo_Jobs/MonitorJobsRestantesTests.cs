@@ -26,34 +26,6 @@ namespace Linear.Tests.MideZoJobs
         private static void Integracao(string nome, int id, int filial, string url, string versao) =>
             Sql($"replace into integracao (dtimplantacao, nome_integracao, filial, id_integracao, base_url, habilitado, client_id, token, versao) values (curdate(), '{nome}', {filial}, {id}, '{url}', 1, 'loja{filial}@teste', 'tk-{filial}', '{versao}')");
 
-        /// <summary>Sets an ERP parameter for the test and gives back a step that puts the old value back.</summary>
-        private static Action Parametro(string chave, string valor)
-        {
-            var antigo = Valor($"select pr_valor from parametro where empresa = 9999 and pr_chave = '{chave}'");
-            Sql($"replace into parametro (empresa, pr_chave, pr_valor) values (9999, '{chave}', '{valor}')");
-            return () => Sql(antigo == null
-                ? $"delete from parametro where empresa = 9999 and pr_chave = '{chave}'"
-                : $"replace into parametro (empresa, pr_chave, pr_valor) values (9999, '{chave}', '{antigo}')");
-        }
-
-        /// <summary>The stores with stock movement are kept a day in the process cache (Empresa): read them again.</summary>
-        private static void EsquecerEmpresasComMovimento()
-        {
-            var cache = Type.GetType("System.Runtime.Caching.MemoryCache, System.Runtime.Caching, Version=4.0.0.0, Culture=neutral, PublicKeyToken=b03f5f7f11d50a3a");
-            dynamic padrao = cache.GetProperty("Default").GetValue(null);
-            padrao.Remove("TodasComMovimentoEstoque", null);
-        }
-
-        /// <summary>Turns the API's configuration (WSLinear) on and gives back a step that puts it back.</summary>
-        private static Action WSLinearHabilitado()
-        {
-            bool semConfiguracao = Valor("select id from cydero_configuracoes limit 1") == null;
-            var habilitado = semConfiguracao ? null : Valor("select habilitado from cydero_configuracoes limit 1");
-            if (semConfiguracao) Sql("insert into cydero_configuracoes (base_url, habilitado) values ('http://127.0.0.1:1/', 1)");
-            else Sql("update cydero_configuracoes set habilitado = 1");
-            return () => Sql(semConfiguracao ? "delete from cydero_configuracoes" : $"update cydero_configuracoes set habilitado = {Convert.ToInt32(habilitado)}");
-        }
-
         /// <summary>
         /// The month's TEF log (shared by every store) with the columns the PDV gives it; a copy
         /// made earlier with fewer columns gets the missing ones.
