@@ -66,5 +66,35 @@ namespace Linear.Tests.MideZoJobs
                 EsquecerEmpresasComMovimento();
             }
         }
+
+        [Fact]
+        public void ApagarTabelasTemporarias_GuardaAsDeMenosDeDoisDiasEParaComOParametroManter()
+        {
+            // Closing 81 drops the store database's tables named with a 15-digit suffix once they
+            // are two days old (a table's creation time can't be set back here, so only the kept
+            // side is seen); MANTER_TABELAS_TEMPORARIAS = 1 stops it before any drop.
+            const string tabela = "tab936000000000000001";
+            Sql($"create table if not exists {tabela} (id int)");
+            var diario = Parametro("MONITOR_FECHAMENTO_DIARIO", "1");
+            var manter = Parametro("MANTER_TABELAS_TEMPORARIAS", "1");
+            try
+            {
+                var parado = Executar<global::MideZo.Modules.Processamentos.Fechamento.ApagarTabelasTemporarias>();
+                Assert.True(parado.PossuiErro);
+                Assert.Contains("MANTER_TABELAS_TEMPORARIAS", parado.MensagemErro);
+
+                manter();
+                manter = Parametro("MANTER_TABELAS_TEMPORARIAS", "0");
+                var linha = Executar<global::MideZo.Modules.Processamentos.Fechamento.ApagarTabelasTemporarias>();
+                Assert.False(linha.PossuiErro, linha.MensagemErro);
+                Assert.Equal(tabela, Valor($"select table_name from information_schema.tables where table_schema = database() and table_name = '{tabela}'"));
+            }
+            finally
+            {
+                manter();
+                diario();
+                Sql($"drop table if exists {tabela}");
+            }
+        }
     }
 }
