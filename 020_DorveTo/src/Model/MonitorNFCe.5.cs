@@ -86,7 +86,7 @@ namespace DorveTo.Model
                 {
                     tabela = r1["table_name"].ToString();
                     Util.CriarLog("Enviar XML pendentes para RenneTra: Avaliar tabela " + tabela, "MonitorNFCe", "Enviar_XMLs_GED");
-                    DataTable dt = ExecutaQueryDT("select '1'='1' as statuslogcfe, ws.id, ws.data, ws.datamov, ws.hora, ws.caixa, ws.rv, ws.num_nfce, ws.serie, ws.loja, ws.cpfcnpj, ws.vlrNFCe, ws.tipo_arq, ws.status_arq, ws.chaveNFe, ws.WsCStat, ws.WsxMotivo, ws.idGED, ws.check_rx, ws.QtdRej, ws.wsnprot_trans, ws.wsnprot_canc, ws.nfedevol, ws.statusged, ws.cod_mod  from " + tabela + " tabws where tabws.idGEd = 0 AND tabws.status_arq IN (1,2,4) order by tabws.id");
+                    DataTable dt = ExecutaQueryDT("select '1'='1' as statuslogcfe, ws.id, ws.data, ws.datamov, ws.hora, ws.caixa, ws.rv, ws.num_nfce, ws.serie, ws.loja, ws.cpfcnpj, ws.vlrNFCe, ws.tipo_arq, ws.status_arq, ws.chaveNFe, ws.WsCStat, ws.WsxMotivo, ws.idGED, ws.check_rx, ws.QtdRej, ws.wsnprot_trans, ws.wsnprot_canc, ws.nfedevol, ws.statusged, ws.cod_mod  from " + tabela + " ws where ws.idGEd = 0 AND ws.status_arq IN (1,2,4) order by ws.id");
                     if (dt.Rows.Count > 0)
                     {
                         contagem++;
