@@ -1,4 +1,5 @@
 using System;
+using System.Linq;
 using Xunit;
 using static Linear.Tests.MideZo.MonitorTestes;
 
@@ -94,6 +95,32 @@ namespace Linear.Tests.MideZoJobs
                 manter();
                 diario();
                 Sql($"drop table if exists {tabela}");
+            }
+        }
+
+        [Fact]
+        public void WSLinear_TransmiteArquivoGed_MarcaAsNotasSemXmlNaPasta()
+        {
+            // Job 71 walks the first two monthly tables (by name) with NFC-e not yet in the GED
+            // (idGed 0, authorized, cancelled or voided) and sends each one's XML from the NFC-e
+            // folder; a row whose file is missing gets idGed -999 so it isn't tried again. Two
+            // tables of 2021 and 2022 of store 936 come first, so only they are walked.
+            var wsLinear = WSLinearHabilitado();
+            var tabelas = new[] { new DateTime(2021, 1, 10), new DateTime(2022, 1, 10) }
+                .Select(dia => new EvneNex.Entities.Vendas.wsLinear_arqs().CriarTabelaWsLinear(dia)).ToArray();
+            foreach (var tabela in tabelas)
+                Sql($"insert into {tabela} (data, datamov, caixa, rv, num_nfce, serie, loja, tipo_arq, status_arq, chavenfe, idged) values (curdate(), curdate(), 1, 1, 936, 1, 936, 1, 1, '9360', 0)");
+            try
+            {
+                var linha = Executar<global::MideZo.Modules.Processamentos.WSLinear.TransmiteArquivoGed>();
+                Assert.False(linha.PossuiErro, linha.MensagemErro);
+                foreach (var tabela in tabelas)
+                    Assert.Equal(-999, Convert.ToInt32(Valor($"select idged from {tabela} where loja = 936")));
+            }
+            finally
+            {
+                wsLinear();
+                foreach (var tabela in tabelas) Sql($"drop table if exists {tabela}");
             }
         }
     }
