@@ -123,5 +123,32 @@ namespace Linear.Tests.MideZoJobs
                 foreach (var tabela in tabelas) Sql($"drop table if exists {tabela}");
             }
         }
+
+        [Fact]
+        public void WSLinear_EnviaGedPendente_ApagaOsPendentesEPoeNaPastaDeErroOQueNaoLe()
+        {
+            // Job 66 walks the NFC-e folder of XMLs waiting for the GED, one folder per store
+            // (LJnnn): a file named PENDENTE is deleted unsent, and a file that isn't XML goes to
+            // the store's ERRO folder of the month and day.
+            var wsLinear = WSLinearHabilitado();
+            Sql("replace into empresa (emp_codigo, emp_razao, emp_fantasia) values ('936', 'LOJA 936', 'LOJA 936')");
+            string pasta = System.IO.Path.Combine(EvneNex.Model.clsGeralBM.RetornaDiretorioBase().Replace('\\', '/'), "NFCe/PendenteEnvioGED/LJ936");
+            System.IO.Directory.CreateDirectory(pasta);
+            System.IO.File.WriteAllText(System.IO.Path.Combine(pasta, "NFe936-PENDENTE.xml.001"), "<NFe/>");
+            System.IO.File.WriteAllText(System.IO.Path.Combine(pasta, "NFe936-procNFe.xml.001"), "nao e xml");
+            try
+            {
+                var linha = Executar<global::MideZo.Modules.Processamentos.WSLinear.EnviaGedPendente>();
+                Assert.False(linha.PossuiErro, linha.MensagemErro);
+                Assert.Empty(System.IO.Directory.GetFiles(pasta));
+                Assert.True(System.IO.File.Exists(System.IO.Path.Combine(pasta, $"ERRO/{DateTime.Now:MM-yyyy}/Dia-{DateTime.Now:dd}/NFe936-procNFe.xml.001")));
+            }
+            finally
+            {
+                wsLinear();
+                System.IO.Directory.Delete(pasta, true);
+                Sql("delete from empresa where emp_codigo = '936'");
+            }
+        }
     }
 }
