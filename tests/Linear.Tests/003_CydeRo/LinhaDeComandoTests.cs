@@ -16,7 +16,7 @@ namespace Linear.Tests.CydeRoPainel
     /// </summary>
     public partial class PainelTests
     {
-        private static Process Executa(string argumento, bool saida = false)
+        internal static Process Executa(string argumento, bool saida = false)
         {
             string exe = typeof(FrmPainel).Assembly.Location;
             var inicio = new ProcessStartInfo("mono", $"\"{exe}\" \"{argumento}\"")

@@ -40,7 +40,7 @@ namespace Linear.Tests.CydeRoPainel
         private static string Chave(int loja, long numero) => $"35250800000000000191650{loja:000}{numero:000000000}100000000000".Substring(0, 44);
 
         // Loja com as NFC-e 1, 2, 5 e 6 do caixa 1 em agosto/2025: o salto é 3..4.
-        private static void SemeiaSaltoDeAgosto(int loja)
+        internal static void SemeiaSaltoDeAgosto(int loja)
         {
             var tabela = new wsLinear_arqs().CriarTabelaWsLinear(new DateTime(2025, 8, 15));
             Executa($"delete from {tabela} where loja = @l", ("@l", loja));
