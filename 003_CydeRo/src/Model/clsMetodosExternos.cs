@@ -39,6 +39,7 @@ namespace CydeRo.Model
             //Consulta saltos que devem ser Inutilizados
             string query = "select filial,serie,caixa,numini,numfim,tipo from " + mdl.TabelaExterna;
             DataTable dt = EvneNex.Model.BaseModel.ExecutaQueryDT(query);
+            var pedidos = new List<Task>();
             foreach (DataRow dr in dt.Rows)
             {
                 WSLacuna lacuna = new WSLacuna();
@@ -50,15 +51,16 @@ namespace CydeRo.Model
                 // Upper-casing makes the match case-insensitive. Any other value, empty included,
                 // means void the range.
                 lacuna.Recriar = dr["tipo"].ToString().ToUpper() == "EXPORTARXML";
-                InutilizarSalto(lacuna, lacuna.Recriar);
+                pedidos.Add(InutilizarSalto(lacuna, lacuna.Recriar));
             }
+            Task.WaitAll(pedidos.ToArray()); // the caller (--externoinutilizacao) ends the program on return
         }
 
         /// <summary>
-        /// Async void, so the loop in ExecutaInutilizacao moves on at the first await. Requests for
+        /// The loop in ExecutaInutilizacao moves on at the first await and waits for all at its end. Requests for
         /// several rows can run at once, and their message boxes may appear in any order.
         /// </summary>
-        private async void InutilizarSalto(WSLacuna lacuna, bool Recriar)
+        private async Task InutilizarSalto(WSLacuna lacuna, bool Recriar)
         {
             try
             {
@@ -81,7 +83,7 @@ namespace CydeRo.Model
                             Data = DateTime.Now,
                             MotivoInut = ""
                         };
-                        var retorno = await Task.Run(() => ws.InutilizarFaixaXML(dto));
+                        var retorno = await Task.Run(() => ws.InutilizarFaixaXML(dto)).ConfigureAwait(false);
 
                         // A null reply ends the call with no message in either mode.
                         if (retorno != null)

@@ -109,5 +109,65 @@ namespace Linear.Tests.CydeRoPainel
                 Directory.Delete(pasta, true);
             }
         }
-    }
+    
+        [Fact]
+        public void ChaveExternoInutilizacao_PedeAInutilizacaoDaFaixaDaTabela()
+        {
+            // Caixa 1 of store 957 active, its log of this month sold up to 20: the range 3..4 may be voided.
+            Apoio.Inicia();
+            string log = $"log957cfe{DateTime.Now:yyMM}";
+            Apoio.Executa("replace into cadecf (filial, caixa, tipo, ecf_cessado) values (957, 1, 3, 0)");
+            Apoio.Executa("replace into wslinear_cxlive (caixa, loja, datahora, IpCaixa) values (1, 957, now(), '127.0.0.9')");
+            Apoio.Executa($"create table if not exists {log} (caixa varchar(3), num_cfe int, serie int)");
+            Apoio.Executa($"insert into {log} values ('001', 20, 1)");
+            Apoio.Executa("create table if not exists cydero_externa957 (filial int, serie int, caixa int, numini int, numfim int, tipo varchar(20))");
+            Apoio.Executa("delete from cydero_externa957");
+            Apoio.Executa("insert into cydero_externa957 values (957, 1, 1, 3, 4, 'INUTILIZAR')");
+            string resposta = "{\"Xml\":\"\",\"Response\":{\"infInut\":{\"cStat\":102,\"xMotivo\":\"Inutilizacao de numero homologado\",\"nProt\":\"135250000000957\"}}}";
+            try
+            {
+                using (var api = new ApiLocal((caminho, corpo) => resposta))
+                {
+                    ExecutaAte("--externoinutilizacao|cydero_externa957", () => api.Pedido("/WsNFCe/Inutilizar") != null);
+                    string pedido = api.Pedido("/WsNFCe/Inutilizar");
+                    Assert.Contains("\"Loja\":957", pedido);
+                    Assert.Contains("\"NumINI\":3", pedido);
+                    Assert.Contains("\"NumFIM\":4", pedido);
+                }
+            }
+            finally
+            {
+                Apoio.Executa($"drop table if exists {log}");
+                Apoio.Executa("drop table if exists cydero_externa957");
+                Apoio.Executa("delete from wslinear_cxlive where loja = 957");
+                Apoio.Executa("delete from cadecf where filial = 957");
+            }
+        }
+
+        [Fact]
+        public void ChaveExternoExportaXml_GravaOXmlDeCadaLinhaDaTabelaEApagaATabela()
+        {
+            Apoio.Inicia();
+            Apoio.Executa("create table if not exists cydero_exporta957 (expid int, expdata varchar(10), expchave varchar(44), expcaixa int, exptipo int, exptipoarq int, " +
+                          "expprotocolo varchar(20), expprotocoloaut varchar(20), expfilial int, expserie int, expnfceinicial int, expnrv int, expcstat int, expmodelo int)");
+            Apoio.Executa("delete from cydero_exporta957");
+            Apoio.Executa("insert into cydero_exporta957 values (957321, '2025-08-10', @c, 1, 1, 1, '', '', 957, 1, 321, 321, 100, 65)", ("@c", ChaveDaLoja(957, 321)));
+            string pasta = Path.Combine(Path.GetTempPath(), "cydero_" + Guid.NewGuid().ToString("N"));
+            Directory.CreateDirectory(pasta);
+            string arquivo = Path.Combine(pasta, "NFe" + ChaveDaLoja(957, 321) + "-procNFe.xml.001");
+            string xml = "<nfeProc><chNFe>" + ChaveDaLoja(957, 321) + "</chNFe></nfeProc>";
+            try
+            {
+                using (var api = new ApiLocal((caminho, corpo) => corpo.Contains("WSCONS_EXPORTNFCE") ? Newtonsoft.Json.JsonConvert.SerializeObject(new[] {
+                           new { File = xml, FileName = "NFe" + ChaveDaLoja(957, 321) + "-procNFe.xml.001", ContentType = "application/text" } }) : "null"))
+                    ExecutaAte($"--externoexportaxml|cydero_exporta957|{pasta}|s", () => File.Exists(arquivo) && !EvneNex.Model.BaseModel.TabelaExiste("cydero_exporta957"));
+                Assert.Equal(xml, File.ReadAllText(arquivo).Trim());
+            }
+            finally
+            {
+                Directory.Delete(pasta, true);
+                Apoio.Executa("drop table if exists cydero_exporta957");
+            }
+        }
+}
 }
