@@ -300,6 +300,41 @@ namespace Linear.Tests.CydeRoPainel
         }
 
         [Fact]
+        public void AcaoExportarXML_GravaNaPastaEscolhidaOXmlQueOServicoDevolve()
+        {
+            string chave = ChaveDaLoja(957, 99);
+            string xml = "<nfeProc><chNFe>" + chave + "</chNFe></nfeProc>";
+            string pasta = Path.Combine(Path.GetTempPath(), "cydero_" + Guid.NewGuid().ToString("N"));
+            Directory.CreateDirectory(pasta);
+            string arquivo = Path.Combine(pasta, "NFe" + chave + "-procNFe.xml.009");
+            try
+            {
+                using (var api = new ApiLocal((caminho, corpo) => corpo.Contains("WSCONS_EXPORTNFCE") ? Newtonsoft.Json.JsonConvert.SerializeObject(new[] {
+                           new { File = xml, FileName = "NFe" + chave + "-procNFe.xml.009", ContentType = "application/text" } }) : "null"))
+                    ComANotaMarcada(957, 99, (painel, linha) =>
+                    {
+                        // Yes to the copy and to the till number as the extension; the folder picked is pasta.
+                        using (Apoio.RespondeMensagens(DialogResult.Yes))
+                        using (QuandoAbrir<Form>(dialogo =>
+                        {
+                            if (dialogo.GetType().Name != "DialogForm") return;
+                            ((FolderBrowserDialog)typeof(FrmPainel).GetField("opDir", System.Reflection.BindingFlags.Instance | System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Public).GetValue(painel)).SelectedPath = pasta;
+                            dialogo.DialogResult = DialogResult.OK;
+                        }))
+                        {
+                            Menu(painel, "mnuRecriarXML");
+                            Assert.True(Espera(() => File.Exists(arquivo) && File.ReadAllText(arquivo).Contains(xml)));
+                        }
+                        Assert.Contains(chave, api.Pedido("WSCONS_EXPORTNFCE"));
+                    });
+            }
+            finally
+            {
+                Directory.Delete(pasta, true);
+            }
+        }
+
+        [Fact]
         public void SenhaLinear_RecusadaNaoGravaAPastaRXDaLoja()
         {
             // Editing a store's setting asks the daily "Senha Linear" (a licence check): its
