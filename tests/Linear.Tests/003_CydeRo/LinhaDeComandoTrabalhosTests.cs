@@ -19,7 +19,7 @@ namespace Linear.Tests.CydeRoPainel
 
         private static void ExecutaAte(string argumento, Func<bool> feito)
         {
-            using (Process processo = PainelTests.Executa(argumento))
+            using (Process processo = PainelTests.ExecutaChave(argumento))
                 try
                 {
                     Espera(() => feito() || processo.HasExited, 60);
