@@ -517,7 +517,7 @@ namespace EvneNex.Data
             {
                 StringBuilder query = new StringBuilder();
                 query.Append("select " + sCampoRetorno);
-                if (!string.IsNullOrEmpty(sApelido))
+                if (!string.IsNullOrEmpty(sApelido) && !sCampoRetorno.ToLower().Contains(" as "))
                 {
                     query.Append(" as " + sApelido + " ");
                 }
