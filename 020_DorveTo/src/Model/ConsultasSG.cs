@@ -375,8 +375,7 @@ namespace DorveTo.Model
                         break;
                     case "SG_DEVOLUCAO":
                         DevolucaoProdutoSG clsDevolucaoSG = new DevolucaoProdutoSG();
-                        // This case writes nothing into data.
-                        clsDevolucaoSG.Controle_DevolucaoProduto("", Convert.ToInt32(Consulta.ParametroConsulta), Convert.ToInt32(Consulta.Loja));
+                        data.Add("Resposta", clsDevolucaoSG.Controle_DevolucaoProduto("", Convert.ToInt32(Consulta.ParametroConsulta), Convert.ToInt32(Consulta.Loja)));
 
                         break;
 
