@@ -149,5 +149,48 @@ namespace Linear.Tests.DorveToRotas
             var item = Banco.Ler("select es1_cod, item_qtde, emprestimo, emprestimo_efetivado, caixa from vasilhames_itens where vas_cod = 993002").Single();
             Assert.Equal("993501:3:1:1:7", string.Join(":", item["es1_cod"], item["item_qtde"], item["emprestimo"], item["emprestimo_efetivado"], item["caixa"]));
         }
+            [Fact]
+        public void RecriarXmlTributacao_RefazANotaPendenteDaVendaDoLogNaPastaDaLoja()
+        {
+            // Store 994 (SP) sold 2 x product 994001 (R$ 5,00) on register 1, sale 123, NFC-e 500 of series 1, on its own codes.
+            Banco.Executar("replace into empresa (emp_codigo, emp_razao, emp_fantasia, emp_cgc, emp_inscestadual, emp_endereco, emp_numero, emp_bairro, emp_cidade, emp_cidadeibge, emp_cep, emp_uf, emp_ufibge, emp_csc, emp_idtoken, emp_regime) " +
+                           "values ('994', 'LOJA TESTE 994 LTDA', 'LOJA 994', '99400000000194', '111222333444', 'RUA A', '10', 'CENTRO', 'SAO PAULO', '3550308', '01001000', 'SP', 35, 'CSC994', 1, 1)");
+            Banco.Executar("replace into es1 (es1_cod, es1_empresa, es1_ncm, es1_um, es1_tributacao, es1_icmsent) values (994001, 994, '22021000', 'UN', 994, 994)");
+            Banco.Executar("replace into es1p (es1_cod, es1_codbarra, es1_compl) values (994001, '7899940000011', 'AGUA MINERAL 994')");
+            Banco.Executar("replace into icms (codigo, codpdv, valor) values (994, 'T94', 18)");
+            Banco.Executar("replace into st_piscofins (tab_cod, tab_desc, tab_valor, tab_cofins) values (994, 'TRIBUTADO 994', 1.65, 7.6)");
+            Banco.Executar("replace into finalizadoras (codigo, descricao, indpag, codMPSATNFCe, descricao_meio_pagamento) values (994, 'DINHEIRO 994', 0, '01', 'DINHEIRO')");
+            Banco.Executar("create table if not exists log994venda0725 (empresa int, data date, hora varchar(8), caixa varchar(3), cupom varchar(6), item varchar(3), tipo int, codprod bigint, codbusca varchar(14), " +
+                           "quant decimal(10,3), prunit decimal(10,2), desconto decimal(10,2), acrescimo decimal(10,2), total decimal(10,2), totdesc decimal(10,2), tributo varchar(4), es1_piscofins int, es1_cstpis varchar(2), operador int)");
+            Banco.Executar("insert into log994venda0725 values (994, '2025-07-10', '10:15:00', '001', '000123', '001', 1, 994001, '7899940000011', 2, 5, 0, 0, 10, 0, 'T94', 994, '01', 1)");
+            Banco.Executar("create table if not exists log994fin2507 (empresa int, loja int, data date, hora varchar(8), caixa varchar(3), cupom varchar(6), tipo int, codigo int, descricao varchar(60), " +
+                           "valor decimal(10,2), troco decimal(10,2), valorliq decimal(10,2), desconto decimal(10,2), totdesc decimal(10,2))");
+            Banco.Executar("insert into log994fin2507 values (994, 994, '2025-07-10', '10:15:00', '001', '000123', 3, 994, 'DINHEIRO 994', 10, 0, 10, 0, 0)");
+            var tabela = new EvneNex.Entities.Vendas.wsLinear_arqs().CriarTabelaWsLinear(new DateTime(2025, 7, 10));
+            var chave = "3525079940000000019465001000000500" + "1" + "00000123";
+            chave += EvneNex.Util.Calcula_DV(chave).ToString();
+            Banco.Executar("delete from " + tabela + " where loja = 994");
+            Banco.Executar("insert into " + tabela + " (data, datamov, hora, NomeArq, loja, caixa, serie, num_nfce, rv, tipo_arq, status_arq, wscstat, chavenfe, vlrnfce) " +
+                           "values ('2025-07-10', '2025-07-10', '10:15:00', @n, 994, 1, 1, 500, 123, 1, 3, 0, @c, 10)", ("@n", "NFCe" + chave), ("@c", chave));
+            string arquivo = EvneNex.Util.GetPathPastaPEND() + "\\LJ994\\NFe" + chave + "-Pendente.xml.001";
+            var nota = new EvneNex.Model.WSRow { StrChaveNFe = chave, iTipoArq = 3, nLojaNFCe = 994, nCaixa = 1, iSerieNFCe = 1, lNumNFCe = 500, lNRV = 123, strDataRec = "2025-07-10" };
+            try
+            {
+                Consulta(994, "WS_RECRIAR_XML_TRIBUTACAO", Newtonsoft.Json.JsonConvert.SerializeObject(new[] { nota }), "001");
+
+                Assert.True(System.IO.File.Exists(arquivo), arquivo);
+                string xml = System.IO.File.ReadAllText(arquivo);
+                Assert.Contains("NFe" + chave, xml);
+                Assert.Contains("<cProd>7899940000011</cProd><cEAN>SEM GTIN</cEAN>", xml);
+                Assert.Contains("<vNF>10.00</vNF>", xml);
+            }
+            finally
+            {
+                System.IO.File.Delete(arquivo);
+                // The monitor's NAPP job reads every store's sales and payment logs: these have only the columns the job reads.
+                Banco.Executar("drop table if exists log994venda0725");
+                Banco.Executar("drop table if exists log994fin2507");
+            }
+        }
     }
 }
