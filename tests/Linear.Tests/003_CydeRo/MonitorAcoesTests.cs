@@ -127,7 +127,10 @@ namespace Linear.Tests.CydeRoPainel
         {
             var grid = Controle<DataGridView>(painel, "DtgMonitor");
             var celula = grid.GetCellDisplayRectangle(grid.CurrentCell.ColumnIndex, grid.CurrentRow.Index, false);
-            Cursor.Position = grid.PointToScreen(new System.Drawing.Point(celula.X + 2, celula.Y + 2));
+            var alvo = grid.PointToScreen(new System.Drawing.Point(celula.X + 2, celula.Y + 2));
+            Cursor.Position = alvo;
+            // The X server moves the pointer on its own time; the menu reads where it is.
+            for (int i = 0; i < 50 && Control.MousePosition != alvo; i++) { Application.DoEvents(); System.Threading.Thread.Sleep(20); }
             Chama(painel, "ctxMenuDtg_Opening", grid.ContextMenuStrip, new System.ComponentModel.CancelEventArgs());
             Assert.True(grid.ContextMenuStrip.Enabled);
             grid.ContextMenuStrip.Items[item].PerformClick();
