@@ -275,14 +275,14 @@ namespace CydeRo.Model
                     form.Invoke(new Action(() =>
                     {
                         //Listar grid
-                        clsWSNFCe.GerenciarSequenciaNFCe(lacuna.nLojaNFCe, $"{(DateTime.Now.Year).ToString()}-{(mesEscolhido).ToString("d2")}-01"); //Muda para mes anterior
+                        clsWSNFCe.GerenciarSequenciaNFCe(lacuna.nLojaNFCe, $"{year}-{(mesEscolhido).ToString("d2")}-01");
                     }
                     ));
                 }
                 else
                 {
                     //Listar grid
-                    clsWSNFCe.GerenciarSequenciaNFCe(lacuna.nLojaNFCe, $"{(DateTime.Now.Year).ToString()}-{(mesEscolhido).ToString("d2")}-01"); //Muda para mes anterior
+                    clsWSNFCe.GerenciarSequenciaNFCe(lacuna.nLojaNFCe, $"{year}-{(mesEscolhido).ToString("d2")}-01");
                 }
 
                 Thread.Sleep(2000);

@@ -64,9 +64,11 @@ namespace CydeRo.Model
             var ds = new DataSet("Fechamento");
             ds.Tables.Add(tabela);
 
-            Directory.CreateDirectory(pathStorage);
+            // The caller copies the sheet from pathStorage + "\\FechamentoSalto.xlsx": an empty
+            // pathStorage (both Inutilização screens pass one) is the root of the drive.
+            if (!string.IsNullOrEmpty(pathStorage)) Directory.CreateDirectory(pathStorage);
             Directory.CreateDirectory(Path.Combine(Application.StartupPath, "Report"));
-            SalvarPlanilha(tabela, Path.Combine(pathStorage, "FechamentoSalto.xlsx"));
+            SalvarPlanilha(tabela, pathStorage + "\\FechamentoSalto.xlsx");
             return ds;
         }
 
