@@ -14,6 +14,7 @@ using DorveTo.Seguranca.Controllers;
 using EvneNex.DB;
 using Newtonsoft.Json.Linq;
 using Xunit;
+using static Linear.Tests.DorveToNFCe.WsNFCeTests;
 
 namespace Linear.Tests.DorveToApi
 {
@@ -22,40 +23,6 @@ namespace Linear.Tests.DorveToApi
     /// </summary>
     public class ApiRotasTests
     {
-        private static void Executa(string sql, params (string nome, object valor)[] parametros)
-        {
-            using (var conexao = DBHelper.ConexaoBD(BancoConexao.velrivel))
-            using (var comando = conexao.CreateCommand())
-            {
-                comando.CommandText = sql;
-                foreach (var p in parametros)
-                {
-                    var par = comando.CreateParameter();
-                    par.ParameterName = p.nome;
-                    par.Value = p.valor;
-                    comando.Parameters.Add(par);
-                }
-                comando.ExecuteNonQuery();
-            }
-        }
-
-        private static long Conta(string sql, params (string nome, object valor)[] parametros)
-        {
-            using (var conexao = DBHelper.ConexaoBD(BancoConexao.velrivel))
-            using (var comando = conexao.CreateCommand())
-            {
-                comando.CommandText = sql;
-                foreach (var p in parametros)
-                {
-                    var par = comando.CreateParameter();
-                    par.ParameterName = p.nome;
-                    par.Value = p.valor;
-                    comando.Parameters.Add(par);
-                }
-                return Convert.ToInt64(comando.ExecuteScalar());
-            }
-        }
-
         private static T Controlador<T>(T controlador) where T : ApiController
         {
             controlador.Request = new HttpRequestMessage();

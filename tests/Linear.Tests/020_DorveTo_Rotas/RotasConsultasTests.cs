@@ -10,6 +10,7 @@ using DorveTo.Model;
 using DorveTo.Model.Scudra;
 using EvneNex.DB;
 using Xunit;
+using static Linear.Tests.DorveToNFCe.WsNFCeTests;
 
 namespace Linear.Tests.DorveToRotas
 {
@@ -19,23 +20,6 @@ namespace Linear.Tests.DorveToRotas
     /// </summary>
     public class RotasConsultasTests
     {
-        private static void Executa(string sql, params (string nome, object valor)[] parametros)
-        {
-            using (var conexao = DBHelper.ConexaoBD(BancoConexao.velrivel))
-            using (var comando = conexao.CreateCommand())
-            {
-                comando.CommandText = sql;
-                foreach (var p in parametros)
-                {
-                    var par = comando.CreateParameter();
-                    par.ParameterName = p.nome;
-                    par.Value = p.valor;
-                    comando.Parameters.Add(par);
-                }
-                comando.ExecuteNonQuery();
-            }
-        }
-
         private static object Valor(string sql, params (string nome, object valor)[] parametros)
         {
             using (var conexao = DBHelper.ConexaoBD(BancoConexao.velrivel))
