@@ -183,6 +183,38 @@ namespace Linear.Tests.MideZo
                 else Parametro(chave, Convert.ToString(antes));
             }
         }
+
+        [Fact]
+        public void DeliveryIPao_AtualizaPedidosPelaBibliotecaDaPastaSoComAIntegracaoAtiva()
+        {
+            // Delivery job 31 loads LinearIntegraDelivery.dll from its own folder and asks it to
+            // update the orders only while the iPão row of integracao_delivery is active.
+            int id = IdDe<global::MideZo.Modules.Processamentos.Delivery.ImportaPedidoIPao>();
+            object antes = Valor("select ativo from integracao_delivery where codigo_aplicativo = 0");
+            // The job joins the folder and the file name as the monitor's own process gives its
+            // folder (ending in a slash); the test host's folder has none under Mono.
+            var setup = (AppDomainSetup)typeof(AppDomain).GetProperty("SetupInformationNoCopy", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Instance).GetValue(AppDomain.CurrentDomain);
+            string pasta = setup.ApplicationBase;
+            setup.ApplicationBase = pasta.TrimEnd('/') + "/";
+            try
+            {
+                BaseModel.ExecutaQuery("replace into integracao_delivery (codigo_aplicativo, ativo) values (0, 1)");
+                var linha = Executar(id);
+                Assert.False(linha.PossuiErro, linha.MensagemErro);
+                Assert.NotNull(LinearIntegraDelivery.iPao.Communication.UltimaAtualizacao);
+
+                BaseModel.ExecutaQuery("update integracao_delivery set ativo = 0 where codigo_aplicativo = 0");
+                linha = Executar(id);
+                Assert.True(linha.PossuiErro);
+                Assert.Contains("IPão", linha.MensagemErro);
+            }
+            finally
+            {
+                BaseModel.ExecutaQuery(antes == null ? "delete from integracao_delivery where codigo_aplicativo = 0"
+                    : $"update integracao_delivery set ativo = {antes} where codigo_aplicativo = 0");
+                setup.ApplicationBase = pasta;
+            }
+        }
     }
 
     [CollectionDefinition("MideZo monitor", DisableParallelization = true)]
