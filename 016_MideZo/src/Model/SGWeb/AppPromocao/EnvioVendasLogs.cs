@@ -66,7 +66,7 @@ namespace MideZo.Model.SGWeb.AppPromocao
                 var queryWhere = string.Format("loja = {0} and caixa = '{1}' and cupom = '{2}' and data = '{3:yyyy-MM-dd}' and cancelamento = {4}",
                                                 Loja, Caixa.ToString("000"), Cupom.ToString("000000"), Data, cancelamento);
 
-                IDTransaction = Convert.ToInt64(EvneNex.DB.DBHelper.LerNome("epromo_logs", queryWhere, "id"));
+                IDTransaction = Convert.ToInt64(EvneNex.DB.DBHelper.LerNome("epromo_logs", queryWhere, "id", "N"));
 
                 campos.Clear();
                 campos.Add(new Campo("id", IDTransaction, "Integer"));
