@@ -14,29 +14,13 @@ using EvneNex.DB;
 using EvneNex.Entities.Vendas;
 using EvneNex.Model;
 using Xunit;
+using static Linear.Tests.DorveToNFCe.WsNFCeTests;
 
 namespace Linear.Tests.CydeRoPainel
 {
     [Collection("EvneNex banco")]
     public partial class PainelTests
     {
-        private static void Executa(string sql, params (string nome, object valor)[] parametros)
-        {
-            using (var conexao = DBHelper.ConexaoBD(BancoConexao.velrivel))
-            using (var comando = conexao.CreateCommand())
-            {
-                comando.CommandText = sql;
-                foreach (var p in parametros)
-                {
-                    var par = comando.CreateParameter();
-                    par.ParameterName = p.nome;
-                    par.Value = p.valor;
-                    comando.Parameters.Add(par);
-                }
-                comando.ExecuteNonQuery();
-            }
-        }
-
         private static string Chave(int loja, long numero) => $"35250800000000000191650{loja:000}{numero:000000000}100000000000".Substring(0, 44);
 
         // Loja com as NFC-e 1, 2, 5 e 6 do caixa 1 em agosto/2025: o salto é 3..4.

@@ -7,29 +7,13 @@ using EvneNex.Entities.Vendas;
 using EvneNex.Model;
 using EvneNex.Services;
 using Xunit;
+using static Linear.Tests.DorveToNFCe.WsNFCeTests;
 
 namespace Linear.Tests.EvneNexCore
 {
     [Collection("EvneNex banco")]
     public class CoreJobsTests
     {
-        private static void Executa(string sql, params (string nome, object valor)[] parametros)
-        {
-            using (var conexao = DBHelper.ConexaoBD(BancoConexao.velrivel))
-            using (var comando = conexao.CreateCommand())
-            {
-                comando.CommandText = sql;
-                foreach (var p in parametros)
-                {
-                    var par = comando.CreateParameter();
-                    par.ParameterName = p.nome;
-                    par.Value = p.valor;
-                    comando.Parameters.Add(par);
-                }
-                comando.ExecuteNonQuery();
-            }
-        }
-
         private static wsLinear_arqs Registro(string tabela, int loja, long numero, string chave) => new wsLinear_arqs
         {
             NomeTabela = tabela,

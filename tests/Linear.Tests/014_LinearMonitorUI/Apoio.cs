@@ -32,22 +32,7 @@ namespace Linear.Tests.LinearMonitorUITests
             new global::MideZo.Core.FabricaProcessamento().Construir();
         }
 
-        public static void Executa(string sql, params (string nome, object valor)[] parametros)
-        {
-            using (var conexao = DBHelper.ConexaoBD(BancoConexao.velrivel))
-            using (var comando = conexao.CreateCommand())
-            {
-                comando.CommandText = sql;
-                foreach (var p in parametros)
-                {
-                    var par = comando.CreateParameter();
-                    par.ParameterName = p.nome;
-                    par.Value = p.valor;
-                    comando.Parameters.Add(par);
-                }
-                comando.ExecuteNonQuery();
-            }
-        }
+        public static void Executa(string sql, params (string nome, object valor)[] parametros) => DorveToNFCe.WsNFCeTests.Executa(sql, parametros);
 
         public static object Valor(string sql)
         {
