@@ -326,9 +326,8 @@ namespace MideZo.Modules.Processamentos.NielsenIQ
         {
             try
             {
-                // Generated names end in ".TXT". They still match "*.txt" because Windows file
-                // names are case-insensitive.
-                string[] arquivos = Directory.GetFiles(AppDomain.CurrentDomain.BaseDirectory, "ORBITA*" + idNomeArq + "*.txt");
+                // Generated names end in ".TXT".
+                string[] arquivos = Directory.GetFiles(AppDomain.CurrentDomain.BaseDirectory, "ORBITA*" + idNomeArq + "*.TXT");
 
                 foreach (string item in arquivos)
                 {
