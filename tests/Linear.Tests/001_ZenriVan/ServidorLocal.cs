@@ -9,7 +9,8 @@ using System.Threading.Tasks;
 namespace Linear.Tests.ZenriVanIntegracoes
 {
     /// <summary>
-    /// Servidor HTTP de teste em 127.0.0.1 (porta livre): guarda cada requisição e responde com o JSON dado.
+    /// Servidor HTTP de teste em 127.0.0.1 (porta livre): guarda cada requisição e responde com o JSON dado
+    /// (ou com o JSON que a função dá para o caminho pedido).
     /// </summary>
     internal sealed class ServidorLocal : IDisposable
     {
@@ -19,17 +20,20 @@ namespace Linear.Tests.ZenriVanIntegracoes
             public string Caminho;
             public WebHeaderCollection Cabecalhos = new WebHeaderCollection();
             public string Corpo;
+            public string Autorizacao => Cabecalhos["Authorization"];
         }
 
         private readonly HttpListener _listener = new HttpListener();
-        private readonly string _resposta;
+        private readonly Func<string, string> _resposta;
         private readonly int _status;
         public readonly List<Requisicao> Recebidas = new List<Requisicao>();
         public string BaseUrl { get; }
 
-        public ServidorLocal(string respostaJson, int status = 200)
+        public ServidorLocal(string respostaJson, int status = 200) : this(caminho => respostaJson, status) { }
+
+        public ServidorLocal(Func<string, string> respostaPorCaminho, int status = 200)
         {
-            _resposta = respostaJson;
+            _resposta = respostaPorCaminho;
             _status = status;
             var tcp = new TcpListener(IPAddress.Loopback, 0);
             tcp.Start();
@@ -52,7 +56,7 @@ namespace Linear.Tests.ZenriVanIntegracoes
                 foreach (string nome in ctx.Request.Headers) req.Cabecalhos[nome] = ctx.Request.Headers[nome];
                 using (var leitor = new StreamReader(ctx.Request.InputStream, Encoding.UTF8)) req.Corpo = leitor.ReadToEnd();
                 lock (Recebidas) Recebidas.Add(req);
-                var bytes = Encoding.UTF8.GetBytes(_resposta);
+                var bytes = Encoding.UTF8.GetBytes(_resposta(ctx.Request.Url.AbsolutePath) ?? "{}");
                 ctx.Response.StatusCode = _status;
                 ctx.Response.ContentType = "application/json";
                 ctx.Response.ContentLength64 = bytes.Length;

@@ -7,7 +7,7 @@ using System.Windows.Forms;
 using EvneNex.DB;
 using EvneNex.Entities.Vendas;
 using EvneNex.Model;
-using Linear.Tests.MideZoIntegracoes;
+using Linear.Tests.ZenriVanIntegracoes;
 using Xunit;
 using static Linear.Tests.DorveToNFCe.WsNFCeTests;
 
@@ -46,10 +46,10 @@ namespace Linear.Tests.ConsomeWSTests
         /// <summary>The WSLinear address for the call: the last row of wslinear_configuracoes.</summary>
         private sealed class WsLocal : IDisposable
         {
-            public readonly ServidorIntegracao Servidor;
+            public readonly ServidorLocal Servidor;
             public WsLocal(Func<string, string> resposta)
             {
-                Servidor = new ServidorIntegracao(resposta);
+                Servidor = new ServidorLocal(resposta);
                 Executa("insert into wslinear_configuracoes (base_url, habilitado, porta_liberada_no_firewall) values (@u, 1, 1)", ("@u", Servidor.BaseUrl));
             }
             public string[] Corpos(string caminho)

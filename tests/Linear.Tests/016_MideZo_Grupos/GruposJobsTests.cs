@@ -75,7 +75,7 @@ namespace Linear.Tests.MideZoGrupos
             [Fact]
         public void VipCommerceApi_ExportaProdutos_EnviaODepartamentoPendenteComChaveEGravaOCodigoDevolvido()
         {
-            using (var vip = new global::Linear.Tests.MideZoIntegracoes.ServidorIntegracao(caminho =>
+            using (var vip = new global::Linear.Tests.ZenriVanIntegracoes.ServidorLocal(caminho =>
                 caminho.EndsWith("importacao/departamentos") ? "{\"success\":true,\"data\":{\"id\":5932}}" : "{}"))
             {
                 Sql("delete from integracao where id_integracao = 9");

@@ -2,6 +2,7 @@ using System;
 using System.Linq;
 using LinearMonitorCommons.Model;
 using Xunit;
+using Linear.Tests.ZenriVanIntegracoes;
 using static Linear.Tests.MideZo.MonitorTestes;
 
 namespace Linear.Tests.MideZoIntegracoes
@@ -25,7 +26,7 @@ namespace Linear.Tests.MideZoIntegracoes
         public void ExportarPromocao_EnviaAInclusaoEAExclusaoComTokenETiraAsLinhasDaFila()
         {
             const string json = "{\"cnpjEmpresa\":\"96000000000191\",\"numero\":960001,\"precoPromocao\":4.99}";
-            using (var epromo = new ServidorIntegracao(caminho =>
+            using (var epromo = new ServidorLocal(caminho =>
                 caminho.EndsWith("token-api") ? "{\"content\":{\"token\":\"tk-epromo\",\"validoDe\":\"2026-01-01T00:00:00\",\"validoAte\":\"2026-01-02T00:00:00\",\"expiraEm\":60}}" : "{}"))
             {
                 Sql("delete from login_sgweb");
@@ -74,7 +75,7 @@ namespace Linear.Tests.MideZoIntegracoes
         {
             var hoje = DateTime.Today;
             string mov = $"mov960estoque{hoje:MMyy}", venda = $"log960venda{hoje:MMyy}", fin = $"log960fin{hoje:yyMM}";
-            using (var epromo = new ServidorIntegracao(caminho =>
+            using (var epromo = new ServidorLocal(caminho =>
                 caminho.EndsWith("token-api") ? "{\"content\":{\"token\":\"tk-vendas\",\"validoDe\":\"2026-01-01T00:00:00\",\"validoAte\":\"2026-01-02T00:00:00\",\"expiraEm\":60}}" : "{}"))
             {
                 Sql("delete from login_sgweb");

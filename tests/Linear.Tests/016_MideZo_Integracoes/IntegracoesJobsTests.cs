@@ -5,6 +5,7 @@ using LinearMonitorCommons.Model;
 using MideZo.Core;
 using MideZo.Core.Model;
 using Xunit;
+using Linear.Tests.ZenriVanIntegracoes;
 using static Linear.Tests.MideZo.MonitorTestes;
 
 namespace Linear.Tests.MideZoIntegracoes
@@ -46,7 +47,7 @@ namespace Linear.Tests.MideZoIntegracoes
         [Fact]
         public void SiteMercado_ExportarProdutos_EnviaOProdutoDaFilaComTokenETiraDaFila()
         {
-            using (var api = new ServidorIntegracao(caminho =>
+            using (var api = new ServidorLocal(caminho =>
                 caminho.EndsWith("oauth/token") ? "{\"access_token\":\"tk-sm\",\"expires_in\":7200}" :
                 caminho.EndsWith("loja") ? "[{\"id\":4321,\"cnpj\":\"91700000000191\"}]" : "{}"))
             {
@@ -84,7 +85,7 @@ namespace Linear.Tests.MideZoIntegracoes
         public void Scudra_ExportaCadastro_EnviaAFilaDeProdutosComTokenEApagaAsLinhasEnviadas()
         {
             Migrar("scudra_logs");
-            using (var scudra = new ServidorIntegracao(caminho =>
+            using (var scudra = new ServidorLocal(caminho =>
                 caminho.EndsWith("v1/auth") ? "{\"token\":\"tk-scudra\",\"expires_in\":7200}" : "{}"))
             {
                 Sql("delete from integracao where id_integracao = 8");
@@ -114,7 +115,7 @@ namespace Linear.Tests.MideZoIntegracoes
         public void Scanntech_ConsultaReenvio_MarcaAsVendasPedidasParaReenvio()
         {
             Migrar("scanntech_fechamentos");
-            using (var scanntech = new ServidorIntegracao(caminho =>
+            using (var scanntech = new ServidorLocal(caminho =>
                 caminho.EndsWith("/locales/920/solicitudes/movimientos") ? "[{\"fecha\":\"2026-01-10\",\"codigoCaja\":1,\"tipo\":\"MOVIMIENTOS\"}]" : "[]"))
             {
                 Sql("replace into parametro (empresa, pr_chave, pr_valor) values (9999, 'SCANNTECH_HABILITADO', '1')");
@@ -148,7 +149,7 @@ namespace Linear.Tests.MideZoIntegracoes
         {
             int consultas = 0;
             const string item = "{\"cnpjEmpresa\":\"92100000000191\",\"numeroCotacao\":921001,\"cnpjFornecedor\":\"92199999000199\",\"codigoInternoProduto\":921500,\"preco\":10.00,\"quantidadeEmbalagem\":6,\"observacao\":\"PRAZO 28\"}";
-            using (var sgweb = new ServidorIntegracao(caminho =>
+            using (var sgweb = new ServidorLocal(caminho =>
                 caminho.EndsWith("token-api") ? "{\"content\":{\"token\":\"tk-sgweb\",\"validoDe\":\"2026-01-01T00:00:00\",\"validoAte\":\"2026-01-02T00:00:00\",\"expiraEm\":60}}" :
                 caminho.EndsWith("nao-integrado") ? (++consultas == 1 ? "{\"content\":{\"items\":[" + item + "],\"pagination\":{}}}" : "{\"content\":{\"items\":[],\"pagination\":{}}}") : "{}"))
             {
@@ -234,7 +235,7 @@ namespace Linear.Tests.MideZoIntegracoes
             using (var conexao = DBHelper.ConexaoBD())
             using (var reader = DBHelper.RecuperaReader($"select pr_valor from parametro where empresa = 9999 and pr_chave = '{chave}'", conexao))
                 antes = reader.Read() ? Convert.ToString(reader.GetValue(0)) : null;
-            using (var i2 = new ServidorIntegracao(caminho => "{}"))
+            using (var i2 = new ServidorLocal(caminho => "{}"))
             {
                 Sql($"replace into parametro (empresa, pr_chave, pr_valor) values (9999, '{chave}', '2')");
                 Sql("replace into parametro (empresa, pr_chave, pr_valor) values (9999, 'ECOMMERCE_COMPACTAR_ARQUIVO', '0')");
@@ -248,7 +249,7 @@ namespace Linear.Tests.MideZoIntegracoes
 
                     Assert.False(linha.PossuiErro, linha.MensagemErro);
                     var envio = i2.Recebidas.Single();
-                    Assert.Equal("/linear/produto", envio.Caminho);
+                    Assert.StartsWith("/linear/produto?", envio.Caminho);
                     Assert.Contains("PRODUTOS_923.xml", envio.Corpo);
                     Assert.Contains("LEITE UHT 1L", envio.Corpo);
                     Assert.False(System.IO.File.Exists(arquivo));
@@ -266,7 +267,7 @@ namespace Linear.Tests.MideZoIntegracoes
         [Fact]
         public void LeCupon_EnviaAPromocaoPremiumVigenteComSeusProdutos()
         {
-            using (var lecupon = new ServidorIntegracao(caminho => "{}"))
+            using (var lecupon = new ServidorLocal(caminho => "{}"))
             {
                 Sql("delete from integracao where id_integracao = 1");
                 Sql($"insert into integracao (dtimplantacao, nome_integracao, filial, id_integracao, base_url, habilitado, token) values (curdate(), 'LECUPON', 924, 1, '{lecupon.BaseUrl}', 1, 'dGs5MjQ=')");
@@ -333,7 +334,7 @@ namespace Linear.Tests.MideZoIntegracoes
         [Fact]
         public void Cartaz_EnviaOCartazAguardandoAoDSEGravaOLinkDeRetorno()
         {
-            using (var ds = new ServidorIntegracao(caminho => "{\"redirect_url\":\"http://127.0.0.1/cartaz/918\"}"))
+            using (var ds = new ServidorLocal(caminho => "{\"redirect_url\":\"http://127.0.0.1/cartaz/918\"}"))
             {
                 Sql("delete from integracao where id_integracao = 25");
                 Sql($"insert into integracao (dtimplantacao, nome_integracao, filial, id_integracao, base_url, habilitado, client_id, username) values (curdate(), 'DS', 918, 25, '{ds.BaseUrl}ds', 1, '55', 'loja918@example.com')");

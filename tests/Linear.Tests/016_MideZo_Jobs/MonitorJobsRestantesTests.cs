@@ -4,7 +4,7 @@ using EvneNex.DB;
 using LinearMonitorCommons.Model;
 using MideZo.Core;
 using MideZo.Core.Model;
-using Linear.Tests.MideZoIntegracoes;
+using Linear.Tests.ZenriVanIntegracoes;
 using Xunit;
 using static Linear.Tests.MideZo.MonitorTestes;
 
@@ -521,7 +521,7 @@ namespace Linear.Tests.MideZoJobs
         {
             // Job 125: for each store with SmartTEF on, a token from the auth route, then each
             // pending sale posted as a charge (register + receipt number) and marked sent.
-            using (var api = new ServidorIntegracao(c => c.EndsWith("auth/token") ? "{\"jwt\":\"tk937\"}" : "{\"ok\":true}"))
+            using (var api = new ServidorLocal(c => c.EndsWith("auth/token") ? "{\"jwt\":\"tk937\"}" : "{\"ok\":true}"))
             {
                 Sql("delete from integracao where filial = 937");
                 Sql($"insert into integracao (dtimplantacao, nome_integracao, filial, id_integracao, base_url, habilitado, username, pwd, token) values (curdate(), 'SMARTTEF', 937, 20, '{api.BaseUrl.TrimEnd('/')}', 1, 'pos937', 'senha937', 'chave937')");
@@ -556,7 +556,7 @@ namespace Linear.Tests.MideZoJobs
             // Job 133: each sale already sent (status 1) is asked for by register + receipt; a
             // paid charge (21) has its payments written and the sale closes (2).
             string pagamentos = "[{\\\"NameBase\\\":\\\"Dinheiro\\\",\\\"TEFNSUHost\\\":\\\"NSU946\\\",\\\"TEFDataHora\\\":\\\"" + DateTime.Today.ToString("yyyy-MM-dd") + "T10:00:00\\\",\\\"TEFAutorizacao\\\":\\\"AUT946\\\",\\\"PaidAmount\\\":\\\"25.50\\\"}]";
-            using (var api = new ServidorIntegracao(c => c.EndsWith("auth/token") ? "{\"jwt\":\"tk946\"}"
+            using (var api = new ServidorLocal(c => c.EndsWith("auth/token") ? "{\"jwt\":\"tk946\"}"
                 : "{\"ResponseCode\":\"200\",\"Data\":{\"ComandaStatus\":\"21\",\"Pagamentos\":\"" + pagamentos + "\"}}"))
             {
                 Sql("delete from integracao where filial = 946");
@@ -727,7 +727,7 @@ namespace Linear.Tests.MideZoJobs
             // Job 87 runs the API's GED step in-process: for each store with RENNETRA on, a token
             // from the GED, then each note of the month waiting on its protocol (StatusGED 1) is
             // asked for; status 5 marks it delivered (2) under the document id returned.
-            using (var ged = new ServidorIntegracao(c => c.EndsWith("token-api")
+            using (var ged = new ServidorLocal(c => c.EndsWith("token-api")
                 ? "{\"content\":{\"token\":\"tk945\",\"validoAte\":\"2099-01-01T00:00:00\"}}"
                 : "{\"content\":{\"status\":5,\"documentoId\":945777}}"))
             {
@@ -761,7 +761,7 @@ namespace Linear.Tests.MideZoJobs
         {
             var ontem = DateTime.Today.AddDays(-1);
             string tabela = $"log931venda{ontem:MMyy}";
-            using (var api = new ServidorIntegracao(c => "{}"))
+            using (var api = new ServidorLocal(c => "{}"))
             {
                 Integracao("CRESCEVENDAS", 17, 931, api.BaseUrl, "2");
                 Sql($"drop table if exists {tabela}");
@@ -796,7 +796,7 @@ namespace Linear.Tests.MideZoJobs
             // iDever's "cupons" route with the app credentials, and the control moves past them.
             var hoje = DateTime.Today;
             string venda = $"log941venda{hoje:MMyy}", cfe = $"log941cfe{hoje:yyMM}", fin = $"log941fin{hoje:yyMM}";
-            using (var api = new ServidorIntegracao(c => "{\"statusCode\":200,\"message\":\"OK\",\"data\":[{}]}"))
+            using (var api = new ServidorLocal(c => "{\"statusCode\":200,\"message\":\"OK\",\"data\":[{}]}"))
             {
                 Integracao("IDEVER", 16, 941, api.BaseUrl, "1");
                 foreach (var t in new[] { venda, cfe, fin }) Sql($"drop table if exists {t}");
@@ -822,7 +822,7 @@ namespace Linear.Tests.MideZoJobs
                     var linha = Executar<global::MideZo.Modules.Processamentos.iDever.ExportaCupons>();
                     Assert.False(linha.PossuiErro, linha.MensagemErro);
 
-                    var envio = api.Recebidas.Single(r => r.Caminho.EndsWith("/cupons"));
+                    var envio = api.Recebidas.Single(r => r.Caminho.Contains("/cupons?"));
                     Assert.Contains("CAFE 941", envio.Corpo);
                     Assert.Contains("19.8", envio.Corpo);
                     Assert.Equal(hoje.AddSeconds(2), Convert.ToDateTime(Valor("select data_ultima_exportacao from idever_controle_cuponsdiario where filial = 941")));
@@ -844,7 +844,7 @@ namespace Linear.Tests.MideZoJobs
         {
             // Job 78 asks the Demander host (DEMANDER_HOST points it here) for the salesman count of
             // the monitor's CNPJ and keeps each answer under the branch of the CNPJ returned.
-            using (var api = new ServidorIntegracao(c => "[{\"company_id\":\"94300000000191\",\"salesman_count\":7}]"))
+            using (var api = new ServidorLocal(c => "[{\"company_id\":\"94300000000191\",\"salesman_count\":7}]"))
             {
                 Sql("replace into empresa (emp_codigo, emp_razao, emp_fantasia, emp_cgc) values ('943', 'LOJA 943', 'LOJA 943', '94300000000191')");
                 Sql("delete from control_sallesman where id_branch = 943");
@@ -925,7 +925,7 @@ namespace Linear.Tests.MideZoJobs
                 }
                 gzip = Convert.ToBase64String(saida.ToArray());
             }
-            using (var api = new ServidorIntegracao(c => "{}"))
+            using (var api = new ServidorLocal(c => "{}"))
             {
                 Sql("insert into integracaomixfiscal (dias, envioxml) values (60, 1)");
                 var integracao = Convert.ToInt64(Valor("select max(id) from integracaomixfiscal"));
@@ -966,7 +966,7 @@ namespace Linear.Tests.MideZoJobs
         [Fact]
         public void MercaFacil_ExportaOperadores_EnviaOsOperadoresDaLojaComTokenEGravaOControle()
         {
-            using (var api = new ServidorIntegracao(c => "{\"success\":true}"))
+            using (var api = new ServidorLocal(c => "{\"success\":true}"))
             {
                 Integracao("MERCAFACIL", 10, 932, api.BaseUrl, "2.2");
                 Sql("delete from operador where numero in (93201, 93202)");
