@@ -94,13 +94,7 @@ namespace Linear.Tests.CydeRoPainel
                 using (new ContextoDaTela(painel))
                 try
                 {
-                    Controle<CheckBox>(painel, "chkPeriodo").Checked = true;
-                    Controle<DateTimePicker>(painel, "cboData").Value = DiaDasAcoes;
-                    Controle<DateTimePicker>(painel, "cboDataFim").Value = DiaDasAcoes;
-                    Controle<CheckBox>(painel, "chkFilial").Checked = true;
-                    Controle<ComboBox>(painel, "cboCaixa").Text = "9";
-                    Controle<TextBox>(painel, "txtRegistros").Text = "25";
-                    Chama(painel, "btnPesquisar_Click", painel, EventArgs.Empty);
+                    PesquisarCaixaDoDia(painel, DiaDasAcoes, "9");
 
                     var grid = Controle<DataGridView>(painel, "DtgMonitor");
                     Assert.True(Espera(() => grid.Rows.Cast<DataGridViewRow>().Any(r => Convert.ToString(r.Cells["Filial"].Value) == loja.ToString())));

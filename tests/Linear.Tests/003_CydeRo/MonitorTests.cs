@@ -26,6 +26,18 @@ namespace Linear.Tests.CydeRoPainel
         private static void Chama(object alvo, string metodo, params object[] args)
             => alvo.GetType().GetMethod(metodo, BindingFlags.Instance | BindingFlags.NonPublic | BindingFlags.Public).Invoke(alvo, args);
 
+        /// <summary>The monitor tab's search of one day and one till, up to 25 rows.</summary>
+        private static void PesquisarCaixaDoDia(FrmPainel painel, DateTime dia, string caixa)
+        {
+            Controle<CheckBox>(painel, "chkPeriodo").Checked = true;
+            Controle<DateTimePicker>(painel, "cboData").Value = dia;
+            Controle<DateTimePicker>(painel, "cboDataFim").Value = dia;
+            Controle<CheckBox>(painel, "chkFilial").Checked = true;
+            Controle<ComboBox>(painel, "cboCaixa").Text = caixa;
+            Controle<TextBox>(painel, "txtRegistros").Text = "25";
+            Chama(painel, "btnPesquisar_Click", painel, EventArgs.Empty);
+        }
+
         private static bool Espera(Func<bool> condicao, int segundos = 30)
         {
             var relogio = Stopwatch.StartNew();
@@ -84,13 +96,7 @@ namespace Linear.Tests.CydeRoPainel
                 using (new ContextoDaTela(painel))
                 try
                 {
-                    Controle<CheckBox>(painel, "chkPeriodo").Checked = true;
-                    Controle<DateTimePicker>(painel, "cboData").Value = dia;
-                    Controle<DateTimePicker>(painel, "cboDataFim").Value = dia;
-                    Controle<CheckBox>(painel, "chkFilial").Checked = true;
-                    Controle<ComboBox>(painel, "cboCaixa").Text = "7";
-                    Controle<TextBox>(painel, "txtRegistros").Text = "25";
-                    Chama(painel, "btnPesquisar_Click", painel, EventArgs.Empty);
+                    PesquisarCaixaDoDia(painel, dia, "7");
 
                     var grid = Controle<DataGridView>(painel, "DtgMonitor");
                     Assert.True(Espera(() => grid.Rows.Cast<DataGridViewRow>().Count(r => Convert.ToString(r.Cells["Filial"].Value) == "941") == 2));
