@@ -193,3 +193,29 @@ ALTER TABLE fa7
   ADD COLUMN IF NOT EXISTS fa7_cfop INT NOT NULL DEFAULT 0,
   ADD COLUMN IF NOT EXISTS cg1_cod INT NOT NULL DEFAULT 0,
   ADD COLUMN IF NOT EXISTS cgv_cod INT NOT NULL DEFAULT 0;
+
+-- A payable's extra charges and cost split: the monitor's start installs a trigger that deletes a
+-- deleted payable's charges (MysqlTriggers.CriarTriggetFn2Delete), and AntecipeHoje copies both to
+-- the advance's new payable.
+CREATE TABLE IF NOT EXISTS fn2_taxaextra (
+  fn2_num INT(11) NOT NULL DEFAULT 0,
+  fn2_empresa INT(11) NOT NULL DEFAULT 0,
+  cod_taxa VARCHAR(10) NOT NULL DEFAULT '',
+  vlr_taxa DECIMAL(16,2) NOT NULL DEFAULT 0,
+  per_taxa DECIMAL(10,3) NOT NULL DEFAULT 0,
+  fn6_cod INT(11) NOT NULL DEFAULT 0,
+  aplicado_na_baixa INT(1) NOT NULL DEFAULT 0,
+  registrado_por_migracao INT(1) NOT NULL DEFAULT 0,
+  KEY (fn2_num, fn2_empresa)
+);
+CREATE TABLE IF NOT EXISTS fn2_rateio (
+  fn2_num INT(11) NOT NULL DEFAULT 0,
+  fn2_empresa INT(11) NOT NULL DEFAULT 0,
+  fnb_cod INT(11) NOT NULL DEFAULT 0,
+  fn2_valor DECIMAL(16,2) NOT NULL DEFAULT 0,
+  fn2_valor_bruto DECIMAL(16,2) NOT NULL DEFAULT 0,
+  fn2_valor_perc DECIMAL(10,3) NOT NULL DEFAULT 0,
+  emp_rateio INT(11) NOT NULL DEFAULT 0,
+  id_vinculacao INT(11) NOT NULL DEFAULT 0,
+  KEY (fn2_num, fn2_empresa)
+);
