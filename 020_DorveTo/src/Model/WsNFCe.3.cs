@@ -79,7 +79,7 @@ namespace DorveTo.Model
                     Util.CriarLog("#[" + dados.StrRetorno.protNFe.infProt.chNFe + "]# XML carregado", "WsNFCe", "ThProcXML_Normal");
                     // A missing vNF node is read as "0", so the invoice is stored with value zero
                     // rather than failing.
-                    var valor = Convert.ToDecimal(Util.gVgPt(docXml.SelectSingleNode("//*[local-name()='ICMSTot']/*[local-name()='vNF']")?.InnerText ?? "0"));
+                    var valor = Convert.ToDecimal(Util.gVgPt(docXml.SelectSingleNode("//*[local-name()='ICMSTot']/*[local-name()='vNF']")?.InnerText ?? "0", true));
 
                     var hrDhEmi = docXml.SelectSingleNode("//*[local-name()='ide']/*[local-name()='dhEmi']");
                     var dhEmi = "";

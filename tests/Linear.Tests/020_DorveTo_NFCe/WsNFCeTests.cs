@@ -238,6 +238,9 @@ namespace Linear.Tests.DorveToNFCe
                     Assert.NotNull(enviado);
                     Assert.Contains("<SignatureValue>", enviado);
                     Assert.Contains("<qrCode>", enviado);
+                    // On a thread of its own the authorized NFC-e is stored, with the note's vNF, in the month's table and the store's log.
+                    Assert.Equal(1, Linear.Tests.DorveToArquivos.UploadTests.Aguarda(() => Conta("select count(*) from wslinear" + DateTime.Now.ToString("MMyy") + "_arqs where chavenfe = @c and vlrnfce = 2.50", ("@c", chave))));
+                    Assert.Equal(1, Linear.Tests.DorveToArquivos.UploadTests.Aguarda(() => Conta("select count(*) from log093cfe" + DateTime.Now.ToString("yyMM") + " where chv_cfe = @c and vl_cfe = 2.50", ("@c", chave))));
                 }
             }
         }
