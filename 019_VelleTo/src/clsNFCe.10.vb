@@ -390,7 +390,7 @@ mnd:
                                         wsArqs.Tipo_Arq = 2
                                         wsArqs.Serie = Val(Mid(strProtEnvio, 23, 3))
                                         wsArqs.Cpfcnpj = cnpjdest
-                                        wsArqs.VlrNFCe = vlrNFCe
+                                        wsArqs.VlrNFCe = gVgPt(vlrNFCe, True)
 
                                         wsArqs.XMLNFCE = strXMLGED
 
@@ -586,7 +586,7 @@ erro:
                                         wsArqs.ChaveNFe = strProtEnvio
                                         wsArqs.Serie = Val(Mid(strProtEnvio, 23, 3))
                                         wsArqs.Cpfcnpj = cnpjdest
-                                        wsArqs.VlrNFCe = vlrNFCe
+                                        wsArqs.VlrNFCe = gVgPt(vlrNFCe, True)
 
                                         wsArqs.InserirOuAtualizarDiferencas()
 
@@ -751,7 +751,7 @@ erro:
                                         wsArqs.ChaveNFe = strProtEnvio
                                         wsArqs.Serie = Val(Mid(strProtEnvio, 23, 3))
                                         wsArqs.Cpfcnpj = cnpjdest
-                                        wsArqs.VlrNFCe = vlrNFCe
+                                        wsArqs.VlrNFCe = gVgPt(vlrNFCe, True)
                                         wsArqs.InserirOuAtualizarDiferencas()
                                         If Not hGeraPendente Or (Not wsArqs.BuscarPorChaves.Any) Then
                                             'Salvando o XML Original 
@@ -882,7 +882,7 @@ erroProc:
                                         wsArqs.ChaveNFe = strProtEnvio
                                         wsArqs.Serie = Val(Mid(strProtEnvio, 23, 3))
                                         wsArqs.Cpfcnpj = cnpjdest
-                                        wsArqs.VlrNFCe = vlrNFCe
+                                        wsArqs.VlrNFCe = gVgPt(vlrNFCe, True)
                                         wsArqs.InserirOuAtualizarDiferencas()
 
                                         If Not hGeraPendente Or (Not wsArqs.BuscarPorChaves.Any) Then

@@ -43,7 +43,7 @@ namespace Linear.Tests.DorveToNFCe
                     Assert.True(enviado != null, "nada enviado à SEFAZ");
                     Assert.Contains(chave, enviado);
                     Assert.Contains("<SignatureValue>", enviado);
-                    Assert.Equal(1, Conta("select count(*) from wslinear" + DateTime.Now.ToString("MMyy") + "_arqs where chavenfe = @c and loja = 968 and status_arq = 1 and wscstat = 100 and wsNProt_trans = '113250000068968'", ("@c", chave)));
+                    Assert.Equal(1, Conta("select count(*) from wslinear" + DateTime.Now.ToString("MMyy") + "_arqs where chavenfe = @c and loja = 968 and status_arq = 1 and wscstat = 100 and wsNProt_trans = '113250000068968' and vlrnfce = 2.50", ("@c", chave)));
                     Assert.False(File.Exists(arquivo), "o arquivo continua na pasta de contingência");
 
                     // The authorized NFC-e goes to the store's log on a thread of its own; once there, the log row is
