@@ -148,6 +148,32 @@ namespace Linear.Tests.DorveToArquivos
         }
 
         [Fact]
+        public void Contingencia539_ListaAsNumeracoesRejeitadasDoPeriodo()
+        {
+            string hoje = DateTime.Now.ToString("yyyy-MM-dd");
+            string tabela = "wslinear" + DateTime.Now.ToString("MMyy") + "_arqs";
+            string fin = "log969fin" + DateTime.Now.ToString("yyMM");
+            new EvneNex.Entities.Vendas.wsLinear_arqs().CriarTabelaWsLinear(DateTime.Now);
+            Executa("create table if not exists " + fin + " (empresa int NOT NULL DEFAULT 0, caixa int NOT NULL DEFAULT 0, cupom int NOT NULL DEFAULT 0, data date NULL)");
+            Executa("delete from " + tabela + " where loja = 969");
+            Executa("insert into " + tabela + " (loja, caixa, serie, num_nfce, rv, data, status_arq, wscstat, chavenfe) values (969, 1, 1, 9691, 91, @d, 5, 539, '969-1'), (969, 1, 1, 9692, 92, @d, 5, 539, '969-2')", ("@d", hoje));
+            Executa("insert into " + fin + " (empresa, caixa, cupom, data) values (969, 1, 91, @d), (969, 1, 92, @d)", ("@d", hoje));
+
+            try
+            {
+                using (Host(out int porta))
+                {
+                    var achados = JArray.Parse(Get(porta, $"api/Contingencia539?filial=969&caixa=1&dataInicial={hoje}&dataFinal={hoje}"));
+                    Assert.Equal(new long[] { 9691, 9692 }, achados.Select(a => Valor(a, "numeroNFCeAnterior")).OrderBy(n => n).ToArray());
+                }
+            }
+            finally
+            {
+                Executa("drop table if exists " + fin);
+            }
+        }
+
+        [Fact]
         public void DadosNFCe_ContaRejeitadasEContingenciasDaLojaNoMes()
         {
             const int loja = 966;

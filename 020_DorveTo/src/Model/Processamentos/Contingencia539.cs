@@ -117,8 +117,6 @@ namespace DorveTo.Model.Processamentos
                     Util.CriarLog("Processamento 539 finalizado, total de registros retornados: " + dados.Count.ToString(), "Contingencia539", "Retornar");
                 }
 
-                dados.Clear();
-
                 return dados;
             }
             catch (Exception e)
