@@ -173,6 +173,93 @@ namespace Linear.Tests.DorveToArquivos
             }
         }
 
+        /// <summary>
+        /// The one mail an SMTP client sends to 127.0.0.1:587 (where the package mail goes), after
+        /// STARTTLS with a certificate made here; null when none arrived.
+        /// </summary>
+        private static System.Threading.Tasks.Task<string> ServidorSmtp()
+        {
+            string pasta = Path.Combine(Path.GetTempPath(), "smtp020_" + Guid.NewGuid().ToString("N"));
+            Directory.CreateDirectory(pasta);
+            System.Diagnostics.Process.Start(new System.Diagnostics.ProcessStartInfo("sh", "-c \"openssl req -x509 -newkey rsa:2048 -nodes -days 1 -subj /CN=127.0.0.1 -keyout k.pem -out c.pem 2>/dev/null" +
+                " && openssl pkcs12 -export -keypbe PBE-SHA1-3DES -certpbe PBE-SHA1-3DES -macalg sha1 -passout pass: -inkey k.pem -in c.pem -out c.pfx\"") { WorkingDirectory = pasta, UseShellExecute = false }).WaitForExit();
+            var certificado = new System.Security.Cryptography.X509Certificates.X509Certificate2(Path.Combine(pasta, "c.pfx"), "");
+            Directory.Delete(pasta, true);
+            var ouvinte = new System.Net.Sockets.TcpListener(IPAddress.Loopback, 587);
+            ouvinte.Start();
+            return System.Threading.Tasks.Task.Run(() =>
+            {
+                var espera = ouvinte.AcceptTcpClientAsync();
+                if (!espera.Wait(30000)) { ouvinte.Stop(); return null; }
+                using (var cliente = espera.Result)
+                {
+                    Stream fluxo = cliente.GetStream();
+                    var leitor = new StreamReader(fluxo);
+                    Action<string> responde = linha => { var b = Encoding.ASCII.GetBytes(linha + "\r\n"); fluxo.Write(b, 0, b.Length); };
+                    responde("220 local");
+                    string comando, mensagem = null;
+                    while ((comando = leitor.ReadLine()) != null && !comando.StartsWith("QUIT"))
+                    {
+                        if (comando.StartsWith("EHLO")) responde(fluxo is System.Net.Security.SslStream ? "250 local" : "250-local\r\n250 STARTTLS");
+                        else if (comando == "STARTTLS")
+                        {
+                            responde("220 pronto");
+                            var ssl = new System.Net.Security.SslStream(fluxo);
+                            ssl.AuthenticateAsServer(certificado, false, System.Security.Authentication.SslProtocols.Tls | System.Security.Authentication.SslProtocols.Tls12, false);
+                            fluxo = ssl;
+                            leitor = new StreamReader(ssl);
+                        }
+                        else if (comando == "DATA")
+                        {
+                            responde("354 continue");
+                            var corpo = new StringBuilder();
+                            string linha;
+                            while ((linha = leitor.ReadLine()) != null && linha != ".") corpo.AppendLine(linha);
+                            if (linha == ".") mensagem = corpo.ToString();
+                            responde("250 recebida");
+                        }
+                        else responde("250 ok");
+                    }
+                    ouvinte.Stop();
+                    return mensagem;
+                }
+            });
+        }
+
+        [Fact]
+        public void PdvLogs_Arquivo_EnviaOPacoteDeLogsPorEmailAoDestinatarioDoPedido()
+        {
+            Executa("delete from wslinear_processamento where id = 930001");
+            Executa("insert into wslinear_processamento (id, status, loja, caixa, serie, data, num_nfce, rv, tipoproc, situacao, processamento_id, pdv_logs_procs, email_destinatario) " +
+                    "values (930001, 2, 930, 1, 1, curdate(), 0, 0, 1, 'pedido', 5, '15', 'suporte930@loja.example')");
+            var validacao = ServicePointManager.ServerCertificateValidationCallback;
+            ServicePointManager.ServerCertificateValidationCallback = (a, b, c, d) => true;   // the certificate made here
+            try
+            {
+                var email = ServidorSmtp();
+                using (Host(out int porta))
+                using (var http = new HttpClient())
+                using (var zip = new MemoryStream())
+                {
+                    using (var arquivo = new ZipArchive(zip, ZipArchiveMode.Create, true))
+                    using (var escrita = new StreamWriter(arquivo.CreateEntry("pdv.log").Open()))
+                        escrita.Write("log do caixa 1");
+                    var corpo = new MultipartFormDataContent { { new StringContent("930001"), "numero" }, { new ByteArrayContent(zip.ToArray()), "arquivo", "930001.zip" } };
+                    Assert.Equal(HttpStatusCode.OK, http.PostAsync($"http://127.0.0.1:{porta}/api/PdvLogs/arquivo", corpo).Result.StatusCode);
+                }
+
+                string mensagem = email.Result;
+                Assert.NotNull(mensagem);
+                Assert.Contains("To: suporte930@loja.example", mensagem);
+                Assert.Contains("Subject: ARQUIVOS PDV/WSLINEAR", mensagem);
+                Assert.Contains("-930001.zip", mensagem);
+            }
+            finally
+            {
+                ServicePointManager.ServerCertificateValidationCallback = validacao;
+            }
+        }
+
         [Fact]
         public void DadosNFCe_ContaRejeitadasEContingenciasDaLojaNoMes()
         {

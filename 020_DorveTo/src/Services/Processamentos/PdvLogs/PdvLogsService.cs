@@ -305,6 +305,7 @@ namespace DorveTo.Services.Processamentos.PdvLogs
                 email.Destinario = destinatario;
                 email.CaminhoAnexo = caminhoArquivoZipada;
                 email.Assunto = "ARQUIVOS PDV/WSLINEAR - CONTOSO";
+                email.Body = "Segue em anexo o arquivo " + Path.GetFileName(caminhoArquivoZipada) + ".";
                 return emailService.EnviarEmail(email);
 
             }
