@@ -134,5 +134,33 @@ namespace Linear.Tests.DorveToRotas
                 Assert.Equal("/api/v2.2/transaction/start", Assert.Single(servidor.Recebidas).Caminho);
             }
         }
+
+        [Fact]
+        public void Mercafacil_Mensagem_RespondeOsDadosDoParceiro_EARecusaComOStatusEARespostaDele()
+        {
+            using (var aceita = new ServidorLocal("{\"transaction_id\":\"mf-996\",\"message\":{\"text\":\"Leia o QR Code\"}}"))
+            using (var recusa = new ServidorLocal("{\"message\":\"transacao desconhecida\"}", 422))
+            {
+                Banco.Integracao("MERCAFACIL", 996, "2.2", aceita.BaseUrl, "", "token-996");
+                Banco.Integracao("MERCAFACIL", 997, "2.2", recusa.BaseUrl, "", "token-997");
+                int porta = Linear.Tests.DorveToNFCe.WsNFCeTests.PortaLivre();
+                using (Microsoft.Owin.Hosting.WebApp.Start<DorveTo.Startup>(new Microsoft.Owin.Hosting.StartOptions { Urls = { $"http://127.0.0.1:{porta}/" } }))
+                using (var http = new HttpClient())
+                {
+                    Func<StringContent> pedido = () => new StringContent("{\"transaction_id\":\"mf-996\",\"tag\":\"qrcode\"}", Encoding.UTF8, "application/json");
+                    var resposta = http.PostAsync($"http://127.0.0.1:{porta}/api/Mercafacil/MercaFacilTransacoes/mensagem/996/007/3.1", pedido()).Result;
+                    var recusada = http.PostAsync($"http://127.0.0.1:{porta}/api/Mercafacil/MercaFacilTransacoes/mensagem/997/3.1", pedido()).Result;
+
+                    string texto = resposta.Content.ReadAsStringAsync().Result;
+                    Assert.True(resposta.StatusCode == HttpStatusCode.OK, texto);
+                    var corpo = JObject.Parse(texto);
+                    Assert.Equal("mf-996", (string)corpo["transaction_id"]);
+                    Assert.Equal("Leia o QR Code", (string)corpo["message"]["text"]);
+                    Assert.Equal(HttpStatusCode.InternalServerError, recusada.StatusCode);
+                    Assert.Contains("transacao desconhecida", recusada.Content.ReadAsStringAsync().Result);
+                    Assert.Equal("/api/v2.2/transaction/message", Assert.Single(recusa.Recebidas).Caminho);
+                }
+            }
+        }
     }
 }

@@ -152,10 +152,10 @@ namespace DorveTo.Controllers.Integracoes.MercaFácil
         [HttpPost]
         [Route("pre-aplicar/{loja}/{versaoPdv}")]
         [SwaggerResponse(HttpStatusCode.OK, "Pre Aplicar Transacao", typeof(OKResponse))]
-        public HttpResponseMessage PreApply([FromBody] Carrinho carrinho, int loja, string versaoPdv)
+        public async Task<HttpResponseMessage> PreApply([FromBody] Carrinho carrinho, int loja, string versaoPdv)
         {
             // The store code goes both to the service constructor and to the method call.
-            return PrepararResult(() => new MercaFacilTransacoesService(loja).PreApplyTransaction(loja, versaoPdv, carrinho));
+            return await PrepararResultAsync(() => new MercaFacilTransacoesService(loja).PreApplyTransaction(loja, versaoPdv, carrinho));
         }
 
 
@@ -166,9 +166,9 @@ namespace DorveTo.Controllers.Integracoes.MercaFácil
         [HttpPost]
         [Route("aplicar/{loja}/{versaoPdv}/{id}")]
         [SwaggerResponse(HttpStatusCode.OK, "Aplicar Transacao", typeof(DescontoResponse))]
-        public HttpResponseMessage Apply(int loja, string versaoPdv, string id)
+        public async Task<HttpResponseMessage> Apply(int loja, string versaoPdv, string id)
         {
-            return PrepararResult(() => new MercaFacilTransacoesService(loja).ApplyTransaction(loja, versaoPdv, id));
+            return await PrepararResultAsync(() => new MercaFacilTransacoesService(loja).ApplyTransaction(loja, versaoPdv, id));
         }
 
 
@@ -181,9 +181,9 @@ namespace DorveTo.Controllers.Integracoes.MercaFácil
         [HttpPost]
         [Route("Confirmar/{loja}/{versaoPdv}/{id}/{cpf}/{identificar}")]
         [SwaggerResponse(HttpStatusCode.OK, "Confirmar Transacao", typeof(OKResponse))]
-        public HttpResponseMessage Confirm(int loja, string versaoPdv, string id, string cpf, bool identificar)
+        public async Task<HttpResponseMessage> Confirm(int loja, string versaoPdv, string id, string cpf, bool identificar)
         {
-            return PrepararResult(() => new MercaFacilTransacoesService(loja).ConfirmTransaction(loja, versaoPdv, id, cpf, identificar));
+            return await PrepararResultAsync(() => new MercaFacilTransacoesService(loja).ConfirmTransaction(loja, versaoPdv, id, cpf, identificar));
         }
 
 
@@ -194,11 +194,11 @@ namespace DorveTo.Controllers.Integracoes.MercaFácil
         [HttpPost]
         [Route("mensagem/{loja}/{versaoPdv}")]
         [SwaggerResponse(HttpStatusCode.OK, "Mensagem Transacao", typeof(MensageriaResponse))]
-        public HttpResponseMessage MessageLegado([FromBody] MensageriaRequest request, int loja, string versaoPdv)
+        public async Task<HttpResponseMessage> MessageLegado([FromBody] MensageriaRequest request, int loja, string versaoPdv)
         {
             // This route has no caixa segment, so it calls the same service method as Message with
             // an empty caixa.
-            return PrepararResult(() => new MercaFacilTransacoesService(loja).MessageTransaction(request, loja, versaoPdv, ""));
+            return await PrepararResultAsync(() => new MercaFacilTransacoesService(loja).MessageTransaction(request, loja, versaoPdv, ""));
         }
 
         /// <summary>
@@ -208,9 +208,9 @@ namespace DorveTo.Controllers.Integracoes.MercaFácil
         [HttpPost]
         [Route("mensagem/{loja}/{caixa}/{versaoPdv}")]
         [SwaggerResponse(HttpStatusCode.OK, "Mensagem Transacao", typeof(MensageriaResponse))]
-        public HttpResponseMessage Message([FromBody] MensageriaRequest request, int loja, string versaoPdv, string caixa)
+        public async Task<HttpResponseMessage> Message([FromBody] MensageriaRequest request, int loja, string versaoPdv, string caixa)
         {
-            return PrepararResult(() => new MercaFacilTransacoesService(loja).MessageTransaction(request, loja, versaoPdv, caixa));
+            return await PrepararResultAsync(() => new MercaFacilTransacoesService(loja).MessageTransaction(request, loja, versaoPdv, caixa));
         }
 
 
@@ -222,9 +222,9 @@ namespace DorveTo.Controllers.Integracoes.MercaFácil
         [HttpPost]
         [Route("cancelar/{loja}/{versaoPdv}/{id}/{tipoCancelamento}")]
         [SwaggerResponse(HttpStatusCode.OK, "Cancelar Transacao", typeof(OKResponse))]
-        public HttpResponseMessage Cancel(int loja, string versaoPdv, string id, TipoCancelamento tipoCancelamento)
+        public async Task<HttpResponseMessage> Cancel(int loja, string versaoPdv, string id, TipoCancelamento tipoCancelamento)
         {
-            return PrepararResult(() => new MercaFacilTransacoesService(loja).CancelTransaction(loja, versaoPdv, id, tipoCancelamento));
+            return await PrepararResultAsync(() => new MercaFacilTransacoesService(loja).CancelTransaction(loja, versaoPdv, id, tipoCancelamento));
         }
 
         /// <summary>
@@ -235,12 +235,12 @@ namespace DorveTo.Controllers.Integracoes.MercaFácil
         [HttpPost]
         [Route("sincrono")]
         [SwaggerResponse(HttpStatusCode.OK, "Envio de Cupom Sincrono", typeof(OKResponse))]
-        public HttpResponseMessage EnviarCompra([FromBody] Cupom cupom)
+        public async Task<HttpResponseMessage> EnviarCompra([FromBody] Cupom cupom)
         {
             // The store code is read from the body. If the body is missing, cupom is null and the
             // dereference throws inside the lambda, so the caller gets a 500 rather than an
             // unhandled error.
-            return PrepararResult(() => new MercaFacilCargasCuponsService(cupom.Loja, _mapper, _cupomRepository).EnviarCupomSincrono(cupom));
+            return await PrepararResultAsync(() => new MercaFacilCargasCuponsService(cupom.Loja, _mapper, _cupomRepository).EnviarCupomSincrono(cupom));
         }
 
         /// <summary>
