@@ -97,9 +97,12 @@ CREATE TABLE IF NOT EXISTS carga_pdv (controle bigint NOT NULL AUTO_INCREMENT, e
 CREATE TABLE IF NOT EXISTS carga_pdv_concentradores (emp_codigo int NOT NULL, data_hora_ultimo_processamento datetime NULL, PRIMARY KEY (emp_codigo));
 
 -- file integrations of the concentrator (api/integracaoarquivo)
-CREATE TABLE IF NOT EXISTS integracao_arquivos (id int NOT NULL AUTO_INCREMENT, descricao varchar(100) NOT NULL DEFAULT '', extensao varchar(20) NOT NULL DEFAULT '', ativo tinyint NOT NULL DEFAULT 1, PRIMARY KEY (id));
+CREATE TABLE IF NOT EXISTS integracao_arquivos (id int NOT NULL AUTO_INCREMENT, descricao varchar(100) NOT NULL DEFAULT '', extensao varchar(20) NOT NULL DEFAULT '', ativo tinyint(1) NOT NULL DEFAULT 1, PRIMARY KEY (id));
 CREATE TABLE IF NOT EXISTS integracao_arquivos_diretorios (id_integracao_arquivos int NOT NULL DEFAULT 0, filial int NOT NULL DEFAULT 0, diretorio varchar(255) NOT NULL DEFAULT '', tipodiretorio int NOT NULL DEFAULT 0, extensao varchar(20) NOT NULL DEFAULT '', KEY (id_integracao_arquivos, filial));
-CREATE TABLE IF NOT EXISTS integracao_arquivos_itens (id bigint NOT NULL AUTO_INCREMENT, filial int NOT NULL DEFAULT 0, id_integracao_arquivos int NOT NULL DEFAULT 0, nomearquivo varchar(255) NOT NULL DEFAULT '', arquivo longblob NULL, tipodiretorio int NOT NULL DEFAULT 0, hasharquivo varchar(64) NOT NULL DEFAULT '', erro varchar(255) NOT NULL DEFAULT '', status tinyint NOT NULL DEFAULT 0, datahoralog datetime NULL, PRIMARY KEY (id));
+CREATE TABLE IF NOT EXISTS integracao_arquivos_itens (id bigint NOT NULL AUTO_INCREMENT, filial int NOT NULL DEFAULT 0, id_integracao_arquivos int NOT NULL DEFAULT 0, nomearquivo varchar(255) NOT NULL DEFAULT '', arquivo longblob NULL, tipodiretorio int NOT NULL DEFAULT 0, hasharquivo varchar(64) NOT NULL DEFAULT '', erro varchar(255) NOT NULL DEFAULT '', status tinyint(1) NOT NULL DEFAULT 0, datahoralog datetime NULL, PRIMARY KEY (id));
+-- Ativo and Status are read as bool: tinyint(1) (also in a database made before)
+ALTER TABLE integracao_arquivos MODIFY ativo tinyint(1) NOT NULL DEFAULT 1;
+ALTER TABLE integracao_arquivos_itens MODIFY status tinyint(1) NOT NULL DEFAULT 0;
 
 -- loyalty points (ConsultasSG SG_FIDELIDADE_*)
 ALTER TABLE cg1 ADD COLUMN IF NOT EXISTS cg1_fdlpontos decimal(16,2) NOT NULL DEFAULT 0;

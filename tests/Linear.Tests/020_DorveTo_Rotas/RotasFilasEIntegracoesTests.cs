@@ -101,6 +101,22 @@ namespace Linear.Tests.DorveToRotas
         }
 
         [Fact]
+        public void IntegracaoArquivo_ListaAsIntegracoesEOsItensComAtivoEStatus()
+        {
+            Banco.Executar("delete from integracao_arquivos where descricao = 'BALANCA 980'");
+            Banco.Executar("insert into integracao_arquivos (descricao, extensao, ativo) values ('BALANCA 980', 'txt', 1)");
+            long id = Id("select id from integracao_arquivos where descricao = 'BALANCA 980'");
+            Banco.Executar("delete from integracao_arquivos_itens where filial = 980");
+            Banco.Executar("insert into integracao_arquivos_itens (filial, id_integracao_arquivos, nomearquivo, tipodiretorio, hasharquivo, status) values (980, @i, 'a.txt', 1, 'h980a', 0), (980, @i, 'b.txt', 1, 'h980b', 1)", ("@i", id));
+
+            var lista = JArray.Parse(Controlador(new IntegracaoArquivoController()).GetList("descricao = 'BALANCA 980'").Content.ReadAsStringAsync().Result);
+            var itens = JArray.Parse(Controlador(new IntegracaoArquivoController()).GetArquivosItens("filial = 980").Content.ReadAsStringAsync().Result);
+
+            Assert.True((bool)Assert.Single(lista)["Ativo"]);
+            Assert.Equal(new[] { false, true }, itens.OrderBy(i => (string)i["NomeArquivo"]).Select(i => (bool)i["Status"]).ToArray());
+        }
+
+        [Fact]
         public void FilaRelatorios_ListaEAtualizaOStatusDaImpressao()
         {
             Banco.Executar("delete from filarelatorios where impressora = 'IMP-927'");
