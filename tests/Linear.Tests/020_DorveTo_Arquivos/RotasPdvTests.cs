@@ -261,6 +261,22 @@ namespace Linear.Tests.DorveToArquivos
         }
 
         [Fact]
+        public void EnviaVersaoSelf_GravaAsVersoesDoCaixa()
+        {
+            Executa("delete from cadecf_dados where num_loja = 995");
+            var versoes = new JObject { ["VersaoDriverPdv"] = "1.2.3", ["DataDriver"] = "2025-07-01", ["VersaoSelfPdv"] = "4.5", ["DataSelf"] = "2025-07-02", ["VersaoLinxtef"] = "7.1",
+                                        ["DataLinxtef"] = "2025-07-03", ["VersaoVelleTo"] = "9.9", ["DataVelleTo"] = "2025-07-04", ["VersaoClisitef"] = "6.0", ["DataClisitef"] = "2025-07-05" };
+
+            using (Host(out int porta))
+            using (var http = new HttpClient())
+            {
+                var resposta = http.PostAsync($"http://127.0.0.1:{porta}/api/EnviaVersaoSelf/enviar/995/3", new StringContent(versoes.ToString(), Encoding.UTF8, "application/json")).Result;
+                Assert.Equal("true", resposta.Content.ReadAsStringAsync().Result);
+            }
+            Assert.Equal(1, Conta("select count(*) from cadecf_dados where num_loja = 995 and num_ecf = 3 and dt_atualizacao = curdate() and ver_driverdll = '1.2.3' and ver_self = '4.5' and ver_nfcedll = '9.9' and ver_clisitefdll = '6.0'"));
+        }
+
+        [Fact]
         public void DadosNFCe_ContaRejeitadasEContingenciasDaLojaNoMes()
         {
             const int loja = 966;
