@@ -709,10 +709,10 @@ namespace DorveTo.RenneTra
                                             else
                                             {
                                                 // Other failure types set the row to 9 and add a row
-                                                // to cydero_erros_ged with the status, description,
+                                                // to wslinear_erros_ged with the status, description,
                                                 // failure type and reason from the reply.
                                                 sqlproc = "update " + strNomeTabela + " set StatusGED = 9 where chavenfe = '" + arq["chavenfe"].ToString().Replace("'", "''") + "'";
-                                                BaseModel.ExecutaQuery("insert into cydero_erros_ged values(" + Convert.ToInt64(arq["id"]).ToString() + ",'" + strNomeTabela + "'," + Convert.ToInt32(objRet.content.status).ToString() + ",'" + Convert.ToString((object)objRet.content.descricao).Replace("'", "''") + "'," + Convert.ToInt32(objRet.content.tipoFalha).ToString() + ",'" + Convert.ToString((object)objRet.content.motivoFalha).Replace("'", "''") + "')");
+                                                BaseModel.ExecutaQuery("insert into wslinear_erros_ged values(" + Convert.ToInt64(arq["id"]).ToString() + ",'" + strNomeTabela + "'," + Convert.ToInt32(objRet.content.status).ToString() + ",'" + Convert.ToString((object)objRet.content.descricao).Replace("'", "''") + "'," + Convert.ToInt32(objRet.content.tipoFalha).ToString() + ",'" + Convert.ToString((object)objRet.content.motivoFalha).Replace("'", "''") + "')");
                                             }
                                         }
 

@@ -68,5 +68,29 @@ namespace Linear.Tests.DorveToRotas
                 Assert.True(guardadoComoErro);
             }
         }
+
+        [Fact]
+        public void GED_Protocolos_GuardaAFalhaDeUmaNota_EConsultaAsSeguintes()
+        {
+            string tabela = new EvneNex.Entities.Vendas.wsLinear_arqs().CriarTabelaWsLinear(DateTime.Now);
+            Banco.Executar("delete from " + tabela + " where loja = 998");
+            Banco.Executar("insert into " + tabela + " (loja, caixa, serie, num_nfce, data, status_arq, chavenfe, StatusGED, idged) values " +
+                           "(998, 1, 1, 1, curdate(), 1, 'GED998-1', 1, 9981), (998, 1, 1, 2, curdate(), 1, 'GED998-2', 1, 9982)");
+            long id = Convert.ToInt64(Banco.Ler("select id from " + tabela + " where chavenfe = 'GED998-1'").Single()["id"]);
+            Banco.Executar("delete from wslinear_erros_ged where id_ws = @i and nometabela = @t", ("@i", id), ("@t", tabela));
+            using (var ged = new ServidorLocal(caminho =>
+                caminho.EndsWith("/9981") ? "{\"content\":{\"status\":10,\"descricao\":\"Rejeicao 225\",\"tipoFalha\":2,\"motivoFalha\":\"falha no schema\"}}" :
+                caminho.EndsWith("/9982") ? "{\"content\":{\"status\":5,\"documentoId\":59982}}" :
+                "{\"content\":{\"token\":\"tk998\",\"validoAte\":\"" + DateTime.UtcNow.AddHours(1).ToString("o") + "\"}}"))
+            {
+                Integracao(998, ged.BaseUrl);
+
+                DorveTo.Model.MonitorNFCe.Processar_Protocolos_GED();   // monitor job 87
+
+                Assert.Single(Banco.Ler("select id_ws from wslinear_erros_ged where id_ws = @i and nometabela = @t and status = 10 and descricao = 'Rejeicao 225' and tipofalha = 2", ("@i", id), ("@t", tabela)));
+                Assert.Equal("9", Banco.Ler("select StatusGED from " + tabela + " where chavenfe = 'GED998-1'").Single()["StatusGED"].ToString());
+                Assert.Equal("59982", Banco.Ler("select idged from " + tabela + " where chavenfe = 'GED998-2' and StatusGED = 2").Single()["idged"].ToString());
+            }
+        }
     }
 }
