@@ -148,6 +148,135 @@ namespace Linear.Tests.DorveToArquivos
         }
 
         [Fact]
+        public void Contingencia539_ListaAsNumeracoesRejeitadasDoPeriodo()
+        {
+            string hoje = DateTime.Now.ToString("yyyy-MM-dd");
+            string tabela = "wslinear" + DateTime.Now.ToString("MMyy") + "_arqs";
+            string fin = "log969fin" + DateTime.Now.ToString("yyMM");
+            new EvneNex.Entities.Vendas.wsLinear_arqs().CriarTabelaWsLinear(DateTime.Now);
+            Executa("create table if not exists " + fin + " (empresa int NOT NULL DEFAULT 0, caixa int NOT NULL DEFAULT 0, cupom int NOT NULL DEFAULT 0, data date NULL)");
+            Executa("delete from " + tabela + " where loja = 969");
+            Executa("insert into " + tabela + " (loja, caixa, serie, num_nfce, rv, data, status_arq, wscstat, chavenfe) values (969, 1, 1, 9691, 91, @d, 5, 539, '969-1'), (969, 1, 1, 9692, 92, @d, 5, 539, '969-2')", ("@d", hoje));
+            Executa("insert into " + fin + " (empresa, caixa, cupom, data) values (969, 1, 91, @d), (969, 1, 92, @d)", ("@d", hoje));
+
+            try
+            {
+                using (Host(out int porta))
+                {
+                    var achados = JArray.Parse(Get(porta, $"api/Contingencia539?filial=969&caixa=1&dataInicial={hoje}&dataFinal={hoje}"));
+                    Assert.Equal(new long[] { 9691, 9692 }, achados.Select(a => Valor(a, "numeroNFCeAnterior")).OrderBy(n => n).ToArray());
+                }
+            }
+            finally
+            {
+                Executa("drop table if exists " + fin);
+            }
+        }
+
+        /// <summary>
+        /// The one mail an SMTP client sends to 127.0.0.1:587 (where the package mail goes), after
+        /// STARTTLS with a certificate made here; null when none arrived.
+        /// </summary>
+        private static System.Threading.Tasks.Task<string> ServidorSmtp()
+        {
+            string pasta = Path.Combine(Path.GetTempPath(), "smtp020_" + Guid.NewGuid().ToString("N"));
+            Directory.CreateDirectory(pasta);
+            System.Diagnostics.Process.Start(new System.Diagnostics.ProcessStartInfo("sh", "-c \"openssl req -x509 -newkey rsa:2048 -nodes -days 1 -subj /CN=127.0.0.1 -keyout k.pem -out c.pem 2>/dev/null" +
+                " && openssl pkcs12 -export -keypbe PBE-SHA1-3DES -certpbe PBE-SHA1-3DES -macalg sha1 -passout pass: -inkey k.pem -in c.pem -out c.pfx\"") { WorkingDirectory = pasta, UseShellExecute = false }).WaitForExit();
+            var certificado = new System.Security.Cryptography.X509Certificates.X509Certificate2(Path.Combine(pasta, "c.pfx"), "");
+            Directory.Delete(pasta, true);
+            var ouvinte = new System.Net.Sockets.TcpListener(IPAddress.Loopback, 587);
+            ouvinte.Start();
+            return System.Threading.Tasks.Task.Run(() =>
+            {
+                var espera = ouvinte.AcceptTcpClientAsync();
+                if (!espera.Wait(30000)) { ouvinte.Stop(); return null; }
+                using (var cliente = espera.Result)
+                {
+                    Stream fluxo = cliente.GetStream();
+                    var leitor = new StreamReader(fluxo);
+                    Action<string> responde = linha => { var b = Encoding.ASCII.GetBytes(linha + "\r\n"); fluxo.Write(b, 0, b.Length); };
+                    responde("220 local");
+                    string comando, mensagem = null;
+                    while ((comando = leitor.ReadLine()) != null && !comando.StartsWith("QUIT"))
+                    {
+                        if (comando.StartsWith("EHLO")) responde(fluxo is System.Net.Security.SslStream ? "250 local" : "250-local\r\n250 STARTTLS");
+                        else if (comando == "STARTTLS")
+                        {
+                            responde("220 pronto");
+                            var ssl = new System.Net.Security.SslStream(fluxo);
+                            ssl.AuthenticateAsServer(certificado, false, System.Security.Authentication.SslProtocols.Tls | System.Security.Authentication.SslProtocols.Tls12, false);
+                            fluxo = ssl;
+                            leitor = new StreamReader(ssl);
+                        }
+                        else if (comando == "DATA")
+                        {
+                            responde("354 continue");
+                            var corpo = new StringBuilder();
+                            string linha;
+                            while ((linha = leitor.ReadLine()) != null && linha != ".") corpo.AppendLine(linha);
+                            if (linha == ".") mensagem = corpo.ToString();
+                            responde("250 recebida");
+                        }
+                        else responde("250 ok");
+                    }
+                    ouvinte.Stop();
+                    return mensagem;
+                }
+            });
+        }
+
+        [Fact]
+        public void PdvLogs_Arquivo_EnviaOPacoteDeLogsPorEmailAoDestinatarioDoPedido()
+        {
+            Executa("delete from wslinear_processamento where id = 930001");
+            Executa("insert into wslinear_processamento (id, status, loja, caixa, serie, data, num_nfce, rv, tipoproc, situacao, processamento_id, pdv_logs_procs, email_destinatario) " +
+                    "values (930001, 2, 930, 1, 1, curdate(), 0, 0, 1, 'pedido', 5, '15', 'suporte930@loja.example')");
+            var validacao = ServicePointManager.ServerCertificateValidationCallback;
+            ServicePointManager.ServerCertificateValidationCallback = (a, b, c, d) => true;   // the certificate made here
+            try
+            {
+                var email = ServidorSmtp();
+                using (Host(out int porta))
+                using (var http = new HttpClient())
+                using (var zip = new MemoryStream())
+                {
+                    using (var arquivo = new ZipArchive(zip, ZipArchiveMode.Create, true))
+                    using (var escrita = new StreamWriter(arquivo.CreateEntry("pdv.log").Open()))
+                        escrita.Write("log do caixa 1");
+                    var corpo = new MultipartFormDataContent { { new StringContent("930001"), "numero" }, { new ByteArrayContent(zip.ToArray()), "arquivo", "930001.zip" } };
+                    Assert.Equal(HttpStatusCode.OK, http.PostAsync($"http://127.0.0.1:{porta}/api/PdvLogs/arquivo", corpo).Result.StatusCode);
+                }
+
+                string mensagem = email.Result;
+                Assert.NotNull(mensagem);
+                Assert.Contains("To: suporte930@loja.example", mensagem);
+                Assert.Contains("Subject: ARQUIVOS PDV/WSLINEAR", mensagem);
+                Assert.Contains("-930001.zip", mensagem);
+            }
+            finally
+            {
+                ServicePointManager.ServerCertificateValidationCallback = validacao;
+            }
+        }
+
+        [Fact]
+        public void EnviaVersaoSelf_GravaAsVersoesDoCaixa()
+        {
+            Executa("delete from cadecf_dados where num_loja = 995");
+            var versoes = new JObject { ["VersaoDriverPdv"] = "1.2.3", ["DataDriver"] = "2025-07-01", ["VersaoSelfPdv"] = "4.5", ["DataSelf"] = "2025-07-02", ["VersaoLinxtef"] = "7.1",
+                                        ["DataLinxtef"] = "2025-07-03", ["VersaoVelleTo"] = "9.9", ["DataVelleTo"] = "2025-07-04", ["VersaoClisitef"] = "6.0", ["DataClisitef"] = "2025-07-05" };
+
+            using (Host(out int porta))
+            using (var http = new HttpClient())
+            {
+                var resposta = http.PostAsync($"http://127.0.0.1:{porta}/api/EnviaVersaoSelf/enviar/995/3", new StringContent(versoes.ToString(), Encoding.UTF8, "application/json")).Result;
+                Assert.Equal("true", resposta.Content.ReadAsStringAsync().Result);
+            }
+            Assert.Equal(1, Conta("select count(*) from cadecf_dados where num_loja = 995 and num_ecf = 3 and dt_atualizacao = curdate() and ver_driverdll = '1.2.3' and ver_self = '4.5' and ver_nfcedll = '9.9' and ver_clisitefdll = '6.0'"));
+        }
+
+        [Fact]
         public void DadosNFCe_ContaRejeitadasEContingenciasDaLojaNoMes()
         {
             const int loja = 966;

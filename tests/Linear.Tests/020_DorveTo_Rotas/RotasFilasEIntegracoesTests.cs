@@ -101,6 +101,22 @@ namespace Linear.Tests.DorveToRotas
         }
 
         [Fact]
+        public void IntegracaoArquivo_ListaAsIntegracoesEOsItensComAtivoEStatus()
+        {
+            Banco.Executar("delete from integracao_arquivos where descricao = 'BALANCA 980'");
+            Banco.Executar("insert into integracao_arquivos (descricao, extensao, ativo) values ('BALANCA 980', 'txt', 1)");
+            long id = Id("select id from integracao_arquivos where descricao = 'BALANCA 980'");
+            Banco.Executar("delete from integracao_arquivos_itens where filial = 980");
+            Banco.Executar("insert into integracao_arquivos_itens (filial, id_integracao_arquivos, nomearquivo, tipodiretorio, hasharquivo, status) values (980, @i, 'a.txt', 1, 'h980a', 0), (980, @i, 'b.txt', 1, 'h980b', 1)", ("@i", id));
+
+            var lista = JArray.Parse(Controlador(new IntegracaoArquivoController()).GetList("descricao = 'BALANCA 980'").Content.ReadAsStringAsync().Result);
+            var itens = JArray.Parse(Controlador(new IntegracaoArquivoController()).GetArquivosItens("filial = 980").Content.ReadAsStringAsync().Result);
+
+            Assert.True((bool)Assert.Single(lista)["Ativo"]);
+            Assert.Equal(new[] { false, true }, itens.OrderBy(i => (string)i["NomeArquivo"]).Select(i => (bool)i["Status"]).ToArray());
+        }
+
+        [Fact]
         public void FilaRelatorios_ListaEAtualizaOStatusDaImpressao()
         {
             Banco.Executar("delete from filarelatorios where impressora = 'IMP-927'");
@@ -132,6 +148,34 @@ namespace Linear.Tests.DorveToRotas
                 Assert.Equal("mf-928", (string)corpo["transaction_id"]);
                 Assert.True((bool)corpo["should_display_message"]);
                 Assert.Equal("/api/v2.2/transaction/start", Assert.Single(servidor.Recebidas).Caminho);
+            }
+        }
+
+        [Fact]
+        public void Mercafacil_Mensagem_RespondeOsDadosDoParceiro_EARecusaComOStatusEARespostaDele()
+        {
+            using (var aceita = new ServidorLocal("{\"transaction_id\":\"mf-996\",\"message\":{\"text\":\"Leia o QR Code\"}}"))
+            using (var recusa = new ServidorLocal("{\"message\":\"transacao desconhecida\"}", 422))
+            {
+                Banco.Integracao("MERCAFACIL", 996, "2.2", aceita.BaseUrl, "", "token-996");
+                Banco.Integracao("MERCAFACIL", 997, "2.2", recusa.BaseUrl, "", "token-997");
+                int porta = Linear.Tests.DorveToNFCe.WsNFCeTests.PortaLivre();
+                using (Microsoft.Owin.Hosting.WebApp.Start<DorveTo.Startup>(new Microsoft.Owin.Hosting.StartOptions { Urls = { $"http://127.0.0.1:{porta}/" } }))
+                using (var http = new HttpClient())
+                {
+                    Func<StringContent> pedido = () => new StringContent("{\"transaction_id\":\"mf-996\",\"tag\":\"qrcode\"}", Encoding.UTF8, "application/json");
+                    var resposta = http.PostAsync($"http://127.0.0.1:{porta}/api/Mercafacil/MercaFacilTransacoes/mensagem/996/007/3.1", pedido()).Result;
+                    var recusada = http.PostAsync($"http://127.0.0.1:{porta}/api/Mercafacil/MercaFacilTransacoes/mensagem/997/3.1", pedido()).Result;
+
+                    string texto = resposta.Content.ReadAsStringAsync().Result;
+                    Assert.True(resposta.StatusCode == HttpStatusCode.OK, texto);
+                    var corpo = JObject.Parse(texto);
+                    Assert.Equal("mf-996", (string)corpo["transaction_id"]);
+                    Assert.Equal("Leia o QR Code", (string)corpo["message"]["text"]);
+                    Assert.Equal(HttpStatusCode.InternalServerError, recusada.StatusCode);
+                    Assert.Contains("transacao desconhecida", recusada.Content.ReadAsStringAsync().Result);
+                    Assert.Equal("/api/v2.2/transaction/message", Assert.Single(recusa.Recebidas).Caminho);
+                }
             }
         }
     }
