@@ -121,6 +121,13 @@ CREATE TABLE IF NOT EXISTS mysql.control (
   mytable varchar(255) NOT NULL DEFAULT '',
   mynum int NOT NULL DEFAULT 0
 );
+-- The backup flag the dispatcher reads before each pass (Helper.BackupEmExecucao): a database of
+-- its own, as DatabaseManager names it after BancoConexao.help_gman (not the help_gman tables
+-- above); a control row with a non-empty backup means a backup is running.
+CREATE DATABASE IF NOT EXISTS help_gman;
+CREATE TABLE IF NOT EXISTS help_gman.control (
+  backup varchar(255) NOT NULL DEFAULT ''
+);
 -- Empresa (016 model) reads the distribution-centre flag of each company.
 ALTER TABLE empresa ADD COLUMN IF NOT EXISTS emp_centdist smallint(1) NOT NULL DEFAULT 0;
 -- The ERP's full version; without its dots it is compared with versao_minima_dorvatro by the dispatcher.

@@ -156,6 +156,25 @@ namespace Linear.Tests.MideZo
         }
 
         [Fact]
+        public void Despachante_RodaNaPropriaPassadaOJobVencido()
+        {
+            // The dispatcher's pass asks help_gman's control table whether a backup is running,
+            // then runs the due rows: here only job 84, whose run drops the old partial orders.
+            Sql("insert into pedidos_recuperados (ultima_atualizacao) values ('2001-01-01 10:00:00'), ('2001-01-02 10:00:00')");
+            const string antigos = "select count(*) from pedidos_recuperados where ultima_atualizacao < '2002-01-01'";
+            Sql("update monitor_processamentos set running = 1 where id_processamento <> 84");
+            Sql("update monitor_processamentos set running = 0, possui_erro = 0, habilitado = 1, data_proxima_execucao = null where id_processamento = 84");
+            try
+            {
+                new global::MideZo.Core.Modules.Processamentos.GerenciadorProcessamentos().Enfileirar();
+                for (int i = 0; i < 100 && Convert.ToInt64(Valor(antigos)) > 0; i++)
+                    System.Threading.Thread.Sleep(200);
+                Assert.Equal(0L, Convert.ToInt64(Valor(antigos)));
+            }
+            finally { Sql("update monitor_processamentos set running = 0"); }
+        }
+
+        [Fact]
         public void VipCommerce_ProdutoParcial_SoComEcommerceHabilitado()
         {
             // E-commerce job 24 runs the export through the COM server only when the e-commerce
