@@ -587,6 +587,30 @@ namespace Linear.Tests.MideZoJobs
         }
 
         [Fact]
+        public void ImportacaoInstituicaoTef_CadastraAsInstituicoesNovasDoLogTefEDaCodigosAQueNaoTem()
+        {
+            // Job 106: an institution of the month's TEF log not yet registered gets a row with its
+            // brand and authorizer codes; one registered without codes gets them in its own row.
+            string tef = LogTefDoMes();
+            Sql($"delete from {tef} where empresa = 961");
+            Sql($"insert into {tef} (caixa, cupom, empresa, emissao, nsu, instituicao, bandeira, autorizadora) values ('1', '1', 961, curdate(), 'n961a', 'BANCO 961 DEBITO', 31, 5), ('1', '2', 961, curdate(), 'n961b', 'BANCO 961 CREDITO', 32, 6)");
+            Sql("delete from st_instituicaocartaotef where tab_desc like 'BANCO 961%'");
+            Sql("insert into st_instituicaocartaotef (tab_cod, tab_desc) values (9610, 'BANCO 961 CREDITO')");
+            try
+            {
+                var linha = Executar<global::MideZo.Modules.Processamentos.Interno.ImportacaoInstituicaoTef>();
+                Assert.False(linha.PossuiErro, linha.MensagemErro);
+                Assert.NotNull(Valor("select tab_cod from st_instituicaocartaotef where tab_desc = 'BANCO 961 DEBITO' and cod_bandsitef = 31 and cod_autorsitef = 5"));
+                Assert.Equal("9610", Convert.ToString(Valor("select group_concat(tab_cod) from st_instituicaocartaotef where tab_desc = 'BANCO 961 CREDITO' and cod_bandsitef = 32 and cod_autorsitef = 6")));
+            }
+            finally
+            {
+                Sql($"delete from {tef} where empresa = 961");
+                Sql("delete from st_instituicaocartaotef where tab_desc like 'BANCO 961%'");
+            }
+        }
+
+        [Fact]
         public void ValidacaoNCM_ListaOProdutoComNCMForaDaTabelaDaReceita()
         {
             // Job 131 runs the API's NCM check in-process: a product whose NCM is not in the

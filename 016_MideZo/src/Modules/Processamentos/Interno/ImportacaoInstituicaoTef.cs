@@ -89,7 +89,7 @@ namespace MideZo.Modules.Processamentos.Interno
                             if (EvneNex.DB.DBHelper.RecuperaQuantidadeRegistroTabela("st_instituicaocartaotef", conn, where).Equals(0))
                             {
                                 where = string.Format("tab_desc = '{0}' and(cod_bandsitef is null or cod_bandsitef = {1}) and(cod_autorsitef is null or cod_autorsitef = {2})", t.Instituicao?.Replace("'", "''"), t.Bandeira, t.Autorizadora);
-                                string sCodigo = EvneNex.DB.DBHelper.LerNome("st_instituicaocartaotef", "tab_cod", where, "C", "", "", conn);
+                                string sCodigo = EvneNex.DB.DBHelper.LerNome("st_instituicaocartaotef", where, "tab_cod", "C", "", "", conn);
                                 if (string.IsNullOrEmpty(sCodigo))
                                     sCodigo = "0";
                                 long lCodigo = Convert.ToInt64(sCodigo);
@@ -97,10 +97,10 @@ namespace MideZo.Modules.Processamentos.Interno
                                     lCodigo = Util.ProximoCodigo("st_instituicaocartaotef", "tab_cod");
                                 var map = new Map();
                                 map.Add("tab_cod", lCodigo, Map.TipoDadoX.int_, Map.TipoKeyX.isKey);
-                                map.Add("tab_desc", t.Instituicao, Map.TipoDadoX.datetime_, Map.TipoKeyX.isNormal);
-                                map.Add("tab_valor", 0, Map.TipoDadoX.datetime_, Map.TipoKeyX.isNormal);
-                                map.Add("cod_bandsitef", t.Bandeira, Map.TipoDadoX.datetime_, Map.TipoKeyX.isNormal);
-                                map.Add("cod_autorsitef", t.Autorizadora, Map.TipoDadoX.datetime_, Map.TipoKeyX.isNormal);
+                                map.Add("tab_desc", t.Instituicao, Map.TipoDadoX.string_, Map.TipoKeyX.isNormal);
+                                map.Add("tab_valor", 0, Map.TipoDadoX.int_, Map.TipoKeyX.isNormal);
+                                map.Add("cod_bandsitef", t.Bandeira, Map.TipoDadoX.int_, Map.TipoKeyX.isNormal);
+                                map.Add("cod_autorsitef", t.Autorizadora, Map.TipoDadoX.int_, Map.TipoKeyX.isNormal);
                                 executadocomExito = map.Salvar("st_instituicaocartaotef", "Cadastro Tabela Instituição TEF", string.Format("Descrição: {0} - Código: {1}", t.Instituicao, lCodigo), conn).ExecutadocomExito;
                                 if (!executadocomExito)
                                     break;
