@@ -10,3 +10,8 @@ CREATE TABLE IF NOT EXISTS st_instituicaocartaotef (
   cod_autorsitef int(5) NULL DEFAULT NULL,
   PRIMARY KEY (tab_cod)
 );
+-- Cheques (job 12, ContasReceber.ChequesParaProcessamento): the return reason and the cheque's
+-- bank number of a receivable.
+ALTER TABLE fn1
+  ADD COLUMN IF NOT EXISTS fn1_motivodevolucao int(3) NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS cg1_banco_num int(4) NOT NULL DEFAULT 0;

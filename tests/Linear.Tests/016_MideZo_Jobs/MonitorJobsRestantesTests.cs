@@ -611,6 +611,35 @@ namespace Linear.Tests.MideZoJobs
         }
 
         [Fact]
+        public void ProcessaCheques_BaixaOsChequesVencidosNoBancoDaLojaComSeuLancamento()
+        {
+            // Job 12: each store's open cheques (bank number, no return reason) due more than
+            // FIN_CHEQUES_CARENCIA days ago are settled into the store's FIN_CHEQUES_BANCO, each
+            // with its bank entry; a cheque still in the grace period stays open.
+            var restaurar = new[] { Parametro("FIN_CHEQUES_BAIXAAUTO", "SIM"), Parametro("FIN_CHEQUES_CARENCIA", "2") };
+            Sql("replace into parametro (empresa, pr_chave, pr_valor) values (962, 'FIN_CHEQUES_BANCO', '341')");
+            Sql("replace into empresa (emp_codigo, emp_razao, emp_fantasia) values ('962', 'LOJA 962', 'LOJA 962')");
+            Sql("delete from fn1 where fn1_empresa = 962");
+            Sql("insert into fn1 (fn1_num, fn1_empresa, fn1_valor, fn1_cheque, cg1_banco_num, fn1_vencreal) values (962001, 962, 50, '1001', 1, curdate() - interval 5 day), (962002, 962, 70, '1002', 237, curdate() - interval 3 day), (962003, 962, 90, '1003', 1, curdate())");
+            try
+            {
+                var linha = Executar<global::MideZo.Modules.Processamentos.ProcessaCheques>();
+                Assert.False(linha.PossuiErro, linha.MensagemErro);
+                Assert.Equal("962001,962002", Convert.ToString(Valor("select group_concat(fn1_num order by fn1_num) from fn1 where fn1_empresa = 962 and fn1_dtbaixa = curdate() and cg6_cod = 341")));
+                Assert.Equal(120m, Convert.ToDecimal(Valor("select sum(fn5_valor) from fn5 where fn5_empresa = 962 and cg6_cod = 341 and fn5_recpag = 'E'")));
+                Assert.IsType<DBNull>(Valor("select fn1_dtbaixa from fn1 where fn1_num = 962003 and fn1_empresa = 962"));
+            }
+            finally
+            {
+                foreach (var passo in restaurar) passo();
+                Sql("delete from parametro where empresa = 962");
+                Sql("delete from fn1 where fn1_empresa = 962");
+                Sql("delete from fn5 where fn5_empresa = 962");
+                Sql("delete from empresa where emp_codigo = '962'");
+            }
+        }
+
+        [Fact]
         public void ValidacaoNCM_ListaOProdutoComNCMForaDaTabelaDaReceita()
         {
             // Job 131 runs the API's NCM check in-process: a product whose NCM is not in the
