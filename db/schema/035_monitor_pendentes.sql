@@ -15,3 +15,20 @@ CREATE TABLE IF NOT EXISTS st_instituicaocartaotef (
 ALTER TABLE fn1
   ADD COLUMN IF NOT EXISTS fn1_motivodevolucao int(3) NOT NULL DEFAULT 0,
   ADD COLUMN IF NOT EXISTS cg1_banco_num int(4) NOT NULL DEFAULT 0;
+-- Scheduled NCM changes (job 104): each product's new NCM, CEST and benefit from its start date
+-- (atualizado 1 once applied to es1), and the federal table's new NCMs with the date they start,
+-- which postpones a change scheduled earlier.
+CREATE TABLE IF NOT EXISTS es1_agendancm (
+  es1_cod bigint(20) NOT NULL DEFAULT 0,
+  ncm varchar(10) NOT NULL DEFAULT '',
+  cest varchar(10) NOT NULL DEFAULT '',
+  es1_beneficio varchar(10) NOT NULL DEFAULT '',
+  inicio date NOT NULL,
+  atualizado smallint(1) NOT NULL DEFAULT 0,
+  KEY (ncm, inicio)
+);
+CREATE TABLE IF NOT EXISTS st_ncm_rfb_new (
+  ncm varchar(10) NOT NULL DEFAULT '',
+  inicio date NULL DEFAULT NULL,
+  PRIMARY KEY (ncm)
+);

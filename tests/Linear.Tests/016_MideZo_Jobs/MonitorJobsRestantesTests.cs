@@ -640,6 +640,34 @@ namespace Linear.Tests.MideZoJobs
         }
 
         [Fact]
+        public void NCMAgendados_AplicaAMudancaDoDiaEAdiaAQueAReceitaSoIniciaDepois()
+        {
+            // Job 104: a product's scheduled NCM change that has started goes to es1 (NCM, CEST,
+            // benefit) and is marked done; one whose NCM the federal table starts later is moved
+            // to that date and waits.
+            Sql("delete from es1 where es1_cod in (963001, 963002)");
+            Sql("insert into es1 (es1_cod, es1_empresa, es1_ncm) values (963001, 963, '11111111'), (963001, 964, '11111111'), (963002, 963, '22222222')");
+            Sql("delete from es1_agendancm where es1_cod in (963001, 963002)");
+            Sql("insert into es1_agendancm (es1_cod, ncm, cest, es1_beneficio, inicio) values (963001, '96300001', '0100100', 'SP000963', curdate() - interval 1 day), (963002, '96300002', '', '', curdate() - interval 1 day)");
+            Sql("replace into st_ncm_rfb_new (ncm, inicio) values ('96300002', curdate() + interval 10 day)");
+            try
+            {
+                var linha = Executar<global::MideZo.Modules.Processamentos.Interno.NCMAgendados>();
+                Assert.False(linha.PossuiErro, linha.MensagemErro);
+                Assert.Equal(2L, Convert.ToInt64(Valor("select count(*) from es1 where es1_cod = 963001 and es1_ncm = '96300001' and es1_cest = '0100100' and es1_beneficio = 'SP000963'")));
+                Assert.Equal(1, Convert.ToInt32(Valor("select atualizado from es1_agendancm where es1_cod = 963001")));
+                Assert.Equal("22222222", Valor("select es1_ncm from es1 where es1_cod = 963002"));
+                Assert.Equal(DateTime.Today.AddDays(10), Convert.ToDateTime(Valor("select inicio from es1_agendancm where es1_cod = 963002 and atualizado = 0")));
+            }
+            finally
+            {
+                Sql("delete from es1 where es1_cod in (963001, 963002)");
+                Sql("delete from es1_agendancm where es1_cod in (963001, 963002)");
+                Sql("delete from st_ncm_rfb_new where ncm = '96300002'");
+            }
+        }
+
+        [Fact]
         public void ValidacaoNCM_ListaOProdutoComNCMForaDaTabelaDaReceita()
         {
             // Job 131 runs the API's NCM check in-process: a product whose NCM is not in the
