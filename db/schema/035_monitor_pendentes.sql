@@ -32,3 +32,5 @@ CREATE TABLE IF NOT EXISTS st_ncm_rfb_new (
   inicio date NULL DEFAULT NULL,
   PRIMARY KEY (ncm)
 );
+-- Scanntech promotions (job 20, Promocao.Cancelar): a promotion the partner rejects is switched off.
+ALTER TABLE promocao ADD COLUMN IF NOT EXISTS ativo smallint(1) NOT NULL DEFAULT 1;

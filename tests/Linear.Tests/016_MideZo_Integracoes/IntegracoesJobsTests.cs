@@ -145,6 +145,40 @@ namespace Linear.Tests.MideZoIntegracoes
         }
 
         [Fact]
+        public void Scanntech_BaixarPromocoes_DesativaAsPromocoesRecusadas()
+        {
+            // Job 20 asks each location for its accepted, rejected and pending promotions, in that
+            // order; the store's promotions the partner rejected are switched off, the others stay.
+            int chamadas = 0;
+            using (var scanntech = new ServidorLocal(caminho => caminho.Contains("/locales/965/") && ++chamadas == 2
+                ? "{\"total\":2,\"results\":[{\"id\":96501,\"tipo\":\"PRECIO_FIJO\"},{\"id\":96502,\"tipo\":\"LLEVA_PAGA\"}]}"
+                : "{\"total\":0,\"results\":[]}"))
+            {
+                Sql("replace into parametro (empresa, pr_chave, pr_valor) values (9999, 'SCANNTECH_HABILITADO', '1')");
+                Sql("delete from scanntech_config");
+                Sql($"insert into scanntech_config (codigo_empresa, usuario, senha, base_url, versao_api) values (77, 'usr965', 'pwd965', '{scanntech.BaseUrl.TrimEnd('/')}', 'v3.0')");
+                Sql("replace into scanntech_locais (emp_codigo, codigo_local_scanntech, ativo) values (965, 965, 1)");
+                Sql("delete from promocao where empresa = 965");
+                Sql("insert into promocao (codigo, empresa, descricao, id_promocao_scanntech, ativo) values (9650, 965, 'PROMO A', 96501, 1), (9651, 965, 'PROMO B', 96502, 1), (9652, 965, 'PROMO C', 96503, 1)");
+                try
+                {
+                    var linha = Executar<global::MideZo.Modules.Processamentos.Scanntech.ScanntechBaixarPromocoes>();
+
+                    Assert.False(linha.PossuiErro, linha.MensagemErro);
+                    Assert.Contains(scanntech.Recebidas, r => r.Caminho.EndsWith("/locales/965/promociones?estado=RECHAZADA"));
+                    Assert.Equal(2, Contar("select count(*) from promocao where empresa = 965 and ativo = 0 and codigo in (9650, 9651)"));
+                    Assert.Equal(1, Contar("select count(*) from promocao where empresa = 965 and ativo = 1 and codigo = 9652"));
+                }
+                finally
+                {
+                    Sql("delete from scanntech_locais where emp_codigo = 965");
+                    Sql("delete from scanntech_config");
+                    Sql("delete from promocao where empresa = 965");
+                }
+            }
+        }
+
+        [Fact]
         public void SGWeb_AtualizarPrecoCotacao_GravaOPrecoDoFornecedorComAcrescimoEDevolveOsItensIntegrados()
         {
             int consultas = 0;
