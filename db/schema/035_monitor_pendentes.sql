@@ -34,3 +34,25 @@ CREATE TABLE IF NOT EXISTS st_ncm_rfb_new (
 );
 -- Scanntech promotions (job 20, Promocao.Cancelar): a promotion the partner rejects is switched off.
 ALTER TABLE promocao ADD COLUMN IF NOT EXISTS ativo smallint(1) NOT NULL DEFAULT 1;
+-- SmartTEF receipts (job 133, SmartTEFGetStatus.RecuperaCarteira): the treasury wallet of a card
+-- payment, found by TEF institution, modality and condition, and installments, through the
+-- wallet's TEF links or its own TEF columns; only active wallets, and a wallet due by emission
+-- date (tipovencimento 7, dtemissao 1) only for days between prazo and vencimento.
+ALTER TABLE carteiras
+  ADD COLUMN IF NOT EXISTS ativo int(1) NOT NULL DEFAULT 1,
+  ADD COLUMN IF NOT EXISTS dtemissao int(1) NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS prazo int(3) NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS vencimento int(3) NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS instituicaotef int(6) NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS modalidadetef int(2) NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS modalidadetefcond int(2) NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS parcelastef int(2) NOT NULL DEFAULT 0;
+CREATE TABLE IF NOT EXISTS carteiras_tef (
+  cod_carteira int(6) NOT NULL DEFAULT 0,
+  emp_carteira int(4) NOT NULL DEFAULT 0,
+  instituicaotef int(6) NOT NULL DEFAULT 0,
+  modalidadetef int(2) NOT NULL DEFAULT 0,
+  modalidadetefcond int(2) NOT NULL DEFAULT 0,
+  parcelastef int(2) NOT NULL DEFAULT 0,
+  KEY (cod_carteira, emp_carteira)
+);

@@ -668,6 +668,50 @@ namespace Linear.Tests.MideZoJobs
         }
 
         [Fact]
+        public void SmartTefConsultaRecebimentos_GravaOCartaoNoLogTefComACarteiraDaInstituicao()
+        {
+            // Job 133: a paid charge's card payments go to the month's TEF log, each with the
+            // store's wallet for its institution, modality and installments (through the wallet's
+            // TEF link, or else its own TEF columns).
+            string hoje = DateTime.Today.ToString("yyyy-MM-dd");
+            string pagamentos = "[{\\\"NameBase\\\":\\\"Cartao\\\",\\\"TEFType\\\":\\\"01\\\",\\\"TEFCartaoStr\\\":\\\"VISA\\\",\\\"TEFParcelas\\\":\\\"1\\\",\\\"TEFNSUHost\\\":\\\"NSU966A\\\",\\\"TEFDataHora\\\":\\\"" + hoje + "T10:00:00\\\",\\\"PaidAmount\\\":\\\"10.00\\\"},"
+                + "{\\\"NameBase\\\":\\\"Cartao\\\",\\\"TEFType\\\":\\\"02\\\",\\\"TEFCartaoStr\\\":\\\"MASTER\\\",\\\"TEFParcelas\\\":\\\"3\\\",\\\"TEFNSUHost\\\":\\\"NSU966B\\\",\\\"TEFDataHora\\\":\\\"" + hoje + "T10:01:00\\\",\\\"PaidAmount\\\":\\\"30.00\\\"}]";
+            using (var api = new ServidorLocal(c => c.EndsWith("auth/token") ? "{\"jwt\":\"tk966\"}"
+                : "{\"ResponseCode\":\"200\",\"Data\":{\"ComandaStatus\":\"21\",\"Pagamentos\":\"" + pagamentos + "\"}}"))
+            {
+                Sql("delete from integracao where filial = 966");
+                Sql($"insert into integracao (dtimplantacao, nome_integracao, filial, id_integracao, base_url, habilitado, username, pwd, token) values (curdate(), 'SMARTTEF', 966, 20, '{api.BaseUrl.TrimEnd('/')}', 1, 'pos966', 'senha966', 'chave966')");
+                Sql("delete from smarttef_auth where filial = 966");
+                Sql("delete from smarttef_vendas where filial = 966");
+                Sql("insert into smarttef_vendas (cupom, data, caixa, filial, valor, status, operador) values ('966', curdate(), '9', 966, 40, 1, '5')");
+                Sql("replace into st_instituicaocartaotef (tab_cod, tab_desc) values (9661, 'SMARTTEF DEBITO VISA'), (9662, 'SMARTTEF CREDITO MASTER')");
+                Sql("replace into carteiras (codigo, empresa, descricao, ativo) values (9661, 966, 'DEBITO VISA 966', 1)");
+                Sql("replace into carteiras (codigo, empresa, descricao, ativo, instituicaotef, modalidadetef, modalidadetefcond, parcelastef) values (9662, 966, 'CREDITO MASTER 966', 1, 9662, 2, 2, 3)");
+                Sql("delete from carteiras_tef where emp_carteira = 966");
+                Sql("insert into carteiras_tef (cod_carteira, emp_carteira, instituicaotef, modalidadetef, modalidadetefcond, parcelastef) values (9661, 966, 9661, 1, 0, 1)");
+                string tef = LogTefDoMes();
+                try
+                {
+                    var linha = Executar<global::MideZo.Modules.Processamentos.POSControle.SmartTefConsultaRecebimentos>();
+                    Assert.False(linha.PossuiErro, linha.MensagemErro);
+                    Assert.Equal(9661, Convert.ToInt32(Valor($"select carteira from {tef} where empresa = 966 and nsu = 'NSU966A' and mode = 100")));
+                    Assert.Equal(9662, Convert.ToInt32(Valor($"select carteira from {tef} where empresa = 966 and nsu = 'NSU966B' and mode = 202 and parcelas = 3")));
+                    Assert.Equal(2, Convert.ToInt32(Valor("select status from smarttef_vendas where filial = 966")));
+                }
+                finally
+                {
+                    Sql("delete from integracao where filial = 966");
+                    Sql("delete from smarttef_auth where filial = 966");
+                    Sql("delete from smarttef_vendas where filial = 966");
+                    Sql($"delete from {tef} where empresa = 966");
+                    Sql("delete from carteiras_tef where emp_carteira = 966");
+                    Sql("delete from carteiras where empresa = 966");
+                    Sql("delete from st_instituicaocartaotef where tab_cod in (9661, 9662)");
+                }
+            }
+        }
+
+        [Fact]
         public void ValidacaoNCM_ListaOProdutoComNCMForaDaTabelaDaReceita()
         {
             // Job 131 runs the API's NCM check in-process: a product whose NCM is not in the
