@@ -349,6 +349,40 @@ namespace Linear.Tests.MideZoIntegracoes
         }
 
         [Fact]
+        public void AntecipeHoje_DesdobraOTituloAntecipadoNoFornecedorDoBanco()
+        {
+            // An advanced title (ANTECIPADO, with the bank) is copied to a new payable of the
+            // bank's advance supplier, with its fees and the record of its inclusion; the original
+            // is closed as split and the status row keeps the new number.
+            Sql("replace into parametro (empresa, pr_chave, pr_valor) values (9999, 'INTEGRACAO_ANTECIPEHOJE_HABILITADO', '1')");
+            Sql("delete from antecipehoje_status_antecipacao where processado = 0 or filial = 926");
+            Sql("replace into cg2 (cg2_cod, cg2_nome, cg2_banco_numero, cg2_banco_antecipacao) values (9260, 'BANCO 926 ANTECIPACAO', 341, 1)");
+            Sql("delete from fn2 where fn2_empresa = 926");
+            Sql("insert into fn2 (fn2_num, fn2_empresa, cg2_cod, fn2_doc, fn2_emis, fn2_valor) values (926001, 926, 1, 'NF926A', curdate() - interval 3 day, 150), (926002, 926, 1, 'NF926B', curdate() - interval 2 day, 80)");
+            Sql("delete from fn2_taxaextra where fn2_empresa = 926");
+            Sql("insert into fn2_taxaextra (fn2_num, fn2_empresa, cod_taxa, vlr_taxa) values (926001, 926, '7', 4.5)");
+            Sql("insert into antecipehoje_status_antecipacao (numero_titulo, filial, status, codigo_banco, processado, data_sincronizacao) values (926001, 926, 'ANTECIPADO', 341, 0, now()), (926002, 926, 'antecipado', 341, 0, now())");
+            try
+            {
+                var linha = Executar<global::MideZo.Modules.Processamentos.AntecipeHoje.AntecipeHojeProcessarAntecipacao>();
+
+                Assert.False(linha.PossuiErro, linha.MensagemErro);
+                Assert.Equal(2, Contar("select count(*) from antecipehoje_status_antecipacao s inner join fn2 n on n.fn2_num = s.numero_novo_titulo and n.fn2_empresa = 926 inner join fn2 o on o.fn2_num = s.numero_titulo and o.fn2_empresa = 926 "
+                    + "where s.filial = 926 and s.processado = 1 and n.cg2_cod = 9260 and n.fn2_valor = o.fn2_valor and n.fn2_doc = concat('D ', o.fn2_doc) and n.fn2_controle = 1 "
+                    + "and o.fn2_motivo = 'TÍTULO DESDOBRADO' and o.fn2_dtbaixa = o.fn2_emis and o.fn2_usuariobaixa = 9999 and o.fn2_bloqueado_antecipacao = 1"));
+                Assert.Equal(4.5m, Convert.ToDecimal(Valor("select t.vlr_taxa from fn2_taxaextra t inner join antecipehoje_status_antecipacao s on s.numero_novo_titulo = t.fn2_num where s.numero_titulo = 926001 and t.fn2_empresa = 926")));
+                Assert.Equal(2, Contar("select count(*) from fn2_aux a inner join antecipehoje_status_antecipacao s on s.numero_novo_titulo = a.fn2_num where s.filial = 926 and a.fn2_empresa = 926 and a.usuario_inclusao = 9999"));
+            }
+            finally
+            {
+                Sql("delete from fn2 where fn2_empresa = 926");
+                Sql("delete from fn2_taxaextra where fn2_empresa = 926");
+                Sql("delete from fn2_aux where fn2_empresa = 926");
+                Sql("delete from cg2 where cg2_cod = 9260");
+            }
+        }
+
+        [Fact]
         public void KaizenRecebimento_MarcaANotaDeEntradaComoPendenteDeRecebimentoEFechaARecepcao()
         {
             Sql("replace into parametro (empresa, pr_chave, pr_valor) values (9999, 'NFE_ENTRADA_PENDENTE', '1')");
