@@ -587,6 +587,131 @@ namespace Linear.Tests.MideZoJobs
         }
 
         [Fact]
+        public void ImportacaoInstituicaoTef_CadastraAsInstituicoesNovasDoLogTefEDaCodigosAQueNaoTem()
+        {
+            // Job 106: an institution of the month's TEF log not yet registered gets a row with its
+            // brand and authorizer codes; one registered without codes gets them in its own row.
+            string tef = LogTefDoMes();
+            Sql($"delete from {tef} where empresa = 961");
+            Sql($"insert into {tef} (caixa, cupom, empresa, emissao, nsu, instituicao, bandeira, autorizadora) values ('1', '1', 961, curdate(), 'n961a', 'BANCO 961 DEBITO', 31, 5), ('1', '2', 961, curdate(), 'n961b', 'BANCO 961 CREDITO', 32, 6)");
+            Sql("delete from st_instituicaocartaotef where tab_desc like 'BANCO 961%'");
+            Sql("insert into st_instituicaocartaotef (tab_cod, tab_desc) values (9610, 'BANCO 961 CREDITO')");
+            try
+            {
+                var linha = Executar<global::MideZo.Modules.Processamentos.Interno.ImportacaoInstituicaoTef>();
+                Assert.False(linha.PossuiErro, linha.MensagemErro);
+                Assert.NotNull(Valor("select tab_cod from st_instituicaocartaotef where tab_desc = 'BANCO 961 DEBITO' and cod_bandsitef = 31 and cod_autorsitef = 5"));
+                Assert.Equal("9610", Convert.ToString(Valor("select group_concat(tab_cod) from st_instituicaocartaotef where tab_desc = 'BANCO 961 CREDITO' and cod_bandsitef = 32 and cod_autorsitef = 6")));
+            }
+            finally
+            {
+                Sql($"delete from {tef} where empresa = 961");
+                Sql("delete from st_instituicaocartaotef where tab_desc like 'BANCO 961%'");
+            }
+        }
+
+        [Fact]
+        public void ProcessaCheques_BaixaOsChequesVencidosNoBancoDaLojaComSeuLancamento()
+        {
+            // Job 12: each store's open cheques (bank number, no return reason) due more than
+            // FIN_CHEQUES_CARENCIA days ago are settled into the store's FIN_CHEQUES_BANCO, each
+            // with its bank entry; a cheque still in the grace period stays open.
+            var restaurar = new[] { Parametro("FIN_CHEQUES_BAIXAAUTO", "SIM"), Parametro("FIN_CHEQUES_CARENCIA", "2") };
+            Sql("replace into parametro (empresa, pr_chave, pr_valor) values (962, 'FIN_CHEQUES_BANCO', '341')");
+            Sql("replace into empresa (emp_codigo, emp_razao, emp_fantasia) values ('962', 'LOJA 962', 'LOJA 962')");
+            Sql("delete from fn1 where fn1_empresa = 962");
+            Sql("insert into fn1 (fn1_num, fn1_empresa, fn1_valor, fn1_cheque, cg1_banco_num, fn1_vencreal) values (962001, 962, 50, '1001', 1, curdate() - interval 5 day), (962002, 962, 70, '1002', 237, curdate() - interval 3 day), (962003, 962, 90, '1003', 1, curdate())");
+            try
+            {
+                var linha = Executar<global::MideZo.Modules.Processamentos.ProcessaCheques>();
+                Assert.False(linha.PossuiErro, linha.MensagemErro);
+                Assert.Equal("962001,962002", Convert.ToString(Valor("select group_concat(fn1_num order by fn1_num) from fn1 where fn1_empresa = 962 and fn1_dtbaixa = curdate() and cg6_cod = 341")));
+                Assert.Equal(120m, Convert.ToDecimal(Valor("select sum(fn5_valor) from fn5 where fn5_empresa = 962 and cg6_cod = 341 and fn5_recpag = 'E'")));
+                Assert.IsType<DBNull>(Valor("select fn1_dtbaixa from fn1 where fn1_num = 962003 and fn1_empresa = 962"));
+            }
+            finally
+            {
+                foreach (var passo in restaurar) passo();
+                Sql("delete from parametro where empresa = 962");
+                Sql("delete from fn1 where fn1_empresa = 962");
+                Sql("delete from fn5 where fn5_empresa = 962");
+                Sql("delete from empresa where emp_codigo = '962'");
+            }
+        }
+
+        [Fact]
+        public void NCMAgendados_AplicaAMudancaDoDiaEAdiaAQueAReceitaSoIniciaDepois()
+        {
+            // Job 104: a product's scheduled NCM change that has started goes to es1 (NCM, CEST,
+            // benefit) and is marked done; one whose NCM the federal table starts later is moved
+            // to that date and waits.
+            Sql("delete from es1 where es1_cod in (963001, 963002)");
+            Sql("insert into es1 (es1_cod, es1_empresa, es1_ncm) values (963001, 963, '11111111'), (963001, 964, '11111111'), (963002, 963, '22222222')");
+            Sql("delete from es1_agendancm where es1_cod in (963001, 963002)");
+            Sql("insert into es1_agendancm (es1_cod, ncm, cest, es1_beneficio, inicio) values (963001, '96300001', '0100100', 'SP000963', curdate() - interval 1 day), (963002, '96300002', '', '', curdate() - interval 1 day)");
+            Sql("replace into st_ncm_rfb_new (ncm, inicio) values ('96300002', curdate() + interval 10 day)");
+            try
+            {
+                var linha = Executar<global::MideZo.Modules.Processamentos.Interno.NCMAgendados>();
+                Assert.False(linha.PossuiErro, linha.MensagemErro);
+                Assert.Equal(2L, Convert.ToInt64(Valor("select count(*) from es1 where es1_cod = 963001 and es1_ncm = '96300001' and es1_cest = '0100100' and es1_beneficio = 'SP000963'")));
+                Assert.Equal(1, Convert.ToInt32(Valor("select atualizado from es1_agendancm where es1_cod = 963001")));
+                Assert.Equal("22222222", Valor("select es1_ncm from es1 where es1_cod = 963002"));
+                Assert.Equal(DateTime.Today.AddDays(10), Convert.ToDateTime(Valor("select inicio from es1_agendancm where es1_cod = 963002 and atualizado = 0")));
+            }
+            finally
+            {
+                Sql("delete from es1 where es1_cod in (963001, 963002)");
+                Sql("delete from es1_agendancm where es1_cod in (963001, 963002)");
+                Sql("delete from st_ncm_rfb_new where ncm = '96300002'");
+            }
+        }
+
+        [Fact]
+        public void SmartTefConsultaRecebimentos_GravaOCartaoNoLogTefComACarteiraDaInstituicao()
+        {
+            // Job 133: a paid charge's card payments go to the month's TEF log, each with the
+            // store's wallet for its institution, modality and installments (through the wallet's
+            // TEF link, or else its own TEF columns).
+            string hoje = DateTime.Today.ToString("yyyy-MM-dd");
+            string pagamentos = "[{\\\"NameBase\\\":\\\"Cartao\\\",\\\"TEFType\\\":\\\"01\\\",\\\"TEFCartaoStr\\\":\\\"VISA\\\",\\\"TEFParcelas\\\":\\\"1\\\",\\\"TEFNSUHost\\\":\\\"NSU966A\\\",\\\"TEFDataHora\\\":\\\"" + hoje + "T10:00:00\\\",\\\"PaidAmount\\\":\\\"10.00\\\"},"
+                + "{\\\"NameBase\\\":\\\"Cartao\\\",\\\"TEFType\\\":\\\"02\\\",\\\"TEFCartaoStr\\\":\\\"MASTER\\\",\\\"TEFParcelas\\\":\\\"3\\\",\\\"TEFNSUHost\\\":\\\"NSU966B\\\",\\\"TEFDataHora\\\":\\\"" + hoje + "T10:01:00\\\",\\\"PaidAmount\\\":\\\"30.00\\\"}]";
+            using (var api = new ServidorLocal(c => c.EndsWith("auth/token") ? "{\"jwt\":\"tk966\"}"
+                : "{\"ResponseCode\":\"200\",\"Data\":{\"ComandaStatus\":\"21\",\"Pagamentos\":\"" + pagamentos + "\"}}"))
+            {
+                Sql("delete from integracao where filial = 966");
+                Sql($"insert into integracao (dtimplantacao, nome_integracao, filial, id_integracao, base_url, habilitado, username, pwd, token) values (curdate(), 'SMARTTEF', 966, 20, '{api.BaseUrl.TrimEnd('/')}', 1, 'pos966', 'senha966', 'chave966')");
+                Sql("delete from smarttef_auth where filial = 966");
+                Sql("delete from smarttef_vendas where filial = 966");
+                Sql("insert into smarttef_vendas (cupom, data, caixa, filial, valor, status, operador) values ('966', curdate(), '9', 966, 40, 1, '5')");
+                Sql("replace into st_instituicaocartaotef (tab_cod, tab_desc) values (9661, 'SMARTTEF DEBITO VISA'), (9662, 'SMARTTEF CREDITO MASTER')");
+                Sql("replace into carteiras (codigo, empresa, descricao, ativo) values (9661, 966, 'DEBITO VISA 966', 1)");
+                Sql("replace into carteiras (codigo, empresa, descricao, ativo, instituicaotef, modalidadetef, modalidadetefcond, parcelastef) values (9662, 966, 'CREDITO MASTER 966', 1, 9662, 2, 2, 3)");
+                Sql("delete from carteiras_tef where emp_carteira = 966");
+                Sql("insert into carteiras_tef (cod_carteira, emp_carteira, instituicaotef, modalidadetef, modalidadetefcond, parcelastef) values (9661, 966, 9661, 1, 0, 1)");
+                string tef = LogTefDoMes();
+                try
+                {
+                    var linha = Executar<global::MideZo.Modules.Processamentos.POSControle.SmartTefConsultaRecebimentos>();
+                    Assert.False(linha.PossuiErro, linha.MensagemErro);
+                    Assert.Equal(9661, Convert.ToInt32(Valor($"select carteira from {tef} where empresa = 966 and nsu = 'NSU966A' and mode = 100")));
+                    Assert.Equal(9662, Convert.ToInt32(Valor($"select carteira from {tef} where empresa = 966 and nsu = 'NSU966B' and mode = 202 and parcelas = 3")));
+                    Assert.Equal(2, Convert.ToInt32(Valor("select status from smarttef_vendas where filial = 966")));
+                }
+                finally
+                {
+                    Sql("delete from integracao where filial = 966");
+                    Sql("delete from smarttef_auth where filial = 966");
+                    Sql("delete from smarttef_vendas where filial = 966");
+                    Sql($"delete from {tef} where empresa = 966");
+                    Sql("delete from carteiras_tef where emp_carteira = 966");
+                    Sql("delete from carteiras where empresa = 966");
+                    Sql("delete from st_instituicaocartaotef where tab_cod in (9661, 9662)");
+                }
+            }
+        }
+
+        [Fact]
         public void ValidacaoNCM_ListaOProdutoComNCMForaDaTabelaDaReceita()
         {
             // Job 131 runs the API's NCM check in-process: a product whose NCM is not in the
