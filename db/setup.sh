@@ -16,8 +16,9 @@ if ! mariadb-admin ping >/dev/null 2>&1; then
   for i in $(seq 60); do mariadb-admin ping >/dev/null 2>&1 && break; sleep 1; done
 fi
 # CI starts from an empty database: LINEAR_RESET_DB=1 drops what earlier runs left
-# (with the repository half of help_gman, which the monitor keeps in the mysql database)
-if [ "${LINEAR_RESET_DB:-0}" = 1 ]; then mariadb -e "DROP DATABASE IF EXISTS \`$DB\`; DROP TABLE IF EXISTS mysql.help_gman"; fi
+# (with the backup flag database help_gman and the repository half of help_gman, which the
+# monitor keeps in the mysql database)
+if [ "${LINEAR_RESET_DB:-0}" = 1 ]; then mariadb -e "DROP DATABASE IF EXISTS \`$DB\`; DROP DATABASE IF EXISTS help_gman; DROP TABLE IF EXISTS mysql.help_gman"; fi
 mariadb -e "CREATE USER IF NOT EXISTS '$DBUSER'@'localhost' IDENTIFIED BY '$DBPASS';
   CREATE USER IF NOT EXISTS '$DBUSER'@'127.0.0.1' IDENTIFIED BY '$DBPASS';
   GRANT ALL PRIVILEGES ON *.* TO '$DBUSER'@'localhost' WITH GRANT OPTION;
