@@ -174,7 +174,16 @@ Retorno_Inicio:
             ' Declara a versão da NFCe
             oAutorizacao.VersaoLayoutNFCe = strLayoutNFCe
 
-            If oAutorizacao.EnviarSefaz2(bGerarQrCodeXML, proxy, respXml, bSoAssinarXML, urlQrcode, _sefazServiceBanco.GetUrl(0, clsEmp.uf)) Then
+            ' With no service object the consultation address comes from the till's list, in the
+            ' environment of the service in use.
+            Dim urlChave As String
+            If Not _sefazServiceBanco Is Nothing Then
+                urlChave = _sefazServiceBanco.GetUrl(0, clsEmp.uf)
+            Else
+                urlChave = New clsPlugin().RetUrl_NFCe(0, UCase(clsEmp.uf), proxy.TpAmb, strLayoutNFCe)
+            End If
+
+            If oAutorizacao.EnviarSefaz2(bGerarQrCodeXML, proxy, respXml, bSoAssinarXML, urlQrcode, urlChave) Then
                 strRetXml = respXml
 
                 GeraLog("VelleTo", "Iniciando validação de Retorno do WS", "clsNFCe", "wsAutorizacao", False, True, False, False)

@@ -13,7 +13,7 @@ Public Class StatusServicoTests
         "</nfeResultMsg></soap:Body></soap:Envelope>"
 
     ' The NF-e configuration base (nfe.db3) pointing state PR, model 65, homologation at the listener.
-    Private Shared Sub CriarBaseNFe(pasta As String, url As String)
+    Friend Shared Sub CriarBaseNFe(pasta As String, url As String, Optional servico As String = "NfeStatusServico")
         Using cn As New SQLiteConnection("Data Source=" & Path.Combine(pasta, "nfe.db3") & ";Version=3;")
             cn.Open()
             For Each comando In {
@@ -22,9 +22,10 @@ Public Class StatusServicoTests
                 "CREATE TABLE ConfigGeral (Id INTEGER, TpAmb TEXT, TimeoutWS INTEGER, IWebService TEXT, TipoEmissao TEXT)",
                 "INSERT INTO SefazUFs VALUES (1, 'PR', 'Paraná', '41', 'PR', 'SVC-RS')",
                 "INSERT INTO ConfigGeral VALUES (1, '2', 0, 'VelleTo.NFeLib.WebService.DynamicWS', '1')",
-                "INSERT INTO SefazWSUrls VALUES (1, 'NfeStatusServico', '4.00', @url, 'PR', '2', '65', 'NFeStatusServico4', 'nfeStatusServicoNF', '', '')"}
+                "INSERT INTO SefazWSUrls VALUES (1, @servico, '4.00', @url, 'PR', '2', '65', 'NFeStatusServico4', 'nfeStatusServicoNF', '', '')"}
                 Using cmd As New SQLiteCommand(comando, cn)
                     cmd.Parameters.AddWithValue("@url", url)
+                    cmd.Parameters.AddWithValue("@servico", servico)
                     cmd.ExecuteNonQuery()
                 End Using
             Next
