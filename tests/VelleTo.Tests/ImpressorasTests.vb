@@ -1,0 +1,40 @@
+Imports System.IO
+
+Public Class ImpressorasTests
+
+    ' The printers' text files (the device stand-ins), beside the program.
+    Private Shared Function Impresso(modelo As String) As String
+        Return File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "impressora", modelo & ".txt"))
+    End Function
+
+    <Fact>
+    Public Sub Sweda_abre_imprime_corta_e_abre_a_gaveta()
+        Dim texto = "CUPOM " & Guid.NewGuid().ToString("N") & vbLf
+        Dim impressora As Object = CreateObject("VelleTo.clsSwedaNF")
+
+        Assert.NotEqual(0, impressora.AbrirPorta())
+        Assert.Equal(1, impressora.ImprimirTexto(texto))
+        Assert.Equal(1, impressora.Guilhotina())
+        Assert.Equal(1, impressora.AcionarGaveta())
+        Assert.Equal(0, impressora.Status_Gaveta())
+        Assert.Equal(1, impressora.FecharPorta())
+
+        Assert.Contains(texto & vbLf & "----- corte -----" & vbLf & "[GAVETA]" & vbLf, Impresso("Sweda"))
+    End Sub
+
+    <Fact>
+    Public Sub Epson_imprime_o_extrato_do_cfe_sat()
+        Using pasta As New PastaPDV()
+            Dim produto = "ARROZ " & Guid.NewGuid().ToString("N")
+            Dim xml = "<CFe><infCFe Id=""CFe35240112345678000190590001234560000571234567"" versao=""0.08""><ide><nCFe>000057</nCFe></ide>" &
+                      "<emit><CNPJ>12345678000190</CNPJ><xNome>MERCADO EXEMPLO LTDA</xNome></emit>" &
+                      "<det nItem=""1""><prod><cProd>789</cProd><xProd>" & produto & "</xProd><qCom>2.0000</qCom><vProd>50.00</vProd></prod></det>" &
+                      "<total><vCFe>50.00</vCFe></total></infCFe></CFe>"
+
+            Assert.Equal(1, CInt(CreateObject("VelleTo.clsEpsonNF").ImprimirXMLSat(xml, False, "USB", False)))
+
+            Assert.Contains("xProd: " & produto & vbLf & "qCom: 2.0000" & vbLf & "vProd: 50.00" & vbLf & "vCFe: 50.00" & vbLf, Impresso("Epson"))
+        End Using
+    End Sub
+
+End Class
