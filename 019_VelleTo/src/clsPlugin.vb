@@ -444,9 +444,19 @@ Partial Public Class clsPlugin
 #End Region
 
 #Region "   MERCA FÁCIL"
+    ''' <summary>
+    ''' The till's store is that of its MercaFacil integration (plu.db3 in its folder) and its number
+    ''' the one it gave in DefinirAppPath.
+    ''' </summary>
+    Private Function NovoMercaFacil() As CyteDor.Model.Integracoes.MercaFacil.clsMercaFacil
+        Return New CyteDor.Model.Integracoes.MercaFacil.clsMercaFacil With {
+            .Filial = Val(LerNomePDV("integracao", "nome_integracao = 'MERCAFACIL'", "filial", "N", nomeArquivoPLU)),
+            .Caixa = Val(CaixaImpressora)}
+    End Function
+
     Public Function MercaFacil_Consultar_Cliente(CpfCnpj As String, ByRef ObjRetorno As Object) As Object
         Try
-            Dim oMercaFacil As New CyteDor.Model.Integracoes.MercaFacil.clsMercaFacil
+            Dim oMercaFacil = NovoMercaFacil()
 
             Return oMercaFacil.MF_Consultar_Cliente(CpfCnpj, ObjRetorno, AppPath)
         Catch ex As Exception
@@ -459,7 +469,7 @@ Partial Public Class clsPlugin
     Public Function MercaFacil_Consultar_Descontos(CpfCnpj As String, ByRef ObjRetorno As Object, ByRef oCol As Object) As Object
         Try
             Dim i As Integer
-            Dim oMercaFacil As New CyteDor.Model.Integracoes.MercaFacil.clsMercaFacil
+            Dim oMercaFacil = NovoMercaFacil()
             If oMercaFacil.MF_Consultar_Descontos(CpfCnpj, ObjRetorno, AppPath) Then
                 For Each d As CyteDor.Model.Integracoes.MercaFacil.ProductDiscount In ObjRetorno.product_discounts
                     i = i + 1
@@ -478,7 +488,7 @@ Partial Public Class clsPlugin
     End Function
     Public Function MercaFacil_Sales_Confirmations(nrv As Integer, data As String, ByRef ObjRetorno As Object, Optional cancelado As Boolean = False) As Object
         Try
-            Dim oMercaFacil As New CyteDor.Model.Integracoes.MercaFacil.clsMercaFacil
+            Dim oMercaFacil = NovoMercaFacil()
 
             If oMercaFacil.MF_Sales_Confirmations(nrv, data, cancelado, ObjRetorno, AppPath) Then
                 Return True
@@ -493,7 +503,7 @@ Partial Public Class clsPlugin
 
     Public Function Validacao_MF_Sales_Confirmations(AppPath As String) As Object
         Try
-            Dim oMercaFacil As New CyteDor.Model.Integracoes.MercaFacil.clsMercaFacil
+            Dim oMercaFacil = NovoMercaFacil()
             Dim t As New Threading.Thread(AddressOf oMercaFacil.TH_Validacao_MF_Sales_Confirmations)
             t.Start(AppPath)
 

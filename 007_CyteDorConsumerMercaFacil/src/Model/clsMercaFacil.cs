@@ -39,13 +39,19 @@ namespace CyteDor.Model.Integracoes.MercaFacil
         private static string _ultimaTransacao;
         private readonly MercaFacilTransacoesCoreConsumer _consumer = new MercaFacilTransacoesCoreConsumer();
 
+        /// <summary>
+        /// The till's store and number, which the till's clsPlugin gives from its settings.
+        /// </summary>
+        public int Filial { get; set; }
+        public int Caixa { get; set; }
+
         public bool MF_Consultar_Cliente(string CpfCnpj, ref object ObjRetorno, string AppPath)
         {
             var ret = new RetornoMercaFacil();
             ObjRetorno = ret;
             string mensagem = "";
             int tentativa = 0;
-            var resp = _consumer.IniciarTransacao(new DadosIntegracaoCore(), new ListIniciaTransacao { NumCPF = CpfCnpj }, ref mensagem, ref tentativa);
+            var resp = _consumer.IniciarTransacao(new DadosIntegracaoCore { Filial = Filial }, new ListIniciaTransacao { NumCPF = CpfCnpj, Filial = Filial, Caixa = Caixa }, ref mensagem, ref tentativa);
             ret.erro = mensagem;
             if (resp == null) return false;
             ret.mensagem = resp;
@@ -64,7 +70,7 @@ namespace CyteDor.Model.Integracoes.MercaFacil
             idTransacao = _transacoes[CpfCnpj ?? ""];
             string mensagem = "";
             int tentativa = 0;
-            var resp = _consumer.Resposta_Apply(idTransacao, 0, "", ref mensagem, ref tentativa);
+            var resp = _consumer.Resposta_Apply(idTransacao, Filial, "", ref mensagem, ref tentativa);
             ret.transaction_id = idTransacao;
             ret.erro = mensagem;
             if (resp?.Result == null) return false;
@@ -81,8 +87,8 @@ namespace CyteDor.Model.Integracoes.MercaFacil
             string mensagem = "";
             int tentativa = 0;
             ret.confirmacao = cancelado
-                ? _consumer.CancelarFinished(0, _ultimaTransacao, 1, ref mensagem, ref tentativa)
-                : _consumer.ConfirmarFinished(0, _ultimaTransacao, "", ref mensagem, true, ref tentativa, nrv.ToString(), "");
+                ? _consumer.CancelarFinished(Filial, _ultimaTransacao, 1, ref mensagem, ref tentativa)
+                : _consumer.ConfirmarFinished(Filial, _ultimaTransacao, "", ref mensagem, true, ref tentativa, nrv.ToString(), Caixa.ToString());
             ret.erro = mensagem;
             return ret.confirmacao != null && ret.confirmacao.Success;
         }
