@@ -156,12 +156,11 @@ Public Class ClsDAL
             If AppPath = "" Then AppPath = Application.StartupPath
             If (Not AppPath.EndsWith("\")) And (Not String.IsNullOrEmpty(AppPath)) Then AppPath = AppPath & "\"
 
-            'Cria a string para conexão com o acess-
-            Dim _ConnectionString As String = String.Format("Provider=Microsoft.Jet.OLEDB.4.0;Data Source={0}{1}", AppPath, strPathFile)
-            Using con As New OleDbConnection(_ConnectionString)
+            ' The till's fin.mdb is opened as its plu.mdb is (clsPlugin.ValidaFuncaoNFCe).
+            Using con As New SQLiteConnection("Data Source=" & CaminhoSQLite(AppPath & strPathFile) & ";Version=3;" & SenhaSQLite())
                 con.Open()
-                Using cmd As New OleDbCommand(query, con)
-                    Using da As New OleDbDataAdapter(cmd)
+                Using cmd As New SQLiteCommand(query, con)
+                    Using da As New SQLiteDataAdapter(cmd)
                         da.Fill(dtReturn)
 
                         Return dtReturn

@@ -1,0 +1,40 @@
+Imports System.Data.SQLite
+Imports System.IO
+
+Public Class LancPOSTests
+
+    Private Shared Sub Executar(arquivo As String, ParamArray comandos As String())
+        Using cn As New SQLiteConnection("Data Source=" & arquivo & ";Version=3;")
+            cn.Open()
+            For Each comando In comandos
+                Using cmd As New SQLiteCommand(comando, cn)
+                    cmd.ExecuteNonQuery()
+                End Using
+            Next
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Retornar_LancPOS_CFe_lista_os_pagamentos_pos_da_venda_e_do_prazo()
+        Using pasta As New PastaPDV()
+            Executar(Path.Combine(pasta.Caminho, "cfe.db3"),
+                "CREATE TABLE mpcfe (data TEXT, hora TEXT, num_nfce INTEGER, nrv INTEGER, caixa INTEGER, codmp INTEGER, vlrmp REAL, tpintegra INTEGER, codfin INTEGER, nomefin TEXT, id INTEGER, statuscupom INTEGER)",
+                "CREATE TABLE tef (coo INTEGER, valor REAL, seq INTEGER, nsu TEXT, codigo INTEGER, autorizatrans TEXT, parcelas INTEGER, status INTEGER)",
+                "CREATE TABLE recebimentos_prazo (data TEXT, nrv INTEGER, caixa INTEGER, vlrtitulo REAL, codfin INTEGER, nomefin TEXT, id INTEGER)",
+                "INSERT INTO mpcfe VALUES ('2025-08-10', '10:00:00', 57, 57, 7, 3, 50.0, 2, 5, 'CARTAO POS', 1, 0)",
+                "INSERT INTO recebimentos_prazo VALUES ('2025-08-10', 58, 7, 30.0, 29, 'CREDIARIO POS', 1)")
+            ' The till's finalizers (fin.mdb): 29 is a POS payment on credit.
+            Executar(Path.Combine(pasta.Caminho, "fin.mdb"), "CREATE TABLE finalizadoras (codigo INTEGER, t_tef TEXT, codmpsatnfce INTEGER)", "INSERT INTO finalizadoras VALUES (29, '0', 3)")
+            Dim pos As Object = CreateObject("VelleTo.LancPOS.clsLancPOS")
+            pos.DefinirAppPath(pasta.Caminho, pasta.Caminho, "7")
+
+            Dim lancamentos As DataTable = pos.Retornar_LancPOS_CFe(0, "2025-08-10")
+
+            Assert.Equal({"57 CARTAO POS", "58 CREDIARIO POS"}, lancamentos.Rows.Cast(Of DataRow).Select(Function(r) r("nrv") & " " & r("nomefin")))
+            ' Nothing left behind stops the till's process when it is collected.
+            GC.Collect()
+            GC.WaitForPendingFinalizers()
+        End Using
+    End Sub
+
+End Class
