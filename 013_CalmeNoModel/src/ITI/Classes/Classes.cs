@@ -20,14 +20,45 @@ namespace CalmeNo.Model.ITI.Classes
         public string id_caixa { get; set; }
     }
 
-    // Replies of the ITI calls, handed to the caller as objRetorno.
-    public class Consulta_Contrato { }
-    public class Dados_Loja { }
-    public class Dados_Caixa { }
-    public class Dados_Pedido { }
-    public class Ret_Incluir_Pedido { }
-    public class Dados_Transacao { }
+    // Replies of the ITI calls, handed to the caller as objRetorno: each carries the ids the
+    // provider sends, which the caller passes on to the routes of the next calls.
+    public class Consulta_Contrato
+    {
+        public string id_client { get; set; }
+        public string id_contrato { get; set; }
+    }
+
+    public class Dados_Loja
+    {
+        public string id_loja { get; set; }
+    }
+
+    public class Dados_Caixa
+    {
+        public string id_caixa { get; set; }
+    }
+
+    public class Dados_Pedido
+    {
+        public string id_pedido { get; set; }
+    }
+
+    public class Ret_Incluir_Pedido
+    {
+        public string id_pedido { get; set; }
+    }
+
+    public class Dados_Transacao
+    {
+        public string id_transacao { get; set; }
+    }
+
     public class Dados_Transacoes { }
-    public class Dados_Liquidacao { }
+
+    public class Dados_Liquidacao
+    {
+        public string id_liquidacao { get; set; }
+    }
+
     public class Dados_Liquidacoes { }
 }
