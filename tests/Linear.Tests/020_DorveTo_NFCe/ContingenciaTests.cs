@@ -20,44 +20,48 @@ namespace Linear.Tests.DorveToNFCe
         [Fact]
         public void Recriar_ArquivoEmContingenciaETransmitidoERegistradoComoAutorizado_EReprocessarGravaONoLogDaLoja()
         {
-            int numero = new Random().Next(100000, 999999);
-            string chave = Chave(numero, Cnpj968);
-            string pasta = EvneNex.Util.GetPathPastaCONT() + "\\LJ968";
-            string arquivo = pasta + "\\NFe" + chave + "-ContOff.xml.001";
-            Directory.CreateDirectory(pasta);
-            File.WriteAllText(arquivo, NFCe(chave));
-
-            using (var sefaz = new SefazLocal(p =>
-                "<retEnviNFe versao=\"4.00\" xmlns=\"http://www.portalfiscal.inf.br/nfe\"><tpAmb>2</tpAmb><verAplic>AM4.00</verAplic><cStat>104</cStat><xMotivo>Lote processado</xMotivo>" +
-                "<cUF>13</cUF><dhRecbto>2025-07-10T10:00:00-04:00</dhRecbto><protNFe versao=\"4.00\"><infProt><tpAmb>2</tpAmb><verAplic>AM4.00</verAplic><chNFe>" + chave + "</chNFe>" +
-                "<dhRecbto>2025-07-10T10:00:00-04:00</dhRecbto><nProt>113250000068968</nProt><digVal>AAAA</digVal><cStat>100</cStat><xMotivo>Autorizado o uso da NF-e</xMotivo></infProt></protNFe></retEnviNFe>"))
+            NaCulturaDaLoja(() =>
             {
-                SemearLoja(sefaz.Url, Loja968, Cnpj968);
-                int porta = PortaLivre();
-                using (WebApp.Start<DorveTo.Startup>(new StartOptions { Urls = { $"http://127.0.0.1:{porta}/" } }))
+                int numero = new Random().Next(100000, 999999);
+                string chave = Chave(numero, Cnpj968);
+                string pasta = EvneNex.Util.GetPathPastaCONT() + "\\LJ968";
+                string arquivo = pasta + "\\NFe" + chave + "-ContOff.xml.001";
+                Directory.CreateDirectory(pasta);
+                File.WriteAllText(arquivo, NFCe(chave));
+
+                using (var sefaz = new SefazLocal(p =>
+                    "<retEnviNFe versao=\"4.00\" xmlns=\"http://www.portalfiscal.inf.br/nfe\"><tpAmb>2</tpAmb><verAplic>AM4.00</verAplic><cStat>104</cStat><xMotivo>Lote processado</xMotivo>" +
+                    "<cUF>13</cUF><dhRecbto>2025-07-10T10:00:00-04:00</dhRecbto><protNFe versao=\"4.00\"><infProt><tpAmb>2</tpAmb><verAplic>AM4.00</verAplic><chNFe>" + chave + "</chNFe>" +
+                    "<dhRecbto>2025-07-10T10:00:00-04:00</dhRecbto><nProt>113250000068968</nProt><digVal>AAAA</digVal><cStat>100</cStat><xMotivo>Autorizado o uso da NF-e</xMotivo></infProt></protNFe></retEnviNFe>"))
                 {
-                    Enviar(porta, new { Loja = Loja968.ToString(), Caixa = "001", TipoArquivo = "XML_RECRIAR", ChaveNFCe = chave, SerieNFCe = "1", NumINI = numero.ToString(),
-                                        iTipoArq = 1, strData = DateTime.Now.ToString("yyyy-MM-dd") });
+                    SemearLoja(sefaz.Url, Loja968, Cnpj968);
+                    int porta = PortaLivre();
+                    using (WebApp.Start<DorveTo.Startup>(new StartOptions { Urls = { $"http://127.0.0.1:{porta}/" } }))
+                    {
+                        Enviar(porta, new { Loja = Loja968.ToString(), Caixa = "001", TipoArquivo = "XML_RECRIAR", ChaveNFCe = chave, SerieNFCe = "1", NumINI = numero.ToString(),
+                                            iTipoArq = 1, strData = DateTime.Now.ToString("yyyy-MM-dd") });
 
-                    string enviado = sefaz.Recebidos.Find(x => x.Contains("enviNFe"));
-                    Assert.True(enviado != null, "nada enviado à SEFAZ");
-                    Assert.Contains(chave, enviado);
-                    Assert.Contains("<SignatureValue>", enviado);
-                    Assert.Equal(1, Conta("select count(*) from wslinear" + DateTime.Now.ToString("MMyy") + "_arqs where chavenfe = @c and loja = 968 and status_arq = 1 and wscstat = 100 and wsNProt_trans = '113250000068968' and vlrnfce = 2.50", ("@c", chave)));
-                    Assert.False(File.Exists(arquivo), "o arquivo continua na pasta de contingência");
+                        string enviado = sefaz.Recebidos.Find(x => x.Contains("enviNFe"));
+                        Assert.True(enviado != null, "nada enviado à SEFAZ");
+                        Assert.Contains(chave, enviado);
+                        Assert.Contains("<SignatureValue>", enviado);
+                        Assert.Equal(1, Conta("select count(*) from wslinear" + DateTime.Now.ToString("MMyy") + "_arqs where chavenfe = @c and loja = 968 and status_arq = 1 and wscstat = 100 and wsNProt_trans = '113250000068968' and vlrnfce = 2.50", ("@c", chave)));
+                        Assert.False(File.Exists(arquivo), "o arquivo continua na pasta de contingência");
 
-                    // The authorized NFC-e goes to the store's log on a thread of its own; once there, the log row is
-                    // dropped so that reprocessing, which recreates the NFC-e from the database, must write it again.
-                    string logCfe = "log968cfe" + DateTime.Now.ToString("yyMM");
-                    Assert.Equal(1, Linear.Tests.DorveToArquivos.UploadTests.Aguarda(() => Conta("select count(*) from " + logCfe + " where chv_cfe = @c", ("@c", chave))));
-                    System.Threading.Thread.Sleep(1000);
-                    Executa("delete from " + logCfe + " where chv_cfe = @c", ("@c", chave));
+                        // The authorized NFC-e goes to the store's log on a thread of its own; once there, the log row is
+                        // dropped so that reprocessing, which recreates the NFC-e from the database, must write it again.
+                        string logCfe = "log968cfe" + DateTime.Now.ToString("yyMM");
+                        Assert.Equal(1, Linear.Tests.DorveToArquivos.UploadTests.Aguarda(() => Conta("select count(*) from " + logCfe + " where chv_cfe = @c", ("@c", chave))));
+                        System.Threading.Thread.Sleep(1000);
+                        Executa("delete from " + logCfe + " where chv_cfe = @c", ("@c", chave));
 
-                    var r = Enviar(porta, new { Loja = Loja968.ToString(), Caixa = "001", TipoArquivo = "XML_REPROCESSAR", ChaveNFCe = chave, SerieNFCe = "1", NumINI = numero.ToString(),
-                                                iTipoArq = 1, strData = DateTime.Now.ToString("yyyy-MM-dd") });
-                    Assert.True(Conta("select count(*) from " + logCfe + " where chv_cfe = @c and cod_sit = '00' and num_cfe = @n", ("@c", chave), ("@n", numero)) == 1, r.ToString());
+                        var r = Enviar(porta, new { Loja = Loja968.ToString(), Caixa = "001", TipoArquivo = "XML_REPROCESSAR", ChaveNFCe = chave, SerieNFCe = "1", NumINI = numero.ToString(),
+                                                    iTipoArq = 1, strData = DateTime.Now.ToString("yyyy-MM-dd") });
+                        Assert.True(Conta("select count(*) from " + logCfe + " where chv_cfe = @c and cod_sit = '00' and num_cfe = @n", ("@c", chave), ("@n", numero)) == 1, r.ToString());
+                    }
                 }
-            }
+        
+            });
         }
     }
 }

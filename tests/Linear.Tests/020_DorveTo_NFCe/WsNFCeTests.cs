@@ -178,7 +178,7 @@ namespace Linear.Tests.DorveToNFCe
             string tabela = "wslinear" + DateTime.Now.ToString("MMyy") + "_arqs";
             string logCfe = "log093cfe" + DateTime.Now.ToString("yyMM");
             new EvneNex.Entities.Vendas.wsLinear_arqs().CriarTabelaWsLinear(DateTime.Now);
-            Executa("create table if not exists " + logCfe + " (chv_cfe varchar(44) NOT NULL DEFAULT '', cod_sit varchar(2) NOT NULL DEFAULT '')");
+            TaltaBex.Model.clsGeralProcXml.CriarTabelasLog(1, Loja, logCfe);
             Executa("insert into " + tabela + " (loja, chavenfe, status_arq) values (@l, @c, 5)", ("@l", Loja), ("@c", chave));
             Executa("insert into " + logCfe + " (chv_cfe, cod_sit) values (@c, '99')", ("@c", chave));
 
@@ -202,6 +202,23 @@ namespace Linear.Tests.DorveToNFCe
             }
         }
 
+        /// <summary>
+        /// Runs a job in the stores' culture (pt-BR, in which the code writes and reads amounts), also on
+        /// the threads it starts, as the API runs under LANG=pt_BR.UTF-8.
+        /// </summary>
+        internal static void NaCulturaDaLoja(Action job)
+        {
+            var cultura = System.Globalization.CultureInfo.CurrentCulture;
+            var padrao = System.Globalization.CultureInfo.DefaultThreadCurrentCulture;
+            System.Globalization.CultureInfo.CurrentCulture = System.Globalization.CultureInfo.DefaultThreadCurrentCulture = new System.Globalization.CultureInfo("pt-BR");
+            try { job(); }
+            finally
+            {
+                System.Globalization.CultureInfo.CurrentCulture = cultura;
+                System.Globalization.CultureInfo.DefaultThreadCurrentCulture = padrao;
+            }
+        }
+
         /// <summary>An unsigned NFC-e of store 93 as the PDV sends it.</summary>
         internal static string NFCe(string chave) =>
             "<NFe xmlns=\"http://www.portalfiscal.inf.br/nfe\"><infNFe Id=\"NFe" + chave + "\" versao=\"4.00\"><ide><cUF>13</cUF><cNF>12345678</cNF><natOp>VENDA</natOp>" +
@@ -219,30 +236,34 @@ namespace Linear.Tests.DorveToNFCe
         [Fact]
         public void Autorizacao_AssinaETransmiteANota_EDevolveOProtocolo()
         {
-            int numero = new Random().Next(100000, 999999);
-            string chave = Chave(numero);
-            using (var sefaz = new SefazLocal(p =>
-                "<retEnviNFe versao=\"4.00\" xmlns=\"http://www.portalfiscal.inf.br/nfe\"><tpAmb>2</tpAmb><verAplic>AM4.00</verAplic><cStat>104</cStat><xMotivo>Lote processado</xMotivo>" +
-                "<cUF>13</cUF><dhRecbto>2025-07-10T10:00:00-04:00</dhRecbto><protNFe versao=\"4.00\"><infProt><tpAmb>2</tpAmb><verAplic>AM4.00</verAplic><chNFe>" + chave + "</chNFe>" +
-                "<dhRecbto>2025-07-10T10:00:00-04:00</dhRecbto><nProt>113250000054321</nProt><digVal>AAAA</digVal><cStat>100</cStat><xMotivo>Autorizado o uso da NF-e</xMotivo></infProt></protNFe></retEnviNFe>"))
+            NaCulturaDaLoja(() =>
             {
-                SemearLoja(sefaz.Url);
-                int porta = PortaLivre();
-                using (WebApp.Start<DorveTo.Startup>(new StartOptions { Urls = { $"http://127.0.0.1:{porta}/" } }))
+                int numero = new Random().Next(100000, 999999);
+                string chave = Chave(numero);
+                using (var sefaz = new SefazLocal(p =>
+                    "<retEnviNFe versao=\"4.00\" xmlns=\"http://www.portalfiscal.inf.br/nfe\"><tpAmb>2</tpAmb><verAplic>AM4.00</verAplic><cStat>104</cStat><xMotivo>Lote processado</xMotivo>" +
+                    "<cUF>13</cUF><dhRecbto>2025-07-10T10:00:00-04:00</dhRecbto><protNFe versao=\"4.00\"><infProt><tpAmb>2</tpAmb><verAplic>AM4.00</verAplic><chNFe>" + chave + "</chNFe>" +
+                    "<dhRecbto>2025-07-10T10:00:00-04:00</dhRecbto><nProt>113250000054321</nProt><digVal>AAAA</digVal><cStat>100</cStat><xMotivo>Autorizado o uso da NF-e</xMotivo></infProt></protNFe></retEnviNFe>"))
                 {
-                    var r = Enviar(porta, new { Loja = Loja.ToString(), Caixa = "001", TipoArquivo = "XML_NORMAL", ChaveNFCe = chave, XMLEnvio = NFCe(chave) });
+                    SemearLoja(sefaz.Url);
+                    int porta = PortaLivre();
+                    using (WebApp.Start<DorveTo.Startup>(new StartOptions { Urls = { $"http://127.0.0.1:{porta}/" } }))
+                    {
+                        var r = Enviar(porta, new { Loja = Loja.ToString(), Caixa = "001", TipoArquivo = "XML_NORMAL", ChaveNFCe = chave, XMLEnvio = NFCe(chave) });
 
-                    Assert.True((string)r["tipoRetorno"] == "1", r.ToString());
-                    Assert.Contains("<nProt>113250000054321</nProt>", (string)r["xmlRetorno"]);
-                    string enviado = sefaz.Recebidos.Find(x => x.Contains("enviNFe"));
-                    Assert.NotNull(enviado);
-                    Assert.Contains("<SignatureValue>", enviado);
-                    Assert.Contains("<qrCode>", enviado);
-                    // On a thread of its own the authorized NFC-e is stored, with the note's vNF, in the month's table and the store's log.
-                    Assert.Equal(1, Linear.Tests.DorveToArquivos.UploadTests.Aguarda(() => Conta("select count(*) from wslinear" + DateTime.Now.ToString("MMyy") + "_arqs where chavenfe = @c and vlrnfce = 2.50", ("@c", chave))));
-                    Assert.Equal(1, Linear.Tests.DorveToArquivos.UploadTests.Aguarda(() => Conta("select count(*) from log093cfe" + DateTime.Now.ToString("yyMM") + " where chv_cfe = @c and vl_cfe = 2.50", ("@c", chave))));
+                        Assert.True((string)r["tipoRetorno"] == "1", r.ToString());
+                        Assert.Contains("<nProt>113250000054321</nProt>", (string)r["xmlRetorno"]);
+                        string enviado = sefaz.Recebidos.Find(x => x.Contains("enviNFe"));
+                        Assert.NotNull(enviado);
+                        Assert.Contains("<SignatureValue>", enviado);
+                        Assert.Contains("<qrCode>", enviado);
+                        // On a thread of its own the authorized NFC-e is stored, with the note's vNF, in the month's table and the store's log.
+                        Assert.Equal(1, Linear.Tests.DorveToArquivos.UploadTests.Aguarda(() => Conta("select count(*) from wslinear" + DateTime.Now.ToString("MMyy") + "_arqs where chavenfe = @c and vlrnfce = 2.50", ("@c", chave))));
+                        Assert.Equal(1, Linear.Tests.DorveToArquivos.UploadTests.Aguarda(() => Conta("select count(*) from log093cfe" + DateTime.Now.ToString("yyMM") + " where chv_cfe = @c and vl_cfe = 2.50", ("@c", chave))));
+                    }
                 }
-            }
+        
+            });
         }
 
         [Fact]
