@@ -180,7 +180,7 @@ namespace Linear.Tests.DorveToNFCe
             new EvneNex.Entities.Vendas.wsLinear_arqs().CriarTabelaWsLinear(DateTime.Now);
             TaltaBex.Model.clsGeralProcXml.CriarTabelasLog(1, Loja, logCfe);
             Executa("insert into " + tabela + " (loja, chavenfe, status_arq) values (@l, @c, 5)", ("@l", Loja), ("@c", chave));
-            Executa("insert into " + logCfe + " (chv_cfe, cod_sit) values (@c, '99')", ("@c", chave));
+            Executa("insert into " + logCfe + " (num_cfe, caixa, serie, chv_cfe, cod_sit) values (@n, '001', '1', @c, '99')", ("@n", numero), ("@c", chave));
 
             using (var sefaz = new SefazLocal(p =>
                 "<retConsSitNFe versao=\"4.00\" xmlns=\"http://www.portalfiscal.inf.br/nfe\"><tpAmb>2</tpAmb><verAplic>AM4.00</verAplic><cStat>100</cStat>" +
