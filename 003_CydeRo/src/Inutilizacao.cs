@@ -1,6 +1,7 @@
 using System;
 using System.Data.SqlClient;
 using System.Collections.Generic;
+using System.Linq;
 using System.Windows.Forms;
 using System.Reflection;
 using EvneNex.DB;
@@ -208,7 +209,9 @@ namespace CydeRo
 
                 if (lista.Count > 0)
                 {
-                    foreach (var item in lista)
+                    // InutilizarSalto voids every open gap of the item's store and caixa, so each
+                    // caixa is sent once.
+                    foreach (var item in lista.GroupBy(l => new { l.nLojaNFCe, l.nCaixa }).Select(g => g.First()))
                     {
                         // Repaints the form between the blocking calls. It also lets queued clicks
                         // run in the middle of the loop.

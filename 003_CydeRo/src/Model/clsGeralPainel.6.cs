@@ -287,6 +287,10 @@ namespace CydeRo.Model
 
                 Thread.Sleep(2000);
             });
+
+            // The wait message the caller opened closes once the work ends.
+            if (aguarde)
+                MensagemAguardeClose();
         }
     }
 }

@@ -24,13 +24,15 @@ namespace CydeRo.Model
     public static class clsWSNFCe
     {
         /// <summary>
-        /// Pede ao serviço a inutilização de cada salto aberto do caixa no mês da data.
+        /// Pede ao serviço a inutilização de cada salto aberto do caixa que caiu no dia da data (o
+        /// dia da última NFC-e do caixa antes do salto; o primeiro do mês, se o salto abre o mês):
+        /// InutilizarSalto chama um dia de cada vez, e cada salto vai ao serviço uma vez.
         /// </summary>
         public static void ProcessarFalhaSequencia(int loja, string data, int caixa, int tipo)
         {
             DateTime dia = Convert.ToDateTime(data);
             var servico = new WSProcessosService(new WebRequestService());
-            foreach (WSLacuna lacuna in new InutilizacaoService().PesquisarSaltosNumeracao(loja, dia).Where(l => l.nCaixa == caixa && string.IsNullOrEmpty(l.protocolo)))
+            foreach (WSLacuna lacuna in new InutilizacaoService().PesquisarSaltosNumeracao(loja, dia).Where(l => l.nCaixa == caixa && string.IsNullOrEmpty(l.protocolo) && DiaDoSalto(l, dia) == dia))
             {
                 servico.InutilizarFaixaXML(new InutilizacaoDto
                 {
@@ -42,6 +44,20 @@ namespace CydeRo.Model
                     Data = dia,
                     MotivoInut = ""
                 });
+            }
+        }
+
+        private static DateTime DiaDoSalto(WSLacuna lacuna, DateTime dia)
+        {
+            using (var conn = (MySqlConnection)DBHelper.ConexaoBD())
+            using (var cmd = new MySqlCommand("select max(data) from " + NomesTabelaService.TabelaWsArqs(dia) +
+                                              " where loja = @loja and caixa = @caixa and serie = @serie and num_nfce < @inicio", conn))
+            {
+                cmd.Parameters.AddWithValue("@loja", lacuna.nLojaNFCe);
+                cmd.Parameters.AddWithValue("@caixa", lacuna.nCaixa);
+                cmd.Parameters.AddWithValue("@serie", lacuna.iSerieNFCe);
+                cmd.Parameters.AddWithValue("@inicio", lacuna.lNumNFCeIni);
+                return cmd.ExecuteScalar() is DateTime anterior ? anterior.Date : new DateTime(dia.Year, dia.Month, 1);
             }
         }
 

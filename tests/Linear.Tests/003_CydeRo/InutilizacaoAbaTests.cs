@@ -39,14 +39,13 @@ namespace Linear.Tests.CydeRoPainel
                     Assert.Equal("Inutilizar", linha.Cells["btnInutFaixa"].Value);
 
                     Chama(painel, "dtgSaltos_CellContentClick", saltos, new DataGridViewCellEventArgs(saltos.Columns["btnInutFaixa"].Index, linha.Index));
-                    Assert.True(Espera(() => api.Pedido("/WsNFCe/Inutilizar") != null));
-                    string pedido = api.Pedido("/WsNFCe/Inutilizar");
+                    // The month is gone through day by day under the wait message; when it ends the
+                    // window is usable again and the gap was sent once (on the day of its NFC-e 2).
+                    Assert.True(Espera(() => painel.Controls.Cast<Control>().All(c => c.Enabled), 60));
+                    string pedido = Assert.Single(api.Pedidos.Where(p => p.StartsWith("/WsNFCe/Inutilizar")));
                     Assert.Contains("\"Loja\":957", pedido);
                     Assert.Contains("\"NumINI\":3", pedido);
                     Assert.Contains("\"NumFIM\":4", pedido);
-                    // The gap is looked up and voided for each day of the month picked (August 2025: 31).
-                    Assert.True(Espera(() => api.Pedidos.Count(p => p.StartsWith("/WsNFCe/Inutilizar")) == 31, 60));
-                    Espera(() => false, 3); // the worker ends after its last request
                 }
                 finally
                 {

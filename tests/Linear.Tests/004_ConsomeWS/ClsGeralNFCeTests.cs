@@ -166,10 +166,11 @@ namespace Linear.Tests.ConsomeWSTests
         [Fact]
         public void ProcessarTodasInutilizacoes_PedeAoServicoAInutilizacaoDosSaltos()
         {
-            // The gaps of the month given are listed and voided.
+            // The gaps of the month given (3-4 and 7-8, on one till) are listed and voided; their
+            // NFC-e are of the month's last day, so they are asked for at the end of the month's pass.
             var mes = new DateTime(2025, 2, 1);
             string tabela = Mes(mes, 988);
-            foreach (long numero in new long[] { 1, 2, 5, 6 }) Nfce(tabela, 988, numero, 1, data: mes.AddDays(9).ToString("yyyy-MM-dd"));
+            foreach (long numero in new long[] { 1, 2, 5, 6, 9 }) Nfce(tabela, 988, numero, 1, data: "2025-02-28");
             dynamic nfce = CriaNFCe();
             using (var ws = new WsLocal(c => "{\"Xml\":\"\",\"Response\":{\"infInut\":{\"cStat\":102,\"xMotivo\":\"Inutilizacao de numero homologado\",\"nProt\":\"135250000000988\"}}}"))
             using (Linear.Tests.LinearMonitorUITests.Apoio.RespondeMensagens(DialogResult.OK))
@@ -184,7 +185,9 @@ namespace Linear.Tests.ConsomeWSTests
                     vistos = ws.Corpos("/WsNFCe/Inutilizar").Length;
                     for (int i = 0; i < 150; i++) { Application.DoEvents(); System.Threading.Thread.Sleep(20); }
                 }
-                Assert.Contains(ws.Corpos("/WsNFCe/Inutilizar"), c => c.Contains("\"Loja\":988") && c.Contains("\"NumINI\":3") && c.Contains("\"NumFIM\":4"));
+                // Each range is asked for once.
+                Assert.Equal(new[] { "3-4", "7-8" }, ws.Corpos("/WsNFCe/Inutilizar").Select(Newtonsoft.Json.Linq.JObject.Parse)
+                    .Where(j => (int)j["Loja"] == 988).Select(j => $"{j["NumINI"]}-{j["NumFIM"]}").OrderBy(f => f));
             }
         }
 
