@@ -455,7 +455,7 @@ namespace CydeRo
         {
             try
             {
-                string iniPath = $"{clsGeralBM.RetornaDiretorioBaseINI()}velrivel.ini";
+                string iniPath = $"{VelriVelIni.RetornaAppPath(null)}VelriVel.ini";
                 ArquivoIni MyIni = new ArquivoIni(iniPath);
 
                 string iniProvider = MyIni.Read("provider", "Settings");
@@ -781,7 +781,7 @@ namespace CydeRo
         {
             try
             {
-                string iniPath = $"{clsGeralBM.RetornaDiretorioBaseINI()}velrivel.ini";
+                string iniPath = $"{VelriVelIni.RetornaAppPath(null)}VelriVel.ini";
                 ArquivoIni MyIni = new ArquivoIni(iniPath);
 
                 DataGridViewRow gvr = new DataGridViewRow();

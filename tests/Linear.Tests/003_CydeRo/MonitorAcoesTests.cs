@@ -334,8 +334,9 @@ namespace Linear.Tests.CydeRoPainel
         [Fact]
         public void SenhaLinear_RecusadaNaoGravaAPastaRXDaLoja()
         {
-            // Editing a store's setting asks the daily "Senha Linear" (a licence check): its
-            // stand-in refuses every password, so the old value stays on screen and in the table.
+            // Editing a store's setting on the server (VelriVel.ini's provider is this machine)
+            // asks the daily "Senha Linear" (a licence check): its stand-in refuses every
+            // password, so the old value stays on screen and in the table.
             Apoio.Inicia();
             Apoio.Executa("delete from wslinear_configuracoes_lojas where loja = 955");
             Apoio.Executa("insert into wslinear_configuracoes_lojas (loja, rx) values (955, '/tmp/rx955')");
@@ -353,7 +354,6 @@ namespace Linear.Tests.CydeRoPainel
                     DataGridViewRow loja = grid.Rows.Cast<DataGridViewRow>().First(r => Convert.ToString(r.Cells[1].Value) == "955");
                     grid.CurrentCell = loja.Cells[2];
                     Chama(painel, "grdConfigEmpresa_CellClick", grid, new DataGridViewCellEventArgs(2, loja.Index));
-                    painel.bPainelAPI = true; // the panel on the server, where settings may be changed
 
                     bool pedida = false;
                     using (Apoio.RespondeMensagens(DialogResult.OK))
