@@ -28,7 +28,8 @@ namespace ConsomeWSHost
                 return 1;
             }
 
-            MethodInfo metodo = tipo.GetMethods().First(m => m.Name == args[0] && m.GetParameters().Length >= args.Length - 1
+            // An object parameter takes all the arguments left (InutilizarSaltos: one "loja|caixa|serie|ini|fim" each).
+            MethodInfo metodo = tipo.GetMethods().First(m => m.Name == args[0] && (m.GetParameters().Length >= args.Length - 1 || m.GetParameters().Any(p => p.ParameterType == typeof(object)))
                                                              && m.GetParameters().Skip(args.Length - 1).All(p => p.IsOptional || p.ParameterType.IsByRef));
             ParameterInfo[] parametros = metodo.GetParameters();
             object[] valores = new object[parametros.Length];

@@ -267,6 +267,20 @@ namespace Linear.Tests.ConsomeWSTests
         }
 
         [Fact]
+        public void Host_InutilizarSaltos_InutilizaAsDuasFaixasDeUmaChamada()
+        {
+            Executa("replace into cadecf (filial, caixa, tipo, ecf_cessado) values (980, 1, 3, 0)");
+            Executa("replace into wslinear_cxlive (caixa, loja, datahora, IpCaixa) values (1, 980, now(), '127.0.0.1')");
+            using (var ws = new WsLocal(c => "{\"Xml\":\"\",\"Response\":{\"infInut\":{\"cStat\":102,\"xMotivo\":\"Homologado\",\"nProt\":\"135250000000980\"}}}"))
+            {
+                string saida = Host("InutilizarSaltos", "980|1|1|3|4", "980|1|1|7|8");
+
+                Assert.Contains("InutilizarSaltos = |1;980;1;3;4;102;Homologado;1|2;980;1;7;8;102;Homologado;1", saida);
+                Assert.Equal(2, ws.Corpos("/WsNFCe/Inutilizar").Length);
+            }
+        }
+
+        [Fact]
         public void Host_InutilizarSaltos_CaixaInativoNaoVaiAoServico()
         {
             Executa("delete from cadecf where filial = 987");
