@@ -171,7 +171,8 @@ namespace CydeRo
         private void CloseWindows(bool value)
         {
             UserReleased = value;
-            Dispose();
+            // Close, not Dispose: closing the dialog is what gives the panel under it back.
+            Close();
         }
 
         private bool ValidatesData()

@@ -197,6 +197,8 @@ namespace Linear.Tests.CydeRoPainel
                         {
                             Acoes(painel, "cancelarToolStripMenuItem");
                             Assert.True(Espera(() => api.Pedido(ChaveDaLoja(953, 71)) != null));
+                            // Once the cancel is done, the window takes input again.
+                            Assert.True(Espera(() => painel.Enabled && painel.Controls.Cast<Control>().All(c => c.Enabled)));
                         }
                         string pedido = api.Pedido(ChaveDaLoja(953, 71));
                         Assert.Contains("\"TipoArquivo\":\"XML_CANCELARNFCE\"", pedido);
