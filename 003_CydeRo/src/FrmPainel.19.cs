@@ -385,7 +385,7 @@ namespace CydeRo
                 //Atualiza o MONIT inutilizado
                 if (result.Response.infInut.cStat == "102" || result.Response.infInut.cStat == "110")
                 {
-                    result = await _wsProcessosService.AtualizarMonitAsync(sCaixaBD, sLojaBD, mesAno, lacuna.lNumNFCeIni.ToString());
+                    await _wsProcessosService.AtualizarMonitAsync(sCaixaBD, sLojaBD, mesAno, lacuna.lNumNFCeIni.ToString());
 
                     // NOT EXISTS keeps a repeated void of the same caixa, loja, start and end from
                     // adding a second row. NUMERIC(9,0) holds range numbers up to 999999999.
@@ -400,16 +400,13 @@ namespace CydeRo
                         INSERT INTO NUMERACOES_INUTILIZADAS (CAIXA, LOJA, NUM_INI, NUM_FIM, REGISTRO, USUARIO) 
                         VALUES ({sCaixaBD}, {sLojaBD}, @nNumIni, @nNumFim, GETDATE(), LEFT(SUSER_SNAME(),10))
                 END";
-                    // result is replaced again here by the return of ExecutaSql.
-                    result = await _wsProcessosService.ExecutaSql(sql);
+                    await _wsProcessosService.ExecutaSql(sql);
 
-                    // The range is looked up by both its start and end numbers. The list must hold
-                    // at least one record, because the caixa used in every file name comes from
-                    // the first entry.
+                    // The range is looked up by both its start and end numbers.
                     var _monit = await _wsProcessosService.GetMonitAsync(sCaixaBD, sLojaBD, mesAno, lacuna.lNumNFCeIni.ToString(), lacuna.lNumNFCeFin.ToString());
                     LogGuard logGuardProcessos = new LogGuard();
                     // Pads to three digits, so caixa 7 becomes "007" in the file names.
-                    string _caixa = String.Format("{0:000}", _monit[0].NumCaixa);
+                    string _caixa = String.Format("{0:000}", lacuna.nCaixa);
                     //modelo83
                     LinearEstruturaXML.CFe.Completo.XMLCFeMFv007 xcfeProc;
                     //modelo65

@@ -1,5 +1,7 @@
 using System;
+using System.Collections.Generic;
 using System.Linq;
+using System.Reflection;
 using System.Windows.Forms;
 using CydeRo;
 using CydeRo.Model;
@@ -54,6 +56,65 @@ namespace Linear.Tests.CydeRoPainel
                     painel.Close();
                 }
             }
+        }
+
+        /// <summary>
+        /// The tab's gaps of the store's August 2025 (NFC-e 3 and 4 of caixa 1) searched, both rows
+        /// ticked and "Inutilizar Selecionados" clicked, the API answering resposta; returns the
+        /// texts of the message boxes shown (each answered OK) once the window is usable again.
+        /// </summary>
+        private static List<string> InutilizarSelecionados(int loja, string resposta)
+        {
+            Apoio.Inicia();
+            PainelTests.SemeiaSaltoDeAgosto(loja);
+            Apoio.Executa("insert ignore into empresa (emp_codigo, emp_uf) values (@l, 'SP')", ("@l", loja.ToString()));
+            var textos = new List<string>();
+            using (var mensagens = new System.Windows.Forms.Timer { Interval = 100 })
+            using (var api = new ApiLocal((caminho, corpo) => resposta))
+            using (var painel = new FrmPainel())
+            {
+                mensagens.Tick += (s, e) =>
+                {
+                    foreach (var f in Application.OpenForms.Cast<Form>().Where(f => f.GetType().Name == "MessageBoxForm" && f.Tag == null).ToList())
+                    {
+                        f.Tag = textos;
+                        textos.Add((string)f.GetType().GetField("msgbox_text", BindingFlags.Instance | BindingFlags.NonPublic).GetValue(f));
+                        f.DialogResult = DialogResult.OK;
+                    }
+                };
+                painel.Show();
+                Application.DoEvents();
+                using (new ContextoDaTela(painel))
+                try
+                {
+                    mensagens.Start();
+                    var saltos = Controle<DataGridView>(painel, "dtgSaltos");
+                    for (Control pagina = saltos; pagina.Parent != null; pagina = pagina.Parent)
+                        if (pagina is TabPage aba) ((TabControl)aba.Parent).SelectedTab = aba;
+                    Controle<ComboBox>(painel, "cboFilialLacunas").Text = loja.ToString();
+                    Controle<DateTimePicker>(painel, "dtMes").Value = new DateTime(2025, 8, 1);
+                    Chama(painel, "button9_Click", painel, EventArgs.Empty);
+                    Assert.True(Espera(() => saltos.Rows.Count == 2));
+                    foreach (DataGridViewRow linha in saltos.Rows) linha.Cells[0].Value = true;
+                    Chama(painel, "btnInutTodos_Click", painel, EventArgs.Empty);
+                    Assert.True(Espera(() => textos.Any(t => t.StartsWith("Todos os registros")) && painel.Controls.Cast<Control>().All(c => c.Enabled), 60));
+                    return textos;
+                }
+                finally
+                {
+                    clsGeralPainel.FecharAguarde = true;
+                    clsGeralPainel.timerVerificaAPI?.Stop();
+                    painel.Close();
+                }
+            }
+        }
+
+        [Fact]
+        public void AbaInutilizacao_InutilizarSelecionadosAnulaOsDoisSaltosSemErro()
+        {
+            // A gap has no rows in the month table: the caixa of its file names is the range's own.
+            var textos = InutilizarSelecionados(963, "{\"Xml\":\"\",\"Response\":{\"infInut\":{\"cStat\":102,\"xMotivo\":\"Inutilizacao de numero homologado\",\"nProt\":\"135250000000963\"}}}");
+            Assert.Equal(new[] { "Todos os registros foram enviados para Inutilização. Os registros que não forem afetados deverão ser verificados manualmente!" }, textos);
         }
     }
 }
