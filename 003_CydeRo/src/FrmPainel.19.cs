@@ -292,8 +292,10 @@ namespace CydeRo
                 {
                     cInutilizado = "Inutilização não retornou retorno. Usado NFCe Cheio para tentar Inutilizar o range.";
                     result.UltimaNFCeCheio = false;
-                    oMensagem = "Ocorreu erro ao realizar a Inutilização.\r\nErro: " +
-                                "Inutilização não retornou retorno. Usado NFCe Cheio para tentar Inutilizar o range.";
+                    oMensagem = "Ocorreu erro ao realizar a Inutilização.\r\nErro: " + result.Xml;
+                    if (aguarde) CydeRo.Model.clsGeralPainel.MensagemAguardeClose();
+                    MessageBox.Show(oMensagem, "Inutilização", MessageBoxButtons.OK, MessageBoxIcon.Exclamation);
+                    return;
                 }
 
                 if (result.Response.infInut.cStat == "102")

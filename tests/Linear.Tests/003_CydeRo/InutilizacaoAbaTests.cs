@@ -116,5 +116,13 @@ namespace Linear.Tests.CydeRoPainel
             var textos = InutilizarSelecionados(963, "{\"Xml\":\"\",\"Response\":{\"infInut\":{\"cStat\":102,\"xMotivo\":\"Inutilizacao de numero homologado\",\"nProt\":\"135250000000963\"}}}");
             Assert.Equal(new[] { "Todos os registros foram enviados para Inutilização. Os registros que não forem afetados deverão ser verificados manualmente!" }, textos);
         }
+
+        [Fact]
+        public void AbaInutilizacao_LojaSemCertificadoMostraAMensagemDaAPI()
+        {
+            var textos = InutilizarSelecionados(964, "{\"Xml\":\"Certificado Digital inválido!!! \",\"Response\":null}");
+            Assert.Equal(2, textos.Count(t => t == "Ocorreu erro ao realizar a Inutilização.\r\nErro: Certificado Digital inválido!!! "));
+            Assert.Equal(3, textos.Count);
+        }
     }
 }
