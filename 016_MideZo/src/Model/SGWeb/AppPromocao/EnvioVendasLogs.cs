@@ -69,7 +69,7 @@ namespace MideZo.Model.SGWeb.AppPromocao
                 IDTransaction = Convert.ToInt64(EvneNex.DB.DBHelper.LerNome("epromo_logs", queryWhere, "id", "N"));
 
                 campos.Clear();
-                campos.Add(new Campo("id", IDTransaction, "Integer"));
+                campos.Add(new Campo("id", IDTransaction > 0 ? IDTransaction : Id, "Integer"));
                 campos.Add(new Campo("loja", Loja, "Integer"));
                 campos.Add(new Campo("caixa", Caixa.ToString("000"), "String"));
                 campos.Add(new Campo("cupom", Cupom.ToString("000000"), "String"));
