@@ -168,7 +168,7 @@ namespace MideZo.Model
 
                 // Lots of 5 and 8 with 10 going out: the first lot closes at 0 and takes 5, the
                 // second drops to 3, and the loop ends.
-                if (loteProcessar.Quantidade <= quantidadeMedida)
+                if (!incluir && loteProcessar.Quantidade <= quantidadeMedida)
                 {
                     loteProcessar.Fechado = true;
                     loteProcessar.Quantidade = 0;

@@ -279,19 +279,19 @@ namespace Linear.Tests.MideZoJobs
         {
             // Closing 80 (CONTROLE_VALIDADE_BAIXA_AUTOMATICA = 1): the stock that left each product
             // with open lots since the last closing comes off its lots in expiry order; a lot used
-            // up is closed, and each change has an audit line.
+            // up is closed, and each change has an audit line. Stock that came in goes to one lot.
             string mov = $"mov957estoque{DateTime.Now:MMyy}";
             var restaurar = new[] { Parametro("MONITOR_FECHAMENTO_DIARIO", "1"), Parametro("CONTROLE_VALIDADE_BAIXA_AUTOMATICA", "1") };
-            Sql("replace into es1p (es1_cod, es1_desc) values (957001, 'IOGURTE 957')");
+            Sql("replace into es1p (es1_cod, es1_desc) values (957001, 'IOGURTE 957'), (957002, 'QUEIJO 957')");
             Sql("delete from es1v where es1_empresa = 957");
             Sql("insert into es1v (es1_cod, es1_empresa, es1v_quant, es1v_dtvalidade, es1v_status) values " +
-                "(957001, 957, 3, curdate() + interval 5 day, 0), (957001, 957, 10, curdate() + interval 20 day, 0)");
+                "(957001, 957, 3, curdate() + interval 5 day, 0), (957001, 957, 10, curdate() + interval 20 day, 0), (957002, 957, 3, curdate() + interval 9 day, 0)");
             // The movements count from the last daily closing (the ERP's): yesterday's.
             bool fechamentoNosso = Valor("select data from fechamento where data = curdate() - interval 1 day") == null;
             if (fechamentoNosso) Sql("insert into fechamento (data) values (curdate() - interval 1 day)");
             Sql($"drop table if exists {mov}");
             Sql($"create table {mov} (es1_cod int, es1_empresa int, data date, quant decimal(16,3), tipo char(1), hist varchar(60), modulo varchar(30))");
-            Sql($"insert into {mov} values (957001, 957, curdate(), 4, 'S', 'VENDA PDV', 'ECF'), (957001, 957, curdate(), 1, 'S', 'VENDA NF', 'FA7'), (957001, 957, curdate(), 9, 'S', 'Reserva pedido', 'PV')");
+            Sql($"insert into {mov} values (957001, 957, curdate(), 4, 'S', 'VENDA PDV', 'ECF'), (957001, 957, curdate(), 1, 'S', 'VENDA NF', 'FA7'), (957001, 957, curdate(), 9, 'S', 'Reserva pedido', 'PV'), (957002, 957, curdate(), 5, 'E', 'TRANSFERENCIA', 'Transf')");
             try
             {
                 var linha = Executar<global::MideZo.Modules.Processamentos.Fechamento.BaixaAutomaticaLotesValidade>();
@@ -300,13 +300,14 @@ namespace Linear.Tests.MideZoJobs
                 Assert.Equal(1, Convert.ToInt32(Valor("select es1v_status from es1v where es1_empresa = 957 and es1v_dtvalidade = curdate() + interval 5 day")));
                 Assert.Equal(0m, Convert.ToDecimal(Valor("select es1v_quant from es1v where es1_empresa = 957 and es1v_dtvalidade = curdate() + interval 5 day")));
                 Assert.Equal(8m, Convert.ToDecimal(Valor("select es1v_quant from es1v where es1_empresa = 957 and es1v_dtvalidade = curdate() + interval 20 day")));
+                Assert.Equal("8.000 0", Valor("select concat(es1v_quant, ' ', es1v_status) from es1v where es1_cod = 957002"));
                 Assert.Equal(2L, Convert.ToInt64(Valor("select count(*) from auditoria where empresa = 957 and historico like 'Alteração Automática do Produto: 957001 %'")));
             }
             finally
             {
                 foreach (var passo in Enumerable.Reverse(restaurar)) passo();
                 Sql("delete from es1v where es1_empresa = 957");
-                Sql("delete from es1p where es1_cod = 957001");
+                Sql("delete from es1p where es1_cod in (957001, 957002)");
                 Sql("delete from auditoria where empresa = 957");
                 if (fechamentoNosso) Sql("delete from fechamento where data = curdate() - interval 1 day");
                 Sql($"drop table if exists {mov}");
