@@ -255,5 +255,38 @@ namespace Linear.Tests.MideZoJobs
                 }
             }
         }
+            [Fact]
+        public void SincronizaLogCfe_ComoAutomaticoAchaANotaDoMesSemLinhaNoLogDaLoja()
+        {
+            // Job 70 runs the maintenance as an automatic run (iTipoProc 1): routine 6 finds this
+            // month's note of store 964 that has no row in the store's log and records it.
+            string arqs = $"wslinear{DateTime.Today:MMyy}_arqs", logCfe = $"log964cfe{DateTime.Today:yyMM}";
+            var restaurar = WSLinearHabilitado();
+            Sql("insert into wslinear_configuracoes (base_url, habilitado, proc_habilitados) values ('http://127.0.0.1:1/964', 1, '6')");
+            Sql("replace into empresa (emp_codigo, emp_razao, emp_fantasia, emp_uf) values (964, 'LOJA 964', 'LOJA 964', 'SP')");
+            Sql("replace into cadecf (filial, caixa, tipo, ecf_cessado) values (964, 1, 3, 0)");
+            new EvneNex.Entities.Vendas.wsLinear_arqs().CriarTabelaWsLinear(DateTime.Now);
+            TaltaBex.Model.clsGeralProcXml.CriarTabelasLog(1, 964, logCfe);
+            Sql($"delete from {arqs} where loja = 964");
+            Sql($"insert into {arqs} (loja, caixa, serie, num_nfce, data, tipo_arq, status_arq, wscstat, rv) values (964, 1, 1, 964100, curdate(), '1', '1', 301, 0)");
+            Sql("delete from wslinear_processamento where loja = 964");
+            try
+            {
+                var linha = Executar<global::MideZo.Modules.Processamentos.WSLinear.SincronizaLogCfe>();
+
+                Assert.False(linha.PossuiErro, linha.MensagemErro);
+                Assert.Equal(1L, Convert.ToInt64(Valor("select count(*) from wslinear_processamento where loja = 964 and num_nfce = 964100")));
+            }
+            finally
+            {
+                restaurar();
+                Sql("delete from wslinear_configuracoes where base_url = 'http://127.0.0.1:1/964'");
+                Sql($"delete from {arqs} where loja = 964");
+                Sql($"drop table if exists {logCfe}");
+                Sql("delete from wslinear_processamento where loja = 964");
+                Sql("delete from cadecf where filial = 964");
+                Sql("delete from empresa where emp_codigo = 964");
+            }
+        }
     }
 }

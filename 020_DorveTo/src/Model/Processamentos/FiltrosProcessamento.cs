@@ -22,8 +22,7 @@ namespace DorveTo.Model.Processamentos
                 string csqlFiltroLogFinSemData = "";
                 string Processamentos = "";
 
-                // Default mode when the request carries no mode, or carries no dadosTX.filtros at
-                // all.
+                // Default mode when the request carries no mode.
                 iTipoProc = EvneNex.Model.TipoExecProcessamento.tpeExecutante;
 
                 // Without data or dadosTX.filtros nothing is built, and every filter string below
@@ -77,6 +76,10 @@ namespace DorveTo.Model.Processamentos
                             ref csqlFiltroLogFin, //Filtro Where do Log Fin com Data
                             ref csqlFiltroLogFinSemData, //Filtro Where do Log Fin sem Data
                             ref Processamentos);//Filtro para definir quais tipos de processamentos deverão ser executados
+                    }
+                    else if (data["iTipoProc"] != null)
+                    {
+                        iTipoProc = (EvneNex.Model.TipoExecProcessamento)Convert.ToInt16(data["iTipoProc"]);
                     }
                 }
 
