@@ -268,7 +268,7 @@ namespace Linear.Tests.MideZoJobs
             new EvneNex.Entities.Vendas.wsLinear_arqs().CriarTabelaWsLinear(DateTime.Now);
             TaltaBex.Model.clsGeralProcXml.CriarTabelasLog(1, 964, logCfe);
             Sql($"delete from {arqs} where loja = 964");
-            Sql($"insert into {arqs} (loja, caixa, serie, num_nfce, data, tipo_arq, status_arq, wscstat, rv) values (964, 1, 1, 964100, curdate(), '1', '1', 301, 0)");
+            Sql($"insert into {arqs} (loja, caixa, serie, num_nfce, chaveNFe, data, tipo_arq, status_arq, wscstat, rv) values (964, 1, 1, 964100, 'CHAVE964', curdate(), '1', '1', 301, 0)");
             Sql("delete from wslinear_processamento where loja = 964");
             try
             {
@@ -286,6 +286,35 @@ namespace Linear.Tests.MideZoJobs
                 Sql("delete from wslinear_processamento where loja = 964");
                 Sql("delete from cadecf where filial = 964");
                 Sql("delete from empresa where emp_codigo = 964");
+            }
+        }
+            [Fact]
+        public void ProcessarRegistrosRetroativos_RefazAsPendentesDoMesDeCadaLoja()
+        {
+            // Job 85 goes through the last six months for every store: this month's note left
+            // pending (status 9) in each of stores 965 and 966 is processed again.
+            string arqs = $"wslinear{DateTime.Today:MMyy}_arqs";
+            var restaurar = WSLinearHabilitado();
+            Sql("replace into empresa (emp_codigo, emp_razao, emp_fantasia, emp_uf) values (965, 'LOJA 965', 'LOJA 965', 'SP'), (966, 'LOJA 966', 'LOJA 966', 'SP')");
+            Sql("replace into cadecf (filial, caixa, tipo, ecf_cessado) values (965, 1, 3, 0), (966, 1, 3, 0)");
+            new EvneNex.Entities.Vendas.wsLinear_arqs().CriarTabelaWsLinear(DateTime.Now);
+            Sql($"delete from {arqs} where loja in (965, 966)");
+            Sql($"insert into {arqs} (loja, caixa, serie, num_nfce, chaveNFe, data, tipo_arq, status_arq, wscstat, rv) values (965, 1, 1, 965100, 'CHAVE965', curdate(), '3', '9', 0, 0), (966, 1, 1, 966100, 'CHAVE966', curdate(), '3', '9', 0, 0)");
+            Sql("delete from wslinear_processamento where loja in (965, 966)");
+            try
+            {
+                var linha = Executar<global::MideZo.Modules.Processamentos.WSLinear.ProcessarRegistrosRetroativos>();
+
+                Assert.False(linha.PossuiErro, linha.MensagemErro);
+                Assert.Equal("965,966", Valor("select group_concat(distinct loja order by loja) from wslinear_processamento where loja in (965, 966)"));
+            }
+            finally
+            {
+                restaurar();
+                Sql($"delete from {arqs} where loja in (965, 966)");
+                Sql("delete from wslinear_processamento where loja in (965, 966)");
+                Sql("delete from cadecf where filial in (965, 966)");
+                Sql("delete from empresa where emp_codigo in (965, 966)");
             }
         }
     }

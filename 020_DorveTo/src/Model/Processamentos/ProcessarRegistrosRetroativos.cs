@@ -49,6 +49,7 @@ namespace DorveTo.Model.Processamentos
                 // Modifica o preenchimento dos filtros para que seja executado como se fossem os processamentos automaticos
                 dynamic Filtros = null;
                 FiltrosProcessamento.Retornar(Filtros, ref filtros, ref tpExecProcessamento);
+                tpExecProcessamento = TipoExecProcessamento.TodasECF;
                 procDados.filtros = filtros;
 
                 do
