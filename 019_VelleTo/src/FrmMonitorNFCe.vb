@@ -8,6 +8,8 @@ Public Class FrmMonitorNFCe
     Public iTipoMonitor As Integer
     Public iLoja As Integer
     Public strVersaoLayout As String = "4.00"
+    Public TipoAmbiente As String
+    Public TimeOutTransmissao As String
 
     Private iContTimer As Integer
     Private trd As System.Threading.Thread
@@ -56,7 +58,7 @@ Public Class FrmMonitorNFCe
     End Sub
     Private Sub EnviarConting()
         Try
-            Dim nfce As New clsNFCe
+            Dim nfce As New clsNFCe With {.TipoAmbiente = TipoAmbiente, .TimeOutTransmissao = TimeOutTransmissao}
 
             mdlGeral.CriarArquivoLog("Iniciar envio de arquivos: ItipoMonitor = " & iTipoMonitor, "", "", False, False, False)
             Select Case iTipoMonitor

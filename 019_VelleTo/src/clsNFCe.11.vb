@@ -34,6 +34,8 @@ Partial Public Class clsNFCe
             FrmM.ItipoMonitor = iTipoMonitor
             FrmM.iLoja = iLoja
             FrmM.strVersaoLayout = strVersaoLayout
+            FrmM.TipoAmbiente = _TipoAmbiente
+            FrmM.TimeOutTransmissao = _TimeOutTransmissao
             FrmM.Show()
             FrmM.WindowState = System.Windows.Forms.FormWindowState.Minimized
 
@@ -175,7 +177,7 @@ Partial Public Class clsNFCe
 
                     ' A signing failure is swallowed and xDoc keeps the unsigned content.
                     Try
-                        AssinarValidar(xDoc.InnerXml, RetAss, strAssinado, clsEmp, True)
+                        AssinarValidar(xDoc.InnerXml, RetAss, strAssinado, clsEmp, True, True)
                         xDoc.LoadXml(strAssinado)
                     Catch ex As Exception
 

@@ -101,14 +101,15 @@ Partial Public Class clsNFCe
             ' Saving and reloading lets the parser place them in the portal namespace. The file at
             ' this path is overwritten on every call.
             doc("NFe").SetAttribute("xmlns", "http://www.portalfiscal.inf.br/nfe")
-            doc.Save("c:\xmlcorrigido.xml")
+            doc.Save(AppPath & "\xmlcorrigido.xml")
             doc = Nothing
             doc = New XmlDocument
-            doc.Load("c:\xmlcorrigido.xml")
+            doc.Load(AppPath & "\xmlcorrigido.xml")
             Dim AutorizacaoAssincro As New NFeLib.Processos.NFeAutorizacao(doc, ProcEnvNFe.Assincrono, 1)
 
             AutorizacaoAssincro.CertDigital = vCert
             AutorizacaoAssincro.ConfigServico = ConfigNFeServ
+            AutorizacaoAssincro.ConfigServicoWs = ConfigNFeServ
             GeraLog("VelleTo", "wsAutAssincrono: " & vCert.ToString, "clsNFCe", "wsAutAssincrono", False, True, False, False)
             If AutorizacaoAssincro.EnviarSefaz2(bGerarQrCodeXML, ConfigNFeServ, "", False, "", "") Then
                 objRetorno1 = AutorizacaoAssincro.RetornoSefaz

@@ -213,8 +213,8 @@ Partial Public Class clsNFCe
         Dim oCertificado As New X509Certificate2
 
         'Busca o certificado deste CNPJ emitente registrado no Banco.
-        If rsEmp("cert_tipo").value = 1 Then
-            oCertificado = Funcoes.CertificadoDigital.BuscaCertificado(rsEmp("cert_serial").value)
+        If rsEmp.cert_tipo = 1 Then
+            oCertificado = Funcoes.CertificadoDigital.BuscaCertificado(rsEmp.cert_serial)
         Else
             oCertificado = Funcoes.CertificadoDigital.CertificadoBanco(rsEmp, mdlGeral.AppPath, False) 'Certificado Digital formato A1 em Byte num campo Blob no BD
         End If
@@ -231,8 +231,12 @@ Partial Public Class clsNFCe
         nfeDownload.EnviarSefaz()
         Dim rDownload As retDownloadNFe
         rDownload = nfeDownload.RetornoSefaz
+        strRetorno = rDownload
+        strErros = nfeDownload.GetErros
+        If rDownload Is Nothing Then Return False
+        strRetXml = nfeDownload.XmlRetornoSefaz.InnerXml
 
-        Return False
+        Return True
 
     End Function
 

@@ -42,9 +42,9 @@ Public Class clsSwedaNF
             ' Whitespace is kept so the saved file matches the given XML text.
             xmlDoc.LoadXml(strXml)
             ' The driver reads from a path, so every call writes and deletes this same file.
-            xmlDoc.Save("c:\xmlTmp.xml")
-            ret = SI300_iImprimirXML("c:\xmlTmp.xml", "", "", 0, strIdToken, strCSC, iViasEstab, True)
-            Kill("c:\xmltmp.xml")
+            xmlDoc.Save(AppPath & "\xmlTmp.xml")
+            ret = SI300_iImprimirXML(AppPath & "\xmlTmp.xml", "", "", 0, strIdToken, strCSC, iViasEstab, True)
+            Kill(AppPath & "\xmlTmp.xml")
             Return ret
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.OkOnly)

@@ -511,7 +511,7 @@ ByVal FileSystemNameSize As Integer) As Long
             Dim tr As Threading.Thread
 
             pingConexao = False
-            tr = New Threading.Thread(AddressOf THDIsConnected)
+            tr = New Threading.Thread(Sub(s) THDIsConnected(s))
             tr.IsBackground = True
             ' The address travels as the thread start argument; an empty one makes the thread read
             ' PDV_NFCE_IP_PING, then fall back to a fixed public address.

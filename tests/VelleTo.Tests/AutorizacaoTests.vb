@@ -41,9 +41,9 @@ Public Class AutorizacaoTests
         "</retEnviNFe></nfeResultMsg></soap:Body></soap:Envelope>"
 
     ' The company's A1 certificate beside the till (file.pfx, empty password), made with openssl.
-    Private Shared Sub CriarCertificado(pasta As String)
+    Private Shared Sub CriarCertificado(pasta As String, Optional extensao As String = "")
         Dim openssl = Process.Start(New ProcessStartInfo("sh",
-            "-c ""openssl req -x509 -newkey rsa:2048 -nodes -days 365 -subj '/CN=MERCADO EXEMPLO:12345678000190' -keyout k.pem -out c.pem 2>/dev/null" &
+            "-c ""openssl req -x509 -newkey rsa:2048 -nodes -days 365 -subj '/CN=MERCADO EXEMPLO:12345678000190' " & extensao & " -keyout k.pem -out c.pem 2>/dev/null" &
             " && openssl pkcs12 -export -keypbe PBE-SHA1-3DES -certpbe PBE-SHA1-3DES -macalg sha1 -passout pass: -inkey k.pem -in c.pem -out file.pfx""") With {
             .WorkingDirectory = pasta, .UseShellExecute = False})
         openssl.WaitForExit()
@@ -67,6 +67,98 @@ Public Class AutorizacaoTests
             Assert.Contains("<SignatureValue>", enviado)
             Assert.Contains("<nProt>141240000000057</nProt>", xml)
             Assert.Contains("<qrCode><![CDATA[http://127.0.0.1/qrcode?p=" & Chave & "|2|2|1|", xml)
+        End Using
+    End Sub
+
+    Private Shared Function Sefaz(servico As String, corpo As String) As String
+        Return "<soap:Envelope xmlns:soap=""http://www.w3.org/2003/05/soap-envelope""><soap:Body><nfeResultMsg xmlns=""http://www.portalfiscal.inf.br/nfe/wsdl/" & servico & """>" &
+               corpo.Insert(corpo.IndexOf(">"), " xmlns=""http://www.portalfiscal.inf.br/nfe""") & "</nfeResultMsg></soap:Body></soap:Envelope>"
+    End Function
+
+    Private Const ProtNFe As String = "<protNFe versao=""4.00""><infProt><tpAmb>2</tpAmb><chNFe>" & Chave & "</chNFe><dhRecbto>2024-01-15T10:30:05-03:00</dhRecbto>" &
+        "<nProt>141240000000057</nProt><cStat>100</cStat><xMotivo>Autorizado o uso da NF-e</xMotivo></infProt></protNFe>"
+
+    Private Shared Function ClasseNFCe(pasta As PastaPDV) As Object
+        CriarCertificado(pasta.Caminho)
+        Dim nfce As Object = CreateObject("VelleTo.clsNFCe")
+        nfce.DefinirParamWS(2, 5000)
+        Return nfce
+    End Function
+
+    <Fact>
+    Public Sub wsAutAssincrono_envia_o_lote_e_consulta_o_recibo()
+        Using pasta As New PastaPDV(),
+              lote As New ServidorLocal(Sefaz("NFeAutorizacao4", "<retEnviNFe versao=""4.00""><tpAmb>2</tpAmb><cStat>103</cStat><xMotivo>Lote recebido com sucesso</xMotivo><infRec><nRec>411000000000777</nRec></infRec></retEnviNFe>")),
+              recibo As New ServidorLocal(Sefaz("NFeRetAutorizacao4", "<retConsReciNFe versao=""4.00""><tpAmb>2</tpAmb><nRec>411000000000777</nRec><cStat>104</cStat><xMotivo>Lote processado</xMotivo>" & ProtNFe & "</retConsReciNFe>"))
+            StatusServicoTests.CriarBaseNFe(pasta.Caminho, lote.Endereco & "/ws/NFeAutorizacao4.asmx", "NFeAutorizacao")
+            Using cn As New Data.SQLite.SQLiteConnection("Data Source=" & Path.Combine(pasta.Caminho, "nfe.db3") & ";Version=3;")
+                cn.Open()
+                Call New Data.SQLite.SQLiteCommand("INSERT INTO SefazWSUrls VALUES (2, 'NFeRetAutorizacao', '4.00', '" & recibo.Endereco & "/ws/NFeRetAutorizacao4.asmx', 'PR', '2', '65', 'NFeRetAutorizacao4', '', '', '')", cn).ExecuteNonQuery()
+            End Using
+            Dim retorno As Object = Nothing, xml As String = XmlNFCe, erros As String = ""
+
+            Assert.True(ClasseNFCe(pasta).wsAutAssincrono(xml, retorno, "PR", "65", New Empresa, "", erros), erros)
+
+            Assert.Equal(2, Regex.Matches(lote.Pedidos.Single().Item3, "<det nItem=").Count)
+            Assert.Contains("<nRec>411000000000777</nRec>", recibo.Pedidos.Single().Item3)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub IniciaMonitor_envia_a_contingencia_da_pasta_do_pdv_com_o_ambiente_dado()
+        Using pasta As New PastaPDV(), servidor As New ServidorLocal(RespostaSefaz)
+            StatusServicoTests.CriarBaseNFe(pasta.Caminho, servidor.Endereco & "/ws/NFeAutorizacao4.asmx", "NFeAutorizacao")
+            VelleTo.mdlGeral.ExecutaSQL("CREATE TABLE dados_nfce (chavenfe TEXT, chavenfe_cont TEXT, protocolo TEXT, qtdrej INTEGER)")
+            Dim contingencia = Path.Combine(pasta.Caminho, "nfce", "contingencia")
+            Directory.CreateDirectory(contingencia)
+            File.WriteAllText(Path.Combine(contingencia, "NFCe0057.xml.001"), XmlNFCe.Replace("<tpEmis>1</tpEmis>", "<tpEmis>9</tpEmis>"))
+
+            Assert.True(ClasseNFCe(pasta).IniciaMonitor(pasta.Caminho, New Empresa, True, "1"))
+            ' The monitor's worker takes the note out of the folder once it is done with it.
+            For i = 1 To 80
+                If Directory.GetFiles(contingencia).Length = 0 Then Exit For
+                Threading.Thread.Sleep(250)
+            Next
+
+            Assert.Single(servidor.Pedidos)
+            Assert.False(Directory.Exists(Path.Combine(contingencia, "ERROS")))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Corrir_XML_539_refaz_a_chave_e_assina_com_o_qrcode()
+        Using pasta As New PastaPDV(), servidor As New ServidorLocal(Sefaz("NFeConsultaProtocolo4", "<retConsSitNFe versao=""4.00""><tpAmb>2</tpAmb><cStat>100</cStat><xMotivo>Autorizado o uso da NF-e</xMotivo><chNFe>" & Chave & "</chNFe>" & ProtNFe & "</retConsSitNFe>"))
+            StatusServicoTests.CriarBaseNFe(pasta.Caminho, servidor.Endereco & "/ws/NFeConsultaProtocolo4.asmx", "NfeConsultaProtocolo")
+            Dim status As Integer = 0
+
+            Dim xml As String = ClasseNFCe(pasta).Corrir_XML(XmlNFCe.Replace("<tpEmis>1</tpEmis>", "<tpEmis>9</tpEmis>"), 539, "1", New Empresa, status)
+
+            Assert.Equal(100, status)
+            Assert.Matches("<infNFeSupl><qrCode><!\[CDATA\[[^\]]*p=" & Chave & "\|2\|2\|1\|", xml)
+            Assert.Contains("<SignatureValue>", xml)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub wsDownloadXML_com_o_objeto_da_empresa_devolve_a_resposta_da_sefaz()
+        Using pasta As New PastaPDV(), servidor As New ServidorLocal(Sefaz("NfeDownloadNF", "<retDownloadNFe versao=""1.00""><tpAmb>2</tpAmb><cStat>139</cStat><xMotivo>Pedido de Download processado</xMotivo></retDownloadNFe>"))
+            StatusServicoTests.CriarBaseNFe(pasta.Caminho, servidor.Endereco & "/ws/NfeDownloadNF.asmx", "NfeDownloadNF")
+            Dim retorno As Object = Nothing, xml As String = "", erros As String = ""
+
+            Assert.True(ClasseNFCe(pasta).wsDownloadXML(Chave, "12345678000190", retorno, "PR", "65", New Empresa, xml, erros), erros)
+
+            Assert.Equal("139", retorno.cStat)
+            Assert.Contains("<xMotivo>Pedido de Download processado</xMotivo>", xml)
+            Assert.Contains("<chNFe>" & Chave & "</chNFe>", servidor.Pedidos.Single().Item3)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub CertDigCNPJ_le_o_cnpj_do_nome_icp_brasil_do_certificado()
+        Using pasta As New PastaPDV()
+            CriarCertificado(pasta.Caminho, "-addext 'subjectAltName=otherName:2.16.76.1.3.3;OCTETSTRING:12345678000190'")
+
+            Assert.Equal("12345678000190", CreateObject("VelleTo.clsNFCe").CertDigCNPJ(New Empresa))
         End Using
     End Sub
 

@@ -23,6 +23,21 @@ Public Class ImpressorasTests
     End Sub
 
     <Fact>
+    Public Sub Sweda_imprime_o_xml_da_nfce()
+        Using pasta As New PastaPDV()
+            Dim produto = "ARROZ " & Guid.NewGuid().ToString("N")
+            Dim xml = "<NFe><infNFe Id=""NFe41240112345678000190650010000000571000000579"" versao=""4.00""><ide><nNF>57</nNF></ide>" &
+                      "<det nItem=""1""><prod><xProd>" & produto & "</xProd></prod></det><det nItem=""2""><prod><xProd>FEIJAO</xProd></prod></det></infNFe></NFe>"
+            ' A failure shows a message box, which would wait for a click: the call gets 20 s.
+            Dim impressao = Threading.Tasks.Task.Run(Function() CreateObject("VelleTo.clsSwedaNF").ImprimirXMLVenda(xml))
+
+            Assert.True(impressao.Wait(20000))
+            Assert.Equal(1, CInt(impressao.Result))
+            Assert.Contains("xProd: " & produto & vbLf & "xProd: FEIJAO" & vbLf, Impresso("Sweda"))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub Epson_imprime_o_extrato_do_cfe_sat()
         Using pasta As New PastaPDV()
             Dim produto = "ARROZ " & Guid.NewGuid().ToString("N")

@@ -32,6 +32,13 @@ Public Class PluginTests
     End Sub
 
     <Fact>
+    Public Sub Validar_ConexaoNET_responde_pelo_ping_do_endereco()
+        Using pasta As New PastaPDV()
+            Assert.True(CreateObject("VelleTo.clsPlugin").Validar_ConexaoNET("127.0.0.1"))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub clsZip_compacta_e_descompacta_com_o_7z()
         Using pasta As New PastaPDV()
             Dim origem = Path.Combine(pasta.Caminho, "nfce.xml")

@@ -348,22 +348,22 @@ Namespace NFeLib.Funcoes
                 Dim ext As X509ExtensionEnumerator = x509cert.Extensions.GetEnumerator()
 
                 While ext.MoveNext()
-                    Dim data As String = ext.Current.Format(True)
+                    ' The extension's raw bytes as space-separated hex pairs, on one line.
+                    Dim data As String = BitConverter.ToString(ext.Current.RawData).Replace("-", " ")
 
-                    ' The text is split on both LF and CR with empty entries removed, so CRLF line
-                    ' endings give one entry per line.
                     Dim linhas As String() = data.Split(New Char() {vbLf, vbCr}, StringSplitOptions.RemoveEmptyEntries)
 
                     For i = 0 To linhas.Length - 1
-                        If linhas(i).Trim().StartsWith("2.16.76.1.3.3") Then
-                            ' Everything after "=" is read as space-separated hex pairs. The first
-                            ' two pairs are skipped and the next 14 become the bytes, so fewer
-                            ' than 16 pairs throws and the method returns "".
-                            Dim bytes As String() = linhas(i).Substring(linhas(i).IndexOf("="c) + 1).Split(" "c)
+                        ' The otherName 2.16.76.1.3.3 starts with its OID (06 05 60 4C 01 03 03).
+                        If linhas(i).Contains("06 05 60 4C 01 03 03 ") Then
+                            ' After the OID come the [0] tag and length and the value's own tag
+                            ' and length; those four pairs are skipped and the next 14 become the
+                            ' bytes, so fewer pairs throws and the method returns "".
+                            Dim bytes As String() = linhas(i).Substring(linhas(i).IndexOf("06 05 60 4C 01 03 03 ") + 21).Split(" "c)
                             Dim cnpjbase As Byte() = New Byte(13) {}
 
                             For j As Integer = 0 To cnpjbase.Length - 1
-                                cnpjbase(j) = Convert.ToByte(bytes(j + 2), 16)
+                                cnpjbase(j) = Convert.ToByte(bytes(j + 4), 16)
                             Next
 
                             cnpj = System.Text.Encoding.UTF8.GetString(cnpjbase)
