@@ -335,6 +335,7 @@ namespace DorveTo.Model
 
                     case "XML_CONSULTACHAVE":
                         retAutorizacao = ConsultaChaveNFCe(nfeSefaz, empresaLojistaOrigem, dadosTX.ChaveNFCe, pVersao, filtros, dadosTX, ref strRetEv, ref erros, ref retXML);
+                        bRet = !string.IsNullOrEmpty(retXML);
                         break;
                     case "XML_TRANSMITIR_CONTINGENCIA":
 

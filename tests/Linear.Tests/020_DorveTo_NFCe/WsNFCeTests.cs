@@ -195,6 +195,7 @@ namespace Linear.Tests.DorveToNFCe
                     var r = Enviar(porta, new { Loja = Loja.ToString(), Caixa = "001", TipoArquivo = "XML_CONSULTACHAVE", ChaveNFCe = chave });
 
                     Assert.True(((string)r["xmlRetorno"]).Contains("<cStat>100</cStat>"), r.ToString());
+                    Assert.Equal("1", (string)r["tipoRetorno"]);
                     Assert.Contains("<chNFe>" + chave + "</chNFe>", sefaz.Recebidos[0]);
                     Assert.Equal(1, Conta("select count(*) from " + tabela + " where chavenfe = @c and wscstat = 100 and status_arq = 1 and wsNProt_trans = '113250000012345'", ("@c", chave)));
                     Assert.Equal(1, Conta("select count(*) from " + logCfe + " where chv_cfe = @c and cod_sit = '00'", ("@c", chave)));
