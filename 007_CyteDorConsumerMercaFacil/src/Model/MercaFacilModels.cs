@@ -94,11 +94,11 @@ namespace CyteDor.Model.MercaFacil
 
     public class ItemDesconto
     {
-        [JsonProperty("id")]
+        [JsonProperty("sku")]
         public string Codigo { get; set; }
-        [JsonProperty("barCode")]
+        [JsonProperty("ean")]
         public string CodigoBarras { get; set; }
-        [JsonProperty("discount")]
+        [JsonProperty("discount_value")]
         public decimal Desconto { get; set; }
     }
 
