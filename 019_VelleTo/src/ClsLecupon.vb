@@ -188,6 +188,7 @@ Public Class ClsLecupon
     End Function
     Public Function Lecupon_AddProduct(ByRef Transaction As LecuponTransaction, Product As LstProducts) As Boolean
         Transaction.products.Add(Product)
+        Return True
     End Function
 #End Region
 

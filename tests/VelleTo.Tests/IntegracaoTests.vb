@@ -26,6 +26,15 @@ Public Class IntegracaoTests
     End Sub
 
     <Fact>
+    Public Sub Lecupon_AddProduct_inclui_o_produto_e_responde_True()
+        Dim lecupon As Object = CreateObject("VelleTo.ClsLecupon")
+        Dim transacao As New RetornosWS.LecuponTransaction
+
+        Assert.True(lecupon.Lecupon_AddProduct(transacao, New RetornosWS.LstProducts With {.id = "1001"}))
+        Assert.Equal("1001", transacao.products.Single().id)
+    End Sub
+
+    <Fact>
     Public Sub Gravar_Log_sem_host_nao_envia()
         Using pasta As New PastaPDV()
             pasta.EscreverIni("[cydero]" & vbCrLf & "hostaddress=" & vbCrLf)
