@@ -75,6 +75,8 @@ Public Class clsWsPDV
             Else
                 Return True
             End If
+            retDb3.Close()
+            conDb3.Close()
 
             'converte o objeto pra um array de bytes
             Dim json As String = JsonConvert.SerializeObject(objListRet)
