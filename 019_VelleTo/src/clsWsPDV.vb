@@ -809,6 +809,7 @@ Public Class clsWsPDV
             wsurl_ = LeINI("WSPDV", "URLWSPDV", "", "")
 
             Dim wsServidor As New wsPDV.wsPDV
+            wsServidor.Url = wsurl_
 
             Return wsServidor.UploadArquivo(strNomeArq, arquivo)
         Catch ex As Exception
