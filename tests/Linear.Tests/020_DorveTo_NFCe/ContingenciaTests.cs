@@ -63,5 +63,33 @@ namespace Linear.Tests.DorveToNFCe
         
             });
         }
+
+        [Fact]
+        public void TransmitirContingencia_NotaAutorizadaSemCancelamentoNaFila_NaoDeixaCopiaEmPendentes()
+        {
+            NaCulturaDaLoja(() =>
+            {
+                string chave = Chave(new Random().Next(100000, 999999), Cnpj968);
+                string pasta = EvneNex.Util.GetPathPastaCONT() + "\\LJ968";
+                Directory.CreateDirectory(pasta);
+                string arquivo = pasta + "\\NFe" + chave + "-ContOff.xml.001";
+                File.WriteAllText(arquivo, NFCe(chave));
+
+                using (var sefaz = new SefazLocal(p =>
+                    "<retEnviNFe versao=\"4.00\" xmlns=\"http://www.portalfiscal.inf.br/nfe\"><tpAmb>2</tpAmb><verAplic>AM4.00</verAplic><cStat>104</cStat><xMotivo>Lote processado</xMotivo>" +
+                    "<cUF>13</cUF><dhRecbto>2025-07-10T10:00:00-04:00</dhRecbto><protNFe versao=\"4.00\"><infProt><tpAmb>2</tpAmb><verAplic>AM4.00</verAplic><chNFe>" + chave + "</chNFe>" +
+                    "<dhRecbto>2025-07-10T10:00:00-04:00</dhRecbto><nProt>113250000069968</nProt><digVal>AAAA</digVal><cStat>100</cStat><xMotivo>Autorizado o uso da NF-e</xMotivo></infProt></protNFe></retEnviNFe>"))
+                {
+                    SemearLoja(sefaz.Url, Loja968, Cnpj968);
+
+                    // The thread XML_TRANSMITIR_CONTINGENCIA starts, run here to its end.
+                    DorveTo.Model.MonitorNFCe.TrEnviarContingencia(new System.Collections.Generic.Dictionary<string, object> { { "Filiais", "968" } });
+
+                    Assert.Contains(sefaz.Recebidos, x => x.Contains(chave));
+                    Assert.False(File.Exists(arquivo), "o arquivo continua na pasta de contingência");
+                    Assert.Empty(Directory.GetFiles(EvneNex.Model.clsGeralBM.RetornaDiretorioBase() + "NFCe", "xNFe" + chave + "*", SearchOption.AllDirectories));
+                }
+            });
+        }
     }
 }

@@ -769,7 +769,7 @@ namespace EvneNex.Entities.Vendas
                 // The table and dataCanc both come from data, parsed by Convert.ToDateTime with
                 // the current culture. Example: a sale in June 2020 uses "wsLinear0620_CancPend"
                 // and dataCanc '2020-06-..'. Errors are logged and rethrown.
-                if (Convert.ToInt32(DBHelper.LerNome("wsLinear" + Convert.ToDateTime(data).ToString("MMyy") + "_CancPend", "loja = " + loja + " and caixa = " + caixa + " and dataCanc = '" + Convert.ToDateTime(data).ToString("yyyy-MM-dd") + "' and chaveNFe = '" + EscaparSql(chaveNfe) + "'", "id")) > 0)
+                if (Convert.ToInt32(DBHelper.LerNome("wsLinear" + Convert.ToDateTime(data).ToString("MMyy") + "_CancPend", "loja = " + loja + " and caixa = " + caixa + " and dataCanc = '" + Convert.ToDateTime(data).ToString("yyyy-MM-dd") + "' and chaveNFe = '" + EscaparSql(chaveNfe) + "'", "id", "N")) > 0)
                 {
                     return true;
                 }
