@@ -75,6 +75,8 @@ Public Class clsWsPDV
             Else
                 Return True
             End If
+            retDb3.Close()
+            conDb3.Close()
 
             'converte o objeto pra um array de bytes
             Dim json As String = JsonConvert.SerializeObject(objListRet)
@@ -807,6 +809,7 @@ Public Class clsWsPDV
             wsurl_ = LeINI("WSPDV", "URLWSPDV", "", "")
 
             Dim wsServidor As New wsPDV.wsPDV
+            wsServidor.Url = wsurl_
 
             Return wsServidor.UploadArquivo(strNomeArq, arquivo)
         Catch ex As Exception
