@@ -1,4 +1,4 @@
-// Host of the WSPDV stand-in (see Servico.cs): Mono's ASP.NET runtime serves wsPDV.asmx from this
+// Host of the WSPDV stand-in (see wsPDV.asmx): Mono's ASP.NET runtime serves wsPDV.asmx from this
 // folder behind an HttpListener (Debian's xsp4 does not start under Mono 6: it needs TLS classes
 // that Mono.Security no longer has). Usage: WsPDV.exe http://127.0.0.1:PORT/ [folder]; the
 // received data go to folder (default: wspdv/ in the temp folder). Runs until the end of its input.
