@@ -11,15 +11,16 @@ namespace MideZo.Services.Mercafacil.v2_2
     internal class ExportacaoVendaLoteService : IExportacaoVendaLoteService
     {
         /// <summary>
-        /// The mapper and cupom repository come from the service container. True is returned as
-        /// soon as Exportar returns, and failures arrive only as exceptions.
+        /// The mapper and cupom repository come from the service container. It blocks until the
+        /// export finishes, and failures arrive only as exceptions.
         /// </summary>
         public bool Exportar(Integracao integracao, MelroNiaMonitorRealTimeLogger realTimeLogger)
         {
             CuponsExporterFactory.CriarCuponsExporter(integracao.GetVersao(), integracao.Filial,
                     ServiceContainer.GetInstance<AutoMapper.IMapper>(),
                     ServiceContainer.GetInstance<ICupomRepository>())
-                    .Exportar(realTimeLogger);
+                    .Exportar(realTimeLogger)
+                    .GetAwaiter().GetResult();
             return true;
         }
     }

@@ -22,7 +22,7 @@ namespace MideZo.Services.Mercafacil.v2_2
                 new CupomRepository(new ItemCupomRepository(), new PagamentoRepository()),
                 new ControleRepository(),
                 new FilaRepository<BaseCupom>());
-            cupomExporter.Exportar(realTimeLogger);
+            cupomExporter.Exportar(realTimeLogger).GetAwaiter().GetResult();
             return true;
         }
     }
