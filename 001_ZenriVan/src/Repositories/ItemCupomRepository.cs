@@ -92,7 +92,7 @@ namespace ZenriVan.Repositories
             "sf.tab_desc AS familia, sd.tab_desc AS departmento, ss.tab_desc AS 'secao' " +
             $"FROM {tabelaLogVenda} v INNER JOIN es1p p ON v.codprod = p.es1_cod INNER JOIN es1 e ON v.codprod = e.es1_cod and cast(v.loja as unsigned) = e.es1_empresa " +
             $"left join st_familia sf on p.es1_familia = sf.tab_cod left join st_departamento sd on p.es1_departamento = sd.tab_cod left join st_secao ss on p.es1_secao = ss.tab_cod " +
-            $"where v.cupom = '{MySqlHelper.EscapeString(cupom ?? string.Empty)}' and v.caixa = {caixa} and v.data = '{data:yyyy-MM-dd}' " +
+            $"where CAST(v.cupom AS UNSIGNED) = '{MySqlHelper.EscapeString(cupom ?? string.Empty)}' and v.caixa = {caixa} and v.data = '{data:yyyy-MM-dd}' " +
             "and (CASE WHEN tipo = 2 AND reproccanc = 1 THEN 0 when tipo = 1 then 0 ELSE 1 end) = 0";
             return query;
         }
@@ -103,7 +103,7 @@ namespace ZenriVan.Repositories
             string query =
             "SELECT count(cupom) from " +
             $"{tabelaLogVenda} v " +
-            $"where v.cupom = '{MySqlHelper.EscapeString(cupom ?? string.Empty)}' and v.caixa = {caixa} and v.data = '{data:yyyy-MM-dd}' " +
+            $"where CAST(v.cupom AS UNSIGNED) = '{MySqlHelper.EscapeString(cupom ?? string.Empty)}' and v.caixa = {caixa} and v.data = '{data:yyyy-MM-dd}' " +
             "and (CASE WHEN tipo = 2 AND reproccanc = 1 THEN 0 when tipo = 1 then 0 ELSE 1 end) = 0";
             return query;
         }
