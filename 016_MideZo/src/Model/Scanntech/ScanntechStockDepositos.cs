@@ -161,7 +161,7 @@ namespace MideZo.Model.Scanntech
                 var url = ApiURL.ScanntechStockUrlDeposito(config, "0");
                 var dados = JsonConvert.SerializeObject(this);
 
-                HttpRequest.Request(url, dados, HttpRequest.ScanntechHeaders(config), "POST");
+                HttpRequest.Request(url, dados, HttpRequest.ScanntechHeaders(config), "POST").Close();
 
                 // EmpresaCodigo and CodigoDeposito go in unquoted, so they must hold numeric text.
                 var sqlInsert = $@"insert into scanntech_depositos values 
@@ -186,7 +186,7 @@ namespace MideZo.Model.Scanntech
                 var url = ApiURL.ScanntechStockUrlDeposito(config, CodigoDeposito);
                 var dados = JsonConvert.SerializeObject(this);
 
-                HttpRequest.Request(url, dados, HttpRequest.ScanntechHeaders(config), "PUT");
+                HttpRequest.Request(url, dados, HttpRequest.ScanntechHeaders(config), "PUT").Close();
 
                 var sqlInsert = $@"replace into scanntech_depositos values 
                 ({this.EmpresaCodigo}, {this.CodigoDeposito}, '{EscaparTexto(this.DescricaoDeposito)}')";
@@ -208,7 +208,7 @@ namespace MideZo.Model.Scanntech
             {
                 var url = ApiURL.ScanntechStockUrlDeposito(config, CodigoDeposito);
                 var dados = "";
-                HttpRequest.Request(url, dados, HttpRequest.ScanntechHeaders(config), "DELETE");
+                HttpRequest.Request(url, dados, HttpRequest.ScanntechHeaders(config), "DELETE").Close();
 
                 var sqlDelete = $@"delete from scanntech_depositos 
                 where es1_empresa = {EmpresaCodigo} and es1_alx = {this.CodigoDeposito}";

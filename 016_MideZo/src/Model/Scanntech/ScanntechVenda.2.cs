@@ -252,7 +252,7 @@ namespace MideZo.Model.Scanntech
             try
             {
                 var postUrl = ApiURL.ScanntechUrlVenda(config.CodigoEmpresa, (int)CodigoLocalScanntech, Convert.ToInt32(Caixa), config);
-                Transmitir(config, postUrl, this, jsonVenda, ScanntechLogVendaId);
+                Transmitir(config, postUrl, this, jsonVenda, ScanntechLogVendaId).Close();
                 strSQL += $"venda_transmitida = 1 ";
 
             }

@@ -212,6 +212,7 @@ namespace MideZo.Model.Scanntech
                 {
                     throw e;
                 }
+                res?.Close();
 
 
                 if (!String.IsNullOrEmpty(msgErro))
