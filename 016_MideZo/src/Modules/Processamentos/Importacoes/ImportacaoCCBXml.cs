@@ -470,7 +470,7 @@ namespace MideZo.Modules.Processamentos.Importacoes
 
                 // cPagto is matched against fn4_cond. When no code results, the global default
                 // condition is used.
-                int condicaoPagamento = Convert.ToInt32(_helperController.LerNome("fn4", $@"fn4_cond = '{_cabecalhoXml.CondicaoPagamento?.Replace("'", "''")}'", "fn4_cod"));
+                int condicaoPagamento = Convert.ToInt32(_helperController.LerNome("fn4", $@"fn4_cond = '{_cabecalhoXml.CondicaoPagamento?.Replace("'", "''")}'", "fn4_cod", "N"));
 
                 if(condicaoPagamento == 0)
                     condicaoPagamento = Convert.ToInt32(RecuperaParametros().Where(p => p.Pr_Chave == "PC_CONDICAO_PAGAMENTO_IMPORTACAO_CCB").FirstOrDefault().Pr_Valor);
