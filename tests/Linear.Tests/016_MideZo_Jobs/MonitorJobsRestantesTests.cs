@@ -926,7 +926,7 @@ namespace Linear.Tests.MideZoJobs
                 Integracao("IDEVER", 16, 941, api.BaseUrl, "1");
                 foreach (var t in new[] { venda, cfe, fin }) Sql($"drop table if exists {t}");
                 Sql($"create table {venda} (cupom varchar(6), loja varchar(3), caixa varchar(3), data date, hora time, quant decimal(10,3), tipo int, reproccanc int default 0, total decimal(10,2), desconto decimal(10,2) default 0, acrescimo decimal(10,2) default 0, operador int, prunit decimal(10,2), codprod bigint, codbusca varchar(20))");
-                Sql($"insert into {venda} (cupom, loja, caixa, data, hora, quant, tipo, total, operador, prunit, codprod, codbusca) values ('55', '941', '3', curdate(), '00:00:01', 2, 1, 19.80, 7, 9.90, 941001, '7891000941001')");
+                Sql($"insert into {venda} (cupom, loja, caixa, data, hora, quant, tipo, total, operador, prunit, codprod, codbusca) values ('000055', '941', '3', curdate(), '00:00:01', 2, 1, 19.80, 7, 9.90, 941001, '7891000941001')");
                 Sql($"create table {cfe} (rv varchar(10), caixa varchar(3), num_cfe int, serie varchar(10), cod_mod varchar(3), chv_cfe varchar(60), nr_sat varchar(20), dt_doc date)");
                 Sql($"create table {fin} (caixa varchar(3), cupom varchar(6), valorliq decimal(10,2), codigo varchar(3), t_tef varchar(10), data date)");
                 Sql($"insert into {fin} values ('3', '55', 19.80, '1', '', curdate())");
