@@ -129,9 +129,15 @@ Public Class AutorizacaoTests
     Public Sub Corrir_XML_539_refaz_a_chave_e_assina_com_o_qrcode()
         Using pasta As New PastaPDV(), servidor As New ServidorLocal(Sefaz("NFeConsultaProtocolo4", "<retConsSitNFe versao=""4.00""><tpAmb>2</tpAmb><cStat>100</cStat><xMotivo>Autorizado o uso da NF-e</xMotivo><chNFe>" & Chave & "</chNFe>" & ProtNFe & "</retConsSitNFe>"))
             StatusServicoTests.CriarBaseNFe(pasta.Caminho, servidor.Endereco & "/ws/NFeConsultaProtocolo4.asmx", "NfeConsultaProtocolo")
-            Dim status As Integer = 0
-
-            Dim xml As String = ClasseNFCe(pasta).Corrir_XML(XmlNFCe.Replace("<tpEmis>1</tpEmis>", "<tpEmis>9</tpEmis>"), 539, "1", New Empresa, status)
+            Dim status As Integer = 0, xml As String
+            ' The till runs in pt-BR: the note's date is read back as dd/MM/yyyy.
+            Dim cultura = Threading.Thread.CurrentThread.CurrentCulture
+            Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("pt-BR")
+            Try
+                xml = ClasseNFCe(pasta).Corrir_XML(XmlNFCe.Replace("<tpEmis>1</tpEmis>", "<tpEmis>9</tpEmis>"), 539, "1", New Empresa, status)
+            Finally
+                Threading.Thread.CurrentThread.CurrentCulture = cultura
+            End Try
 
             Assert.Equal(100, status)
             Assert.Matches("<infNFeSupl><qrCode><!\[CDATA\[[^\]]*p=" & Chave & "\|2\|2\|1\|", xml)
