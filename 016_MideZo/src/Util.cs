@@ -332,12 +332,12 @@ namespace MideZo
                                 arVersao[2] = "0";
                             }
                             else
-                                arVersao = versao.Split(new char[] { '.' });
+                                arVersao = (versao + ".0.0").Split(new char[] { '.' });
 
 
                             // The third dotted part becomes Revision and Build is always 0.
-                            // Example: "3.12.45" gives 3.12.0.45. Fewer than three parts throws
-                            // IndexOutOfRangeException; no row returns null.
+                            // Example: "3.12.45" gives 3.12.0.45; missing parts count as 0, so
+                            // "0" gives 0.0.0.0. No row returns null.
                             Version v = new Version(int.Parse(arVersao[0]), int.Parse(arVersao[1]),  0, int.Parse(arVersao[2]));
                             return v;
                         }

@@ -609,7 +609,7 @@ namespace LinearMonitorCommons.Model {
                     return ValorFormatado(campo);
                 case TipoDadoCampo.Inteiro:
                 case TipoDadoCampo.Decimal:
-                    valor = ValorFormatado(campo);
+                    valor = campo.Valor is bool ? Convert.ToInt32(campo.Valor).ToString() : ValorFormatado(campo);
                     break;
                 case TipoDadoCampo.Data:
                 case TipoDadoCampo.DataHora:

@@ -301,7 +301,7 @@ namespace MideZo.Model.Interno
 
                 // A random folder per download keeps files that share a name from overwriting each
                 // other.
-                var planoPath = Path.GetTempPath() + "\\LinearMonitor\\" + Path.GetRandomFileName() + "\\";
+                var planoPath = Path.Combine(Path.GetTempPath(), "LinearMonitor", Path.GetRandomFileName()) + Path.DirectorySeparatorChar;
 
                 Directory.CreateDirectory(planoPath);
 

@@ -39,7 +39,7 @@ namespace MideZo.Model.Interno
             campos.Add(new LinearMonitorCommons.Model.Campo() { Nome = "descricao", Valor = Descricao, TipoDado = "String" });
 
             // Upsert keyed by err_tipo.
-            base.Salvar(this, string.Format("err_tipo={0}", Id), -1);
+            base.SalvarComReplace(this);
         }
 
         public static void ImportarIoty(TipoErro tipoErro)

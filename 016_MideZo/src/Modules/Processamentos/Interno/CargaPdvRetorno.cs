@@ -126,7 +126,7 @@ namespace MideZo.Modules.Processamentos.Interno
                 {
                     try
                     {
-                        var nomeArquivo = filePath.Substring(filePath.LastIndexOf("\\") + 1);
+                        var nomeArquivo = filePath.Substring(filePath.LastIndexOfAny(new[] { '\\', '/' }) + 1);
                         // A name without a dot makes IndexOf return -1 and Substring throw. That
                         // file goes to the error folder, and the remaining files and stores are
                         // left for the next run.

@@ -86,6 +86,8 @@ namespace MideZo.Modules.Processamentos.Scudra
                                 var estoque = EstoqueDiario.TodosPorEmpresa(empresa, ref codigo, LIMITE, data); // item by ref
                                 if (estoque.Items.Count > 0)
                                     listaEstoque.Add(estoque);
+                                else
+                                    break;
                             }
                         }
                         // This waits in 5-second steps, with no time limit, until no products
