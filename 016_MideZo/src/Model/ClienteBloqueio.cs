@@ -18,6 +18,7 @@ namespace MideZo.Model
         {
             NomeTabela = "cg1_bloqueio";
             NomeCampoId = "numero";
+            IdAutoIncrement = true;
             // New blocks default to Tipo 1.
             Tipo = 1;
         }

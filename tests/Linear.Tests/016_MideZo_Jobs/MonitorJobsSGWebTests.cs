@@ -35,24 +35,28 @@ namespace Linear.Tests.MideZoJobs
         public void BloqueioClienteFaltaCompra_BloqueiaSoOClienteSemCompraHaMaisDosDias()
         {
             // Job 10: customers registered before the cut whose last purchase is older than
-            // CLI_AUTO_BLOQUEIO_ULTCOMPRA days get a block record and are made inactive.
+            // CLI_AUTO_BLOQUEIO_ULTCOMPRA days, or that never bought, get a block record, are made
+            // inactive and get one audit entry each.
             var restaurar = Parametro("CLI_AUTO_BLOQUEIO_ULTCOMPRA", "30");
-            Sql("delete from cg1 where cg1_cod in (936001, 936002)");
-            Sql("insert into cg1 (cg1_cod, cg1_nome, cg1_ativo, cg1_dtcad, cg1_ultcompra) values (936001, 'SEM COMPRA 936', 0, curdate() - interval 1 year, curdate() - interval 90 day), (936002, 'COMPROU 936', 0, curdate() - interval 1 year, curdate() - interval 5 day)");
-            Sql("delete from cg1_bloqueio where cg1_cod in (936001, 936002)");
+            Sql("delete from cg1 where cg1_cod in (936001, 936002, 936003)");
+            Sql("insert into cg1 (cg1_cod, cg1_nome, cg1_ativo, cg1_dtcad, cg1_ultcompra) values (936001, 'SEM COMPRA 936', 0, curdate() - interval 1 year, curdate() - interval 90 day), (936002, 'COMPROU 936', 0, curdate() - interval 1 year, curdate() - interval 5 day), (936003, 'NUNCA COMPROU 936', 0, curdate() - interval 1 year, null)");
+            Sql("delete from cg1_bloqueio where cg1_cod in (936001, 936002, 936003)");
+            Sql("delete from auditoria where historico like 'Cliente 93600%'");
             try
             {
                 var linha = Executar<global::MideZo.Modules.Processamentos.BloqueioClienteFaltaCompra>();
                 Assert.False(linha.PossuiErro, linha.MensagemErro);
                 Assert.Equal(1, Convert.ToInt32(Valor("select cg1_ativo from cg1 where cg1_cod = 936001")));
                 Assert.Equal(0, Convert.ToInt32(Valor("select cg1_ativo from cg1 where cg1_cod = 936002")));
+                Assert.Equal(1, Convert.ToInt32(Valor("select cg1_ativo from cg1 where cg1_cod = 936003")));
                 Assert.NotNull(Valor("select motivo from cg1_bloqueio where cg1_cod = 936001"));
+                Assert.Equal("Cliente 936001.,Cliente 936003.", Valor("select group_concat(left(historico, 15) order by historico) from auditoria where historico like 'Cliente 93600%'"));
             }
             finally
             {
                 restaurar();
-                Sql("delete from cg1 where cg1_cod in (936001, 936002)");
-                Sql("delete from cg1_bloqueio where cg1_cod in (936001, 936002)");
+                Sql("delete from cg1 where cg1_cod in (936001, 936002, 936003)");
+                Sql("delete from cg1_bloqueio where cg1_cod in (936001, 936002, 936003)");
                 Sql("delete from auditoria where historico like 'Cliente 93600%'");
             }
         }
