@@ -580,6 +580,7 @@ namespace CydeRo
             // devolucaoSelecionado
             this.devolucaoSelecionado.HeaderText = "";
             this.devolucaoSelecionado.Name = "devolucaoSelecionado";
+            this.devolucaoSelecionado.ReadOnly = true;
             this.devolucaoSelecionado.Resizable = System.Windows.Forms.DataGridViewTriState.False;
             this.devolucaoSelecionado.Width = 45;
             // devolucaoFilial
@@ -688,6 +689,7 @@ namespace CydeRo
             this.lblDevolucaoCaixa.TabIndex = 16;
             this.lblDevolucaoCaixa.Text = "Caixa:";
             // dtDevolucaoData
+            this.dtDevolucaoData.CustomFormat = "dd/MM/yyyy";
             this.dtDevolucaoData.Format = System.Windows.Forms.DateTimePickerFormat.Custom;
             this.dtDevolucaoData.Location = new System.Drawing.Point(9, 42);
             this.dtDevolucaoData.Name = "dtDevolucaoData";

@@ -547,9 +547,7 @@ namespace CydeRo
         private System.Windows.Forms.CheckBox chkDevolucaoTodos;
         public System.Windows.Forms.ComboBox cboDevolucaoCaixa;
         /// <summary>
-        /// A check box cell's new value is not committed until the cell leaves edit mode. Code that
-        /// must react to the click itself should call CommitEdit from CurrentCellDirtyStateChanged
-        /// before reading the value.
+        /// Read-only: a click toggles it once, in dgDevolucaoRegistros_MouseClick.
         /// </summary>
         private System.Windows.Forms.DataGridViewCheckBoxColumn devolucaoSelecionado;
         private System.Windows.Forms.DataGridViewTextBoxColumn devolucaoFilial;
@@ -562,8 +560,7 @@ namespace CydeRo
         public System.Windows.Forms.Button btnDevolucaoNovo;
         private System.Windows.Forms.Label lblProcCaixas;
         /// <summary>
-        /// Same commit rule as devolucaoSelecionado: the value only updates after the cell leaves
-        /// edit mode.
+        /// A check box cell's new value is not committed until the cell leaves edit mode.
         /// </summary>
         private System.Windows.Forms.DataGridViewCheckBoxColumn selecionados;
         private System.Windows.Forms.DataGridViewImageColumn imgGED;

@@ -317,7 +317,7 @@ namespace CydeRo
             if (MessageBox.Show("Ao selecionar essa opção, os dados do processamento atual serão encerrados. Deseja realmente continuar a execução?",
                 "Importação Coletor", MessageBoxButtons.YesNo, MessageBoxIcon.Warning) == DialogResult.Yes)
             {
-                importacaoColetor.AtualizarMonitoramento(TipoStatusProcessamento.Executado);
+                importacaoColetor.AtualizarMonitoramento(TipoStatusProcessamento.NaoExecutado);
             }
         }
 

@@ -417,7 +417,7 @@ namespace CydeRo.Model
                 // Every item must be a ClsItemData, or the cast throws and -1 is returned.
                 foreach (ClsItemData itemB in combo.Items)
                 {
-                    if (itemB.Valor == value)
+                    if (Convert.ToInt64(itemB.Valor) == Convert.ToInt64(value))
                     {
                         // The index comes from the item's display text. If several items share
                         // that text, this is the first of them, which may not be the item that

@@ -396,8 +396,10 @@ namespace Linear.Tests.CydeRoPainel
     
 
         [Fact]
-        public void ImportacaoColetor_ListaORVSemCFeEntreDoisCFeSeguidos()
+        public void ImportacaoColetor_ListaORVSemCFeEntreDoisCFeSeguidosERecusaOJaColetado()
         {
+            // Receipt 120 was already collected under code 77: it is listed with that code and
+            // Confirmar refuses it.
             Assert.True(DBHelper.CarregaConfiguracoes());
             BaseModel.ExecutaQueryDT("insert ignore into empresa (emp_codigo, emp_uf) values ('951', 'SP')");
             BaseModel.ExecutaQueryDT("drop table if exists log951fin2508, log951cfe2508");
@@ -405,6 +407,8 @@ namespace Linear.Tests.CydeRoPainel
             BaseModel.ExecutaQueryDT("create table log951cfe2508 (rv varchar(10), caixa varchar(3), num_cfe int, dt_doc date)");
             BaseModel.ExecutaQueryDT("insert into log951fin2508 values ('2025-08-05', '005', '000119', 10, 3), ('2025-08-05', '005', '000120', 12.5, 3), ('2025-08-05', '005', '000121', 8, 3)");
             BaseModel.ExecutaQueryDT("insert into log951cfe2508 values ('000119', '005', 4410, '2025-08-05'), ('000121', '005', 4411, '2025-08-05')");
+            BaseModel.ExecutaQueryDT("delete from wslinear_processamento where loja = 951");
+            BaseModel.ExecutaQueryDT("insert into wslinear_processamento (loja, data, caixa, rv, processamento_id, codControle) values (951, '2025-08-05', 5, 120, 4, 77)");
             using (var painel = new FrmPainel())
             using (var selecao = new ImportacaoColetorSelecionado(painel))
             {
@@ -419,12 +423,17 @@ namespace Linear.Tests.CydeRoPainel
                     DataGridViewRow venda = Assert.Single(selecao.dgImportacaoColetorSelecionado.Rows.Cast<DataGridViewRow>());
                     Assert.Equal("000120", venda.Cells["importacaoRV"].Value);
                     Assert.Equal("005", venda.Cells["importacaoCaixa"].Value);
+                    Assert.Equal(77L, venda.Cells["importacaoCodigoColeta"].Value);
+                    using (Linear.Tests.LinearMonitorUITests.Apoio.RespondeMensagens(DialogResult.OK))
+                        selecao.btnConfirmar.PerformClick();
+                    Assert.Empty(painel.dgImportacaoColetor.Rows);
                 }
                 finally
                 {
                     clsGeralPainel.timerVerificaAPI?.Stop();
                     selecao.Close();
                     BaseModel.ExecutaQueryDT("drop table if exists log951fin2508, log951cfe2508");
+                    BaseModel.ExecutaQueryDT("delete from wslinear_processamento where loja = 951");
                 }
             }
         }

@@ -156,7 +156,7 @@ namespace CydeRo.Model.Processamentos.ProcessamentoRegistros.ImportacaoColetor
                 {
                     DataGridViewRow newRow = new DataGridViewRow();
                     newRow.CreateCells(_formPainel.dgImportacaoColetor);
-                    newRow.Cells[_formPainel.dgImportacaoColetor.Columns["devolucaoSelecionado"].Index].Value = 1;
+                    newRow.Cells[_formPainel.dgImportacaoColetor.Columns["devolucaoSelecionado"].Index].Value = true;
                     newRow.Cells[_formPainel.dgImportacaoColetor.Columns["devolucaoFilial"].Index].Value = dgrRowSelecionado.Cells[_formImpColetorSelecionado.dgImportacaoColetorSelecionado.Columns["importacaoFilial"].Index].Value;
                     newRow.Cells[_formPainel.dgImportacaoColetor.Columns["devolucaoCaixa"].Index].Value = dgrRowSelecionado.Cells[_formImpColetorSelecionado.dgImportacaoColetorSelecionado.Columns["importacaoCaixa"].Index].Value;
                     newRow.Cells[_formPainel.dgImportacaoColetor.Columns["devolucaoData"].Index].Value = Convert.ToDateTime(dgrRowSelecionado.Cells[_formImpColetorSelecionado.dgImportacaoColetorSelecionado.Columns["importacaoData"].Index].Value).ToString("dd/MM/yyyy");
@@ -260,7 +260,7 @@ namespace CydeRo.Model.Processamentos.ProcessamentoRegistros.ImportacaoColetor
                 newRow.Cells[_formImpColetorSelecionado.dgImportacaoColetorSelecionado.Columns["importacaoRV"].Index].Value = String.Format("{0:D6}", item.dadosImportacaoColetor.RV);
 
                 newRow.Cells[_formImpColetorSelecionado.dgImportacaoColetorSelecionado.Columns["importacaoValorTotal"].Index].Value = Convert.ToString(EvneNex.Util.Moeda(Convert.ToDecimal(item.dadosImportacaoColetor.ValorTotal), 2));
-                newRow.Cells[_formImpColetorSelecionado.dgImportacaoColetorSelecionado.Columns["importacaoCodigoColeta"].Index].Value = "0";
+                newRow.Cells[_formImpColetorSelecionado.dgImportacaoColetorSelecionado.Columns["importacaoCodigoColeta"].Index].Value = item.dadosImportacaoColetor.codColetor;
 
                 // The enum is stored as its integer so ValidaItemExisteGRID can compare the
                 // processing type.

@@ -213,7 +213,7 @@ namespace CydeRo.Model.Processamentos.ProcessamentoRegistros.ImportacaoColetor
                     row.Cells[_painel.dgImportacaoColetor.Columns["devolucaoCodigoColeta"].Index].Value = "0";
                     row.Cells[_painel.dgImportacaoColetor.Columns["devolucaoSituacao"].Index].Value = "Aguardando processamento...";
                     // New rows start selected, so a delete right after adding would include them.
-                    row.Cells[_painel.dgImportacaoColetor.Columns["devolucaoSelecionado"].Index].Value = 1;
+                    row.Cells[_painel.dgImportacaoColetor.Columns["devolucaoSelecionado"].Index].Value = true;
                     _painel.dgImportacaoColetor.Rows.Add(row);
                     // Add appends the row, so the last index is the row just added.
                     _painel.dgImportacaoColetor.Rows[_painel.dgImportacaoColetor.Rows.Count - 1].DefaultCellStyle.BackColor = Color.Orange;
