@@ -28,23 +28,13 @@ namespace Linear.Tests.CydeRoPainel
             Apoio.Executa("create table log970venda0825 (tipo char(1), data date, caixa char(3), cupom char(6), total decimal(16,5), desconto decimal(16,5))");
             Apoio.Executa("insert into log970venda0825 values ('1', '2025-08-05', '004', '000301', 30, 5.5), ('1', '2025-08-05', '004', '000301', 20, 0), ('1', '2025-08-05', '004', '000302', 20, 0)");
             var textos = new List<string>();
-            using (var mensagens = new Timer { Interval = 100 })
+            using (GuardaMensagens(textos, resposta))
             using (var painel = new FrmPainel())
             {
-                mensagens.Tick += (s, e) =>
-                {
-                    foreach (var f in Application.OpenForms.Cast<Form>().Where(f => f.GetType().Name == "MessageBoxForm" && f.Tag == null).ToList())
-                    {
-                        f.Tag = textos;
-                        textos.Add((string)f.GetType().GetField("msgbox_text", BindingFlags.Instance | BindingFlags.NonPublic).GetValue(f));
-                        f.DialogResult = resposta;
-                    }
-                };
                 painel.Show();
                 Application.DoEvents();
                 try
                 {
-                    mensagens.Start();
                     var grid = Controle<DataGridView>(painel, "dgImportacaoColetor");
                     for (Control pagina = grid; pagina.Parent != null; pagina = pagina.Parent)
                         if (pagina is TabPage aba) ((TabControl)aba.Parent).SelectedTab = aba;

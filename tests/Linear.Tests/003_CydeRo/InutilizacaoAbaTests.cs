@@ -59,6 +59,26 @@ namespace Linear.Tests.CydeRoPainel
         }
 
         /// <summary>
+        /// Answers each message box the screen opens with resposta and keeps its text in textos,
+        /// until disposed.
+        /// </summary>
+        internal static IDisposable GuardaMensagens(List<string> textos, DialogResult resposta)
+        {
+            var mensagens = new System.Windows.Forms.Timer { Interval = 100 };
+            mensagens.Tick += (s, e) =>
+            {
+                foreach (var f in Application.OpenForms.Cast<Form>().Where(f => f.GetType().Name == "MessageBoxForm" && f.Tag == null).ToList())
+                {
+                    f.Tag = textos;
+                    textos.Add((string)f.GetType().GetField("msgbox_text", BindingFlags.Instance | BindingFlags.NonPublic).GetValue(f));
+                    f.DialogResult = resposta;
+                }
+            };
+            mensagens.Start();
+            return mensagens;
+        }
+
+        /// <summary>
         /// The tab's gaps of the store's August 2025 (NFC-e 3 and 4 of caixa 1) searched, both rows
         /// ticked and "Inutilizar Selecionados" clicked, the API answering resposta; returns the
         /// texts of the message boxes shown (each answered OK) once the window is usable again.
@@ -69,25 +89,15 @@ namespace Linear.Tests.CydeRoPainel
             PainelTests.SemeiaSaltoDeAgosto(loja);
             Apoio.Executa("insert ignore into empresa (emp_codigo, emp_uf) values (@l, 'SP')", ("@l", loja.ToString()));
             var textos = new List<string>();
-            using (var mensagens = new System.Windows.Forms.Timer { Interval = 100 })
+            using (GuardaMensagens(textos, DialogResult.OK))
             using (var api = new ApiLocal((caminho, corpo) => resposta))
             using (var painel = new FrmPainel())
             {
-                mensagens.Tick += (s, e) =>
-                {
-                    foreach (var f in Application.OpenForms.Cast<Form>().Where(f => f.GetType().Name == "MessageBoxForm" && f.Tag == null).ToList())
-                    {
-                        f.Tag = textos;
-                        textos.Add((string)f.GetType().GetField("msgbox_text", BindingFlags.Instance | BindingFlags.NonPublic).GetValue(f));
-                        f.DialogResult = DialogResult.OK;
-                    }
-                };
                 painel.Show();
                 Application.DoEvents();
                 using (new ContextoDaTela(painel))
                 try
                 {
-                    mensagens.Start();
                     var saltos = Controle<DataGridView>(painel, "dtgSaltos");
                     for (Control pagina = saltos; pagina.Parent != null; pagina = pagina.Parent)
                         if (pagina is TabPage aba) ((TabControl)aba.Parent).SelectedTab = aba;
