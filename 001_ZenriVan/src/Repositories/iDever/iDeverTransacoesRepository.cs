@@ -178,7 +178,7 @@ namespace ZenriVan.Repositories.iDever
                 "`code_promocao` INT(11) DEFAULT NULL," +
                 "`voucher` VARCHAR(14) DEFAULT NULL, " +
                 "`voucher_aplicado` VARCHAR(14) NOT NULL DEFAULT '', " +
-                "UNIQUE INDEX `unique` (`id`, `loja`)," +
+                "UNIQUE INDEX `unique` (`id`, `loja`, `voucher`)," +
                 "INDEX `id` (`id`)," +
                 "INDEX `loja` (`loja`));");
 
@@ -199,7 +199,7 @@ namespace ZenriVan.Repositories.iDever
                 "`caixa` INT(11) NOT NULL," +
                 "`tipo` VARCHAR(50) NOT NULL," +
                 "`valor` DECIMAL(16,2) NOT NULL, " +
-                "UNIQUE INDEX `unique` (`id`, `loja`)," +
+                "UNIQUE INDEX `unique` (`id`, `loja`, `tipo`)," +
                 "INDEX `id` (`id`)," +
                 "INDEX `loja` (`loja`));");
 
