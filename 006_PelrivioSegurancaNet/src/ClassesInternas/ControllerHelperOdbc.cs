@@ -1,5 +1,6 @@
 using System;
 using System.Data.Odbc;
+using System.Reflection;
 using static Pelrivio.Seguranca.Net.Models.MGlobal;
 
 namespace Pelrivio.Seguranca.Net.ClassesInternas
@@ -71,8 +72,9 @@ namespace Pelrivio.Seguranca.Net.ClassesInternas
 
                 _pooling++;
             }
-            catch
+            catch (Exception ex_)
             {
+                ControllerLog.Excecao(ex_, MethodBase.GetCurrentMethod());
                 // Any failure yields null instead of an exception, including when no listed driver
                 // is installed and RecuperaDriverODBC returns null.
                 con = null;
