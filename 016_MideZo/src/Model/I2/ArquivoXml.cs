@@ -28,6 +28,10 @@ namespace MideZo.Model.I2
             if (Directory.Exists(Config.DiretorioArquivos))
             {
                 string diretorioBase = Path.GetFullPath(Config.DiretorioArquivos);
+                if (!diretorioBase.EndsWith(Path.DirectorySeparatorChar.ToString()))
+                {
+                    diretorioBase += Path.DirectorySeparatorChar;
+                }
                 string destino = Path.GetFullPath(Path.Combine(diretorioBase, Nome));
                 if (!destino.StartsWith(diretorioBase, StringComparison.OrdinalIgnoreCase) || destino.Length == diretorioBase.Length)
                 {
