@@ -149,9 +149,9 @@ namespace MideZo.Model.SGWeb.Cotacao
                     }
 
                     String sqlCotacaoForn = "update cotacao_forn " +
-                    $"set ctc_preco = {PrecoRetorno.ToString().Replace(".", "").Replace(",", ".")}, " +
-                    $"ctc_qemb = {QuantidadeEmbalagem.ToString().Replace(".", "").Replace(",", ".")}, " +
-                    $"acrescimo = {vlrPct.ToString().Replace(".", "").Replace(",", ".")}, " +
+                    $"set ctc_preco = {PrecoRetorno?.ToString().Replace(".", "").Replace(",", ".") ?? "ctc_preco"}, " +
+                    $"ctc_qemb = {QuantidadeEmbalagem?.ToString().Replace(".", "").Replace(",", ".") ?? "ctc_qemb"}, " +
+                    $"acrescimo = {vlrPct?.ToString().Replace(".", "").Replace(",", ".") ?? "acrescimo"}, " +
                     $"observacao = '{observacaoTratada}' " +
                     $"where ctc_cod = {NumeroCotacao} and ctc_empresa = {codigoEmpresa} " +
                     $"and cg2_cod = {CodigoFornecedor} and es1_cod = {CodigoInternoProduto}";
