@@ -258,6 +258,7 @@ namespace MideZo.Model.Scanntech
             }
             catch (System.Net.WebException ex)
             {
+                if (ex.Response != null)
                 using (System.Net.WebResponse response = ex.Response)
                 {
                     HttpWebResponse _response = (HttpWebResponse)response;

@@ -131,6 +131,8 @@ namespace MideZo.Model.Scanntech
             }
             catch (WebException wex)
             {
+                if (wex.Response == null)
+                    throw new Exception(wex.Message + $"\n JSON: {json}", wex);
                 using (WebResponse response = wex.Response)
                 {
                     using (Stream data = response.GetResponseStream())
