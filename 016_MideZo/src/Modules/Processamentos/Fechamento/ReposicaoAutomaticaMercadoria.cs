@@ -162,7 +162,7 @@ namespace MideZo.Modules.Processamentos.Fechamento
         public decimal Quantidade { get; set; }
         /// <summary>
         /// Rounds to whole purchase packages. Rounding goes up when the tolerance is at least the
-        /// value returned for the remainder, and down otherwise. The result can be zero.
+        /// remainder as a percentage of the package, and down otherwise. The result can be zero.
         /// </summary>
         public static decimal ArredondarQuantidadeEmbalagemCompra(decimal percentual, decimal quantidadeReposicao, decimal quantidadeEmbalagemCompra)
         {
@@ -183,7 +183,7 @@ namespace MideZo.Modules.Processamentos.Fechamento
                 return quantidadeReposicao;
 
             //Compara o resto em porcentagem com o percentual de tolerância
-            if (percentual >= (decimal)Util.RetornaParteDecimal(resto))
+            if (percentual >= resto / quantidadeEmbalagemCompra * 100)
                 quantidadeReposicao = (decimal.Truncate(quantidadeReposicao / quantidadeEmbalagemCompra) + 1) * quantidadeEmbalagemCompra;
             else
                 quantidadeReposicao = decimal.Truncate(quantidadeReposicao / quantidadeEmbalagemCompra) * quantidadeEmbalagemCompra;
