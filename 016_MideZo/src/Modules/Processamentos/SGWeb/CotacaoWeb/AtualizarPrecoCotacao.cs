@@ -113,7 +113,7 @@ namespace MideZo.Modules.Processamentos.SGWeb.CotacaoWeb
                     CotacaoPreco preco = null;
                     preco = new CotacaoPreco(cotacao.cnpjEmpresa, cotacao.numeroCotacao);
 
-                    if (preco.Content.Itens.Count > 0)
+                    if (preco.Content.Itens != null && preco.Content.Itens.Count > 0)
                     {
                         // Items are fetched again after each batch is marked integrated. The loop
                         // ends only when a fetch returns no items or null Itens.
@@ -134,7 +134,7 @@ namespace MideZo.Modules.Processamentos.SGWeb.CotacaoWeb
 
                             preco = new CotacaoPreco(cotacao.cnpjEmpresa, cotacao.numeroCotacao);
 
-                            if (preco.Content.Itens.Count == 0)
+                            if (preco.Content.Itens == null || preco.Content.Itens.Count == 0)
                                 break;
                         }
                     }
