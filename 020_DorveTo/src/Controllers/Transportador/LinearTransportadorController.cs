@@ -40,6 +40,7 @@ namespace DorveTo.Controllers.Transportador
         public bool Iniciar()
         {
             LinearTransportadorService.Startar(ConfiguradorTransportador.CarregarConfiguracoes());
+            _reinicializacaoNecessaria = false;
 
             return true;
         }
