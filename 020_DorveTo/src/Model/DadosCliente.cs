@@ -38,8 +38,8 @@ namespace DorveTo.Model
                         Dados += Cliente["cg1_email"]?.ToString();
                     }
                     if (strCPFCNPJ.Length == 14) {
-                        Dados = Cliente["cg1_cgc"]?.ToString() + " | " + Cliente["cg1_nome"]?.ToString() + "|" + Cliente["cg1_end"]?.ToString() + "|" + Cliente["cg1_numero"]?.ToString() + "|" + Cliente["cg1_compl"]?.ToString() + " | " + Cliente["cg1_bairro"]?.ToString() + "|";
-                        Dados += Cliente["cg1_ibge"]?.ToString() + " | " + Cliente["cg1_cidade"]?.ToString() + "|" + Cliente["cg1_uf"]?.ToString() + "|" + Cliente["cg1_cep"]?.ToString() + "|1058|Brasil" + "|" + Cliente["cg1_celular"]?.ToString() + "|";
+                        Dados = Cliente["cg1_cgc"]?.ToString() + "|" + Cliente["cg1_nome"]?.ToString() + "|" + Cliente["cg1_end"]?.ToString() + "|" + Cliente["cg1_numero"]?.ToString() + "|" + Cliente["cg1_compl"]?.ToString() + "|" + Cliente["cg1_bairro"]?.ToString() + "|";
+                        Dados += Cliente["cg1_ibge"]?.ToString() + "|" + Cliente["cg1_cidade"]?.ToString() + "|" + Cliente["cg1_uf"]?.ToString() + "|" + Cliente["cg1_cep"]?.ToString() + "|1058|Brasil" + "|" + Cliente["cg1_celular"]?.ToString() + "|";
                         Dados += Cliente["cg1_inscestadual"]?.ToString() + "|" + Cliente["cg1_inscmunicipal"]?.ToString() + "|" + Cliente["cg1_email"]?.ToString();
                     }
                 }
