@@ -74,7 +74,7 @@ namespace DorveTo.Model.Processamentos
                                     continue;
                                 }
 
-                                if (diaLimite.Year.ToString("0000").Equals(nome)) continue;
+                                if (diaLimite.Year.ToString("0000").Equals(nome) || i_val >= diaLimite.Year) continue;
                                 if (DateTime.Now.Year.ToString().Equals(nome)) continue;
                                 if (nome.Length != 4) continue;
                                 subDir.Delete(true);
