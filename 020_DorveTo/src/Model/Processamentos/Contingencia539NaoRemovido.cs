@@ -65,11 +65,11 @@ namespace DorveTo.Model.Processamentos
 
                                     if (Contingencia539.Remover_WSLinearArqs(objCreditar, true))
                                     {
-                                        _manutencaoRegistros.InserirRegistroDivergencia(procDados, 1, Convert.ToInt32(procDados.filtros.loja), Convert.ToInt32(itemArq["caixa"]), Convert.ToInt32(itemArq["serie"]), Convert.ToDateTime(itemArq["data"]), Convert.ToInt64(itemArq["num_nfce"]), itemArq["rv"].ToString(), 16, "", 0);
+                                        _manutencaoRegistros.InserirRegistroDivergencia(procDados, 1, Convert.ToInt32(procDados.Loja), Convert.ToInt32(itemArq["caixa"]), Convert.ToInt32(itemArq["serie"]), Convert.ToDateTime(itemArq["data"]), Convert.ToInt64(itemArq["num_nfce"]), itemArq["rv"].ToString(), 16, "", 0);
                                     }
                                     else
                                     {
-                                        _manutencaoRegistros.InserirRegistroDivergencia(procDados, 0, Convert.ToInt32(procDados.filtros.loja), Convert.ToInt32(itemArq["caixa"]), Convert.ToInt32(itemArq["serie"]), Convert.ToDateTime(itemArq["data"]), Convert.ToInt64(itemArq["num_nfce"]), itemArq["rv"].ToString(), 16, "Não foi possível remover da tabela WSLinearArqs", 0);
+                                        _manutencaoRegistros.InserirRegistroDivergencia(procDados, 0, Convert.ToInt32(procDados.Loja), Convert.ToInt32(itemArq["caixa"]), Convert.ToInt32(itemArq["serie"]), Convert.ToDateTime(itemArq["data"]), Convert.ToInt64(itemArq["num_nfce"]), itemArq["rv"].ToString(), 16, "Não foi possível remover da tabela WSLinearArqs", 0);
                                     }
                                 }
                             }

@@ -83,13 +83,13 @@ namespace DorveTo.Model.Processamentos
                                 }
                                 else if (string.IsNullOrEmpty(dr["codsit"].ToString()) || dr["codsit"].ToString() == "99")
                                 {
-                                    _manutencaoRegistros.ProcessarDivergenciaWSLogCFe(procDados, TipoProcessamento.RegistrosFaltantesLogCfe, Convert.ToInt32(procDados.filtros.loja),
+                                    _manutencaoRegistros.ProcessarDivergenciaWSLogCFe(procDados, TipoProcessamento.RegistrosFaltantesLogCfe, Convert.ToInt32(procDados.Loja),
                                                                                       Convert.ToDateTime(dr["data"]), Convert.ToInt32(dr["caixa"]), Convert.ToInt32(dr["serie"]),
                                                                                       Convert.ToInt64(dr["num_nfce"]), dr["rv"].ToString(), Convert.ToDouble(dr["id"]));
                                 }
                                 else
                                 {
-                                    _manutencaoRegistros.ProcessarDivergenciaWSLogCFe(procDados, TipoProcessamento.DivergenciaStatusNFCe, Convert.ToInt32(procDados.filtros.loja),
+                                    _manutencaoRegistros.ProcessarDivergenciaWSLogCFe(procDados, TipoProcessamento.DivergenciaStatusNFCe, Convert.ToInt32(procDados.Loja),
                                                                                       Convert.ToDateTime(dr["data"]), Convert.ToInt32(dr["caixa"]), Convert.ToInt32(dr["serie"]),
                                                                                       Convert.ToInt64(dr["num_nfce"]), dr["rv"].ToString(), Convert.ToDouble(dr["id"]));
                                 }
