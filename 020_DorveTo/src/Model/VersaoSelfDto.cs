@@ -166,7 +166,7 @@ namespace DorveTo.Model
 
         private static string Escapa(string valor)
         {
-            return valor == null ? null : valor.Replace("'", "''");
+            return valor == null ? null : valor.Replace("\\", "\\\\").Replace("'", "''");
         }
     }
 }
