@@ -252,9 +252,16 @@ namespace DorveTo.RenneTra
             return Lst;
         }
 
+        private static string LerTexto(IDataReader reader, string coluna)
+        {
+            int i = reader.GetOrdinal(coluna);
+            return reader.IsDBNull(i) ? null : reader.GetString(i);
+        }
+
         /// <summary>
-        /// Every listed column must exist and be non-null, because GetInt32 and GetString throw on
-        /// DBNull. One bad row makes the whole result null, not a partial list.
+        /// Every listed column must exist. Integer columns must be non-null, because GetInt32
+        /// throws on DBNull; a NULL text column is read as null. One bad row makes the whole
+        /// result null, not a partial list.
         /// </summary>
         private static List<Integracao> ConstruirWsLinearArqs(IDataReader reader)
         {
@@ -267,16 +274,16 @@ namespace DorveTo.RenneTra
                     integracao.ID = reader.GetInt32(reader.GetOrdinal("ID"));
                     integracao.HABILITADO = reader.GetInt32(reader.GetOrdinal("HABILITADO"));
                     integracao.FILIAL = reader.GetInt32(reader.GetOrdinal("FILIAL"));
-                    integracao.NOME_INTEGRACAO = reader.GetString(reader.GetOrdinal("NOME_INTEGRACAO"));
-                    integracao.USERNAME = reader.GetString(reader.GetOrdinal("USERNAME"));
-                    integracao.PWD = reader.GetString(reader.GetOrdinal("PWD"));
-                    integracao.TOKEN = reader.GetString(reader.GetOrdinal("TOKEN"));
-                    integracao.OBSERVACAO = reader.GetString(reader.GetOrdinal("OBSERVACAO"));
-                    integracao.base_url = reader.GetString(reader.GetOrdinal("base_url"));
-                    integracao.alias = reader.GetString(reader.GetOrdinal("alias"));
-                    integracao.cnpjMatriz = reader.GetString(reader.GetOrdinal("cnpjMatriz"));
-                    integracao.client_id = reader.GetString(reader.GetOrdinal("client_id"));
-                    integracao.client_secret = reader.GetString(reader.GetOrdinal("client_secret"));
+                    integracao.NOME_INTEGRACAO = LerTexto(reader, "NOME_INTEGRACAO");
+                    integracao.USERNAME = LerTexto(reader, "USERNAME");
+                    integracao.PWD = LerTexto(reader, "PWD");
+                    integracao.TOKEN = LerTexto(reader, "TOKEN");
+                    integracao.OBSERVACAO = LerTexto(reader, "OBSERVACAO");
+                    integracao.base_url = LerTexto(reader, "base_url");
+                    integracao.alias = LerTexto(reader, "alias");
+                    integracao.cnpjMatriz = LerTexto(reader, "cnpjMatriz");
+                    integracao.client_id = LerTexto(reader, "client_id");
+                    integracao.client_secret = LerTexto(reader, "client_secret");
                     // Hands the same current row to BaseModel once the typed fields are set.
                     integracao.AlimentaValoresCorrentes(reader);
                     Lst.Add(integracao);
