@@ -12,6 +12,7 @@ using ZenriVan.Interfaces.iDever;
 using ZenriVan.Interfaces.NpsFrenteDeLoja;
 using ZenriVan.Interfaces.SmartTEF;
 using ZenriVan.Models.CresceVendas.V2;
+using IDever = ZenriVan.Models.iDever.Requests;
 using ZenriVan.Models.SmartTEF;
 using ZenriVan.Services.Mercafacil;
 
@@ -125,6 +126,25 @@ namespace Linear.Tests.ZenriVanIntegracoes
                 Assert.Equal("000789", linha["rv"]);
                 Assert.Equal("12345678909", linha["cpf"]);
             }
+        }
+
+        [Fact]
+        public void IDever_ConclusaoVenda_GravaCadaVoucherECadaDescontoDaVenda()
+        {
+            const int filial = 913;
+            var id = Guid.NewGuid().ToString();
+            var servico = Conteiner().GetInstance<IIDeverTransacoesService>();
+            var conclusao = new IDever.ConclusaoVendaDto
+            {
+                Rv = "000790", Data = DateTime.Today, Caixa = 7,
+                VouchersUtilizados = new List<IDever.CupomDto.VoucherUtilizado> { new IDever.CupomDto.VoucherUtilizado { IdPromocao = 1, Voucher = "V913A" }, new IDever.CupomDto.VoucherUtilizado { IdPromocao = 2, Voucher = "V913B" } },
+                Descontos = new List<IDever.CupomItemDto.Desconto> { new IDever.CupomItemDto.Desconto { Tipo = "CLUBE", Valor = 1.5m }, new IDever.CupomItemDto.Desconto { Tipo = "CUPOM", Valor = 2m } }
+            };
+
+            Assert.True(servico.ProcessarConclusaoVenda(conclusao, id, filial));
+
+            Assert.Equal(new[] { "V913A", "V913B" }, Banco.Ler("select voucher from vouchers_idever where id = @id order by voucher", ("@id", id)).Select(l => (string)l["voucher"]));
+            Assert.Equal(new[] { "CLUBE", "CUPOM" }, Banco.Ler("select tipo from descontos_idever where id = @id order by tipo", ("@id", id)).Select(l => (string)l["tipo"]));
         }
 
         [Fact]

@@ -128,10 +128,14 @@ namespace Linear.Tests.MideZoJobs
             Sql("replace into cg2 (cg2_cod, cg2_cgc, cg2_nome, cg2_codcondpag) values (954, '95400000000154', 'CD 954', 954)");
             Sql("replace into fn4 (fn4_cod, fn4_desc, fn4_cond, fn4_ativo) values (954, '28 DIAS', '28DD954', 1)");
             Sql("replace into cg9 (cg9_cod, cg9_nome, cg9_ativo) values (955, 'COMPRADOR 955', 1)");
-            Sql("replace into es1p (es1_cod, es1_desc, es1_pd_central) values (955001, 'ARROZ 955', 1), (955002, 'FEIJAO 955', 1)");
-            Sql("delete from es1 where es1_cod in (955001, 955002)");
+            Sql("replace into es1p (es1_cod, es1_desc, es1_pd_central) values (955001, 'ARROZ 955', 1), (955002, 'FEIJAO 955', 1), (955003, 'OLEO 955', 1)");
+            Sql("delete from es1 where es1_cod in (955001, 955002, 955003)");
             Sql("insert into es1 (es1_cod, es1_empresa, es1_ativo, es1_suspenso, es2_qatu, es1_estminimo, es1_estmaximo, es1_qembc, es1_prvarejo, es1_prcompra, es1_um, es1_um2, es1_hrpralterado) values " +
-                "(955001, 955, 1, 0, 2, 5, 20, 1, 10, 6, 'UN', 'UN', '08:00:00'), (955002, 955, 1, 0, 8, 5, 20, 1, 10, 6, 'UN', 'UN', '08:00:00')");
+                "(955001, 955, 1, 0, 2, 5, 20, 1, 10, 6, 'UN', 'UN', '08:00:00'), (955002, 955, 1, 0, 8, 5, 20, 1, 10, 6, 'UN', 'UN', '08:00:00'), " +
+                "(955003, 955, 1, 0, 0, 5, 30, 12, 10, 6, 'CX', 'UN', '08:00:00')");
+            // 30 units in packages of 12 leave 6, half a package: above the 40% tolerance, so
+            // the order rounds down to two packages.
+            Sql("replace into parametro (empresa, pr_chave, pr_valor) values (955, 'PC_CENTRAL_DISTRIBUICAO_REP_AUTO_ARREDONDA', '40')");
             Sql("delete from cm11 where cm11_empresa = 955");
             Sql("delete from cm11a where cm11_empresa = 955");
             try
@@ -143,6 +147,7 @@ namespace Linear.Tests.MideZoJobs
                 Assert.Equal(955L, Convert.ToInt64(Valor("select cg9_cod from cm11 where cm11_empresa = 955")));
                 Assert.Equal(18m, Convert.ToDecimal(Valor("select cm11_quant from cm11a where cm11_empresa = 955 and es1_cod = 955001")));
                 Assert.Null(Valor("select cm11_quant from cm11a where cm11_empresa = 955 and es1_cod = 955002"));
+                Assert.Equal(24m, Convert.ToDecimal(Valor("select cm11_quant from cm11a where cm11_empresa = 955 and es1_cod = 955003")));
             }
             finally
             {
@@ -150,8 +155,9 @@ namespace Linear.Tests.MideZoJobs
                 Sql("delete from cm11 where cm11_empresa = 955");
                 Sql("delete from cm11a where cm11_empresa = 955");
                 Sql("delete from auditoria where historico like '%CD 954%'");
-                Sql("delete from es1 where es1_cod in (955001, 955002)");
-                Sql("delete from es1p where es1_cod in (955001, 955002)");
+                Sql("delete from es1 where es1_cod in (955001, 955002, 955003)");
+                Sql("delete from es1p where es1_cod in (955001, 955002, 955003)");
+                Sql("delete from parametro where empresa = 955 and pr_chave = 'PC_CENTRAL_DISTRIBUICAO_REP_AUTO_ARREDONDA'");
                 Sql("delete from cg9 where cg9_cod = 955");
                 Sql("delete from fn4 where fn4_cod = 954");
                 Sql("delete from cg2 where cg2_cod = 954");
@@ -781,6 +787,7 @@ namespace Linear.Tests.MideZoJobs
             var restaurar = Parametro("WSLINEAR_DIAS_LOGS", "30");
             string logs = EvneNex.Model.clsGeralBM.RetornaDiretorioBase().Replace('\\', '/').TrimEnd('/') + "/Logs/";
             var antes = DateTime.Now.AddDays(-30).AddMonths(-1);
+            string anoPassado = logs + $"{DateTime.Now.Year - 1}/01";
             string anoAntigo = logs + "2019/07", mesAntigo = logs + $"{antes:yyyy}/{antes:MM}/{antes:dd}";
             string logAntigo = logs + "m5teste 2019-07-01.log", logDeHoje = logs + $"m5teste {DateTime.Today:yyyy-MM-dd}.log";
             System.IO.Directory.CreateDirectory(anoAntigo);
@@ -797,12 +804,21 @@ namespace Linear.Tests.MideZoJobs
                 Assert.False(System.IO.Directory.Exists(mesAntigo));
                 Assert.False(System.IO.File.Exists(logAntigo));
                 Assert.True(System.IO.File.Exists(logDeHoje));
+
+                // Kept 800 days, last year's folder is still within the limit and stays.
+                Parametro("WSLINEAR_DIAS_LOGS", "800");
+                System.IO.Directory.CreateDirectory(anoPassado);
+                System.IO.File.WriteAllText(anoPassado + "/m5teste.log", "x");
+                linha = Executar<global::MideZo.Modules.Processamentos.WSLinear.ApagarArquivosLogs>();
+                Assert.False(linha.PossuiErro, linha.MensagemErro);
+                Assert.True(System.IO.Directory.Exists(anoPassado));
             }
             finally
             {
                 restaurar();
                 wsLinear();
                 System.IO.File.Delete(logDeHoje);
+                if (System.IO.Directory.Exists(anoPassado)) System.IO.Directory.Delete(anoPassado, true);
             }
         }
 
@@ -860,8 +876,7 @@ namespace Linear.Tests.MideZoJobs
                 var wsLinear = WSLinearHabilitado();
                 Sql("delete from integracao where filial = 945");
                 Sql($"insert into integracao (dtimplantacao, nome_integracao, filial, base_url, habilitado, username, pwd) values (curdate(), 'RENNETRA', 945, '{ged.BaseUrl}', 1, 'ged945', 'senha945')");
-                // The GED reads every text column of its registration: none may be null.
-                Sql("update integracao set token = '', observacao = '', alias = '', cnpjMatriz = '', client_id = '', client_secret = '' where filial = 945");
+                // token and observacao stay NULL, as the insert leaves them.
                 string tabela = new EvneNex.Entities.Vendas.wsLinear_arqs().CriarTabelaWsLinear(DateTime.Now);
                 Sql($"delete from {tabela} where loja = 945");
                 Sql($"insert into {tabela} (loja, chavenfe, StatusGED, idged) values (945, '35261294500000000191650010000009451000009450', 1, 9451)");

@@ -97,11 +97,14 @@ namespace Linear.Tests.DorveToRotas
             Banco.Executar("replace into empresa (emp_codigo, emp_cgc, emp_fantasia) values ('972', '97200000000172', 'LOJA 972')");
             Banco.Executar("replace into cg1 (cg1_cod, cg1_nome, cg1_cpf, cg1_end, cg1_numero, cg1_bairro, cg1_cidade, cg1_uf, cg1_cep, cg1_ibge, cg1_email) values " +
                            "(972001, 'CLIENTE 972', '97200000172', 'RUA A', '10', 'CENTRO', 'SANTOS', 'SP', '11000000', '3548500', 'c972@x')");
+            Banco.Executar("replace into cg1 (cg1_cod, cg1_nome, cg1_cgc, cg1_end, cg1_numero, cg1_bairro, cg1_cidade, cg1_uf, cg1_cep, cg1_ibge, cg1_inscestadual, cg1_email) values " +
+                           "(972002, 'MERCADO 972', '97200000000272', 'RUA B', '20', 'CENTRO', 'SANTOS', 'SP', '11000000', '3548500', '972972', 'm972@x')");
             Banco.Executar("delete from es1p where es1_cod = 972501");
             using (var api = new Api())
             {
                 var empresa = api.Get("api/Empresa/972");
                 var cliente = api.Get("api/DadosCliente?cpfcnpj=97200000172&filial=972");
+                var clienteCnpj = api.Get("api/DadosCliente?cpfcnpj=97200000000272&filial=972");
                 var incluido = api.Chamar(HttpMethod.Post, "api/Produtos", "{\"codigo\":972501,\"descricao\":\"ARROZ 972\"}");
                 var alterado = api.Chamar(HttpMethod.Put, "api/Produtos/972501", "{\"codigo\":972501,\"descricao\":\"ARROZ TIPO 1 972\"}");
                 var lido = api.Get("api/Produtos/972501");
@@ -111,6 +114,7 @@ namespace Linear.Tests.DorveToRotas
 
                 Assert.Equal("97200000000172", (string)empresa["emp_cgc"]);
                 Assert.Equal("97200000172|CLIENTE 972|RUA A|10||CENTRO|3548500|SANTOS|SP|11000000|1058|Brasil||c972@x", (string)cliente["linha"]);
+                Assert.Equal("97200000000272|MERCADO 972|RUA B|20||CENTRO|3548500|SANTOS|SP|11000000|1058|Brasil||972972||m972@x", (string)clienteCnpj["linha"]);
                 Assert.Equal(HttpStatusCode.OK, incluido.status);
                 Assert.Equal(HttpStatusCode.OK, alterado.status);
                 Assert.Equal("ARROZ TIPO 1 972", (string)lido["descricao"]);
@@ -303,6 +307,9 @@ namespace Linear.Tests.DorveToRotas
                     Assert.Equal("LOJA-979'A", (string)configuracoes["identificador"]);
                     Assert.True((bool)configuracoes["habilitarTodosPdvs"]);
                     Assert.True((bool)reiniciar);
+
+                    api.Get("api/LinearTransportador/Reiniciar");
+                    Assert.False((bool)api.Get("api/LinearTransportador/ReinicializacaoNecessaria"));
                 }
             }
             finally
