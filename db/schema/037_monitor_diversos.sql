@@ -1,5 +1,5 @@
--- Monitor jobs of issue 21 (items 8-15): the tables and columns they read and write that no
--- other schema file or monitor migration creates.
+-- Monitor jobs 18, 60, 63 and 93 and the SGWeb partners: the tables and columns they read and
+-- write that no other schema file or monitor migration creates.
 
 -- Scudra daily sales (job 60) and the SGWeb partners read the customer's phone.
 ALTER TABLE cg1 ADD COLUMN IF NOT EXISTS cg1_fone varchar(20) NOT NULL DEFAULT '';
