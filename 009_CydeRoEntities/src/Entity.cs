@@ -18,8 +18,8 @@ namespace CydeRo.Entities
         public  const bool USANDO_ODBC = false;
         private readonly string _nomeTabela;
         private readonly SelectConstrutor _selectConstrutor;
-        private readonly UpdateConstrutuor _updateConstrutor;
-        private readonly InsertConstrutuor _insertConstrutor;
+        private readonly UpdateConstrutor _updateConstrutor;
+        private readonly InsertConstrutor _insertConstrutor;
 		private readonly IDbConnection _connection;
 		public Entity(string nomeTabela, IDbConnection connection)
 		{
@@ -29,8 +29,8 @@ namespace CydeRo.Entities
             // InvalidCastException here. The builders keep this instance, so every statement reads
             // the property values current at call time, not at construction.
             _selectConstrutor = new SelectConstrutor(nomeTabela, (T)(object)this);
-            _updateConstrutor = new UpdateConstrutuor(nomeTabela, (T)(object)this);
-            _insertConstrutor = new InsertConstrutuor(nomeTabela, (T)(object)this);
+            _updateConstrutor = new UpdateConstrutor(nomeTabela, (T)(object)this);
+            _insertConstrutor = new InsertConstrutor(nomeTabela, (T)(object)this);
 
         }
 
@@ -429,9 +429,9 @@ namespace CydeRo.Entities
 
         }
 
-        private class UpdateConstrutuor : BaseConstrutor
+        private class UpdateConstrutor : BaseConstrutor
         {
-            public UpdateConstrutuor(string nomeTabela, T atual) : base(nomeTabela, atual)
+            public UpdateConstrutor(string nomeTabela, T atual) : base(nomeTabela, atual)
             {
             }
 
@@ -598,9 +598,9 @@ namespace CydeRo.Entities
             }
         }
 
-        private class InsertConstrutuor : BaseConstrutor
+        private class InsertConstrutor : BaseConstrutor
         {
-            public InsertConstrutuor(string nomeTabela, T atual) : base (nomeTabela, atual)
+            public InsertConstrutor(string nomeTabela, T atual) : base (nomeTabela, atual)
             {
             }
 
@@ -659,9 +659,9 @@ namespace CydeRo.Entities
             }
         }
 
-        private class DeleteConstrutuor : BaseConstrutor
+        private class DeleteConstrutor : BaseConstrutor
         {
-            public DeleteConstrutuor(string nomeTabela, T atual) : base(nomeTabela, atual)
+            public DeleteConstrutor(string nomeTabela, T atual) : base(nomeTabela, atual)
             {
             }
         }
