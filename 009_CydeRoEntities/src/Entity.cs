@@ -234,7 +234,7 @@ namespace CydeRo.Entities
 
             // Convert.ChangeType cannot target Nullable<>, so a long column value for an int?
             // property is converted to int first.
-            if (IsNullabe(castTo))
+            if (IsNullable(castTo))
             {
                 castTo = Nullable.GetUnderlyingType(castTo);
             }
@@ -242,7 +242,7 @@ namespace CydeRo.Entities
             return Convert.ChangeType(obj, castTo);
         }
 
-        private bool IsNullabe(Type type)
+        private bool IsNullable(Type type)
         {
             return Nullable.GetUnderlyingType(type) != null;
         }
