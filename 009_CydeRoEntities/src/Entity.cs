@@ -294,9 +294,9 @@ namespace CydeRo.Entities
                     {
                         // The CLR default is 0 for int and false for bool, so a field holding 0 or
                         // false counts as unset and is not sent.
-                        var value = prop.PropertyType.IsValueType ? Activator.CreateInstance(prop.PropertyType) : null;
+                        var defaultValue = prop.PropertyType.IsValueType ? Activator.CreateInstance(prop.PropertyType) : null;
                         propValue = prop.GetValue(objeto);
-                        conditionToAdd = !Equals(propValue, value);
+                        conditionToAdd = !Equals(propValue, defaultValue);
                     }
                 
                     if (conditionToAdd || todos)
@@ -373,8 +373,8 @@ namespace CydeRo.Entities
                 var camposBusca = new List<string>();
                 foreach (PropertyInfo prop in typeof(T).GetMappedPropertiies())
                 {
-                    var value = prop.PropertyType.IsValueType ? Activator.CreateInstance(prop.PropertyType) : null;
-                    if (!Equals(prop.GetValue(objeto), value))
+                    var defaultValue = prop.PropertyType.IsValueType ? Activator.CreateInstance(prop.PropertyType) : null;
+                    if (!Equals(prop.GetValue(objeto), defaultValue))
                     {
                         camposBusca.Add(prop.Name);
                     }
@@ -444,14 +444,14 @@ namespace CydeRo.Entities
                 StringBuilder sb = new StringBuilder("UPDATE ")
                         .Append(this._nomeTabela);
 
-                ConstruirSet(ref sb, novo, out var parametros1);
+                ConstruirSet(ref sb, novo, out var parametrosSet);
 
-                ConstruirWhere(ref sb, criteriosBusca, out var parametros2);
+                ConstruirWhere(ref sb, criteriosBusca, out var parametrosWhere);
 
                 // SET parameters use "@v" + column and WHERE parameters use "@" + column, so a
                 // column in both clauses gives distinct names and ToDictionary does not throw on a
                 // duplicate key.
-                parametros = parametros1.Concat(parametros2).ToDictionary(x => x.Key, x => x.Value);
+                parametros = parametrosSet.Concat(parametrosWhere).ToDictionary(x => x.Key, x => x.Value);
 
                 return sb.ToString();
             }
@@ -461,9 +461,9 @@ namespace CydeRo.Entities
                 Dictionary<string, object> ComValorInserido = new Dictionary<string, object>();
                 foreach (PropertyInfo prop in typeof(T).GetMappedPropertiies())
                 {
-                    var value = prop.PropertyType.IsValueType ? Activator.CreateInstance(prop.PropertyType) : null;
+                    var defaultValue = prop.PropertyType.IsValueType ? Activator.CreateInstance(prop.PropertyType) : null;
                     object propValue = prop.GetValue(objeto);
-                    if (!Equals(propValue, value) || todos)
+                    if (!Equals(propValue, defaultValue) || todos)
                     {
                         if(prop.GetCustomAttribute<DatabaseGeneratedAttribute>()!=null)
                         {
@@ -484,11 +484,11 @@ namespace CydeRo.Entities
                 StringBuilder sb = new StringBuilder("UPDATE ")
                     .Append(this._nomeTabela);
 
-                var result = ConstruirSetDiferencas(ref sb, this._atual, existente, out var parametros1);
+                var result = ConstruirSetDiferencas(ref sb, this._atual, existente, out var parametrosSet);
 
-                ConstruirWhere(ref sb, criteriosBusca, out var parametros2);
+                ConstruirWhere(ref sb, criteriosBusca, out var parametrosWhere);
 
-                parametros = parametros1.Concat(parametros2).ToDictionary(x => x.Key, x => x.Value);
+                parametros = parametrosSet.Concat(parametrosWhere).ToDictionary(x => x.Key, x => x.Value);
 
                 // The parameters are still filled when no column changed; an empty string tells
                 // InserirOuAtualizarDiferencas to run nothing.
@@ -526,9 +526,9 @@ namespace CydeRo.Entities
                         // A column whose DefaultValue equals the stored value is left alone when
                         // the new value is the CLR default. With [DefaultValue(1)], stored 1 and
                         // new 0, nothing is written.
-                        var defValAttrib = prop.GetCustomAttribute<DefaultValueAttribute>()?.Value.Equals(itemAntigo.Value);
+                        var defaultValueIgualAntigo = prop.GetCustomAttribute<DefaultValueAttribute>()?.Value.Equals(itemAntigo.Value);
                         var defaultValue = prop.PropertyType.IsValueType ? Activator.CreateInstance(prop.PropertyType) : null;
-                        if (defValAttrib == true && DeepEquals(itemNovo.Value, defaultValue))
+                        if (defaultValueIgualAntigo == true && DeepEquals(itemNovo.Value, defaultValue))
                             continue;
                         var parameter = "@v" + itemNovo.Key;
                         sb.Append(itemNovo.Key)
@@ -634,12 +634,12 @@ namespace CydeRo.Entities
                 sb.Append(") ");
             }
 
-            private void ConstruirValues(ref StringBuilder sb, out Dictionary<string, object> parametros, bool apenasMapeados = false)
+            private void ConstruirValues(ref StringBuilder sb, out Dictionary<string, object> parametros, bool apenasComValorInserido = false)
             {
                 parametros = new Dictionary<string, object>();
                 // The full insert sends every mapped field. The partial insert sends only
                 // non-default ones, the same set ConstruirCampos lists, in the same order.
-                var ComValorInserido = this.EncontrarValoresCampos(this._atual,!apenasMapeados);
+                var ComValorInserido = this.EncontrarValoresCampos(this._atual,!apenasComValorInserido);
                 sb.Append("VALUES (");
                 for (int i = 0; i < ComValorInserido.Count; i++)
                 {
