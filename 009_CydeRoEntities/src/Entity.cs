@@ -221,7 +221,7 @@ namespace CydeRo.Entities
                 // A MySqlParameter is created whatever the connection type.
                 cmd.Parameters.Add(new MySqlParameter(par.Key, par.Value));
             }
-                return (DbCommand) cmd;
+                return cmd;
         }
 
         private object DynamicConvert(object obj, Type castTo)
