@@ -359,8 +359,7 @@ namespace CydeRo.Entities
                 }
 
                 value = prop.GetValue(objeto);
-                var result = !Equals(value, defaultValue);
-                return result;
+                return !Equals(value, defaultValue);
             }
 
             /// <summary>
