@@ -18,8 +18,8 @@ namespace CydeRo.Entities
         public  const bool USANDO_ODBC = false;
         private readonly string _nomeTabela;
         private readonly SelectConstrutor _selectConstrutor;
-        private readonly UpdateConstrutuor _updateConstrutor;
-        private readonly InsertConstrutuor _insertConstrutor;
+        private readonly UpdateConstrutor _updateConstrutor;
+        private readonly InsertConstrutor _insertConstrutor;
 		private readonly IDbConnection _connection;
 		public Entity(string nomeTabela, IDbConnection connection)
 		{
@@ -29,8 +29,8 @@ namespace CydeRo.Entities
             // InvalidCastException here. The builders keep this instance, so every statement reads
             // the property values current at call time, not at construction.
             _selectConstrutor = new SelectConstrutor(nomeTabela, (T)(object)this);
-            _updateConstrutor = new UpdateConstrutuor(nomeTabela, (T)(object)this);
-            _insertConstrutor = new InsertConstrutuor(nomeTabela, (T)(object)this);
+            _updateConstrutor = new UpdateConstrutor(nomeTabela, (T)(object)this);
+            _insertConstrutor = new InsertConstrutor(nomeTabela, (T)(object)this);
 
         }
 
@@ -221,7 +221,7 @@ namespace CydeRo.Entities
                 // A MySqlParameter is created whatever the connection type.
                 cmd.Parameters.Add(new MySqlParameter(par.Key, par.Value));
             }
-                return (DbCommand) cmd;
+                return cmd;
         }
 
         private object DynamicConvert(object obj, Type castTo)
@@ -234,7 +234,7 @@ namespace CydeRo.Entities
 
             // Convert.ChangeType cannot target Nullable<>, so a long column value for an int?
             // property is converted to int first.
-            if (IsNullabe(castTo))
+            if (IsNullable(castTo))
             {
                 castTo = Nullable.GetUnderlyingType(castTo);
             }
@@ -242,7 +242,7 @@ namespace CydeRo.Entities
             return Convert.ChangeType(obj, castTo);
         }
 
-        private bool IsNullabe(Type type)
+        private bool IsNullable(Type type)
         {
             return Nullable.GetUnderlyingType(type) != null;
         }
@@ -294,9 +294,9 @@ namespace CydeRo.Entities
                     {
                         // The CLR default is 0 for int and false for bool, so a field holding 0 or
                         // false counts as unset and is not sent.
-                        var value = prop.PropertyType.IsValueType ? Activator.CreateInstance(prop.PropertyType) : null;
+                        var defaultValue = prop.PropertyType.IsValueType ? Activator.CreateInstance(prop.PropertyType) : null;
                         propValue = prop.GetValue(objeto);
-                        conditionToAdd = !Equals(propValue, value);
+                        conditionToAdd = !Equals(propValue, defaultValue);
                     }
                 
                     if (conditionToAdd || todos)
@@ -359,8 +359,7 @@ namespace CydeRo.Entities
                 }
 
                 value = prop.GetValue(objeto);
-                var result = !Equals(value, defaultValue);
-                return result;
+                return !Equals(value, defaultValue);
             }
 
             /// <summary>
@@ -373,8 +372,8 @@ namespace CydeRo.Entities
                 var camposBusca = new List<string>();
                 foreach (PropertyInfo prop in typeof(T).GetMappedPropertiies())
                 {
-                    var value = prop.PropertyType.IsValueType ? Activator.CreateInstance(prop.PropertyType) : null;
-                    if (!Equals(prop.GetValue(objeto), value))
+                    var defaultValue = prop.PropertyType.IsValueType ? Activator.CreateInstance(prop.PropertyType) : null;
+                    if (!Equals(prop.GetValue(objeto), defaultValue))
                     {
                         camposBusca.Add(prop.Name);
                     }
@@ -429,9 +428,9 @@ namespace CydeRo.Entities
 
         }
 
-        private class UpdateConstrutuor : BaseConstrutor
+        private class UpdateConstrutor : BaseConstrutor
         {
-            public UpdateConstrutuor(string nomeTabela, T atual) : base(nomeTabela, atual)
+            public UpdateConstrutor(string nomeTabela, T atual) : base(nomeTabela, atual)
             {
             }
 
@@ -444,14 +443,14 @@ namespace CydeRo.Entities
                 StringBuilder sb = new StringBuilder("UPDATE ")
                         .Append(this._nomeTabela);
 
-                ConstruirSet(ref sb, novo, out var parametros1);
+                ConstruirSet(ref sb, novo, out var parametrosSet);
 
-                ConstruirWhere(ref sb, criteriosBusca, out var parametros2);
+                ConstruirWhere(ref sb, criteriosBusca, out var parametrosWhere);
 
                 // SET parameters use "@v" + column and WHERE parameters use "@" + column, so a
                 // column in both clauses gives distinct names and ToDictionary does not throw on a
                 // duplicate key.
-                parametros = parametros1.Concat(parametros2).ToDictionary(x => x.Key, x => x.Value);
+                parametros = parametrosSet.Concat(parametrosWhere).ToDictionary(x => x.Key, x => x.Value);
 
                 return sb.ToString();
             }
@@ -461,9 +460,9 @@ namespace CydeRo.Entities
                 Dictionary<string, object> ComValorInserido = new Dictionary<string, object>();
                 foreach (PropertyInfo prop in typeof(T).GetMappedPropertiies())
                 {
-                    var value = prop.PropertyType.IsValueType ? Activator.CreateInstance(prop.PropertyType) : null;
+                    var defaultValue = prop.PropertyType.IsValueType ? Activator.CreateInstance(prop.PropertyType) : null;
                     object propValue = prop.GetValue(objeto);
-                    if (!Equals(propValue, value) || todos)
+                    if (!Equals(propValue, defaultValue) || todos)
                     {
                         if(prop.GetCustomAttribute<DatabaseGeneratedAttribute>()!=null)
                         {
@@ -484,11 +483,11 @@ namespace CydeRo.Entities
                 StringBuilder sb = new StringBuilder("UPDATE ")
                     .Append(this._nomeTabela);
 
-                var result = ConstruirSetDiferencas(ref sb, this._atual, existente, out var parametros1);
+                var result = ConstruirSetDiferencas(ref sb, this._atual, existente, out var parametrosSet);
 
-                ConstruirWhere(ref sb, criteriosBusca, out var parametros2);
+                ConstruirWhere(ref sb, criteriosBusca, out var parametrosWhere);
 
-                parametros = parametros1.Concat(parametros2).ToDictionary(x => x.Key, x => x.Value);
+                parametros = parametrosSet.Concat(parametrosWhere).ToDictionary(x => x.Key, x => x.Value);
 
                 // The parameters are still filled when no column changed; an empty string tells
                 // InserirOuAtualizarDiferencas to run nothing.
@@ -526,9 +525,9 @@ namespace CydeRo.Entities
                         // A column whose DefaultValue equals the stored value is left alone when
                         // the new value is the CLR default. With [DefaultValue(1)], stored 1 and
                         // new 0, nothing is written.
-                        var defValAttrib = prop.GetCustomAttribute<DefaultValueAttribute>()?.Value.Equals(itemAntigo.Value);
+                        var defaultValueIgualAntigo = prop.GetCustomAttribute<DefaultValueAttribute>()?.Value.Equals(itemAntigo.Value);
                         var defaultValue = prop.PropertyType.IsValueType ? Activator.CreateInstance(prop.PropertyType) : null;
-                        if (defValAttrib == true && DeepEquals(itemNovo.Value, defaultValue))
+                        if (defaultValueIgualAntigo == true && DeepEquals(itemNovo.Value, defaultValue))
                             continue;
                         var parameter = "@v" + itemNovo.Key;
                         sb.Append(itemNovo.Key)
@@ -598,9 +597,9 @@ namespace CydeRo.Entities
             }
         }
 
-        private class InsertConstrutuor : BaseConstrutor
+        private class InsertConstrutor : BaseConstrutor
         {
-            public InsertConstrutuor(string nomeTabela, T atual) : base (nomeTabela, atual)
+            public InsertConstrutor(string nomeTabela, T atual) : base (nomeTabela, atual)
             {
             }
 
@@ -634,12 +633,12 @@ namespace CydeRo.Entities
                 sb.Append(") ");
             }
 
-            private void ConstruirValues(ref StringBuilder sb, out Dictionary<string, object> parametros, bool apenasMapeados = false)
+            private void ConstruirValues(ref StringBuilder sb, out Dictionary<string, object> parametros, bool apenasComValorInserido = false)
             {
                 parametros = new Dictionary<string, object>();
                 // The full insert sends every mapped field. The partial insert sends only
                 // non-default ones, the same set ConstruirCampos lists, in the same order.
-                var ComValorInserido = this.EncontrarValoresCampos(this._atual,!apenasMapeados);
+                var ComValorInserido = this.EncontrarValoresCampos(this._atual,!apenasComValorInserido);
                 sb.Append("VALUES (");
                 for (int i = 0; i < ComValorInserido.Count; i++)
                 {
@@ -659,9 +658,9 @@ namespace CydeRo.Entities
             }
         }
 
-        private class DeleteConstrutuor : BaseConstrutor
+        private class DeleteConstrutor : BaseConstrutor
         {
-            public DeleteConstrutuor(string nomeTabela, T atual) : base(nomeTabela, atual)
+            public DeleteConstrutor(string nomeTabela, T atual) : base(nomeTabela, atual)
             {
             }
         }
