@@ -25,7 +25,7 @@ namespace ZenriVan.Configurators
         /// <summary>
         /// Sends no authorization headers.
         /// </summary>
-        public override System.Action<HttpClient, Integracao<IntegracaoTokenClientIdCredentials>> AuthorizationAction => (client, intergracao) => { };
+        public override System.Action<HttpClient, Integracao<IntegracaoTokenClientIdCredentials>> AuthorizationAction => (client, integracao) => { };
     }
 
     /// <summary>

@@ -496,17 +496,17 @@ namespace ZenriVan.Repositories
 
                             var queryBuscaPendentes = QueryBuscaPendentes(integracao, loja, tabTemporariaCupons, tabTemporariaTransacoes, tabTemporariaPendentes, tabTemporariaCancelamentos, tabTemporariaCfeSat, cn);
 
-                            using (var tempTemprorariaPendentes = new TabelaTemporaria("subTempPendentes", cn))
+                            using (var tabTemporariaSubPendentes = new TabelaTemporaria("subTempPendentes", cn))
                             {
                                 if (ignoreIds != null && ignoreIds.Length > 0)
                                 {
-                                    DBHelper.ExecutaInstrucaoSQL($"create temporary table {tempTemprorariaPendentes} as select * from {tabTemporariaPendentes} v", cn);
+                                    DBHelper.ExecutaInstrucaoSQL($"create temporary table {tabTemporariaSubPendentes} as select * from {tabTemporariaPendentes} v", cn);
                                     // MySQL cannot open the same temporary table twice in one
                                     // query, so the pending-queue table is copied first and the
                                     // subquery reads the copy. Ignored ids are excluded unless the
                                     // row has imediato = 1, so prioritised rows are returned again
                                     // even if listed.
-                                    queryBuscaPendentes += $" and p.id not in(SELECT id FROM {tempTemprorariaPendentes} p WHERE id IN ({string.Join(",", ignoreIds.Select(x => x.ToString()))}) and imediato != 1)";
+                                    queryBuscaPendentes += $" and p.id not in(SELECT id FROM {tabTemporariaSubPendentes} p WHERE id IN ({string.Join(",", ignoreIds.Select(x => x.ToString()))}) and imediato != 1)";
                                 }
 
                                 queryBuscaPendentes += " ORDER BY p.imediato, date, time ";

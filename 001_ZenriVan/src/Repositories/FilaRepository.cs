@@ -72,13 +72,13 @@ namespace ZenriVan.Repositories
             {
                 string exec = $"CREATE TABLE IF NOT EXISTS `{nomeFila}` (";
                 string primaryKey = $"PRIMARY KEY (`id`)";
-                string uniqueketIndex = $"UNIQUE INDEX `uq_{nomeFila}` (";
+                string uniqueIndex = $"UNIQUE INDEX `uq_{nomeFila}` (";
                 exec += @$"`id` INT(11) NOT NULL AUTO_INCREMENT, ";
                 // Every mapped column joins the unique index. That is what makes REPLACE INTO
                 // overwrite the row for the same data instead of adding a second one.
                 foreach (var x in _campos)
                 {
-                    uniqueketIndex += @$"`{x.Nome}`, ";
+                    uniqueIndex += @$"`{x.Nome}`, ";
                     exec += @$"`{x.Nome}` {x.Tipo} NOT NULL, ";
                 }
                 foreach (var x in _camposPadrao)
@@ -86,8 +86,8 @@ namespace ZenriVan.Repositories
                     exec += @$"`{x.Nome}` {x.Tipo} NULL, ";
                 }
                 // Strips the trailing ", " left by the loop.
-                uniqueketIndex = uniqueketIndex.Remove(uniqueketIndex.Length - 2);
-                exec += $@"{uniqueketIndex}),{primaryKey});";
+                uniqueIndex = uniqueIndex.Remove(uniqueIndex.Length - 2);
+                exec += $@"{uniqueIndex}),{primaryKey});";
 
                 // The name is recorded only on success, so a failed create is attempted again on
                 // the next call.

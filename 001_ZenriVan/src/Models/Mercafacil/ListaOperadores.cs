@@ -26,10 +26,10 @@ namespace ZenriVan.Models.Mercafacil
             var list = new ListaOperadores{ Operadores = new List<Operador>()};
             // || is MySQL's OR here. The parentheses keep the empresa filter applying to both date
             // conditions.
-            var serchString = SQL_TODOS +$" where (data_hora_alteracao >= '{dataBusca:yyyy-MM-dd HH:mm:ss}' || data_hora_cadastro >= '{dataBusca:yyyy-MM-dd HH:mm:ss}') and (empresa = {filial} or empresa = 999)";
+            var query = SQL_TODOS +$" where (data_hora_alteracao >= '{dataBusca:yyyy-MM-dd HH:mm:ss}' || data_hora_cadastro >= '{dataBusca:yyyy-MM-dd HH:mm:ss}') and (empresa = {filial} or empresa = 999)";
             using (var conn = DBHelper.ConexaoBD(EvneNex.DB.BancoConexao.DBLinear))
             {
-                using (var reader = DBHelper.RecuperaReader(serchString, conn, -1, CommandBehavior.Default))
+                using (var reader = DBHelper.RecuperaReader(query, conn, -1, CommandBehavior.Default))
                 {
                     while (reader.Read())
                     {
@@ -46,11 +46,11 @@ namespace ZenriVan.Models.Mercafacil
         internal static ListaOperadores Todos(int filial)
         {
             var list = new ListaOperadores { Operadores = new List<Operador>() };
-            var serchString = SQL_TODOS +$" where (empresa = {filial} or empresa = 999)";
+            var query = SQL_TODOS +$" where (empresa = {filial} or empresa = 999)";
 
             using (var conn = DBHelper.ConexaoBD(EvneNex.DB.BancoConexao.DBLinear))
             {
-                using (var reader = DBHelper.RecuperaReader(serchString, conn, -1, CommandBehavior.Default))
+                using (var reader = DBHelper.RecuperaReader(query, conn, -1, CommandBehavior.Default))
                 {
                     while (reader.Read())
                     {

@@ -65,13 +65,13 @@ namespace ZenriVan.Repositories.Mercafacil
             switch (tipoExportacao)
             {
                 case TipoExportacao.Produtos:
-                    return BuscarDataUlitimaExportacaoProdutos(filial);
+                    return BuscarDataUltimaExportacaoProdutos(filial);
                 case TipoExportacao.Operadores:
-                    return BuscarDataUlitimaExportacaoOperadores(filial);
+                    return BuscarDataUltimaExportacaoOperadores(filial);
                 case TipoExportacao.Cupons:
-                    return BuscarDataUlitimaExportacaoCupons(filial);
+                    return BuscarDataUltimaExportacaoCupons(filial);
                 case TipoExportacao.Cancelamentos:
-                    return BuscarDataUlitimaExportacaoCancelamentos(filial);
+                    return BuscarDataUltimaExportacaoCancelamentos(filial);
             }
 
             // Any TipoExportacao value not handled above ends up here.
@@ -164,13 +164,13 @@ namespace ZenriVan.Repositories.Mercafacil
             DBHelper.ExecutaInstrucaoSQL($"delete from {_tabelaService.TabelaMercafacilCancelamentosPendentes()} where loja = {loja} and coupon = '{Escapar(coupon)}'");
         }
 
-        private DateTime? BuscarDataUlitimaExportacaoOperadores(int filial) => _controleRepository.BuscarDataUlitimaExportacaoControle(TABELA_CONTROLE_OPERADORES, filial);
+        private DateTime? BuscarDataUltimaExportacaoOperadores(int filial) => _controleRepository.BuscarDataUlitimaExportacaoControle(TABELA_CONTROLE_OPERADORES, filial);
 
-        private DateTime? BuscarDataUlitimaExportacaoProdutos(int filial) => _controleRepository.BuscarDataUlitimaExportacaoControle(TABELA_CONTROLE_PRODUTOS, filial);
+        private DateTime? BuscarDataUltimaExportacaoProdutos(int filial) => _controleRepository.BuscarDataUlitimaExportacaoControle(TABELA_CONTROLE_PRODUTOS, filial);
 
-        private DateTime? BuscarDataUlitimaExportacaoCupons(int filial) => _controleRepository.BuscarDataUlitimaExportacaoControle(TABELA_CONTROLE_CUPONS, filial);
+        private DateTime? BuscarDataUltimaExportacaoCupons(int filial) => _controleRepository.BuscarDataUlitimaExportacaoControle(TABELA_CONTROLE_CUPONS, filial);
 
-        private DateTime? BuscarDataUlitimaExportacaoCancelamentos(int filial) => _controleRepository.BuscarDataUlitimaExportacaoControle(TABELA_CONTROLE_CUPONS_CANCELAMENTO, filial);
+        private DateTime? BuscarDataUltimaExportacaoCancelamentos(int filial) => _controleRepository.BuscarDataUlitimaExportacaoControle(TABELA_CONTROLE_CUPONS_CANCELAMENTO, filial);
 
         private string QueryInserirCancelamentosFila(string nomeFila, string coupon, int loja)
         {
@@ -222,7 +222,7 @@ namespace ZenriVan.Repositories.Mercafacil
         /// clipped to dataFim. For example, day 1 00:00 to day 10 00:00 with 4 days gives [1 00:00,
         /// 5 00:00], [5 00:00:01, 9 00:00:01] and [9 00:00:02, 10 00:00].
         /// </summary>
-        internal void InserirDadosControleCuponsRetroativo(int fililal, DateTime dataInicio, DateTime dataFim, int diasDivisao)
+        internal void InserirDadosControleCuponsRetroativo(int filial, DateTime dataInicio, DateTime dataFim, int diasDivisao)
         {
             var dataInicioIteracao = dataInicio;
             var dataFimIteracao = dataInicio.AddDays(diasDivisao);
@@ -238,7 +238,7 @@ namespace ZenriVan.Repositories.Mercafacil
                 }
 
                 var controle = new ControleCuponsRetroativo();
-                controle.Filial = fililal;
+                controle.Filial = filial;
                 controle.DataInicio = dataInicioIteracao;
                 controle.DataFim = dataFimIteracao;
                 controle.Exportado = 0;

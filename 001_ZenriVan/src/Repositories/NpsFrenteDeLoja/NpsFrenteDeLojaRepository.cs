@@ -13,7 +13,7 @@ namespace ZenriVan.Repositories.NpsFrenteDeLoja
         /// Cached per instance, so the CREATE TABLE statement runs at most once per repository
         /// object; later calls only return the name.
         /// </summary>
-        private bool _criadaNps_frentedeloja_dadoss = false;
+        private bool _criadaNps_frentedeloja_dados = false;
 
         /// <summary>
         /// Callers build their SQL through this method, so the table is guaranteed to exist before
@@ -23,7 +23,7 @@ namespace ZenriVan.Repositories.NpsFrenteDeLoja
         {
 
 
-            if (!_criadaNps_frentedeloja_dadoss)
+            if (!_criadaNps_frentedeloja_dados)
             {
                 DBHelper.ExecutaInstrucaoSQL("CREATE TABLE IF NOT EXISTS `nps_frentedeloja_dados` ( " +
                                         "`id` CHAR(36) NULL DEFAULT NULL, " +
@@ -36,7 +36,7 @@ namespace ZenriVan.Repositories.NpsFrenteDeLoja
                                         "`pontuacao_nps` DECIMAL(16,3) NULL DEFAULT NULL, " +
                                         "`aplicacao` VARCHAR(10) NULL DEFAULT NULL) ");
 
-                _criadaNps_frentedeloja_dadoss = true;
+                _criadaNps_frentedeloja_dados = true;
             }
 
             return "nps_frentedeloja_dados";

@@ -33,7 +33,7 @@ namespace ZenriVan.Services.Mercafacil
         /// </summary>
         public async Task Exportar(MelroNiaMonitorRealTimeLogger realTimeLogger)
         {
-            await ExportarCuponsCanceleadosPendentes();
+            await ExportarCuponsCanceladosPendentes();
         }
 
         private async Task ExportarCancelamentosRetroativo(DateTime dataInicial, DateTime dataFim)
@@ -42,11 +42,11 @@ namespace ZenriVan.Services.Mercafacil
             // The pending structure must exist first, because failed sends in the period are
             // written into it.
             _repository.GerarEstruturaCancelamentosPendentes();
-            await ExportarCuponsCanceleadosPeriodo(dataInicial, dataFim, true);
+            await ExportarCuponsCanceladosPeriodo(dataInicial, dataFim, true);
 
         }
 
-        private async Task ExportarCuponsCanceleadosPendentes()
+        private async Task ExportarCuponsCanceladosPendentes()
         {
             var lote = Cancelamento.CarregarLotePendentes(_filial);
 
@@ -100,7 +100,7 @@ namespace ZenriVan.Services.Mercafacil
             }
         }
 
-        private async Task ExportarCuponsCanceleadosPeriodo(DateTime dataInicio, DateTime dataFim, bool atualizaControle = false)
+        private async Task ExportarCuponsCanceladosPeriodo(DateTime dataInicio, DateTime dataFim, bool atualizaControle = false)
         {
             var lote = Cancelamento.CarregarLote(_filial, dataInicio, dataFim);
             // Max throws InvalidOperationException when the period holds no cancellations.

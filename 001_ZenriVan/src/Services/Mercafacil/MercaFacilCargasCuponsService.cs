@@ -149,12 +149,12 @@ namespace ZenriVan.Services.Mercafacil
             }
         }
 
-        private async Task ExportarCupons(DateTime dataUlitmaExportacao)
+        private async Task ExportarCupons(DateTime dataUltimaExportacao)
         {
             // Starts one second past the last exported time. Example: last export at 08:00:00
             // gives a first window from 08:00:01 to 08:00:01 the next day, and the next window
             // starts at 08:00:02.
-            var dataInicio = dataUlitmaExportacao.AddSeconds(1);
+            var dataInicio = dataUltimaExportacao.AddSeconds(1);
             // The limit is fixed once, so receipts arriving during the run wait for the next run.
             var dataLimite = DateTime.Now;
             while (dataInicio <= dataLimite)

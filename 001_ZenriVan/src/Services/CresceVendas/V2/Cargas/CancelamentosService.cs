@@ -84,9 +84,9 @@ namespace ZenriVan.Services.CresceVendas.V2.Cargas
 
                     // If the coupon string does not match the expected pattern, this is null. The
                     // sent-receipts check is then skipped and the cancellation is exported anyway.
-                    var coupomConvertido = ConverterCouponParaBaseCupom(filaCancelamento.Coupon);
+                    var cupomConvertido = ConverterCouponParaBaseCupom(filaCancelamento.Coupon);
 
-                    if (coupomConvertido != null && !repository.ContemItem(filaEnviadosCupons, coupomConvertido))
+                    if (cupomConvertido != null && !repository.ContemItem(filaEnviadosCupons, cupomConvertido))
                     {
                         _logger.LogWarning($"Cupom não foi enviado para crescevendas, cancelamento não" +
                             $"      pode ser processado {nomeFilaCancelamentoPendentes}");
