@@ -107,8 +107,8 @@ namespace ZenriVan.Repositories
         /// </summary>
         public bool Tentativas(int maxTentativas, Func<bool> action, Action<Exception> primeiroCatchAction, bool estouraErroMaxTentativas = true)
         {
-            var catched = 0;
-            while (catched < maxTentativas)
+            var falhas = 0;
+            while (falhas < maxTentativas)
             {
                 try
                 {
@@ -116,16 +116,16 @@ namespace ZenriVan.Repositories
                 }
                 catch (Exception ex)
                 {
-                    if (catched == 0)
+                    if (falhas == 0)
                     {
                         primeiroCatchAction?.Invoke(ex);
                     }
-                    else if (catched >= maxTentativas && estouraErroMaxTentativas)
+                    else if (falhas >= maxTentativas && estouraErroMaxTentativas)
                     {
                         throw;
                     }
 
-                    catched++;
+                    falhas++;
                 }
             }
 

@@ -289,11 +289,11 @@ namespace ZenriVan.Repositories
         {
             // The check runs on the copied sales table, which carries cupom_processado only when
             // the monthly source table has it. When present, only processed receipts are read.
-            bool mejaRodou = DBHelper.ExisteCampoTabela_Leve(logvenda, "cupom_processado", cn);
+            bool possuiCupomProcessado = DBHelper.ExisteCampoTabela_Leve(logvenda, "cupom_processado", cn);
 
             var queryTemporaria = "(SELECT SUM(prunit) AS prunit, SUM(v.quant) AS quant, SUM(total) AS total, SUM(desconto) AS desconto, v.operador, v.caixa, v.loja, v.DATA, hora, v.cupom ";
 
-            if (mejaRodou)
+            if (possuiCupomProcessado)
             {
                 queryTemporaria += " ,max(v.cupom_processado) as cupom_processado  ";
             }
@@ -302,7 +302,7 @@ namespace ZenriVan.Repositories
             queryTemporaria += $" FROM {logvenda} v LEFT JOIN {logcancel} c ON v.data = c.data AND v.cupom = c.cupom AND v.caixa = c.caixa AND v.loja = c.empresa AND c.tipo = 6 " +
                 $"where (CASE WHEN v.tipo = 2 AND v.reproccanc = 1 THEN 0 when v.tipo = 1 then 0 ELSE 1 END) = 0 AND (c.tipocancel IS NULL OR c.tipocancel IN(0,3)) ";
 
-            if (mejaRodou)
+            if (possuiCupomProcessado)
             {
                 queryTemporaria += " AND v.cupom_processado = 1 ";
             }
@@ -331,7 +331,7 @@ namespace ZenriVan.Repositories
 									
                                     cupom VARCHAR(20)";
 
-                if (mejaRodou)
+                if (possuiCupomProcessado)
                 {
                     cmd.CommandText += ", cupom_processado TINYINT";
                 }

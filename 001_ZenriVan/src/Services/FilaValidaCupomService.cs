@@ -32,7 +32,7 @@ namespace ZenriVan.Services
                 if (dados.Count <= 0) return 0;
 
                 var contagem = 0;
-                var filaExcel = _filaCupomRepository.CriarFila(TipoFila.pendentes, integracao, "cupons");
+                var filaPendentes = _filaCupomRepository.CriarFila(TipoFila.pendentes, integracao, "cupons");
 
                 using (var repository = new CupomValidatorRepository())
                 {
@@ -65,7 +65,7 @@ namespace ZenriVan.Services
                                 continue;
                             }
 
-                            _filaCupomRepository.InserirItemFila(filaExcel, item);
+                            _filaCupomRepository.InserirItemFila(filaPendentes, item);
                             contagem++;
                         }
                         else

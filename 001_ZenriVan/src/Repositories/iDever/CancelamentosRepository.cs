@@ -29,9 +29,9 @@ namespace ZenriVan.Repositories.iDever
         {
             var datasMesAno = BuscarDatasPendentes(loja, fila);
 
-            foreach (var datasMesAno1 in datasMesAno)
+            foreach (var dataMesAno in datasMesAno)
             {
-                var query = QueryBuscaPendentes(loja, fila, _tabelaService.TabelaLogVenda(loja, datasMesAno1), dataLimite);
+                var query = QueryBuscaPendentes(loja, fila, _tabelaService.TabelaLogVenda(loja, dataMesAno), dataLimite);
 
                 using (var conexao = DBHelper.ConexaoBD())
                 {
