@@ -276,7 +276,7 @@ namespace ZenriVan.Services.Mercafacil
                     {
                         // Every batch is recorded, whether it succeeded or failed. The status
                         // stays 0 when the failure carried no HTTP response.
-                        _repository.InserirCuponsFilaEnviados(lista, null, ((int) statusCode).ToString());
+                        _repository.InserirCuponsFilaEnviados(lista, null, statusCode.ToString());
                     }
                 }
 
@@ -319,7 +319,7 @@ namespace ZenriVan.Services.Mercafacil
             }
             finally
             {
-                _repository.InserirCuponsFilaEnviados(new List<Cupom> {cupom}, null, ((int) statusCode).ToString());
+                _repository.InserirCuponsFilaEnviados(new List<Cupom> {cupom}, null, statusCode.ToString());
             }
 
             return response;
