@@ -76,7 +76,6 @@ namespace ZenriVan.Services.iDever.v1
                     // looks at items from that date.
                     var filaDinamicaRepo = new FilaDinamicaRepository<BaseCupom>(cancelamento.DataHora);                    
                     string filaCuponsEnviados = filaDinamicaRepo.CriarFila(TipoFila.enviados, TipoIntegracao.IDEVER, "cancelamentos");
-                    var filaCanceledItem = new FilaCancelamentoDinamico(filaCanceladoItem.Coupon, filaCanceladoItem.Loja, filaCanceladoItem.DataHora);
                     // An item already in the sent queue is only removed from pending. This stops a
                     // retried cancellation from being sent twice.
                     if (!filaDinamicaRepo.ContemItem(filaCuponsEnviados, cancelamento))
