@@ -106,14 +106,14 @@ namespace ZenriVan.Models.Mercafacil
                     using (var cmd = dbAux.CreateCommand())
                     {
 
-                        object objRv;
+                        object objData;
                         cmd.CommandText = query;
                         cmd.Connection = dbAux;
 
-                        objRv = cmd.ExecuteScalar();
+                        objData = cmd.ExecuteScalar();
 
                         // MAX over no matching rows returns DBNull, which becomes null.
-                        ultimaDataConsiderada = objRv == DBNull.Value ? null : objRv as DateTime?;
+                        ultimaDataConsiderada = objData == DBNull.Value ? null : objData as DateTime?;
                     }
                 }
             }
