@@ -74,7 +74,7 @@ namespace DorveTo.Model.Email
                 {
                     using (IDataReader reader = DBHelper.RecuperaReader(query, conn))
                     {
-                        lstEmail = RetornarNumeracao(reader);
+                        lstEmail = ConstruirEmails(reader);
                     }
                 }
             }
@@ -85,7 +85,7 @@ namespace DorveTo.Model.Email
             return lstEmail;
         }
 
-        private static List<EmailModel> RetornarNumeracao(IDataReader reader)
+        private static List<EmailModel> ConstruirEmails(IDataReader reader)
         {
             List<EmailModel> lstEmail = new List<EmailModel>();
             try

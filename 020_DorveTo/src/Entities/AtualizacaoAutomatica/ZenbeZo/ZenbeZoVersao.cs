@@ -314,7 +314,7 @@ namespace DorveTo.Entities.AtualizacaoAutomatica.ZenbeZo
                 {
                     using (var reader = DBHelper.RecuperaReader(query, conexao))
                     {
-                        lReturn = ConstruirZenbeZoVersao(reader);
+                        lReturn = ConstruirZenbeZoVersaoDowngrade(reader);
                     }
                 }
             }
@@ -329,7 +329,7 @@ namespace DorveTo.Entities.AtualizacaoAutomatica.ZenbeZo
         /// <summary>
         /// Converte informações que estão na reader para uma lista de PDVs
         /// </summary>
-        private static List<ZenbeZoVersaoDowngrade> ConstruirZenbeZoVersao(IDataReader reader)
+        private static List<ZenbeZoVersaoDowngrade> ConstruirZenbeZoVersaoDowngrade(IDataReader reader)
         {
             string cod_Versao;
             List<ZenbeZoVersaoDowngrade> lZenbeZo = new List<ZenbeZoVersaoDowngrade>();
