@@ -361,7 +361,7 @@ namespace DorveTo.Model
             DateTime DataIIni = DateTime.Now;
             DateTime DataFFim = DateTime.Now;
             DateTime DataIni = DateTime.Now;
-            int mesesperido = 0;
+            int mesesPeriodo = 0;
             int iCaixa = 0;
             long iQuantRegistros = 0;
 
@@ -388,7 +388,7 @@ namespace DorveTo.Model
                     DataIIni = Convert.ToDateTime(Consulta.dataInicio);
                     DataFFim = Convert.ToDateTime(Consulta.dataFim);
 
-                    mesesperido = Math.Abs(DataIIni.TotalMonths(DataFFim));
+                    mesesPeriodo = Math.Abs(DataIIni.TotalMonths(DataFFim));
                     DataIni = DataIIni;
                 }
 
@@ -473,7 +473,7 @@ namespace DorveTo.Model
                 {
                     // The bound is inclusive, so both end months are scanned. Two dates in the
                     // same month give one pass.
-                    for (int i = 0; i <= mesesperido; i++)
+                    for (int i = 0; i <= mesesPeriodo; i++)
                     {
                         DataIni = DataIIni.AddMonths(i);
                         // One log table per store and month: store 5 with a two-digit year and

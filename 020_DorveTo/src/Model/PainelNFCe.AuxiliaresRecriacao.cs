@@ -82,10 +82,10 @@ namespace DorveTo.Model
         {
             // The table is picked from the month and two-digit year of sData. The query looks for
             // the next number (lNumNfce + 1) on the same register, store, series and rv.
-            DataTable dtDestReados = BaseModel.ExecutaQueryDT("select * from wslinear" + Convert.ToDateTime(sData).ToString("MM") +
+            DataTable dtRegistros = BaseModel.ExecutaQueryDT("select * from wslinear" + Convert.ToDateTime(sData).ToString("MM") +
                                                               Convert.ToDateTime(sData).ToString("yy") + "_arqs " +
                                                               string.Format("where num_nfce = {0} and caixa = {1} and loja = {2} and serie = {3} and rv = {4}", lNumNfce + 1L, sCaixa, sLoja, sSerie, sRV));
-            foreach (DataRow linha in dtDestReados.Rows)
+            foreach (DataRow linha in dtRegistros.Rows)
             {
                 if (linha["tipo_arq"].ToString() == "2") // Enviado e Processado
                 {

@@ -23,7 +23,7 @@ namespace DorveTo.Model
         /// thrown. Unhandled statuses and paths where nothing could be written still return true.
         /// pathDestino ends up holding the last file written or copied.
         /// </summary>
-        public bool RecriarArquivo(DataRow row, bool InserirExetencaoCaixa, int nStatus, string strPath, int iFilial,
+        public bool RecriarArquivo(DataRow row, bool InserirExtensaoCaixa, int nStatus, string strPath, int iFilial,
     ref string pathDestino, int iTipo_Arq = 0, bool recriarApenasAutorizado = false, bool recriarApenasCancelado = false)
         {
             bool flag;
@@ -67,7 +67,7 @@ namespace DorveTo.Model
                     {
                         wSRow.StrProtocoloNFCe = strChaveNFe;
                     }
-                    if (InserirExetencaoCaixa)
+                    if (InserirExtensaoCaixa)
                     {
                         // The cash register number is padded to three digits, so register 7 gives
                         // ".007".
@@ -106,7 +106,7 @@ namespace DorveTo.Model
                             FileParameter file = (FileParameter)arq;
                             // With the register extension requested, the stored file name is kept
                             // as it is, extension included.
-                            if ((InserirExetencaoCaixa ? true : false))
+                            if ((InserirExtensaoCaixa ? true : false))
                             {
                                 strPathFile = string.Format(string.Concat(strPath, "\\{0}"), file.FileName);
                             }
@@ -323,7 +323,7 @@ namespace DorveTo.Model
                     }
                     // Statuses 3, 5 and 9 are rebuilt from the database only, with no archive
                     // lookup and no protocol content. These names always carry the register
-                    // extension, whatever InserirExetencaoCaixa says.
+                    // extension, whatever InserirExtensaoCaixa says.
                     if ((nStatus == 9 || nStatus == 5 || nStatus == 3))
                     {
                         // Status 3, or iTipo_Arq 3, gives the -Pendente name. Everything else here

@@ -19,7 +19,7 @@ namespace DorveTo.Model
 		/// row's file cannot be found, rebuilt or validated. Files added for earlier rows stay in
 		/// the list. Any exception also ends the batch with false.
 		/// </summary>
-		public bool ThRecriarArquivosNFCe(List<WSRow> dtgRows, ref List<FileParameter> ObjFilesReturn, bool InserirExetencaoCaixa = false)
+		public bool ThRecriarArquivosNFCe(List<WSRow> dtgRows, ref List<FileParameter> ObjFilesReturn, bool InserirExtensaoCaixa = false)
 		{
 			string
 			strModal = "",
@@ -34,7 +34,7 @@ namespace DorveTo.Model
 			object RetornoRecriar = null;
 
 
-			string strVersaoLayout_Lerhelper = "";
+			string strVersaoLayout = "";
 
 			try
 			{
@@ -79,7 +79,7 @@ namespace DorveTo.Model
 
 						string xversao = "";
 						int tpAmb = 0;
-						if (InserirExetencaoCaixa)
+						if (InserirExtensaoCaixa)
 						{
 							// Returned files get the till number as a three-digit suffix, so till
 							// 7 gives ".007". The same suffix is appended to the path of a rebuilt
@@ -221,7 +221,7 @@ namespace DorveTo.Model
 
 									if (modelo != 59)
 									{
-										ObjRecriar.RecriarXMLMYSQL(ref strChaveNFe, ref RetornoRecriar, ref strVersaoLayout_Lerhelper, nLojaDenegada.ToString(), nCaixa.ToString(), iSerieDenegada.ToString(), idDenegada.ToString(), nRv.ToString(), false, strDataRec, strDataRec2, xversao, tpAmb, strPath, strRetorno, 0d, false, false);
+										ObjRecriar.RecriarXMLMYSQL(ref strChaveNFe, ref RetornoRecriar, ref strVersaoLayout, nLojaDenegada.ToString(), nCaixa.ToString(), iSerieDenegada.ToString(), idDenegada.ToString(), nRv.ToString(), false, strDataRec, strDataRec2, xversao, tpAmb, strPath, strRetorno, 0d, false, false);
 									}
 								}
 

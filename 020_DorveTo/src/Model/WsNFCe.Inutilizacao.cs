@@ -61,10 +61,10 @@ namespace DorveTo.Model
             }
         }
 
-        public static void RetornaObjetosProcessamento(int loja, out SefazService sefazService, out Empresa empresa, out int aplicaoProcessamento, out string layoutNFCe)
+        public static void RetornaObjetosProcessamento(int loja, out SefazService sefazService, out Empresa empresa, out int aplicacaoProcessamento, out string layoutNFCe)
         {
             empresa = Empresa.LocalizarPorCodigo((Int64)loja);
-            aplicaoProcessamento = Convert.ToInt32(DBHelper.LerParametro("NFCE_APLICACAO_PROCESSA_XML", true, loja));
+            aplicacaoProcessamento = Convert.ToInt32(DBHelper.LerParametro("NFCE_APLICACAO_PROCESSA_XML", true, loja));
             layoutNFCe = DBHelper.LerParametro("PDV_NFCE_VERSAO_LAYOUT", false, loja);
             // The environment parameter must be numeric within short range, or short.Parse throws.
             var strAmbiente = DBHelper.LerParametro("PDV_NFCE_TIPO_AMBIENTE", true, loja);
@@ -79,7 +79,7 @@ namespace DorveTo.Model
         {
             // Reading parameters runs outside the try, so failures here reach the caller instead
             // of producing null.
-            RetornaObjetosProcessamento(dadosTX.Loja, out SefazService sefazService, out Empresa empresa, out int aplicaoProcessamento, out string layoutNFCe);
+            RetornaObjetosProcessamento(dadosTX.Loja, out SefazService sefazService, out Empresa empresa, out int aplicacaoProcessamento, out string layoutNFCe);
 
             try
             {

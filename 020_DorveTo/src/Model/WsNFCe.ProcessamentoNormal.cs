@@ -64,14 +64,14 @@ namespace DorveTo.Model
 
             try
             {
-                var wsArqsArqs = new wsLinear_arqs();
+                var wsArqs = new wsLinear_arqs();
 
                 //Recuperando status do banco de dados, para saber se a nota já foi cancelada, caso sim, não salva novamente o xml normal.
-                var llocaliarNfcceStatus = wsArqsArqs.LocalizarChaveNFCe(dados.StrRetorno.protNFe.infProt.chNFe, false);
+                var registroLocalizado = wsArqs.LocalizarChaveNFCe(dados.StrRetorno.protNFe.infProt.chNFe, false);
 
                 // A missing record gives null, and null != 3, so a key not yet in the database is
                 // still recorded.
-                if (llocaliarNfcceStatus?.status_arq != 3)
+                if (registroLocalizado?.status_arq != 3)
                 {
                     ThreadPool.GetAvailableThreads(out int jaExecutando,
                         out int disponiveis);
@@ -153,7 +153,7 @@ namespace DorveTo.Model
                     arquivoWebserviceArqs.Datahora_Rec_Ws = DateTime.Now.ToString();
                     // The table name is derived from the current date, not from the invoice date,
                     // and the contingency Id lookup searches that table.
-                    var nomeTabela1 = wsArqsArqs.CriarTabelaWsLinear(DateTime.Now);
+                    var nomeTabela1 = wsArqs.CriarTabelaWsLinear(DateTime.Now);
 
                     try
                     {
@@ -197,7 +197,7 @@ namespace DorveTo.Model
                     }
                     else
                     {
-                        arquivoWebserviceArqs.Id = wsArqsArqs.RetoronaIDporChave(chaveNFCe, nomeTabela1);
+                        arquivoWebserviceArqs.Id = wsArqs.RetoronaIDporChave(chaveNFCe, nomeTabela1);
 
                         arquivoWebserviceArqs.Tipo_Arq = 2;
                         arquivoWebserviceArqs.Info_Arq = "XML Emitido em contingência";

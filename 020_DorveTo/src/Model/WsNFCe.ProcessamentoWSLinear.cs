@@ -393,7 +393,7 @@ namespace DorveTo.Model
 
                         // A value of 2 for PDV_NFCE_FORCAR_CONTINGENCIA, or the temporary forced
                         // mode, skips the authority entirely and answers with cStat 9010.
-                        var transmitirContigencia = Convert.ToInt32(DBHelper.LerParametro("PDV_NFCE_FORCAR_CONTINGENCIA", true, Convert.ToInt32(empresaLojistaOrigem.Emp_Codigo)));
+                        var transmitirContingencia = Convert.ToInt32(DBHelper.LerParametro("PDV_NFCE_FORCAR_CONTINGENCIA", true, Convert.ToInt32(empresaLojistaOrigem.Emp_Codigo)));
 
                         if (!EvneNex.Util.RegionalWindowsOptions(""))
                         {
@@ -411,7 +411,7 @@ namespace DorveTo.Model
                             break;
                         }
 
-                        if (transmitirContigencia != 2 && !clsGeral.ForcarCont_Temporario)
+                        if (transmitirContingencia != 2 && !clsGeral.ForcarCont_Temporario)
                         {
                             // Responsible-technician data is inserted into strXML before
                             // transmission. strXML is passed by ref and comes back as the version
@@ -498,7 +498,7 @@ namespace DorveTo.Model
                                         retAutorizacao.xMotivo = "Contingência - Sem conexão com o servidor - Contingência";
                                     }
 
-                                    if (transmitirContigencia == 0 && (retAutorizacao.cStat == "9016" || retAutorizacao.cStat == "9003"))
+                                    if (transmitirContingencia == 0 && (retAutorizacao.cStat == "9016" || retAutorizacao.cStat == "9003"))
                                     {
                                         MaximoEstouroTimeOut = Convert.ToInt32(DBHelper.LerParametro("PDV_NFCE_CONTIGENCIAMENTO_AUTOMATICO_QUANTIDADE_TIMEOUT", true, Convert.ToInt32(empresaLojistaOrigem.Emp_Codigo)));
                                         TempoMaximoContingencia = Convert.ToInt32(DBHelper.LerParametro("PDV_NFCE_CONTIGENCIAMENTO_AUTOMATICO_TEMPO_MAXIMO", true, Convert.ToInt32(empresaLojistaOrigem.Emp_Codigo)));
