@@ -113,8 +113,7 @@ namespace DorveTo.Model
                 // are overwritten for each store.
                 parProcessarDados.TabelaWSLinearArqs = "wslinear" + Convert.ToDateTime(DateTime.Now).ToString("MMyy") + "_arqs";
 
-                List<Empresa> lstEmpresa = new List<Empresa>();
-                lstEmpresa = Empresa.Todos(0);
+                List<Empresa> lstEmpresa = Empresa.Todos(0);
                 if (lstEmpresa == null || lstEmpresa.Count <= 0)
                 {
                     return;

@@ -33,8 +33,7 @@ namespace DorveTo.Model
         {
             if (Convert.ToInt32(DBHelper.LerParametro("PDV_NFCE_NF_E_RESP_TECNICO", true, Convert.ToInt32(empresa.Emp_Codigo))) > 0)
             {
-                clsInfRespTecnico objRespTecnico = new clsInfRespTecnico();
-                objRespTecnico = clsInfRespTecnico.LocalizarRegistro(empresa.UF.ToString());
+                clsInfRespTecnico objRespTecnico = clsInfRespTecnico.LocalizarRegistro(empresa.UF.ToString());
                 sAux = objRespTecnico.AnalisarXML(StrXmlEnvio, Convert.ToInt32(empresa.Emp_Codigo));
                 if (sAux != "")
                 {

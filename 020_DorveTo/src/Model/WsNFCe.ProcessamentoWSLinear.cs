@@ -543,8 +543,7 @@ namespace DorveTo.Model
                                     var restricao = restricoes.ValidarRetorno(Convert.ToInt32(empresaLojistaOrigem.Emp_Codigo), codErroHumanizado);
 
                                     restricoesEntities = restricao;
-                                    Erro_Humanizado_NFCe erro_Humanizado_PorCodigo = new Erro_Humanizado_NFCe();
-                                    erro_Humanizado_PorCodigo = Erro_Humanizado_NFCe.LocalizarPorCodigo(Convert.ToInt32(codErroHumanizado));
+                                    Erro_Humanizado_NFCe erro_Humanizado_PorCodigo = Erro_Humanizado_NFCe.LocalizarPorCodigo(Convert.ToInt32(codErroHumanizado));
                                     if (restricoesEntities != null)
                                     {
                                         if (restricoesEntities.Block == Model.Validacoes.Restricoes.TipoBloqueioEnum.block)

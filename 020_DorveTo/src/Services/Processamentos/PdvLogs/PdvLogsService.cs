@@ -42,9 +42,7 @@ namespace DorveTo.Services.Processamentos.PdvLogs
                 if (!long.TryParse(id, out idNumerico))
                     return null;
 
-                List<DorveTo.Model.Processamentos.RecriarArquivo_Dados> _Proc = new List<DorveTo.Model.Processamentos.RecriarArquivo_Dados>();
-                
-                _Proc = RecriarArquivo_Dados.LocalizarPorQuery("SELECT id, loja, caixa, serie, num_nfce, rv, data, tipoproc, status, situacao, pdv_logs_procs FROM wslinear_processamento wp WHERE id = " + idNumerico);
+                List<DorveTo.Model.Processamentos.RecriarArquivo_Dados> _Proc = RecriarArquivo_Dados.LocalizarPorQuery("SELECT id, loja, caixa, serie, num_nfce, rv, data, tipoproc, status, situacao, pdv_logs_procs FROM wslinear_processamento wp WHERE id = " + idNumerico);
                
                 return _Proc;
             }
