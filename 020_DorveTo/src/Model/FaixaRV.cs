@@ -32,7 +32,7 @@ namespace DorveTo.Model
                 //Busca último RV exportado para o caixa/serie da filial
                 int UltRV = BuscaUltimoRV(filial, caixa, serie, data)[0].RV;
 
-                return PreencheRV(Convert.ToInt32(UltRV.ToString()) + GerarRVAleatorio());
+                return PreencheRV(UltRV + GerarRVAleatorio());
             }
             catch (Exception)
             {

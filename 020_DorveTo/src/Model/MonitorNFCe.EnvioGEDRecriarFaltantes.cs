@@ -274,7 +274,7 @@ namespace DorveTo.Model
             try
             {
                 Util.ValidaPath(clsGeralBM.RetornaDiretorioBase() + "Temp");
-                ListadeChaves Chaves = JsonConvert.DeserializeObject<ListadeChaves>((string)Consulta.ParametroConsulta.ToString());
+                ListadeChaves Chaves = JsonConvert.DeserializeObject<ListadeChaves>(Consulta.ParametroConsulta.ToString());
                 foreach (InfoChavesNFCe it in Chaves.Lista)
                 {
                     string chave = it.ChaveNFe_Cont;
@@ -393,7 +393,7 @@ namespace DorveTo.Model
                 }
 
                 Util.ValidaPath(clsGeralBM.RetornaDiretorioBase() + "Temp");
-                ListadeInut Inutilizacao = JsonConvert.DeserializeObject<ListadeInut>((string)Consulta.ParametroConsulta.ToString());
+                ListadeInut Inutilizacao = JsonConvert.DeserializeObject<ListadeInut>(Consulta.ParametroConsulta.ToString());
                 empf = Empresa.LocalizarPorCodigo(Convert.ToInt32(Consulta.Loja));
 
                 //Consultar na SEFAZ e regravar XML que não existe

@@ -106,7 +106,7 @@ namespace DorveTo.Model
                             FileParameter file = (FileParameter)arq;
                             // With the register extension requested, the stored file name is kept
                             // as it is, extension included.
-                            if ((InserirExtensaoCaixa ? true : false))
+                            if (InserirExtensaoCaixa)
                             {
                                 strPathFile = string.Format(string.Concat(strPath, "\\{0}"), file.FileName);
                             }

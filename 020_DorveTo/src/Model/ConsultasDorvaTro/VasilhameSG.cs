@@ -225,7 +225,7 @@ namespace DorveTo.Model.ConsultasDorvaTro
                             if (Convert.ToDecimal(linha.Substring(24, 3)) <= Convert.ToDecimal(Linha["item_qtde"]) - Convert.ToDecimal(Linha["item_qtdeTrocado"]))
                             {
                                 //QTDE Maior então coloca dentro da Item_qtdeTrocado
-                                csql = "update vasilhames_itens set item_qtdeTrocado = item_qtdeTrocado + " + Util.gVgPt(Util.Moeda(Convert.ToDecimal(_qtdeTrocada.ToString()) + Convert.ToDecimal(linha.Substring(24, 3)), 2).ToString(),false);
+                                csql = "update vasilhames_itens set item_qtdeTrocado = item_qtdeTrocado + " + Util.gVgPt(Util.Moeda(_qtdeTrocada + Convert.ToDecimal(linha.Substring(24, 3)), 2).ToString(),false);
                                 Where = "where vas_cod = " + CodigoTicket.ToString() + " and es1_cod = " + EsCod.ToString() + " and emprestimo = 0";
                             }
                             else

@@ -35,13 +35,13 @@ namespace DorveTo.Model.Processamentos
                     switch (i)
                     {
                         case 1:
-                            pasta = pasta + Convert.ToInt32(diaLimite.Year.ToString()).ToString("0000");
+                            pasta = pasta + diaLimite.Year.ToString("0000");
                             break;
                         case 2:
-                            pasta = pasta + "\\" + Convert.ToInt32(diaLimite.Month.ToString()).ToString("00");
+                            pasta = pasta + "\\" + diaLimite.Month.ToString("00");
                             break;
                         case 3:
-                            pasta = pasta + "\\" + Convert.ToInt32(diaLimite.Day.ToString()).ToString("00");
+                            pasta = pasta + "\\" + diaLimite.Day.ToString("00");
                             break;
                     }
 

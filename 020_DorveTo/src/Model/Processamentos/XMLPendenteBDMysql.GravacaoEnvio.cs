@@ -66,7 +66,7 @@ namespace DorveTo.Model.Processamentos
                 
                 // The date is sent as "yyyy-MM-dd". Every field goes through Convert, so a
                 // non-numeric value throws here, and the exception reaches the caller.
-                painelnfce.WsConsultarChaveNFCe(Convert.ToInt32(WsArqs.Caixa), Convert.ToInt32(WsArqs.Loja.ToString()), WsArqs.ChaveNFe.ToString(), ref StrXML, ref StrRetWEB, Convert.ToInt64(WsArqs.Num_Nfce), Convert.ToInt32(WsArqs.Serie), Convert.ToInt64(WsArqs.Rv), Convert.ToDateTime(WsArqs.Data).ToString("yyyy-MM-dd"), Convert.ToDouble(WsArqs.Id), Convert.ToInt32(WsArqs.Tipo_Arq));
+                painelnfce.WsConsultarChaveNFCe(Convert.ToInt32(WsArqs.Caixa), WsArqs.Loja, WsArqs.ChaveNFe.ToString(), ref StrXML, ref StrRetWEB, Convert.ToInt64(WsArqs.Num_Nfce), Convert.ToInt32(WsArqs.Serie), Convert.ToInt64(WsArqs.Rv), Convert.ToDateTime(WsArqs.Data).ToString("yyyy-MM-dd"), Convert.ToDouble(WsArqs.Id), Convert.ToInt32(WsArqs.Tipo_Arq));
 
                 // True only means the query call completed without an exception.
                 return true;
