@@ -1,6 +1,0 @@
-namespace DorveTo.Model
-{
-    public partial class PainelNFCe
-    {
-    }
-}
