@@ -293,7 +293,7 @@ namespace LinearMonitorUI {
             // 
             this.timerEstadoServico.Enabled = true;
             this.timerEstadoServico.Interval = 2000;
-            this.timerEstadoServico.Tick += new System.EventHandler(this.timerEstatoServico_Tick);
+            this.timerEstadoServico.Tick += new System.EventHandler(this.timerEstadoServico_Tick);
             // 
             // timerProcessos
             // 
@@ -1788,7 +1788,7 @@ namespace LinearMonitorUI {
             this.TabsGeral.SelectedIndex = 0;
             this.TabsGeral.Size = new System.Drawing.Size(1047, 618);
             this.TabsGeral.TabIndex = 1;
-            this.TabsGeral.Selected += new System.Windows.Forms.TabControlEventHandler(this.TabGeral_Selected);
+            this.TabsGeral.Selected += new System.Windows.Forms.TabControlEventHandler(this.TabsGeral_Selected);
             // 
             // tabWSLinear
             // 

@@ -449,7 +449,7 @@ namespace LinearMonitorUI
 			}
 		}
 
-		private void timerEstatoServico_Tick(object sender, EventArgs e)
+		private void timerEstadoServico_Tick(object sender, EventArgs e)
 		{
 			// The action panel is refreshed only while its tab is selected.
 			if (TabsLinearMonitor.SelectedIndex == 1)
@@ -681,7 +681,7 @@ namespace LinearMonitorUI
 			CarregarTabLinearMonitor();
 		}
 
-		private void TabGeral_Selected(object sender, TabControlEventArgs e)
+		private void TabsGeral_Selected(object sender, TabControlEventArgs e)
 		{
 			if (e.TabPageIndex == 0)
 			{
@@ -842,8 +842,8 @@ namespace LinearMonitorUI
 				}
 				else
 				{
-					int ultimaQuebraLinha = mensagemErro.IndexOf('\n');
-					MessageBox.Show(mensagemErro.Substring(1, ultimaQuebraLinha));
+					int primeiraQuebraLinha = mensagemErro.IndexOf('\n');
+					MessageBox.Show(mensagemErro.Substring(1, primeiraQuebraLinha));
 				}				
 			}
 		}

@@ -45,7 +45,7 @@ namespace LinearMonitorUI
             }
         }
 
-        private bool ConsisteRestransmissaoVendas()
+        private bool ConsisteRetransmissaoVendas()
         {
             try
             {
@@ -82,12 +82,12 @@ namespace LinearMonitorUI
             }
         }
 
-        private void txtRetransmitirVendas_Click(object sender, EventArgs e)
+        private void btnConfirmar_Click(object sender, EventArgs e)
         {
             try
             {
                 //Verificando filtros.
-                if (this.ConsisteRestransmissaoVendas())
+                if (this.ConsisteRetransmissaoVendas())
                 {
                     //Consistindo.
                     if (MessageBox.Show("Confirma retransmissão das Vendas para E-Promo conforme os filtros selecionados?", "DorvaTro", MessageBoxButtons.YesNo, MessageBoxIcon.Question) == DialogResult.No)
@@ -188,10 +188,10 @@ namespace LinearMonitorUI
 
         private void EPromoMonitoramento_Load(object sender, EventArgs e)
         {
-            InicializeComponentes();
+            InicializaComponentes();
         }
 
-        private void InicializeComponentes()
+        private void InicializaComponentes()
         {
             this.CarregaEmpresas(chkFiliais);
             txtDataInicial.Value = DateTime.Now.Date;
@@ -300,9 +300,9 @@ namespace LinearMonitorUI
         {
 
                 // Sending runs before deletion, and deletion runs even if sending reports false.
-                var _enviar = EnvioVendas.EnviarVenda(filiais, initialDate, finalDate, filter);
-                var _demais = EnvioVendas.DeletarVenda(filiais, initialDate, finalDate, filter);
-            return (_enviar & _demais);
+                var enviado = EnvioVendas.EnviarVenda(filiais, initialDate, finalDate, filter);
+                var excluido = EnvioVendas.DeletarVenda(filiais, initialDate, finalDate, filter);
+            return (enviado & excluido);
         }
 
 

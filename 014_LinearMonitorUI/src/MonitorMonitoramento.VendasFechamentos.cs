@@ -203,7 +203,7 @@ namespace LinearMonitorUI
             {
                 ConfigurarGridVendaErros(grid, situacao);
                 var listaVendaErros = ScanntechVenda.PorSituacao(situacao, filtros);
-                foreach (var lis in listaVendaErros)
+                foreach (var venda in listaVendaErros)
                 {
                     grid.Rows.Add();
                     // The new row is the last one only because AllowUserToAddRows is false (set in
@@ -213,14 +213,14 @@ namespace LinearMonitorUI
 
                     // Cell indices follow the column order added in ConfigurarGridVendaErros. Cell
                     // 0 is the checkbox and is left null, which counts as unmarked.
-                    row.Cells[1].Value = lis.NumeroCupom;
-                    row.Cells[2].Value = lis.DataVenda;
-                    row.Cells[3].Value = lis.Caixa;
-                    row.Cells[4].Value = lis.Loja;
-                    row.Cells[5].Value = lis.Cancelamento ? "SIM" : "NÃO";
-                    row.Cells[6].Value = lis.MessageErro;
+                    row.Cells[1].Value = venda.NumeroCupom;
+                    row.Cells[2].Value = venda.DataVenda;
+                    row.Cells[3].Value = venda.Caixa;
+                    row.Cells[4].Value = venda.Loja;
+                    row.Cells[5].Value = venda.Cancelamento ? "SIM" : "NÃO";
+                    row.Cells[6].Value = venda.MessageErro;
                     // The tag holds the whole sale object, and the resend reads it back from here.
-                    row.Tag = lis;
+                    row.Tag = venda;
                 }
 
                 // Any grid other than gridVendaErros writes to lblQtdeVendasFechamento, and that
@@ -426,24 +426,24 @@ namespace LinearMonitorUI
             try
             {
                 ConfigurarGridFechamentoDiarioErros();
-                this.ConfigurarAbaRestransmitirVendas();
+                this.ConfigurarAbaRetransmitirVendas();
                 var listaFechamentoErros = ScanntechVendaLog.FechamentosComPendencias(0);
-                foreach (var lis in listaFechamentoErros)
+                foreach (var fechamento in listaFechamentoErros)
                 {
                     gridFechamentoDiarioErro.Rows.Add();
                     DataGridViewRow row = gridFechamentoDiarioErro.Rows[gridFechamentoDiarioErro.Rows.Count - 1];
                     // The date is written as dd/MM/yyyy text.
                     // gridFechamentoDiarioErro_SelectionChanged parses it back with the current
                     // culture, so that culture must read day first.
-                    row.Cells[1].Value = lis.Data.ToString("dd/MM/yyyy");
-                    row.Cells[2].Value = lis.Caixa;
+                    row.Cells[1].Value = fechamento.Data.ToString("dd/MM/yyyy");
+                    row.Cells[2].Value = fechamento.Caixa;
                     // The branch is padded to three digits, e.g. 7 becomes "007". The padded text
                     // is read back as the loja filter and as part of the table name.
-                    row.Cells[3].Value = lis.EmpresaCodigo.ToString("000");
-                    row.Cells[4].Value = lis.QtdeVendasTransmitidas;
-                    row.Cells[5].Value = lis.QtdeVendasPendentes;
-                    row.Cells[6].Value = lis.QtdeVendasErros;
-                    row.Tag = lis;
+                    row.Cells[3].Value = fechamento.EmpresaCodigo.ToString("000");
+                    row.Cells[4].Value = fechamento.QtdeVendasTransmitidas;
+                    row.Cells[5].Value = fechamento.QtdeVendasPendentes;
+                    row.Cells[6].Value = fechamento.QtdeVendasErros;
+                    row.Tag = fechamento;
                 }
 
                 // This shares lblQtdeVendasErros with the sales-in-error tab, so whichever tab
@@ -457,7 +457,7 @@ namespace LinearMonitorUI
         }
 
         //Método responsável em carregar dados na aba Restrasmitir de Vendas 
-        private void ConfigurarAbaRestransmitirVendas()
+        private void ConfigurarAbaRetransmitirVendas()
         {
             try
             {
@@ -678,7 +678,7 @@ namespace LinearMonitorUI
         {
             try
             {
-                if (ConsisteRestransmissaoVendas())
+                if (ConsisteRetransmissaoVendas())
                 {
                     if (MessageBox.Show("Confirma retransmissão dos fechamentos conforme os filtros selecionados?", "DorvaTro", MessageBoxButtons.YesNo, MessageBoxIcon.Question) == DialogResult.No)
                         return;
@@ -701,7 +701,7 @@ namespace LinearMonitorUI
         }
 
         //Método responsável em consistis os dados nescssários para a Reitrnasmissão de Vendas
-        private bool ConsisteRestransmissaoVendas()
+        private bool ConsisteRetransmissaoVendas()
         {
             try
             {

@@ -507,8 +507,8 @@ namespace LinearMonitorUI
                     // returns false, so only rows the user ticked are processed.
                     if (Convert.ToBoolean(linha.Cells[0].Value) == true)
                     {
-                        var temp = (ScanntechProdutoLog)linha.Tag;
-                        temp.LimparErro();
+                        var produtoLog = (ScanntechProdutoLog)linha.Tag;
+                        produtoLog.LimparErro();
                     }
                 }
 
@@ -551,8 +551,8 @@ namespace LinearMonitorUI
                 {
                     if (Convert.ToBoolean(linha.Cells[0].Value) == true)
                     {
-                        var temp = (ScanntechProdutoLog)linha.Tag;
-                        temp.ExcluirLog();
+                        var produtoLog = (ScanntechProdutoLog)linha.Tag;
+                        produtoLog.ExcluirLog();
                     }
                 }
 
