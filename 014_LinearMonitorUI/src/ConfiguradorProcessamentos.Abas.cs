@@ -806,11 +806,9 @@ namespace LinearMonitorUI
 
                 Processamento processamento = new Processamento(codigo);
 
-                int conexao = int.Parse(txtCodigo.Text.ToString());
-
                 // The combo index is cast straight to Periodicidade, so the combo items must stay
                 // in the same order as the enum values.
-                processamento.AtualizarProcessamento((Periodicidade)cboPeriodicidade.SelectedIndex, int.Parse(txtIntervalo.Text.ToString()), txtDataProximaExecucao.Value, txtHoraProximaExecucao.Value, chkHabilitado.Checked);
+                processamento.AtualizarProcessamento((Periodicidade)cboPeriodicidade.SelectedIndex, int.Parse(txtIntervalo.Text), txtDataProximaExecucao.Value, txtHoraProximaExecucao.Value, chkHabilitado.Checked);
 
                 MessageBox.Show("As configurações do processamento foram atualizadas com sucesso.", "DorvaTro", MessageBoxButtons.OK, MessageBoxIcon.Asterisk);
                 // Only the current grid row is refreshed; the rest of the grid is not reloaded.

@@ -631,7 +631,7 @@ namespace LinearMonitorUI
                 processamento.DataProximaExecucao = txtDataProximaExecucao.Value;
                 // Int32.Parse throws FormatException on empty or non-numeric text. The exception
                 // is logged and rethrown, and the Processamento is left partly updated.
-                processamento.SegundosIntervalo = Int32.Parse(txtIntervalo.Text.ToString());
+                processamento.SegundosIntervalo = Int32.Parse(txtIntervalo.Text);
                 processamento.Descricao = txtDescricao.Text;
                 // The padded code parses back to the plain number, so "000042" gives 42.
                 processamento.IdProcessamento = Int32.Parse(txtCodigo.Text);

@@ -109,7 +109,7 @@ namespace LinearMonitorUI
                         // running.
                         string filtros = string.IsNullOrEmpty(txtCaixa.Text) ? "" : " and me.caixa = " + int.Parse(txtCaixa.Text);
                         //Executando Restransmissão. 
-                        ProcessaPeriodoAsync(listaFiliais, Convert.ToDateTime(txtDataInicial.Value), Convert.ToDateTime(txtDataFinal.Value), filtros);
+                        ProcessaPeriodoAsync(listaFiliais, txtDataInicial.Value, txtDataFinal.Value, filtros);
                     }
                     //Exibindo Mensagem.
                     MessageBox.Show("Foi enviado um comando para execução do processamento imediato.", "DorvaTro", MessageBoxButtons.OK, MessageBoxIcon.Asterisk);
@@ -174,7 +174,7 @@ namespace LinearMonitorUI
                     linhaGrid.Cells["DataHoraRequisicao"].Value = log.DataHoraTransacao.ToString("dd/MM/yyyy HH:mm:ss");
                     linhaGrid.Cells["CodigoErro"].Value = log.CodigoRetorno.ToString();
                     linhaGrid.Cells["MsgErro"].Value = log.MensagemRetorno.ToString();
-                    linhaGrid.Cells["ID"].Value = ((BaseModel)log).Id.ToString();
+                    linhaGrid.Cells["ID"].Value = log.Id.ToString();
                     // Hidden flag that decides whether a selected row is deleted or resent.
                     linhaGrid.Cells["Cancelamento"].Value = log.Cancelamento;
                 }

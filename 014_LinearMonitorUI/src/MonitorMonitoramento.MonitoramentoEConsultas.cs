@@ -385,7 +385,7 @@ namespace LinearMonitorUI
                 Filtros filtro = new Filtros();
                 // Builds the monthly log table name from branch, month and the last two digits of
                 // the year. For example, branch 7, month 3 and year 2024 give "log007venda0324".
-                filtro.Tabela = "log" + (this.cboFilialVendaPromocao.Text.ToString().PadLeft(3, '0')) + "venda" + (this.cboMesVendaPromocao.Text.ToString().PadLeft(2, '0')) + (this.cboAnoVendaPromocao.Text.Substring(2));
+                filtro.Tabela = "log" + (this.cboFilialVendaPromocao.Text.PadLeft(3, '0')) + "venda" + (this.cboMesVendaPromocao.Text.PadLeft(2, '0')) + (this.cboAnoVendaPromocao.Text.Substring(2));
                 filtro.Loja = this.cboFilialVendaPromocao.Text;
 
                 var listaVendas = ScanntechVenda.RecuperaVendasxPromocoes(filtro);

@@ -6,7 +6,6 @@ namespace LinearMonitorUI
     using MideZo.Modules.Processamentos.Scanntech;
     using LinearMonitorCommons;
     using System;
-    using System.Collections;
     using System.ComponentModel;
     using System.Drawing;
     using System.Drawing.Imaging;
@@ -188,7 +187,7 @@ namespace LinearMonitorUI
                 // The default resend range runs from LimiteDiasEnvio days back to yesterday, which
                 // are the bounds ConsisteCamposEnvioVendas enforces. For example, a limit of 7 on
                 // day D gives D-7 to D-1.
-                this.txtDataEnvioVendasDe.Value = LinearMonitorCommons.Helper.DataSistema().Date.AddDays((double)(limiteDiasEnvio * -1));
+                this.txtDataEnvioVendasDe.Value = LinearMonitorCommons.Helper.DataSistema().Date.AddDays(limiteDiasEnvio * -1);
                 this.txtDataEnvioVendasAte.Value = LinearMonitorCommons.Helper.DataSistema().Date.AddDays(-1);
 
                 ToolTip toolTip11 = new ToolTip();
@@ -425,7 +424,7 @@ namespace LinearMonitorUI
 
             try
             {
-                foreach (DataGridViewRow row in (IEnumerable)this.grdAcompanhamento.Rows)
+                foreach (DataGridViewRow row in this.grdAcompanhamento.Rows)
                 {
                     // Cell values hold the raw numbers, and "N0" only affects display, so ToString
                     // gives "0" rather than a formatted string.
@@ -517,11 +516,11 @@ namespace LinearMonitorUI
                     this.txtDataEnvioVendasDe.Focus();
                     return false;
                 }
-                else if (this.txtDataEnvioVendasDe.Value.Date < date.AddDays((double)(limiteDiasEnvio * -1)))
+                else if (this.txtDataEnvioVendasDe.Value.Date < date.AddDays(limiteDiasEnvio * -1))
                 {
                     MessageBox.Show($"Não pode ser enviado dados com um intervalo superior a {limiteDiasEnvio} dias. A Scanntech não aceita integração realizadas a mais de {limiteDiasEnvio} dias.", "Linear Monitor", MessageBoxButtons.OK, MessageBoxIcon.Asterisk);
                     // With a limit of 30 on day D, De is pushed back to D-30.
-                    this.txtDataEnvioVendasDe.Value = date.Date.AddDays((double)(limiteDiasEnvio * -1));
+                    this.txtDataEnvioVendasDe.Value = date.Date.AddDays(limiteDiasEnvio * -1);
                     this.txtDataEnvioVendasDe.Focus();
                     return false;
                 }
