@@ -301,20 +301,20 @@ namespace LinearMonitorUI
             {
                 // Tab indexes: 0 configuration, 1 information, 2 processes. The copy and run
                 // buttons belong only to tab 0.
-                if (TabsLinearMonitor.SelectedIndex == 1)
+                if (TabsLinearMonitor.SelectedIndex == (int)SelTabsLinearMonitor.Detalhes)
                 {
                     CarregaTabInformacoes();
                 }
-                else if (TabsLinearMonitor.SelectedIndex == 2)
+                else if (TabsLinearMonitor.SelectedIndex == (int)SelTabsLinearMonitor.Proc)
                 {
                     CarregaTabProcessos();
                 }
-                else if (TabsLinearMonitor.SelectedIndex == 0)
+                else if (TabsLinearMonitor.SelectedIndex == (int)SelTabsLinearMonitor.Config)
                 {
                     CarregaTabConfiguracoes();
                 }
-                btnCopiarMensagem.Visible = TabsLinearMonitor.SelectedIndex == 0;
-                btnExecutarProcessamento.Visible = TabsLinearMonitor.SelectedIndex == 0;
+                btnCopiarMensagem.Visible = TabsLinearMonitor.SelectedIndex == (int)SelTabsLinearMonitor.Config;
+                btnExecutarProcessamento.Visible = TabsLinearMonitor.SelectedIndex == (int)SelTabsLinearMonitor.Config;
             }
             catch (Exception ex)
             {
@@ -830,7 +830,7 @@ namespace LinearMonitorUI
             {
                 // The interval is validated only for the periodicity at index 0. The range is 10
                 // to 999999 inclusive, since the check is valor > 9.
-                if (cboPeriodicidade.SelectedIndex == 0)
+                if (cboPeriodicidade.SelectedIndex == (int)Periodicidade.Segundos)
                 {
                     bool valido = false;
 

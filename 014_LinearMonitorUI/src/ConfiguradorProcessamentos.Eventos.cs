@@ -145,7 +145,7 @@ namespace LinearMonitorUI
 			{
 				// This is skipped while timerAtivacao is polling, so the two timers never toggle
 				// the activation display against each other.
-				if (TabsGeral.SelectedIndex == 0 && !timerAtivacao.Enabled)
+				if (TabsGeral.SelectedIndex == (int)SelTabsGeral.AtivacaoServidor && !timerAtivacao.Enabled)
 				{
 					MonitorConfig config = new MonitorConfig();
 
@@ -452,7 +452,7 @@ namespace LinearMonitorUI
 		private void timerEstadoServico_Tick(object sender, EventArgs e)
 		{
 			// The action panel is refreshed only while its tab is selected.
-			if (TabsLinearMonitor.SelectedIndex == 1)
+			if (TabsLinearMonitor.SelectedIndex == (int)SelTabsLinearMonitor.Detalhes)
 			{
 				AtualizaQuadroAcoes();
 			}
@@ -481,7 +481,7 @@ namespace LinearMonitorUI
 		{
 			try
 			{
-				if (TabsLinearMonitor.SelectedIndex == 0)
+				if (TabsLinearMonitor.SelectedIndex == (int)SelTabsLinearMonitor.Config)
 				{
 					// Search and reload apply only while btnGravar is disabled.
 					if (e.KeyCode == Keys.F3 && btnGravar.Enabled == false)
@@ -532,7 +532,7 @@ namespace LinearMonitorUI
 			try
 			{
 				// The process list is refreshed only while the processes tab is selected.
-				if (TabsLinearMonitor.SelectedIndex == 2)
+				if (TabsLinearMonitor.SelectedIndex == (int)SelTabsLinearMonitor.Proc)
 				{
 					this.Refresh();
 					Application.DoEvents();
@@ -605,7 +605,7 @@ namespace LinearMonitorUI
 			try
 			{
 				// Only choice 2 needs a user name and password.
-				if (cboTipoUsuario.SelectedIndex == 2)
+				if (cboTipoUsuario.SelectedIndex == (int)TpUsuario.Administrador)
 				{
 					ExibirUsuarioSenha(true);
 				}
@@ -634,7 +634,7 @@ namespace LinearMonitorUI
 				{
 					MessageBox.Show("O sistema precisa estar sendo executado como ADMINISTRADOR para que a alteração tenha efeito.", "Linear Monitor", MessageBoxButtons.OK, MessageBoxIcon.Asterisk);
 				}
-				if (cboTipoUsuario.SelectedIndex == 1)
+				if (cboTipoUsuario.SelectedIndex == (int)TpUsuario.SistemaLocal)
 				{
 					SetarUsuarioLocalSistema();
 					// Choice 1 expects LocalSystem, so any other account afterwards is reported as
@@ -644,7 +644,7 @@ namespace LinearMonitorUI
 						resultado = true;
 					}
 				}
-				else if (cboTipoUsuario.SelectedIndex == 2)
+				else if (cboTipoUsuario.SelectedIndex == (int)TpUsuario.Administrador)
 				{
 					SetarUsuarioAdministrador(txtUsuario.Text, txtSenha.Text);
 					// Choice 2 is reported as a failure if the service still runs under
@@ -683,15 +683,15 @@ namespace LinearMonitorUI
 
 		private void TabsGeral_Selected(object sender, TabControlEventArgs e)
 		{
-			if (e.TabPageIndex == 0)
+			if (e.TabPageIndex == (int)SelTabsGeral.AtivacaoServidor)
 			{
 				CarregaTabAtivacao();
 			}
-			else if (e.TabPageIndex == 1)
+			else if (e.TabPageIndex == (int)SelTabsGeral.LinearMonitor)
 			{
 				CarregarTabLinearMonitor();
 			}
-			else if (e.TabPageIndex == 2)
+			else if (e.TabPageIndex == (int)SelTabsGeral.WSLinear)
 			{
 				CarregaTabWsLinear();
 			}
@@ -699,11 +699,11 @@ namespace LinearMonitorUI
 
 		private void CarregaTabWsLinear()
 		{
-			if (TabsWSLinear.SelectedIndex == 0)
+			if (TabsWSLinear.SelectedIndex == (int)SelTabsWSLinear.Configuracoes)
 			{
 				this.CarregaTabWsConfiguracoes();
 			}
-			else if (TabsWSLinear.SelectedIndex == 1)
+			else if (TabsWSLinear.SelectedIndex == (int)SelTabsWSLinear.LogServidor)
 			{
 				this.CarregarTabWSLogServidor();
 			}

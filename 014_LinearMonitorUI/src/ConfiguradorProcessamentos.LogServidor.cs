@@ -83,8 +83,8 @@ namespace LinearMonitorUI
                 // nothing is selected, returns 0.
                 switch (cboSelecao.SelectedIndex)
                 {
-                    case 1: return 3;
-                    case 2: return 7;
+                    case (int)enuCboSelecao.Tres_Dias: return 3;
+                    case (int)enuCboSelecao.Sete_Dias: return 7;
                     default: return 0;
                 }
             }
@@ -110,7 +110,7 @@ namespace LinearMonitorUI
         {
             // Index 1 forces the interval to "0" and locks it. Other indices unlock it but keep
             // the current text, so a "0" stays after switching back.
-            if (this.cboPeriodicidade.SelectedIndex == 1)
+            if (this.cboPeriodicidade.SelectedIndex == (int)MideZo.Core.Model.Periodicidade.Diaria)
             {
                 this.txtIntervalo.Enabled = false;
                 this.txtIntervalo.ReadOnly = true;
