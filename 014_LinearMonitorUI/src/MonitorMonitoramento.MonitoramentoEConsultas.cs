@@ -34,16 +34,16 @@ namespace LinearMonitorUI
                     var row = gridMonitoramento.Rows[gridMonitoramento.Rows.Count - 1];
 
                     // Pads the id to three digits, so 7 becomes "007".
-                    row.Cells[0].Value = monitoramento.Id.ToString("000");
-                    row.Cells[1].Value = monitoramento.Descricao;
-                    row.Cells[2].Value = monitoramento.DataHoraProximaExecucao.ToString("dd/MM/yyyy");
-                    row.Cells[3].Value = monitoramento.DataHoraProximaExecucao.ToString("HH:mm:ss");
-                    row.Cells[4].Value = RetornaImagemGridMonitoramento(monitoramento.Habilitado);
-                    row.Cells[5].Value = RetornaImagemGridMonitoramento(monitoramento.EmExecucao);
-                    row.Cells[6].Value = RetornaImagemGridMonitoramento(monitoramento.PossuiErro);
+                    row.Cells[(int)ColGridMonitoramento.Codigo].Value = monitoramento.Id.ToString("000");
+                    row.Cells[(int)ColGridMonitoramento.Descricao].Value = monitoramento.Descricao;
+                    row.Cells[(int)ColGridMonitoramento.Data].Value = monitoramento.DataHoraProximaExecucao.ToString("dd/MM/yyyy");
+                    row.Cells[(int)ColGridMonitoramento.Hora].Value = monitoramento.DataHoraProximaExecucao.ToString("HH:mm:ss");
+                    row.Cells[(int)ColGridMonitoramento.Habilitado].Value = RetornaImagemGridMonitoramento(monitoramento.Habilitado);
+                    row.Cells[(int)ColGridMonitoramento.EmExecucao].Value = RetornaImagemGridMonitoramento(monitoramento.EmExecucao);
+                    row.Cells[(int)ColGridMonitoramento.PossuiErro].Value = RetornaImagemGridMonitoramento(monitoramento.PossuiErro);
                     // Error text is shown only when the error flag is set, even if a description
                     // is present.
-                    row.Cells[7].Value = monitoramento.PossuiErro ? monitoramento.DescricaoErro : "";
+                    row.Cells[(int)ColGridMonitoramento.DescricaoErro].Value = monitoramento.PossuiErro ? monitoramento.DescricaoErro : "";
                 }
 
                 AnaliseMonitoramento(listaMonitoramento, gridMonitoramento.Rows.Count);
@@ -115,9 +115,9 @@ namespace LinearMonitorUI
         {
             // Column 8 is the copy column. It copies the error text in column 7 of the current
             // row.
-            if (e.ColumnIndex == 8)
+            if (e.ColumnIndex == (int)ColGridMonitoramento.Copiar)
             {
-                var texto = gridMonitoramento.CurrentRow.Cells[7].Value.ToString();
+                var texto = gridMonitoramento.CurrentRow.Cells[(int)ColGridMonitoramento.DescricaoErro].Value.ToString();
 
                 // Clipboard.SetText rejects null or empty text, and the error column is blank for
                 // jobs without errors, so a single space is copied instead.

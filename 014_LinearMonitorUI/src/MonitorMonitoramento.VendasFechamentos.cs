@@ -44,13 +44,13 @@ namespace LinearMonitorUI
                     {
                         foreach (DataGridViewRow row in gridProdutosIntegracao.Rows)
                         {
-                            var codigoProduto = Convert.ToInt64(row.Cells[0].Value);
-                            var descricaoProduto = row.Cells[1].Value.ToString();
+                            var codigoProduto = Convert.ToInt64(row.Cells[(int)ColGridProdutoIntegracao.Codigo].Value);
+                            var descricaoProduto = row.Cells[(int)ColGridProdutoIntegracao.Descricao].Value.ToString();
                             // Column 2 holds comma-separated branch codes, e.g. "1,4,7". Each code
                             // is converted to int later, per branch. Cells 1 and 2 must not be
                             // null. A null there throws, and rows handled before it have already
                             // been queued.
-                            var empresas = row.Cells[2].Value.ToString().Split(Convert.ToChar(","));
+                            var empresas = row.Cells[(int)ColGridProdutoIntegracao.Empresa].Value.ToString().Split(Convert.ToChar(","));
                             ExecutarProcedures(connection, true, codigoProduto, descricaoProduto, empresas, null);
                             progressBar.Value = progressBar.Value + 1;
                             this.Refresh();
@@ -213,12 +213,12 @@ namespace LinearMonitorUI
 
                     // Cell indices follow the column order added in ConfigurarGridVendaErros. Cell
                     // 0 is the checkbox and is left null, which counts as unmarked.
-                    row.Cells[1].Value = venda.NumeroCupom;
-                    row.Cells[2].Value = venda.DataVenda;
-                    row.Cells[3].Value = venda.Caixa;
-                    row.Cells[4].Value = venda.Loja;
-                    row.Cells[5].Value = venda.Cancelamento ? "SIM" : "NÃO";
-                    row.Cells[6].Value = venda.MessageErro;
+                    row.Cells[(int)ColGridVendaErro.Cupom].Value = venda.NumeroCupom;
+                    row.Cells[(int)ColGridVendaErro.DataVenda].Value = venda.DataVenda;
+                    row.Cells[(int)ColGridVendaErro.Caixa].Value = venda.Caixa;
+                    row.Cells[(int)ColGridVendaErro.Empresa].Value = venda.Loja;
+                    row.Cells[(int)ColGridVendaErro.Cancelamento].Value = venda.Cancelamento ? "SIM" : "NÃO";
+                    row.Cells[(int)ColGridVendaErro.MessageErro].Value = venda.MessageErro;
                     // The tag holds the whole sale object, and the resend reads it back from here.
                     row.Tag = venda;
                 }
@@ -334,7 +334,7 @@ namespace LinearMonitorUI
 
             // Marks all rows when the "mark all" item was clicked, and unmarks them for any other
             // item. Column 0 is the checkbox column.
-            this.Selecao(grid, 0, itemClick.Name == nameof(mnuVendaErroMarcarTodos));
+            this.Selecao(grid, (int)ColGridVendaErro.Selecionar, itemClick.Name == nameof(mnuVendaErroMarcarTodos));
         }
 
         //Método ativado quando se troca de linha selecionado
@@ -342,9 +342,9 @@ namespace LinearMonitorUI
         {
             DataGridView grid = (DataGridView)sender;
 
-            if (grid.CurrentRow != null && grid.CurrentRow.Cells[6].Value != null)
+            if (grid.CurrentRow != null && grid.CurrentRow.Cells[(int)ColGridVendaErro.MessageErro].Value != null)
             {
-                string stringErro = grid.CurrentRow.Cells[6].Value.ToString();
+                string stringErro = grid.CurrentRow.Cells[(int)ColGridVendaErro.MessageErro].Value.ToString();
                 // The stored message is split on the marker "JSON". Text before it goes to the
                 // server description box. The JSON box gets the rest after skipping the four
                 // marker letters plus one separator character. Example: "Timeout JSON:{...}" gives
@@ -384,7 +384,7 @@ namespace LinearMonitorUI
                 else
                     grid = gridVendasErroFechamentoDiario;
 
-                if (!PossuiMarcado(grid, 0))
+                if (!PossuiMarcado(grid, (int)ColGridVendaErro.Selecionar))
                 {
                     MessageBox.Show("É necessario selecionar o Registro no Grid.", "DorvaTro", MessageBoxButtons.OK, MessageBoxIcon.Exclamation);
                     return;
@@ -399,7 +399,7 @@ namespace LinearMonitorUI
                 {
                     // Convert.ToBoolean returns false for a null cell, so rows never touched count
                     // as unmarked.
-                    if (Convert.ToBoolean(row.Cells[0].Value) == true)
+                    if (Convert.ToBoolean(row.Cells[(int)ColGridVendaErro.Selecionar].Value) == true)
                     {
                         ScanntechVenda venda = ((ScanntechVenda)row.Tag);
                         venda.LimparErro(ScanntechVenda.TipoErros.EnvioVendas);
@@ -435,14 +435,14 @@ namespace LinearMonitorUI
                     // The date is written as dd/MM/yyyy text.
                     // gridFechamentoDiarioErro_SelectionChanged parses it back with the current
                     // culture, so that culture must read day first.
-                    row.Cells[1].Value = fechamento.Data.ToString("dd/MM/yyyy");
-                    row.Cells[2].Value = fechamento.Caixa;
+                    row.Cells[(int)ColGridFechamentoDiarioErro.DataVenda].Value = fechamento.Data.ToString("dd/MM/yyyy");
+                    row.Cells[(int)ColGridFechamentoDiarioErro.Caixa].Value = fechamento.Caixa;
                     // The branch is padded to three digits, e.g. 7 becomes "007". The padded text
                     // is read back as the loja filter and as part of the table name.
-                    row.Cells[3].Value = fechamento.EmpresaCodigo.ToString("000");
-                    row.Cells[4].Value = fechamento.QtdeVendasTransmitidas;
-                    row.Cells[5].Value = fechamento.QtdeVendasPendentes;
-                    row.Cells[6].Value = fechamento.QtdeVendasErros;
+                    row.Cells[(int)ColGridFechamentoDiarioErro.Empresa].Value = fechamento.EmpresaCodigo.ToString("000");
+                    row.Cells[(int)ColGridFechamentoDiarioErro.QtdeVendasTransmitidas].Value = fechamento.QtdeVendasTransmitidas;
+                    row.Cells[(int)ColGridFechamentoDiarioErro.QtdeVendasPendentes].Value = fechamento.QtdeVendasPendentes;
+                    row.Cells[(int)ColGridFechamentoDiarioErro.QtdeVendasErros].Value = fechamento.QtdeVendasErros;
                     row.Tag = fechamento;
                 }
 
@@ -634,11 +634,11 @@ namespace LinearMonitorUI
                 // Reset first so that _filtro stays null when no row is current.
                 this._filtro = null;
 
-                if (gridFechamentoDiarioErro.CurrentRow != null && gridFechamentoDiarioErro.CurrentRow.Cells[1].Value != null)
+                if (gridFechamentoDiarioErro.CurrentRow != null && gridFechamentoDiarioErro.CurrentRow.Cells[(int)ColGridFechamentoDiarioErro.DataVenda].Value != null)
                 {
-                    DateTime data = Convert.ToDateTime(gridFechamentoDiarioErro.CurrentRow.Cells[1].Value);
-                    string caixa = (string)gridFechamentoDiarioErro.CurrentRow.Cells[2].Value;
-                    string loja = (string)gridFechamentoDiarioErro.CurrentRow.Cells[3].Value;
+                    DateTime data = Convert.ToDateTime(gridFechamentoDiarioErro.CurrentRow.Cells[(int)ColGridFechamentoDiarioErro.DataVenda].Value);
+                    string caixa = (string)gridFechamentoDiarioErro.CurrentRow.Cells[(int)ColGridFechamentoDiarioErro.Caixa].Value;
+                    string loja = (string)gridFechamentoDiarioErro.CurrentRow.Cells[(int)ColGridFechamentoDiarioErro.Empresa].Value;
 
                     // The table name joins "log", the padded branch, "venda" and the month plus
                     // two-digit year. Example: loja "007" gives "log007vendaMMyy".

@@ -349,14 +349,14 @@ namespace LinearMonitorUI
                     var linha = gridProdutoErros.Rows[gridProdutoErros.Rows.Count - 1];
                     // Formatting example: product code 42 shows as "000042", and branch 7 shows as
                     // "007". A branch with no value shows an empty cell.
-                    linha.Cells[1].Value = item.ProdutoCodigo.ToString("000000");
-                    linha.Cells[2].Value = item.ProdutoDescricao;
-                    linha.Cells[3].Value = item.EmpresaCodigo.HasValue ? item.EmpresaCodigo.GetValueOrDefault().ToString("000") : "";
-                    linha.Cells[4].Value = ScantechEntidadeIntegracao.Descricao(item.EntidadeIntegracao);
-                    linha.Cells[5].Value = ScanntechOperacoes.Descricao(item.Operacao);
-                    linha.Cells[8].Value = item.MensagemErro;
-                    linha.Cells[6].Value = item.DataHoraErro;
-                    linha.Cells[7].Value = item.CodigoErro;
+                    linha.Cells[(int)ColGridProdutoErro.Codigo].Value = item.ProdutoCodigo.ToString("000000");
+                    linha.Cells[(int)ColGridProdutoErro.Descricao].Value = item.ProdutoDescricao;
+                    linha.Cells[(int)ColGridProdutoErro.Empresa].Value = item.EmpresaCodigo.HasValue ? item.EmpresaCodigo.GetValueOrDefault().ToString("000") : "";
+                    linha.Cells[(int)ColGridProdutoErro.Tipo].Value = ScantechEntidadeIntegracao.Descricao(item.EntidadeIntegracao);
+                    linha.Cells[(int)ColGridProdutoErro.Operacao].Value = ScanntechOperacoes.Descricao(item.Operacao);
+                    linha.Cells[(int)ColGridProdutoErro.Message].Value = item.MensagemErro;
+                    linha.Cells[(int)ColGridProdutoErro.DataErro].Value = item.DataHoraErro;
+                    linha.Cells[(int)ColGridProdutoErro.CodigoErro].Value = item.CodigoErro;
                     // The row keeps its log entry in Tag. The resend and delete handlers cast it
                     // back to ScanntechProdutoLog, so rows in this grid must only be added here.
                     linha.Tag = item;
@@ -482,13 +482,13 @@ namespace LinearMonitorUI
             // The mark-or-unmark flag comes from comparing the clicked item's Name with
             // "mnuProdutoErroMarcarTodos", so renaming that menu item in the designer silently
             // turns "mark all" into "unmark all".
-            Selecao(gridProdutoErros, 0, origem.Name == "mnuProdutoErroMarcarTodos");
+            Selecao(gridProdutoErros, (int)ColGridProdutoErro.Selecionar, origem.Name == "mnuProdutoErroMarcarTodos");
         }
         private void btnReenviar_Click(Object sender, EventArgs e)
         {
             try
             {
-                if (!PossuiMarcado(gridProdutoErros, 0))
+                if (!PossuiMarcado(gridProdutoErros, (int)ColGridProdutoErro.Selecionar))
                 {
                     MessageBox.Show("É necessario selecionar o Registro no Grid", "Linear Monitor", MessageBoxButtons.OK, MessageBoxIcon.Warning);
                     return;
@@ -505,7 +505,7 @@ namespace LinearMonitorUI
                 {
                     // Rows whose checkbox was never touched hold null, and Convert.ToBoolean(null)
                     // returns false, so only rows the user ticked are processed.
-                    if (Convert.ToBoolean(linha.Cells[0].Value) == true)
+                    if (Convert.ToBoolean(linha.Cells[(int)ColGridProdutoErro.Selecionar].Value) == true)
                     {
                         var produtoLog = (ScanntechProdutoLog)linha.Tag;
                         produtoLog.LimparErro();
@@ -534,7 +534,7 @@ namespace LinearMonitorUI
         {
             try
             {
-                if (!PossuiMarcado(gridProdutoErros, 0))
+                if (!PossuiMarcado(gridProdutoErros, (int)ColGridProdutoErro.Selecionar))
                 {
                     MessageBox.Show("É necessario selecionar o Registro no Grid", "DorvaTro", MessageBoxButtons.OK, MessageBoxIcon.Warning);
                     return;
@@ -549,7 +549,7 @@ namespace LinearMonitorUI
 
                 foreach (DataGridViewRow linha in gridProdutoErros.Rows)
                 {
-                    if (Convert.ToBoolean(linha.Cells[0].Value) == true)
+                    if (Convert.ToBoolean(linha.Cells[(int)ColGridProdutoErro.Selecionar].Value) == true)
                     {
                         var produtoLog = (ScanntechProdutoLog)linha.Tag;
                         produtoLog.ExcluirLog();
@@ -804,9 +804,9 @@ namespace LinearMonitorUI
                 // ConfigurarGridProdutoIntegracao: 0 code, 1 description, 2 branches.
                 gridProdutosIntegracao.Rows.Add();
                 var linha = gridProdutosIntegracao.Rows[gridProdutosIntegracao.Rows.Count - 1];
-                linha.Cells[0].Value = txtCodigoProduto.Text;
-                linha.Cells[1].Value = txtDescricaoProduto.Text;
-                linha.Cells[2].Value = String.Join(", ", listaEmpresas.ToArray());
+                linha.Cells[(int)ColGridProdutoIntegracao.Codigo].Value = txtCodigoProduto.Text;
+                linha.Cells[(int)ColGridProdutoIntegracao.Descricao].Value = txtDescricaoProduto.Text;
+                linha.Cells[(int)ColGridProdutoIntegracao.Empresa].Value = String.Join(", ", listaEmpresas.ToArray());
 
                 LimparCamposProdutos();
                 txtCodigoProduto.Focus();

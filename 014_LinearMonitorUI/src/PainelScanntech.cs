@@ -293,15 +293,15 @@ namespace LinearMonitorUI
                 {
                     this.grdAcompanhamento.Rows.Add();
                     DataGridViewRow row = this.grdAcompanhamento.Rows[this.grdAcompanhamento.Rows.Count - 1];
-                    row.Cells[1].Value = log.Data.ToString("dd/MM/yyyy");
-                    row.Cells[2].Value = log.Caixa;
-                    row.Cells[3].Value = log.EmpresaCodigo.ToString("000");
-                    row.Cells[4].Value = log.QtdeVendasTransmitidas;
-                    row.Cells[5].Value = log.QtdeVendasPendentes;
-                    row.Cells[6].Value = log.QtdeVendasErros;
-                    row.Cells[7].Value = log.QtdeFechTransmitidas;
-                    row.Cells[8].Value = log.QtdeFechPendentes;
-                    row.Cells[9].Value = log.QtdeFechErros;
+                    row.Cells[(int)ColgrdAcompanhamento.DataVenda].Value = log.Data.ToString("dd/MM/yyyy");
+                    row.Cells[(int)ColgrdAcompanhamento.Caixa].Value = log.Caixa;
+                    row.Cells[(int)ColgrdAcompanhamento.Empresa].Value = log.EmpresaCodigo.ToString("000");
+                    row.Cells[(int)ColgrdAcompanhamento.QtdeVendasTransmitidas].Value = log.QtdeVendasTransmitidas;
+                    row.Cells[(int)ColgrdAcompanhamento.QtdeVendasPendentes].Value = log.QtdeVendasPendentes;
+                    row.Cells[(int)ColgrdAcompanhamento.QtdeVendasErros].Value = log.QtdeVendasErros;
+                    row.Cells[(int)ColgrdAcompanhamento.FechTransmitidos].Value = log.QtdeFechTransmitidas;
+                    row.Cells[(int)ColgrdAcompanhamento.FechPendentes].Value = log.QtdeFechPendentes;
+                    row.Cells[(int)ColgrdAcompanhamento.FechErros].Value = log.QtdeFechErros;
                     // The source log is kept in the row's Tag for later use with that row.
                     row.Tag = log;
                 }
@@ -428,21 +428,21 @@ namespace LinearMonitorUI
                 {
                     // Cell values hold the raw numbers, and "N0" only affects display, so ToString
                     // gives "0" rather than a formatted string.
-                    if (row.Cells[5].Value.ToString() != "" && row.Cells[5].Value.ToString() != "0")
+                    if (row.Cells[(int)ColgrdAcompanhamento.QtdeVendasPendentes].Value.ToString() != "" && row.Cells[(int)ColgrdAcompanhamento.QtdeVendasPendentes].Value.ToString() != "0")
                     {
-                        row.Cells[5].Style.BackColor = Color.FromArgb(0xff, 0xc0, 0xc0);
+                        row.Cells[(int)ColgrdAcompanhamento.QtdeVendasPendentes].Style.BackColor = Color.FromArgb(0xff, 0xc0, 0xc0);
                     }
-                    if (row.Cells[6].Value.ToString() != "" && row.Cells[6].Value.ToString() != "0")
+                    if (row.Cells[(int)ColgrdAcompanhamento.QtdeVendasErros].Value.ToString() != "" && row.Cells[(int)ColgrdAcompanhamento.QtdeVendasErros].Value.ToString() != "0")
                     {
-                        row.Cells[6].Style.BackColor = Color.FromArgb(0xff, 0xc0, 0xc0);
+                        row.Cells[(int)ColgrdAcompanhamento.QtdeVendasErros].Style.BackColor = Color.FromArgb(0xff, 0xc0, 0xc0);
                     }
-                    if (row.Cells[8].Value.ToString() != "" && row.Cells[8].Value.ToString() != "0")
+                    if (row.Cells[(int)ColgrdAcompanhamento.FechPendentes].Value.ToString() != "" && row.Cells[(int)ColgrdAcompanhamento.FechPendentes].Value.ToString() != "0")
                     {
-                        row.Cells[8].Style.BackColor = Color.FromArgb(0xff, 0xc0, 0xc0);
+                        row.Cells[(int)ColgrdAcompanhamento.FechPendentes].Style.BackColor = Color.FromArgb(0xff, 0xc0, 0xc0);
                     }
-                    if (row.Cells[9].Value.ToString() != "" && row.Cells[9].Value.ToString() != "0")
+                    if (row.Cells[(int)ColgrdAcompanhamento.FechErros].Value.ToString() != "" && row.Cells[(int)ColgrdAcompanhamento.FechErros].Value.ToString() != "0")
                     {
-                        row.Cells[9].Style.BackColor = Color.FromArgb(0xff, 0xc0, 0xc0);
+                        row.Cells[(int)ColgrdAcompanhamento.FechErros].Style.BackColor = Color.FromArgb(0xff, 0xc0, 0xc0);
                     }
                 }
             }
@@ -635,18 +635,18 @@ namespace LinearMonitorUI
                     DataGridViewRow row = this.gridMonitoramento.Rows[this.gridMonitoramento.Rows.Count - 1];
                     // Cell indexes follow the ColGridMonitoramento order. Cell 7 is the hidden
                     // error-text column that feeds the error box.
-                    row.Cells[0].Value = item.Id.ToString("000");
-                    row.Cells[1].Value = item.Descricao;
-                    row.Cells[2].Value = item.DataHoraProximaExecucao.ToString("dd/MM/yyyy");
-                    row.Cells[3].Value = item.DataHoraProximaExecucao.ToString("HH:mm:ss");
-                    row.Cells[4].Value = item.Habilitado ? "SIM" : "NAO";
-                    row.Cells[5].Value = item.EmExecucao ? "SIM" : "NAO";
-                    row.Cells[6].Value = item.PossuiErro ? "SIM" : "NAO";
+                    row.Cells[(int)ColGridMonitoramento.Codigo].Value = item.Id.ToString("000");
+                    row.Cells[(int)ColGridMonitoramento.Descricao].Value = item.Descricao;
+                    row.Cells[(int)ColGridMonitoramento.Data].Value = item.DataHoraProximaExecucao.ToString("dd/MM/yyyy");
+                    row.Cells[(int)ColGridMonitoramento.Hora].Value = item.DataHoraProximaExecucao.ToString("HH:mm:ss");
+                    row.Cells[(int)ColGridMonitoramento.Habilitado].Value = item.Habilitado ? "SIM" : "NAO";
+                    row.Cells[(int)ColGridMonitoramento.EmExecucao].Value = item.EmExecucao ? "SIM" : "NAO";
+                    row.Cells[(int)ColGridMonitoramento.PossuiErro].Value = item.PossuiErro ? "SIM" : "NAO";
                     if (item.PossuiErro)
                     {
                         row.Cells[(int)ColGridMonitoramento.PossuiErro].Style.BackColor = Color.FromArgb(0xff, 0xc0, 0xc0);
                     }
-                    row.Cells[7].Value = item.PossuiErro ? item.DescricaoErro : "";
+                    row.Cells[(int)ColGridMonitoramento.DescricaoErro].Value = item.PossuiErro ? item.DescricaoErro : "";
 
                     if (item.EmExecucao && item.Id == 20)
                     {
@@ -669,7 +669,7 @@ namespace LinearMonitorUI
                     this.gridMonitoramento.Rows[0].Selected = false;
                     this.gridMonitoramento.Rows[selRow].Selected = true;
                     this.gridMonitoramento.CurrentCell = this.gridMonitoramento[1, selRow];
-                    this.txtDescricaoErro.Text = this.gridMonitoramento.Rows[selRow].Cells[7].Value.ToString();
+                    this.txtDescricaoErro.Text = this.gridMonitoramento.Rows[selRow].Cells[(int)ColGridMonitoramento.DescricaoErro].Value.ToString();
                 }
             }
             catch (Exception)
@@ -725,7 +725,7 @@ namespace LinearMonitorUI
 
                 int selRow = this.gridMonitoramento.CurrentCell.RowIndex;
 
-                this.txtDescricaoErro.Text = this.gridMonitoramento.Rows[selRow].Cells[7].Value.ToString();
+                this.txtDescricaoErro.Text = this.gridMonitoramento.Rows[selRow].Cells[(int)ColGridMonitoramento.DescricaoErro].Value.ToString();
             }
             catch (Exception exception1)
             {
