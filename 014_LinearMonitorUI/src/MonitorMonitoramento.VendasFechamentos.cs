@@ -666,7 +666,7 @@ namespace LinearMonitorUI
             // other key is swallowed.
             if (!Int32.TryParse(e.KeyChar.ToString(), out result))
             {
-                if (e.KeyChar != (char)8)
+                if (e.KeyChar != (char)Keys.Back)
                 {
                     e.Handled = true;
                 }

@@ -379,7 +379,7 @@ namespace LinearMonitorUI
                 @"coalesce(es1p.es1_desc, '') as es1_desc, l.desconto, l.total, l.prunit 
                 from `" + tablog.Replace("`", "``") + @"` l left join es1p on es1p.es1_cod = l.codprod 
                 where l.cupom = '" + EscapaSql(cupom) + "' and l.caixa = '" + EscapaSql(caixa) + "' " + 
-                @"and l.data = '" + Helper.FormataData(data, 0) + "' order by l.item";
+                @"and l.data = '" + Helper.FormataData(data, DataFormato.MysqlData) + "' order by l.item";
 
         using (IDbConnection connS = DBHelper.ConexaoBD(DBHelper.BancoConexao.ViaSoft))
         {
