@@ -636,9 +636,10 @@ namespace LinearMonitorUI
                 // The padded code parses back to the plain number, so "000042" gives 42.
                 processamento.IdProcessamento = Int32.Parse(txtCodigo.Text);
                 processamento.Habilitado = chkHabilitado.Checked;
-                // This cast, the one at 417 and the check at 384 all assume the combo items are in
-                // the same order as the Periodicidade values. With nothing selected, SelectedIndex
-                // is -1, and that cast yields a value outside the enumeration.
+                // This cast, the one in CarregaCamposConfig and the check in HabilitaCampos all
+                // assume the combo items are in the same order as the Periodicidade values. With
+                // nothing selected, SelectedIndex is -1, and that cast yields a value outside the
+                // enumeration.
                 processamento.Periodicidade = (Periodicidade)cboPeriodicidade.SelectedIndex;
                 gridProcessamentos.Rows[numeroLinha].Tag = processamento;
 
