@@ -44,13 +44,13 @@ namespace LinearMonitorUI
                     {
                         foreach (DataGridViewRow row in gridProdutosIntegracao.Rows)
                         {
-                            var codigoProduto = Convert.ToInt64(row.Cells[0].Value);
-                            var descricaoProduto = row.Cells[1].Value.ToString();
+                            var codigoProduto = Convert.ToInt64(row.Cells[(int)ColGridProdutoIntegracao.Codigo].Value);
+                            var descricaoProduto = row.Cells[(int)ColGridProdutoIntegracao.Descricao].Value.ToString();
                             // Column 2 holds comma-separated branch codes, e.g. "1,4,7". Each code
                             // is converted to int later, per branch. Cells 1 and 2 must not be
                             // null. A null there throws, and rows handled before it have already
                             // been queued.
-                            var empresas = row.Cells[2].Value.ToString().Split(Convert.ToChar(","));
+                            var empresas = row.Cells[(int)ColGridProdutoIntegracao.Empresa].Value.ToString().Split(Convert.ToChar(","));
                             ExecutarProcedures(connection, true, codigoProduto, descricaoProduto, empresas, null);
                             progressBar.Value = progressBar.Value + 1;
                             this.Refresh();
@@ -203,7 +203,7 @@ namespace LinearMonitorUI
             {
                 ConfigurarGridVendaErros(grid, situacao);
                 var listaVendaErros = ScanntechVenda.PorSituacao(situacao, filtros);
-                foreach (var lis in listaVendaErros)
+                foreach (var venda in listaVendaErros)
                 {
                     grid.Rows.Add();
                     // The new row is the last one only because AllowUserToAddRows is false (set in
@@ -213,14 +213,14 @@ namespace LinearMonitorUI
 
                     // Cell indices follow the column order added in ConfigurarGridVendaErros. Cell
                     // 0 is the checkbox and is left null, which counts as unmarked.
-                    row.Cells[1].Value = lis.NumeroCupom;
-                    row.Cells[2].Value = lis.DataVenda;
-                    row.Cells[3].Value = lis.Caixa;
-                    row.Cells[4].Value = lis.Loja;
-                    row.Cells[5].Value = lis.Cancelamento ? "SIM" : "NÃO";
-                    row.Cells[6].Value = lis.MessageErro;
+                    row.Cells[(int)ColGridVendaErro.Cupom].Value = venda.NumeroCupom;
+                    row.Cells[(int)ColGridVendaErro.DataVenda].Value = venda.DataVenda;
+                    row.Cells[(int)ColGridVendaErro.Caixa].Value = venda.Caixa;
+                    row.Cells[(int)ColGridVendaErro.Empresa].Value = venda.Loja;
+                    row.Cells[(int)ColGridVendaErro.Cancelamento].Value = venda.Cancelamento ? "SIM" : "NÃO";
+                    row.Cells[(int)ColGridVendaErro.MessageErro].Value = venda.MessageErro;
                     // The tag holds the whole sale object, and the resend reads it back from here.
-                    row.Tag = lis;
+                    row.Tag = venda;
                 }
 
                 // Any grid other than gridVendaErros writes to lblQtdeVendasFechamento, and that
@@ -334,7 +334,7 @@ namespace LinearMonitorUI
 
             // Marks all rows when the "mark all" item was clicked, and unmarks them for any other
             // item. Column 0 is the checkbox column.
-            this.Selecao(grid, 0, itemClick.Name == nameof(mnuVendaErroMarcarTodos));
+            this.Selecao(grid, (int)ColGridVendaErro.Selecionar, itemClick.Name == nameof(mnuVendaErroMarcarTodos));
         }
 
         //Método ativado quando se troca de linha selecionado
@@ -342,9 +342,9 @@ namespace LinearMonitorUI
         {
             DataGridView grid = (DataGridView)sender;
 
-            if (grid.CurrentRow != null && grid.CurrentRow.Cells[6].Value != null)
+            if (grid.CurrentRow != null && grid.CurrentRow.Cells[(int)ColGridVendaErro.MessageErro].Value != null)
             {
-                string stringErro = grid.CurrentRow.Cells[6].Value.ToString();
+                string stringErro = grid.CurrentRow.Cells[(int)ColGridVendaErro.MessageErro].Value.ToString();
                 // The stored message is split on the marker "JSON". Text before it goes to the
                 // server description box. The JSON box gets the rest after skipping the four
                 // marker letters plus one separator character. Example: "Timeout JSON:{...}" gives
@@ -384,7 +384,7 @@ namespace LinearMonitorUI
                 else
                     grid = gridVendasErroFechamentoDiario;
 
-                if (!PossuiMarcado(grid, 0))
+                if (!PossuiMarcado(grid, (int)ColGridVendaErro.Selecionar))
                 {
                     MessageBox.Show("É necessario selecionar o Registro no Grid.", "DorvaTro", MessageBoxButtons.OK, MessageBoxIcon.Exclamation);
                     return;
@@ -399,7 +399,7 @@ namespace LinearMonitorUI
                 {
                     // Convert.ToBoolean returns false for a null cell, so rows never touched count
                     // as unmarked.
-                    if (Convert.ToBoolean(row.Cells[0].Value) == true)
+                    if (Convert.ToBoolean(row.Cells[(int)ColGridVendaErro.Selecionar].Value) == true)
                     {
                         ScanntechVenda venda = ((ScanntechVenda)row.Tag);
                         venda.LimparErro(ScanntechVenda.TipoErros.EnvioVendas);
@@ -426,24 +426,24 @@ namespace LinearMonitorUI
             try
             {
                 ConfigurarGridFechamentoDiarioErros();
-                this.ConfigurarAbaRestransmitirVendas();
+                this.ConfigurarAbaRetransmitirVendas();
                 var listaFechamentoErros = ScanntechVendaLog.FechamentosComPendencias(0);
-                foreach (var lis in listaFechamentoErros)
+                foreach (var fechamento in listaFechamentoErros)
                 {
                     gridFechamentoDiarioErro.Rows.Add();
                     DataGridViewRow row = gridFechamentoDiarioErro.Rows[gridFechamentoDiarioErro.Rows.Count - 1];
                     // The date is written as dd/MM/yyyy text.
                     // gridFechamentoDiarioErro_SelectionChanged parses it back with the current
                     // culture, so that culture must read day first.
-                    row.Cells[1].Value = lis.Data.ToString("dd/MM/yyyy");
-                    row.Cells[2].Value = lis.Caixa;
+                    row.Cells[(int)ColGridFechamentoDiarioErro.DataVenda].Value = fechamento.Data.ToString("dd/MM/yyyy");
+                    row.Cells[(int)ColGridFechamentoDiarioErro.Caixa].Value = fechamento.Caixa;
                     // The branch is padded to three digits, e.g. 7 becomes "007". The padded text
                     // is read back as the loja filter and as part of the table name.
-                    row.Cells[3].Value = lis.EmpresaCodigo.ToString("000");
-                    row.Cells[4].Value = lis.QtdeVendasTransmitidas;
-                    row.Cells[5].Value = lis.QtdeVendasPendentes;
-                    row.Cells[6].Value = lis.QtdeVendasErros;
-                    row.Tag = lis;
+                    row.Cells[(int)ColGridFechamentoDiarioErro.Empresa].Value = fechamento.EmpresaCodigo.ToString("000");
+                    row.Cells[(int)ColGridFechamentoDiarioErro.QtdeVendasTransmitidas].Value = fechamento.QtdeVendasTransmitidas;
+                    row.Cells[(int)ColGridFechamentoDiarioErro.QtdeVendasPendentes].Value = fechamento.QtdeVendasPendentes;
+                    row.Cells[(int)ColGridFechamentoDiarioErro.QtdeVendasErros].Value = fechamento.QtdeVendasErros;
+                    row.Tag = fechamento;
                 }
 
                 // This shares lblQtdeVendasErros with the sales-in-error tab, so whichever tab
@@ -457,7 +457,7 @@ namespace LinearMonitorUI
         }
 
         //Método responsável em carregar dados na aba Restrasmitir de Vendas 
-        private void ConfigurarAbaRestransmitirVendas()
+        private void ConfigurarAbaRetransmitirVendas()
         {
             try
             {
@@ -634,11 +634,11 @@ namespace LinearMonitorUI
                 // Reset first so that _filtro stays null when no row is current.
                 this._filtro = null;
 
-                if (gridFechamentoDiarioErro.CurrentRow != null && gridFechamentoDiarioErro.CurrentRow.Cells[1].Value != null)
+                if (gridFechamentoDiarioErro.CurrentRow != null && gridFechamentoDiarioErro.CurrentRow.Cells[(int)ColGridFechamentoDiarioErro.DataVenda].Value != null)
                 {
-                    DateTime data = Convert.ToDateTime(gridFechamentoDiarioErro.CurrentRow.Cells[1].Value);
-                    string caixa = (string)gridFechamentoDiarioErro.CurrentRow.Cells[2].Value;
-                    string loja = (string)gridFechamentoDiarioErro.CurrentRow.Cells[3].Value;
+                    DateTime data = Convert.ToDateTime(gridFechamentoDiarioErro.CurrentRow.Cells[(int)ColGridFechamentoDiarioErro.DataVenda].Value);
+                    string caixa = (string)gridFechamentoDiarioErro.CurrentRow.Cells[(int)ColGridFechamentoDiarioErro.Caixa].Value;
+                    string loja = (string)gridFechamentoDiarioErro.CurrentRow.Cells[(int)ColGridFechamentoDiarioErro.Empresa].Value;
 
                     // The table name joins "log", the padded branch, "venda" and the month plus
                     // two-digit year. Example: loja "007" gives "log007vendaMMyy".
@@ -666,7 +666,7 @@ namespace LinearMonitorUI
             // other key is swallowed.
             if (!Int32.TryParse(e.KeyChar.ToString(), out result))
             {
-                if (e.KeyChar != (char)8)
+                if (e.KeyChar != (char)Keys.Back)
                 {
                     e.Handled = true;
                 }
@@ -678,7 +678,7 @@ namespace LinearMonitorUI
         {
             try
             {
-                if (ConsisteRestransmissaoVendas())
+                if (ConsisteRetransmissaoVendas())
                 {
                     if (MessageBox.Show("Confirma retransmissão dos fechamentos conforme os filtros selecionados?", "DorvaTro", MessageBoxButtons.YesNo, MessageBoxIcon.Question) == DialogResult.No)
                         return;
@@ -701,7 +701,7 @@ namespace LinearMonitorUI
         }
 
         //Método responsável em consistis os dados nescssários para a Reitrnasmissão de Vendas
-        private bool ConsisteRestransmissaoVendas()
+        private bool ConsisteRetransmissaoVendas()
         {
             try
             {
