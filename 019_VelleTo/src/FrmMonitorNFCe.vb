@@ -15,7 +15,7 @@ Public Class FrmMonitorNFCe
     Private trd As System.Threading.Thread
     Private trdArq As System.Threading.Thread
 
-    Private Sub Notfication_MouseDoubleClick(sender As Object, e As MouseEventArgs) Handles nTool.MouseDoubleClick
+    Private Sub nTool_MouseDoubleClick(sender As Object, e As MouseEventArgs) Handles nTool.MouseDoubleClick
         Try
             If trd IsNot Nothing Then
                 If trd.IsAlive Then

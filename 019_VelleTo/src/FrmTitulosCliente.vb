@@ -31,7 +31,7 @@ Public Class FrmTitulosCliente
     Public cValorMulta As Decimal
     Public lCarencia As Long
 
-    Private Sub txtVlrRecebido_KeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles txtVlrPgto.KeyDown
+    Private Sub txtVlrPgto_KeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles txtVlrPgto.KeyDown
         teclavalida = False
         ' The configured decimal key types a comma, and teclavalida lets the keystroke past the
         ' digit-only filter in KeyPress.
@@ -51,7 +51,7 @@ Public Class FrmTitulosCliente
 
     End Sub
 
-    Private Sub FrmFatura_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
+    Private Sub FrmTitulosCliente_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
         Dim FILE_NAME As String, FILE_NAME2 As String, strDiretorio As String
 
         vlrPagamento = 0
