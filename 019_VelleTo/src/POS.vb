@@ -75,7 +75,7 @@ Public Class POS
                 ListarBandeira()
             End If
             If Tipo = clsSatFiscal.TipoDados.Carteira_Tesouraria Then
-                ListarCarteria_Tesouraria()
+                ListarCarteira_Tesouraria()
             End If
 
             lblPath.Visible = False
@@ -200,7 +200,7 @@ Public Class POS
 
     End Sub
 
-    Private Sub ListarCarteria_Tesouraria()
+    Private Sub ListarCarteira_Tesouraria()
         Dim dal As New ClsDAL
         Dim dt As New DataTable
         Dim oListCart As New ArrayList

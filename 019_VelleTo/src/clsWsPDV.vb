@@ -86,7 +86,7 @@ Public Class clsWsPDV
 
             'faz a chamada pra enviar o array de bytes pro servidor
             Dim jsonRet As String
-            ' A short 100 ms pause comes before every POST; processarConsutlasSG does the same.
+            ' A short 100 ms pause comes before every POST; processarConsultasSG does the same.
             Threading.Thread.Sleep(100)
             jsonRet = SendRequest(Get_Uri, DataBc, "application/json", "POST", "", 0)
 
@@ -253,13 +253,13 @@ Public Class clsWsPDV
             data.Add("Caixa", Format(caixa, "000").ToString())
             data.Add("Loja", Loja)
             data.Add("TipoArquivo", "INTEGRACAO_BONDS")
-            ' IpCaixa carries the action name here, and processarConsutlasSG reads it to pick the
+            ' IpCaixa carries the action name here, and processarConsultasSG reads it to pick the
             ' response type.
             data.Add("IpCaixa", "getToken") '' Funçao no sungastro
             data.Add("ParametroConsulta", strParam)
 
 
-            Return processarConsutlasSG(data, objRetorno)
+            Return processarConsultasSG(data, objRetorno)
         Catch ex As Exception
             Return False
         End Try
@@ -286,7 +286,7 @@ Public Class clsWsPDV
             data.Add("IpCaixa", "registerPurchase")
             data.Add("ParametroConsulta", strParam)
 
-            Return processarConsutlasSG(data, objRetorno)
+            Return processarConsultasSG(data, objRetorno)
 
         Catch ex As Exception
             CriarLog(ex.Message, "clsWsPDV", "Bonds_RegisterPurcharse", False, True, False)
@@ -313,7 +313,7 @@ Public Class clsWsPDV
             data.Add("IpCaixa", "registerReversal")
             data.Add("ParametroConsulta", strParam)
 
-            Return processarConsutlasSG(data, objRetorno)
+            Return processarConsultasSG(data, objRetorno)
 
         Catch ex As Exception
             CriarLog(ex.Message, "clsWsPDV", "Bonds_RegisterPurcharse", False, True, False)
@@ -337,7 +337,7 @@ Public Class clsWsPDV
 
             data.Add("TipoArquivo", "RECRIARARQUIVO_FINALIZAR")
             data.Add("qtdRegistros", qtdRegistros)
-            Return processarConsutlasSG(data, retObj, "RecriarArquivo")
+            Return processarConsultasSG(data, retObj, "RecriarArquivo")
 
         Catch ex As Exception
             CriarArquivoLog("Erro: " & ex.Message & " / " & ex.StackTrace, "clsWsPDV", "RecriarArquivo_Finalizar", False, True, False)
@@ -365,7 +365,7 @@ Public Class clsWsPDV
             data.Add("TipoArquivo", "SG_VASILHAME")
             data.Add("IpCaixa", "")
             data.Add("ParametroConsulta", ParametroConsulta)
-            Return processarConsutlasSG(data, objRetorno)
+            Return processarConsultasSG(data, objRetorno)
 
         Catch ex As Exception
             CriarArquivoLog(ex.Message, "", "", False, False, False)
@@ -486,7 +486,7 @@ Public Class clsWsPDV
             data.Add("OperadorID", OperadorID)
             ' Goes to the TitulosCliente controller; the reply is read as a list of
             ' retWSTitulosCliente through the SG_BAIXATITULOS branch.
-            Return processarConsutlasSG(data, objRetWS, "TitulosCliente")
+            Return processarConsultasSG(data, objRetWS, "TitulosCliente")
 
         Catch ex As Exception
             CriarLog("Erro: " & ex.Message & " - " & ex.StackTrace, "clsWSPDV", "WsLinearBaixarTitulos", False, False, False)
@@ -615,7 +615,7 @@ Public Class clsWsPDV
     Public Sub THDWsLinear(data As Dictionary(Of String, String))
         Try
 
-            If processarConsutlasSG(data, objTrRetorno) Then
+            If processarConsultasSG(data, objTrRetorno) Then
                 bWSLive = True
             Else
                 bWSLive = False
@@ -637,7 +637,7 @@ Public Class clsWsPDV
             data.Add("TipoArquivo", "WS_DATAHORA")
             data.Add("IpCaixa", "")
             data.Add("ParametroConsulta", iTipoConsulta.ToString)
-            Return processarConsutlasSG(data, objRetorno)
+            Return processarConsultasSG(data, objRetorno)
 
         Catch ex As Exception
             CriarArquivoLog(ex.Message & " / " & ex.StackTrace, "", "", False, False, False)
@@ -650,7 +650,7 @@ Public Class clsWsPDV
     ''' {host}/api/{StrController}/upload, for example {host}/api/Contingencia539/upload. data must
     ''' hold "TipoArquivo", or KeyNotFoundException is logged and False is returned.
     ''' </summary>
-    Private Function processarConsutlasSG(data As Dictionary(Of String, String), ByRef objRetorno As Object, Optional StrController As String = "ConsultasSG") As Boolean
+    Private Function processarConsultasSG(data As Dictionary(Of String, String), ByRef objRetorno As Object, Optional StrController As String = "ConsultasSG") As Boolean
         Try
             Dim urlServer As String = LeINI("wslinear", "hostaddress", "", "")
 
@@ -844,7 +844,7 @@ Public Class clsWsPDV
             data.Add("TipoArquivo", "SG_FIDELIDADE_CONSULTARESGATE")
             data.Add("ParametroConsulta", lCodigoCliente)
 
-            Return processarConsutlasSG(data, objRetorno)
+            Return processarConsultasSG(data, objRetorno)
 
         Catch ex As Exception
             CriarArquivoLog(ex.Message, "", "", False, False, False)
@@ -862,7 +862,7 @@ Public Class clsWsPDV
             ' Fields are "|"-joined in the order cliente|cupom|data|hora|pontos. The Decimal
             ' converts with the current culture, so 10.5 can appear as "10,5".
             data.Add("ParametroConsulta", lCodigoCliente & "|" & sCupom & "|" & sData & "|" & sHora & "|" & cPontos)
-            Return processarConsutlasSG(data, objRetorno)
+            Return processarConsultasSG(data, objRetorno)
 
         Catch ex As Exception
             CriarArquivoLog(ex.Message, "", "", False, False, False)
@@ -881,7 +881,7 @@ Public Class clsWsPDV
             ' Example: cliente 42 with 10.5 points gives "42|10,5" under a comma-decimal culture.
             data.Add("ParametroConsulta", lCodigoCliente & "|" & cPontos)
 
-            Return processarConsutlasSG(data, objRetorno)
+            Return processarConsultasSG(data, objRetorno)
 
         Catch ex As Exception
             CriarArquivoLog(ex.Message, "", "", False, False, False)
@@ -897,7 +897,7 @@ Public Class clsWsPDV
             data.Add("TipoArquivo", "SG_FIDELIDADE_EXTRATO")
             data.Add("ParametroConsulta", lCodigoCliente)
 
-            Return processarConsutlasSG(data, objRetorno)
+            Return processarConsultasSG(data, objRetorno)
 
         Catch ex As Exception
             CriarArquivoLog(ex.Message, "", "", False, False, False)
@@ -921,7 +921,7 @@ Public Class clsWsPDV
 
             data.Add("TipoArquivo", "CONTINGENCIA539_DADOSREMOVER")
             data.Add("ParametroConsulta", strListaNFCe)
-            Return processarConsutlasSG(data, retObj, "Contingencia539")
+            Return processarConsultasSG(data, retObj, "Contingencia539")
 
 
         Catch ex As Exception
@@ -1029,7 +1029,7 @@ Public Class clsWsPDV
             data.Add("TipoArquivo", "CONTINGENCIA539_PROCESSARDADOS")
             ' The flag is appended after the last "|" as True or False, for example "{...}|True".
             data.Add("ParametroConsulta", stringJson & "|" & removerRegistrosTabela)
-            Return processarConsutlasSG(data, retObj, "Contingencia539")
+            Return processarConsultasSG(data, retObj, "Contingencia539")
 
 
         Catch ex As Exception
@@ -1083,7 +1083,7 @@ Public Class clsWsPDV
             data.Add("stringJson", stringJson)
             data.Add("retArquivo", retArquivo)
             data.Add("nomeArquivo", nomeArquivo)
-            Return processarConsutlasSG(data, retObj, "RecriarArquivo")
+            Return processarConsultasSG(data, retObj, "RecriarArquivo")
 
         Catch ex As Exception
             CriarArquivoLog("Erro: " & ex.Message & " / " & ex.StackTrace, "clsWsPDV", "RecriarArquivo_Processar", False, True, False)

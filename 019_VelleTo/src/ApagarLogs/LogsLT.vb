@@ -7,7 +7,7 @@ Public Class LogsLT
     ''' <summary>
     ''' Returns Nothing for any value outside 1 to 4; the loop below passes only 1 to 4.
     ''' </summary>
-    Private Function RetonaSubpasta(Tipo As Integer) As String
+    Private Function RetornaSubpasta(Tipo As Integer) As String
         Select Case Tipo
             Case 1
                 Return "LOG"
@@ -54,7 +54,7 @@ Public Class LogsLT
             Dim Inf As DirectoryInfo
             Dim Arq As FileInfo
             For t As Integer = 1 To 4
-                Pasta = RetonaSubpasta(t)
+                Pasta = RetornaSubpasta(t)
 
                 ' If the path already names this subfolder, that folder itself is scanned.
                 If InStr(UCase(Trim(PathLT)), "\" & Pasta & "\") = 0 Then
