@@ -596,15 +596,15 @@ erro:
                                             SalvarXML(cUF, AppPath & "\NFCe\PendenteProcessamento\LJ" & Format(intFilial, "000") & "\NFe" & strProtEnvio & "-ContOff.xml." & Format(Val(strCX), "000"))
                                         End If
                                     Else
-                                        Dim wsArqsAtulizar As New CydeRoArqs(destination, cn)
-                                        wsArqsAtulizar.WsCstat = iCStat
-                                        wsArqsAtulizar.Status_Arq = codStatus
+                                        Dim wsArqsAtualizar As New CydeRoArqs(destination, cn)
+                                        wsArqsAtualizar.WsCstat = iCStat
+                                        wsArqsAtualizar.Status_Arq = codStatus
                                         iQtdRej = wsxMotivo.Length
                                         If iQtdRej > 300 Then iQtdRej = 300
-                                        wsArqsAtulizar.WsxMotivo = wsxMotivo.Replace("'", "|").Substring(0, iQtdRej)
-                                        wsArqsAtulizar.NomeArq = Mid(file.Name, 1, Len(file.Name) - 4)
+                                        wsArqsAtualizar.WsxMotivo = wsxMotivo.Replace("'", "|").Substring(0, iQtdRej)
+                                        wsArqsAtualizar.NomeArq = Mid(file.Name, 1, Len(file.Name) - 4)
 
-                                        wsArqs.Atualizar(wsArqsAtulizar)
+                                        wsArqs.Atualizar(wsArqsAtualizar)
                                     End If
 
                                 End If
@@ -760,13 +760,13 @@ erro:
                                         End If
 
                                     Else
-                                        Dim wsArqsAtulizar As New CydeRoArqs(destination, cn)
-                                        wsArqsAtulizar.WsCstat = iCStat
-                                        wsArqsAtulizar.Status_Arq = codStatus
+                                        Dim wsArqsAtualizar As New CydeRoArqs(destination, cn)
+                                        wsArqsAtualizar.WsCstat = iCStat
+                                        wsArqsAtualizar.Status_Arq = codStatus
                                         iQtdRej = wsxMotivo.Length
                                         If iQtdRej > 300 Then iQtdRej = 300
-                                        wsArqsAtulizar.WsxMotivo = wsxMotivo.Replace("'", "|").Substring(0, iQtdRej)
-                                        wsArqs.Atualizar(wsArqsAtulizar)
+                                        wsArqsAtualizar.WsxMotivo = wsxMotivo.Replace("'", "|").Substring(0, iQtdRej)
+                                        wsArqs.Atualizar(wsArqsAtualizar)
                                     End If
                                 Else
                                     ' When there is no WsLinear record, the rejection is counted
@@ -891,17 +891,17 @@ erroProc:
                                             SalvarXML(cUF, AppPath & "\NFCe\PendenteProcessamento\LJ" & Format(intFilial, "000") & "\NFe" & strProtEnvio & "-ContOff.xml." & Format(Val(strCX), "000"))
                                         End If
                                     Else
-                                        Dim wsArqsAtulizar As New CydeRoArqs(destination, cn)
-                                        wsArqsAtulizar.WsCstat = iCStat
-                                        wsArqsAtulizar.Status_Arq = codStatus
+                                        Dim wsArqsAtualizar As New CydeRoArqs(destination, cn)
+                                        wsArqsAtualizar.WsCstat = iCStat
+                                        wsArqsAtualizar.Status_Arq = codStatus
                                         iQtdRej = wsxMotivo.Length
                                         If iQtdRej > 300 Then iQtdRej = 300
-                                        wsArqsAtulizar.WsxMotivo = wsxMotivo.Replace("'", "|").Substring(0, iQtdRej)
+                                        wsArqsAtualizar.WsxMotivo = wsxMotivo.Replace("'", "|").Substring(0, iQtdRej)
                                         ' Only this update path refreshes the rejection count,
                                         ' taking it from the existing record.
-                                        wsArqsAtulizar.QtdRej = RetornarQtdRej(wsArqs)
+                                        wsArqsAtualizar.QtdRej = RetornarQtdRej(wsArqs)
 
-                                        wsArqs.Atualizar(wsArqsAtulizar)
+                                        wsArqs.Atualizar(wsArqsAtualizar)
 
                                     End If
 

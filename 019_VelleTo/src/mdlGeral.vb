@@ -359,12 +359,12 @@ ByVal FileSystemNameSize As Integer) As Long
                 stream.Close()
             End If
 
-            Dim hwrespose As Net.HttpWebResponse = hwrequest.GetResponse()
+            Dim hwresponse As Net.HttpWebResponse = hwrequest.GetResponse()
 
-            Dim responseStream As IO.StreamReader = New IO.StreamReader(hwrespose.GetResponseStream())
+            Dim responseStream As IO.StreamReader = New IO.StreamReader(hwresponse.GetResponseStream())
             cResultado = responseStream.ReadToEnd()
-            retornoWS = hwrespose.StatusCode & " - " & hwrespose.StatusDescription
-            hwrespose.Close()
+            retornoWS = hwresponse.StatusCode & " - " & hwresponse.StatusDescription
+            hwresponse.Close()
             ' An empty body is replaced by the status line, e.g. "200 - OK", so a success never
             ' returns empty.
             If cResultado = "" Then cResultado = retornoWS
@@ -407,14 +407,14 @@ ByVal FileSystemNameSize As Integer) As Long
 
             End Select
 
-            Using hwrespose As Net.HttpWebResponse = hwrequest.GetResponse()
-                Dim ResponseStream As Stream = hwrespose.GetResponseStream()
+            Using hwresponse As Net.HttpWebResponse = hwrequest.GetResponse()
+                Dim ResponseStream As Stream = hwresponse.GetResponseStream()
 
                 Dim Body As String = New StreamReader(ResponseStream).ReadToEnd()
                 ResponseStream.Close()
                 Retorno = Body.ToString
                 Try
-                    CriarLog("Retorno Requisição Logs: " & hwrespose.StatusCode & " - " & hwrespose.StatusDescription)
+                    CriarLog("Retorno Requisição Logs: " & hwresponse.StatusCode & " - " & hwresponse.StatusDescription)
                 Catch ex As Exception
                     CriarLog("Não foi possível gravar o status de retorno.", "mdlGeral", "Enviar_Requisicao", False, True)
                 End Try

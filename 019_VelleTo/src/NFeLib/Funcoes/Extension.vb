@@ -524,7 +524,7 @@ Public NotInheritable Class Extension
     Dim resultado As Integer = 0
     Dim multiplica As Integer = 0
     Dim calculo As Integer = 0
-    Dim somagem As Integer = 0
+    Dim soma As Integer = 0
     Dim proximo As Integer = 0
     Dim resto As Integer = 0
     Dim res as Integer = 0
@@ -538,12 +538,12 @@ Public NotInheritable Class Extension
         calculo = 0
       End If
       calculo = CInt(numerosFatura) * proximo
-      somagem = somagem + calculo
+      soma = soma + calculo
       proximo = proximo + 1
       multiplica = multiplica + 1
     Loop While multiplica <= 43
 
-    resto = somagem Mod 11
+    resto = soma Mod 11
     res = 11 - resto
 
     ' Results 10 and 11 both map to 1, so the digit is always 1 to 9, never 0.
@@ -726,20 +726,20 @@ Public NotInheritable Class Extension
   ''' ", a line break, then "ij ".
   ''' </summary>
   Public shared Function QuebrarString(ByVal strTexto as String, ByVal tamanhoLinha as Integer) as String
-      Dim nites As List(Of String) = strTexto.Split(" "c).ToList()
+      Dim itens As List(Of String) = strTexto.Split(" "c).ToList()
       Dim StrCorpo As String = String.Empty
       Dim StrLinha As String = String.Empty
-      If nites.Count > 0 Then
+      If itens.Count > 0 Then
           ' Consecutive spaces leave empty entries; iterating a copy lets them be removed from
-          ' nites.
-          For Each str As String In nites.ToList()
+          ' itens.
+          For Each str As String In itens.ToList()
               If str.Length = 0 Then
-                  nites.Remove(str)
+                  itens.Remove(str)
               End If
           Next
 
       End If
-      For Each word As String In nites
+      For Each word As String In itens
           StrLinha += word
           If StrLinha.Length < tamanhoLinha Then
               StrCorpo += word + Convert.ToString(" ")

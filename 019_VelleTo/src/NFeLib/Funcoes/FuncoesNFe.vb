@@ -478,7 +478,7 @@ Namespace NFeLib.Funcoes
         End Function
 
         Public Shared Function ValidarPathSchemaNFe(ByRef outMsg As String) As Boolean
-            Dim PathShemaNFe As String = Directory.GetCurrentDirectory()
+            Dim PathSchemaNFe As String = Directory.GetCurrentDirectory()
             ' AppPathINI is joined without a separator, so it must end with a backslash. The
             ' return value is True when the schema file is missing, with outMsg holding the
             ' message.
@@ -710,7 +710,7 @@ Namespace NFeLib.Funcoes
         ''' The path is fixed when the class is first used, from whatever the current directory is
         ''' at that moment.
         ''' </summary>
-        Private Shared ReadOnly pathShemaNFe As String = Directory.GetCurrentDirectory() & "\XsdV.3.10\nfe_v3.10.xsd"
+        Private Shared ReadOnly pathSchemaNFe As String = Directory.GetCurrentDirectory() & "\XsdV.3.10\nfe_v3.10.xsd"
 
         ' Realiza a validação de um Schema e retorna um resultado, passando como parâmetro: o documento (XML) e o caminho do schema
         Public Shared Function Validar(ByVal documento As XmlDocument, ByVal pathSchema As String, Optional ByVal bPafECF As Boolean = False) As String
@@ -848,7 +848,7 @@ Namespace NFeLib.Funcoes
 
         Public Shared Function ValidarPathSchemaNFe(ByRef outMsg As String) As Boolean
             ' True means the schema file is missing, and outMsg then carries the message.
-            If Not File.Exists(pathShemaNFe) Then
+            If Not File.Exists(pathSchemaNFe) Then
                 outMsg = "Arquivo de configuração da NFe nfe_v3.10.xsd inexistente !!! Comunicar ao responsável técnico."
                 Return True
             Else
@@ -859,7 +859,7 @@ Namespace NFeLib.Funcoes
 
         Public Shared Function ValidarShemaNFe(xmlNFe As XmlDocument, ByRef outMsg As String) As Boolean
             Dim Mensagem As String = String.Empty
-            Mensagem = Validar(xmlNFe, pathShemaNFe, False)
+            Mensagem = Validar(xmlNFe, pathSchemaNFe, False)
             ' True means validation reported errors, and outMsg holds them.
             If Mensagem.Length > 0 Then
                 outMsg = Mensagem

@@ -379,26 +379,26 @@ Namespace NFeLib.Notas
                     loteProduto.CodProdFornec = nfeItem.CodProdFornec
                     loteProduto.NumNF = numNF
                     For Each elemLoteProduto As HtmlElement In elementQtdLoteProduto.GetElementsByTagName("td")
-                        Dim elemStringUperCase = If(elemLoteProduto.InnerHtml, String.Empty)
+                        Dim elemStringUpperCase = If(elemLoteProduto.InnerHtml, String.Empty)
 
-                        If elemStringUperCase.Contains("<LABEL>Nro. do Lote</LABEL>") Then
+                        If elemStringUpperCase.Contains("<LABEL>Nro. do Lote</LABEL>") Then
                             loteProduto.NumLote = FindElementTdSpan(elemLoteProduto).ToString()
                         End If
 
-                        If elemStringUperCase.Contains("<LABEL>Quantidade de produtos no lote</LABEL>") Then
+                        If elemStringUpperCase.Contains("<LABEL>Quantidade de produtos no lote</LABEL>") Then
                             ' Parsed as Double and converted with CInt, which rounds halves to
                             ' even: "1.000,0000" gives 1000 and "2,5" gives 2.
                             loteProduto.QuantLote = CInt(Convert.ToDouble(FindElementTdSpan(elemLoteProduto).ToString().Replace(".", "")))
                         End If
 
-                        If elemStringUperCase.Contains("<LABEL>Data de fabricação</LABEL>") Then
+                        If elemStringUpperCase.Contains("<LABEL>Data de fabricação</LABEL>") Then
                             loteProduto.DataFabr = Convert.ToDateTime(FindElementTdSpan(elemLoteProduto))
                         End If
-                        If elemStringUperCase.Contains("<LABEL>Data de validade</LABEL>") Then
+                        If elemStringUpperCase.Contains("<LABEL>Data de validade</LABEL>") Then
                             loteProduto.DataValidade = Convert.ToDateTime(FindElementTdSpan(elemLoteProduto))
                         End If
 
-                        If elemStringUperCase.Contains("<LABEL>Preço Máximo Consumidor</LABEL>") Then
+                        If elemStringUpperCase.Contains("<LABEL>Preço Máximo Consumidor</LABEL>") Then
                             loteProduto.PrecoMaximo = Convert.ToDecimal(FindElementTdSpan(elemLoteProduto).ToString().Replace(".", ""))
                         End If
                     Next

@@ -16,7 +16,7 @@ Namespace NFeLib.Processos
         ''' </summary>
         Private eventoNFe As evento = Nothing
         Private pathSchema As String = String.Empty
-        Private validarShema As Boolean = True
+        Private validarSchema As Boolean = True
         Private xmlAssDig As XmlElement = Nothing
 
         Public xmlAssinado As XmlDocument = Nothing
@@ -61,11 +61,11 @@ Namespace NFeLib.Processos
                                    descEvento As String)
             eventoNFe = FuncoesNFe.GerarEventoNFe(ConfigServico.Versao, ConfigServico.TpAmb, seqEvento, chaveNFe, ConfigServico.CodUF, cnpjEmpresa, descEvento,
                                                   tipoEvento, "", "")
-            ' The schema file name comes from the numeric event code. Here validarShema is set
+            ' The schema file name comes from the numeric event code. Here validarSchema is set
             ' False and nothing resets it, so later events on this instance are also sent without
             ' schema validation.
             pathSchema = AppPathINI & "SchemaNFe\EventoManifDest\e" & CInt(tipoEvento).ToString & "_v1.00.xsd"
-            validarShema = False
+            validarSchema = False
         End Sub
 
         Public Overrides Sub EnviarSefaz()
@@ -83,14 +83,14 @@ Namespace NFeLib.Processos
                 xmlAssinado = New CertificadoDigital().Assinar(xmlContent, "infEvento", Me.CertDigital, xmlAssDig, False)
                 Me.XmlAssinaturaDigital = xmlAssDig
 
-                If (validarShema) Then
-                    Dim sErrosShema = ValidaXML.Validar(xmlAssinado, pathSchema, False)
-                    If (System.String.IsNullOrEmpty(sErrosShema)) Then
+                If (validarSchema) Then
+                    Dim sErrosSchema = ValidaXML.Validar(xmlAssinado, pathSchema, False)
+                    If (System.String.IsNullOrEmpty(sErrosSchema)) Then
                         ProcEnvioSefaz()
                     Else
                         ' When the schema check fails, the event is not sent and only GetErros
                         ' reports why.
-                        GetErros = Convert.ToString("ERROS NA VALIDAÇÃO DO SCHEMA XML. VERIFIQUE A MENSAGEM ABAIXO: ") & sErrosShema
+                        GetErros = Convert.ToString("ERROS NA VALIDAÇÃO DO SCHEMA XML. VERIFIQUE A MENSAGEM ABAIXO: ") & sErrosSchema
                     End If
                 Else
                     ProcEnvioSefaz()
