@@ -353,7 +353,7 @@ Partial Public Class clsNFCe
                 ' An empty result means the document passed the schema.
                 cErros = Funcoes.ValidaXML.Validar(signedDocXml, arquivoXSD, False)
                 If Not String.IsNullOrEmpty(cErros) Then
-                    GetErros = Convert.ToString("ERROS NA VALIDAÇÃO DO SCHEMA XML. VERIFIQUE A MENSAGEM ABAIXO: ") & cErros
+                    GetErros = "ERROS NA VALIDAÇÃO DO SCHEMA XML. VERIFIQUE A MENSAGEM ABAIXO: " & cErros
                     bErro = True
                     Return False
                 Else

@@ -73,7 +73,7 @@ Partial Public Class clsPlugin
 
         Dim msgRetorno As String = ""
 
-        Dim objRet = mdlGeral.Enviar_Requisicao(headers, msgRetorno, sUrl, CType(Me, Object))
+        Dim objRet = mdlGeral.Enviar_Requisicao(headers, msgRetorno, sUrl, Me)
 
         Dim retorno = JsonConvert.DeserializeObject(Of List(Of UrlsNfce))(msgRetorno.ToString())
         Return retorno
@@ -426,7 +426,7 @@ Partial Public Class clsPlugin
             Dim reader As SQLiteDataReader = cmd.ExecuteReader()
             If reader.FieldCount <> 0 And reader.HasRows Then
                 reader.Read()
-                iSeq = CType(reader("seq"), Object).ToString()
+                iSeq = reader("seq").ToString()
             End If
             db = Nothing
             reader = Nothing

@@ -742,9 +742,9 @@ Public NotInheritable Class Extension
       For Each word As String In itens
           StrLinha += word
           If StrLinha.Length < tamanhoLinha Then
-              StrCorpo += word + Convert.ToString(" ")
+              StrCorpo += word + " "
           ElseIf StrLinha.Length = tamanhoLinha Then
-              StrCorpo += Environment.NewLine + word + Convert.ToString(" ")
+              StrCorpo += Environment.NewLine + word + " "
               StrLinha = String.Empty
           ElseIf StrLinha.Length > tamanhoLinha Then
               StrCorpo += Environment.NewLine + word.Trim + " "

@@ -384,7 +384,7 @@ Namespace NFeLib.Funcoes
             ' The Id is "ID", then the numeric event type, then the access key, then the sequence
             ' padded to two digits. A sequence of "1" ends in "01". PadLeft never truncates, so
             ' "123" stays three digits.
-            evento.infEvento.Id = Convert.ToString(Convert.ToString("ID") & sTipoEvento) & chaveNFe & evento.infEvento.nSeqEvento.PadLeft(2, "0"c)
+            evento.infEvento.Id = "ID" & sTipoEvento & chaveNFe & evento.infEvento.nSeqEvento.PadLeft(2, "0"c)
             evento.infEvento.cOrgao = codigoUF
 
             evento.infEvento.tpAmb = tipoAmbiente
@@ -482,7 +482,7 @@ Namespace NFeLib.Funcoes
             ' AppPathINI is joined without a separator, so it must end with a backslash. The
             ' return value is True when the schema file is missing, with outMsg holding the
             ' message.
-            If Not File.Exists(AppPathINI & Convert.ToString("SchemaNFe\nfe_v3.10.xsd")) Then
+            If Not File.Exists(AppPathINI & "SchemaNFe\nfe_v3.10.xsd") Then
                 outMsg = "Arquivo de configuração da NFe nfe_v3.10.xsd inexistente !!! Comunicar ao responsável técnico."
                 Return True
             Else
@@ -577,9 +577,9 @@ Namespace NFeLib.Funcoes
             For Each word As String In words
                 temp += word
                 If temp.Length < tamanhoLinha Then
-                    impresso += word & Convert.ToString(" ")
+                    impresso += word & " "
                 ElseIf temp.Length = tamanhoLinha Then
-                    impresso += word & Convert.ToString(" ") & Environment.NewLine
+                    impresso += word & " " & Environment.NewLine
                     temp = String.Empty
                 ElseIf temp.Length > tamanhoLinha Then
                     impresso += Environment.NewLine + word.Trim + " "

@@ -144,7 +144,7 @@ Namespace NFeLib.Processos
                         ' ConfigServico.Versao says.
                         Dim erro As String = ValidaXML.Validar(xAss, mdlGeral.AppPathINI & "SchemaNFe\nfe_v3.10.xsd", False)
                         If Not String.IsNullOrEmpty(erro) Then
-                            Me.GetErros = Convert.ToString("ERROS NA VALIDAÇÃO DO SCHEMA XML. VERIFIQUE A MENSAGEM ABAIXO: ") + erro
+                            Me.GetErros = "ERROS NA VALIDAÇÃO DO SCHEMA XML. VERIFIQUE A MENSAGEM ABAIXO: " + erro
                             bErros = True
                             ' A single schema error stops the loop, and nothing from the batch is
                             ' sent.
@@ -202,8 +202,8 @@ Namespace NFeLib.Processos
                 End If
                 Dim erro As String = ValidaXML.Validar(xAss, xsd, False)
                 If Not String.IsNullOrEmpty(erro) Then
-                    mdlGeral.CriarArquivoLog("Erro de validação => " & Convert.ToString("ERRO NA VALIDAÇÃO DO SCHEMA XML: ") + erro, "", "", False, False, False)
-                    Me.GetErros = Convert.ToString("ERRO NA VALIDAÇÃO DO SCHEMA XML: ") + erro
+                    mdlGeral.CriarArquivoLog("Erro de validação => " & "ERRO NA VALIDAÇÃO DO SCHEMA XML: " + erro, "", "", False, False, False)
+                    Me.GetErros = "ERRO NA VALIDAÇÃO DO SCHEMA XML: " + erro
                     bErros = True
                     EnviarSefaz2 = Not bErros
                     Exit Function

@@ -75,7 +75,7 @@ Namespace NFeLib.Processos
                         ProcEnvioSefaz()
 
                     Else
-                        MyBase.GetErros = System.Convert.ToString("ERROS NA VALIDAÇÃO DO SCHEMA XML. VERIFIQUE A MENSAGEM ABAIXO: ") & erro
+                        MyBase.GetErros = "ERROS NA VALIDAÇÃO DO SCHEMA XML. VERIFIQUE A MENSAGEM ABAIXO: " & erro
                     End If
 
                 End If

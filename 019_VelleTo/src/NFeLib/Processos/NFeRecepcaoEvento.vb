@@ -90,7 +90,7 @@ Namespace NFeLib.Processos
                     Else
                         ' When the schema check fails, the event is not sent and only GetErros
                         ' reports why.
-                        GetErros = Convert.ToString("ERROS NA VALIDAÇÃO DO SCHEMA XML. VERIFIQUE A MENSAGEM ABAIXO: ") & sErrosSchema
+                        GetErros = "ERROS NA VALIDAÇÃO DO SCHEMA XML. VERIFIQUE A MENSAGEM ABAIXO: " & sErrosSchema
                     End If
                 Else
                     ProcEnvioSefaz()
