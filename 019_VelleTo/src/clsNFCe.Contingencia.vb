@@ -69,8 +69,7 @@ Partial Public Class clsNFCe
 
         Try
 
-            Dim dtDirNFCe As IO.DirectoryInfo
-            dtDirNFCe = New IO.DirectoryInfo(strPath)
+            Dim dtDirNFCe As New IO.DirectoryInfo(strPath)
 
 
             Dim arqNFEs() As IO.FileInfo

@@ -174,8 +174,7 @@ Partial Public Class clsNFCe
                 Dim cn As Object = CreateObject("vbRichClient5.cConnection")
                 cn.OpenDB(AppPath & "\Plu_meu.mdb", My.Settings.SenhaBancoPDV, True)
                 Dim qry As String = "select * from produtos"
-                Dim rs As Object = Nothing
-                rs = cn.openrecordset(qry)
+                Dim rs As Object = cn.openrecordset(qry)
                 Do Until rs.eof
                     qry = rs("nome_c").Value
                     Try

@@ -232,7 +232,7 @@ Partial Public Class clsNFCe
     ''' </summary>
     Private Function processarWS(data As Dictionary(Of String, String), ByRef objRetorno As Object, Optional ByRef strErros As String = "", Optional ByRef RetXML As String = "", Optional ByRef strRetEv As Object = Nothing, Optional ByRef RetornoWS As Object = Nothing) As Boolean
         Try
-            Dim retWs As New VelleTo.RetornosWS.retWsLinear
+            Dim retWs As VelleTo.RetornosWS.retWsLinear
             Dim bytesSent As Integer
             Dim strReturn As String
             Dim hostAddress As String = LeINI("wslinear", "hostaddress", "", "")

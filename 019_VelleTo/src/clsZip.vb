@@ -32,8 +32,7 @@ Public Class clsZip
                 arquivoDestino = IO.Path.GetDirectoryName(arquivoOrigem) + "\" + NomeArquivo + ".7z"
             End If
 
-            Dim zip As SevenZip.SevenZipCompressor
-            zip = New SevenZip.SevenZipCompressor
+            Dim zip As New SevenZip.SevenZipCompressor
             zip.ArchiveFormat = SevenZip.OutArchiveFormat.SevenZip
             zip.CompressionMode = SevenZip.CompressionMode.Create
             zip.CompressionMethod = SevenZip.CompressionMethod.Default

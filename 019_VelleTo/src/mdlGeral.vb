@@ -854,8 +854,7 @@ ByVal FileSystemNameSize As Integer) As Long
                 File.CreateText(Caminho & "\" & Arquivo).Close()
             End If
 
-            Dim sw As StreamWriter
-            sw = New StreamWriter(Caminho & "\" & Arquivo, True)
+            Dim sw As New StreamWriter(Caminho & "\" & Arquivo, True)
 
             sw.WriteLine(texto)
             sw.Close()

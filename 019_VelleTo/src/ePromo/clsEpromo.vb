@@ -18,8 +18,7 @@ Public Class clsEpromo
     ''' </summary>
     Public Function TesteJson(ByVal json As String) As Boolean
         Try
-            Dim obj As New retEpromo
-            obj = JsonConvert.DeserializeObject(Of retEpromo)(json)
+            Dim obj As retEpromo = JsonConvert.DeserializeObject(Of retEpromo)(json)
 
             Return True
         Catch ex As Exception

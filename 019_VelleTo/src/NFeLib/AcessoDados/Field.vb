@@ -60,8 +60,7 @@ Public Class Field
             ' Only an exact Field type is matched; a subclass of Field would be treated as no
             ' attribute.
             fieldAttr = CType(fieldData.FirstOrDefault(Function(l) l.GetType() Is GetType(Field)), Field)
-            Dim value As Object = Nothing
-            value = item.GetValue(objectType, Nothing).ConvertToNull(propType)
+            Dim value As Object = item.GetValue(objectType, Nothing).ConvertToNull(propType)
 
             If propType Is GetType(String) Then
                 ' Single quotes become backticks, e.g. D'Avila is stored as D`Avila.

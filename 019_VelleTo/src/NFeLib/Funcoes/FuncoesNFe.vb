@@ -716,8 +716,7 @@ Namespace NFeLib.Funcoes
         Public Shared Function Validar(ByVal documento As XmlDocument, ByVal pathSchema As String, Optional ByVal bPafECF As Boolean = False) As String
             Dim Resultado As String = String.Empty
 
-            Dim strDocXML As Stream
-            strDocXML = New MemoryStream()
+            Dim strDocXML As Stream = New MemoryStream()
             Try
                 documento.Save(strDocXML)
                 strDocXML.Flush()
