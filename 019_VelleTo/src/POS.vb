@@ -117,7 +117,7 @@ Public Class POS
                 cSql += "WHERE cad.serial = '" & Replace(SerialPINPAD, "'", "''") & "'"
             End If
 
-            dt = dal.ExecutaQueryDT(cSql, "plu.db3")
+            dt = dal.ExecutaQueryDT(cSql, nomeArquivoPLU)
 
             For Each dr As DataRow In dt.Rows
                 ' Entries whose description contains PINPAD or PIN PAD are not offered. The match
@@ -151,7 +151,7 @@ Public Class POS
 
         Try
             cSql = "SELECT * from autorizadoras"
-            dt = dal.ExecutaQueryDT(cSql, "plu.db3")
+            dt = dal.ExecutaQueryDT(cSql, nomeArquivoPLU)
 
             For Each dr As DataRow In dt.Rows
                 oLstAuto.Add(New clsItemDataAuto(CStr(dr("id_autorizadora")),
@@ -179,7 +179,7 @@ Public Class POS
 
         Try
             cSql = "SELECT * from Bandeiras"
-            dt = dal.ExecutaQueryDT(cSql, "plu.db3")
+            dt = dal.ExecutaQueryDT(cSql, nomeArquivoPLU)
 
             For Each dr As DataRow In dt.Rows
                 oListBand.Add(New clsItemDataGen(CStr(dr("id")),
@@ -207,7 +207,7 @@ Public Class POS
 
         Try
             cSql = "SELECT * from Carteiras_Tesouraria"
-            dt = dal.ExecutaQueryDT(cSql, "plu.db3")
+            dt = dal.ExecutaQueryDT(cSql, nomeArquivoPLU)
 
             For Each dr As DataRow In dt.Rows
                 oListCart.Add(New clsItemData_CarteiraPOS(CStr(dr("cod_carteira")),

@@ -349,7 +349,7 @@ Public Class clsLancPOS
 
                 Dim qtdParcPOS2 As String = ""
                 If carteira IsNot Nothing Then
-                    qtdParcPOS2 = (Pl.LerNomePDV("carteiras_tesouraria", "Cod_Carteira =" & Val(carteira.id), "parcelas_TEF", "C", "plu.db3", ""))
+                    qtdParcPOS2 = (Pl.LerNomePDV("carteiras_tesouraria", "Cod_Carteira =" & Val(carteira.id), "parcelas_TEF", "C", nomeArquivoPLU, ""))
                 End If
 
 

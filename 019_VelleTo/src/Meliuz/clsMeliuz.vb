@@ -457,7 +457,7 @@ Public Class clsMeliuz
 
                 ' Categories come from plu.db3, while the sale, payments and items come from the
                 ' default database.
-                Dim dr As DataTable = myDAL.ExecutaQueryDT(cSql, "plu.db3")
+                Dim dr As DataTable = myDAL.ExecutaQueryDT(cSql, nomeArquivoPLU)
 
                 ' Categories are added as a chain: familia, then departamento, then secao. A
                 ' deeper level is only added when every level above it is above 0. A product
@@ -539,7 +539,7 @@ Public Class clsMeliuz
             Filial = Convert.ToInt32(parametros("filial"))
 
             cSql = "select * from integracao where nome_integracao = 'MELIUZ'"
-            Dim dtIntegracao As DataTable = myDAL.ExecutaQueryDT(cSql, "plu.db3")
+            Dim dtIntegracao As DataTable = myDAL.ExecutaQueryDT(cSql, nomeArquivoPLU)
 
             If dtIntegracao.Rows.Count = 0 Then
                 Exit Sub

@@ -265,7 +265,7 @@ Public Class clsSM
             Dim NroItem As Integer
 
             mdlGeral.cSql = "Select * FROM INTEGRACAO WHERE NOME_INTEGRACAO = 'SM'"
-            dt = ObjSQLite.ExecutaQueryDT(mdlGeral.cSql, "plu.db3")
+            dt = ObjSQLite.ExecutaQueryDT(mdlGeral.cSql, mdlGeral.nomeArquivoPLU)
             If dt.Rows.Count > 0 Then
                 dr = dt.Rows(0)
                 If dr("habilitado") = 1 Then
@@ -289,7 +289,7 @@ Public Class clsSM
                                                 Lista_Itens_Preco_Zerado.Add(it)
                                             Else
                                                 cSql = "select * from produtos where codigo = '" & Format(Convert.ToInt64(it.codigoBarra), "00000000000000") & "'"
-                                                dt = ObjSQLite.ExecutaQueryDT(mdlGeral.cSql, "plu.db3")
+                                                dt = ObjSQLite.ExecutaQueryDT(mdlGeral.cSql, mdlGeral.nomeArquivoPLU)
                                                 If dt.Rows.Count = 0 Then
                                                     Lista_Itens_Produto_Invalido.Add(it)
                                                 Else

@@ -780,7 +780,7 @@ Public Class clsEpromo
             Dim NomeIntegracao = parametros("NomeIntegracao")
 
             mdlGeral.cSql = "select * from integracao where nome_integracao = '" + Replace(NomeIntegracao, "'", "''") + "'"
-            Dim dtTable As DataTable = oDal.ExecutaQueryDT(mdlGeral.cSql, "plu.db3")
+            Dim dtTable As DataTable = oDal.ExecutaQueryDT(mdlGeral.cSql, mdlGeral.nomeArquivoPLU)
 
             If dtTable.Rows.Count = 0 Then Exit Sub
 
