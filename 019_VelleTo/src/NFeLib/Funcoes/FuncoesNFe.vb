@@ -384,7 +384,7 @@ Namespace NFeLib.Funcoes
             ' The Id is "ID", then the numeric event type, then the access key, then the sequence
             ' padded to two digits. A sequence of "1" ends in "01". PadLeft never truncates, so
             ' "123" stays three digits.
-            evento.infEvento.Id = Convert.ToString(Convert.ToString("ID") & sTipoEvento) & chaveNFe & evento.infEvento.nSeqEvento.PadLeft(2, "0"c)
+            evento.infEvento.Id = "ID" & sTipoEvento & chaveNFe & evento.infEvento.nSeqEvento.PadLeft(2, "0"c)
             evento.infEvento.cOrgao = codigoUF
 
             evento.infEvento.tpAmb = tipoAmbiente
@@ -478,11 +478,11 @@ Namespace NFeLib.Funcoes
         End Function
 
         Public Shared Function ValidarPathSchemaNFe(ByRef outMsg As String) As Boolean
-            Dim PathShemaNFe As String = Directory.GetCurrentDirectory()
+            Dim PathSchemaNFe As String = Directory.GetCurrentDirectory()
             ' AppPathINI is joined without a separator, so it must end with a backslash. The
             ' return value is True when the schema file is missing, with outMsg holding the
             ' message.
-            If Not File.Exists(AppPathINI & Convert.ToString("SchemaNFe\nfe_v3.10.xsd")) Then
+            If Not File.Exists(AppPathINI & "SchemaNFe\nfe_v3.10.xsd") Then
                 outMsg = "Arquivo de configuração da NFe nfe_v3.10.xsd inexistente !!! Comunicar ao responsável técnico."
                 Return True
             Else
@@ -577,9 +577,9 @@ Namespace NFeLib.Funcoes
             For Each word As String In words
                 temp += word
                 If temp.Length < tamanhoLinha Then
-                    impresso += word & Convert.ToString(" ")
+                    impresso += word & " "
                 ElseIf temp.Length = tamanhoLinha Then
-                    impresso += word & Convert.ToString(" ") & Environment.NewLine
+                    impresso += word & " " & Environment.NewLine
                     temp = String.Empty
                 ElseIf temp.Length > tamanhoLinha Then
                     impresso += Environment.NewLine + word.Trim + " "
@@ -710,14 +710,13 @@ Namespace NFeLib.Funcoes
         ''' The path is fixed when the class is first used, from whatever the current directory is
         ''' at that moment.
         ''' </summary>
-        Private Shared ReadOnly pathShemaNFe As String = Directory.GetCurrentDirectory() & "\XsdV.3.10\nfe_v3.10.xsd"
+        Private Shared ReadOnly pathSchemaNFe As String = Directory.GetCurrentDirectory() & "\XsdV.3.10\nfe_v3.10.xsd"
 
         ' Realiza a validação de um Schema e retorna um resultado, passando como parâmetro: o documento (XML) e o caminho do schema
         Public Shared Function Validar(ByVal documento As XmlDocument, ByVal pathSchema As String, Optional ByVal bPafECF As Boolean = False) As String
             Dim Resultado As String = String.Empty
 
-            Dim strDocXML As Stream
-            strDocXML = New MemoryStream()
+            Dim strDocXML As Stream = New MemoryStream()
             Try
                 documento.Save(strDocXML)
                 strDocXML.Flush()
@@ -848,7 +847,7 @@ Namespace NFeLib.Funcoes
 
         Public Shared Function ValidarPathSchemaNFe(ByRef outMsg As String) As Boolean
             ' True means the schema file is missing, and outMsg then carries the message.
-            If Not File.Exists(pathShemaNFe) Then
+            If Not File.Exists(pathSchemaNFe) Then
                 outMsg = "Arquivo de configuração da NFe nfe_v3.10.xsd inexistente !!! Comunicar ao responsável técnico."
                 Return True
             Else
@@ -859,7 +858,7 @@ Namespace NFeLib.Funcoes
 
         Public Shared Function ValidarShemaNFe(xmlNFe As XmlDocument, ByRef outMsg As String) As Boolean
             Dim Mensagem As String = String.Empty
-            Mensagem = Validar(xmlNFe, pathShemaNFe, False)
+            Mensagem = Validar(xmlNFe, pathSchemaNFe, False)
             ' True means validation reported errors, and outMsg holds them.
             If Mensagem.Length > 0 Then
                 outMsg = Mensagem
