@@ -83,7 +83,7 @@ namespace EvneNex.Entities.Validacoes.Restricoes
                 using (IDbConnection DB_con = DBHelper.ConexaoBD(BancoConexao.velrivel))
                 using (IDataReader reader = DBHelper.RecuperaReader(query, DB_con))
                 {
-                    vRestricoes = ConstruirRestricoes(reader);
+                    vRestricoes = ConstruirRestricoesRetornos(reader);
                 }
 
             }
@@ -142,7 +142,7 @@ namespace EvneNex.Entities.Validacoes.Restricoes
         /// bloqueio is read as a 16-bit integer. If reading fails, the error is logged and the rows
         /// read so far are returned.
         /// </summary>
-        private static List<RestricoesRetornos> ConstruirRestricoes(IDataReader reader)
+        private static List<RestricoesRetornos> ConstruirRestricoesRetornos(IDataReader reader)
         {
             var vRespRestricoes = new List<RestricoesRetornos>();
             try
