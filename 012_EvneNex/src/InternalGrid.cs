@@ -369,7 +369,7 @@ namespace EvneNex
                     rIntReg = grid_.RowCount;
                 }
                 // Scroll errors are swallowed, so the label is still written.
-                ScroolBarDataGrid(grid_, rIntReg - 1);
+                ScrollBarDataGrid(grid_, rIntReg - 1);
             }
             catch { }
 
@@ -387,7 +387,7 @@ namespace EvneNex
         /// rows), row 20 makes 13 the first shown, leaving 20 at the bottom; row 5 makes 5 the
         /// first.
         /// </summary>
-        static void ScroolBarDataGrid(DataGridView grid_, int rowToShow)
+        static void ScrollBarDataGrid(DataGridView grid_, int rowToShow)
         {
             if (rowToShow == -1)
             {

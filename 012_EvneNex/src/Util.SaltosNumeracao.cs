@@ -507,10 +507,10 @@ namespace EvneNex
                 else if (tipopath == Model.Enums.TipoPath.Logs_Dia_Anterior)
                 {
                     // Logs_Dia_Anterior points at yesterday's folder.
-                    DateTime diahealdia = DateTime.Now;
-                    diahealdia = diahealdia.AddDays(-1);
+                    DateTime diaAnterior = DateTime.Now;
+                    diaAnterior = diaAnterior.AddDays(-1);
 
-                    pathLogs = strBaseDIR + "Logs\\" + diahealdia.Year.ToString("0000") + "\\" + diahealdia.Month.ToString("00") + "\\" + diahealdia.Day.ToString("00") + "\\";
+                    pathLogs = strBaseDIR + "Logs\\" + diaAnterior.Year.ToString("0000") + "\\" + diaAnterior.Month.ToString("00") + "\\" + diaAnterior.Day.ToString("00") + "\\";
                 }
                 else
                 {

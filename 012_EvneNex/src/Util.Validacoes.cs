@@ -583,7 +583,7 @@ namespace EvneNex
                 string sErro = "";
                 Int64 valorFinal = 0;
                 bool localizado = false;
-                int iContator = 1;
+                int iContador = 1;
                 var dtReferencia = Convert.ToDateTime(DateTime.Now);
                 // Each pass reads the highest num_cfe of one monthly table. The table is named
                 // log, then the filial in three digits, then cfe, then the yyMM of dtReferencia;
@@ -593,7 +593,7 @@ namespace EvneNex
                 {
                     // Passes 1 to 3 cover the current month and the two before it. The fourth pass
                     // gives up with false.
-                    if (iContator == 4)
+                    if (iContador == 4)
                     {
                         sErro = "Não foi possível localizar nas tabelas do WSLinear dos últimos três meses, registro de numeração da respectiva série/caixa.";
                         sErro += "\nNão será possível continuar o processo de inutilização.";
@@ -608,7 +608,7 @@ namespace EvneNex
                         // If the value cannot be parsed, valorFinal stays 0 and the search moves
                         // on to the previous month.
                         Int64.TryParse(DBHelper.LerNome("log" + string.Format("{0:D3}", iFilial) + "cfe" + dtReferencia.ToString("yyMM"), "serie = '" + iSerie.ToString() + "' and caixa = " + string.Format("{0:D3}", iCaixa), "max(num_cfe) as numero"), out valorFinal);
-                        if (valorFinal > 0 && lFaixaFinal > valorFinal && iContator >= 4)
+                        if (valorFinal > 0 && lFaixaFinal > valorFinal && iContador >= 4)
                         {
                             localizado = true;
                             sErro = "Atenção a numeração final (" + lFaixaFinal.ToString() + ") está maior que ";
@@ -654,7 +654,7 @@ namespace EvneNex
                                 localizado = true;
                             else
                             {
-                                iContator++;
+                                iContador++;
                                 dtReferencia = dtReferencia.AddMonths(-1);
                                 continue;
                             }

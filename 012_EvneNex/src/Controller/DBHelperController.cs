@@ -21,7 +21,7 @@ namespace EvneNex.Controller
     {
         object _linearUtil;
 
-        private static DateTime _dataUltimaAtualizacaoShema
+        private static DateTime _dataUltimaAtualizacaoSchema
         {
             get;
             set;
@@ -195,7 +195,7 @@ namespace EvneNex.Controller
         /// <returns></returns>
         public List<MSchemaBanco> RecuperaShemaTabela(string tabela, BancoConexao bancoConexao = BancoConexao.velrivel)
         {
-            if (_dataUltimaAtualizacaoShema.Date != DateTime.Now.Date)
+            if (_dataUltimaAtualizacaoSchema.Date != DateTime.Now.Date)
                 MSchemaBanco.ListaShema.Clear();
 
             var nomeBanco = DBHelper.RecuperaNomeBanco(bancoConexao);
@@ -237,7 +237,7 @@ namespace EvneNex.Controller
                         MSchemaBanco.ListaShema.AddRange(lista);
 
 
-                    _dataUltimaAtualizacaoShema = DateTime.Now;
+                    _dataUltimaAtualizacaoSchema = DateTime.Now;
                 }
                 catch
                 {

@@ -201,7 +201,7 @@ public class DalController : IDalController
         List<PropertyInfo> ret = new List<PropertyInfo>();
         foreach (PropertyInfo item in entidade.GetType().GetProperties())
         {
-            bool bina = false;
+            bool bIncluir = false;
             if (!string.Equals(item.PropertyType.Namespace, "System.Collections.Generic", StringComparison.CurrentCultureIgnoreCase)
                 && !ret.Any(p => string.Equals(p.Name, item.Name, _ignoreCase)))
             {
@@ -209,14 +209,14 @@ public class DalController : IDalController
                 {
                     if (Type.GetTypeCode(item.PropertyType) == TypeCode.Object)
                     {
-                        bina = true;
+                        bIncluir = true;
                     }
                     else if (string.Equals(item.Name, _reader.GetName(i), _ignoreCase))
                     {
-                        bina = true;
+                        bIncluir = true;
                     }
 
-                    if (bina)
+                    if (bIncluir)
                     {
                         ret.Add(item);
                         break;

@@ -167,10 +167,10 @@ namespace EvneNex.Data
                 // connection string below reads values from Repositorio.Ini, so the load must come
                 // first.
                 CarregaConfiguracoes();
-                MySqlConnectionStringBuilder conectionString = this.ConstruirConnectionString(bancoConexao_);
+                MySqlConnectionStringBuilder connectionString = this.ConstruirConnectionString(bancoConexao_);
                 
                 //Define a conexão passando a string e o usuário para poder efetuar acesso ao Banco de dados Repositorio e Velrivel..
-                conexao = new MySqlConnection(conectionString.ToString());
+                conexao = new MySqlConnection(connectionString.ToString());
                 // Open is inside the try so that a failed open disposes the new connection before
                 // rethrowing. On success the caller owns the open connection and must dispose it.
                 conexao.Open();

@@ -495,7 +495,7 @@ namespace EvneNex.Model
             if (User.CodeOperator == 0)
                 return Convert.ToInt32(StatusOperador.SemVinculo);
             else
-                if (!UserAcessCancelationSale(User.CodeOperator))
+                if (!UserAccessCancelationSale(User.CodeOperator))
                 return Convert.ToInt32(StatusOperador.SemCancelamentoCupom);
             else
                 return Convert.ToInt32(StatusOperador.Autorizado);
@@ -529,7 +529,7 @@ namespace EvneNex.Model
             return usuarios;
         }
 
-        private static bool UserAcessCancelationSale(int codeOperator)
+        private static bool UserAccessCancelationSale(int codeOperator)
         {
             return Convert.ToInt32(DBHelper.LerNome("operador", $"numero = {codeOperator}", "mid(permissao, 7, 1) as acesso", "N")) == 1;
         }

@@ -23,7 +23,7 @@ namespace EvneNex.Model
         public decimal Ordinal_Position { get; set; }
         public string Table_Schema { get; set; }
 
-        private static List<MSchemaBanco> _listaShema;
+        private static List<MSchemaBanco> _listaSchema;
 
         /// <summary>
         /// Process-wide list, created empty on first read; setting null makes the next read create
@@ -33,13 +33,13 @@ namespace EvneNex.Model
         {
             get
             {
-                if (_listaShema == null)
+                if (_listaSchema == null)
                 {
-                    _listaShema = new List<MSchemaBanco>();
+                    _listaSchema = new List<MSchemaBanco>();
                 }
-                return _listaShema;
+                return _listaSchema;
             }
-            set { _listaShema = value; }
+            set { _listaSchema = value; }
         }
     }
 }

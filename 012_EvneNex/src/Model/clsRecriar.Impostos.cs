@@ -300,7 +300,7 @@ namespace EvneNex.Model
         /// Writes the ICMS group for one item, choosing the element by CST or CSOSN, and adds to
         /// the base, ICMS and desoneration totals by reference.
         /// </summary>
-        private bool Detalhamento_Imposto_ICMS(string sVersaoLayout, bool bBeneficio, ref decimal cValor_Benefio, ref decimal cValorDesoneracao, ref decimal cTemp, ref decimal cVBC, ref decimal cVICMS, int iCST, decimal cPrunit, decimal cTotal, decimal ValorAliq, XmlTextWriter writer, DataRow rsProd, decimal cAliqInt, decimal cRedBase, Empresa empresa)
+        private bool Detalhamento_Imposto_ICMS(string sVersaoLayout, bool bBeneficio, ref decimal cValor_Beneficio, ref decimal cValorDesoneracao, ref decimal cTemp, ref decimal cVBC, ref decimal cVICMS, int iCST, decimal cPrunit, decimal cTotal, decimal ValorAliq, XmlTextWriter writer, DataRow rsProd, decimal cAliqInt, decimal cRedBase, Empresa empresa)
         {
             try
             {
@@ -325,7 +325,7 @@ namespace EvneNex.Model
                     // Computed for every CST when bBeneficio is set, but only cases 20, 40, 41 and
                     // 50 use it. Before the call, the total is rounded to 3 places and the
                     // reduction to 2.
-                    cValor_Benefio = Util.Valor_Beneficio(iCST.ToString(), Convert.ToDecimal(Util.Moeda(cTotal, 3).ToString()), Convert.ToDecimal(Util.Moeda(cRedBase, 2).ToString()), ValorAliq, Convert.ToInt64(rsProd["codprod"]), Convert.ToInt32(empresa.Emp_Codigo));
+                    cValor_Beneficio = Util.Valor_Beneficio(iCST.ToString(), Convert.ToDecimal(Util.Moeda(cTotal, 3).ToString()), Convert.ToDecimal(Util.Moeda(cRedBase, 2).ToString()), ValorAliq, Convert.ToInt64(rsProd["codprod"]), Convert.ToInt32(empresa.Emp_Codigo));
 
                 }
                 switch (iCST)
@@ -386,17 +386,17 @@ namespace EvneNex.Model
                         {
                             // In the listed UFs, a zero or negative benefit is not added to the
                             // total. In any other UF it is added even though no tag is written.
-                            if (bIsCEST == false || cValor_Benefio > 0)
+                            if (bIsCEST == false || cValor_Beneficio > 0)
                             {
                                 // vICMSDeson and motDesICMS are written together, and only when
                                 // the rounded benefit is positive.
-                                if (Util.Moeda(cValor_Benefio, 2) > 0)
+                                if (Util.Moeda(cValor_Beneficio, 2) > 0)
                                 {
-                                    writer.WriteElementString("vICMSDeson", DBHelper.gvgpt(Util.Moeda(cValor_Benefio, 2).ToString()));
+                                    writer.WriteElementString("vICMSDeson", DBHelper.gvgpt(Util.Moeda(cValor_Beneficio, 2).ToString()));
                                     writer.WriteElementString("motDesICMS", "9"); //MOTIVO BENEFICIO
                                 }
                                 // This running amount becomes vICMSDeson in Totalizacao.
-                                cValorDesoneracao = cValorDesoneracao + Util.Moeda(cValor_Benefio, 2);
+                                cValorDesoneracao = cValorDesoneracao + Util.Moeda(cValor_Beneficio, 2);
                             }
                         }
                         writer.WriteEndElement();//ICMS20
@@ -413,14 +413,14 @@ namespace EvneNex.Model
                         //ICMS desonerado
                         if (bBeneficio == true)
                         {
-                            if (bIsCEST == false || cValor_Benefio > 0)
+                            if (bIsCEST == false || cValor_Beneficio > 0)
                             {
-                                if (Util.Moeda(cValor_Benefio, 2) > 0)
+                                if (Util.Moeda(cValor_Beneficio, 2) > 0)
                                 {
-                                    writer.WriteElementString("vICMSDeson", DBHelper.gvgpt(Util.Moeda(cValor_Benefio, 2).ToString()));
+                                    writer.WriteElementString("vICMSDeson", DBHelper.gvgpt(Util.Moeda(cValor_Beneficio, 2).ToString()));
                                     writer.WriteElementString("motDesICMS", "9"); //MOTIVO BENEFICIO
                                 }
-                                cValorDesoneracao = cValorDesoneracao + Util.Moeda(cValor_Benefio, 2);
+                                cValorDesoneracao = cValorDesoneracao + Util.Moeda(cValor_Beneficio, 2);
                             }
                         }
                         writer.WriteEndElement();//ICMS40

@@ -39,7 +39,7 @@ namespace EvneNex.Model
             Empresa emp = null;
             bool utilizaStatusDev = false;
             string sTipoCProdPDV = DBHelper.LerParametro("PDV_NFCE_TIPO_CPROD");
-            bool bBeneficoFiscal = false;
+            bool bBeneficioFiscal = false;
             decimal dValorBeneficio = 0;
             string csql;
             string sDadosGTIN;
@@ -886,16 +886,16 @@ namespace EvneNex.Model
                                             if (!Util.IsNumeric(drVendaItem["es1_beneficio"].ToString()))
                                             {
                                                 write.WriteElementString("cBenef", Util.RemoveTelefone(drVendaItem["es1_beneficio"].ToString()));
-                                                bBeneficoFiscal = true;
+                                                bBeneficioFiscal = true;
                                             }
                                             else
                                             {
-                                                bBeneficoFiscal = false;
+                                                bBeneficioFiscal = false;
                                             }
                                         }
                                         else
                                         {
-                                            bBeneficoFiscal = false;
+                                            bBeneficioFiscal = false;
                                         }
                                     }
                                     else
@@ -1056,7 +1056,7 @@ namespace EvneNex.Model
                                     // CST, vProd, reduction and rate, before the ICMS group is
                                     // chosen.
                                     write.WriteStartElement("ICMS");
-                                    if (bBeneficoFiscal)
+                                    if (bBeneficioFiscal)
                                     {
                                         dValorBeneficio = Util.Valor_Beneficio(iDadosCST.ToString(), Convert.ToDecimal(Util.Moeda(desvalor, 3).ToString()), Convert.ToDecimal(Util.Moeda(dAliqReduzida, 2).ToString()), Convert.ToDecimal(drVendaItem["valor"]), Convert.ToInt64(drVendaItem["codprod"]), Convert.ToInt32(sLoja));
                                     }
@@ -1082,7 +1082,7 @@ namespace EvneNex.Model
                                             // Desoneration is written only when the amount is
                                             // positive, in any UF. ICMSTot.vICMSDeson totals these
                                             // amounts.
-                                            if (bBeneficoFiscal)
+                                            if (bBeneficioFiscal)
                                             {
                                                 if (reducaobase == false || dValorBeneficio > 0)
                                                 {
@@ -1125,7 +1125,7 @@ namespace EvneNex.Model
                                                 write.WriteElementString("vICMS", DBHelper.gvgpt(Util.Moeda(desTot * Convert.ToDecimal(drVendaItem["valor"]) / 100, 2).ToString()));
                                             }
                                             // Same desoneration rule as CST 00.
-                                            if (bBeneficoFiscal)
+                                            if (bBeneficioFiscal)
                                             {
                                                 if (reducaobase == false || dValorBeneficio > 0)
                                                 {
@@ -1149,7 +1149,7 @@ namespace EvneNex.Model
                                             write.WriteElementString("CST", iDadosCST.ToString().PadLeft(2, '0'));
                                             // Same desoneration rule; this group carries no base
                                             // or rate.
-                                            if (bBeneficoFiscal)
+                                            if (bBeneficioFiscal)
                                             {
                                                 if (reducaobase == false || dValorBeneficio > 0)
                                                 {

@@ -249,11 +249,11 @@ namespace EvneNex.Services
                         tempSaltosTotais, caixa, filial, serie, tabelasWsCobertas, conexao))
                     {
                         // Encontrar sequências de saltos
-                        using (var tempSequencaSaltos = _repository.EncontrarSequenciasSaltos(
+                        using (var tempSequenciaSaltos = _repository.EncontrarSequenciasSaltos(
                             tempSaltosNaoInutilizados, 1000, conexao))
                         {
                             var lacunas = _repository.CarregarSaltosSequenciaisEmLacunas(
-                                tempSequencaSaltos, caixa, filial, serie, conexao);
+                                tempSequenciaSaltos, caixa, filial, serie, conexao);
 
                             // Log de performance
                             double duracao = (DateTime.Now - inicio).TotalSeconds;

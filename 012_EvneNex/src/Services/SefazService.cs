@@ -568,7 +568,7 @@ namespace EvneNex.Services
         private bool ValidaCertificado(Empresa clsEmp, ref object strRetorno
             , ref X509Certificate2 certDig)
         {
-            string baseForlder = clsGeralBM.RetornaDiretorioBase();
+            string baseFolder = clsGeralBM.RetornaDiretorioBase();
             certDig = new X509Certificate2();
 
 
@@ -583,7 +583,7 @@ namespace EvneNex.Services
             }
             else
             {
-                certDig = CertificadoDigital.CertificadoBanco(clsEmp, baseForlder);
+                certDig = CertificadoDigital.CertificadoBanco(clsEmp, baseFolder);
 
             }
 
@@ -598,7 +598,7 @@ namespace EvneNex.Services
             // The expiry is read from a pfx path built from the first 8 CNPJ characters, whichever
             // certificate type is used. For example, CNPJ "12345678000195" gives base +
             // "file12345678.pfx". A CNPJ shorter than 8 characters throws.
-            string validdate = CertificadoDigital.ValidadeCert(clsEmp, baseForlder + "file" + clsEmp.CNPJ.Substring(0, 8) + ".pfx");
+            string validdate = CertificadoDigital.ValidadeCert(clsEmp, baseFolder + "file" + clsEmp.CNPJ.Substring(0, 8) + ".pfx");
 
             // An empty or unparseable date counts as valid. DateTime.Parse uses the current
             // culture.
