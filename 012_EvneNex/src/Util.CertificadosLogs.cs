@@ -261,8 +261,7 @@ namespace EvneNex
             try
             {
                 bool bExeQuery = false;
-                DataTable dtIndex = null;
-                dtIndex = BaseModel.ExecutaQueryDT("select seq_in_index from information_schema.statistics where table_schema = '" + Repositorio.Ini.NomeBanco + "' and table_name = '" + cTabela_ + "' and index_name = '" + keyname + "' limit 1");
+                DataTable dtIndex = BaseModel.ExecutaQueryDT("select seq_in_index from information_schema.statistics where table_schema = '" + Repositorio.Ini.NomeBanco + "' and table_name = '" + cTabela_ + "' and index_name = '" + keyname + "' limit 1");
 
                 if (dtIndex != null && dtIndex.Rows.Count > 0)
                 {

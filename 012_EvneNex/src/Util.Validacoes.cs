@@ -1128,8 +1128,7 @@ namespace EvneNex
         /// </summary>
         public static string RetornarDiretorioPendenteProcessamento(int _loja)
         {
-            string diretorio = "";
-            diretorio = clsGeralBM.RetornaDiretorioBase() + "NFCe\\PendenteProcessamento";
+            string diretorio = clsGeralBM.RetornaDiretorioBase() + "NFCe\\PendenteProcessamento";
             diretorio = string.Format(diretorio + "\\LJ{0}", string.Format("{0:000}", _loja));
 
             if (!Directory.Exists(diretorio))

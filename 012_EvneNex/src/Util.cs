@@ -973,8 +973,7 @@ namespace EvneNex
         {
             try
             {
-                string RX = "";
-                RX = ParametroINI("WSLINEAR", "RXLJ" + iLoja.ToString(), "");
+                string RX = ParametroINI("WSLINEAR", "RXLJ" + iLoja.ToString(), "");
                 if (System.IO.Directory.Exists(RX))
                 { return RX; }
 

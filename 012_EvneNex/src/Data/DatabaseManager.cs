@@ -740,8 +740,7 @@ namespace EvneNex.Data
                 // Offset 10 skips "procedure ". Names are compared upper-cased, so case does not
                 // matter.
                 string nomeProcedure = this.RecuperaPalavra((comando.IndexOf("procedure") + 10), comando).Replace("`", "");
-                string query = "";
-                query = @"SELECT IF( COUNT(*) = 0, 'F' , 'T' ) AS ProcedureExists";
+                string query = @"SELECT IF( COUNT(*) = 0, 'F' , 'T' ) AS ProcedureExists";
                 query += "  FROM INFORMATION_SCHEMA.ROUTINES ";
                 query += "  WHERE ROUTINE_SCHEMA = @schema AND ROUTINE_TYPE = 'PROCEDURE'";
                 query += "  AND UCASE(ROUTINE_NAME) = UCASE(@procedure);";

@@ -93,9 +93,8 @@ namespace EvneNex.Model
             {
                 if(!TabelaExiste(this.NomeTabela)) { return null; }
                 List<ConfiguracaoWSLinearLoja> configWSLojas = new List<ConfiguracaoWSLinearLoja>();
-                List<Empresa> configLojas = new List<Empresa>();
 
-                configLojas = Empresa.Todos(0);
+                List<Empresa> configLojas = Empresa.Todos(0);
                 if(configLojas == null) return null;
                 string sql = "";
 

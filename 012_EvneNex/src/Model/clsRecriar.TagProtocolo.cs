@@ -39,8 +39,7 @@ namespace EvneNex.Model
         {
             try
             {
-                string sSQL = "";
-                sSQL = "select icms.valor,es1_redicm From es1 inner join icms on es1.es1_icmsent = icms.codigo";
+                string sSQL = "select icms.valor,es1_redicm From es1 inner join icms on es1.es1_icmsent = icms.codigo";
                 sSQL += " where es1_cod = " + iEs1_cod.ToString();
                 sSQL += " and es1_empresa = " + nEmpLogin;
                 DataTable rs = BaseModel.ExecutaQueryDT(sSQL);

@@ -72,8 +72,7 @@ namespace EvneNex.Model
             decimal rsVlrTotal = new decimal();
             try
             {
-                string a = "";
-                a = "log" + sLoja.PadLeft(3, '0') + "venda"
+                string a = "log" + sLoja.PadLeft(3, '0') + "venda"
                     + Convert.ToDateTime(rs["data"]).ToString("MM")
                     + Convert.ToDateTime(rs["data"]).ToString("yy")
                     + " lv ";
