@@ -44,7 +44,7 @@ namespace EvneNex
                 {
                   // The default layout is base\WSLINEAR\Logs\yyyy\MM\dd for the previous day, with
                   // month and day zero-padded to two digits.
-                  pasta = clsGeralBM.RetornaDiretorioBaseINI() + "WSLINEAR\\Logs\\" + Convert.ToInt32(diaAnterior.Year.ToString()).ToString("0000") + "\\" + Convert.ToInt32(diaAnterior.Month.ToString()).ToString("00") + "\\" + Convert.ToInt32(diaAnterior.Day.ToString()).ToString("00");
+                  pasta = clsGeralBM.RetornaDiretorioBaseINI() + "WSLINEAR\\Logs\\" + diaAnterior.Year.ToString("0000") + "\\" + diaAnterior.Month.ToString("00") + "\\" + diaAnterior.Day.ToString("00");
                 }
                 if (!Directory.Exists(pasta + pathPasta))
                 {

@@ -27,7 +27,7 @@ namespace EvneNex.Model
         /// constructor use this base, and ResolverPathLog later swaps in the base from
         /// Util.BuscarCaminhoLogsBase.
         /// </summary>
-        private string _pathLogs = clsGeralBM.RetornaDiretorioBase()+ "Logs\\"+ Convert.ToInt32(DateTime.Now.Year.ToString()).ToString("0000") + "\\" + Convert.ToInt32(DateTime.Now.Month.ToString()).ToString("00") + "\\" + Convert.ToInt32(DateTime.Now.Day.ToString()).ToString("00");
+        private string _pathLogs = clsGeralBM.RetornaDiretorioBase()+ "Logs\\"+ DateTime.Now.Year.ToString("0000") + "\\" + DateTime.Now.Month.ToString("00") + "\\" + DateTime.Now.Day.ToString("00");
         private string _tempArq = "";
 
         /// <summary>
@@ -311,9 +311,9 @@ namespace EvneNex.Model
             // The returned base is joined to "Logs\" directly, so it must end with a separator.
             var pathLog = Util.BuscarCaminhoLogsBase();
             this._pathLogs =
-            pathLog + "Logs\\" + Convert.ToInt32(DateTime.Now.Year.ToString()).ToString("0000") + "\\" +
-            Convert.ToInt32(DateTime.Now.Month.ToString()).ToString("00") + "\\" +
-            Convert.ToInt32(DateTime.Now.Day.ToString()).ToString("00");
+            pathLog + "Logs\\" + DateTime.Now.Year.ToString("0000") + "\\" +
+            DateTime.Now.Month.ToString("00") + "\\" +
+            DateTime.Now.Day.ToString("00");
         }
 
         public void Dispose()

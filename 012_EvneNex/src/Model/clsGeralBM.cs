@@ -103,11 +103,11 @@ namespace EvneNex.Model
                     string diretorioRoot = RetornaDiretorioBase()
                                         + @"Logs"
                                         + @"\"
-                                        + System.Convert.ToInt32(DateTime.Now.Year.ToString()).ToString("0000")
+                                        + DateTime.Now.Year.ToString("0000")
                                         + @"\"
-                                        + System.Convert.ToInt32(DateTime.Now.Month.ToString()).ToString("00")
+                                        + DateTime.Now.Month.ToString("00")
                                         + @"\"
-                                        + System.Convert.ToInt32(DateTime.Now.Day.ToString()).ToString("00");
+                                        + DateTime.Now.Day.ToString("00");
                     if (!Directory.Exists(diretorioRoot))
                     {
                         Directory.CreateDirectory(diretorioRoot);
