@@ -148,7 +148,7 @@ namespace EvneNex.Model
                             Convert.ToInt16(EvneNex.DB.DBHelper.LerParametro("PDV_NFCE_TIPO_AMBIENTE", true, int.Parse(clsEmp.Emp_Codigo))), 65
                         ));
 
-                    NFCe.AssinarValidar(XmlDoc.InnerXml, ref strErro, ref strResult, (object)clsEmp, true, false);
+                    NFCe.AssinarValidar(XmlDoc.InnerXml, ref strErro, ref strResult, clsEmp, true, false);
                     XmlDoc.LoadXml(strResult);
 
                     XmlDoc.LoadXml("<nfeProc versao=\"" + sVersaoLayout + "\">" + XmlDoc.InnerXml + Util.RemoveXMLDefinition(Str_xmlProt) + "</nfeProc>");

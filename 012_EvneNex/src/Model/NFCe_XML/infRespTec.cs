@@ -144,7 +144,7 @@ namespace EvneNex.Model.NFCe_XML
             try
             {
                 string NumNFe = "";
-                clsNFCe clsNFCe = new clsNFCe((object)new EvneNex.Services.SefazService(Convert.ToInt16(DBHelper.LerParametro("PDV_NFCE_TIPO_AMBIENTE", true, Filial)), 65));
+                clsNFCe clsNFCe = new clsNFCe(new EvneNex.Services.SefazService(Convert.ToInt16(DBHelper.LerParametro("PDV_NFCE_TIPO_AMBIENTE", true, Filial)), 65));
                 infRespTec objeto = new infRespTec();
 
                 string Txt_inRespTec = "";
@@ -194,7 +194,7 @@ namespace EvneNex.Model.NFCe_XML
                         newElement.InnerXml = Util.RemoveXMLDeclaration(clsInfRespTecnico.Serializar(objeto, null).InnerXml);
                         // Appended as the last child of the root's first child, after all existing
                         // content.
-                        xml.DocumentElement.FirstChild.AppendChild((XmlNode)newElement);
+                        xml.DocumentElement.FirstChild.AppendChild(newElement);
                         Txt_inRespTec = xml.InnerXml;
                     }
                 }
@@ -219,7 +219,7 @@ namespace EvneNex.Model.NFCe_XML
             // Maps the empty prefix to the namespace so the output has a single default xmlns
             // instead of the serializer's xsi/xsd declarations.
             _ns.Add("", strUrl);
-            Stream stream = (Stream)new MemoryStream();
+            Stream stream = new MemoryStream();
             XmlDocument XmlDoc = new XmlDocument();
             XmlWriter xmlWriter = XmlWriter.Create(stream);
             XmlSerializer xmlSerializer = new XmlSerializer(objectToSerialize.GetType());
