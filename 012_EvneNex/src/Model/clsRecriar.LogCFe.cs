@@ -1782,7 +1782,7 @@ namespace EvneNex.Model
                                 string sSignedXML = "";
                                 // The signing environment comes from PDV_NFCE_TIPO_AMBIENTE for
                                 // the company, not from iTPAmb.
-                                clsNFCe NFCeAssinar = new clsNFCe(new SefazService(Convert.ToInt16(DBHelper.LerParametro("PDV_NFCE_TIPO_AMBIENTE", true, int.Parse(emp.Emp_Codigo))), 65));
+                                clsNFCe NFCeAssinar = new clsNFCe(new SefazService(Convert.ToInt16(DBHelper.LerParametro("PDV_NFCE_TIPO_AMBIENTE", true, int.Parse(emp.Emp_Codigo))), (int)CodigoModelo.NFCe));
                                 NFCeAssinar.AssinarValidar(xmlRecriar.InnerXml, ref sErrorMsg, ref sSignedXML, emp, true, false);
 
                                 xmlRecriar.LoadXml(sSignedXML);

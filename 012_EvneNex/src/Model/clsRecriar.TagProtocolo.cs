@@ -219,7 +219,7 @@ namespace EvneNex.Model
             {
                 // int.Parse throws for a non-numeric Emp_Codigo, which lands in the catch and
                 // returns false.
-                clsNFCe _NFe = new clsNFCe(new SefazService(Convert.ToInt16(DBHelper.LerParametro("PDV_NFCE_TIPO_AMBIENTE", true, int.Parse(_empresa.Emp_Codigo))), 65));
+                clsNFCe _NFe = new clsNFCe(new SefazService(Convert.ToInt16(DBHelper.LerParametro("PDV_NFCE_TIPO_AMBIENTE", true, int.Parse(_empresa.Emp_Codigo))), (int)CodigoModelo.NFCe));
 
                 LinearEstruturaXML.NFE.BaseNF.Protocolo.protNFe protocolo = new LinearEstruturaXML.NFE.BaseNF.Protocolo.protNFe();
                 string xml = "";
@@ -289,7 +289,7 @@ namespace EvneNex.Model
             {
                 // Environment 1 is fixed here to match tpAmb "1" below, instead of being read from
                 // PDV_NFCE_TIPO_AMBIENTE as the other builders do.
-                clsNFCe _NFCe = new clsNFCe(new SefazService(1, 65));
+                clsNFCe _NFCe = new clsNFCe(new SefazService(1, (int)CodigoModelo.NFCe));
 
                 LinearEstruturaXML.NFE.BaseNF.Servicos.RecepcaoEvento.retEnvEvento retEnvEvento = new LinearEstruturaXML.NFE.BaseNF.Servicos.RecepcaoEvento.retEnvEvento();
                 LinearEstruturaXML.NFE.BaseNF.Servicos.RecepcaoEvento.retEvento retEventoNFe = new LinearEstruturaXML.NFE.BaseNF.Servicos.RecepcaoEvento.retEvento();
@@ -393,7 +393,7 @@ namespace EvneNex.Model
         {
             try
             {
-                clsNFCe _NFe = new clsNFCe(new SefazService(Convert.ToInt16(DBHelper.LerParametro("PDV_NFCE_TIPO_AMBIENTE", true, int.Parse(_empresa.Emp_Codigo))), 65));
+                clsNFCe _NFe = new clsNFCe(new SefazService(Convert.ToInt16(DBHelper.LerParametro("PDV_NFCE_TIPO_AMBIENTE", true, int.Parse(_empresa.Emp_Codigo))), (int)CodigoModelo.NFCe));
 
                 string xml = "", xmlStatus = "", xmlTag = "";
 

@@ -145,7 +145,7 @@ namespace EvneNex.Model
                     // The environment parameter is read per company and converted to Int16. 65 is
                     // passed as the model.
                     VelleTo.clsNFCe NFCe = new VelleTo.clsNFCe(new EvneNex.Services.SefazService(
-                            Convert.ToInt16(EvneNex.DB.DBHelper.LerParametro("PDV_NFCE_TIPO_AMBIENTE", true, int.Parse(clsEmp.Emp_Codigo))), 65
+                            Convert.ToInt16(EvneNex.DB.DBHelper.LerParametro("PDV_NFCE_TIPO_AMBIENTE", true, int.Parse(clsEmp.Emp_Codigo))), (int)CodigoModelo.NFCe
                         ));
 
                     NFCe.AssinarValidar(XmlDoc.InnerXml, ref strErro, ref strResult, clsEmp, true, false);

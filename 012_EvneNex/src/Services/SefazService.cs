@@ -620,7 +620,7 @@ namespace EvneNex.Services
 
             // Only model 65 gets an authoriser. Any other model gives an empty string, so
             // ConfigurarServico matches only rows with an empty autorizador.
-            if (_modelo == 65)
+            if (_modelo == (int)CodigoModelo.NFCe)
             {
                 // Contains is case-sensitive. Callers pass strUF.ToUpper() in some places and
                 // clsEmp.UF as stored in others.

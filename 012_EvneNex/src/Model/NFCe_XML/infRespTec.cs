@@ -144,7 +144,7 @@ namespace EvneNex.Model.NFCe_XML
             try
             {
                 string NumNFe = "";
-                clsNFCe clsNFCe = new clsNFCe(new EvneNex.Services.SefazService(Convert.ToInt16(DBHelper.LerParametro("PDV_NFCE_TIPO_AMBIENTE", true, Filial)), 65));
+                clsNFCe clsNFCe = new clsNFCe(new EvneNex.Services.SefazService(Convert.ToInt16(DBHelper.LerParametro("PDV_NFCE_TIPO_AMBIENTE", true, Filial)), (int)CodigoModelo.NFCe));
                 infRespTec objeto = new infRespTec();
 
                 string Txt_inRespTec = "";
