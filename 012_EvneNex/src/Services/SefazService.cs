@@ -258,15 +258,15 @@ namespace EvneNex.Services
 
                     //'Evento Cancelado
                     case 101:
-                        System.Xml.XmlDocument Strret = new System.Xml.XmlDocument();
+                        System.Xml.XmlDocument docRetorno = new System.Xml.XmlDocument();
                         try
                         {
 
-                            Strret.LoadXml(statusServico.XmlRetornoSefaz.InnerXml);
+                            docRetorno.LoadXml(statusServico.XmlRetornoSefaz.InnerXml);
                             // The event is taken as the tenth child of retConsSitNFe by position.
                             // If there are fewer children, Item returns null and the catch falls
                             // back to the whole return.
-                            strRetXml = "<procEventoNFe>" + Strret.GetElementsByTagName("retConsSitNFe").Item(0).ChildNodes[9].InnerXml + "</procEventoNFe>";
+                            strRetXml = "<procEventoNFe>" + docRetorno.GetElementsByTagName("retConsSitNFe").Item(0).ChildNodes[9].InnerXml + "</procEventoNFe>";
                         }
                         catch (Exception)
                         {
