@@ -1,6 +1,0 @@
-namespace EvneNex
-{
-    public static partial class Util
-    {
-    }
-}
