@@ -34,9 +34,9 @@ namespace MideZo
                 // Only scripts not marked executado = 1 run, in ascending Id order, so failed ones
                 // are retried on every start. E.g. with {1, 2, 4} executed and scripts 1–5
                 // present, 3 runs, then 5.
-                var listaScipt = new Scripts().Collection.Where(t => !listaExecutados.Contains(t.Id)).OrderBy(t => t.Id).ToList();
+                var listaScripts = new Scripts().Collection.Where(t => !listaExecutados.Contains(t.Id)).OrderBy(t => t.Id).ToList();
 
-                foreach (Script item in listaScipt)
+                foreach (Script item in listaScripts)
                 {
                     ExecutarScript(item);
                 }
@@ -225,12 +225,12 @@ namespace MideZo
 
             if (DBHelper.ExecucaoPermitida("alter table help_gman add column service_environment varchar(50) not null default ''"))
             {
-                var updtEnviroment = "update help_gman set service_environment = '" + env + "' where customer_id = '" + DBHelper.RecuperaCnpj() + "'";
+                var updtEnvironment = "update help_gman set service_environment = '" + env + "' where customer_id = '" + DBHelper.RecuperaCnpj() + "'";
 
                 queriesPendentes.Add("alter table help_gman add column service_environment varchar(50) not null default ''");
                 // Queued right after the ALTER, so the column exists when the update runs. Only
                 // rows whose customer_id equals RecuperaCnpj() change.
-                queriesPendentes.Add(updtEnviroment);
+                queriesPendentes.Add(updtEnvironment);
             }
 
             if (DBHelper.TabelaExistente("help_gman"))
@@ -497,7 +497,7 @@ namespace MideZo
             // are never rethrown, so one failure does not stop the next script.
             try
             {
-                if (!ScripExecutado(id))
+                if (!ScriptExecutado(id))
                 {
                     // Case-insensitive: any query mentioning "mysql." runs on db2, e.g. "select
                     // ... from MySQL.user". All others use ExecutaQuery's default connection.
@@ -505,12 +505,12 @@ namespace MideZo
                     {
                         using (var conexao = DBHelper.ConexaoBD(BancoConexao.repositorio))
                         {
-                            InserirScripNaTabelaMigration(id, BaseModel.ExecutaQuery(query, conexao));
+                            InserirScriptNaTabelaMigration(id, BaseModel.ExecutaQuery(query, conexao));
                         }
                     }
                     else
                     {
-                        InserirScripNaTabelaMigration(id, BaseModel.ExecutaQuery(query));
+                        InserirScriptNaTabelaMigration(id, BaseModel.ExecutaQuery(query));
                     }
                 }
             }
@@ -526,7 +526,7 @@ namespace MideZo
 
                 // An exception while recording here escapes ExecutarScript and stops the remaining
                 // scripts.
-                InserirScripNaTabelaMigration(id, bancoJaPossuiAmeaca, bancoJaPossuiAmeaca ? "" : ex.Message);
+                InserirScriptNaTabelaMigration(id, bancoJaPossuiAmeaca, bancoJaPossuiAmeaca ? "" : ex.Message);
             }
         }
 
@@ -536,7 +536,7 @@ namespace MideZo
         /// <param name="id">Id do script executado.</param>
         /// <param name="executado">Indica se o script foi executado.</param>
         /// <param name="msg">Mensagem de erro da execução.</param>
-        private static void InserirScripNaTabelaMigration(int id, bool executado, string msg)
+        private static void InserirScriptNaTabelaMigration(int id, bool executado, string msg)
         {
             try
             {                
@@ -558,11 +558,11 @@ namespace MideZo
         /// </summary>
         /// <param name="id">Id do script executado.</param>
         /// <param name="executado">Indica se o script foi executado.</param>
-        private static void InserirScripNaTabelaMigration(int id, bool executado)
+        private static void InserirScriptNaTabelaMigration(int id, bool executado)
         {
             try
             {
-                InserirScripNaTabelaMigration(id, executado, "");
+                InserirScriptNaTabelaMigration(id, executado, "");
             }
             catch (Exception)
             {
@@ -575,7 +575,7 @@ namespace MideZo
         /// </summary>
         /// <param name="id">Id do script que será verificado na tabela de migração.</param>
         /// <returns>True: quando o script já está no banco e foi executado, do contrário, retorna False.</returns>
-        private static bool ScripExecutado(int id)
+        private static bool ScriptExecutado(int id)
         {
             try
             {
