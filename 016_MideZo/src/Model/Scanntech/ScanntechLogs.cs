@@ -219,7 +219,7 @@ namespace MideZo.Model.Scanntech
         public DateTime DataHoraErro { get; set; }
         public String CodigoErro { get; set; }
 
-        private ScanntechConfig scanntecConfig;
+        private ScanntechConfig scanntechConfig;
 
         public static List<ScanntechProdutoLog> PendentesSincronizacao(long codigoProduto)
         {
@@ -297,7 +297,7 @@ namespace MideZo.Model.Scanntech
             String exceptionMessage = "";
             try
             {
-                scanntecConfig = config;
+                scanntechConfig = config;
                 switch (EntidadeIntegracao)
                 {
                     case ScantechEntidadeIntegracao.Produto:
@@ -444,17 +444,17 @@ namespace MideZo.Model.Scanntech
                 switch (Operacao)
                 {
                     case ScanntechOperacoes.Insercao:
-                        return HttpRequest.Request(scanntecConfig.BaseUrl + ApiURL.ScanntechUrl(URL, scanntecConfig.CodigoEmpresa, true), Data, HttpRequest.ScanntechHeaders(scanntecConfig), "POST");
+                        return HttpRequest.Request(scanntechConfig.BaseUrl + ApiURL.ScanntechUrl(URL, scanntechConfig.CodigoEmpresa, true), Data, HttpRequest.ScanntechHeaders(scanntechConfig), "POST");
 
                     case ScanntechOperacoes.Atualizacao:
-                        return HttpRequest.Request(scanntecConfig.BaseUrl + ApiURL.ScanntechUrl(URL, scanntecConfig.CodigoEmpresa, ProdutoCodigo, true), Data, HttpRequest.ScanntechHeaders(scanntecConfig), "PUT");
+                        return HttpRequest.Request(scanntechConfig.BaseUrl + ApiURL.ScanntechUrl(URL, scanntechConfig.CodigoEmpresa, ProdutoCodigo, true), Data, HttpRequest.ScanntechHeaders(scanntechConfig), "PUT");
 
                     case ScanntechOperacoes.Exclusao:
                         // The DELETE is sent only when the product is inactive in every company or
                         // missing. Otherwise the exception carries ProdutoNaoExcluivel so
                         // Transmitir can recognise it.
                         if (!Produto.InativoTodasEmpresasOuInexistenteScanntech(ProdutoCodigo)) throw new MonitorException("Produto não pode ser excluído na Scanntech porque esta ativo em alguma empresa ou não foi excluído no banco.", MonitorExceptionEnum.Types.Alerta, ProdutoNaoExcluivel);
-                        return HttpRequest.Request(scanntecConfig.BaseUrl + ApiURL.ScanntechUrl(URL, scanntecConfig.CodigoEmpresa, ProdutoCodigo, true), "", HttpRequest.ScanntechHeaders(scanntecConfig), "DELETE");
+                        return HttpRequest.Request(scanntechConfig.BaseUrl + ApiURL.ScanntechUrl(URL, scanntechConfig.CodigoEmpresa, ProdutoCodigo, true), "", HttpRequest.ScanntechHeaders(scanntechConfig), "DELETE");
 
                     // An operation this entity does not support returns null. Transmitir then
                     // writes nothing, and the row stays pending.
@@ -477,12 +477,12 @@ namespace MideZo.Model.Scanntech
                 switch (Operacao)
                 {
                     case ScanntechOperacoes.Insercao:
-                        return HttpRequest.Request(scanntecConfig.BaseUrl + ApiURL.ScanntechUrl(URL, scanntecConfig.CodigoEmpresa, ProdutoCodigo, true), Data, HttpRequest.ScanntechHeaders(scanntecConfig), "POST");
+                        return HttpRequest.Request(scanntechConfig.BaseUrl + ApiURL.ScanntechUrl(URL, scanntechConfig.CodigoEmpresa, ProdutoCodigo, true), Data, HttpRequest.ScanntechHeaders(scanntechConfig), "POST");
 
                     case ScanntechOperacoes.Exclusao:
                         // For barcode deletion, Data is passed into the URL builder and the
                         // request body is empty.
-                        return HttpRequest.Request(scanntecConfig.BaseUrl + ApiURL.ScanntechUrl(URL, scanntecConfig.CodigoEmpresa, ProdutoCodigo, Data, true), "", HttpRequest.ScanntechHeaders(scanntecConfig), "DELETE");
+                        return HttpRequest.Request(scanntechConfig.BaseUrl + ApiURL.ScanntechUrl(URL, scanntechConfig.CodigoEmpresa, ProdutoCodigo, Data, true), "", HttpRequest.ScanntechHeaders(scanntechConfig), "DELETE");
 
                     default:
                         return null;
@@ -504,7 +504,7 @@ namespace MideZo.Model.Scanntech
                     case ScanntechOperacoes.Atualizacao:
                         // CodigoLocalScanntech must be set for price logs. Otherwise .Value
                         // throws, and Transmitir's general catch handles it.
-                        return HttpRequest.Request(scanntecConfig.BaseUrl + ApiURL.ScanntechUrl(URL, scanntecConfig.CodigoEmpresa, ProdutoCodigo, CodigoLocalScanntech.Value, true), Data, HttpRequest.ScanntechHeaders(scanntecConfig), "PUT");
+                        return HttpRequest.Request(scanntechConfig.BaseUrl + ApiURL.ScanntechUrl(URL, scanntechConfig.CodigoEmpresa, ProdutoCodigo, CodigoLocalScanntech.Value, true), Data, HttpRequest.ScanntechHeaders(scanntechConfig), "PUT");
                     default:
                         return null;
                 }

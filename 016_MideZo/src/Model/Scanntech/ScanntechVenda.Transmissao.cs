@@ -248,7 +248,7 @@ namespace MideZo.Model.Scanntech
         {
             String strSQL = "update scanntech_venda_logs set ", _msgError = "";
 
-            int _httStatusRetorno = 0;
+            int _httpStatusRetorno = 0;
             try
             {
                 var postUrl = ApiURL.ScanntechUrlVenda(config.CodigoEmpresa, (int)CodigoLocalScanntech, Convert.ToInt32(Caixa), config);
@@ -262,7 +262,7 @@ namespace MideZo.Model.Scanntech
                 using (System.Net.WebResponse response = ex.Response)
                 {
                     HttpWebResponse _response = (HttpWebResponse)response;
-                    _httStatusRetorno = (Int32)_response.StatusCode;
+                    _httpStatusRetorno = (Int32)_response.StatusCode;
                     using (Stream data = _response.GetResponseStream())
                     using (var reader = new StreamReader(data))
                     {
@@ -281,7 +281,7 @@ namespace MideZo.Model.Scanntech
             {
                 if (!string.IsNullOrEmpty(_msgError))
                 {
-                    int status = _httStatusRetorno == 504 || _httStatusRetorno == 408 ? 0 : 2;
+                    int status = _httpStatusRetorno == 504 || _httpStatusRetorno == 408 ? 0 : 2;
                     strSQL += $"venda_transmitida = {status}, msg_erro_venda = '{DBHelper.TrataCaracteresEspeciaisBD(_msgError)}' ";
                 }
 

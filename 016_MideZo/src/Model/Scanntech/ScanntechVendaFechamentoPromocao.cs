@@ -113,19 +113,19 @@ namespace MideZo.Model.Scanntech
         /// Sends one promotion item. Nothing is recorded in the database here, so the caller must
         /// handle failures and update the status.
         /// </summary>
-        public void Transmitir(ScanntechConfig scanntecConfig)
+        public void Transmitir(ScanntechConfig scanntechConfig)
         {
             string json = "";
             try
             {
-                string url = ApiURL.ScanntechUrlVendaFechamentoPromocao(scanntecConfig.CodigoEmpresa, CodigoLocalScanntech, Caixa);
+                string url = ApiURL.ScanntechUrlVendaFechamentoPromocao(scanntechConfig.CodigoEmpresa, CodigoLocalScanntech, Caixa);
 
                 json = BaseModel.ToJson(this);
 
                 HttpRequest.Request(
                     url,
                     json,
-                    HttpRequest.ScanntechHeaders(scanntecConfig),
+                    HttpRequest.ScanntechHeaders(scanntechConfig),
                     "POST"
                 );
             }

@@ -118,7 +118,7 @@ namespace MideZo.Modules.Processamentos.Scanntech
             }
         }
 
-        private void Manutencao_Logs_Scanntech(ScanntechConfig scanntecConfig)
+        private void Manutencao_Logs_Scanntech(ScanntechConfig scanntechConfig)
         {
             try
             {
@@ -130,11 +130,11 @@ namespace MideZo.Modules.Processamentos.Scanntech
                 }
                 // With LimiteDiasEnvio = 7, this deletes rows dated on or before today minus 8
                 // days. The same cutoff applies to the three tables below.
-                DBHelper.ExecutaInstrucaoSQL("delete from scanntech_movimentos " + String.Format("where data <= date((now() - interval {0} day))", (scanntecConfig.LimiteDiasEnvio + 1)));
-                DBHelper.ExecutaInstrucaoSQL("delete from scanntech_venda_logs " + String.Format("where data <= date((now() - interval {0} day))", (scanntecConfig.LimiteDiasEnvio + 1)));
-                DBHelper.ExecutaInstrucaoSQL("delete from scanntech_fechamentos " + String.Format("where data_fechamento <= date((now() - interval {0} day))", (scanntecConfig.LimiteDiasEnvio + 1)));
+                DBHelper.ExecutaInstrucaoSQL("delete from scanntech_movimentos " + String.Format("where data <= date((now() - interval {0} day))", (scanntechConfig.LimiteDiasEnvio + 1)));
+                DBHelper.ExecutaInstrucaoSQL("delete from scanntech_venda_logs " + String.Format("where data <= date((now() - interval {0} day))", (scanntechConfig.LimiteDiasEnvio + 1)));
+                DBHelper.ExecutaInstrucaoSQL("delete from scanntech_fechamentos " + String.Format("where data_fechamento <= date((now() - interval {0} day))", (scanntechConfig.LimiteDiasEnvio + 1)));
                 // datahora is reduced to its date so the cutoff compares whole days.
-                DBHelper.ExecutaInstrucaoSQL("delete from scanntech_envios_log " + String.Format("where date(datahora) <= date((now() - interval {0} day))", (scanntecConfig.LimiteDiasEnvio + 1)));
+                DBHelper.ExecutaInstrucaoSQL("delete from scanntech_envios_log " + String.Format("where date(datahora) <= date((now() - interval {0} day))", (scanntechConfig.LimiteDiasEnvio + 1)));
             }
             catch (Exception ex)
             {
