@@ -234,7 +234,7 @@ namespace MideZo.Model
                 case Produto.TipoLista.CalculoMargemAplicada: return ListaParaCalculoMargemAplicada(ref codigoInicial, empresa);
                 case Produto.TipoLista.CalculoPrecoSugestao: return ListaParaCalculoPrecoSugestao(ref codigoInicial, empresa);
                 case Produto.TipoLista.ProcessamentoEstoque: return ListaParaProcessamentoEstoque(ref codigoInicial, empresa);
-                case Produto.TipoLista.CalculoEstoqueClassificacaoAbc: return ListaParaCalculoEstoqueClassificaoAbc(ref codigoInicial, empresa);
+                case Produto.TipoLista.CalculoEstoqueClassificacaoAbc: return ListaParaCalculoEstoqueClassificacaoAbc(ref codigoInicial, empresa);
                 // An unknown list type returns an empty list and leaves codigoInicial unchanged.
                 default: return new List<Produto>();
             }
@@ -712,7 +712,7 @@ namespace MideZo.Model
             }
         }
 
-        private List<Produto> ListaParaCalculoEstoqueClassificaoAbc(ref long codigoInicial, long empresa)
+        private List<Produto> ListaParaCalculoEstoqueClassificacaoAbc(ref long codigoInicial, long empresa)
         {
             try
             {

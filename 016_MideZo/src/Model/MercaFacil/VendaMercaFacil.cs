@@ -23,7 +23,7 @@ namespace MideZo.Model.MercaFacil
         /// Shared by every call in the process. Holds the names of period tables and product copies
         /// that ExcluirTabelasTemporarias hands to Util.ExcluirCopiaTabela.
         /// </summary>
-        private static List<string> listaTabelLog = new List<string>();
+        private static List<string> listaTabelasLog = new List<string>();
 
         public DateTime Data { get; set; }
 
@@ -57,9 +57,9 @@ namespace MideZo.Model.MercaFacil
                     ProcessarEnvioVendasLote(VendasPendentes(emp.Codigo, TipoCupom.Efetivo), copiaEs1p);
                 }
 
-                listaTabelLog.Add(copiaEs1p);
+                listaTabelasLog.Add(copiaEs1p);
 
-                ExcluirTabelasTemporarias(listaTabelLog);
+                ExcluirTabelasTemporarias(listaTabelasLog);
 
                 return true;
             }
@@ -85,8 +85,8 @@ namespace MideZo.Model.MercaFacil
                         ProcessarEnvioVendasLote(VendasPendentes(filial, TipoCupom.Efetivo, initialDate, finalDate, filter), copiaEs1p);
                     }
                 });
-                listaTabelLog.Add(copiaEs1p);
-                ExcluirTabelasTemporarias(listaTabelLog);
+                listaTabelasLog.Add(copiaEs1p);
+                ExcluirTabelasTemporarias(listaTabelasLog);
 
                 return true;
             }
@@ -115,9 +115,9 @@ namespace MideZo.Model.MercaFacil
                     }
                 }
 
-                listaTabelLog.Add(copiaEs1p);
+                listaTabelasLog.Add(copiaEs1p);
 
-                ExcluirTabelasTemporarias(listaTabelLog);
+                ExcluirTabelasTemporarias(listaTabelasLog);
 
                 EvneNex.DB.DBHelper.ExecutaInstrucaoSQL("drop table if exists mercafacil_venda_pendente");
                 return true;
@@ -154,9 +154,9 @@ namespace MideZo.Model.MercaFacil
                         }
                     }
                 });
-                listaTabelLog.Add(copiaEs1p);
+                listaTabelasLog.Add(copiaEs1p);
 
-                ExcluirTabelasTemporarias(listaTabelLog);
+                ExcluirTabelasTemporarias(listaTabelasLog);
 
                 return true;
 
@@ -193,11 +193,11 @@ namespace MideZo.Model.MercaFacil
             try
             {
                 // The base URL is read from the integration record on every receipt.
-                var ConnectsMercafacil = new Integracao(Integracao.IdIntegracao.MercaFacil);
+                var integracaoMercaFacil = new Integracao(Integracao.IdIntegracao.MercaFacil);
                 var venda = GerarVenda(p, copiaEs1p);
                 if (venda != null)
                 {
-                    var url = ConnectsMercafacil.BaseUrl + "v1/coupons";
+                    var url = integracaoMercaFacil.BaseUrl + "v1/coupons";
                     var dados = JsonConvert.SerializeObject(venda);
                     var resposta = Http.Post(url, dados, p.Filial);
 
@@ -223,7 +223,7 @@ namespace MideZo.Model.MercaFacil
                 // 10485760 bytes (10 × 1024 × 1024). The check runs before the receipt is added,
                 // so a closed batch can go over that size by its last receipt.
                 var cuponsToString = "";
-                var ConnectsMercafacil = new Integracao(Integracao.IdIntegracao.MercaFacil);
+                var integracaoMercaFacil = new Integracao(Integracao.IdIntegracao.MercaFacil);
                 List<CouponMercaFacil> cuponsToSend = new List<CouponMercaFacil>();
                 List<List<CouponMercaFacil>> cuponsSpliteds = new List<List<CouponMercaFacil>>();
                 int i = 0;
@@ -255,7 +255,7 @@ namespace MideZo.Model.MercaFacil
                 {
                     i++;
                     cuponsToString = Util.CompressJSON(JsonConvert.SerializeObject(list));
-                    var url = ConnectsMercafacil.BaseUrl + "v1/coupons-list";
+                    var url = integracaoMercaFacil.BaseUrl + "v1/coupons-list";
                     // All batches are posted under the first receipt's branch, so the list must
                     // hold one branch only.
                     var resposta = Http.Post(url, cuponsToString, pendentes[0].Filial);
@@ -323,7 +323,7 @@ namespace MideZo.Model.MercaFacil
                     strTabLog = Venda.JuntarTodasDoPeriodoCompleto(initialDate, finalDate, empresa, strTipoCupom);
                     // The name is queued before the rename, so it is the period table's original
                     // name.
-                    listaTabelLog.Add(strTabLog);
+                    listaTabelasLog.Add(strTabLog);
 
                     EvneNex.DB.DBHelper.ExecutaInstrucaoSQL("drop table if exists mercafacil_venda_pendente");
                     EvneNex.DB.DBHelper.ExecutaInstrucaoSQL("rename table " + strTabLog + " to mercafacil_venda_pendente");

@@ -19,7 +19,7 @@ namespace MideZo.Model.SGWeb.AppPromocao
         public string TabelaLog { get; set; }
         public bool Cancelamento { get; set; }
         public bool Reprocessamento { get; set; }
-        private static List<string> listaTabelLog = new List<string>();
+        private static List<string> listaTabelasLog = new List<string>();
 
         public enum TipoCupom
         {
@@ -61,8 +61,8 @@ namespace MideZo.Model.SGWeb.AppPromocao
                     }
                 }
 
-                listaTabelLog.Add(tabelaEs1p);
-                ExcluirTabelasTemporarias(listaTabelLog);
+                listaTabelasLog.Add(tabelaEs1p);
+                ExcluirTabelasTemporarias(listaTabelasLog);
 
                 return true;
             }
@@ -94,8 +94,8 @@ namespace MideZo.Model.SGWeb.AppPromocao
                     }
                 });
 
-                listaTabelLog.Add(copiaEs1p);
-                ExcluirTabelasTemporarias(listaTabelLog);
+                listaTabelasLog.Add(copiaEs1p);
+                ExcluirTabelasTemporarias(listaTabelasLog);
 
                 return true;
             }
@@ -445,7 +445,7 @@ namespace MideZo.Model.SGWeb.AppPromocao
 
                 if (!String.IsNullOrEmpty(logTable))
                 {
-                    listaTabelLog.Add(logTable);
+                    listaTabelasLog.Add(logTable);
 
                     string sql = "select me.cupom, me.caixa, me.data ";
                     sql += " from " + logTable + " me ";

@@ -30,11 +30,11 @@ namespace MideZo.Model.SGWeb.Cotacao
                 pagination += $"&numeroCotacao={numeroCotacao}";
             }
 
-            CotacaoPreco pedidosPenderntes = BaseModel.DeserializeJSon<CotacaoPreco>(Http.Get(($"{Http.BaseUrl}{EndPoint.GET_PRECOS_PENDENTES}" + $"{pagination}")
+            CotacaoPreco precosPendentes = BaseModel.DeserializeJSon<CotacaoPreco>(Http.Get(($"{Http.BaseUrl}{EndPoint.GET_PRECOS_PENDENTES}" + $"{pagination}")
                 .Replace(" ", "")));
 
-            Content.Paginacao = pedidosPenderntes.Content.Paginacao;
-            Content.Itens = pedidosPenderntes.Content.Itens;
+            Content.Paginacao = precosPendentes.Content.Paginacao;
+            Content.Itens = precosPendentes.Content.Itens;
         }
 
         public void AtualizarItensIntegradosNoSGWeb()

@@ -202,11 +202,11 @@ namespace MideZo.Modules.Processamentos.NielsenIQ
                                             // failure it is left as it was and the same week is
                                             // tried again. A store several weeks behind catches up
                                             // one week per Tuesday.
-                                            StatusDataTrasac(filial, dataFinal, "OK", true);
+                                            StatusDataTransac(filial, dataFinal, "OK", true);
                                         }
                                         else
                                         {
-                                            StatusDataTrasac(filial, dataInicial, "ERR");
+                                            StatusDataTransac(filial, dataInicial, "ERR");
                                         }
                                         ApagaArquivo();
                                     }
@@ -295,18 +295,18 @@ namespace MideZo.Modules.Processamentos.NielsenIQ
                             {
                                 if (UploadFile(arquivo, ftpDiretorio + Path.GetFileName(arquivo)))
                                 {
-                                    StatusDataTrasac(filial, dataFinal, "BACKDATA OK", false, 2);
+                                    StatusDataTransac(filial, dataFinal, "BACKDATA OK", false, 2);
                                 }
                                 else
                                 {
-                                    StatusDataTrasac(filial, dataInicial, "BACKDATA ERR", false, 2);
+                                    StatusDataTransac(filial, dataInicial, "BACKDATA ERR", false, 2);
                                     return;
                                 }
                                 ApagaArquivo();
                             }
                             else
                             {
-                                StatusDataTrasac(filial, dataInicial, "BACKDATA ARQ. NÃO GERADO", false, 2);
+                                StatusDataTransac(filial, dataInicial, "BACKDATA ARQ. NÃO GERADO", false, 2);
                             }
 
                             // BD alterado - Dados de envio removidos no sucesso do envio
@@ -408,12 +408,12 @@ namespace MideZo.Modules.Processamentos.NielsenIQ
                         }
                         if (backdata != true)
                         {
-                            StatusDataTrasac(filial, data, "PROC");
+                            StatusDataTransac(filial, data, "PROC");
                         }
                     }
                     else if (backdata != true)
                     {
-                        StatusDataTrasac(filial, data, "logvenda ou logfin não encontrada para a data");
+                        StatusDataTransac(filial, data, "logvenda ou logfin não encontrada para a data");
                         bGerouArquivo = false;
                     }
                 }
@@ -429,7 +429,7 @@ namespace MideZo.Modules.Processamentos.NielsenIQ
         /// Records one status row per store, day and tipo (1 weekly, 2 re-send). With bfim set,
         /// ultimoenvio moves to data and weekly rows before data are deleted.
         /// </summary>
-        private static void StatusDataTrasac(int filial, DateTime data, string obs, bool bfim = false, int tipo = 1)
+        private static void StatusDataTransac(int filial, DateTime data, string obs, bool bfim = false, int tipo = 1)
         {
             try
             {

@@ -97,8 +97,8 @@ namespace MideZo.Modules.Processamentos.WSLinear
                 var amanhãInicio = hoje.Date.AddDays(1).AddHours(4);
                 var intervalo = amanhãInicio - hojeInicio;
                 var random = new Random();
-                var intervaloApreendido = new TimeSpan(0, random.Next(0, (int)intervalo.TotalMinutes), random.Next(0, 60));
-                retorno = hojeInicio + intervaloApreendido;
+                var intervaloAleatorio = new TimeSpan(0, random.Next(0, (int)intervalo.TotalMinutes), random.Next(0, 60));
+                retorno = hojeInicio + intervaloAleatorio;
                 
             }
             catch (Exception ex)
