@@ -185,7 +185,7 @@ namespace MideZo.Model
                 {
                     while (rs.Read())
                     {
-                        Produto produto = new Produto((int)rs.GetInt32(rs.GetOrdinal("es1_cod")));
+                        Produto produto = new Produto(rs.GetInt32(rs.GetOrdinal("es1_cod")));
                         // Each product loads its own pending logs with a separate query.
                         produto.ScanntechProdutoLogs = ScanntechProdutoLog.PendentesSincronizacao(produto.Codigo);
                         produtos.Add(produto);

@@ -158,7 +158,7 @@ namespace MideZo.Model.Scanntech
 												}
 
 												//Essa parte eh referente a atualizacao do valor da venda liquido (anteriormente não foi salvo o total com os descontos corretos)
-												if ((decimal)reader_.GetDecimal(reader_.GetOrdinal("total_liquido")) == 0 && (reader_.GetString(reader_.GetOrdinal("hora")) != ""))
+												if (reader_.GetDecimal(reader_.GetOrdinal("total_liquido")) == 0 && (reader_.GetString(reader_.GetOrdinal("hora")) != ""))
 												{
 													movimento.Total = Util.FormataValorDecimal(reader_.GetDecimal(reader_.GetOrdinal("total_sem_cancelados")), 3);
 
@@ -204,7 +204,7 @@ namespace MideZo.Model.Scanntech
 														movimento.AcrescimoTotal += Util.FormataValorDecimal(produto.AcrescimoTotal, 3);
 													}
 
-													string og_hora = reader_.GetString(reader_.GetOrdinal("hora")).ToString().Substring(0, 8);
+													string og_hora = reader_.GetString(reader_.GetOrdinal("hora")).Substring(0, 8);
 													movimento.DataVenda = movimento.DataVenda + "T" + og_hora + ".000-0300";
 
 													AjustarValorFinalizadoras(movimento);

@@ -59,7 +59,7 @@ namespace MideZo.Model.SGWeb.ParceirosClienteFornecedor
                                     parceiro.Telefone = dados.GetString(dados.GetOrdinal("telefone"));
                                     // Upper-cased because the table columns default to lowercase
                                     // 'f'. Any value other than "F" is treated as a legal entity.
-                                    parceiro.TipoPessoa = dados.GetString(dados.GetOrdinal("tipopessoa")).ToString().ToUpper();
+                                    parceiro.TipoPessoa = dados.GetString(dados.GetOrdinal("tipopessoa")).ToUpper();
 
                                     if (parceiro.TipoPessoa.Equals("F")) //Pessoa física
                                     {
@@ -160,7 +160,7 @@ namespace MideZo.Model.SGWeb.ParceirosClienteFornecedor
 
                                     parceiro.Email = dados.GetString(dados.GetOrdinal("email"));
                                     parceiro.Telefone = dados.GetString(dados.GetOrdinal("telefone"));
-                                    parceiro.TipoPessoa = dados.GetString(dados.GetOrdinal("tipopessoa")).ToString().ToUpper();
+                                    parceiro.TipoPessoa = dados.GetString(dados.GetOrdinal("tipopessoa")).ToUpper();
 
                                     if (parceiro.TipoPessoa.Equals("F")) //Pessoa física
                                     {

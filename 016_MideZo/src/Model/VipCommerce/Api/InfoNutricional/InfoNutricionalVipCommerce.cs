@@ -145,7 +145,7 @@ namespace MideZo.Model.VipCommerce.Api.InfoNutricional
                         CodigoInformacaoNutricional = dr.GetInt32(dr.GetOrdinal("codigo"));
 
                         Id = dr.IsDBNull(dr.GetOrdinal("id")) ? (int?)null : dr.GetInt32(dr.GetOrdinal("id"));
-                        CodigoVipCommerce = Convert.ToInt32(dr.GetInt32(dr.GetOrdinal("codigo_vipcommerce")));                        
+                        CodigoVipCommerce = dr.GetInt32(dr.GetOrdinal("codigo_vipcommerce"));                        
 
                         Porcao = dr.GetInt32(dr.GetOrdinal("porcao"));
                         // Unit is always "UN" and every percentage is sent as 0. Calories and

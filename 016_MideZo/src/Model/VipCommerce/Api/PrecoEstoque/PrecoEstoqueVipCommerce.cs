@@ -109,7 +109,7 @@ namespace MideZo.Model.VipCommerce.Api.PrecoEstoque
                         PrecoEstoqueVipCommerce item = new PrecoEstoqueVipCommerce
                         {
                             Id = dr.IsDBNull(dr.GetOrdinal("id")) ? (int?)null : dr.GetInt32(dr.GetOrdinal("id")),
-                            CodigoVipCommerce = Convert.ToInt32(dr.GetInt32(dr.GetOrdinal("codigo_vipcommerce"))),
+                            CodigoVipCommerce = dr.GetInt32(dr.GetOrdinal("codigo_vipcommerce")),
                             CentroDistribuicaoId = FilialVipCommerce.RecuperaLoja(dr.GetString(dr.GetOrdinal("emp_cgc"))),
                             PrecoBase = dr.GetDecimal(dr.GetOrdinal("es1_prvarejo")),
                             Estoque = dr.GetDecimal(dr.GetOrdinal("es2_qatu")) < 0 ? 0 : dr.GetDecimal(dr.GetOrdinal("es2_qatu")),
