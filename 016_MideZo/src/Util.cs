@@ -806,8 +806,7 @@ namespace MideZo
                 // returns 0 and leaves vrPMZ as passed in.
                 if (metodoCalcMargem == "1")
                 {
-                    string query = "";
-                    query = "select es1_cod, es1_pisconfins, es1_tributacao, es1_redicm, es1_ret_efetiva, es1_prcusto, es1_desp_oper, es1_desp_oper_perc, ";
+                    string query = "select es1_cod, es1_pisconfins, es1_tributacao, es1_redicm, es1_ret_efetiva, es1_prcusto, es1_desp_oper, es1_desp_oper_perc, ";
                     query += "(tab_valor + tab_cofins) as piscofins, icms.valor as icms, icms.simples as icms_simples from es1 ";
                     query += " left join st_piscofins on st_piscofins.tab_cod = es1.es1_pisconfins ";
                     query += " left join icms on icms.codigo = es1.es1_tributacao ";

@@ -101,12 +101,11 @@ namespace MideZo.Model
 			LogXML log = new LogXML();
 			using (WebResponse response = ex.Response)
 			{
-				HttpWebResponse httpResponse = null;
-				httpResponse = (HttpWebResponse)response;
+				HttpWebResponse httpResponse = (HttpWebResponse)response;
 				if (httpResponse == null)
 				{
 					log.Mensagem = ex.Message;
-					log.XML = log.XML = xml.documentos[0].NomeArquivo;
+					log.XML = xml.documentos[0].NomeArquivo;
 					// 599 keeps a failure without an HTTP response inside the 400–599 range that
 					// ListaXMLs retries.
 					log.CodigoErro = 599;

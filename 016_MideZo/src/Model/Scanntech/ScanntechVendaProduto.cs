@@ -188,8 +188,7 @@ namespace MideZo.Model.Scanntech
                         {
                             p.PrecoUnitario = precoUnitarioProdVenda;
 
-                            decimal vlrTotalItemSemDesconto = 0;
-                            vlrTotalItemSemDesconto = reader.GetDecimal(reader.GetOrdinal("total")) - reader.GetDecimal(reader.GetOrdinal("desconto"));
+                            decimal vlrTotalItemSemDesconto = reader.GetDecimal(reader.GetOrdinal("total")) - reader.GetDecimal(reader.GetOrdinal("desconto"));
                             p.Desconto = global::MideZo.Util.FormataValorDecimal(reader.GetDecimal(reader.GetOrdinal("desconto")));
                             p.ValorTotal = global::MideZo.Util.FormataValorDecimal(vlrTotalItemSemDesconto);
                         }

@@ -51,8 +51,7 @@ namespace MideZo.Modules.Processamentos.Concilia
                 // MonitorException.
                 if (LinearMonitorCommons.Helper.RecuperarParametro<int>("CTRL_CARTOES_PROCESSADORAVAN") == 4)
                 {
-                    dynamic scConexao = null;
-                    scConexao = Microsoft.VisualBasic.Interaction.CreateObject("SCLinearWeb.clsSClinearWeb");
+                    dynamic scConexao = Microsoft.VisualBasic.Interaction.CreateObject("SCLinearWeb.clsSClinearWeb");
                     scConexao.ConciliarTransacoes();
 
                     // The status is read once, straight after the call, with no waiting. Anything

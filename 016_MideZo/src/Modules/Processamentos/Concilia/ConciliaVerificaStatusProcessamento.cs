@@ -49,8 +49,7 @@ namespace MideZo.Modules.Processamentos.Concilia
                 // Same guard as the reconciliation job: the parameter must be exactly 4.
                 if (LinearMonitorCommons.Helper.RecuperarParametro<int>("CTRL_CARTOES_PROCESSADORAVAN") == 4)
                 {
-                    dynamic scConexao = null;
-                    scConexao = Microsoft.VisualBasic.Interaction.CreateObject("SCLinearWeb.clsSClinearWeb");
+                    dynamic scConexao = Microsoft.VisualBasic.Interaction.CreateObject("SCLinearWeb.clsSClinearWeb");
                     scConexao.VerificarProcessamentoVenda();
 
                     // Polls with no pause until the status leaves "processando", so the job

@@ -110,8 +110,7 @@ namespace MideZo.Modules.Processamentos.SGWeb.CotacaoWeb
                 // and the run fails.
                 foreach (CotacaoPendente cotacao in c)
                 {
-                    CotacaoPreco preco = null;
-                    preco = new CotacaoPreco(cotacao.cnpjEmpresa, cotacao.numeroCotacao);
+                    CotacaoPreco preco = new CotacaoPreco(cotacao.cnpjEmpresa, cotacao.numeroCotacao);
 
                     if (preco.Content.Itens != null && preco.Content.Itens.Count > 0)
                     {
