@@ -1,7 +1,7 @@
 namespace EvneNex.Enum
 {
     /// <summary>
-    /// Códigos lidos pelo monitor e pela manutenção de registros do painel (frmPainel.5).
+    /// Códigos lidos pelo monitor e pela manutenção de registros do painel (FrmPainel.ManutencaoRegistrosPesquisa).
     /// </summary>
     public static class ClasseEnum
     {
