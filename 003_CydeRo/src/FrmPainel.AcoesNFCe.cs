@@ -122,7 +122,7 @@ namespace CydeRo
         /// not. When MensagemRetorno is true, the method returns after the first selected row and
         /// shows that result in a message box.
         /// </summary>
-        private bool TrConsultarSTatus(dynamic dtgRows, bool MensagemRetorno = false)
+        private bool TrConsultarStatus(dynamic dtgRows, bool MensagemRetorno = false)
         {
             try
             {
@@ -434,7 +434,7 @@ namespace CydeRo
 
                     // mensagemRetorno is passed through, so when it is true only the first
                     // selected row is reported before the worker returns.
-                    await Task.Run(() => TrConsultarSTatus(Rows, mensagemRetorno));
+                    await Task.Run(() => TrConsultarStatus(Rows, mensagemRetorno));
                     clsGeralPainel.FecharAguarde = true;
                     tTimer.Enabled = true;
 

@@ -524,7 +524,7 @@ namespace CydeRo
                             // This is not awaited. LoadGrid goes on to its finally while the task
                             // runs, and exceptions thrown inside never reach the catch below.
                             Task.Run(() =>
-                            UpdatesGridRecordExportationXML_Cripto(
+                            UpdatesGridRecordExportationXML_MesSalto(
                                _tipoExportacaoXML,
                                tableArqs,
                                _filial,

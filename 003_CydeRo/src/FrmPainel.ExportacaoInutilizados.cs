@@ -74,7 +74,7 @@ namespace CydeRo
 
                 // Fills the destination path and the export flag. A false return stops here,
                 // before any grid row or the progress bar changes.
-                if (!ExportUnsusableData(ref pathStorage, ref exportBox))
+                if (!SelecionarPastaExportacao(ref pathStorage, ref exportBox))
                     return;
 
                 #endregion

@@ -335,7 +335,7 @@ namespace CydeRo
                 {
                     // Fills the target folder and the per-register flag. An empty folder aborts
                     // before any file is written.
-                    ExportUnsusableData(ref pathStorage, ref exportBox);
+                    SelecionarPastaExportacao(ref pathStorage, ref exportBox);
                     if (string.IsNullOrEmpty(pathStorage))
                     {
                         MessageBox.Show("Não foi selecionado nenhum caminho para exportação. Verifique!", "Inutilização", MessageBoxButtons.OK, MessageBoxIcon.Warning);

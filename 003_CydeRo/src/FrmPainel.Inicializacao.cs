@@ -907,7 +907,7 @@ namespace CydeRo
 
         }
 
-        private bool VeririficarContPendParados()
+        private bool VerificarContPendParados()
         {
             string Msg = "";
             // The table is chosen per month from cboData as MMyy; month 3 of year 25 gives

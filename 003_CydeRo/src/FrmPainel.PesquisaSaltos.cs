@@ -176,7 +176,7 @@ namespace CydeRo
             }
         }
 
-        private bool ExportUnsusableData(ref string pathStorage, ref bool exportBox) 
+        private bool SelecionarPastaExportacao(ref string pathStorage, ref bool exportBox) 
         {
 			// The answer is kept even if the folder dialog is then cancelled.
 			exportBox = MessageBox.Show(this, "Inserir número do caixa como extensão do arquivo exportado?", "Exportar XML Saltos Numeração", MessageBoxButtons.YesNo, MessageBoxIcon.Question) == DialogResult.Yes;

@@ -331,7 +331,7 @@ namespace CydeRo
                     // The timer is held off while the record is processed and is turned back on in
                     // both the normal path and the catch path.
                     tTimer.Enabled = false;
-                    bool ret = await Task.Run(() => ThrRecriarXML2());
+                    bool ret = await Task.Run(() => ThrRecriarXMLContingencia());
 
                     string csql = RetornaFiltroSQLPainel();
                     // The panel is refreshed only when a filter is in effect.
@@ -351,7 +351,7 @@ namespace CydeRo
             }
         }
 
-        private bool ThrRecriarXML2()
+        private bool ThrRecriarXMLContingencia()
         {
             try
             {

@@ -36,9 +36,9 @@ namespace CydeRo
                     // any case re-exports the XML; any other text voids the gap.
                     l.Recriar = Convert.ToString(dtgSaltos["btnInutFaixa", Convert.ToInt32(e.RowIndex.ToString())].Value).ToUpper() == "EXPORTARXML";
                     if (l.Recriar)
-                        ExportUnsusableData(ref pathStorage, ref exportBox);
+                        SelecionarPastaExportacao(ref pathStorage, ref exportBox);
 
-                    // Re-export only goes ahead when ExportUnsusableData returned a non-empty
+                    // Re-export only goes ahead when SelecionarPastaExportacao returned a non-empty
                     // path. Otherwise nothing is sent and no wait message is opened.
                     if (!l.Recriar || (l.Recriar && !string.IsNullOrEmpty(pathStorage)))
                     {

@@ -23,7 +23,7 @@ namespace CydeRo.Model
             dynamic apagar = null;
             try
             {
-                Dictionary<string, string> dct_OverwritePedidosMobile;
+                Dictionary<string, string> dicDados;
 
                 RecuperarXML_BD(ref LstPainelWS, WSCons, apenasXMLCancelado);
                 // Only a null result falls back to the service; an empty list does not.
@@ -32,11 +32,11 @@ namespace CydeRo.Model
 
                     string JsonObj = JsonConvert.SerializeObject(WSCons);
 
-                    dct_OverwritePedidosMobile = new Dictionary<string, string>();
-                    dct_OverwritePedidosMobile.Add("TipoArquivo", "WSCONS_EXPORTNFCE");
-                    dct_OverwritePedidosMobile.Add("Rows", JsonObj);
+                    dicDados = new Dictionary<string, string>();
+                    dicDados.Add("TipoArquivo", "WSCONS_EXPORTNFCE");
+                    dicDados.Add("Rows", JsonObj);
 
-                    processarConsutlasSG(dct_OverwritePedidosMobile, ref LstPainelWS, ref apagar, "Painel", "");
+                    processarConsutlasSG(dicDados, ref LstPainelWS, ref apagar, "Painel", "");
                 }
 
 
@@ -46,10 +46,10 @@ namespace CydeRo.Model
                     foreach (var item in LstPainelWS)
                     {
                         FileParameter fTemp = (FileParameter)item;
-                        string rutaArchivo1 = "";
+                        string caminhoArquivo = "";
 
                         if(PermiteExtensaoCaixa)
-                            rutaArchivo1 = string.Format(strPthDest + @"\{0}", fTemp.FileName);
+                            caminhoArquivo = string.Format(strPthDest + @"\{0}", fTemp.FileName);
                         else
                         {
                             
@@ -58,18 +58,18 @@ namespace CydeRo.Model
                             // "nota.xml.001" becomes "nota.xml". A non-numeric ending throws and
                             // the export returns false.
                             if (int.Parse(fTemp.FileName.Substring(fTemp.FileName.Length-3)) > 0)                            
-                                rutaArchivo1 = string.Format(strPthDest + @"\{0}", fTemp.FileName.Substring(0, System.Convert.ToInt32(fTemp.FileName.Length - 4)));
+                                caminhoArquivo = string.Format(strPthDest + @"\{0}", fTemp.FileName.Substring(0, System.Convert.ToInt32(fTemp.FileName.Length - 4)));
                         }                            
                             
 
-                        using (StreamWriter objEscritor = new StreamWriter(rutaArchivo1))
+                        using (StreamWriter objEscritor = new StreamWriter(caminhoArquivo))
                         {
                             objEscritor.WriteLine(fTemp.File);
                         }
 
 
                         // Ends holding the path of the last file written.
-                        strPathFile = rutaArchivo1;
+                        strPathFile = caminhoArquivo;
                     }
 
                     // When exactly one record with Status_arq 2 was requested, fewer than two
