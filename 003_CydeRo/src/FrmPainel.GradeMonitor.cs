@@ -508,7 +508,7 @@ namespace CydeRo
                         case "Autorizada":
                             // An authorized receipt that arrived as tipo_arq 3 is painted red
                             // instead of green.
-                            if (DtgMonitor["Tipo_arq", Convert.ToInt32(e.RowIndex.ToString())].Value.ToString() != "3")
+                            if (DtgMonitor["Tipo_arq", e.RowIndex].Value.ToString() != "3")
                             {
                                 e.CellStyle.SelectionForeColor = Color.Green;
                                 e.CellStyle.ForeColor = Color.Green;
@@ -524,7 +524,7 @@ namespace CydeRo
                         case "Contingência":
                             // For contingency, cstat 150 is green and the listed codes, including
                             // empty and "0", are sky blue. Any other cstat is red.
-                            statusCfe = DtgMonitor["cstat", Convert.ToInt32(e.RowIndex.ToString())].Value.ToString();
+                            statusCfe = DtgMonitor["cstat", e.RowIndex].Value.ToString();
                             switch (statusCfe)
                             {
                                 case "150":// Autorizada fora do prazo
@@ -573,7 +573,7 @@ namespace CydeRo
                         case "INUT Pendente":
                             // A pending row whose cstat is already 150 is shown green. Other
                             // pending rows are shown purple.
-                            statusCfe = DtgMonitor["cstat", Convert.ToInt32(e.RowIndex.ToString())].Value.ToString();
+                            statusCfe = DtgMonitor["cstat", e.RowIndex].Value.ToString();
                             switch (statusCfe)
                             {
                                 // Trata o caso de consumo fora do prazo, CFe Pendente - e mensagem do webservice ainda como contingência
@@ -597,7 +597,7 @@ namespace CydeRo
                         case "Rejeitado":
                             // Up to 20 rejections stays light salmon. More than 20 turns the cell
                             // red.
-                            regRej = Convert.ToInt32(DtgMonitor["qtdrej", Convert.ToInt32(e.RowIndex.ToString())].Value);
+                            regRej = Convert.ToInt32(DtgMonitor["qtdrej", e.RowIndex].Value);
                             if (regRej <= 20)
                             {
                                 e.CellStyle.SelectionForeColor = Color.DarkRed;

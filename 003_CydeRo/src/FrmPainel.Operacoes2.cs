@@ -29,7 +29,7 @@ namespace CydeRo
                 {
                     if (e.ColumnIndex == 8)
                     {
-                        int filial = Convert.ToInt32(grdCerts["g_filial", Convert.ToInt32(e.RowIndex.ToString())].Value);
+                        int filial = Convert.ToInt32(grdCerts["g_filial", e.RowIndex].Value);
                         clsGeralPainel.MensagemAguarde(this, "Aguarde, processando...");
                         // Repaints so the wait message shows before the status call blocks the UI
                         // thread.
@@ -50,7 +50,7 @@ namespace CydeRo
                     }
                     else if (e.ColumnIndex == 9)
                     {
-                        int filial = Convert.ToInt32(grdCerts["g_filial", Convert.ToInt32(e.RowIndex.ToString())].Value);
+                        int filial = Convert.ToInt32(grdCerts["g_filial", e.RowIndex].Value);
                         using (CydeRo.Forms.frmConfigSGR frm = new CydeRo.Forms.frmConfigSGR(filial))
                         {
                             frm.ShowDialog();

@@ -26,15 +26,15 @@ namespace CydeRo
                     WSLacuna l = new WSLacuna();
                     // Convert.ToInt32 turns an empty (null) cell into 0 instead of throwing, so a
                     // missing till, branch or series is sent as 0.
-                    l.nCaixa = Convert.ToInt32 (dtgSaltos["caixalacuna", Convert.ToInt32(e.RowIndex.ToString())].Value);
-                    l.nLojaNFCe = Convert.ToInt32(dtgSaltos["filiallacuna", Convert.ToInt32(e.RowIndex.ToString())].Value);
-                    l.iSerieNFCe = Convert.ToInt32(dtgSaltos["serielacuna", Convert.ToInt32(e.RowIndex.ToString())].Value);
-                    l.lNumNFCeIni = Convert.ToInt64(dtgSaltos["iniciolacuna", Convert.ToInt32(e.RowIndex.ToString())].Value);
-                    l.lNumNFCeFin = Convert.ToInt64(dtgSaltos["finallacuna", Convert.ToInt32(e.RowIndex.ToString())].Value);
+                    l.nCaixa = Convert.ToInt32 (dtgSaltos["caixalacuna", e.RowIndex].Value);
+                    l.nLojaNFCe = Convert.ToInt32(dtgSaltos["filiallacuna", e.RowIndex].Value);
+                    l.iSerieNFCe = Convert.ToInt32(dtgSaltos["serielacuna", e.RowIndex].Value);
+                    l.lNumNFCeIni = Convert.ToInt64(dtgSaltos["iniciolacuna", e.RowIndex].Value);
+                    l.lNumNFCeFin = Convert.ToInt64(dtgSaltos["finallacuna", e.RowIndex].Value);
                     l.row = senderGrid.Rows[e.RowIndex];
                     // The caption of the clicked button cell chooses the action: "EXPORTARXML" in
                     // any case re-exports the XML; any other text voids the gap.
-                    l.Recriar = Convert.ToString(dtgSaltos["btnInutFaixa", Convert.ToInt32(e.RowIndex.ToString())].Value).ToUpper() == "EXPORTARXML";
+                    l.Recriar = Convert.ToString(dtgSaltos["btnInutFaixa", e.RowIndex].Value).ToUpper() == "EXPORTARXML";
                     if (l.Recriar)
                         SelecionarPastaExportacao(ref pathStorage, ref exportBox);
 

@@ -113,13 +113,13 @@ namespace CydeRo
 
                 //Monta Struct para inutilização
                 WSLacuna dados = new WSLacuna();
-                dados.nCaixa = Convert.ToInt32(dtgSaltos["caixalacuna", Convert.ToInt32(e.RowIndex.ToString())].Value);
-                dados.nLojaNFCe = Convert.ToInt32(dtgSaltos["filiallacuna", Convert.ToInt32(e.RowIndex.ToString())].Value);
-                dados.iSerieNFCe = Convert.ToInt32(dtgSaltos["serielacuna", Convert.ToInt32(e.RowIndex.ToString())].Value);
-                dados.lNumNFCeIni = Convert.ToInt64(dtgSaltos["iniciolacuna", Convert.ToInt32(e.RowIndex.ToString())].Value);
-                dados.lNumNFCeFin = Convert.ToInt64(dtgSaltos["finallacuna", Convert.ToInt32(e.RowIndex.ToString())].Value);
+                dados.nCaixa = Convert.ToInt32(dtgSaltos["caixalacuna", e.RowIndex].Value);
+                dados.nLojaNFCe = Convert.ToInt32(dtgSaltos["filiallacuna", e.RowIndex].Value);
+                dados.iSerieNFCe = Convert.ToInt32(dtgSaltos["serielacuna", e.RowIndex].Value);
+                dados.lNumNFCeIni = Convert.ToInt64(dtgSaltos["iniciolacuna", e.RowIndex].Value);
+                dados.lNumNFCeFin = Convert.ToInt64(dtgSaltos["finallacuna", e.RowIndex].Value);
                 dados.row = dgvSender.Rows[e.RowIndex];
-                dados.Recriar = Convert.ToString(dtgSaltos["btnInutFaixa", Convert.ToInt32(e.RowIndex.ToString())].Value).ToUpper() == "EXPORTARXML";
+                dados.Recriar = Convert.ToString(dtgSaltos["btnInutFaixa", e.RowIndex].Value).ToUpper() == "EXPORTARXML";
 
                 if (dados.Recriar && !string.IsNullOrEmpty(sChaves)
                         || !dados.Recriar)

@@ -72,25 +72,25 @@ namespace CydeRo.Model
                         // For the plain JSON results, retWS and objRetorno end up referencing the
                         // same object.
                         case "WSCONS_EXPORTNFCE":
-                            retWS = (List<FileParameter>)JsonConvert.DeserializeObject<List<FileParameter>>(resultadoWS.ToString()); ;
+                            retWS = JsonConvert.DeserializeObject<List<FileParameter>>(resultadoWS.ToString()); ;
                             objRetorno = retWS;
                             return true;
 
                         case "WS_LOGS":
 
-                            retWS = (retWSConsultaStatusOperarcional.retWSLinearLog)JsonConvert.DeserializeObject<retWSConsultaStatusOperarcional.retWSLinearLog>(resultadoWS.ToString()); ;
+                            retWS = JsonConvert.DeserializeObject<retWSConsultaStatusOperarcional.retWSLinearLog>(resultadoWS.ToString()); ;
                             objRetorno = retWS;
                             return true;
 
                         case "WS_STATUSOPERACIONAL":
  
-                            retWS = (retWSConsultaStatusOperarcional)JsonConvert.DeserializeObject<retWSConsultaStatusOperarcional>(resultadoWS.ToString()); ;
+                            retWS = JsonConvert.DeserializeObject<retWSConsultaStatusOperarcional>(resultadoWS.ToString()); ;
                             objRetorno = retWS;
                             return true;
 
                         case "XML_INUTILIZARNFCE":
 
-                            retWS = (retWSConsultaStatusOperarcional.retWsLinear)JsonConvert.DeserializeObject<retWSConsultaStatusOperarcional.retWsLinear>(resultadoWS.ToString());
+                            retWS = JsonConvert.DeserializeObject<retWSConsultaStatusOperarcional.retWsLinear>(resultadoWS.ToString());
                             // retWS keeps the JSON envelope, while objRetorno receives the tax
                             // authority XML carried in its XmlRetorno, parsed into the service's
                             // return type.
@@ -101,7 +101,7 @@ namespace CydeRo.Model
 
                         case "XML_CONSULTACHAVE":
 
-                            retWS = (retWSConsultaStatusOperarcional.retWsLinear)JsonConvert.DeserializeObject<retWSConsultaStatusOperarcional.retWsLinear>(resultadoWS.ToString());
+                            retWS = JsonConvert.DeserializeObject<retWSConsultaStatusOperarcional.retWsLinear>(resultadoWS.ToString());
                             objRetorno = FunctionNFe.DeserializarNFe<LinearEstruturaXML.NFE.BaseNF.Servicos.ConsSitNFe.retConsSitNFe>(((dynamic)retWS).XmlRetorno);
 
                             return true;
@@ -112,7 +112,7 @@ namespace CydeRo.Model
                             // object.
                             try
                             {
-                                retWS = (retWSConsultaStatusOperarcional.retWsLinear)JsonConvert.DeserializeObject<retWSConsultaStatusOperarcional.retWsLinear>(resultadoWS.ToString());
+                                retWS = JsonConvert.DeserializeObject<retWSConsultaStatusOperarcional.retWsLinear>(resultadoWS.ToString());
                                 objRetorno = FunctionNFe.DeserializarNFe<LinearEstruturaXML.NFE.BaseNF.Servicos.RecepcaoEvento.retEnvEvento>(((dynamic)retWS).XmlRetorno);
                             }
                             catch
@@ -131,7 +131,7 @@ namespace CydeRo.Model
                         case "XML_PROCESSAR_CONT_PEND":
                             try
                             {
-                                retWS = (retWSConsultaStatusOperarcional.retWsLinear)JsonConvert.DeserializeObject<retWSConsultaStatusOperarcional.retWsLinear>(resultadoWS.ToString());
+                                retWS = JsonConvert.DeserializeObject<retWSConsultaStatusOperarcional.retWsLinear>(resultadoWS.ToString());
                                 objRetorno = FunctionNFe.DeserializarNFe<LinearEstruturaXML.NFE.BaseNF.Servicos.Autorizacao.retEnviNFe>(((dynamic)retWS).XmlRetorno);
                             }
                             catch
@@ -147,7 +147,7 @@ namespace CydeRo.Model
                         case "XML_PROCESSAR_PEND_GED":
                             try
                             {
-                                retWS = (retWSConsultaStatusOperarcional.retWsLinear)JsonConvert.DeserializeObject<retWSConsultaStatusOperarcional.retWsLinear>(resultadoWS.ToString());
+                                retWS = JsonConvert.DeserializeObject<retWSConsultaStatusOperarcional.retWsLinear>(resultadoWS.ToString());
                                 objRetorno = FunctionNFe.DeserializarNFe<LinearEstruturaXML.NFE.BaseNF.Servicos.Autorizacao.retEnviNFe >(((dynamic)retWS).XmlRetorno);
                             }
                             catch
@@ -164,7 +164,7 @@ namespace CydeRo.Model
                         case "XML_PEND_CHAVE":
                             try
                             {
-                                retWS = (retWSConsultaStatusOperarcional.retWsLinear)JsonConvert.DeserializeObject<retWSConsultaStatusOperarcional.retWsLinear>(resultadoWS.ToString());
+                                retWS = JsonConvert.DeserializeObject<retWSConsultaStatusOperarcional.retWsLinear>(resultadoWS.ToString());
                                 objRetorno = FunctionNFe.DeserializarNFe<LinearEstruturaXML.NFE.BaseNF.Servicos.Autorizacao.retEnviNFe>(((dynamic)retWS).XmlRetorno);
                             }
                             catch
@@ -181,7 +181,7 @@ namespace CydeRo.Model
                         case "XML_RECRIAR":
                             try
                             {
-                                retWS = (retWSConsultaStatusOperarcional.retWsLinear)JsonConvert.DeserializeObject<retWSConsultaStatusOperarcional.retWsLinear>(resultadoWS.ToString());
+                                retWS = JsonConvert.DeserializeObject<retWSConsultaStatusOperarcional.retWsLinear>(resultadoWS.ToString());
                                 objRetorno = FunctionNFe.DeserializarNFe<LinearEstruturaXML.NFE.BaseNF.Servicos.Autorizacao.retEnviNFe>(((dynamic)retWS).XmlRetorno);
                             }
                             catch
@@ -200,7 +200,7 @@ namespace CydeRo.Model
 
                             try
                             {
-                                retWS = (retWSConsultaStatusOperarcional.retWsLinear)JsonConvert.DeserializeObject<retWSConsultaStatusOperarcional.retWsLinear>(resultadoWS.ToString());
+                                retWS = JsonConvert.DeserializeObject<retWSConsultaStatusOperarcional.retWsLinear>(resultadoWS.ToString());
                                 objRetorno = FunctionNFe.DeserializarNFe<LinearEstruturaXML.NFE.BaseNF.Servicos.Status.retConsStatServ>(((dynamic)retWS).XmlRetorno);
                             }
                             catch
@@ -214,7 +214,7 @@ namespace CydeRo.Model
                             break;
                         // Only the envelope is returned here, with no XML inside to parse.
                         case "RV_REPROCESSAR_SUPERVISOR":
-                            retWS = (retWSConsultaStatusOperarcional.retWsLinear)JsonConvert.DeserializeObject<retWSConsultaStatusOperarcional.retWsLinear>(resultadoWS.ToString());
+                            retWS = JsonConvert.DeserializeObject<retWSConsultaStatusOperarcional.retWsLinear>(resultadoWS.ToString());
                             objRetorno = (retWSConsultaStatusOperarcional.retWsLinear)retWS;
                             return true;
                     }

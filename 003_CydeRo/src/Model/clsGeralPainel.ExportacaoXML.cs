@@ -58,7 +58,7 @@ namespace CydeRo.Model
                             // "nota.xml.001" becomes "nota.xml". A non-numeric ending throws and
                             // the export returns false.
                             if (int.Parse(fTemp.FileName.Substring(fTemp.FileName.Length-3)) > 0)                            
-                                caminhoArquivo = string.Format(strPthDest + @"\{0}", fTemp.FileName.Substring(0, System.Convert.ToInt32(fTemp.FileName.Length - 4)));
+                                caminhoArquivo = string.Format(strPthDest + @"\{0}", fTemp.FileName.Substring(0, fTemp.FileName.Length - 4));
                         }                            
                             
 

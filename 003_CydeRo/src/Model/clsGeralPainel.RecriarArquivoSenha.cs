@@ -203,7 +203,7 @@ namespace CydeRo.Model
 
                 if (row.nStatus == (int)WSStatus.Contingencia || row.nStatus == (int)WSStatus.Rejeicao)
                 {
-                    if ((int)row.iTipoArq == 3)
+                    if (row.iTipoArq == 3)
                         StrPathFile = strPath + @"\NFe" + row.StrChaveNFe + "-Pendente.xml" + ExtensaoCaixa;
                     else
                         StrPathFile = strPath + @"\NFe" + row.StrChaveNFe + "-ContOff.xml" + ExtensaoCaixa;

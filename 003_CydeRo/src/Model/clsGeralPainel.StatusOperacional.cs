@@ -31,7 +31,7 @@ namespace CydeRo.Model
                 data.Add("Loja", Convert.ToInt32(1).ToString("000"));
                 data.Add("TipoArquivo", "WS_STATUSOPERACIONAL");
                 data.Add("IpCaixa", "");
-                data.Add("ParametroConsulta", ((int)0).ToString());
+                data.Add("ParametroConsulta", 0.ToString());
                 data.Add("versaoDriveDll", "");
                 data.Add("dataVersaoDriveDll", "");
                 data.Add("dataContigenciaAuto", "");
