@@ -354,8 +354,7 @@ namespace CydeRo
                 //Grava LOG 
                 Util.CriarLog("Carregando Caixas", "FrmPainel", "FrmPainel_Load");
 
-                string SQL = "";
-                SQL = "SELECT ws.ipcaixa, c.tipo, c.caixa,c.filial, if(CURRENT_DATE()=DATE(ws.datahora),1,0) as okData, ";
+                string SQL = "SELECT ws.ipcaixa, c.tipo, c.caixa,c.filial, if(CURRENT_DATE()=DATE(ws.datahora),1,0) as okData, ";
                 // okHora is 1 when the heartbeat time falls in the last 60 seconds. At 10:00:30
                 // the window runs from 09:59:30 to 10:00:30.
                 SQL += "if (TIME(ws.datahora) BETWEEN SEC_TO_TIME(TIME_TO_SEC(CURRENT_TIME())-60) AND CURRENT_TIME(),1,0) as okHora ";

@@ -532,8 +532,7 @@ namespace CydeRo
                     cboCx = cboCaixa;
 
                 DataTable dt;
-                string strSqlAux = "";
-                strSqlAux = "select caixa, tipo from cadecf where ";
+                string strSqlAux = "select caixa, tipo from cadecf where ";
 
                 if (carregarSAT)
                     strSqlAux += "tipo in (2,3) ";
@@ -581,8 +580,7 @@ namespace CydeRo
                     return false;
 
                 DataTable dt;
-                string strSqlAux = "";
-                strSqlAux = "select caixa, tipo from cadecf where ";
+                string strSqlAux = "select caixa, tipo from cadecf where ";
 
                 if (carregarSAT)
                     strSqlAux += "tipo in (2,3) ";
@@ -914,8 +912,7 @@ namespace CydeRo
             // wslinear0325_arqs. This line is outside the try, so unparseable text in cboData
             // throws to the caller.
             string nomeTable = "wslinear" + Convert.ToDateTime(cboData.Text).ToString("MMyy") + "_arqs";
-            string cmdSQLAux = "";
-            cmdSQLAux = "SELECT ws.status_arq , count(ws.status_arq) as totalarq ";
+            string cmdSQLAux = "SELECT ws.status_arq , count(ws.status_arq) as totalarq ";
             // Status codes 3, 5 and 9 match the "Pendente", "Rejeitado" and "Contingência" values
             // loaded into chkStatusArq.
             cmdSQLAux = cmdSQLAux + "FROM " + nomeTable + " ws WHERE ws.status_arq IN(3,5,9) group by ws.status_arq";

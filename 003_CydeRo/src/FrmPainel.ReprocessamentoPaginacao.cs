@@ -27,8 +27,7 @@ namespace CydeRo
 
                 #region Consulta status
 
-                string csql = "";
-                csql = "select ws.status_arq, count(ws.status_arq) as total_status, ";
+                string csql = "select ws.status_arq, count(ws.status_arq) as total_status, ";
                 // Codes 3, 6 and 7 all get the label 'Pendente'. Because the query groups by
                 // status_arq, they still come back as separate rows and become separate slices. A
                 // code with no WHEN branch gets a NULL label, which shows as an empty legend text

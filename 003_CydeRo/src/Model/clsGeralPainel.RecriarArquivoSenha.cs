@@ -23,8 +23,6 @@ namespace CydeRo.Model
                 dynamic xDocumento = "";
                 string retXML = "";
 
-                xDocumento = "";
-
                 clsRecriar RF = new clsRecriar();
                 object xCscId = null;
                 string OutPutMessage = "";
