@@ -59,7 +59,7 @@ namespace CydeRo
             {
                 // Only selected rows whose model is not 59 are queried. Model 59 rows are skipped
                 // even when checked.
-                if (Convert.ToBoolean(row.Cells["Selecionados"].Value) && Convert.ToInt32(row.Cells["modelo"].Value) != 59)
+                if (Convert.ToBoolean(row.Cells["Selecionados"].Value) && Convert.ToInt32(row.Cells["modelo"].Value) != (int)CodigoModelo.CFe)
                 {
                     Rows.Add(row);
                 }
@@ -91,7 +91,7 @@ namespace CydeRo
 
             // When the store model is 59, all the NFCe actions are removed from the menu.
             // Otherwise they are added back in the order listed.
-            if (59 == EvneNex.Util._validaEmpCFe)
+            if ((int)CodigoModelo.CFe == EvneNex.Util._validaEmpCFe)
             {
                 toolStripDropDownButton1.DropDownItems.Remove(ResolverPendnete);
                 toolStripDropDownButton1.DropDownItems.Remove(consultarStatusNFCeToolStripMenuItem);
@@ -197,7 +197,7 @@ namespace CydeRo
             {
                 // Rows from a period that has a fiscal closing are unchecked and left out. Only
                 // one notice is shown, no matter how many rows were affected.
-                if (Convert.ToBoolean(row.Cells["Selecionados"].Value) && Convert.ToInt32(row.Cells["modelo"].Value) != 59)
+                if (Convert.ToBoolean(row.Cells["Selecionados"].Value) && Convert.ToInt32(row.Cells["modelo"].Value) != (int)CodigoModelo.CFe)
                 {
                     int empresa = Convert.ToInt32(row.Cells["Filial"].Value);
                     DateTime data = Convert.ToDateTime(row.Cells["Data"].Value);

@@ -19,7 +19,7 @@ namespace CydeRo
 
             // Reads the flag as last set. Unlike btnProcProcessar_Click, this handler does not
             // call Util.VerificaEmpCFe first.
-            if (Util._validaEmpCFe == 59)
+            if (Util._validaEmpCFe == (int)CodigoModelo.CFe)
             {
                 MessageBox.Show("Acesso não permitido para empresas emissoras de CFe.", "Pendente de Processamento", MessageBoxButtons.OK, MessageBoxIcon.Exclamation);
                 return;
@@ -65,7 +65,7 @@ namespace CydeRo
                 {
                     Util.VerificaEmpCFe(this.cboFilialProc.Text);
 
-                    if (Util._validaEmpCFe == 59)
+                    if (Util._validaEmpCFe == (int)CodigoModelo.CFe)
                     {
                         MessageBox.Show("Acesso não permitido para empresas emissoras de CFe.", "Processamento de Registros", MessageBoxButtons.OK, MessageBoxIcon.Exclamation);
                         return;

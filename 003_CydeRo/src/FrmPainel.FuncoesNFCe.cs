@@ -289,7 +289,7 @@ namespace CydeRo
                 if (Convert.ToBoolean(row.Cells["Selecionados"].Value))
                 {
                     // Rows with modelo 59 are skipped without a message and stay ticked.
-                    if (Convert.ToInt32(row.Cells["modelo"].Value)!= 59)
+                    if (Convert.ToInt32(row.Cells["modelo"].Value)!= (int)CodigoModelo.CFe)
                     {
                         int empresa = Convert.ToInt32(row.Cells["Filial"].Value);
                         DateTime data = Convert.ToDateTime(row.Cells["Data"].Value);

@@ -72,7 +72,7 @@ namespace CydeRo
                 // VerificaEmpCFe sets _validaEmpCFe, so it must run before the test below reads
                 // it.
                 EvneNex.Util.VerificaEmpCFe(cboFilialLacunas.Text);
-                if (EvneNex.Util._validaEmpCFe == 59)
+                if (EvneNex.Util._validaEmpCFe == (int)CodigoModelo.CFe)
                 {
                     MessageBox.Show("Acesso Inutilização XML, não permitido para empresas emissoras de CFe.", "Inutilização XML", MessageBoxButtons.OK, MessageBoxIcon.Exclamation);
                     return;
@@ -148,7 +148,7 @@ namespace CydeRo
             try
             {
                 EvneNex.Util.VerificaEmpCFe(cboFilialLacunas.Text);
-                if (EvneNex.Util._validaEmpCFe == 59)
+                if (EvneNex.Util._validaEmpCFe == (int)CodigoModelo.CFe)
                 {
                     MessageBox.Show("Acesso Inutilização XML, não permitido para empresas emissoras de CFe.", "Inutilização XML", MessageBoxButtons.OK, MessageBoxIcon.Exclamation);
                     return;

@@ -103,7 +103,7 @@ namespace CydeRo
 			{
 				EvneNex.Util.VerificaEmpCFe(cboFilialLacunas.Text, 0);
 				// A flag value of 59 blocks this search, as the message says.
-				if (EvneNex.Util._validaEmpCFe == 59)
+				if (EvneNex.Util._validaEmpCFe == (int)CodigoModelo.CFe)
 				{
 					MessageBox.Show("Acesso Inutilização XML, não permitido para empresas emissoras de CFe.", "Inutilização XML", MessageBoxButtons.OK, MessageBoxIcon.Warning);
 					return;

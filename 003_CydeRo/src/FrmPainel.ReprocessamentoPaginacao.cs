@@ -317,7 +317,7 @@ namespace CydeRo
 
                     clsRecriar clsRecriarXML = new clsRecriar();
 
-                    if (iTipoArq == 3)
+                    if (iTipoArq == (int)EvneNex.Enum.ClasseEnum.TipoArq.Pendente)
                     {
                         strPath = Util.GetPathPastaPEND() + @"\LJ" + nLojaNFCe.ToString("000");
                     }
@@ -404,7 +404,7 @@ namespace CydeRo
                 {
                     // Rows with modelo 59 are skipped. They stay selected and are not counted in
                     // either message.
-                    if (Convert.ToBoolean(dtgrow.Cells["selecionados"].Value) && Convert.ToInt32(dtgrow.Cells["modelo"].Value) != 59)
+                    if (Convert.ToBoolean(dtgrow.Cells["selecionados"].Value) && Convert.ToInt32(dtgrow.Cells["modelo"].Value) != (int)CodigoModelo.CFe)
                     {
                         int loja = Convert.ToInt32(dtgrow.Cells["Filial"].Value);
                         DateTime dataRefenrencia = Convert.ToDateTime(dtgrow.Cells["Data"].Value);

@@ -94,9 +94,9 @@ namespace CydeRo.Model
 
             // Only status 9, 5 or 3 sends a rebuild request. Other statuses return true with no
             // request, and the result of WsRecriarXML is not used.
-            if ((nStatus == 9) ||
-                (nStatus == 5) ||
-                (nStatus == 3))
+            if ((nStatus == (int)WSStatus.Contingencia) ||
+                (nStatus == (int)WSStatus.Rejeicao) ||
+                (nStatus == (int)WSStatus.Pendente))
             {
                 WsRecriarXML(nCaixa, nLojaNFCe, iSerieNFCe, lNumNFCe, StrChaveNFe, iTipoArq, ref strRetorno, lNRV, strDataRec, "", idregistro);
             }
@@ -146,7 +146,7 @@ namespace CydeRo.Model
                             case (int)EvneNex.Model.WSStatus.Autorizacao:
                                 {
                                     wsLinear = "XMLNFCE";
-                                    if (WSitem.modelo == 59)
+                                    if (WSitem.modelo == (int)CodigoModelo.CFe)
                                         strArquivo = "CFe" + WSitem.StrChaveNFe + ".xml." + WSitem.nCaixa.ToString("000");
                                     else
                                         strArquivo = "NFe" + WSitem.StrChaveNFe + "-procNFe.xml." + WSitem.nCaixa.ToString("000");
@@ -155,7 +155,7 @@ namespace CydeRo.Model
                             case (int)EvneNex.Model.WSStatus.Cancelamento:
                                 {
                                     wsLinear = "XMLNFCE_CANC";
-                                    if (WSitem.modelo == 59)
+                                    if (WSitem.modelo == (int)CodigoModelo.CFe)
                                         strArquivo = "CFe" + WSitem.StrChaveNFe + "-Canc.xml." + WSitem.nCaixa.ToString("000");
                                     else
                                         strArquivo = "NFe" + WSitem.StrChaveNFe + "-CancNFe.xml." + WSitem.nCaixa.ToString("000");
@@ -164,7 +164,7 @@ namespace CydeRo.Model
                             case (int)EvneNex.Model.WSStatus.Inutilizacao:
                                 {
                                     wsLinear = "XMLNFCE_INUT";
-                                    if (WSitem.modelo == 59)
+                                    if (WSitem.modelo == (int)CodigoModelo.CFe)
                                         strArquivo = "CFe" + WSitem.StrProtocoloNFCe + "-Inut.xml." + WSitem.nCaixa.ToString("000");
                                     else
                                         strArquivo = "NFe" + WSitem.StrProtocoloNFCe + "-InutNFe.xml." + WSitem.nCaixa.ToString("000");
@@ -212,7 +212,7 @@ namespace CydeRo.Model
 
                                 if (WSitem.nStatus == (int)EvneNex.Model.WSStatus.Inutilizacao && string.IsNullOrEmpty(WSitem.StrProtocoloNFCe))
                                 {
-                                    if (WSitem.modelo == 59)
+                                    if (WSitem.modelo == (int)CodigoModelo.CFe)
                                         strArquivo = "CFe" + WSitem.StrProtocoloNFCe + "-Inut.xml." + WSitem.nCaixa.ToString("000");
                                     else
                                         strArquivo = "NFe" + WSitem.StrChaveNFe + "-InutNFe.xml." + WSitem.nCaixa.ToString("000");
@@ -245,7 +245,7 @@ namespace CydeRo.Model
                                         if ((Util.VerificarAssinaturaXML(xmlDoc, (EvneNex.Model.CodigoModelo)WSitem.modelo))
                                         && (Util.VerificarProtocoloXML(EvneNex.Model.WSStatus.Autorizacao, xmlDoc, (EvneNex.Model.CodigoModelo)WSitem.modelo)))
                                         {
-                                            if (WSitem.modelo == 59)
+                                            if (WSitem.modelo == (int)CodigoModelo.CFe)
                                                 strArquivo = "CFe" + WSitem.StrChaveNFe + ".xml." + WSitem.nCaixa.ToString("000");
                                             else
                                                 strArquivo = "NFe" + WSitem.StrChaveNFe + "-procNFe.xml." + WSitem.nCaixa.ToString("000");
@@ -269,7 +269,7 @@ namespace CydeRo.Model
                                         // is only a file path if an earlier item set it. If it is
                                         // still empty, File.Exists fails and the call returns
                                         // false with objRetorno null.
-                                        if (WSitem.modelo != 59)
+                                        if (WSitem.modelo != (int)CodigoModelo.CFe)
                                             RecriarArquivoXML(WSitem, "." + WSitem.nCaixa.ToString("000"), EvneNex.Model.clsGeralBM.RetornaDiretorioBase(), ref strRetorno, false);
 
                                         if (File.Exists(strRetorno))
@@ -282,7 +282,7 @@ namespace CydeRo.Model
                                                 objRetorno = null;
                                                 return false;
                                             }
-                                            if (WSitem.modelo == 59)
+                                            if (WSitem.modelo == (int)CodigoModelo.CFe)
                                                 strArquivo = "CFe" + WSitem.StrChaveNFe + ".xml." + WSitem.nCaixa.ToString("000");
                                             else
                                                 strArquivo = "NFe" + WSitem.StrChaveNFe + "-procNFe.xml." + WSitem.nCaixa.ToString("000");

@@ -61,7 +61,7 @@ namespace CydeRo.Model
                 }
                 else
                 {
-                    if (row.iTipoArq == 3)
+                    if (row.iTipoArq == (int)EvneNex.Enum.ClasseEnum.TipoArq.Pendente)
                         StrPathFile = strPath + @"\NFe" + row.StrChaveNFe + "-Pendente.xml" + ExtensaoCaixa;
                     else
                         StrPathFile = strPath + @"\NFe" + row.StrChaveNFe + "-ContOff.xml" + ExtensaoCaixa;
@@ -201,7 +201,7 @@ namespace CydeRo.Model
 
                 if (row.nStatus == (int)WSStatus.Contingencia || row.nStatus == (int)WSStatus.Rejeicao)
                 {
-                    if (row.iTipoArq == 3)
+                    if (row.iTipoArq == (int)EvneNex.Enum.ClasseEnum.TipoArq.Pendente)
                         StrPathFile = strPath + @"\NFe" + row.StrChaveNFe + "-Pendente.xml" + ExtensaoCaixa;
                     else
                         StrPathFile = strPath + @"\NFe" + row.StrChaveNFe + "-ContOff.xml" + ExtensaoCaixa;

@@ -228,7 +228,7 @@ namespace CydeRo.Model
                         {
                             // Model 59 is never rebuilt. It returns false and is not added to the
                             // invalid list.
-                            if (wsrow.modelo == 59)
+                            if (wsrow.modelo == (int)CodigoModelo.CFe)
                             {
                                 return false;
                             }
@@ -258,7 +258,7 @@ namespace CydeRo.Model
                 // Statuses 9 and 5 skip the service export and always go straight to the rebuild.
                 if (wsrow.Status_arq == 9 || wsrow.Status_arq == 5)
                 {
-                    if (wsrow.modelo == 59)
+                    if (wsrow.modelo == (int)CodigoModelo.CFe)
                     {
                         return false;
                     }
