@@ -379,7 +379,7 @@ namespace CydeRo
                         // These fields are assigned before the worker starts. The worker itself
                         // receives only the rows and the failure list.
                         strPath = pathStorage;
-                        InserirExetencaoCaixa = exportBox;
+                        InserirExtensaoCaixa = exportBox;
                         clsGeralPainel.MensagemAguarde(this, "Aguarde, Exportando NFCe(s)...", WSRows.Count);
 
                         // The await resumes on the UI thread, so the grid and message-box code

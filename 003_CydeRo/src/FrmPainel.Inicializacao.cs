@@ -54,7 +54,7 @@ namespace CydeRo
         public bool executarManutencaoRegistros = false;
         public bool executarRecriarXMLsFaltantes = false;
         public bool executarImportacaoColetor = false;
-        private bool InserirExetencaoCaixa = false;
+        private bool InserirExtensaoCaixa = false;
         private bool apenasXMLCancelado = false;
         private string ExtensaoCaixa = "";
 
@@ -66,7 +66,7 @@ namespace CydeRo
         private int codigoModelo = 0;
 
         private bool _bdesenv = SystemInformation.ComputerName.ToLower().IndexOf("desenv") >= 0;
-        private string emailDestinario = "";
+        private string emailDestinatario = "";
 
         private System.Threading.CancellationTokenSource _cancelTokenSourceExportaInutilizados = new System.Threading.CancellationTokenSource();
         private Task _inutilizacaoEmExecucao = null;

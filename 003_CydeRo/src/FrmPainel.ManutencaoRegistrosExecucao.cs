@@ -132,7 +132,7 @@ namespace CydeRo
                 // Both dates are sent in year-month-day form without a time part.
                 this.filtros.dataInicio = this.dtProcInicio.Value.ToString("yyyy-MM-dd");
                 this.filtros.dataFinal = this.dtProcFinal.Value.ToString("yyyy-MM-dd");
-                this.filtros.emailDestinatario = this.emailDestinario;
+                this.filtros.emailDestinatario = this.emailDestinatario;
 
                 // This is reset on every run so that an empty box sends 0 rather than the previous
                 // value.

@@ -26,7 +26,7 @@ namespace CydeRo
 			{
 				// Cleared on every call so an address from an earlier run cannot carry over; only
 				// the save-logs mode sets it again.
-				emailDestinario = "";
+				emailDestinatario = "";
 				// If no option is checked, the type keeps the enum's zero value, so the branch
 				// taken depends on which member that is.
 				tipoManutencaoRegistros tipoManutencaoRegistros = default(tipoManutencaoRegistros);
@@ -177,7 +177,7 @@ namespace CydeRo
 					}
 					// Cancelling the input box yields an empty string, and validation still
 					// returns true.
-					emailDestinario = Microsoft.VisualBasic.Interaction.InputBox("Informe o e-mail", "Enviar E-mail", "", -1, -1);
+					emailDestinatario = Microsoft.VisualBasic.Interaction.InputBox("Informe o e-mail", "Enviar E-mail", "", -1, -1);
 				}
 				return true;
 			}

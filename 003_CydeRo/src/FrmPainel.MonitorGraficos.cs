@@ -113,7 +113,7 @@ namespace CydeRo
                     codigoModelo = Convert.ToInt32(row.modelo);
 
                     #region Tratamento para nome de arquivo que inclui Sigla do Caixa (somente se cliente utilizar NFCe sem Sincronismo de numeração)
-                    if (InserirExetencaoCaixa)  // Acrescenta no final do Arquivo XML exportado, a extensão .nnn, para identificar qual é o caixa
+                    if (InserirExtensaoCaixa)  // Acrescenta no final do Arquivo XML exportado, a extensão .nnn, para identificar qual é o caixa
                         ExtensaoCaixa = "." + nCaixa.ToString("000");    // Gera a Extensão de Caixa 
                     else
                         ExtensaoCaixa = "";     // Retira as extensão .nnn no final do arquivo, pois a sequência das mesmas é utilizada em todos os caixas da loja
@@ -132,7 +132,7 @@ namespace CydeRo
 
                     // dtgRowsInvalidas is passed on by ref, so the list the caller gave is the one
                     // this call may add rows to.
-                    clsGeralPainel.ExportaXMLCaminho(row, strPath, this.InserirExetencaoCaixa, ref dtgRowsInvalidas, ref StrPathFile, this.apenasXMLCancelado );
+                    clsGeralPainel.ExportaXMLCaminho(row, strPath, this.InserirExtensaoCaixa, ref dtgRowsInvalidas, ref StrPathFile, this.apenasXMLCancelado );
 
                 }
                 return true;

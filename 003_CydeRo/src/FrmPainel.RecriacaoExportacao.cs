@@ -231,13 +231,13 @@ namespace CydeRo
                         opDir = new FolderBrowserDialog();
                         strPath = "";
                         lstNaoEncontrado = "";
-                        InserirExetencaoCaixa = false;
+                        InserirExtensaoCaixa = false;
                         ExtensaoCaixa = "";
                         apenasXMLCancelado = false;
 
                         if (MessageBox.Show(this, "Inserir número do caixa como extensão do arquivo exportado?", "Exportar arquivos XML", MessageBoxButtons.YesNo, MessageBoxIcon.Question) == DialogResult.Yes)
                         {
-                            InserirExetencaoCaixa = true;
+                            InserirExtensaoCaixa = true;
                         }
                         clsRecriarXML = new EvneNex.Model.clsRecriar();
                         opDir.Description = "Selecione a pasta de Destino";
@@ -283,7 +283,7 @@ namespace CydeRo
 
                     // The non-interactive path always appends the register number as the file
                     // extension.
-                    InserirExetencaoCaixa = true;
+                    InserirExtensaoCaixa = true;
                     apenasXMLCancelado = false;
 
 
@@ -330,7 +330,7 @@ namespace CydeRo
 
                 strPath = StrPathVizualizar;
                 lstNaoEncontrado = "";
-                InserirExetencaoCaixa = false;
+                InserirExtensaoCaixa = false;
                 ExtensaoCaixa = "";
                 apenasXMLCancelado = apenasArqXMLCancelado;
 

@@ -26,7 +26,7 @@ namespace CydeRo.Model
                 clsRecriar RF = new clsRecriar();
                 object xCscId = null;
                 string OutPutMessage = "";
-                string strfieChaveNFe = row.StrChaveNFe;
+                string strChaveNFe = row.StrChaveNFe;
 
                 int iTipoAmb = Convert.ToInt32(DBHelper.LerNome("parametro", "pr_chave = 'PDV_NFCE_TIPO_AMBIENTE'", "pr_valor"));
                 if (iTipoAmb == 0)
@@ -102,7 +102,7 @@ namespace CydeRo.Model
                             retXML = retXML.Replace("<?xml version=\"1.0\" encoding=\"utf-8\"?>", "");
                             retXML = retXML.Replace("<?xml version=\"1.0\"?>", "");
 
-                            RF.RecriarXMLMYSQL(ref strfieChaveNFe, ref xCscId, ref OutPutMessage, row.nLojaNFCe.ToString(), row.nCaixa.ToString(), row.iSerieNFCe.ToString(), row.lNumNFCe.ToString(), row.lNRV.ToString(), false, row.strDataRec, row.strDataRec, row.LayoutNFCe, iTipoAmb, StrPathFile, retXML, row.idregistro, false);
+                            RF.RecriarXMLMYSQL(ref strChaveNFe, ref xCscId, ref OutPutMessage, row.nLojaNFCe.ToString(), row.nCaixa.ToString(), row.iSerieNFCe.ToString(), row.lNumNFCe.ToString(), row.lNRV.ToString(), false, row.strDataRec, row.strDataRec, row.LayoutNFCe, iTipoAmb, StrPathFile, retXML, row.idregistro, false);
                         }
                         catch (Exception ex)
                         {
@@ -111,7 +111,7 @@ namespace CydeRo.Model
 
                         if (RecriarCancelado && xDocumento != null)
                         {
-                            Arquivo = "NFe" + strfieChaveNFe + "-CancNFe.xml" + ExtensaoCaixa;
+                            Arquivo = "NFe" + strChaveNFe + "-CancNFe.xml" + ExtensaoCaixa;
                             Util.SalvarXML(xDocumento.RetXML, strPath + @"\" + Arquivo);
                             StrPathFile = strPath + @"\" + Arquivo;
                         }
@@ -120,11 +120,11 @@ namespace CydeRo.Model
                     {
                         clsRecriar.RecriarTagProtocoloXML(WSStatus.Autorizacao, row, ref retXML);
 
-                        RF.RecriarXMLMYSQL(ref strfieChaveNFe, ref xCscId, ref OutPutMessage, row.nLojaNFCe.ToString(), row.nCaixa.ToString(), row.iSerieNFCe.ToString(), row.lNumNFCe.ToString(), row.lNRV.ToString(), false, row.strDataRec, row.strDataRec, row.LayoutNFCe, iTipoAmb, StrPathFile, retXML, row.idregistro, false);
+                        RF.RecriarXMLMYSQL(ref strChaveNFe, ref xCscId, ref OutPutMessage, row.nLojaNFCe.ToString(), row.nCaixa.ToString(), row.iSerieNFCe.ToString(), row.lNumNFCe.ToString(), row.lNRV.ToString(), false, row.strDataRec, row.strDataRec, row.LayoutNFCe, iTipoAmb, StrPathFile, retXML, row.idregistro, false);
 
                         if (RecriarCancelado && clsRecriar.RecriarTagProtocoloXML(WSStatus.Cancelamento, row, ref retXML))
                         {
-                            Arquivo = "NFe" + strfieChaveNFe + "-CancNFe.xml" + ExtensaoCaixa;
+                            Arquivo = "NFe" + strChaveNFe + "-CancNFe.xml" + ExtensaoCaixa;
                             Util.SalvarXML(retXML, strPath + @"\" + Arquivo);
                             StrPathFile = strPath + @"\" + Arquivo;
                         }
@@ -146,7 +146,7 @@ namespace CydeRo.Model
                         NumFIM = row.lNumNFCe,
                         Data = DateTime.Now,
                         MotivoInut = "",
-                        ChaveNFCe = strfieChaveNFe
+                        ChaveNFCe = strChaveNFe
                     };
 
 
@@ -185,7 +185,7 @@ namespace CydeRo.Model
                                         {
                                             if (!string.IsNullOrEmpty(xmlResponse))
                                             {
-                                                Arquivo = "NFe" + strfieChaveNFe + "-InutNFe.xml" + ExtensaoCaixa;
+                                                Arquivo = "NFe" + strChaveNFe + "-InutNFe.xml" + ExtensaoCaixa;
 
                                                 EvneNex.Util.SalvarXML(xmlResponse, strPath + @"\" + Arquivo);
                                             }
@@ -207,7 +207,7 @@ namespace CydeRo.Model
                         StrPathFile = strPath + @"\NFe" + row.StrChaveNFe + "-ContOff.xml" + ExtensaoCaixa;
 
                     // ATUALIZA A NFCE NO BANCO DE DADOS
-                    RF.RecriarXMLMYSQL(ref strfieChaveNFe, ref xCscId, ref OutPutMessage, row.nLojaNFCe.ToString(), row.nCaixa.ToString(), row.iSerieNFCe.ToString(), row.lNumNFCe.ToString(), row.lNRV.ToString(), false, row.strDataRec, row.strDataRec, row.LayoutNFCe, iTipoAmb, StrPathFile, "", row.idregistro, true);
+                    RF.RecriarXMLMYSQL(ref strChaveNFe, ref xCscId, ref OutPutMessage, row.nLojaNFCe.ToString(), row.nCaixa.ToString(), row.iSerieNFCe.ToString(), row.lNumNFCe.ToString(), row.lNRV.ToString(), false, row.strDataRec, row.strDataRec, row.LayoutNFCe, iTipoAmb, StrPathFile, "", row.idregistro, true);
                 }
                 #endregion
             }

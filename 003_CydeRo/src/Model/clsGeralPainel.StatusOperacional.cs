@@ -268,8 +268,8 @@ namespace CydeRo.Model
         public static ConfigWSLinear CarregarConfigWS()
         {
             var SService = new EvneNex.Services.ConfiguracaoService();
-            var quickAccessEmails = SService.CarregarConfiguracaoWS();
-            return quickAccessEmails;
+            var configWS = SService.CarregarConfiguracaoWS();
+            return configWS;
         }
 
         /// <summary>Envia parâmetros e XML que serão processados no WSLinear</summary>
