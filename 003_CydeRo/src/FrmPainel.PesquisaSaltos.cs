@@ -103,7 +103,7 @@ namespace CydeRo
 			{
 				EvneNex.Util.VerificaEmpCFe(cboFilialLacunas.Text, 0);
 				// A flag value of 59 blocks this search, as the message says.
-				if (EvneNex.Util._validaEmpCFe == 59)
+				if (EvneNex.Util._validaEmpCFe == (int)CodigoModelo.CFe)
 				{
 					MessageBox.Show("Acesso Inutilização XML, não permitido para empresas emissoras de CFe.", "Inutilização XML", MessageBoxButtons.OK, MessageBoxIcon.Warning);
 					return;
@@ -176,7 +176,7 @@ namespace CydeRo
             }
         }
 
-        private bool ExportUnsusableData(ref string pathStorage, ref bool exportBox) 
+        private bool SelecionarPastaExportacao(ref string pathStorage, ref bool exportBox) 
         {
 			// The answer is kept even if the folder dialog is then cancelled.
 			exportBox = MessageBox.Show(this, "Inserir número do caixa como extensão do arquivo exportado?", "Exportar XML Saltos Numeração", MessageBoxButtons.YesNo, MessageBoxIcon.Question) == DialogResult.Yes;

@@ -31,7 +31,7 @@ namespace CydeRo.Model
                 data.Add("Loja", Convert.ToInt32(1).ToString("000"));
                 data.Add("TipoArquivo", "WS_STATUSOPERACIONAL");
                 data.Add("IpCaixa", "");
-                data.Add("ParametroConsulta", ((int)0).ToString());
+                data.Add("ParametroConsulta", 0.ToString());
                 data.Add("versaoDriveDll", "");
                 data.Add("dataVersaoDriveDll", "");
                 data.Add("dataContigenciaAuto", "");
@@ -268,8 +268,8 @@ namespace CydeRo.Model
         public static ConfigWSLinear CarregarConfigWS()
         {
             var SService = new EvneNex.Services.ConfiguracaoService();
-            var quickAccessEmails = SService.CarregarConfiguracaoWS();
-            return quickAccessEmails;
+            var configWS = SService.CarregarConfiguracaoWS();
+            return configWS;
         }
 
         /// <summary>Envia parâmetros e XML que serão processados no WSLinear</summary>

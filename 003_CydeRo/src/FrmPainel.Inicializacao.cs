@@ -54,7 +54,7 @@ namespace CydeRo
         public bool executarManutencaoRegistros = false;
         public bool executarRecriarXMLsFaltantes = false;
         public bool executarImportacaoColetor = false;
-        private bool InserirExetencaoCaixa = false;
+        private bool InserirExtensaoCaixa = false;
         private bool apenasXMLCancelado = false;
         private string ExtensaoCaixa = "";
 
@@ -66,7 +66,7 @@ namespace CydeRo
         private int codigoModelo = 0;
 
         private bool _bdesenv = SystemInformation.ComputerName.ToLower().IndexOf("desenv") >= 0;
-        private string emailDestinario = "";
+        private string emailDestinatario = "";
 
         private System.Threading.CancellationTokenSource _cancelTokenSourceExportaInutilizados = new System.Threading.CancellationTokenSource();
         private Task _inutilizacaoEmExecucao = null;
@@ -532,8 +532,7 @@ namespace CydeRo
                     cboCx = cboCaixa;
 
                 DataTable dt;
-                string strSqlAux = "";
-                strSqlAux = "select caixa, tipo from cadecf where ";
+                string strSqlAux = "select caixa, tipo from cadecf where ";
 
                 if (carregarSAT)
                     strSqlAux += "tipo in (2,3) ";
@@ -581,8 +580,7 @@ namespace CydeRo
                     return false;
 
                 DataTable dt;
-                string strSqlAux = "";
-                strSqlAux = "select caixa, tipo from cadecf where ";
+                string strSqlAux = "select caixa, tipo from cadecf where ";
 
                 if (carregarSAT)
                     strSqlAux += "tipo in (2,3) ";
@@ -907,15 +905,14 @@ namespace CydeRo
 
         }
 
-        private bool VeririficarContPendParados()
+        private bool VerificarContPendParados()
         {
             string Msg = "";
             // The table is chosen per month from cboData as MMyy; month 3 of year 25 gives
             // wslinear0325_arqs. This line is outside the try, so unparseable text in cboData
             // throws to the caller.
             string nomeTable = "wslinear" + Convert.ToDateTime(cboData.Text).ToString("MMyy") + "_arqs";
-            string cmdSQLAux = "";
-            cmdSQLAux = "SELECT ws.status_arq , count(ws.status_arq) as totalarq ";
+            string cmdSQLAux = "SELECT ws.status_arq , count(ws.status_arq) as totalarq ";
             // Status codes 3, 5 and 9 match the "Pendente", "Rejeitado" and "Contingência" values
             // loaded into chkStatusArq.
             cmdSQLAux = cmdSQLAux + "FROM " + nomeTable + " ws WHERE ws.status_arq IN(3,5,9) group by ws.status_arq";

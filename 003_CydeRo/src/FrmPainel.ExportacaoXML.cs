@@ -335,7 +335,7 @@ namespace CydeRo
                 {
                     // Fills the target folder and the per-register flag. An empty folder aborts
                     // before any file is written.
-                    ExportUnsusableData(ref pathStorage, ref exportBox);
+                    SelecionarPastaExportacao(ref pathStorage, ref exportBox);
                     if (string.IsNullOrEmpty(pathStorage))
                     {
                         MessageBox.Show("Não foi selecionado nenhum caminho para exportação. Verifique!", "Inutilização", MessageBoxButtons.OK, MessageBoxIcon.Warning);
@@ -379,7 +379,7 @@ namespace CydeRo
                         // These fields are assigned before the worker starts. The worker itself
                         // receives only the rows and the failure list.
                         strPath = pathStorage;
-                        InserirExetencaoCaixa = exportBox;
+                        InserirExtensaoCaixa = exportBox;
                         clsGeralPainel.MensagemAguarde(this, "Aguarde, Exportando NFCe(s)...", WSRows.Count);
 
                         // The await resumes on the UI thread, so the grid and message-box code

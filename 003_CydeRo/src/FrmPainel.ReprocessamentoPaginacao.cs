@@ -27,8 +27,7 @@ namespace CydeRo
 
                 #region Consulta status
 
-                string csql = "";
-                csql = "select ws.status_arq, count(ws.status_arq) as total_status, ";
+                string csql = "select ws.status_arq, count(ws.status_arq) as total_status, ";
                 // Codes 3, 6 and 7 all get the label 'Pendente'. Because the query groups by
                 // status_arq, they still come back as separate rows and become separate slices. A
                 // code with no WHEN branch gets a NULL label, which shows as an empty legend text
@@ -318,7 +317,7 @@ namespace CydeRo
 
                     clsRecriar clsRecriarXML = new clsRecriar();
 
-                    if (iTipoArq == 3)
+                    if (iTipoArq == (int)EvneNex.Enum.ClasseEnum.TipoArq.Pendente)
                     {
                         strPath = Util.GetPathPastaPEND() + @"\LJ" + nLojaNFCe.ToString("000");
                     }
@@ -331,7 +330,7 @@ namespace CydeRo
                     // The timer is held off while the record is processed and is turned back on in
                     // both the normal path and the catch path.
                     tTimer.Enabled = false;
-                    bool ret = await Task.Run(() => ThrRecriarXML2());
+                    bool ret = await Task.Run(() => ThrRecriarXMLContingencia());
 
                     string csql = RetornaFiltroSQLPainel();
                     // The panel is refreshed only when a filter is in effect.
@@ -351,7 +350,7 @@ namespace CydeRo
             }
         }
 
-        private bool ThrRecriarXML2()
+        private bool ThrRecriarXMLContingencia()
         {
             try
             {
@@ -405,7 +404,7 @@ namespace CydeRo
                 {
                     // Rows with modelo 59 are skipped. They stay selected and are not counted in
                     // either message.
-                    if (Convert.ToBoolean(dtgrow.Cells["selecionados"].Value) && Convert.ToInt32(dtgrow.Cells["modelo"].Value) != 59)
+                    if (Convert.ToBoolean(dtgrow.Cells["selecionados"].Value) && Convert.ToInt32(dtgrow.Cells["modelo"].Value) != (int)CodigoModelo.CFe)
                     {
                         int loja = Convert.ToInt32(dtgrow.Cells["Filial"].Value);
                         DateTime dataRefenrencia = Convert.ToDateTime(dtgrow.Cells["Data"].Value);
