@@ -14,16 +14,14 @@ internal class ConfiguracaoIniProvider : IConfiguracaoProvider, ISettingsProvide
         var raiz = Path.GetPathRoot(typeof(ConfiguracaoIniProvider).Assembly.Location);
         var pasta = Path.Combine(raiz!, "projetos", "quadatro");
         var caminho = Path.Combine(pasta, "quadatro.ini");
-        IniFile ini = new IniFile(caminho, FileAccess.ReadWrite);
-        return ini;
+        return new IniFile(caminho, FileAccess.ReadWrite);
     }
 
 
     public ConfiguracaoPdv ObterConfiguracao()
     {
         var iniFile = GetIniFile();
-        var file = iniFile.GetFile<ConfiguracaoPdv>();
-        return file;
+        return iniFile.GetFile<ConfiguracaoPdv>();
     }
 
 
@@ -34,7 +32,6 @@ internal class ConfiguracaoIniProvider : IConfiguracaoProvider, ISettingsProvide
     PdvSettings ISettingsProvider.ObterConfiguracao()
     {
         var iniFile = GetIniFile();
-        var file = iniFile.GetFile<PdvSettings>();
-        return file;
+        return iniFile.GetFile<PdvSettings>();
     }
 }
