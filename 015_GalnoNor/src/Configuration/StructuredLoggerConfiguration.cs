@@ -29,20 +29,20 @@ namespace GalnoNor.Configuration
             try
             {
                 // Tenta usar a lógica da EvneNex se disponível
-                var clsGeralBMType = Type.GetType("EvneNex.Model.Empresa, EvneNex");
-                if (clsGeralBMType != null)
+                var empresaType = Type.GetType("EvneNex.Model.Empresa, EvneNex");
+                if (empresaType != null)
                 {
-                    var matrizMethod = clsGeralBMType.GetMethod("Matriz", BindingFlags.Public | BindingFlags.Static);
+                    var matrizMethod = empresaType.GetMethod("Matriz", BindingFlags.Public | BindingFlags.Static);
 
                     if (matrizMethod != null)
                     {
                         var empresa = matrizMethod.Invoke(null, null);
                         if (empresa != null)
                         {
-                            var cnpjField = empresa.GetType().GetProperty("CNPJ", BindingFlags.Public | BindingFlags.Instance);
-                            if (cnpjField != null)
+                            var cnpjProperty = empresa.GetType().GetProperty("CNPJ", BindingFlags.Public | BindingFlags.Instance);
+                            if (cnpjProperty != null)
                             {
-                                var cnpj = cnpjField.GetValue(empresa)?.ToString();
+                                var cnpj = cnpjProperty.GetValue(empresa)?.ToString();
                                 // Once the CNPJ property is found, its value is returned as is,
                                 // null included. The fallback applies only when a lookup step is
                                 // missing or throws.
