@@ -211,7 +211,7 @@ namespace GalnoNor.Services
             [CallerLineNumber] int linha = 0)
         {
             // TrataErro or Rejeicao raises the entry to Error; everything else is Information.
-            var logLevel = (TrataErro || Rejeicao) ? (int)LogLevel.Error : (int)LogLevel.Information;
+            var logLevel = (TrataErro || Rejeicao) ? LogLevel.Error : LogLevel.Information;
             // CallerMemberName normally fills Metodo. Only when it is empty is the start of the
             // text used, e.g. a 120-character text gives its first 50 characters.
             var operation = string.IsNullOrEmpty(Metodo) ? texto.Substring(0, Math.Min(50, texto.Length)) : Metodo;
@@ -226,7 +226,7 @@ namespace GalnoNor.Services
             
             // Legacy calls always log under Modulo.undefined with no store or duration; TipoLog
             // goes in the metadata.
-            LogEstruturado((LogLevel)logLevel, StructuredLogger.Modulo.undefined, texto, null, null, operation ,nomeClasseArquivo,null,null,exception,metadata, linha);
+            LogEstruturado(logLevel, StructuredLogger.Modulo.undefined, texto, null, null, operation ,nomeClasseArquivo,null,null,exception,metadata, linha);
         }
         
         private static string GetApplicationName()
