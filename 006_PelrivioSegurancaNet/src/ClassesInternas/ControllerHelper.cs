@@ -693,7 +693,7 @@ namespace Pelrivio.Seguranca.Net.ClassesInternas
                         retorno = Convert.ToString(resultado);
 
                         if(string.IsNullOrEmpty(retorno))
-                            retorno = TrataRetornoLernome(tipoRetorno);
+                            retorno = TrataRetornoLerNome(tipoRetorno);
                     }
                 }
 
@@ -701,11 +701,11 @@ namespace Pelrivio.Seguranca.Net.ClassesInternas
             }
             catch
             {
-                return TrataRetornoLernome(tipoRetorno);
+                return TrataRetornoLerNome(tipoRetorno);
             }
         }
 
-        private static string TrataRetornoLernome(TrataRetorno tipoRetorno_)
+        private static string TrataRetornoLerNome(TrataRetorno tipoRetorno_)
         {
             var retorno = string.Empty;
 
@@ -772,7 +772,7 @@ namespace Pelrivio.Seguranca.Net.ClassesInternas
             ExecutaInstrucaoSQL(query, conexao_);
         }
 
-        public static void SalvarLogErro(string numeroErro_, string descricao_, string modulo_, string rotina_, int linha_, string versao_, string observacao_, string starckTrace_)
+        public static void SalvarLogErro(string numeroErro_, string descricao_, string modulo_, string rotina_, int linha_, string versao_, string observacao_, string stackTrace_)
         {
             if (_dataAuxiliarLogErro.Date != DateTime.Now.Date) _listaLogErro = null;
 
@@ -801,7 +801,7 @@ namespace Pelrivio.Seguranca.Net.ClassesInternas
                     insert.Append("(numero,descricao,linha,modulo,rotina,usuario,data,hora,nomecomputador,versao,obs,stacktrace)");
                     insert.Append(" values ");
                     insert.Append(string.Format("('{0}','{1}',{2},'{3}','{4}',{5}", EscapaValor(numeroErro_), EscapaValor(descricao_), linha_, EscapaValor(modulo_), EscapaValor(rotina_), 9999));
-                    insert.Append(",curdate(),curtime(),'" + EscapaValor(nomecomputador) + "','" + EscapaValor(versao_) + "','" + EscapaValor(observacao_) + "','" + EscapaValor(starckTrace_) + "')");
+                    insert.Append(",curdate(),curtime(),'" + EscapaValor(nomecomputador) + "','" + EscapaValor(versao_) + "','" + EscapaValor(observacao_) + "','" + EscapaValor(stackTrace_) + "')");
 
                     if (ControllerHelper.ExecutaInstrucaoSQL(insert.ToString(), conexao).ExecutadocomExito)
                     {
@@ -820,9 +820,9 @@ namespace Pelrivio.Seguranca.Net.ClassesInternas
 
         public static long RecuperaQuantidadeRegistroTabela(string tabela_, string criterio_ = null, MySqlConnection conexao_ = null)
         {
-            long Reitens = 0;
+            long quantidade = 0;
 
-            if (!ExisteTabela_CampoTabela(tabela_)) return Reitens;
+            if (!ExisteTabela_CampoTabela(tabela_)) return quantidade;
 
             MySqlConnection _conexao = conexao_;
             if (_conexao == null || !(_conexao.State == ConnectionState.Open))
@@ -835,19 +835,19 @@ namespace Pelrivio.Seguranca.Net.ClassesInternas
             {
                 using (var comando = new MySqlCommand(query.ToString(), _conexao))
                 {
-                    Reitens = Convert.ToInt64(comando.ExecuteScalar(), System.Globalization.CultureInfo.CurrentCulture);
+                    quantidade = Convert.ToInt64(comando.ExecuteScalar(), System.Globalization.CultureInfo.CurrentCulture);
                 }
             }
             catch
             {
-                Reitens = -1;
+                quantidade = -1;
             }
             finally
             {
                 if (conexao_ == null || !(conexao_.State == ConnectionState.Open))
                     FecharConexao(_conexao);
             }
-            return Reitens;
+            return quantidade;
         }
         #endregion
 
