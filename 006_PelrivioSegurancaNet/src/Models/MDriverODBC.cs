@@ -23,8 +23,8 @@ namespace Pelrivio.Seguranca.Net.Models
                 if (_listaDriver == null)
                 {
                     _listaDriver = new List<MDriverODBC>();
-                    var nameOdbc = "MySQL ODBC 3.51 Driver";
-                    var name5 = "MySQL ODBC 5.1 Driver";
+                    var nameOdbc3 = "MySQL ODBC 3.51 Driver";
+                    var nameOdbc5 = "MySQL ODBC 5.1 Driver";
                     var nameOdbc8Ansi = "MySQL ODBC 8.0 ANSI Driver";
 
                     // The Versao -1 entry is what RecuperaDriver returns when called without an
@@ -42,7 +42,7 @@ namespace Pelrivio.Seguranca.Net.Models
                     mDriver = new MDriverODBC
                     {
                         Versao = 3,
-                        Name = nameOdbc,
+                        Name = nameOdbc3,
                         Driver = $"{ControllerRepositorio.Ini.RepositorioDLL}dll\\myodbc3.dll",
                         Instalado = ControllerFuncoes.VerificaAppInstalado("odbc 3.51")
                     };
@@ -50,7 +50,7 @@ namespace Pelrivio.Seguranca.Net.Models
                     mDriver = new MDriverODBC
                     {
                         Versao = 5,
-                        Name = name5,
+                        Name = nameOdbc5,
                         Driver = $"{ControllerRepositorio.Ini.RepositorioDLL}dll\\myodbc5.dll",
                         Instalado = ControllerFuncoes.VerificaAppInstalado("odbc 5")
                     };
