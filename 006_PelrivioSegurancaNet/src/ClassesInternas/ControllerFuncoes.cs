@@ -679,7 +679,7 @@ namespace Pelrivio.Seguranca.Net.ClassesInternas
         public static bool InstalarDriverODBC8(string pathArquivos_)
         {
             var odbcMySQL = @"MySQL_odbc8_27_win32.msi";
-            var vcRuntimeOdbc = string.Empty;
+            var diretorioOdbc = string.Empty;
 
             // Without an argument, this checks for driver version 8.
             if (OdbcInstalado())
@@ -689,29 +689,29 @@ namespace Pelrivio.Seguranca.Net.ClassesInternas
 
             if (File.Exists(pathArquivos_ + odbcMySQL))
             {
-                vcRuntimeOdbc = pathArquivos_;
+                diretorioOdbc = pathArquivos_;
             }
             else if (File.Exists(pathArquivos_ + @"dll\" + odbcMySQL))
             {
-                vcRuntimeOdbc = pathArquivos_ + @"dll";
+                diretorioOdbc = pathArquivos_ + @"dll";
             }
 
-            if (string.IsNullOrEmpty(vcRuntimeOdbc))
+            if (string.IsNullOrEmpty(diretorioOdbc))
             {
                 MessageBox.Show(@"ATENÇÃO!!!" + Environment.NewLine + @"Os drivers necessários para instalação dos drivers de conexão não estão na pasta correta, verifique com o suporte técnico."
                     , @"Pelrivio Sistemas - Atenção", MessageBoxButtons.OK, MessageBoxIcon.Exclamation);
                 return false;
             }
 
-            vcRuntimeOdbc = AjustaPath(vcRuntimeOdbc);
+            diretorioOdbc = AjustaPath(diretorioOdbc);
             // Instala o ODBC
-            InstalarArquivoMSI(vcRuntimeOdbc + odbcMySQL);
+            InstalarArquivoMSI(diretorioOdbc + odbcMySQL);
 
             var retorno = OdbcInstalado();
 
             // Pooling registry settings are imported only after the driver is confirmed, from the
             // folder the package came from.
-            if (retorno) AtualizaPoolingOdbc(vcRuntimeOdbc);
+            if (retorno) AtualizaPoolingOdbc(diretorioOdbc);
 
             return retorno;
         }
