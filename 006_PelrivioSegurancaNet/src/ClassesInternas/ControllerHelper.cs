@@ -531,9 +531,7 @@ namespace Pelrivio.Seguranca.Net.ClassesInternas
 
             var bancoDados = ControllerUtil.RecuperaNomeBancoCorrente(bancoConexao_);
 
-            bool retorno = false;
-
-            retorno = MShemaMySQL.ListShema.Where(p => p.Table_Schema.ToLower().Equals(bancoDados) && p.Table_Name.Equals(procedure_.ToLower()) && p.Tipo.Equals("procedure")).Any();
+            bool retorno = MShemaMySQL.ListShema.Where(p => p.Table_Schema.ToLower().Equals(bancoDados) && p.Table_Name.Equals(procedure_.ToLower()) && p.Tipo.Equals("procedure")).Any();
 
             if (retorno) return retorno;
 
