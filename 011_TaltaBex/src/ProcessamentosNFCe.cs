@@ -22,9 +22,9 @@ namespace TaltaBex
             // Only this constructor loads cNomeBanco; the path constructor leaves it empty.
             cNomeBanco = TaltaBex.Model.clsGeralProcXml.ParametroINI("Settings", "nomebanco", "velrivel");
         }
-        public ProcessamentosNFCe(string PathFilenanme)
+        public ProcessamentosNFCe(string PathFilename)
         {
-            _PathFilename = PathFilenanme;
+            _PathFilename = PathFilename;
         }
 
         // Propriedades -----------------------------------------------------------------
@@ -479,8 +479,8 @@ namespace TaltaBex
                             }
 
 
-                            string strEmpresa = data_mov;
-                            strEmpresa = string.Format("{0:yyMM}", Convert.ToDateTime(strEmpresa));
+                            string anoMesMov = data_mov;
+                            anoMesMov = string.Format("{0:yyMM}", Convert.ToDateTime(anoMesMov));
                             // chNFe has no "NFe" prefix, so the same yyMM sits at offset 2 here,
                             // not 5.
                             nomeLogCfe = "log" + Filial.ToString("000") + "cfe" + objreceb.retEnvEvento.retEvento[0].infEvento.chNFe.Substring(2, 4);
@@ -513,7 +513,7 @@ namespace TaltaBex
                             XmlNFCe = EvneNex.Util.RemoveXMLDeclaration(XmlNFCe);
                             XmlNF.LoadXml(XmlNFCe);
 
-                            LinearEstruturaXML.NFE.BaseNF.nfeProc ojnfeProc = new LinearEstruturaXML.NFE.BaseNF.nfeProc();
+                            LinearEstruturaXML.NFE.BaseNF.nfeProc objnfeProc = new LinearEstruturaXML.NFE.BaseNF.nfeProc();
 
                             // "00" tries three shapes in turn: the text as sent, then the root
                             // with versao and namespace added, then the text wrapped in nfeProc.
@@ -523,29 +523,29 @@ namespace TaltaBex
                             {
                                 try
                                 {
-                                    ojnfeProc = new LinearEstruturaXML.NFE.BaseNF.nfeProc();
-                                    ojnfeProc = LinearEstruturaXML.NFE.Utils.FunctionNFe.DeserializarNFe<LinearEstruturaXML.NFE.BaseNF.nfeProc>(XmlNFCe);
+                                    objnfeProc = new LinearEstruturaXML.NFE.BaseNF.nfeProc();
+                                    objnfeProc = LinearEstruturaXML.NFE.Utils.FunctionNFe.DeserializarNFe<LinearEstruturaXML.NFE.BaseNF.nfeProc>(XmlNFCe);
                                 }
                                 catch
                                 {
                                     try
                                     {
-                                        ojnfeProc = null;
-                                        ojnfeProc = new LinearEstruturaXML.NFE.BaseNF.nfeProc();
+                                        objnfeProc = null;
+                                        objnfeProc = new LinearEstruturaXML.NFE.BaseNF.nfeProc();
                                         XmlNF.DocumentElement.SetAttribute("versao", "4.00");
                                         XmlNF.DocumentElement.SetAttribute("xmlns", "http://www.portalfiscal.inf.br/nfe");
-                                        ojnfeProc = LinearEstruturaXML.NFE.Utils.FunctionNFe.DeserializarNFe<LinearEstruturaXML.NFE.BaseNF.nfeProc>(XmlNF.InnerXml);
+                                        objnfeProc = LinearEstruturaXML.NFE.Utils.FunctionNFe.DeserializarNFe<LinearEstruturaXML.NFE.BaseNF.nfeProc>(XmlNF.InnerXml);
                                     }
                                     catch
                                     {
 
-                                        ojnfeProc = null;
-                                        ojnfeProc = new LinearEstruturaXML.NFE.BaseNF.nfeProc();
+                                        objnfeProc = null;
+                                        objnfeProc = new LinearEstruturaXML.NFE.BaseNF.nfeProc();
                                         XmlDocument XmlEnviNFe = new XmlDocument();
                                         XmlEnviNFe.LoadXml("<nfeProc>" + XmlNFCe + "</nfeProc>");
                                         XmlEnviNFe.DocumentElement.SetAttribute("versao", "4.00");
                                         XmlEnviNFe.DocumentElement.SetAttribute("xmlns", "http://www.portalfiscal.inf.br/nfe");
-                                        ojnfeProc = LinearEstruturaXML.NFE.Utils.FunctionNFe.DeserializarNFe<LinearEstruturaXML.NFE.BaseNF.nfeProc>(XmlEnviNFe.InnerXml);
+                                        objnfeProc = LinearEstruturaXML.NFE.Utils.FunctionNFe.DeserializarNFe<LinearEstruturaXML.NFE.BaseNF.nfeProc>(XmlEnviNFe.InnerXml);
                                     }
 
                                 }
@@ -557,12 +557,12 @@ namespace TaltaBex
                                 XmlEnviNFe.LoadXml("<nfeProc>" + XmlNFCe + "</nfeProc>");
                                 XmlEnviNFe.DocumentElement.SetAttribute("versao", "4.00");
                                 XmlEnviNFe.DocumentElement.SetAttribute("xmlns", "http://www.portalfiscal.inf.br/nfe");
-                                ojnfeProc = LinearEstruturaXML.NFE.Utils.FunctionNFe.DeserializarNFe<LinearEstruturaXML.NFE.BaseNF.nfeProc>(XmlEnviNFe.InnerXml);
+                                objnfeProc = LinearEstruturaXML.NFE.Utils.FunctionNFe.DeserializarNFe<LinearEstruturaXML.NFE.BaseNF.nfeProc>(XmlEnviNFe.InnerXml);
                             }
 
                             try
                             {
-                                string CNPJ = ojnfeProc.NFe.infNFe.emit.CNPJ;
+                                string CNPJ = objnfeProc.NFe.infNFe.emit.CNPJ;
                                 if (!string.IsNullOrEmpty(CNPJ))
                                 {
                                     var cCodLj = EvneNex.DB.DBHelper.LerNome("empresa", "emp_cgc = '" + EscaparSql(CNPJ) + "'", "emp_codigo");
@@ -581,17 +581,17 @@ namespace TaltaBex
                             {
                             }
 
-                            cfe02 = ojnfeProc.NFe.infNFe.ide.verProc.ToString();
+                            cfe02 = objnfeProc.NFe.infNFe.ide.verProc.ToString();
                             bDF = true;
 
                             // infNFe.Id is "NFe" followed by the 44-digit key. Offset 5 therefore
                             // skips the prefix plus the two state digits and lands on the key's
                             // yyMM. Filial 7 gives "log007cfe" + yyMM.
-                            nomeLogCfe = "log" + Filial.ToString("000") + "cfe" + ojnfeProc.NFe.infNFe.Id.Substring(5, 4);
+                            nomeLogCfe = "log" + Filial.ToString("000") + "cfe" + objnfeProc.NFe.infNFe.Id.Substring(5, 4);
                             TaltaBex.Model.clsGeralProcXml.CriarTabelasLog(1, Filial, nomeLogCfe);
 
                             // Substring(3, 44) is the bare 44-digit key, the form kept in chv_cfe.
-                            string codsitatual = EvneNex.DB.DBHelper.LerNome(nomeLogCfe, "chv_cfe = '" + EscaparSql(ojnfeProc.NFe.infNFe.Id.Substring(3, 44)) + "' limit 1", "cod_sit");
+                            string codsitatual = EvneNex.DB.DBHelper.LerNome(nomeLogCfe, "chv_cfe = '" + EscaparSql(objnfeProc.NFe.infNFe.Id.Substring(3, 44)) + "' limit 1", "cod_sit");
 
                             // A stored "02" is never overwritten by an authorisation that arrives
                             // later. The break leaves the whole retry loop, so nothing is written,
@@ -604,7 +604,7 @@ namespace TaltaBex
 
                             // The table is chosen by the key's yyMM. A document whose key month
                             // differs from its dhEmi month is dropped here without writing.
-                            if (ojnfeProc.NFe.infNFe.Id.Substring(5, 4) != string.Format("{0:yyMM}", Convert.ToDateTime(ojnfeProc.NFe.infNFe.ide.dhEmi)))
+                            if (objnfeProc.NFe.infNFe.Id.Substring(5, 4) != string.Format("{0:yyMM}", Convert.ToDateTime(objnfeProc.NFe.infNFe.ide.dhEmi)))
                             {
                                 /// Fim lógica Autorização
                                 break;
@@ -612,16 +612,16 @@ namespace TaltaBex
 
                             logcfe = new TaltaBex.Model.LogCFe();
                             logcfe.NomeTabela = nomeLogCfe;
-                            logcfe.chv_cfe = ojnfeProc.NFe.infNFe.Id.Substring(3);
+                            logcfe.chv_cfe = objnfeProc.NFe.infNFe.Id.Substring(3);
                             logcfe.caixa = Caixa.ToString("000");
-                            logcfe.num_cfe = Convert.ToInt64(ojnfeProc.NFe.infNFe.ide.nNF);
-                            logcfe.dt_doc = string.Format("{0:yyyy-MM-dd}", Convert.ToDateTime(ojnfeProc.NFe.infNFe.ide.dhEmi));
+                            logcfe.num_cfe = Convert.ToInt64(objnfeProc.NFe.infNFe.ide.nNF);
+                            logcfe.dt_doc = string.Format("{0:yyyy-MM-dd}", Convert.ToDateTime(objnfeProc.NFe.infNFe.ide.dhEmi));
                             logcfe.dt_mov = logcfe.dt_doc;
 
-                            int.TryParse(ojnfeProc.NFe.infNFe.ide.serie.ToString(), out int iserie);
+                            int.TryParse(objnfeProc.NFe.infNFe.ide.serie.ToString(), out int iserie);
                             logcfe.serie = iserie.ToString();
 
-                            logcfe.cod_mod = ojnfeProc.NFe.infNFe.ide.mod;
+                            logcfe.cod_mod = objnfeProc.NFe.infNFe.ide.mod;
                             // An incoming "09" never replaces a stored "00"; the stored situation
                             // is kept. The same rule is applied in the contingency branch.
                             if(cod_sit == "09" && codsitatual == "00")
@@ -630,26 +630,26 @@ namespace TaltaBex
                             }
                             // cod_sit also decides, on failure, which suffix the parked file gets.
                             logcfe.cod_sit = cod_sit;
-                            logcfe.vl_cfe = (double)ojnfeProc.NFe.infNFe.total.ICMSTot.vNF;
-                            logcfe.vl_pis = (double)ojnfeProc.NFe.infNFe.total.ICMSTot.vPIS;
-                            logcfe.vl_cofins = (double)ojnfeProc.NFe.infNFe.total.ICMSTot.vCOFINS;
-                            logcfe.vl_desc = (double)ojnfeProc.NFe.infNFe.total.ICMSTot.vDesc;
-                            logcfe.vl_merc = (double)ojnfeProc.NFe.infNFe.total.ICMSTot.vProd;
-                            logcfe.vl_out_da = (double)ojnfeProc.NFe.infNFe.total.ICMSTot.vOutro;
-                            logcfe.vl_icms = (double)ojnfeProc.NFe.infNFe.total.ICMSTot.vICMS;
-                            logcfe.vl_frete = (double)ojnfeProc.NFe.infNFe.total.ICMSTot.vFrete;
+                            logcfe.vl_cfe = (double)objnfeProc.NFe.infNFe.total.ICMSTot.vNF;
+                            logcfe.vl_pis = (double)objnfeProc.NFe.infNFe.total.ICMSTot.vPIS;
+                            logcfe.vl_cofins = (double)objnfeProc.NFe.infNFe.total.ICMSTot.vCOFINS;
+                            logcfe.vl_desc = (double)objnfeProc.NFe.infNFe.total.ICMSTot.vDesc;
+                            logcfe.vl_merc = (double)objnfeProc.NFe.infNFe.total.ICMSTot.vProd;
+                            logcfe.vl_out_da = (double)objnfeProc.NFe.infNFe.total.ICMSTot.vOutro;
+                            logcfe.vl_icms = (double)objnfeProc.NFe.infNFe.total.ICMSTot.vICMS;
+                            logcfe.vl_frete = (double)objnfeProc.NFe.infNFe.total.ICMSTot.vFrete;
                             logcfe.vl_pis_st = 0;
                             logcfe.vl_cofins_st = 0;
-                            if (ojnfeProc.NFe.infNFe.pag.detPag.Count > 0)
+                            if (objnfeProc.NFe.infNFe.pag.detPag.Count > 0)
                             {
                                 // Only the first payment's indPag is kept. With no payments,
                                 // indpag keeps whatever LogCFe starts with.
-                                logcfe.indpag = Convert.ToInt32(ojnfeProc.NFe.infNFe.pag.detPag[0].indPag);
+                                logcfe.indpag = Convert.ToInt32(objnfeProc.NFe.infNFe.pag.detPag[0].indPag);
                             }
-                            logcfe.bc_icms = (double)ojnfeProc.NFe.infNFe.total.ICMSTot.vBC;
+                            logcfe.bc_icms = (double)objnfeProc.NFe.infNFe.total.ICMSTot.vBC;
                             logcfe.rv = RV.ToString("000000");
                             logcfe.nfe_devol = EvneNex.Util.RetNFeDevol(Filial, logcfe.cod_sit, logcfe.chv_cfe, logcfe.dt_doc, logcfe.rv, logcfe.caixa);
-                            logcfe.vl_fcp = (double)ojnfeProc.NFe.infNFe.total.ICMSTot.vFCP.Value;
+                            logcfe.vl_fcp = (double)objnfeProc.NFe.infNFe.total.ICMSTot.vFCP.Value;
                             // The header is written before the item rows, and the update below
                             // finds it by serie, rv and num_cfe.
                             logcfe.Gravar(true, true, conn);
@@ -678,14 +678,14 @@ namespace TaltaBex
                                 double vCOFINS = 0;
                                 string stCST = "";
                                 string natrec = "";
-                                double pood_vl_total = 0;
+                                double prod_vl_total = 0;
                                 int antaliq = 0;
                                 double sentotal_vPIS = 0;
                                 double sentotal_vCOFINS = 0;
                                 double dValNFe_it = 0;
                                 double val_pis_me = 0;
                                 double val_cofins_me = 0;
-                                foreach (var item in ojnfeProc.NFe.infNFe.det)
+                                foreach (var item in objnfeProc.NFe.infNFe.det)
                                 {
                                     Model.clsDadosProd dadosprod = new TaltaBex.Model.clsDadosProd();
                                     string es1_tributacao = "";
@@ -708,7 +708,7 @@ namespace TaltaBex
                                             // On or before the cutoff, cProd is treated as a
                                             // barcode and mapped to es1_cod. After it, cProd is
                                             // treated as es1_cod and only its barcode is read.
-                                            if (DateTime.Parse(ojnfeProc.NFe.infNFe.ide.dhEmi).Date <= DateTime.Parse(EvneNex.DB.DBHelper.LerNome("cydero_configuracoes", "1=1", "data_limite_proc_ant", "C")))
+                                            if (DateTime.Parse(objnfeProc.NFe.infNFe.ide.dhEmi).Date <= DateTime.Parse(EvneNex.DB.DBHelper.LerNome("cydero_configuracoes", "1=1", "data_limite_proc_ant", "C")))
                                             {
                                                 cCodLJ = EvneNex.DB.DBHelper.LerNome("es1a", "es1_codbarra = '" + EscaparSql(item.prod.cProd) + "'", "es1_cod", "C", "", "", conn);
                                             }
@@ -742,7 +742,7 @@ namespace TaltaBex
                                             // Only documents issued on or before the cutoff have
                                             // their code replaced by the lookup result. Later ones
                                             // keep cProd.
-                                            if (DateTime.Parse(ojnfeProc.NFe.infNFe.ide.dhEmi).Date <= DateTime.Parse(EvneNex.DB.DBHelper.LerNome("cydero_configuracoes", "1=1", "data_limite_proc_ant", "C")))
+                                            if (DateTime.Parse(objnfeProc.NFe.infNFe.ide.dhEmi).Date <= DateTime.Parse(EvneNex.DB.DBHelper.LerNome("cydero_configuracoes", "1=1", "data_limite_proc_ant", "C")))
                                             {
                                                 if (!string.IsNullOrEmpty(cCodLJ))
                                                     cCodPro = Convert.ToInt64(cCodLJ);
@@ -772,7 +772,7 @@ namespace TaltaBex
                                     csql = "select es1.es1_pisconfins as es1aliq, es1.es1_cstpis as es1cst, es1.pis_natreceita as es1nat, ";
                                     csql += "es1k.es1_piscofins as antaliq, es1k.es1_cstpis as antcst, es1k.pis_natreceita as antnat ";
                                     csql += "from es1 left join es1k on es1.es1_cod = es1k.es1_cod and es1.es1_empresa = es1k.es1_empresa ";
-                                    csql += "and '" + string.Format("{0:yyyy-MM-dd}", Convert.ToDateTime(ojnfeProc.NFe.infNFe.ide.dhEmi)) + "' between es1k.inicio and es1k.termino ";
+                                    csql += "and '" + string.Format("{0:yyyy-MM-dd}", Convert.ToDateTime(objnfeProc.NFe.infNFe.ide.dhEmi)) + "' between es1k.inicio and es1k.termino ";
                                     csql += "where es1.es1_cod = " + cCodPro + " and es1.es1_empresa = " + Filial;
                                     DataTable dtespoi = EvneNex.Model.BaseModel.ExecutaQueryDT(csql, conn);
                                     // Items whose resolved code has no es1 row for this Filial get
@@ -785,10 +785,10 @@ namespace TaltaBex
                                         // Item base = vProd - vDesc + vOutro + vFrete. Example:
                                         // 10.00 - 1.00 + 0.50 + 2.00 = 11.50. It is stored as
                                         // vl_opr, and as vl_bc in the pis table.
-                                        pood_vl_total = Convert.ToDouble(item.prod.vProd) - Convert.ToDouble(item.prod.vDesc) + Convert.ToDouble(item.prod.vOutro) 
+                                        prod_vl_total = Convert.ToDouble(item.prod.vProd) - Convert.ToDouble(item.prod.vDesc) + Convert.ToDouble(item.prod.vOutro) 
                                             + dadosprod.vFrete;
                                         sentotal_vCOFINS += Convert.ToDouble(item.prod.vProd);
-                                        sentotal_vPIS += pood_vl_total;
+                                        sentotal_vPIS += prod_vl_total;
                                         // An es1k row whose inicio..termino covers the issue date
                                         // overrides es1's PIS/COFINS code, CST and natureza for
                                         // this item.
@@ -810,7 +810,7 @@ namespace TaltaBex
                                             stCST = TaltaBex.Model.clsGeralProcXml.VerficaNulo(dr["es1cst"].ToString(), "N");
                                             natrec = TaltaBex.Model.clsGeralProcXml.VerficaNulo(dr["es1nat"].ToString(), "N");
                                         }
-                                        dValNFe_it = pood_vl_total;
+                                        dValNFe_it = prod_vl_total;
                                         vPIS = 0;
                                         vCOFINS = 0;
                                         // Only CST "001" and "002", compared as exact
@@ -847,7 +847,7 @@ namespace TaltaBex
                                         // above.
                                         csql = "insert into " + temp + " values (" +
                                             "" + Convert.ToInt32(logcfe.rv) + "," + logcfe.num_cfe.ToString() + ",'" + logcfe.dt_doc + "'," + logcfe.caixa + ",'" + EscaparSql(dadosprod.sCST) + "', '" + EscaparSql(item.prod.CFOP) + "', " + TaltaBex.Model.clsGeralProcXml.gVgPt(dadosprod.pICMS.ToString("N3", CultureInfo.GetCultureInfo("pt-BR")), false) + ", " +
-                                            "" + TaltaBex.Model.clsGeralProcXml.gVgPt(pood_vl_total.ToString("N3", CultureInfo.GetCultureInfo("pt-BR")), false) + ", " + TaltaBex.Model.clsGeralProcXml.gVgPt(item.prod.vDesc.ToString("N3", CultureInfo.GetCultureInfo("pt-BR")), false) + ", " + TaltaBex.Model.clsGeralProcXml.gVgPt(dadosprod.bc_icms.ToString("N3", CultureInfo.GetCultureInfo("pt-BR")), false) + ", " + TaltaBex.Model.clsGeralProcXml.gVgPt(dadosprod.vICMS.ToString("N3", CultureInfo.GetCultureInfo("pt-BR")), false) + ", " +
+                                            "" + TaltaBex.Model.clsGeralProcXml.gVgPt(prod_vl_total.ToString("N3", CultureInfo.GetCultureInfo("pt-BR")), false) + ", " + TaltaBex.Model.clsGeralProcXml.gVgPt(item.prod.vDesc.ToString("N3", CultureInfo.GetCultureInfo("pt-BR")), false) + ", " + TaltaBex.Model.clsGeralProcXml.gVgPt(dadosprod.bc_icms.ToString("N3", CultureInfo.GetCultureInfo("pt-BR")), false) + ", " + TaltaBex.Model.clsGeralProcXml.gVgPt(dadosprod.vICMS.ToString("N3", CultureInfo.GetCultureInfo("pt-BR")), false) + ", " +
                                             "'" + stCST + "', " + antaliq.ToString() + ", " + pPIS.ToString(CultureInfo.InvariantCulture) + ", " + TaltaBex.Model.clsGeralProcXml.gVgPt(vPIS.ToString("N3", CultureInfo.GetCultureInfo("pt-BR")), false) + ", " + pCOFINS.ToString(CultureInfo.InvariantCulture) + ", " + TaltaBex.Model.clsGeralProcXml.gVgPt(vCOFINS.ToString("N3", CultureInfo.GetCultureInfo("pt-BR")), false) + ", '" + natrec + "', " +
                                             "" + TaltaBex.Model.clsGeralProcXml.gVgPt(dadosprod.vFCP.ToString("N3", CultureInfo.GetCultureInfo("pt-BR")), false) + ", " + TaltaBex.Model.clsGeralProcXml.gVgPt(dadosprod.pFCP.ToString("N3", CultureInfo.GetCultureInfo("pt-BR")), false) + ", " + cCodPro.ToString() + ", '" + EscaparSql(item.prod.uCom) + "', " + Convert.ToInt32(item.nItem) + ", " + TaltaBex.Model.clsGeralProcXml.gVgPt(item.prod.qCom.ToString("N3", CultureInfo.GetCultureInfo("pt-BR")), false) + ", '"+ es1_tributacao + "'," + TaltaBex.Model.clsGeralProcXml.gVgPt(dadosprod.vFrete.ToString("N3", CultureInfo.GetCultureInfo("pt-BR")), false) + ")";
                                         EvneNex.Model.BaseModel.ExecutaQuery(csql, conn, false);
@@ -857,12 +857,12 @@ namespace TaltaBex
                                 // with the sums of the per-item values computed above. IBS/CBS
                                 // totals fall back to 0 when the group is absent.
                                 csql = "update " + nomeLogCfe + " set vl_pis = " + TaltaBex.Model.clsGeralProcXml.gVgPt(TaltaBex.Model.clsGeralProcXml.Moeda(val_pis_me, 2).ToString(), false) + ", vl_cofins = " + TaltaBex.Model.clsGeralProcXml.gVgPt(TaltaBex.Model.clsGeralProcXml.Moeda(val_cofins_me, 2).ToString(), false) + ", cod_sit = '" + logcfe.cod_sit + "'," +
-                                    " bc_IBSCBS = " + TaltaBex.Model.clsGeralProcXml.gVgPt((ojnfeProc?.NFe?.infNFe?.total?.IBSCBSTot?.vBCIBSCBS).GetValueOrDefault().ToString(), false) + 
-                                    ", vl_IBSUF  = " + TaltaBex.Model.clsGeralProcXml.gVgPt((ojnfeProc?.NFe?.infNFe?.total?.IBSCBSTot?.vIBSUF).GetValueOrDefault().ToString(), false) +
-                                    ", vl_IBSMun = " + TaltaBex.Model.clsGeralProcXml.gVgPt((ojnfeProc?.NFe?.infNFe?.total?.IBSCBSTot?.vIBSMun).GetValueOrDefault().ToString(), false) +
-                                    ", vl_IBS    = " + TaltaBex.Model.clsGeralProcXml.gVgPt((ojnfeProc?.NFe?.infNFe?.total?.IBSCBSTot?.vTotIBS).GetValueOrDefault().ToString(), false) +
-                                    ", vl_CBS    = " + TaltaBex.Model.clsGeralProcXml.gVgPt((ojnfeProc?.NFe?.infNFe?.total?.IBSCBSTot?.vCBS).GetValueOrDefault().ToString(), false) +
-                                    ", vl_tot_cfe = " + TaltaBex.Model.clsGeralProcXml.gVgPt((ojnfeProc?.NFe?.infNFe?.total?.vNFTot).GetValueOrDefault().ToString(), false);
+                                    " bc_IBSCBS = " + TaltaBex.Model.clsGeralProcXml.gVgPt((objnfeProc?.NFe?.infNFe?.total?.IBSCBSTot?.vBCIBSCBS).GetValueOrDefault().ToString(), false) + 
+                                    ", vl_IBSUF  = " + TaltaBex.Model.clsGeralProcXml.gVgPt((objnfeProc?.NFe?.infNFe?.total?.IBSCBSTot?.vIBSUF).GetValueOrDefault().ToString(), false) +
+                                    ", vl_IBSMun = " + TaltaBex.Model.clsGeralProcXml.gVgPt((objnfeProc?.NFe?.infNFe?.total?.IBSCBSTot?.vIBSMun).GetValueOrDefault().ToString(), false) +
+                                    ", vl_IBS    = " + TaltaBex.Model.clsGeralProcXml.gVgPt((objnfeProc?.NFe?.infNFe?.total?.IBSCBSTot?.vTotIBS).GetValueOrDefault().ToString(), false) +
+                                    ", vl_CBS    = " + TaltaBex.Model.clsGeralProcXml.gVgPt((objnfeProc?.NFe?.infNFe?.total?.IBSCBSTot?.vCBS).GetValueOrDefault().ToString(), false) +
+                                    ", vl_tot_cfe = " + TaltaBex.Model.clsGeralProcXml.gVgPt((objnfeProc?.NFe?.infNFe?.total?.vNFTot).GetValueOrDefault().ToString(), false);
 
                                 csql = csql + " where serie = '" + logcfe.serie + "' and rv = '" + logcfe.rv + "' and num_cfe = " + logcfe.num_cfe.ToString();
 
@@ -909,7 +909,7 @@ namespace TaltaBex
 
                                 // rtc rows come from every det item in the XML, whether or not the
                                 // product was found in es1.
-                                GravarLogRtc(nomeLogCfe, logcfe, ojnfeProc, conn);
+                                GravarLogRtc(nomeLogCfe, logcfe, objnfeProc, conn);
                             }
 
                             /// Fim lógica Autorização
@@ -1015,11 +1015,11 @@ namespace TaltaBex
                             XmlNFCe = EvneNex.Util.RemoveXMLDeclaration(XmlNFCe);
                             XmlNF.LoadXml(XmlNFCe);
 
-                            LinearEstruturaXML.NFE.BaseNF.nfeProc ojnfeProc = new LinearEstruturaXML.NFE.BaseNF.nfeProc();
+                            LinearEstruturaXML.NFE.BaseNF.nfeProc objnfeProc = new LinearEstruturaXML.NFE.BaseNF.nfeProc();
                             try
                             {
-                                ojnfeProc = new LinearEstruturaXML.NFE.BaseNF.nfeProc();
-                                ojnfeProc = LinearEstruturaXML.NFE.Utils.FunctionNFe.DeserializarNFe<LinearEstruturaXML.NFE.BaseNF.nfeProc>(XmlNFCe);
+                                objnfeProc = new LinearEstruturaXML.NFE.BaseNF.nfeProc();
+                                objnfeProc = LinearEstruturaXML.NFE.Utils.FunctionNFe.DeserializarNFe<LinearEstruturaXML.NFE.BaseNF.nfeProc>(XmlNFCe);
                             }
                             catch
                             {
@@ -1027,7 +1027,7 @@ namespace TaltaBex
                                 {
                                     XmlNF.DocumentElement.SetAttribute("versao", "4.00");
                                     XmlNF.DocumentElement.SetAttribute("xmlns", "http://www.portalfiscal.inf.br/nfe");
-                                    ojnfeProc = LinearEstruturaXML.NFE.Utils.FunctionNFe.DeserializarNFe<LinearEstruturaXML.NFE.BaseNF.nfeProc>(XmlNF.InnerXml);
+                                    objnfeProc = LinearEstruturaXML.NFE.Utils.FunctionNFe.DeserializarNFe<LinearEstruturaXML.NFE.BaseNF.nfeProc>(XmlNF.InnerXml);
                                 }
                                 catch
                                 {
@@ -1035,38 +1035,38 @@ namespace TaltaBex
                                     XmlEnviNFe.LoadXml("<nfeProc>" + XmlNFCe + "</nfeProc>");
                                     XmlEnviNFe.DocumentElement.SetAttribute("versao", "4.00");
                                     XmlEnviNFe.DocumentElement.SetAttribute("xmlns", "http://www.portalfiscal.inf.br/nfe");
-                                    ojnfeProc = LinearEstruturaXML.NFE.Utils.FunctionNFe.DeserializarNFe<LinearEstruturaXML.NFE.BaseNF.nfeProc>(XmlEnviNFe.InnerXml);
+                                    objnfeProc = LinearEstruturaXML.NFE.Utils.FunctionNFe.DeserializarNFe<LinearEstruturaXML.NFE.BaseNF.nfeProc>(XmlEnviNFe.InnerXml);
                                 }
                             }
-                            nomeLogCfe = "log" + Filial.ToString("000") + "cfe" + ojnfeProc.NFe.infNFe.Id.Substring(5, 4);
+                            nomeLogCfe = "log" + Filial.ToString("000") + "cfe" + objnfeProc.NFe.infNFe.Id.Substring(5, 4);
 
                             TaltaBex.Model.clsGeralProcXml.CriarTabelasLog(1, Filial, nomeLogCfe);
 
-                            if (ojnfeProc.NFe.infNFe.Id.Substring(5, 4) != string.Format("{0:yyMM}", Convert.ToDateTime(ojnfeProc.NFe.infNFe.ide.dhEmi)))
+                            if (objnfeProc.NFe.infNFe.Id.Substring(5, 4) != string.Format("{0:yyMM}", Convert.ToDateTime(objnfeProc.NFe.infNFe.ide.dhEmi)))
                             {
                                 /// Fim lógica Denegar
                                 break;
                             }
                             // This existence check uses everything after "NFe" in Id, the same
                             // form kept in chv_cfe.
-                            if (EvneNex.DB.DBHelper.LerNome(nomeLogCfe, "chv_cfe = '" + EscaparSql(ojnfeProc.NFe.infNFe.Id.Substring(3)) + "'", "num_cfe") == "")
+                            if (EvneNex.DB.DBHelper.LerNome(nomeLogCfe, "chv_cfe = '" + EscaparSql(objnfeProc.NFe.infNFe.Id.Substring(3)) + "'", "num_cfe") == "")
                             {
                                 logcfe = new TaltaBex.Model.LogCFe();
                                 logcfe.NomeTabela = nomeLogCfe;
-                                logcfe.chv_cfe = ojnfeProc.NFe.infNFe.Id.Substring(3);
+                                logcfe.chv_cfe = objnfeProc.NFe.infNFe.Id.Substring(3);
                                 logcfe.caixa = Caixa.ToString("000");
-                                logcfe.num_cfe = Convert.ToInt64(ojnfeProc.NFe.infNFe.ide.nNF);
-                                logcfe.dt_doc = string.Format("{0:yyyy-MM-dd}", Convert.ToDateTime(ojnfeProc.NFe.infNFe.ide.dhEmi));
+                                logcfe.num_cfe = Convert.ToInt64(objnfeProc.NFe.infNFe.ide.nNF);
+                                logcfe.dt_doc = string.Format("{0:yyyy-MM-dd}", Convert.ToDateTime(objnfeProc.NFe.infNFe.ide.dhEmi));
                                 logcfe.dt_mov = logcfe.dt_doc;
 
-                                int.TryParse(ojnfeProc.NFe.infNFe.ide.serie.ToString(), out int iserie);
+                                int.TryParse(objnfeProc.NFe.infNFe.ide.serie.ToString(), out int iserie);
                                 logcfe.serie = iserie.ToString();
 
-                                logcfe.cod_mod = ojnfeProc.NFe.infNFe.ide.mod;
+                                logcfe.cod_mod = objnfeProc.NFe.infNFe.ide.mod;
                                 logcfe.cod_sit = "04";
-                                if (ojnfeProc.NFe.infNFe.pag.detPag.Count > 0)
+                                if (objnfeProc.NFe.infNFe.pag.detPag.Count > 0)
                                 {
-                                    logcfe.indpag = Convert.ToInt32(ojnfeProc.NFe.infNFe.pag.detPag[0].indPag);
+                                    logcfe.indpag = Convert.ToInt32(objnfeProc.NFe.infNFe.pag.detPag[0].indPag);
                                 }
                                 logcfe.rv = RV.ToString("000000");
                                 logcfe.nfe_devol = EvneNex.Util.RetNFeDevol(Filial, logcfe.cod_sit, logcfe.chv_cfe, logcfe.dt_doc, logcfe.rv, logcfe.caixa);
@@ -1084,7 +1084,7 @@ namespace TaltaBex
                             {
                                 // With a stored key, item rows go and the header keeps its number
                                 // with all amounts zeroed and situation "04".
-                                List<TaltaBex.Model.LogCFe> lstlog = TaltaBex.Model.LogCFe.LocalizarPorQuery("select * from " + nomeLogCfe + " where chv_cfe ='" + EscaparSql(ojnfeProc.NFe.infNFe.Id.Substring(3)) + "'");
+                                List<TaltaBex.Model.LogCFe> lstlog = TaltaBex.Model.LogCFe.LocalizarPorQuery("select * from " + nomeLogCfe + " where chv_cfe ='" + EscaparSql(objnfeProc.NFe.infNFe.Id.Substring(3)) + "'");
                                 EvneNex.Model.BaseModel.ExecutaQuery("delete from " + nomeLogCfe + "trib where caixa = '" + Caixa.ToString("000") + "' and num_cfe = " + lstlog[0].num_cfe.ToString() + " and dt_doc = '" + string.Format("{0:yyyy-MM-dd}", Convert.ToDateTime(lstlog[0].dt_doc)) + "' and serie = '" + lstlog[0].serie + "'", conn, false);
                                 EvneNex.Model.BaseModel.ExecutaQuery("delete from " + nomeLogCfe + "pis where caixa = '" + Caixa.ToString("000") + "' and num_cfe = " + lstlog[0].num_cfe.ToString() + " and dt_doc = '" + string.Format("{0:yyyy-MM-dd}", Convert.ToDateTime(lstlog[0].dt_doc)) + "' and serie = '" + lstlog[0].serie + "'", conn, false);
                                 EvneNex.Model.BaseModel.ExecutaQuery("delete from " + nomeLogCfe + "rtc where caixa = '" + Caixa.ToString("000") + "' and num_nfce = " + lstlog[0].num_cfe.ToString() + " and dt_doc = '" + string.Format("{0:yyyy-MM-dd}", Convert.ToDateTime(lstlog[0].dt_doc)) + "' and serie = '" + lstlog[0].serie + "'", conn, false);
@@ -1228,8 +1228,8 @@ namespace TaltaBex
                     string cfop = item.prod?.CFOP ?? "";
                     decimal vProd = item.prod?.vProd ?? 0m;
                     decimal vFrete = item.prod?.vFrete ?? 0m;
-                    // vSeg holds prod.vOutro and fills vl_outras.
-                    decimal vSeg = item.prod?.vOutro ?? 0m;
+                    // vOutro holds prod.vOutro and fills vl_outras.
+                    decimal vOutro = item.prod?.vOutro ?? 0m;
                     string cst = "";
                     string cClassTrib = "";
 
@@ -1361,7 +1361,7 @@ namespace TaltaBex
                     sql.Append(TaltaBex.Model.clsGeralProcXml.gVgPt(pCbs.ToString("N5", ptBR), false) + ", "); // Aliq_CBS
                     sql.Append(TaltaBex.Model.clsGeralProcXml.gVgPt(vCbs.ToString("N3", ptBR), false) + ", "); // vl_CBS
                     sql.Append(TaltaBex.Model.clsGeralProcXml.gVgPt(vFrete.ToString("N3", ptBR), false) + ", "); // vl_frete
-                    sql.Append(TaltaBex.Model.clsGeralProcXml.gVgPt(vSeg.ToString("N3", ptBR), false)); // vl_outras
+                    sql.Append(TaltaBex.Model.clsGeralProcXml.gVgPt(vOutro.ToString("N3", ptBR), false)); // vl_outras
                     sql.Append(")");
                 }
 
@@ -1392,7 +1392,7 @@ namespace TaltaBex
         {
             try
             {
-                string cod = "";
+                string dtDoc = "";
                 bDF = true;
                 using (IDbConnection conn = EvneNex.DB.DBHelper.ConexaoBD(EvneNex.DB.BancoConexao.MariaDB))
                 {
@@ -1401,72 +1401,72 @@ namespace TaltaBex
                     // table.
                     DateTime dtinut = Convert.ToDateTime(objInut.infInut.dhRecbto.Substring(0, 10));
 
-                    string cDtDoc = EvneNex.Services.NomesTabelaService.TabelaLogCfe(filial, dtinut);
-                    TaltaBex.Model.clsGeralProcXml.CriarTabelasLog(1, filial, cDtDoc);
+                    string cTabLogCfe = EvneNex.Services.NomesTabelaService.TabelaLogCfe(filial, dtinut);
+                    TaltaBex.Model.clsGeralProcXml.CriarTabelasLog(1, filial, cTabLogCfe);
                     long lnFinicial = objInut.infInut.nNFIni.Value;
                     long lnFinal = objInut.infInut.nNFFin.Value;
-                    int totalRegs = Convert.ToInt32(EvneNex.DB.DBHelper.LerNome(cDtDoc, "caixa = '" + caixa.ToString("000") +
+                    int totalRegs = Convert.ToInt32(EvneNex.DB.DBHelper.LerNome(cTabLogCfe, "caixa = '" + caixa.ToString("000") +
                       "' and num_cfe between " + lnFinicial + " and " + lnFinal +
                       " and serie = '" + objInut.infInut.serie.ToString() + "'", "count(*)", "N", "quant", "", conn));
 
-                    int totalPis = Convert.ToInt32(EvneNex.DB.DBHelper.LerNome(cDtDoc + "pis", "caixa = '" + caixa.ToString("000") +
+                    int totalPis = Convert.ToInt32(EvneNex.DB.DBHelper.LerNome(cTabLogCfe + "pis", "caixa = '" + caixa.ToString("000") +
                       "' and num_cfe between " + lnFinicial + " and " + lnFinal +
                       " and serie = '" + objInut.infInut.serie.ToString() + "'", "count(*)", "N", "quant", "", conn));
 
-                    int totaltrib = Convert.ToInt32(EvneNex.DB.DBHelper.LerNome(cDtDoc + "trib", "caixa = '" + caixa.ToString("000") +
+                    int totaltrib = Convert.ToInt32(EvneNex.DB.DBHelper.LerNome(cTabLogCfe + "trib", "caixa = '" + caixa.ToString("000") +
                       "' and num_cfe between " + lnFinicial + " and " + lnFinal +
                       " and serie = '" + objInut.infInut.serie.ToString() + "'", "count(*)", "N", "quant", "", conn));
 
-                    int totalrtc = Convert.ToInt32(EvneNex.DB.DBHelper.LerNome(cDtDoc + "rtc", "caixa = '" + caixa.ToString("000") +
+                    int totalrtc = Convert.ToInt32(EvneNex.DB.DBHelper.LerNome(cTabLogCfe + "rtc", "caixa = '" + caixa.ToString("000") +
                       "' and num_nfce between " + lnFinicial + " and " + lnFinal +
                       " and serie = '" + objInut.infInut.serie.ToString() + "'", "count(*)", "N", "quant", "", conn));
 
-                    int cod_sintatual = Convert.ToInt32(EvneNex.DB.DBHelper.LerNome(cDtDoc, "caixa = '" + caixa.ToString("000") +
+                    int cod_sitatual = Convert.ToInt32(EvneNex.DB.DBHelper.LerNome(cTabLogCfe, "caixa = '" + caixa.ToString("000") +
                       "' and num_cfe = " + lnFinicial + 
                       " and serie = '" + objInut.infInut.serie.ToString() + "'", "cod_sit", "N", "cod_sit", "", conn));
 
                     // The range is skipped when every number already has a header and no detail
                     // rows exist, and the first number is stored as situation 5. For 101..105 that
                     // needs exactly 5 headers. cod_sit is read numerically, so "05" compares as 5.
-                    if (totalRegs != 0 && totalRegs == lnFinal - lnFinicial + 1 && totalPis == 0 && totaltrib == 0 && cod_sintatual == 5 && totalrtc == 0)
+                    if (totalRegs != 0 && totalRegs == lnFinal - lnFinicial + 1 && totalPis == 0 && totaltrib == 0 && cod_sitatual == 5 && totalrtc == 0)
                         return;
 
                     for (long i = lnFinicial; i <= lnFinal; i++)
                     {
                         TaltaBex.Model.LogCFe logcfe = new TaltaBex.Model.LogCFe();
-                        cod = dtinut.ToString("yyyy-MM-dd");
+                        dtDoc = dtinut.ToString("yyyy-MM-dd");
 
                         // The document date of each number comes from the nearest lower number of
                         // the same caixa and serie. With none, it falls back to the receipt date.
-                        string dtBuscaInut = EvneNex.DB.DBHelper.LerNome(cDtDoc, "caixa = '" + caixa.ToString("000")
+                        string dtBuscaInut = EvneNex.DB.DBHelper.LerNome(cTabLogCfe, "caixa = '" + caixa.ToString("000")
                                         + "' and num_cfe < " + i.ToString() + " and serie = '" + objInut.infInut.serie.ToString() +"' order by num_cfe desc limit 1", 
                         "dt_doc", "C", "", "", conn);
                         if (string.IsNullOrEmpty(dtBuscaInut))
                         {
-                            // cod holds the receipt date here, so this recomputes the receipt
+                            // dtDoc holds the receipt date here, so this recomputes the receipt
                             // month's table.
-                            cDtDoc = EvneNex.Services.NomesTabelaService.TabelaLogCfe(filial, Convert.ToDateTime(cod));
-                            TaltaBex.Model.clsGeralProcXml.CriarTabelasLog(1, filial, cDtDoc);
+                            cTabLogCfe = EvneNex.Services.NomesTabelaService.TabelaLogCfe(filial, Convert.ToDateTime(dtDoc));
+                            TaltaBex.Model.clsGeralProcXml.CriarTabelasLog(1, filial, cTabLogCfe);
 
-                            dtBuscaInut = EvneNex.DB.DBHelper.LerNome(cDtDoc, "caixa = '" + caixa.ToString("000")
+                            dtBuscaInut = EvneNex.DB.DBHelper.LerNome(cTabLogCfe, "caixa = '" + caixa.ToString("000")
                                 + "' and num_cfe < " + i.ToString() + " and serie = '" + objInut.infInut.serie.ToString() +"' order by num_cfe desc limit 1", "dt_doc", "C", "", "", conn);
                             if (string.IsNullOrEmpty(dtBuscaInut))
                             {
-                                cDtDoc = EvneNex.Services.NomesTabelaService.TabelaLogCfe(filial, dtinut);
-                                cod = dtinut.ToString("yyyy-MM-dd");
+                                cTabLogCfe = EvneNex.Services.NomesTabelaService.TabelaLogCfe(filial, dtinut);
+                                dtDoc = dtinut.ToString("yyyy-MM-dd");
                             }
                             else
                             {
-                                cod = Convert.ToDateTime(dtBuscaInut).ToString("yyyy-MM-dd");
+                                dtDoc = Convert.ToDateTime(dtBuscaInut).ToString("yyyy-MM-dd");
                             }
                         }
                         else
                         {
-                            cod = Convert.ToDateTime(dtBuscaInut).ToString("yyyy-MM-dd");
+                            dtDoc = Convert.ToDateTime(dtBuscaInut).ToString("yyyy-MM-dd");
                         }
 
-                        logcfe.dt_doc = cod;
-                        logcfe.NomeTabela = cDtDoc;
+                        logcfe.dt_doc = dtDoc;
+                        logcfe.NomeTabela = cTabLogCfe;
 
 
                         logcfe.caixa = caixa.ToString("000");
@@ -1481,11 +1481,11 @@ namespace TaltaBex
                         // Any existing header for the number is deleted before writing, and its
                         // trib, pis and rtc rows after. Authorised rows in the range are replaced
                         // too.
-                        EvneNex.Model.BaseModel.ExecutaQuery("delete from " + cDtDoc + " where caixa = '" + caixa.ToString("000") + "' and num_cfe = " + logcfe.num_cfe.ToString() + " and serie = '" + logcfe.serie + "'", conn, false);
+                        EvneNex.Model.BaseModel.ExecutaQuery("delete from " + cTabLogCfe + " where caixa = '" + caixa.ToString("000") + "' and num_cfe = " + logcfe.num_cfe.ToString() + " and serie = '" + logcfe.serie + "'", conn, false);
                         logcfe.Gravar(true, true);
-                        EvneNex.Model.BaseModel.ExecutaQuery("delete from " + cDtDoc + "trib where caixa = '" + caixa.ToString("000") + "' and num_cfe = " + logcfe.num_cfe.ToString() + " and serie = '" + logcfe.serie + "'", conn, false);
-                        EvneNex.Model.BaseModel.ExecutaQuery("delete from " + cDtDoc + "pis where caixa = '" + caixa.ToString("000") + "' and num_cfe = " + logcfe.num_cfe.ToString() + " and serie = '" + logcfe.serie + "'", conn, false);
-                        EvneNex.Model.BaseModel.ExecutaQuery("delete from " + cDtDoc + "rtc where caixa = '" + caixa.ToString("000") + "' and num_nfce = " + logcfe.num_cfe.ToString() + " and serie = '" + logcfe.serie + "'", conn, false);
+                        EvneNex.Model.BaseModel.ExecutaQuery("delete from " + cTabLogCfe + "trib where caixa = '" + caixa.ToString("000") + "' and num_cfe = " + logcfe.num_cfe.ToString() + " and serie = '" + logcfe.serie + "'", conn, false);
+                        EvneNex.Model.BaseModel.ExecutaQuery("delete from " + cTabLogCfe + "pis where caixa = '" + caixa.ToString("000") + "' and num_cfe = " + logcfe.num_cfe.ToString() + " and serie = '" + logcfe.serie + "'", conn, false);
+                        EvneNex.Model.BaseModel.ExecutaQuery("delete from " + cTabLogCfe + "rtc where caixa = '" + caixa.ToString("000") + "' and num_nfce = " + logcfe.num_cfe.ToString() + " and serie = '" + logcfe.serie + "'", conn, false);
                     }                    
                 }
             }
@@ -1538,38 +1538,38 @@ namespace TaltaBex
         /// throws. The groups run in a fixed order and the last non-empty one wins, so reordering
         /// the blocks changes the stored CST.
         /// </summary>
-        public static void RetDadosProd(LinearEstruturaXML.NFE.BaseNF.Informacoes.Detalhes.Tributacao.ICMS grpIMCS, ref TaltaBex.Model.clsDadosProd DadosProd, string dadosCFOP = "")
+        public static void RetDadosProd(LinearEstruturaXML.NFE.BaseNF.Informacoes.Detalhes.Tributacao.ICMS grpICMS, ref TaltaBex.Model.clsDadosProd DadosProd, string dadosCFOP = "")
         {
             try
             {
-                if (grpIMCS.ICMS00.CST != "")
+                if (grpICMS.ICMS00.CST != "")
                 {
-                    DadosProd.sCST = grpIMCS.ICMS00.CST;
+                    DadosProd.sCST = grpICMS.ICMS00.CST;
                     // A 2-digit CST gets the origin digit in front, so orig "0" with CST "00"
                     // becomes "000". CSOSN groups get no prefix.
                     if (DadosProd.sCST.Length == 2)
-                        DadosProd.sCST = grpIMCS.ICMS00.orig + DadosProd.sCST;
-                    DadosProd.bc_icms = (double)grpIMCS.ICMS00.vBC;
-                    DadosProd.pICMS = (double)grpIMCS.ICMS00.pICMS;
-                    DadosProd.vICMS = (double)grpIMCS.ICMS00.vICMS;
-                    DadosProd.vFCP = (double)grpIMCS.ICMS00.vFCP;
-                    DadosProd.pFCP = (double)grpIMCS.ICMS00.pFCP;
+                        DadosProd.sCST = grpICMS.ICMS00.orig + DadosProd.sCST;
+                    DadosProd.bc_icms = (double)grpICMS.ICMS00.vBC;
+                    DadosProd.pICMS = (double)grpICMS.ICMS00.pICMS;
+                    DadosProd.vICMS = (double)grpICMS.ICMS00.vICMS;
+                    DadosProd.vFCP = (double)grpICMS.ICMS00.vFCP;
+                    DadosProd.pFCP = (double)grpICMS.ICMS00.pFCP;
                 }
             }
             catch
             { }
             try
             {
-                if (grpIMCS.ICMS20.CST != "")
+                if (grpICMS.ICMS20.CST != "")
                 {
-                    DadosProd.sCST = grpIMCS.ICMS20.CST;
+                    DadosProd.sCST = grpICMS.ICMS20.CST;
                     if (DadosProd.sCST.Length == 2)
-                        DadosProd.sCST = grpIMCS.ICMS20.orig + DadosProd.sCST;
-                    DadosProd.bc_icms = (double)grpIMCS.ICMS20.vBC;
-                    DadosProd.pICMS = (double)grpIMCS.ICMS20.pICMS;
-                    DadosProd.vICMS = (double)grpIMCS.ICMS20.vICMS;
-                    DadosProd.vFCP = (double)grpIMCS.ICMS20.vFCP;
-                    DadosProd.pFCP = (double)grpIMCS.ICMS20.pFCP;
+                        DadosProd.sCST = grpICMS.ICMS20.orig + DadosProd.sCST;
+                    DadosProd.bc_icms = (double)grpICMS.ICMS20.vBC;
+                    DadosProd.pICMS = (double)grpICMS.ICMS20.pICMS;
+                    DadosProd.vICMS = (double)grpICMS.ICMS20.vICMS;
+                    DadosProd.vFCP = (double)grpICMS.ICMS20.vFCP;
+                    DadosProd.pFCP = (double)grpICMS.ICMS20.pFCP;
                 }
             }
             catch
@@ -1577,11 +1577,11 @@ namespace TaltaBex
 
             try
             {
-                if (grpIMCS.ICMS40.CST != "")
+                if (grpICMS.ICMS40.CST != "")
                 {
-                    DadosProd.sCST = grpIMCS.ICMS40.CST;
+                    DadosProd.sCST = grpICMS.ICMS40.CST;
                     if (DadosProd.sCST.Length == 2)
-                        DadosProd.sCST = grpIMCS.ICMS40.orig + DadosProd.sCST;
+                        DadosProd.sCST = grpICMS.ICMS40.orig + DadosProd.sCST;
                     DadosProd.bc_icms = 0;
                     DadosProd.pICMS = 0;
                     DadosProd.vICMS = 0;
@@ -1594,11 +1594,11 @@ namespace TaltaBex
 
             try
             {
-                if (grpIMCS.ICMS51.CST != "")
+                if (grpICMS.ICMS51.CST != "")
                 {
-                    DadosProd.sCST = grpIMCS.ICMS51.CST;
+                    DadosProd.sCST = grpICMS.ICMS51.CST;
                     if (DadosProd.sCST.Length == 2)
-                        DadosProd.sCST = grpIMCS.ICMS51.orig + DadosProd.sCST;
+                        DadosProd.sCST = grpICMS.ICMS51.orig + DadosProd.sCST;
                     DadosProd.bc_icms = 0;
                     DadosProd.pICMS = 0;
                     DadosProd.vICMS = 0;
@@ -1610,11 +1610,11 @@ namespace TaltaBex
             { }
             try
             {
-                if (grpIMCS.ICMS60.CST != "")
+                if (grpICMS.ICMS60.CST != "")
                 {
-                    DadosProd.sCST = grpIMCS.ICMS60.CST;
+                    DadosProd.sCST = grpICMS.ICMS60.CST;
                     if (DadosProd.sCST.Length == 2)
-                        DadosProd.sCST = grpIMCS.ICMS60.orig + DadosProd.sCST;
+                        DadosProd.sCST = grpICMS.ICMS60.orig + DadosProd.sCST;
                     DadosProd.bc_icms = 0;
                     DadosProd.pICMS = 0;
                     DadosProd.vICMS = 0;
@@ -1627,11 +1627,11 @@ namespace TaltaBex
 
             try
             {
-                if (grpIMCS.ICMS61.CST != "")
+                if (grpICMS.ICMS61.CST != "")
                 {
-                    DadosProd.sCST = grpIMCS.ICMS61.CST;
+                    DadosProd.sCST = grpICMS.ICMS61.CST;
                     if (DadosProd.sCST.Length == 2)
-                        DadosProd.sCST = grpIMCS.ICMS61.orig + DadosProd.sCST;
+                        DadosProd.sCST = grpICMS.ICMS61.orig + DadosProd.sCST;
                     // ICMS61 sets only the rate, from adRemICMSRet, and CFOP 5656 forces it to 0.
                     // Base, value and FCP are left as earlier blocks set them.
                     if(dadosCFOP == "5656")
@@ -1640,7 +1640,7 @@ namespace TaltaBex
                     }
                     else
                     {
-                        DadosProd.pICMS = (double)grpIMCS.ICMS61.adRemICMSRet;
+                        DadosProd.pICMS = (double)grpICMS.ICMS61.adRemICMSRet;
                     }
                 }
             }
@@ -1649,9 +1649,9 @@ namespace TaltaBex
 
             try
             {
-                if (grpIMCS.ICMSSN102.CSOSN != "")
+                if (grpICMS.ICMSSN102.CSOSN != "")
                 {
-                    DadosProd.sCST = grpIMCS.ICMSSN102.CSOSN;
+                    DadosProd.sCST = grpICMS.ICMSSN102.CSOSN;
                     DadosProd.bc_icms = 0;
                     DadosProd.pICMS = 0;
                     DadosProd.vICMS = 0;
@@ -1663,9 +1663,9 @@ namespace TaltaBex
             { }
             try
             {
-                if (grpIMCS.ICMSSN500.CSOSN != "")
+                if (grpICMS.ICMSSN500.CSOSN != "")
                 {
-                    DadosProd.sCST = grpIMCS.ICMSSN500.CSOSN;
+                    DadosProd.sCST = grpICMS.ICMSSN500.CSOSN;
                     DadosProd.bc_icms = 0;
                     DadosProd.pICMS = 0;
                     DadosProd.vICMS = 0;

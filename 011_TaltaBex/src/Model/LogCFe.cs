@@ -105,7 +105,7 @@ namespace TaltaBex.Model
         /// numbers above zero are sent. A column therefore can't be cleared to null, zero or a
         /// negative value here.
         /// </summary>
-        public bool AtualizarAtributos(LogCFe WsArqs, string Condicao)
+        public bool AtualizarAtributos(LogCFe logCFe, string Condicao)
         {
             try
             {
@@ -177,7 +177,7 @@ namespace TaltaBex.Model
 
                 // Returns true only when Salvar returns a count above zero. A condition that
                 // matches nothing gives false, the same as an error.
-                return Salvar(WsArqs, Condicao, true) > 0;
+                return Salvar(logCFe, Condicao, true) > 0;
             }
             catch (Exception ex)
             {

@@ -68,7 +68,7 @@ namespace TaltaBex.Model.GED
         {
             try
             {
-                procInutNFe _XML = SerializarXMLInut(_strXML);
+                procInutNFe _XML = DeserializarXMLInut(_strXML);
                 // The table follows the receipt date, not an emission date.
                 string _tabela = "wslinear" + Convert.ToDateTime(_XML.retInutNFe.infInut.dhRecbto).ToString("MMyy") + "_arqs";
                 // One update per number in the inclusive range. If the start is above the end,
@@ -90,7 +90,7 @@ namespace TaltaBex.Model.GED
         {
             try
             {
-                procInutNFe _XML = SerializarXMLInut(_strXML);
+                procInutNFe _XML = DeserializarXMLInut(_strXML);
                 long _NumINI = _XML.retInutNFe.infInut.nNFIni.Value; 
                 long _NumFIM = _XML.retInutNFe.infInut.nNFFin.Value;
                 // Matches only the row whose stored range equals this range exactly.
@@ -165,7 +165,7 @@ namespace TaltaBex.Model.GED
         /// procInutNFe with an empty InutNFe, version 4.00 and the portal namespace. An XML
         /// declaration cannot sit inside another element, so it is stripped before any wrapping.
         /// </summary>
-        private static procInutNFe SerializarXMLInut(string strXml)
+        private static procInutNFe DeserializarXMLInut(string strXml)
         {
             procInutNFe oProcInutNFe = new procInutNFe();
             try

@@ -149,7 +149,7 @@ namespace TaltaBex.Model.SAT
 
             double pPIS = 0.00; double pCOFINS = 0.00;
             string cCST_PC = ""; string cNat = "";
-            double _VBASECAL = 0.00; double vBST = 0.00; int iES1_PIS = 0; double vFCP = 0.00;
+            double _VBASECAL = 0.00; double vPIS = 0.00; int iES1_PIS = 0; double vCOFINS = 0.00;
             decimal _ibs_ck_base, _ibs_ck_uf, _ibs_ck_mun, _ibs_ck_ibs, _ibs_ck_cbs;
             _ibs_ck_base = _ibs_ck_uf = _ibs_ck_mun = _ibs_ck_ibs = _ibs_ck_cbs = 0m;
 
@@ -159,13 +159,13 @@ namespace TaltaBex.Model.SAT
                 clsDadosProd _prod = new clsDadosProd();
                 string es1_tributacao = "";
 
-                double _iram = RetornarCodProduto(_objCFe, detalhe);
+                double _codProduto = RetornarCodProduto(_objCFe, detalhe);
 
                 _sql = "select es1.es1_pisconfins as es1aliq, es1.es1_cstpis as es1cst, es1.pis_natreceita as es1nat, ";
                 _sql += "es1k.es1_piscofins as antaliq, es1k.es1_cstpis as antcst, es1k.pis_natreceita as antnat ";
                 _sql += "from es1 left join es1k on es1.es1_cod = es1k.es1_cod and es1.es1_empresa = es1k.es1_empresa ";
                 _sql += "and '" + string.Format("{0:yyyy-MM-dd}", Convert.ToDateTime(_objCFe.CFe.infCFe.ide.dEmi.Substring(0, 4) + "-" + _objCFe.CFe.infCFe.ide.dEmi.Substring(4, 2) + "-" + _objCFe.CFe.infCFe.ide.dEmi.Substring(6, 2))) + "' between es1k.inicio and es1k.termino ";
-                _sql += "where es1.es1_cod = " + _iram + " and es1.es1_empresa = " + _dados.Loja.ToString() + "";
+                _sql += "where es1.es1_cod = " + _codProduto + " and es1.es1_empresa = " + _dados.Loja.ToString() + "";
 
                 System.Data.DataTable _dt1 = BaseModel.ExecutaQueryDT(_sql);
 
@@ -194,18 +194,18 @@ namespace TaltaBex.Model.SAT
                     }
 
                     _VBASECAL = _prod_vbruto;
-                    vBST = 0;
-                    vFCP = 0;
+                    vPIS = 0;
+                    vCOFINS = 0;
 
                     if (cCST_PC.ToString().Equals("001") || cCST_PC.ToString().Equals("002"))
                     {
-                        vBST = clsGeralProcXml.Moeda(_VBASECAL * pPIS / 100 , 2);
-                        vFCP = clsGeralProcXml.Moeda((_VBASECAL * pCOFINS / 100), 2);
+                        vPIS = clsGeralProcXml.Moeda(_VBASECAL * pPIS / 100 , 2);
+                        vCOFINS = clsGeralProcXml.Moeda((_VBASECAL * pCOFINS / 100), 2);
                     }
 
-                    _PIS += vBST;
-                    _COFINS += vFCP;
-                    es1_tributacao = DBHelper.LerNome("es1", "es1_cod = " + _iram + " and es1_empresa = " + _dados.Loja.ToString(), "es1_tributacao");
+                    _PIS += vPIS;
+                    _COFINS += vCOFINS;
+                    es1_tributacao = DBHelper.LerNome("es1", "es1_cod = " + _codProduto + " and es1_empresa = " + _dados.Loja.ToString(), "es1_tributacao");
                     es1_tributacao = DBHelper.LerNome("icms", "codigo = " + es1_tributacao, "codpdv");
 
                     //Dados Produtos - ICMS
@@ -213,7 +213,7 @@ namespace TaltaBex.Model.SAT
                     if (_prod.pICMS > 0 && _prod.bc_icms == 0)
                         _prod.bc_icms = _prod_vbruto;
 
-                    _sql = "insert into " + nomeTabelaTemporaria + " values ('" + EscaparSql(_prod.sCST) + "', '" + EscaparSql(Convert.ToString(detalhe.prod.CFOP)) + "', " + clsGeralProcXml.gVgPt(_prod.pICMS.ToString()) + ", " + clsGeralProcXml.gVgPt(_prod_vbruto.ToString()) + ", " + clsGeralProcXml.gVgPt(detalhe.prod.vDesc.ToString()) + ", " + clsGeralProcXml.gVgPt(_prod.bc_icms.ToString()) + ", " + clsGeralProcXml.gVgPt(_prod.vICMS.ToString()) + ", '" + EscaparSql(cCST_PC) + "', " + iES1_PIS + ", " + clsGeralProcXml.gVgPt(pPIS.ToString()) + ", " + clsGeralProcXml.gVgPt(vBST.ToString()) + ", " + clsGeralProcXml.gVgPt(pCOFINS.ToString()) + ", " + clsGeralProcXml.gVgPt(vFCP.ToString()) + ", '" + EscaparSql(cNat) + "', " + clsGeralProcXml.gVgPt(_prod.vFCP.ToString()) + ", " + clsGeralProcXml.gVgPt(_prod.pFCP.ToString()) + ", " + _iram + ", '" + EscaparSql(Convert.ToString(detalhe.prod.uCom)) + "', " + detalhe.nItem + ", " + clsGeralProcXml.gVgPt(detalhe.prod.qCom.ToString()) + ", '" + EscaparSql(es1_tributacao) + "'," + clsGeralProcXml.gVgPt(_prod.vFrete.ToString()) + ", " + clsGeralProcXml.gVgPt(_ibs_ck_base.ToString()) + ", " + clsGeralProcXml.gVgPt(_ibs_ck_uf.ToString()) + ", " + clsGeralProcXml.gVgPt(_ibs_ck_mun.ToString()) + ", " + clsGeralProcXml.gVgPt(_ibs_ck_ibs.ToString()) + ", " + clsGeralProcXml.gVgPt(_ibs_ck_cbs.ToString()) + ", " + clsGeralProcXml.gVgPt(_vNFTot.ToString()) + ")";
+                    _sql = "insert into " + nomeTabelaTemporaria + " values ('" + EscaparSql(_prod.sCST) + "', '" + EscaparSql(Convert.ToString(detalhe.prod.CFOP)) + "', " + clsGeralProcXml.gVgPt(_prod.pICMS.ToString()) + ", " + clsGeralProcXml.gVgPt(_prod_vbruto.ToString()) + ", " + clsGeralProcXml.gVgPt(detalhe.prod.vDesc.ToString()) + ", " + clsGeralProcXml.gVgPt(_prod.bc_icms.ToString()) + ", " + clsGeralProcXml.gVgPt(_prod.vICMS.ToString()) + ", '" + EscaparSql(cCST_PC) + "', " + iES1_PIS + ", " + clsGeralProcXml.gVgPt(pPIS.ToString()) + ", " + clsGeralProcXml.gVgPt(vPIS.ToString()) + ", " + clsGeralProcXml.gVgPt(pCOFINS.ToString()) + ", " + clsGeralProcXml.gVgPt(vCOFINS.ToString()) + ", '" + EscaparSql(cNat) + "', " + clsGeralProcXml.gVgPt(_prod.vFCP.ToString()) + ", " + clsGeralProcXml.gVgPt(_prod.pFCP.ToString()) + ", " + _codProduto + ", '" + EscaparSql(Convert.ToString(detalhe.prod.uCom)) + "', " + detalhe.nItem + ", " + clsGeralProcXml.gVgPt(detalhe.prod.qCom.ToString()) + ", '" + EscaparSql(es1_tributacao) + "'," + clsGeralProcXml.gVgPt(_prod.vFrete.ToString()) + ", " + clsGeralProcXml.gVgPt(_ibs_ck_base.ToString()) + ", " + clsGeralProcXml.gVgPt(_ibs_ck_uf.ToString()) + ", " + clsGeralProcXml.gVgPt(_ibs_ck_mun.ToString()) + ", " + clsGeralProcXml.gVgPt(_ibs_ck_ibs.ToString()) + ", " + clsGeralProcXml.gVgPt(_ibs_ck_cbs.ToString()) + ", " + clsGeralProcXml.gVgPt(_vNFTot.ToString()) + ")";
                     BaseModel.ExecutaQuery(_sql);
                 }
             }
@@ -231,8 +231,8 @@ namespace TaltaBex.Model.SAT
 
             foreach (det detalhe in _objCFe.CFe.infCFe.det)
             {
-                int _iram = 0;
-                int.TryParse(Convert.ToString(detalhe.prod.cProd), out _iram);
+                int _codProduto = 0;
+                int.TryParse(Convert.ToString(detalhe.prod.cProd), out _codProduto);
                 string _um     = Convert.ToString(detalhe.prod.uCom);
                 int    _item   = Convert.ToInt32(detalhe.nItem);
                 decimal _quant = Convert.ToDecimal(detalhe.prod.qCom);
@@ -290,7 +290,7 @@ namespace TaltaBex.Model.SAT
                 }
 
                 BaseModel.ExecutaQuery("insert into " + nomeTabelaTemporariaRTC
-                    + " values (" + _iram
+                    + " values (" + _codProduto
                     + ", '" + EscaparSql(_um) + "', " + _item + ", " + clsGeralProcXml.gVgPt(_quant.ToString()) + ", '" + EscaparSql(_gtin) + "', '" + EscaparSql(_cest) + "', '" + EscaparSql(_ncm) + "'"
                     + ", " + clsGeralProcXml.gVgPt(_v_item_rtc.ToString()) + ", '" + EscaparSql(_cfop) + "', '" + EscaparSql(_cst_ibs) + "', '" + EscaparSql(_class) + "'"
                     + ", " + clsGeralProcXml.gVgPt(_p_red_uf.ToString()) + ", " + clsGeralProcXml.gVgPt(_p_eff_uf.ToString())
@@ -345,8 +345,8 @@ namespace TaltaBex.Model.SAT
         {
             string _sqlIn = "";
 
-            double _iram = Convert.ToInt64(detalhe.prod.cProd);
-            double _iramTmp = 0;
+            double _codProduto = Convert.ToInt64(detalhe.prod.cProd);
+            double _codProdutoTmp = 0;
 
             if (!string.IsNullOrEmpty(_objCFe.CFe.infCFe.versao) && (Convert.ToInt32(Util.Left(_objCFe.CFe.infCFe.versao, 1))) == 0 && (Convert.ToInt32(Util.Right(_objCFe.CFe.infCFe.versao, 2))) <= 7)
             {
@@ -355,19 +355,19 @@ namespace TaltaBex.Model.SAT
                 {
                     _sqlIn = DBHelper.LerNome("es1a", "es1_codbarra = '" + EscaparSql(detalhe.prod.cProd) + "'", "es1_cod");
                     if (string.IsNullOrEmpty(_sqlIn))
-                        _sqlIn = DBHelper.LerNome("es1a", "es1_codbarra = '" + _iram.ToString("0000000000000") + "'", "es1_cod");
+                        _sqlIn = DBHelper.LerNome("es1a", "es1_codbarra = '" + _codProduto.ToString("0000000000000") + "'", "es1_cod");
                     if (!string.IsNullOrEmpty(_sqlIn))
-                        _iram = Convert.ToInt64(_sqlIn);
+                        _codProduto = Convert.ToInt64(_sqlIn);
                 }
                 else
                 {
                     bool isConvertido = false;
                     if (!string.IsNullOrEmpty(detalhe.prod.cEAN))
-                        isConvertido = double.TryParse(DBHelper.LerNome("es1a", "es1_codbarra = '" + EscaparSql(detalhe.prod.cEAN) + "'", "es1_cod"), out _iram);
-                    if (!isConvertido || _iram == 0)
-                        isConvertido = double.TryParse(DBHelper.LerNome("es1a", "es1_codbarra = '" + EscaparSql(Util.Right(detalhe.prod.cEAN, 13)) + "'", "es1_cod"), out _iram);
-                    if (!isConvertido || _iram == 0)
-                        double.TryParse(DBHelper.LerNome("es1a", "abs(es1_codbarra) = '" + Convert.ToInt64(detalhe.prod.cEAN).ToString() + "'", "es1_cod"), out _iram);
+                        isConvertido = double.TryParse(DBHelper.LerNome("es1a", "es1_codbarra = '" + EscaparSql(detalhe.prod.cEAN) + "'", "es1_cod"), out _codProduto);
+                    if (!isConvertido || _codProduto == 0)
+                        isConvertido = double.TryParse(DBHelper.LerNome("es1a", "es1_codbarra = '" + EscaparSql(Util.Right(detalhe.prod.cEAN, 13)) + "'", "es1_cod"), out _codProduto);
+                    if (!isConvertido || _codProduto == 0)
+                        double.TryParse(DBHelper.LerNome("es1a", "abs(es1_codbarra) = '" + Convert.ToInt64(detalhe.prod.cEAN).ToString() + "'", "es1_cod"), out _codProduto);
                 }
             }
             else
@@ -375,59 +375,59 @@ namespace TaltaBex.Model.SAT
                 //servicos
                 if (detalhe.prod.cEAN != null && (!string.IsNullOrEmpty(detalhe.prod.cEAN) && !detalhe.prod.cEAN.Equals("SEM GTIN")))
                 {
-                    _iramTmp = Convert.ToDouble(DBHelper.LerNome("es1a", "es1_codbarra = '" + EscaparSql(detalhe.prod.cEAN) + "'", "es1_cod", "N"));
-                    if (_iramTmp == 0)
+                    _codProdutoTmp = Convert.ToDouble(DBHelper.LerNome("es1a", "es1_codbarra = '" + EscaparSql(detalhe.prod.cEAN) + "'", "es1_cod", "N"));
+                    if (_codProdutoTmp == 0)
                     {
-                        double.TryParse(DBHelper.LerNome("es1a", "abs(es1_codbarra) = '" + Convert.ToInt64(detalhe.prod.cEAN).ToString() + "'", "es1_cod"), out _iramTmp);
+                        double.TryParse(DBHelper.LerNome("es1a", "abs(es1_codbarra) = '" + Convert.ToInt64(detalhe.prod.cEAN).ToString() + "'", "es1_cod"), out _codProdutoTmp);
                     }
                 }
                 else
                 {
-                    _iramTmp = Convert.ToDouble(DBHelper.LerNome("es1a", "es1_codbarra = '" + EscaparSql(detalhe.prod.cProd) + "'", "es1_cod", "N"));
+                    _codProdutoTmp = Convert.ToDouble(DBHelper.LerNome("es1a", "es1_codbarra = '" + EscaparSql(detalhe.prod.cProd) + "'", "es1_cod", "N"));
 
-                    if (_iramTmp == 0)
+                    if (_codProdutoTmp == 0)
                     {
-                        double.TryParse(DBHelper.LerNome("es1a", "es1_cod = " + Convert.ToInt64(detalhe.prod.cProd).ToString(), "es1_cod"), out _iramTmp);
+                        double.TryParse(DBHelper.LerNome("es1a", "es1_cod = " + Convert.ToInt64(detalhe.prod.cProd).ToString(), "es1_cod"), out _codProdutoTmp);
                     }
                 }
 
-                if (_iramTmp > 0)
+                if (_codProdutoTmp > 0)
                 {
-                    _iram = _iramTmp;
+                    _codProduto = _codProdutoTmp;
                 }
             }
 
-            return _iram;
+            return _codProduto;
         }
 
-        public static void RetDadosProd(ICMS grpIMCS, ref clsDadosProd DadosProd)
+        public static void RetDadosProd(ICMS grpICMS, ref clsDadosProd DadosProd)
         {
             // **** NORMAL ****
             try
             {
-                if (grpIMCS.ICMS00.CST != "")
+                if (grpICMS.ICMS00.CST != "")
                 {
-                    DadosProd.sCST = grpIMCS.ICMS00.CST;
-                    if (string.IsNullOrEmpty(grpIMCS.ICMS00.Orig))
-                        grpIMCS.ICMS00.Orig = "0";
+                    DadosProd.sCST = grpICMS.ICMS00.CST;
+                    if (string.IsNullOrEmpty(grpICMS.ICMS00.Orig))
+                        grpICMS.ICMS00.Orig = "0";
                     if (DadosProd.sCST.Length == 2)
-                        DadosProd.sCST = grpIMCS.ICMS00.Orig + DadosProd.sCST;
-                    DadosProd.pICMS = Convert.ToDouble(grpIMCS.ICMS00.pICMS);
-                    DadosProd.vICMS = Convert.ToDouble(grpIMCS.ICMS00.vICMS);
+                        DadosProd.sCST = grpICMS.ICMS00.Orig + DadosProd.sCST;
+                    DadosProd.pICMS = Convert.ToDouble(grpICMS.ICMS00.pICMS);
+                    DadosProd.vICMS = Convert.ToDouble(grpICMS.ICMS00.vICMS);
                 }
             }
             catch
             { }
             try
             {
-                if (grpIMCS.ICMS40.CST != "")
+                if (grpICMS.ICMS40.CST != "")
                 {
-                    DadosProd.sCST = grpIMCS.ICMS40.CST;
-                    if (string.IsNullOrEmpty(grpIMCS.ICMS40.Orig))
-                        grpIMCS.ICMS40.Orig = "0";
+                    DadosProd.sCST = grpICMS.ICMS40.CST;
+                    if (string.IsNullOrEmpty(grpICMS.ICMS40.Orig))
+                        grpICMS.ICMS40.Orig = "0";
                     if (DadosProd.sCST.Length == 2)
                     {
-                        DadosProd.sCST = grpIMCS.ICMS40.Orig + DadosProd.sCST;
+                        DadosProd.sCST = grpICMS.ICMS40.Orig + DadosProd.sCST;
                     }
                     DadosProd.bc_icms = 0;
                     DadosProd.pICMS = 0;
@@ -441,9 +441,9 @@ namespace TaltaBex.Model.SAT
             // **** SIMPLES ****
             try
             {
-                if (grpIMCS.ICMSSN102.CSOSN != "")
+                if (grpICMS.ICMSSN102.CSOSN != "")
                 {
-                    DadosProd.sCST = grpIMCS.ICMSSN102.CSOSN;
+                    DadosProd.sCST = grpICMS.ICMSSN102.CSOSN;
                     DadosProd.bc_icms = 0;
                     DadosProd.pICMS = 0;
                     DadosProd.vICMS = 0;
