@@ -106,7 +106,7 @@ namespace TaltaBex
         /// <param name="_parametros"></param>
         private void ProcessarXMLLogs(List<string> _parametros)
         {
-            Int32 _tiposXML = 0;
+            Int32 _tiposXML;
             DadosVenda cDadosVenda;
             List<string> Parametros = _parametros;
             // Parameters are read by position. Index 5 holds the enum as an integer string, and

@@ -127,7 +127,7 @@ namespace TaltaBex
                 XmlDocument doc = new XmlDocument();
                 double numRes = 0;
                 bool flag = false;
-                LinearEstruturaXML.NFE.BaseNF.nfeProc nfeProc = new LinearEstruturaXML.NFE.BaseNF.nfeProc();
+                LinearEstruturaXML.NFE.BaseNF.nfeProc nfeProc;
                 XmlDocument XmlEnviNFe = new XmlDocument();
 
                 // The text is tried wrapped in nfeProc first, and as sent only when that yields no
@@ -148,7 +148,7 @@ namespace TaltaBex
                 foreach (var item in nfeProc.NFe.infNFe.det)
                 {
                     string cCodLJ = "";
-                    double cCodPro = 0;
+                    double cCodPro;
                     cCodPro = Convert.ToInt64(item.prod.cProd);
                     if(item.prod.cEAN.Trim() == "" || item.prod.cEAN == "SEM GTIN")
                     {
@@ -432,7 +432,7 @@ namespace TaltaBex
                             </procEventoNFe>
                             */
 
-                            LinearEstruturaXML.NFE.BaseNF.Servicos.RecepcaoEvento.procEventoNFe objreceb = new LinearEstruturaXML.NFE.BaseNF.Servicos.RecepcaoEvento.procEventoNFe();
+                            LinearEstruturaXML.NFE.BaseNF.Servicos.RecepcaoEvento.procEventoNFe objreceb;
                             try
                             {
                                 objreceb = LinearEstruturaXML.NFE.Utils.FunctionNFe.DeserializarNFe<LinearEstruturaXML.NFE.BaseNF.Servicos.RecepcaoEvento.procEventoNFe>(XmlNFCe);
@@ -513,7 +513,7 @@ namespace TaltaBex
                             XmlNFCe = EvneNex.Util.RemoveXMLDeclaration(XmlNFCe);
                             XmlNF.LoadXml(XmlNFCe);
 
-                            LinearEstruturaXML.NFE.BaseNF.nfeProc objnfeProc = new LinearEstruturaXML.NFE.BaseNF.nfeProc();
+                            LinearEstruturaXML.NFE.BaseNF.nfeProc objnfeProc;
 
                             // "00" tries three shapes in turn: the text as sent, then the root
                             // with versao and namespace added, then the text wrapped in nfeProc.
@@ -523,15 +523,12 @@ namespace TaltaBex
                             {
                                 try
                                 {
-                                    objnfeProc = new LinearEstruturaXML.NFE.BaseNF.nfeProc();
                                     objnfeProc = LinearEstruturaXML.NFE.Utils.FunctionNFe.DeserializarNFe<LinearEstruturaXML.NFE.BaseNF.nfeProc>(XmlNFCe);
                                 }
                                 catch
                                 {
                                     try
                                     {
-                                        objnfeProc = null;
-                                        objnfeProc = new LinearEstruturaXML.NFE.BaseNF.nfeProc();
                                         XmlNF.DocumentElement.SetAttribute("versao", "4.00");
                                         XmlNF.DocumentElement.SetAttribute("xmlns", "http://www.portalfiscal.inf.br/nfe");
                                         objnfeProc = LinearEstruturaXML.NFE.Utils.FunctionNFe.DeserializarNFe<LinearEstruturaXML.NFE.BaseNF.nfeProc>(XmlNF.InnerXml);
@@ -539,8 +536,6 @@ namespace TaltaBex
                                     catch
                                     {
 
-                                        objnfeProc = null;
-                                        objnfeProc = new LinearEstruturaXML.NFE.BaseNF.nfeProc();
                                         XmlDocument XmlEnviNFe = new XmlDocument();
                                         XmlEnviNFe.LoadXml("<nfeProc>" + XmlNFCe + "</nfeProc>");
                                         XmlEnviNFe.DocumentElement.SetAttribute("versao", "4.00");
@@ -690,7 +685,7 @@ namespace TaltaBex
                                     Model.clsDadosProd dadosprod = new TaltaBex.Model.clsDadosProd();
                                     string es1_tributacao = "";
                                     string cCodLJ = "";
-                                    double cCodPro = 0;
+                                    double cCodPro;
                                     // cProd must parse as Int64; a non-numeric code raises and
                                     // ends processing of the whole document.
                                     cCodPro = Convert.ToInt64(item.prod.cProd);
@@ -755,7 +750,7 @@ namespace TaltaBex
                                             // that ignores leading zeros. A failed TryParse leaves
                                             // cCodPro at 0, which is what moves the search to the
                                             // next step.
-                                            bool lRetFunc = false;
+                                            bool lRetFunc;
                                             lRetFunc = double.TryParse(EvneNex.DB.DBHelper.LerNome("es1a", "es1_codbarra = '" + EscaparSql(item.prod.cEAN) + "'", "es1_cod", "C", "", "", conn), out cCodPro);
                                             // Right(…, 13) drops the first digit of a 14-digit
                                             // GTIN, such as one starting with a packaging digit,
@@ -925,7 +920,7 @@ namespace TaltaBex
                             // Only the namespace is added, and the text is read as a bare NFe, not
                             // an nfeProc.
                             XmlNF.DocumentElement.SetAttribute("xmlns", "http://www.portalfiscal.inf.br/nfe");
-                            LinearEstruturaXML.NFE.BaseNF.NFe objnfeProc = new LinearEstruturaXML.NFE.BaseNF.NFe();
+                            LinearEstruturaXML.NFE.BaseNF.NFe objnfeProc;
                             objnfeProc = LinearEstruturaXML.NFE.Utils.FunctionNFe.DeserializarNFe<LinearEstruturaXML.NFE.BaseNF.NFe>(XmlNF.InnerXml);
 
                             try
@@ -1015,10 +1010,9 @@ namespace TaltaBex
                             XmlNFCe = EvneNex.Util.RemoveXMLDeclaration(XmlNFCe);
                             XmlNF.LoadXml(XmlNFCe);
 
-                            LinearEstruturaXML.NFE.BaseNF.nfeProc objnfeProc = new LinearEstruturaXML.NFE.BaseNF.nfeProc();
+                            LinearEstruturaXML.NFE.BaseNF.nfeProc objnfeProc;
                             try
                             {
-                                objnfeProc = new LinearEstruturaXML.NFE.BaseNF.nfeProc();
                                 objnfeProc = LinearEstruturaXML.NFE.Utils.FunctionNFe.DeserializarNFe<LinearEstruturaXML.NFE.BaseNF.nfeProc>(XmlNFCe);
                             }
                             catch

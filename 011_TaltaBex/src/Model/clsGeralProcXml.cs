@@ -471,7 +471,6 @@ namespace TaltaBex.Model
                     }
 
                     string Arquivo;
-                    Arquivo = "";
 
                     // Efetua a gravacao
                     Arquivo = EvneNex.Util.BuscarCaminhoLogsBase() + @"Logs\" + DateTime.Now.Year.ToString("0000") + @"\" + DateTime.Now.Month.ToString("00") + @"\" + DateTime.Now.Day.ToString("00");

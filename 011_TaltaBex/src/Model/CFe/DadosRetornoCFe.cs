@@ -14,7 +14,7 @@ namespace TaltaBex.Model.CFe {
 
         public LinearEstruturaXML.Model.SatFiscal.BaseCFe.CFeProc RetornarXMLDeserializado_Autorizacao(System.Xml.XmlDocument _xmlDoc) {
             try {
-                LinearEstruturaXML.Model.SatFiscal.BaseCFe.CFeProc ret = new LinearEstruturaXML.Model.SatFiscal.BaseCFe.CFeProc();
+                LinearEstruturaXML.Model.SatFiscal.BaseCFe.CFeProc ret;
 
                 try {
                     ret = LinearEstruturaXML.NFE.Utils.FunctionNFe.DeserializarNFe<LinearEstruturaXML.Model.SatFiscal.BaseCFe.CFeProc>(_xmlDoc.InnerXml);

@@ -16,7 +16,7 @@ namespace TaltaBex.Model.GED
         {
             try
             {
-                dynamic _XML = null;
+                dynamic _XML;
                 // Offline contingency files, matched on the name in any case, may hold a bare NFe.
                 // It is wrapped in nfeProc with version 4.00 and the namespace so it can
                 // deserialize.
@@ -167,7 +167,7 @@ namespace TaltaBex.Model.GED
         /// </summary>
         private static procInutNFe DeserializarXMLInut(string strXml)
         {
-            procInutNFe oProcInutNFe = new procInutNFe();
+            procInutNFe oProcInutNFe;
             try
             {
                 try

@@ -25,7 +25,7 @@ namespace TaltaBex.Model.SAT
             {
                 DadosRetornoCFe _d = new DadosRetornoCFe();
                 ValidacaoCFe _v = new ValidacaoCFe();
-                CFeProc _objCFe = new CFeProc();
+                CFeProc _objCFe;
 
                 nomeTabelaTemporaria = _d.RetornarTabelaTemporaria();
 
@@ -231,7 +231,7 @@ namespace TaltaBex.Model.SAT
 
             foreach (det detalhe in _objCFe.CFe.infCFe.det)
             {
-                int _codProduto = 0;
+                int _codProduto;
                 int.TryParse(Convert.ToString(detalhe.prod.cProd), out _codProduto);
                 string _um     = Convert.ToString(detalhe.prod.uCom);
                 int    _item   = Convert.ToInt32(detalhe.nItem);
@@ -333,7 +333,6 @@ namespace TaltaBex.Model.SAT
             string _dEmi = Convert.ToString(_objCFe.CFe.infCFe.ide.dEmi);
             string _data = string.Format("{0:yyyy-MM-dd}", Convert.ToDateTime(_dEmi.Substring(0, 4) + "-" + _dEmi.Substring(4, 2) + "-" + _dEmi.Substring(6, 2)));
             long _nCFe;
-            _nCFe = 0L;
             long.TryParse(Convert.ToString(_objCFe.CFe.infCFe.ide.nCFe), out _nCFe);
             BaseModel.ExecutaQuery("delete from " + _dados.NomeTabelaLogRTC + " where caixa = '" + _dados.Caixa.ToString("000") + "' and num_nfce = " + _nCFe + " and dt_doc = '" + _data + "' and serie = '" + Convert.ToInt32(_dados.Serie) + "'");
             BaseModel.ExecutaQuery("replace into " + _dados.NomeTabelaLogRTC + " (caixa, num_nfce, rv, dt_doc, serie, es1_cod, um, item, quant, gtin, cest, ncm, v_item, cfop, cst_IBSCBS, cClassiTrib, aliq_red_ibs, aliq_efetiva_ibs, aliq_red_cbs, aliq_efetiva_cbs, vl_prod, bc_IBSCBS, aliq_IBSUF, vl_IBSUF, aliq_IBSMun, vl_IBSMun, vl_IBS, Aliq_CBS, vl_CBS, vl_frete, vl_outras) select '" + _dados.Caixa.ToString("000") + "' as caixa, " + _nCFe + " as num_nfce, '" + _dados.NumeroRV.ToString("000000") + "' as rv, '" + _data + "' as dt_doc, " + Convert.ToInt32(_dados.Serie) + " as serie, es1_cod, um, item, quant, gtin, cest, ncm, v_item, cfop, cst_IBSCBS, cClassiTrib, aliq_red_ibs, aliq_efetiva_ibs, aliq_red_cbs, aliq_efetiva_cbs, vl_prod, bc_IBSCBS, aliq_IBSUF, vl_IBSUF, aliq_IBSMun, vl_IBSMun, vl_IBS, Aliq_CBS, vl_CBS, vl_frete, vl_outras from " + nomeTabelaTemporariaRTC);

@@ -28,7 +28,7 @@ namespace TaltaBex.Model.SAT
             {
                 DadosRetornoCFe dadosRetornoCFe = new DadosRetornoCFe();
                 ValidacaoCFe validacaoCFe = new ValidacaoCFe();
-                CFeCanc objCFe = new CFeCanc();
+                CFeCanc objCFe;
 
                 // The name is fetched before any early return, but only the success path below
                 // drops the table.
