@@ -134,7 +134,7 @@ namespace TaltaBex
                 cDadosVenda.Xml = Parametros[1];
 
                 // Verifica se possui fechamento fiscal e impede de receber webhook
-                if (Util.PossuiFechamentoFiscal(cDadosVenda.Loja, Convert.ToDateTime(cDadosVenda.DataVenda)))
+                if (Util.PossuiFechamentoFiscal(cDadosVenda.Loja, cDadosVenda.DataVenda))
                 {
                     return;
                 }

@@ -811,7 +811,7 @@ namespace TaltaBex
                                         // Only CST "001" and "002", compared as exact
                                         // three-character strings, produce PIS/COFINS. Every other
                                         // CST stores zero values with the rates still filled in.
-                                        if (stCST.ToString().Equals("001") || stCST.ToString().Equals("002"))
+                                        if (stCST.Equals("001") || stCST.Equals("002"))
                                         {
                                             // Example: base 11.50 at a rate of 1.65 gives 11.50 ×
                                             // 1.65 / 100 = 0.18975 before Moeda takes it to 2

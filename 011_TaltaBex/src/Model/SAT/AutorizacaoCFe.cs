@@ -197,7 +197,7 @@ namespace TaltaBex.Model.SAT
                     vPIS = 0;
                     vCOFINS = 0;
 
-                    if (cCST_PC.ToString().Equals("001") || cCST_PC.ToString().Equals("002"))
+                    if (cCST_PC.Equals("001") || cCST_PC.Equals("002"))
                     {
                         vPIS = clsGeralProcXml.Moeda(_VBASECAL * pPIS / 100 , 2);
                         vCOFINS = clsGeralProcXml.Moeda((_VBASECAL * pCOFINS / 100), 2);
@@ -334,8 +334,8 @@ namespace TaltaBex.Model.SAT
             string _data = string.Format("{0:yyyy-MM-dd}", Convert.ToDateTime(_dEmi.Substring(0, 4) + "-" + _dEmi.Substring(4, 2) + "-" + _dEmi.Substring(6, 2)));
             long _nCFe;
             long.TryParse(Convert.ToString(_objCFe.CFe.infCFe.ide.nCFe), out _nCFe);
-            BaseModel.ExecutaQuery("delete from " + _dados.NomeTabelaLogRTC + " where caixa = '" + _dados.Caixa.ToString("000") + "' and num_nfce = " + _nCFe + " and dt_doc = '" + _data + "' and serie = '" + Convert.ToInt32(_dados.Serie) + "'");
-            BaseModel.ExecutaQuery("replace into " + _dados.NomeTabelaLogRTC + " (caixa, num_nfce, rv, dt_doc, serie, es1_cod, um, item, quant, gtin, cest, ncm, v_item, cfop, cst_IBSCBS, cClassiTrib, aliq_red_ibs, aliq_efetiva_ibs, aliq_red_cbs, aliq_efetiva_cbs, vl_prod, bc_IBSCBS, aliq_IBSUF, vl_IBSUF, aliq_IBSMun, vl_IBSMun, vl_IBS, Aliq_CBS, vl_CBS, vl_frete, vl_outras) select '" + _dados.Caixa.ToString("000") + "' as caixa, " + _nCFe + " as num_nfce, '" + _dados.NumeroRV.ToString("000000") + "' as rv, '" + _data + "' as dt_doc, " + Convert.ToInt32(_dados.Serie) + " as serie, es1_cod, um, item, quant, gtin, cest, ncm, v_item, cfop, cst_IBSCBS, cClassiTrib, aliq_red_ibs, aliq_efetiva_ibs, aliq_red_cbs, aliq_efetiva_cbs, vl_prod, bc_IBSCBS, aliq_IBSUF, vl_IBSUF, aliq_IBSMun, vl_IBSMun, vl_IBS, Aliq_CBS, vl_CBS, vl_frete, vl_outras from " + nomeTabelaTemporariaRTC);
+            BaseModel.ExecutaQuery("delete from " + _dados.NomeTabelaLogRTC + " where caixa = '" + _dados.Caixa.ToString("000") + "' and num_nfce = " + _nCFe + " and dt_doc = '" + _data + "' and serie = '" + _dados.Serie + "'");
+            BaseModel.ExecutaQuery("replace into " + _dados.NomeTabelaLogRTC + " (caixa, num_nfce, rv, dt_doc, serie, es1_cod, um, item, quant, gtin, cest, ncm, v_item, cfop, cst_IBSCBS, cClassiTrib, aliq_red_ibs, aliq_efetiva_ibs, aliq_red_cbs, aliq_efetiva_cbs, vl_prod, bc_IBSCBS, aliq_IBSUF, vl_IBSUF, aliq_IBSMun, vl_IBSMun, vl_IBS, Aliq_CBS, vl_CBS, vl_frete, vl_outras) select '" + _dados.Caixa.ToString("000") + "' as caixa, " + _nCFe + " as num_nfce, '" + _dados.NumeroRV.ToString("000000") + "' as rv, '" + _data + "' as dt_doc, " + _dados.Serie + " as serie, es1_cod, um, item, quant, gtin, cest, ncm, v_item, cfop, cst_IBSCBS, cClassiTrib, aliq_red_ibs, aliq_efetiva_ibs, aliq_red_cbs, aliq_efetiva_cbs, vl_prod, bc_IBSCBS, aliq_IBSUF, vl_IBSUF, aliq_IBSMun, vl_IBSMun, vl_IBS, Aliq_CBS, vl_CBS, vl_frete, vl_outras from " + nomeTabelaTemporariaRTC);
             if (!string.IsNullOrEmpty(nomeTabelaTemporariaRTC)) BaseModel.ExecutaQuery("drop table if exists " + nomeTabelaTemporariaRTC);
             return true;
         }

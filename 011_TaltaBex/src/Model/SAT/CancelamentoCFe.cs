@@ -112,7 +112,7 @@ namespace TaltaBex.Model.SAT
                 logcfe.nfe_devol = Util.RetNFeDevol(_dados.Loja, logcfe.cod_sit, logcfe.chv_cfe, logcfe.dt_doc, logcfe.rv, logcfe.caixa);
 
                 // evitar dados duplicados
-                BaseModel.ExecutaQuery("delete from " + _dados.NomeTabelaLogCFe + " where caixa = '" + _dados.Caixa.ToString("000").ToString() + "' and num_cfe = " + logcfe.num_cfe.ToString() + " and dt_doc = '" + logcfe.dt_doc + "' and serie = '" + logcfe.serie + "'");
+                BaseModel.ExecutaQuery("delete from " + _dados.NomeTabelaLogCFe + " where caixa = '" + _dados.Caixa.ToString("000") + "' and num_cfe = " + logcfe.num_cfe.ToString() + " and dt_doc = '" + logcfe.dt_doc + "' and serie = '" + logcfe.serie + "'");
 
                 // opcional
                 Thread.Sleep(300);
@@ -120,9 +120,9 @@ namespace TaltaBex.Model.SAT
 
                 // Detail tables use the monthly name plus a suffix, such as log007cfe2403trib and
                 // log007cfe2403pis. The RTC table name comes from _dados.
-                BaseModel.ExecutaQuery("delete from " + _dados.NomeTabelaLogCFe + "trib where caixa = '" + _dados.Caixa.ToString("000").ToString() + "' and num_cfe = " + logcfe.num_cfe.ToString() + " and dt_doc = '" + logcfe.dt_doc + "' and serie = '" + Convert.ToInt32(logcfe.serie).ToString() + "'");
-                BaseModel.ExecutaQuery("delete from " + _dados.NomeTabelaLogCFe + "pis where caixa = '" + _dados.Caixa.ToString("000").ToString() + "' and num_cfe = " + logcfe.num_cfe.ToString() + " and dt_doc = '" + logcfe.dt_doc + "' and serie = '" + Convert.ToInt32(logcfe.serie).ToString() + "'");
-                BaseModel.ExecutaQuery("delete from " + _dados.NomeTabelaLogRTC + " where caixa = '" + _dados.Caixa.ToString("000").ToString() + "' and num_nfce = " + logcfe.num_cfe.ToString() + " and dt_doc = '" + logcfe.dt_doc + "' and serie = '" + Convert.ToInt32(logcfe.serie).ToString() + "'");
+                BaseModel.ExecutaQuery("delete from " + _dados.NomeTabelaLogCFe + "trib where caixa = '" + _dados.Caixa.ToString("000") + "' and num_cfe = " + logcfe.num_cfe.ToString() + " and dt_doc = '" + logcfe.dt_doc + "' and serie = '" + Convert.ToInt32(logcfe.serie).ToString() + "'");
+                BaseModel.ExecutaQuery("delete from " + _dados.NomeTabelaLogCFe + "pis where caixa = '" + _dados.Caixa.ToString("000") + "' and num_cfe = " + logcfe.num_cfe.ToString() + " and dt_doc = '" + logcfe.dt_doc + "' and serie = '" + Convert.ToInt32(logcfe.serie).ToString() + "'");
+                BaseModel.ExecutaQuery("delete from " + _dados.NomeTabelaLogRTC + " where caixa = '" + _dados.Caixa.ToString("000") + "' and num_nfce = " + logcfe.num_cfe.ToString() + " and dt_doc = '" + logcfe.dt_doc + "' and serie = '" + Convert.ToInt32(logcfe.serie).ToString() + "'");
 
             }
             else
@@ -146,9 +146,9 @@ namespace TaltaBex.Model.SAT
                 {
                     // The stored dt_doc is reparsed and sent as yyyy-MM-dd, the form this class
                     // writes dt_doc in.
-                    BaseModel.ExecutaQuery("delete from " + _dados.NomeTabelaLogCFe + "trib where caixa = '" + _dados.Caixa.ToString("000").ToString() + "' and num_cfe = " + lstcfe[0].num_cfe.ToString() + " and dt_doc = '" + string.Format("{0:yyyy-MM-dd}", Convert.ToDateTime(lstcfe[0].dt_doc)) + "' and serie = '" + Convert.ToInt32(lstcfe[0].serie).ToString() + "'");
-                    BaseModel.ExecutaQuery("delete from " + _dados.NomeTabelaLogCFe + "pis where caixa = '" + _dados.Caixa.ToString("000").ToString() + "' and num_cfe = " + lstcfe[0].num_cfe.ToString() + " and dt_doc = '" + string.Format("{0:yyyy-MM-dd}", Convert.ToDateTime(lstcfe[0].dt_doc)) + "' and serie = '" + Convert.ToInt32(lstcfe[0].serie).ToString() + "'");
-                    BaseModel.ExecutaQuery("delete from " + _dados.NomeTabelaLogRTC + " where caixa = '" + _dados.Caixa.ToString("000").ToString() + "' and num_nfce = " + lstcfe[0].num_cfe.ToString() + " and dt_doc = '" + string.Format("{0:yyyy-MM-dd}", Convert.ToDateTime(lstcfe[0].dt_doc)) + "' and serie = '" + Convert.ToInt32(lstcfe[0].serie).ToString() + "'");
+                    BaseModel.ExecutaQuery("delete from " + _dados.NomeTabelaLogCFe + "trib where caixa = '" + _dados.Caixa.ToString("000") + "' and num_cfe = " + lstcfe[0].num_cfe.ToString() + " and dt_doc = '" + string.Format("{0:yyyy-MM-dd}", Convert.ToDateTime(lstcfe[0].dt_doc)) + "' and serie = '" + Convert.ToInt32(lstcfe[0].serie).ToString() + "'");
+                    BaseModel.ExecutaQuery("delete from " + _dados.NomeTabelaLogCFe + "pis where caixa = '" + _dados.Caixa.ToString("000") + "' and num_cfe = " + lstcfe[0].num_cfe.ToString() + " and dt_doc = '" + string.Format("{0:yyyy-MM-dd}", Convert.ToDateTime(lstcfe[0].dt_doc)) + "' and serie = '" + Convert.ToInt32(lstcfe[0].serie).ToString() + "'");
+                    BaseModel.ExecutaQuery("delete from " + _dados.NomeTabelaLogRTC + " where caixa = '" + _dados.Caixa.ToString("000") + "' and num_nfce = " + lstcfe[0].num_cfe.ToString() + " and dt_doc = '" + string.Format("{0:yyyy-MM-dd}", Convert.ToDateTime(lstcfe[0].dt_doc)) + "' and serie = '" + Convert.ToInt32(lstcfe[0].serie).ToString() + "'");
 
                     // The original row stays, with amounts zeroed and the buyer ID blanked.
                     // cod_sit '02' makes ValidarRegistroCancelado reject a later import of that
@@ -191,7 +191,7 @@ namespace TaltaBex.Model.SAT
             novoLogCFe.indpag = 1;
 
             // evitar dados duplicados
-            BaseModel.ExecutaQuery("delete from " + _dados.NomeTabelaLogCFe + " where caixa = '" + _dados.Caixa.ToString("000").ToString() + "' and num_cfe = " + novoLogCFe.num_cfe.ToString() + " and dt_doc = '" + novoLogCFe.dt_doc + "' and serie = '" + novoLogCFe.serie + "'");
+            BaseModel.ExecutaQuery("delete from " + _dados.NomeTabelaLogCFe + " where caixa = '" + _dados.Caixa.ToString("000") + "' and num_cfe = " + novoLogCFe.num_cfe.ToString() + " and dt_doc = '" + novoLogCFe.dt_doc + "' and serie = '" + novoLogCFe.serie + "'");
 
             // opcional
             Thread.Sleep(300);
@@ -199,9 +199,9 @@ namespace TaltaBex.Model.SAT
 
             // Removes detail rows left under the same caixa, number, date and series by an earlier
             // import.
-            BaseModel.ExecutaQuery("delete from " + _dados.NomeTabelaLogCFe + "trib where caixa = '" + _dados.Caixa.ToString("000").ToString() + "' and num_cfe = " + novoLogCFe.num_cfe.ToString() + " and dt_doc = '" + novoLogCFe.dt_doc + "' and serie = '" + Convert.ToInt32(novoLogCFe.serie).ToString() + "'");
-            BaseModel.ExecutaQuery("delete from " + _dados.NomeTabelaLogCFe + "pis where caixa = '" + _dados.Caixa.ToString("000").ToString() + "' and num_cfe = " + novoLogCFe.num_cfe.ToString() + " and dt_doc = '" + novoLogCFe.dt_doc + "' and serie = '" + Convert.ToInt32(novoLogCFe.serie).ToString() + "'");
-            BaseModel.ExecutaQuery("delete from " + _dados.NomeTabelaLogRTC + " where caixa = '" + _dados.Caixa.ToString("000").ToString() + "' and num_nfce = " + novoLogCFe.num_cfe.ToString() + " and dt_doc = '" + novoLogCFe.dt_doc + "' and serie = '" + Convert.ToInt32(novoLogCFe.serie).ToString() + "'");
+            BaseModel.ExecutaQuery("delete from " + _dados.NomeTabelaLogCFe + "trib where caixa = '" + _dados.Caixa.ToString("000") + "' and num_cfe = " + novoLogCFe.num_cfe.ToString() + " and dt_doc = '" + novoLogCFe.dt_doc + "' and serie = '" + Convert.ToInt32(novoLogCFe.serie).ToString() + "'");
+            BaseModel.ExecutaQuery("delete from " + _dados.NomeTabelaLogCFe + "pis where caixa = '" + _dados.Caixa.ToString("000") + "' and num_cfe = " + novoLogCFe.num_cfe.ToString() + " and dt_doc = '" + novoLogCFe.dt_doc + "' and serie = '" + Convert.ToInt32(novoLogCFe.serie).ToString() + "'");
+            BaseModel.ExecutaQuery("delete from " + _dados.NomeTabelaLogRTC + " where caixa = '" + _dados.Caixa.ToString("000") + "' and num_nfce = " + novoLogCFe.num_cfe.ToString() + " and dt_doc = '" + novoLogCFe.dt_doc + "' and serie = '" + Convert.ToInt32(novoLogCFe.serie).ToString() + "'");
 
             return true;
         }
