@@ -106,7 +106,7 @@ namespace TaltaBex
         /// <param name="_parametros"></param>
         private void ProcessarXMLLogs(List<string> _parametros)
         {
-            Int32 _tiposXML = 0;
+            Int32 _tiposXML;
             DadosVenda cDadosVenda;
             List<string> Parametros = _parametros;
             // Parameters are read by position. Index 5 holds the enum as an integer string, and
@@ -134,7 +134,7 @@ namespace TaltaBex
                 cDadosVenda.Xml = Parametros[1];
 
                 // Verifica se possui fechamento fiscal e impede de receber webhook
-                if (Util.PossuiFechamentoFiscal(cDadosVenda.Loja, Convert.ToDateTime(cDadosVenda.DataVenda)))
+                if (Util.PossuiFechamentoFiscal(cDadosVenda.Loja, cDadosVenda.DataVenda))
                 {
                     return;
                 }
