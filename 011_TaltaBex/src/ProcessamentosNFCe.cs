@@ -1222,7 +1222,7 @@ namespace TaltaBex
                     string cfop = item.prod?.CFOP ?? "";
                     decimal vProd = item.prod?.vProd ?? 0m;
                     decimal vFrete = item.prod?.vFrete ?? 0m;
-                    // vOutro holds prod.vOutro and fills vl_outras.
+                    // prod.vOutro fills vl_outras.
                     decimal vOutro = item.prod?.vOutro ?? 0m;
                     string cst = "";
                     string cClassTrib = "";
