@@ -199,14 +199,14 @@ namespace CalmeNo.Model.Shipay.Autenticacao
             Atualizar();
         }
 
-        private bool _criadshipay_configuracoes { get; set; } = false;
+        private bool _criadaShipay_configuracoes { get; set; } = false;
         /// <summary>
         /// Creates the settings table and seeds row 1 with 200 minutes. INSERT OR IGNORE keeps a
         /// value that is already stored.
         /// </summary>
         public String TabelaShipay_configuracoes()
         {
-            if (!_criadshipay_configuracoes)
+            if (!_criadaShipay_configuracoes)
             {
                 BaseModel.ExecutaQueryCfe("CREATE TABLE IF NOT EXISTS `shipay_configuracoes` ( " +
                 "`id` INT(11) NOT NULL, " +
@@ -216,7 +216,7 @@ namespace CalmeNo.Model.Shipay.Autenticacao
                 BaseModel.ExecutaQueryCfe("INSERT OR IGNORE INTO `shipay_configuracoes` (`id`, `timeot_refresh_minutos`)" +
                     "  VALUES(1, 200)", true);
 
-                _criadshipay_configuracoes = true;
+                _criadaShipay_configuracoes = true;
             }
 
             return "shipay_configuracoes";

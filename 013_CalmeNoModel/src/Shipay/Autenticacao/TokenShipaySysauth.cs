@@ -24,7 +24,7 @@ namespace CalmeNo.Model.Shipay.Autenticacao
         private readonly Integracao _integracao;
         private readonly Http _http;
 
-        private const String ACESS_KEY = "YOUR_ACCESS_KEY";
+        private const String ACCESS_KEY = "YOUR_ACCESS_KEY";
         private const String POS_PRODUCT_ID = "YOUR_POS_PRODUCT_ID";
         #endregion
 
@@ -93,7 +93,7 @@ namespace CalmeNo.Model.Shipay.Autenticacao
         {
             SysAuthenticationKeys keys = new SysAuthenticationKeys
             {
-                AcessKey = ACESS_KEY,
+                AcessKey = ACCESS_KEY,
                 PosProductId = POS_PRODUCT_ID,
             };
 
