@@ -151,10 +151,10 @@ namespace CalmeNo.Model
         /// </summary>
         IRestResponse EnviarRequisicao(string url, dynamic data, string json, bool autenticar, ref string str_response, Method method)
         {
-            var payload = new RestClient(url);
+            var client = new RestClient(url);
             var request = new RestRequest(method);
             // The value is in milliseconds: 12000 means 12 seconds.
-            payload.Timeout = 12000;
+            client.Timeout = 12000;
 
             try
             {
@@ -173,7 +173,7 @@ namespace CalmeNo.Model
                 }
 
                 request.AddParameter("application/json", json, ParameterType.RequestBody);
-                IRestResponse response = payload.Execute(request);
+                IRestResponse response = client.Execute(request);
 
                 var responseContent = response;
                 // Callers get the body text even if they ignore the returned object.

@@ -80,11 +80,11 @@ namespace CalmeNo.Services.Shipay
                 // and escape the method.
                 Logger<ShipayDatabaseLogger>.LogInformation($"Iniciando criação de pagamento do rv {order.OrderRef} do Caixa {caixa} - Loja {filial}");
 
-                var requestOptions = Singletons.Http(filial, caixa);
+                var http = Singletons.Http(filial, caixa);
 
                 var content = JsonConvert.SerializeObject(order);
 
-                var response = requestOptions.Post(_integracao.BaseUrl.CombineUrl("order"), null, true, content, false);
+                var response = http.Post(_integracao.BaseUrl.CombineUrl("order"), null, true, content, false);
 
                 ValidaResponse(response);
 
@@ -110,10 +110,10 @@ namespace CalmeNo.Services.Shipay
             {
                 Logger<ShipayDatabaseLogger>.LogInformation($"Iniciando cancelamento de pagamento do pagamento {orderId} do Caixa {caixa} - Loja {filial}");
 
-                var requestOptions = Singletons.Http(filial, caixa);
+                var http = Singletons.Http(filial, caixa);
 
                 // Cancellation is a DELETE on order/{orderId} with no body.
-                var response = requestOptions.Delete(_integracao.BaseUrl.CombineUrl("order", orderId));
+                var response = http.Delete(_integracao.BaseUrl.CombineUrl("order", orderId));
 
                 ValidaResponse(response);
 
@@ -139,11 +139,11 @@ namespace CalmeNo.Services.Shipay
             {
                 Logger<ShipayDatabaseLogger>.LogInformation($"Iniciando reembolso de pagamento do pagamento {orderId} do Caixa {caixa} - Loja {filial}");
 
-                var requestOptions = Singletons.Http(filial, caixa);
+                var http = Singletons.Http(filial, caixa);
 
                 // A full refund is a DELETE on order/{orderId}/refund with no body.
                 // ReembolsarValorPagamento uses the same address but sends an amount.
-                var response = requestOptions.Delete(_integracao.BaseUrl.CombineUrl("order", orderId, "refund"));
+                var response = http.Delete(_integracao.BaseUrl.CombineUrl("order", orderId, "refund"));
 
                 ValidaResponse(response);
 
@@ -197,13 +197,13 @@ namespace CalmeNo.Services.Shipay
             {
                 Logger<ShipayDatabaseLogger>.LogInformation($"Iniciando solicitação de reembolso no valor de R${valor} do pagamento {orderId} - Caixa {caixa} - Loja {filial}");
 
-                var requestOptions = Singletons.Http(filial, caixa);
+                var http = Singletons.Http(filial, caixa);
 
                 // valor is wrapped in Amount and sent as the body of a DELETE to the same refund
                 // address as the full refund. Only this body tells the two refund kinds apart.
                 var content = JsonConvert.SerializeObject(new Amount(valor));
 
-                var response = requestOptions.Delete(_integracao.BaseUrl.CombineUrl("order", orderId, "refund"), content, null, true);
+                var response = http.Delete(_integracao.BaseUrl.CombineUrl("order", orderId, "refund"), content, null, true);
 
                 ValidaResponse(response);
 
@@ -231,13 +231,13 @@ namespace CalmeNo.Services.Shipay
                 // read here and in both catch messages.
                 Logger<ShipayDatabaseLogger>.LogInformation($"Iniciando solicitação de criação de pagamento Pix Com Expiração Variável do RV {order.OrderRef} - Caixa {caixa} - Loja {filial}");
 
-                var requestOptions = Singletons.Http(filial, caixa);
+                var http = Singletons.Http(filial, caixa);
 
                 var content = JsonConvert.SerializeObject(order);
 
                 // Variable-expiry payments are created on orderv instead of order, and
                 // BuscarPagamentoPixComExpiracaoVariavel looks them up on orderv/{orderId}.
-                var response = requestOptions.Post(_integracao.BaseUrl.CombineUrl("orderv"), null, true, content, false);
+                var response = http.Post(_integracao.BaseUrl.CombineUrl("orderv"), null, true, content, false);
 
                 ValidaResponse(response);
 
