@@ -175,11 +175,10 @@ namespace CalmeNo.Model
                 request.AddParameter("application/json", json, ParameterType.RequestBody);
                 IRestResponse response = client.Execute(request);
 
-                var responseContent = response;
                 // Callers get the body text even if they ignore the returned object.
-                str_response = responseContent.Content;
+                str_response = response.Content;
 
-                return responseContent;
+                return response;
             }
             catch (Exception)
             {

@@ -91,13 +91,11 @@ namespace CalmeNo.Model.Shipay.Autenticacao
         {
             try
             {
-                DataTable dt = null;
-
                 using (DBHelper.ConexaoBD(DBHelper.Cfe))
                 {
                     // Only a row that expires after the current date is used. With no such row,
                     // new tokens are requested.
-                    dt = BaseModel.ExecutaQueryDTCfe(string.Format("select * from {0} where loja = {1} and caixa = '{2}' and expiration_date > curdate() limit 1", TabelaShipay_auth_tokens(), _tkBuilder.Filial, EscaparSql(_tkBuilder.Caixa)));
+                    DataTable dt = BaseModel.ExecutaQueryDTCfe(string.Format("select * from {0} where loja = {1} and caixa = '{2}' and expiration_date > curdate() limit 1", TabelaShipay_auth_tokens(), _tkBuilder.Filial, EscaparSql(_tkBuilder.Caixa)));
 
                     if (dt.Rows.Count > 0)
                     {
