@@ -260,7 +260,7 @@ namespace CalmeNo.Model
             {
                 foreach (var item in headers)
                 {
-                    http.DefaultRequestHeaders.Add(item.Key.ToString(), item.Value.ToString());
+                    http.DefaultRequestHeaders.Add(item.Key, item.Value.ToString());
                 }
                 if (autenticar)
                 {
@@ -348,7 +348,7 @@ namespace CalmeNo.Model
                 {
                     foreach (var item in headers)
                     {
-                        http.DefaultRequestHeaders.Add(item.Key.ToString(), item.Value.ToString());
+                        http.DefaultRequestHeaders.Add(item.Key, item.Value.ToString());
                     }
                 }
 
@@ -393,7 +393,7 @@ namespace CalmeNo.Model
             {
                 foreach (var item in headers)
                 {
-                    http.DefaultRequestHeaders.Add(item.Key.ToString(), item.Value.ToString());
+                    http.DefaultRequestHeaders.Add(item.Key, item.Value.ToString());
                 }
                 if (autenticar)
                 {
