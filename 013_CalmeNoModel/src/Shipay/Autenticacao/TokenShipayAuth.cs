@@ -167,7 +167,7 @@ namespace CalmeNo.Model.Shipay.Autenticacao
             header.Add("authorization", "Bearer " + ChaveRefresh);
 
             // The refresh token travels only in the bearer header, and no body is sent.
-            var response = _http.Post(_integracao.BaseUrl.CombineUrl("v2/refresh-token"), header, false);
+            var response = _http.Post(_integracao.BaseUrl.CombineUrl(EndPoints.REFRESH_TOKEN), header, false);
 
             // 401 is checked before EnsureSuccessStatusCode so callers get
             // PDVNaoAutenticadoException, not HttpRequestException.
@@ -233,7 +233,7 @@ namespace CalmeNo.Model.Shipay.Autenticacao
             };
 
             // Sends the integration's credentials together with this terminal's client id.
-            var response = _http.Post(_integracao.BaseUrl.CombineUrl("pdvauth"), null, false, jsondata: JsonConvert.SerializeObject(keys));
+            var response = _http.Post(_integracao.BaseUrl.CombineUrl(EndPoints.PDVAUTH), null, false, jsondata: JsonConvert.SerializeObject(keys));
 
             if (response.StatusCode == HttpStatusCode.Unauthorized)
                 throw new PDVNaoAutenticadoException();

@@ -100,7 +100,7 @@ namespace CalmeNo.Model.Shipay.Autenticacao
             // Reloaded before BaseUrl is read for the request.
             _integracao.RecarregarDados();
 
-            var response = _http.Post(_integracao.BaseUrl.CombineUrl("pdvsysauth"), null, false, jsondata: JsonConvert.SerializeObject(keys));
+            var response = _http.Post(_integracao.BaseUrl.CombineUrl(EndPoints.PDVSYSAUTH), null, false, jsondata: JsonConvert.SerializeObject(keys));
 
             // There is no separate 401 handling here, so any non-success status raises
             // HttpRequestException.

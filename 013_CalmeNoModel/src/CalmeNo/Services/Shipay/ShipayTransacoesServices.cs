@@ -46,7 +46,7 @@ namespace CalmeNo.Services.Shipay
                 Logger<ShipayDatabaseLogger>.LogInformation($"Buscando Carteiras disponíveis para o Caixa {caixa} - Loja {filial}");
 
                 var response = Singletons.Http(filial, caixa)
-                    .GetResponse(_integracao.BaseUrl.CombineUrl("v1/wallets"));
+                    .GetResponse(_integracao.BaseUrl.CombineUrl(EndPoints.WALLETS));
 
                 ValidaResponse(response);
 
@@ -84,7 +84,7 @@ namespace CalmeNo.Services.Shipay
 
                 var content = JsonConvert.SerializeObject(order);
 
-                var response = http.Post(_integracao.BaseUrl.CombineUrl("order"), null, true, content, false);
+                var response = http.Post(_integracao.BaseUrl.CombineUrl(EndPoints.ORDER), null, true, content, false);
 
                 ValidaResponse(response);
 
@@ -113,7 +113,7 @@ namespace CalmeNo.Services.Shipay
                 var http = Singletons.Http(filial, caixa);
 
                 // Cancellation is a DELETE on order/{orderId} with no body.
-                var response = http.Delete(_integracao.BaseUrl.CombineUrl("order", orderId));
+                var response = http.Delete(_integracao.BaseUrl.CombineUrl(EndPoints.ORDER, orderId));
 
                 ValidaResponse(response);
 
@@ -143,7 +143,7 @@ namespace CalmeNo.Services.Shipay
 
                 // A full refund is a DELETE on order/{orderId}/refund with no body.
                 // ReembolsarValorPagamento uses the same address but sends an amount.
-                var response = http.Delete(_integracao.BaseUrl.CombineUrl("order", orderId, "refund"));
+                var response = http.Delete(_integracao.BaseUrl.CombineUrl(EndPoints.ORDER, orderId, EndPoints.REFUND));
 
                 ValidaResponse(response);
 
@@ -171,7 +171,7 @@ namespace CalmeNo.Services.Shipay
                 // Unlike the other operations, lookups write no information log before the
                 // request; only failures are logged.
                 var response = Singletons.Http(filial, caixa)
-                    .GetResponse(_integracao.BaseUrl.CombineUrl("order", orderId));
+                    .GetResponse(_integracao.BaseUrl.CombineUrl(EndPoints.ORDER, orderId));
 
                 ValidaResponse(response);
 
@@ -203,7 +203,7 @@ namespace CalmeNo.Services.Shipay
                 // address as the full refund. Only this body tells the two refund kinds apart.
                 var content = JsonConvert.SerializeObject(new Amount(valor));
 
-                var response = http.Delete(_integracao.BaseUrl.CombineUrl("order", orderId, "refund"), content, null, true);
+                var response = http.Delete(_integracao.BaseUrl.CombineUrl(EndPoints.ORDER, orderId, EndPoints.REFUND), content, null, true);
 
                 ValidaResponse(response);
 
@@ -237,7 +237,7 @@ namespace CalmeNo.Services.Shipay
 
                 // Variable-expiry payments are created on orderv instead of order, and
                 // BuscarPagamentoPixComExpiracaoVariavel looks them up on orderv/{orderId}.
-                var response = http.Post(_integracao.BaseUrl.CombineUrl("orderv"), null, true, content, false);
+                var response = http.Post(_integracao.BaseUrl.CombineUrl(EndPoints.ORDERV), null, true, content, false);
 
                 ValidaResponse(response);
 
@@ -264,7 +264,7 @@ namespace CalmeNo.Services.Shipay
             try
             {
                 var response = Singletons.Http(filial, caixa)
-                    .GetResponse(_integracao.BaseUrl.CombineUrl("orderv", orderId));
+                    .GetResponse(_integracao.BaseUrl.CombineUrl(EndPoints.ORDERV, orderId));
 
                 ValidaResponse(response);
 
