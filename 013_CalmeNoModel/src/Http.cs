@@ -151,10 +151,10 @@ namespace CalmeNo.Model
         /// </summary>
         IRestResponse EnviarRequisicao(string url, dynamic data, string json, bool autenticar, ref string str_response, Method method)
         {
-            var payload = new RestClient(url);
+            var client = new RestClient(url);
             var request = new RestRequest(method);
             // The value is in milliseconds: 12000 means 12 seconds.
-            payload.Timeout = 12000;
+            client.Timeout = 12000;
 
             try
             {
@@ -173,13 +173,12 @@ namespace CalmeNo.Model
                 }
 
                 request.AddParameter("application/json", json, ParameterType.RequestBody);
-                IRestResponse response = payload.Execute(request);
+                IRestResponse response = client.Execute(request);
 
-                var responseContent = response;
                 // Callers get the body text even if they ignore the returned object.
-                str_response = responseContent.Content;
+                str_response = response.Content;
 
-                return responseContent;
+                return response;
             }
             catch (Exception)
             {
@@ -261,7 +260,7 @@ namespace CalmeNo.Model
             {
                 foreach (var item in headers)
                 {
-                    http.DefaultRequestHeaders.Add(item.Key.ToString(), item.Value.ToString());
+                    http.DefaultRequestHeaders.Add(item.Key, item.Value.ToString());
                 }
                 if (autenticar)
                 {
@@ -349,7 +348,7 @@ namespace CalmeNo.Model
                 {
                     foreach (var item in headers)
                     {
-                        http.DefaultRequestHeaders.Add(item.Key.ToString(), item.Value.ToString());
+                        http.DefaultRequestHeaders.Add(item.Key, item.Value.ToString());
                     }
                 }
 
@@ -394,7 +393,7 @@ namespace CalmeNo.Model
             {
                 foreach (var item in headers)
                 {
-                    http.DefaultRequestHeaders.Add(item.Key.ToString(), item.Value.ToString());
+                    http.DefaultRequestHeaders.Add(item.Key, item.Value.ToString());
                 }
                 if (autenticar)
                 {

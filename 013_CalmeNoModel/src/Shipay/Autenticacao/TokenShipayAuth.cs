@@ -91,13 +91,11 @@ namespace CalmeNo.Model.Shipay.Autenticacao
         {
             try
             {
-                DataTable dt = null;
-
                 using (DBHelper.ConexaoBD(DBHelper.Cfe))
                 {
                     // Only a row that expires after the current date is used. With no such row,
                     // new tokens are requested.
-                    dt = BaseModel.ExecutaQueryDTCfe(string.Format("select * from {0} where loja = {1} and caixa = '{2}' and expiration_date > curdate() limit 1", TabelaShipay_auth_tokens(), _tkBuilder.Filial, EscaparSql(_tkBuilder.Caixa)));
+                    DataTable dt = BaseModel.ExecutaQueryDTCfe(string.Format("select * from {0} where loja = {1} and caixa = '{2}' and expiration_date > curdate() limit 1", TabelaShipay_auth_tokens(), _tkBuilder.Filial, EscaparSql(_tkBuilder.Caixa)));
 
                     if (dt.Rows.Count > 0)
                     {
@@ -169,7 +167,7 @@ namespace CalmeNo.Model.Shipay.Autenticacao
             header.Add("authorization", "Bearer " + ChaveRefresh);
 
             // The refresh token travels only in the bearer header, and no body is sent.
-            var response = _http.Post($"{_integracao.BaseUrl.CombineUrl("v2/refresh-token")}", header, false);
+            var response = _http.Post(_integracao.BaseUrl.CombineUrl(EndPoints.REFRESH_TOKEN), header, false);
 
             // 401 is checked before EnsureSuccessStatusCode so callers get
             // PDVNaoAutenticadoException, not HttpRequestException.
@@ -199,14 +197,14 @@ namespace CalmeNo.Model.Shipay.Autenticacao
             Atualizar();
         }
 
-        private bool _criadshipay_configuracoes { get; set; } = false;
+        private bool _criadaShipay_configuracoes { get; set; } = false;
         /// <summary>
         /// Creates the settings table and seeds row 1 with 200 minutes. INSERT OR IGNORE keeps a
         /// value that is already stored.
         /// </summary>
         public String TabelaShipay_configuracoes()
         {
-            if (!_criadshipay_configuracoes)
+            if (!_criadaShipay_configuracoes)
             {
                 BaseModel.ExecutaQueryCfe("CREATE TABLE IF NOT EXISTS `shipay_configuracoes` ( " +
                 "`id` INT(11) NOT NULL, " +
@@ -216,7 +214,7 @@ namespace CalmeNo.Model.Shipay.Autenticacao
                 BaseModel.ExecutaQueryCfe("INSERT OR IGNORE INTO `shipay_configuracoes` (`id`, `timeot_refresh_minutos`)" +
                     "  VALUES(1, 200)", true);
 
-                _criadshipay_configuracoes = true;
+                _criadaShipay_configuracoes = true;
             }
 
             return "shipay_configuracoes";
@@ -235,7 +233,7 @@ namespace CalmeNo.Model.Shipay.Autenticacao
             };
 
             // Sends the integration's credentials together with this terminal's client id.
-            var response = _http.Post($"{_integracao.BaseUrl.CombineUrl("pdvauth")}", null, false, jsondata: JsonConvert.SerializeObject(keys));
+            var response = _http.Post(_integracao.BaseUrl.CombineUrl(EndPoints.PDVAUTH), null, false, jsondata: JsonConvert.SerializeObject(keys));
 
             if (response.StatusCode == HttpStatusCode.Unauthorized)
                 throw new PDVNaoAutenticadoException();

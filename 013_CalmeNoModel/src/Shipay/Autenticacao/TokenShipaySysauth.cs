@@ -24,7 +24,7 @@ namespace CalmeNo.Model.Shipay.Autenticacao
         private readonly Integracao _integracao;
         private readonly Http _http;
 
-        private const String ACESS_KEY = "YOUR_ACCESS_KEY";
+        private const String ACCESS_KEY = "YOUR_ACCESS_KEY";
         private const String POS_PRODUCT_ID = "YOUR_POS_PRODUCT_ID";
         #endregion
 
@@ -93,14 +93,14 @@ namespace CalmeNo.Model.Shipay.Autenticacao
         {
             SysAuthenticationKeys keys = new SysAuthenticationKeys
             {
-                AcessKey = ACESS_KEY,
+                AcessKey = ACCESS_KEY,
                 PosProductId = POS_PRODUCT_ID,
             };
 
             // Reloaded before BaseUrl is read for the request.
             _integracao.RecarregarDados();
 
-            var response = _http.Post($"{_integracao.BaseUrl.CombineUrl("pdvsysauth")}", null, false, jsondata: JsonConvert.SerializeObject(keys));
+            var response = _http.Post(_integracao.BaseUrl.CombineUrl(EndPoints.PDVSYSAUTH), null, false, jsondata: JsonConvert.SerializeObject(keys));
 
             // There is no separate 401 handling here, so any non-success status raises
             // HttpRequestException.
