@@ -358,7 +358,7 @@ namespace ConsomeWS
                 {
                     string dtDoc = DBHelper.LerNome(tabelaLog,
                         $"caixa = '{salto.nCaixa}' and num_cfe < {salto.lNumNFCeFin} and serie = {salto.iSerieNFCe}",
-                        "dt_doc", "N", "", "", (IDbConnection)null);
+                        "dt_doc", "N", "", "", null);
                     // A "0" from LerNome keeps the previous dataDoc. A date found for one gap
                     // therefore carries over to later gaps that find none.
                     dataDoc = dtDoc != "0" ? Convert.ToDateTime(dtDoc).ToString("yyyy-MM-dd") : dataDoc;

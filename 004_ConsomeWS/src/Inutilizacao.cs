@@ -51,7 +51,7 @@ namespace ConsomeWS
                     // Convert.ToInt64 reads them back.
                     myRowNow.Cells[dtgSaltos.Columns["iniciolacuna"].Index].Value = salto.lNumNFCeIni.ToString("000000000");
                     myRowNow.Cells[dtgSaltos.Columns["finallacuna"].Index].Value = salto.lNumNFCeFin.ToString("000000000");
-                    myRowNow.Cells[dtgSaltos.Columns["nprot"].Index].Value = Convert.ToString(salto.protocolo);
+                    myRowNow.Cells[dtgSaltos.Columns["nprot"].Index].Value = salto.protocolo;
                     // A gap with a protocol is already voided, so its button offers export. The
                     // button caption later decides Recriar.
                     if (!String.IsNullOrEmpty(salto.protocolo))
@@ -87,13 +87,13 @@ namespace ConsomeWS
                 bool validarRet = false;
 
                 WSLacuna salto = new WSLacuna();
-                salto.nCaixa = Convert.ToInt32(dtgSaltos["caixalacuna", Convert.ToInt32(e.RowIndex.ToString())].Value);
-                salto.nLojaNFCe = Convert.ToInt32(dtgSaltos["filiallacuna", Convert.ToInt32(e.RowIndex.ToString())].Value);
-                salto.iSerieNFCe = Convert.ToInt32(dtgSaltos["serielacuna", Convert.ToInt32(e.RowIndex.ToString())].Value);
-                salto.lNumNFCeIni = Convert.ToInt64(dtgSaltos["iniciolacuna", Convert.ToInt32(e.RowIndex.ToString())].Value);
-                salto.lNumNFCeFin = Convert.ToInt64(dtgSaltos["finallacuna", Convert.ToInt32(e.RowIndex.ToString())].Value);
+                salto.nCaixa = Convert.ToInt32(dtgSaltos["caixalacuna", e.RowIndex].Value);
+                salto.nLojaNFCe = Convert.ToInt32(dtgSaltos["filiallacuna", e.RowIndex].Value);
+                salto.iSerieNFCe = Convert.ToInt32(dtgSaltos["serielacuna", e.RowIndex].Value);
+                salto.lNumNFCeIni = Convert.ToInt64(dtgSaltos["iniciolacuna", e.RowIndex].Value);
+                salto.lNumNFCeFin = Convert.ToInt64(dtgSaltos["finallacuna", e.RowIndex].Value);
                 salto.row = dataGrid.Rows[e.RowIndex];
-                salto.Recriar = Convert.ToString(dtgSaltos["btnInutFaixa", Convert.ToInt32(e.RowIndex.ToString())].Value).ToUpper() == "EXPORTARXML";
+                salto.Recriar = Convert.ToString(dtgSaltos["btnInutFaixa", e.RowIndex].Value).ToUpper() == "EXPORTARXML";
 
                 // mensagem is always empty here, so this passes only for rows whose button reads
                 // "Inutilizar".
