@@ -14,11 +14,11 @@ namespace ConsomeWS.Services.GED
 {
     internal class GEDServices
     {
-        private string wsURl = "";
+        private string wsUrl = "";
         public GEDServices()
         {
             // The base URL is read once, from the enabled configuration row.
-            wsURl = DBHelper.LerNome("wslinear_configuracoes", "habilitado = 1", "base_url", "C");
+            wsUrl = DBHelper.LerNome("wslinear_configuracoes", "habilitado = 1", "base_url", "C");
         }
         public DadosSincronizacao RetornaDadosSincronizacao(DateTime meseano, int filial)
         {
@@ -36,14 +36,14 @@ namespace ConsomeWS.Services.GED
         {
             // A trailing backslash causes every backslash to become a slash. Any other URL gets a
             // slash appended, and an empty one becomes "/".
-            if ((wsURl.EndsWith(@"\")) && wsURl != "")
+            if ((wsUrl.EndsWith(@"\")) && wsUrl != "")
             {
-                wsURl = wsURl.Replace(@"\", "/");
+                wsUrl = wsUrl.Replace(@"\", "/");
             }
-            else if (wsURl.EndsWith(@"/") == false)
-                wsURl += @"/";
+            else if (wsUrl.EndsWith(@"/") == false)
+                wsUrl += @"/";
 
-            var response = Http.Get(wsURl + $"api/DadosNFCE/{filial}/{data.ToString("yyyy-MM-dd")}/000", new Dictionary<string, object>());
+            var response = Http.Get(wsUrl + $"api/DadosNFCE/{filial}/{data.ToString("yyyy-MM-dd")}/000", new Dictionary<string, object>());
             //converte string response para Object dinâmico
             JObject jObject = Newtonsoft.Json.JsonConvert.DeserializeObject<JObject>(response);
             // The cast throws if the response has no pendentesGED field.
