@@ -186,8 +186,8 @@ namespace ConsomeWS
                     frmWait.Invoke(new MethodInvoker(() =>
                     {
                         frmWait.lblMensagem.Text = "Exportando XMLs...";
-                        string erro = "";
-                        NFCeServices.ExportarXmls(dt, PathExportacao, ExportanumeroCaixa, ref dtgRowsInvalidas, ref erro,
+                        string caminhoArquivo = "";
+                        NFCeServices.ExportarXmls(dt, PathExportacao, ExportanumeroCaixa, ref dtgRowsInvalidas, ref caminhoArquivo,
                             frmWait.PgrWait, frmWait.lblQtd);
                     }));
 
