@@ -108,14 +108,14 @@ namespace LinearMonitorCommons
         {
             try
             {
-                string servidorNome = Helper.NomeMaquina();
+                string nomeMaquina = Helper.NomeMaquina();
                 string nomeMaquinaAtu = Helper.NomeServidorAtualizacao();
                 // Compares each local IP and the machine name with the configured update host. The
                 // name test sits inside the loop, so a host with no addresses never matches.
                 var ipsMaquina = Dns.GetHostEntry(Dns.GetHostName()).AddressList;
                 foreach (var ip in ipsMaquina)
                 {
-                    if (ip.ToString() == nomeMaquinaAtu || servidorNome == nomeMaquinaAtu)
+                    if (ip.ToString() == nomeMaquinaAtu || nomeMaquina == nomeMaquinaAtu)
                     {
                         return true;
                     }
@@ -188,32 +188,32 @@ namespace LinearMonitorCommons
 
         public static bool RegistrarDLL()
         {
-            string diretorioBanco = "";
-            string caminhoDLL = "";
+            string caminhoDll = "";
+            string argumentos = "";
 
             try
             {
                 // Only processor code 4 triggers registration. Any other value does nothing and
                 // the method still returns true, including 0, which is what a missing parameter
                 // yields.
-                int Cartao = RecuperarParametro<int>("CTRL_CARTOES_PROCESSADORAVAN");
-                if (Cartao == 4)
+                int processadoraVan = RecuperarParametro<int>("CTRL_CARTOES_PROCESSADORAVAN");
+                if (processadoraVan == 4)
                 {
                     // BaseDirectory ends with a separator, so the file name is appended directly.
-                    diretorioBanco = string.Format("{0}ConciliadorLinearWeb.dll", System.AppDomain.CurrentDomain.BaseDirectory);
-                    if (!System.IO.File.Exists(diretorioBanco))
+                    caminhoDll = string.Format("{0}ConciliadorLinearWeb.dll", System.AppDomain.CurrentDomain.BaseDirectory);
+                    if (!System.IO.File.Exists(caminhoDll))
                     {
-                        throw new Exception(string.Format("Dll não Localizada: {0}", diretorioBanco));
+                        throw new Exception(string.Format("Dll não Localizada: {0}", caminhoDll));
                     }
 
                     System.Diagnostics.Process proc = new System.Diagnostics.Process();
-                    caminhoDLL = string.Format("/s {0}", diretorioBanco);
+                    argumentos = string.Format("/s {0}", caminhoDll);
 
                     // regsvr32 /s registers silently. "runas" with UseShellExecute requests
                     // elevation, and WaitForExit keeps the RegAsm step from starting before this
                     // one ends.
                     proc.StartInfo.FileName = "regsvr32.exe";
-                    proc.StartInfo.Arguments = caminhoDLL;
+                    proc.StartInfo.Arguments = argumentos;
                     proc.StartInfo.Verb = "runas";
                     proc.StartInfo.UseShellExecute = true;
                     proc.StartInfo.CreateNoWindow = true;
@@ -222,23 +222,23 @@ namespace LinearMonitorCommons
                     proc.WaitForExit();
                     proc.Close();
 
-                    diretorioBanco = string.Format("{0}LinearConciliaServices.dll", System.AppDomain.CurrentDomain.BaseDirectory);
-                    if (!System.IO.File.Exists(diretorioBanco))
+                    caminhoDll = string.Format("{0}LinearConciliaServices.dll", System.AppDomain.CurrentDomain.BaseDirectory);
+                    if (!System.IO.File.Exists(caminhoDll))
                     {
-                        throw new Exception(string.Format("Dll não Localizada: {0}", diretorioBanco));
+                        throw new Exception(string.Format("Dll não Localizada: {0}", caminhoDll));
                     }
 
                     // RegAsm is taken from the .NET 4 folder under Framework, not Framework64.
                     // /codebase records the DLL's path in the registry.
                     string caminhoRegAsm = Environment.GetEnvironmentVariable("SystemRoot") + @"\Microsoft.NET\Framework\v4.0.30319\RegAsm.exe";
-                    caminhoDLL = diretorioBanco + " /codebase";
+                    argumentos = caminhoDll + " /codebase";
 
                     System.Diagnostics.Process proc1 = new System.Diagnostics.Process
                     {
                         StartInfo =
                         {
                             FileName = caminhoRegAsm,
-                            Arguments = caminhoDLL,
+                            Arguments = argumentos,
                             Verb = "runas",
                             UseShellExecute = true,
                             CreateNoWindow = true,
@@ -381,8 +381,8 @@ namespace LinearMonitorCommons
                 if (codigoEmpresa != null)
                     sql += string.Format(" and empresa = {0}", codigoEmpresa);
 
-                var DBHelper = new EvneNex.DB.DBHelper();
-                using (DataTable dt = DBHelper.RecuperaDataTable(sql, connection))
+                var dbHelper = new EvneNex.DB.DBHelper();
+                using (DataTable dt = dbHelper.RecuperaDataTable(sql, connection))
                 {
                     // When no row exists, Rows[0] throws. Unlike the other overload, an empty or
                     // null value is also turned into "0" for non-string T.
