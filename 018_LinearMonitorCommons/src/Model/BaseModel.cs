@@ -310,7 +310,7 @@ namespace LinearMonitorCommons.Model {
             {
                 using (IDbConnection conexao_ = DBHelper.ConexaoBD(BancoConexao.velrivel))
                 {
-                    long returnIdUtil_ = 0;
+                    long idGerado_ = 0;
                     using (IDbCommand cmd = conexao_.CreateCommand())
                     {
                         query += string.Format("replace into {0} (", NomeTabela);
@@ -329,8 +329,8 @@ namespace LinearMonitorCommons.Model {
 
                         ExecutaQuery(query, conexao_, cmd);
                     }
-                    if (IdAutoIncrement) returnIdUtil_ = RecuperaAutoIncrementID(conexao_);
-                    return returnIdUtil_;
+                    if (IdAutoIncrement) idGerado_ = RecuperaAutoIncrementID(conexao_);
+                    return idGerado_;
                 }
                     
             }
@@ -350,7 +350,7 @@ namespace LinearMonitorCommons.Model {
             {
                 using (IDbConnection conexao_ = DBHelper.ConexaoBD(BancoConexao.velrivel))
                 {
-                    long returnIdUtil_ = 0;
+                    long idGerado_ = 0;
                     bool resultado_;
                     using (IDbCommand cmd = conexao_.CreateCommand())
                     {
@@ -372,8 +372,8 @@ namespace LinearMonitorCommons.Model {
                     }
                     // last_insert_id() is kept per connection in MySQL, so it is read on the same
                     // connection before that connection is disposed.
-                    if (IdAutoIncrement && resultado_) returnIdUtil_ = RecuperaAutoIncrementID(conexao_);
-                    return returnIdUtil_;
+                    if (IdAutoIncrement && resultado_) idGerado_ = RecuperaAutoIncrementID(conexao_);
+                    return idGerado_;
                 }
                     
             }
