@@ -767,7 +767,7 @@ namespace LinearMonitorCommons.Model {
                     query_ += " from logerro ";
                     // The bound on data alone filters by day. The concatenated date and time then
                     // trims the first day to the starting time.
-                    query_ += string.Format(" where data >=  '{0}' and concat(data, ' ', hora) >=  '{1}'", Helper.FormataData(dataDeBusca), Helper.FormataData(dataDeBusca, 2));
+                    query_ += string.Format(" where data >=  '{0}' and concat(data, ' ', hora) >=  '{1}'", Helper.FormataData(dataDeBusca), Helper.FormataData(dataDeBusca, DataFormato.MysqlDataHora));
 
 
 
