@@ -83,7 +83,7 @@ namespace LinearMonitorCommons.Model {
                     camp.Valor = reader.IsDBNull(i) ? null : reader.GetValue(i);
                     string typeDataName = reader.GetFieldType(i).Name;
                     if (typeDataName == "Int16" || typeDataName == "Int32" || typeDataName == "Int64") {
-                        camp.TipoDado = "Integer";
+                        camp.TipoDado = TipoDadoCampo.Inteiro;
                     }
                     else {
                         camp.TipoDado = reader.GetFieldType(i).Name;
@@ -114,7 +114,7 @@ namespace LinearMonitorCommons.Model {
                     string typeDataName = column.DataType.Name;
                     if (typeDataName == "Int16" || typeDataName == "Int32" || typeDataName == "Int64")
                     {
-                        camp.TipoDado = "Integer";
+                        camp.TipoDado = TipoDadoCampo.Inteiro;
                     }
                     else
                     {
@@ -461,16 +461,16 @@ namespace LinearMonitorCommons.Model {
             {
                 switch (campo.TipoDado)
                 {
-                    case "Integer":
+                    case TipoDadoCampo.Inteiro:
                         valorFormatado = Convert.ToString(campo.Valor);
                         break;
 
-                    case "Date":
+                    case TipoDadoCampo.Data:
                         valorFormatado = string.Format("{0:yyyy-MM-dd}", campo.Valor);
                         valorFormatado = string.Format("'{0}'", valorFormatado);
                         break;
 
-                    case "DateTime":
+                    case TipoDadoCampo.DataHora:
                         // A TimeSpan held in a DateTime field is written as a time of day only, so
                         // 9:05:03 becomes '09:05:03'.
                         if (campo.Valor is TimeSpan timeSpanValue)
@@ -484,7 +484,7 @@ namespace LinearMonitorCommons.Model {
                         valorFormatado = string.Format("'{0}'", valorFormatado);
                         break;
 
-                    case "Decimal":
+                    case TipoDadoCampo.Decimal:
                         decimal valorDecimal;
                         // Valor is rendered and parsed in the current culture, then written with a
                         // dot. On a comma-decimal culture 12.5 goes "12,5", then 12.5, then
@@ -501,7 +501,7 @@ namespace LinearMonitorCommons.Model {
 
                     // SemFormatacao text enters the SQL unquoted and unchanged. A null Valor
                     // throws.
-                    case "null":
+                    case TipoDadoCampo.SemFormatacao:
                         valorFormatado = campo.Valor.ToString();
                         break;
 
@@ -527,12 +527,12 @@ namespace LinearMonitorCommons.Model {
         private bool ValoresIguais(Campo c1, Campo c2) {
             try {
                 switch (c1.TipoDado) {
-                    case "Integer":
+                    case TipoDadoCampo.Inteiro:
                         return Convert.ToInt64(c1.Valor) == Convert.ToInt64(c2.Valor);
-                    case "Decimal":
+                    case TipoDadoCampo.Decimal:
                         return Convert.ToDecimal(c1.Valor) == Convert.ToDecimal(c2.Valor);
-                    case "Date":
-                    case "DateTime":
+                    case TipoDadoCampo.Data:
+                    case TipoDadoCampo.DataHora:
 
                         // For dates, any string in the new value counts as a change, except the
                         // text "null", which matches only a null snapshot value.
