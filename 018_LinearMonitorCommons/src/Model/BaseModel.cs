@@ -721,7 +721,7 @@ namespace LinearMonitorCommons.Model {
         public static int Id(this GrupoProcessamento grupo) {
             if ((((long)grupo & ((long)grupo - 1)) != 0))
                 return -1;
-            return (int)(Math.Log((double)(long)grupo, 2) + 1);
+            return (int)(Math.Log((long)grupo, 2) + 1);
         }
 
         /// <summary>
