@@ -304,8 +304,7 @@ namespace LinearMonitorCommons.Model {
         }
 
         private long Replace() {
-            string query;
-            query = "";
+            string query = "";
             try
             {
                 using (IDbConnection conexao_ = DBHelper.ConexaoBD(BancoConexao.velrivel))
@@ -314,10 +313,8 @@ namespace LinearMonitorCommons.Model {
                     using (IDbCommand cmd = conexao_.CreateCommand())
                     {
                         query += string.Format("replace into {0} (", NomeTabela);
-                        string campos_;
-                        string valores_;
-                        campos_ = "";
-                        valores_ = "";
+                        string campos_ = "";
+                        string valores_ = "";
                         foreach (var campo__ in campos)
                         {
                             int indice_ = campos.IndexOf(campo__);
@@ -344,8 +341,7 @@ namespace LinearMonitorCommons.Model {
 
         private long Incluir()
         {
-            string query;
-            query = "";
+            string query = "";
             try
             {
                 using (IDbConnection conexao_ = DBHelper.ConexaoBD(BancoConexao.velrivel))
@@ -355,10 +351,8 @@ namespace LinearMonitorCommons.Model {
                     using (IDbCommand cmd = conexao_.CreateCommand())
                     {
                         query += string.Format("insert into {0} (", NomeTabela);
-                        string campos_;
-                        string valores_;
-                        campos_ = "";
-                        valores_ = "";
+                        string campos_ = "";
+                        string valores_ = "";
                         foreach (var campo__ in campos)
                         {
                             int indice_ = campos.IndexOf(campo__);
@@ -391,10 +385,8 @@ namespace LinearMonitorCommons.Model {
         /// </summary>
         private long Atualizar(string condicao)
         {
-            string query;
-            string campos_;
-            query = "";
-            campos_ = "";
+            string query = "";
+            string campos_ = "";
             try
             {
                 using (IDbConnection conexao_ = DBHelper.ConexaoBD(BancoConexao.velrivel))
@@ -455,8 +447,7 @@ namespace LinearMonitorCommons.Model {
         /// SemFormatacao values are unquoted; dates and everything else are quoted.
         /// </summary>
         public static string ValorFormatado(Campo campo) {
-            string valorFormatado;
-            valorFormatado = "";
+            string valorFormatado = "";
             try
             {
                 switch (campo.TipoDado)
