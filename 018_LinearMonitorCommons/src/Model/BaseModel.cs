@@ -83,7 +83,7 @@ namespace LinearMonitorCommons.Model {
                     camp.Valor = reader.IsDBNull(i) ? null : reader.GetValue(i);
                     string typeDataName = reader.GetFieldType(i).Name;
                     if (typeDataName == "Int16" || typeDataName == "Int32" || typeDataName == "Int64") {
-                        camp.TipoDado = "Integer";
+                        camp.TipoDado = TipoDadoCampo.Inteiro;
                     }
                     else {
                         camp.TipoDado = reader.GetFieldType(i).Name;
@@ -114,7 +114,7 @@ namespace LinearMonitorCommons.Model {
                     string typeDataName = column.DataType.Name;
                     if (typeDataName == "Int16" || typeDataName == "Int32" || typeDataName == "Int64")
                     {
-                        camp.TipoDado = "Integer";
+                        camp.TipoDado = TipoDadoCampo.Inteiro;
                     }
                     else
                     {
@@ -304,20 +304,17 @@ namespace LinearMonitorCommons.Model {
         }
 
         private long Replace() {
-            string query;
-            query = "";
+            string query = "";
             try
             {
                 using (IDbConnection conexao_ = DBHelper.ConexaoBD(BancoConexao.velrivel))
                 {
-                    long returnIdUtil_ = 0;
+                    long idGerado_ = 0;
                     using (IDbCommand cmd = conexao_.CreateCommand())
                     {
                         query += string.Format("replace into {0} (", NomeTabela);
-                        string campos_;
-                        string valores_;
-                        campos_ = "";
-                        valores_ = "";
+                        string campos_ = "";
+                        string valores_ = "";
                         foreach (var campo__ in campos)
                         {
                             int indice_ = campos.IndexOf(campo__);
@@ -329,8 +326,8 @@ namespace LinearMonitorCommons.Model {
 
                         ExecutaQuery(query, conexao_, cmd);
                     }
-                    if (IdAutoIncrement) returnIdUtil_ = RecuperaAutoIncrementID(conexao_);
-                    return returnIdUtil_;
+                    if (IdAutoIncrement) idGerado_ = RecuperaAutoIncrementID(conexao_);
+                    return idGerado_;
                 }
                     
             }
@@ -344,21 +341,18 @@ namespace LinearMonitorCommons.Model {
 
         private long Incluir()
         {
-            string query;
-            query = "";
+            string query = "";
             try
             {
                 using (IDbConnection conexao_ = DBHelper.ConexaoBD(BancoConexao.velrivel))
                 {
-                    long returnIdUtil_ = 0;
+                    long idGerado_ = 0;
                     bool resultado_;
                     using (IDbCommand cmd = conexao_.CreateCommand())
                     {
                         query += string.Format("insert into {0} (", NomeTabela);
-                        string campos_;
-                        string valores_;
-                        campos_ = "";
-                        valores_ = "";
+                        string campos_ = "";
+                        string valores_ = "";
                         foreach (var campo__ in campos)
                         {
                             int indice_ = campos.IndexOf(campo__);
@@ -372,8 +366,8 @@ namespace LinearMonitorCommons.Model {
                     }
                     // last_insert_id() is kept per connection in MySQL, so it is read on the same
                     // connection before that connection is disposed.
-                    if (IdAutoIncrement && resultado_) returnIdUtil_ = RecuperaAutoIncrementID(conexao_);
-                    return returnIdUtil_;
+                    if (IdAutoIncrement && resultado_) idGerado_ = RecuperaAutoIncrementID(conexao_);
+                    return idGerado_;
                 }
                     
             }
@@ -391,10 +385,8 @@ namespace LinearMonitorCommons.Model {
         /// </summary>
         private long Atualizar(string condicao)
         {
-            string query;
-            string campos_;
-            query = "";
-            campos_ = "";
+            string query = "";
+            string campos_ = "";
             try
             {
                 using (IDbConnection conexao_ = DBHelper.ConexaoBD(BancoConexao.velrivel))
@@ -455,22 +447,21 @@ namespace LinearMonitorCommons.Model {
         /// SemFormatacao values are unquoted; dates and everything else are quoted.
         /// </summary>
         public static string ValorFormatado(Campo campo) {
-            string valorFormatado;
-            valorFormatado = "";
+            string valorFormatado = "";
             try
             {
                 switch (campo.TipoDado)
                 {
-                    case "Integer":
+                    case TipoDadoCampo.Inteiro:
                         valorFormatado = Convert.ToString(campo.Valor);
                         break;
 
-                    case "Date":
+                    case TipoDadoCampo.Data:
                         valorFormatado = string.Format("{0:yyyy-MM-dd}", campo.Valor);
                         valorFormatado = string.Format("'{0}'", valorFormatado);
                         break;
 
-                    case "DateTime":
+                    case TipoDadoCampo.DataHora:
                         // A TimeSpan held in a DateTime field is written as a time of day only, so
                         // 9:05:03 becomes '09:05:03'.
                         if (campo.Valor is TimeSpan timeSpanValue)
@@ -484,7 +475,7 @@ namespace LinearMonitorCommons.Model {
                         valorFormatado = string.Format("'{0}'", valorFormatado);
                         break;
 
-                    case "Decimal":
+                    case TipoDadoCampo.Decimal:
                         decimal valorDecimal;
                         // Valor is rendered and parsed in the current culture, then written with a
                         // dot. On a comma-decimal culture 12.5 goes "12,5", then 12.5, then
@@ -501,7 +492,7 @@ namespace LinearMonitorCommons.Model {
 
                     // SemFormatacao text enters the SQL unquoted and unchanged. A null Valor
                     // throws.
-                    case "null":
+                    case TipoDadoCampo.SemFormatacao:
                         valorFormatado = campo.Valor.ToString();
                         break;
 
@@ -527,12 +518,12 @@ namespace LinearMonitorCommons.Model {
         private bool ValoresIguais(Campo c1, Campo c2) {
             try {
                 switch (c1.TipoDado) {
-                    case "Integer":
+                    case TipoDadoCampo.Inteiro:
                         return Convert.ToInt64(c1.Valor) == Convert.ToInt64(c2.Valor);
-                    case "Decimal":
+                    case TipoDadoCampo.Decimal:
                         return Convert.ToDecimal(c1.Valor) == Convert.ToDecimal(c2.Valor);
-                    case "Date":
-                    case "DateTime":
+                    case TipoDadoCampo.Data:
+                    case TipoDadoCampo.DataHora:
 
                         // For dates, any string in the new value counts as a change, except the
                         // text "null", which matches only a null snapshot value.
@@ -721,7 +712,7 @@ namespace LinearMonitorCommons.Model {
         public static int Id(this GrupoProcessamento grupo) {
             if ((((long)grupo & ((long)grupo - 1)) != 0))
                 return -1;
-            return (int)(Math.Log((double)(long)grupo, 2) + 1);
+            return (int)(Math.Log((long)grupo, 2) + 1);
         }
 
         /// <summary>
@@ -767,7 +758,7 @@ namespace LinearMonitorCommons.Model {
                     query_ += " from logerro ";
                     // The bound on data alone filters by day. The concatenated date and time then
                     // trims the first day to the starting time.
-                    query_ += string.Format(" where data >=  '{0}' and concat(data, ' ', hora) >=  '{1}'", Helper.FormataData(dataDeBusca), Helper.FormataData(dataDeBusca, 2));
+                    query_ += string.Format(" where data >=  '{0}' and concat(data, ' ', hora) >=  '{1}'", Helper.FormataData(dataDeBusca), Helper.FormataData(dataDeBusca, DataFormato.MysqlDataHora));
 
 
 
