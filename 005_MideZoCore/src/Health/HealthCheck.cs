@@ -120,7 +120,7 @@ namespace MideZo.Core.Health
 		{
 			data = new
 			{
-				products_id = 6,
+				products_id = (int)Aplicativos.LinearMonitor,
 				current_version = VersaoApp.RecuperaVersaoCorrente(),
 				machine_checks = infos
 			}

@@ -346,7 +346,7 @@ namespace MideZo.Core.Model
                 {
                     string Sql = "";
                     if (date.HasValue)
-                        Sql = @"update help_gman set health_check_started_at = " + Helper.FormataData(date.Value, 2);
+                        Sql = @"update help_gman set health_check_started_at = " + Helper.FormataData(date.Value, LinearMonitorCommons.DataFormato.MysqlDataHora);
                     else
                         Sql = @"update help_gman set health_check_started_at = null ";
 

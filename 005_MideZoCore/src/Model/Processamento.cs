@@ -385,7 +385,7 @@ namespace MideZo.Core.Model
             {
                 // An exception with this HResult returns without any update, so running and every
                 // schedule column keep their current values.
-                if (exception.HResult == -159951357)
+                if (exception.HResult == LinearMonitorCommons.Helper.PidExistente)
                 {
                     return;
                 }
@@ -396,7 +396,7 @@ namespace MideZo.Core.Model
                 // cleared, its message goes to msg, and the schedule moves forward as in Atualiza.
                 // Unlike Atualiza, this ignores ExecucaoImediata and leaves execucao_imediata as
                 // it is.
-                if (exception.HResult == -987654321)
+                if (exception.HResult == LinearMonitorCommons.Helper.NumeroErroParametroDesconfigurado)
                 {
                     DateTime dataProxExecucao = this.ProximoDataExecucao();
 

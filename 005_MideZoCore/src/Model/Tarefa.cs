@@ -259,7 +259,7 @@ namespace MideZo.Core.Model
                         command.CommandType = CommandType.Text;
                         command.Connection = connection;
                         if(!string.IsNullOrEmpty(command.CommandText))
-                            ExecutarAtualizacao(command, 1, connection);
+                            ExecutarAtualizacao(command, EXECUCAO_SIMPLES, connection);
                     }
                     using (IDbCommand command = connection.CreateCommand())
                     {
@@ -267,7 +267,7 @@ namespace MideZo.Core.Model
                         command.CommandType = CommandType.Text;
                         command.Connection = connection;
                         if (!string.IsNullOrEmpty(command.CommandText))
-                            ExecutarAtualizacao(command, 2, connection);
+                            ExecutarAtualizacao(command, EXECUCAO_EM_LOTE, connection);
 
                     }
                     using (IDbCommand command = connection.CreateCommand())
@@ -315,12 +315,12 @@ namespace MideZo.Core.Model
             {
                 switch (tipoExecucao)
                 {
-                    case 1:
+                    case EXECUCAO_SIMPLES:
                         if (DBHelper.ExecucaoPermitida(commandExecute.CommandText))
                             commandExecute.ExecuteNonQuery();
                         break;
 
-                    case 2:
+                    case EXECUCAO_EM_LOTE:
                         IDataReader reader = commandExecute.ExecuteReader();
                         while (reader.Read())
                         {
@@ -339,7 +339,7 @@ namespace MideZo.Core.Model
                             {
                                 command.CommandText = str;
                                 command.CommandType = CommandType.Text;
-                                ExecutarAtualizacao(command, 1, connection);
+                                ExecutarAtualizacao(command, EXECUCAO_SIMPLES, connection);
                             }
                         }
                         break;
@@ -366,9 +366,9 @@ namespace MideZo.Core.Model
                     + " t.tipo_execucao, periodicidade, intervalo_em_minutos "
                     + " from monitor_tarefas t "
                     + " where habilitado = 1 and (");
-                sql.Append($" (executado = {0} and periodicidade <> {PeriodicidadeConst.PROGRAMADA}) or ");
+                sql.Append($" (executado = {NAO_EXECUTADO} and periodicidade <> {PeriodicidadeConst.PROGRAMADA}) or ");
                 sql.Append($" (periodicidade not in ({PeriodicidadeConst.EXECUCAO_UNICA},{PeriodicidadeConst.PROGRAMADA}) and data_prox_execucao <= Now()) or ");
-                sql.Append($" (executado = {0} and periodicidade = {PeriodicidadeConst.PROGRAMADA} and data_prox_execucao <= Now())) ");
+                sql.Append($" (executado = {NAO_EXECUTADO} and periodicidade = {PeriodicidadeConst.PROGRAMADA} and data_prox_execucao <= Now())) ");
                 using (IDbConnection connection = DBHelper.ConexaoBD(BancoConexao.velrivel))
                 {
                     using (IDataReader dataReader = DBHelper.RecuperaReader(sql.ToString(), connection))

@@ -58,7 +58,7 @@ namespace MideZo.Core.Modules.Processamentos
             {
                 // Exceptions with this one HResult are dropped without reporting; all others go to
                 // TrataErro.
-                if (ex.HResult != -159951357)
+                if (ex.HResult != Helper.PidExistente)
                     TrataErro.Excecao(ex);
             }
         }

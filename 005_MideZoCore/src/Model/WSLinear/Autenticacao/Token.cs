@@ -56,7 +56,7 @@ namespace MideZo.Core.Model.WSLinear.Autenticacao
         }
         else if (!response.IsSuccessStatusCode)
         {
-          var erro = string.Format("Erro: {0}\nMétodo: {1}\nCódigo Http: {2}\nUri: {3}\nData/Hora: {4}", response.Content.ReadAsStringAsync().Result, response.RequestMessage.Method, (int)response.StatusCode, response.RequestMessage.RequestUri.AbsoluteUri, LinearMonitorCommons.Helper.FormataData(DateTime.Now, 2));
+          var erro = string.Format("Erro: {0}\nMétodo: {1}\nCódigo Http: {2}\nUri: {3}\nData/Hora: {4}", response.Content.ReadAsStringAsync().Result, response.RequestMessage.Method, (int)response.StatusCode, response.RequestMessage.RequestUri.AbsoluteUri, LinearMonitorCommons.Helper.FormataData(DateTime.Now, LinearMonitorCommons.DataFormato.MysqlDataHora));
           throw new Exception(erro);
         }
 
