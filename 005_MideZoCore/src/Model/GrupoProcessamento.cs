@@ -63,7 +63,7 @@ namespace MideZo.Core.Model
         {
             return new GrupoProcessamento()
             {
-                Codigo = (long) enumValue.Id(),
+                Codigo = enumValue.Id(),
                 Descricao = EnumHelper.ResolveName(enumValue)
             };
         }
