@@ -78,18 +78,18 @@ namespace MideZo.Core.Model
             _listaProcessamentos = new List<Processamento>();
 
             string sql = "select id_processamento from monitor_processamentos order by id_processamento";
-            using (IDbConnection resources0 = DBHelper.ConexaoBD())
+            using (IDbConnection conn = DBHelper.ConexaoBD())
             {
-                using (IDataReader reader = DBHelper.RecuperaReader(sql, resources0))
+                using (IDataReader reader = DBHelper.RecuperaReader(sql, conn))
                 {
                     while ((reader.Read()))
                     {
-                        Processamento x = new Processamento();
+                        Processamento processamento = new Processamento();
 
 
-                        x.IdProcessamento = reader.GetInt32(reader.GetOrdinal("id_processamento"));
+                        processamento.IdProcessamento = reader.GetInt32(reader.GetOrdinal("id_processamento"));
 
-                        _listaProcessamentos.Add(x);
+                        _listaProcessamentos.Add(processamento);
                     }
                 }
             }
@@ -241,9 +241,9 @@ namespace MideZo.Core.Model
             {
                 string queryStatusEmExecucao = string.Format("select running from monitor_processamentos where id_processamento = {0}", this.IdProcessamento);
 
-                using (IDbConnection resources = DBHelper.ConexaoBD())
+                using (IDbConnection conn = DBHelper.ConexaoBD())
                 {
-                    using (IDataReader reader = DBHelper.RecuperaReader(queryStatusEmExecucao, resources))
+                    using (IDataReader reader = DBHelper.RecuperaReader(queryStatusEmExecucao, conn))
                     {
                         if ((reader.Read()))
                         {
@@ -442,19 +442,19 @@ namespace MideZo.Core.Model
         {
             try
             {
-                DateTime dtf = LinearMonitorCommons.Helper.DataSistema();
+                DateTime dataSistema = LinearMonitorCommons.Helper.DataSistema();
 
                 if (Periodicidade == Periodicidade.Segundos)
                 {
                     // With SegundosIntervalo 300 and a system time of 10:00:00, the next run is at
                     // 10:05:00.
-                    return dtf.AddSeconds(SegundosIntervalo);
+                    return dataSistema.AddSeconds(SegundosIntervalo);
                 }
                 else
                 {
                     // For anything other than Segundos, the enum's numeric value is used as a
                     // number of days. A member worth 7 gives now plus 7 days.
-                    return dtf.AddDays((int)Periodicidade);
+                    return dataSistema.AddDays((int)Periodicidade);
                 }
             }
             catch (Exception)
@@ -494,14 +494,14 @@ namespace MideZo.Core.Model
                 // TipoProcessamento value is compared with executa_em_paralelo.
                 sql += string.Format(" and running <> 1 and executa_em_paralelo = {0}", (int)tipoProcessamento);
                 sql += " order by id_processamento";
-                using (IDbConnection resources01 = DBHelper.ConexaoBD())
+                using (IDbConnection conn = DBHelper.ConexaoBD())
                 {
-                    using (IDataReader reader = DBHelper.RecuperaReader(sql, resources01))
+                    using (IDataReader reader = DBHelper.RecuperaReader(sql, conn))
                     {
                         while ((reader.Read()))
                         {
-                            Processamento x = BuildProcessamento(reader);
-                            lista.Add(x);
+                            Processamento processamento = BuildProcessamento(reader);
+                            lista.Add(processamento);
                         }
                     }
                 }
@@ -533,14 +533,14 @@ namespace MideZo.Core.Model
 
                 sqlSelect.Append(" order by id_processamento ");
 
-                using (IDbConnection resources02 = DBHelper.ConexaoBD())
+                using (IDbConnection conn = DBHelper.ConexaoBD())
                 {
-                    using (IDataReader reader = DBHelper.RecuperaReader(sqlSelect.ToString(), resources02))
+                    using (IDataReader reader = DBHelper.RecuperaReader(sqlSelect.ToString(), conn))
                     {
                         while ((reader.Read()))
                         {
-                            Processamento x = BuildProcessamento(reader);
-                            lista.Add(x);
+                            Processamento processamento = BuildProcessamento(reader);
+                            lista.Add(processamento);
                         }
                     }
                 }
@@ -574,14 +574,14 @@ namespace MideZo.Core.Model
                 
                 sqlSelect += " order by p.id_processamento";
 
-                using (IDbConnection resources03 = DBHelper.ConexaoBD())
+                using (IDbConnection conn = DBHelper.ConexaoBD())
                 {
-                    using (IDataReader reader = DBHelper.RecuperaReader(sqlSelect, resources03))
+                    using (IDataReader reader = DBHelper.RecuperaReader(sqlSelect, conn))
                     {
                         while ((reader.Read()))
                         {
-                            Processamento x = BuildProcessamento(reader);
-                            lista.Add(x);
+                            Processamento processamento = BuildProcessamento(reader);
+                            lista.Add(processamento);
                         }
                     }
                 }
@@ -633,44 +633,44 @@ namespace MideZo.Core.Model
 
         private static Processamento BuildProcessamento(IDataReader reader)
         {
-            Processamento x = new Processamento();
+            Processamento processamento = new Processamento();
 
             try
             {
-                x.IdProcessamento = reader.GetInt32(reader.GetOrdinal("id_processamento"));
+                processamento.IdProcessamento = reader.GetInt32(reader.GetOrdinal("id_processamento"));
                 // The integer is cast to Periodicidade without a range check.
-                x.Periodicidade = (Periodicidade)reader.GetInt32(reader.GetOrdinal("periodicidade"));
-                x.SegundosIntervalo = reader.GetInt32(reader.GetOrdinal("intervalo"));
-                x.EmExecucao = DBHelper.RecuperaCampoReader(reader, "running");
-                x.PossuiErro = DBHelper.RecuperaCampoReader(reader, "possui_erro");
-                x.ExecucaoImediata = DBHelper.RecuperaCampoReader(reader, "execucao_imediata");
-                x.Configuravel = DBHelper.RecuperaCampoReader(reader, "configuravel");
-                x.Habilitado = DBHelper.RecuperaCampoReader(reader, "habilitado");
-                x.ExecutaEmParalelo = DBHelper.RecuperaCampoReader(reader, "executa_em_paralelo");
+                processamento.Periodicidade = (Periodicidade)reader.GetInt32(reader.GetOrdinal("periodicidade"));
+                processamento.SegundosIntervalo = reader.GetInt32(reader.GetOrdinal("intervalo"));
+                processamento.EmExecucao = DBHelper.RecuperaCampoReader(reader, "running");
+                processamento.PossuiErro = DBHelper.RecuperaCampoReader(reader, "possui_erro");
+                processamento.ExecucaoImediata = DBHelper.RecuperaCampoReader(reader, "execucao_imediata");
+                processamento.Configuravel = DBHelper.RecuperaCampoReader(reader, "configuravel");
+                processamento.Habilitado = DBHelper.RecuperaCampoReader(reader, "habilitado");
+                processamento.ExecutaEmParalelo = DBHelper.RecuperaCampoReader(reader, "executa_em_paralelo");
                 // GetString throws on NULL, so descricao, msg and referencia_classe must never be
                 // NULL. The date columns below are checked with IsDBNull instead.
-                x.Descricao = reader.GetString(reader.GetOrdinal("descricao"));
-                x.MensagemErro = reader.GetString(reader.GetOrdinal("msg"));
+                processamento.Descricao = reader.GetString(reader.GetOrdinal("descricao"));
+                processamento.MensagemErro = reader.GetString(reader.GetOrdinal("msg"));
                 // referencia_classe is stored encrypted. Criar encrypts it with
                 // CriptografiaHelper, and it is decrypted here before FabricaProcessamento uses
                 // it.
-                x.ReferenciaClasse = CriptografiaHelper.Descriptografar(reader.GetString(reader.GetOrdinal("referencia_classe")));
-                x.HoraExecucao = DBHelper.RecuperaCampoReader(reader, "hora_prevista_execucao");
+                processamento.ReferenciaClasse = CriptografiaHelper.Descriptografar(reader.GetString(reader.GetOrdinal("referencia_classe")));
+                processamento.HoraExecucao = DBHelper.RecuperaCampoReader(reader, "hora_prevista_execucao");
 
                 // When the column is NULL, DataProximaExecucao keeps default(DateTime), while the
                 // nullable dates stay null.
                 if (!reader.IsDBNull(reader.GetOrdinal("data_proxima_execucao")))
                 {
-                    x.DataProximaExecucao = DBHelper.RecuperaCampoReader(reader, "data_proxima_execucao");
+                    processamento.DataProximaExecucao = DBHelper.RecuperaCampoReader(reader, "data_proxima_execucao");
                 }
                 
                 if (!reader.IsDBNull(reader.GetOrdinal("data_hora_ultima_execucao")))
                 {
-                    x.DataUltimaExecucao = DBHelper.RecuperaCampoReader(reader, "data_hora_ultima_execucao");
+                    processamento.DataUltimaExecucao = DBHelper.RecuperaCampoReader(reader, "data_hora_ultima_execucao");
                 }
                 if (!reader.IsDBNull(reader.GetOrdinal("data_hora_erro")))
                 {
-                    x.DataErro = DBHelper.RecuperaCampoReader(reader, "data_hora_erro");
+                    processamento.DataErro = DBHelper.RecuperaCampoReader(reader, "data_hora_erro");
                 }
             }
 
@@ -680,7 +680,7 @@ namespace MideZo.Core.Model
                 LinearMonitorCommons.TrataErro.EscreverLog(ex.Message + "-" + ex.StackTrace);
                 throw;
             }
-            return x;
+            return processamento;
         }
 
         /// <summary>
