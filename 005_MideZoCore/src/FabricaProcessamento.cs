@@ -89,23 +89,23 @@ namespace MideZo.Core
         {
             try
             {
-                var istanciasProcessamento = RecuperaProcessamentos().ToList();
-                var processamentosIstanciados = new SortedList<int, BaseProcessamento>();
+                var tiposProcessamento = RecuperaProcessamentos().ToList();
+                var processamentosInstanciados = new SortedList<int, BaseProcessamento>();
 
-                foreach (var instancia in istanciasProcessamento)
+                foreach (var tipoProcessamento in tiposProcessamento)
                 {
                     try
                     {
-                        var processamento = (BaseProcessamento)Activator.CreateInstance(instancia);
+                        var processamento = (BaseProcessamento)Activator.CreateInstance(tipoProcessamento);
                         processamento.OnConfigure();
-                        processamentosIstanciados.Add(processamento.Id(), processamento);
+                        processamentosInstanciados.Add(processamento.Id(), processamento);
                     }
                     catch
                     {
                     }
                 }
 
-                return processamentosIstanciados;
+                return processamentosInstanciados;
             }
             catch
             {

@@ -14,7 +14,7 @@ internal class MonitorConfigMysql
     {
         try
         {
-            var sqlDir = $"DROP TABLE IF EXISTS {Ini.NomeBancoRepositorio}.help_gman";
+            var sqlDrop = $"DROP TABLE IF EXISTS {Ini.NomeBancoRepositorio}.help_gman";
 
             // Backslashes and single quotes are doubled because the value is placed inside a
             // quoted SQL literal.
@@ -29,7 +29,7 @@ internal class MonitorConfigMysql
             {
                 // The drop runs first so CREATE TABLE IF NOT EXISTS always rebuilds and reloads
                 // the table instead of keeping the old rows.
-                DBHelper.ExecutaInstrucaoSQL(sqlDir, false, con);
+                DBHelper.ExecutaInstrucaoSQL(sqlDrop, false, con);
                 DBHelper.ExecutaInstrucaoSQL(sql, false, con);
             }
         }

@@ -44,17 +44,17 @@ namespace MideZo.Core.Model
                 using (IDataReader reader = DBHelper.RecuperaReader(instrucoesSQL, conn, -1, CommandBehavior.Default))
                 {
                     if (!reader.Read()) return null;
-                    var produto = new GrupoProcessamento
+                    var grupo = new GrupoProcessamento
                     {
                         Id = reader.GetInt32(reader.GetOrdinal("id")),
                         Descricao = reader.GetString(reader.GetOrdinal("descricao"))
                     };
                     // Codigo mirrors Id so that calling Gravar on a loaded group writes back to
                     // the same row.
-                    produto.Codigo = produto.Id;
-                    produto.AlimentaValoresCorrentes(reader);
+                    grupo.Codigo = grupo.Id;
+                    grupo.AlimentaValoresCorrentes(reader);
 
-                    return produto;
+                    return grupo;
                 }
             }
         }

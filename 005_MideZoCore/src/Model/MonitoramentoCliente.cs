@@ -312,11 +312,11 @@ namespace MideZo.Core.Model
 
                 using (var mysqlCon = LinearMonitorCommons.DB.DBHelper.ConexaoBD(LinearMonitorCommons.DB.DBHelper.BancoConexao.velrivel))
                 {
-                    var querys = new List<string>();
-                    querys.Add("select 'ERRO' as Ocorrencia,'Produto' as Tipo_Integracao,concat(count(id),' registros estão com erros na integração de ',case entidade_integracao when 1 then 'Produto' when 2 then 'Código Barras' when 3 then 'Preços' when 4 then 'Promoção' end ) as Descricao from scanntech_produto_logs where codigo_erro > 0 group by entidade_integracao");
-                    querys.Add("select 'ERRO' as Ocorrencia,'Vendas' as Tipo_Integracao,if(venda_transmitida = 2,concat('<strong>Ero Envio Venda</strong>',msg_erro_venda,'<br>'),if(fechamento_promocao_transmitido = 2 or fechamento_diario_transmitido = 2,concat('<strong>Erro Fechamento Promocao</strong>',msg_erro_promocao,'<br>','<strong>Erro Fechamento Diário</strong>',msg_erro_diario,'<br>'),'')) as Descricao from scanntech_venda_logs where venda_transmitida = 2 or fechamento_promocao_transmitido = 2 or fechamento_diario_transmitido = 2 limit 30");
+                    var queries = new List<string>();
+                    queries.Add("select 'ERRO' as Ocorrencia,'Produto' as Tipo_Integracao,concat(count(id),' registros estão com erros na integração de ',case entidade_integracao when 1 then 'Produto' when 2 then 'Código Barras' when 3 then 'Preços' when 4 then 'Promoção' end ) as Descricao from scanntech_produto_logs where codigo_erro > 0 group by entidade_integracao");
+                    queries.Add("select 'ERRO' as Ocorrencia,'Vendas' as Tipo_Integracao,if(venda_transmitida = 2,concat('<strong>Ero Envio Venda</strong>',msg_erro_venda,'<br>'),if(fechamento_promocao_transmitido = 2 or fechamento_diario_transmitido = 2,concat('<strong>Erro Fechamento Promocao</strong>',msg_erro_promocao,'<br>','<strong>Erro Fechamento Diário</strong>',msg_erro_diario,'<br>'),'')) as Descricao from scanntech_venda_logs where venda_transmitida = 2 or fechamento_promocao_transmitido = 2 or fechamento_diario_transmitido = 2 limit 30");
 
-                    foreach (var query in querys)
+                    foreach (var query in queries)
                     {
                         appSecao.Montar(query);
                     }

@@ -310,7 +310,7 @@ namespace MideZo.Core.Model
         private string ExecutarAtualizacao(IDbCommand commandExecute, int tipoExecucao, IDbConnection connection)
         {
             string jsonRetorno = "";
-            List<string> affectedRows = new List<string>();
+            List<string> comandosGerados = new List<string>();
             try
             {
                 switch (tipoExecucao)
@@ -326,18 +326,18 @@ namespace MideZo.Core.Model
                         {
                             for (int i = 0; i < reader.FieldCount; i++)
                             {
-                                affectedRows.Add(reader.GetString(i));
+                                comandosGerados.Add(reader.GetString(i));
                             }
                         }
 
                         reader.Close();
                         reader = null;
 
-                        foreach (string str in affectedRows)
+                        foreach (string comandoGerado in comandosGerados)
                         {
                             using (IDbCommand command = connection.CreateCommand())
                             {
-                                command.CommandText = str;
+                                command.CommandText = comandoGerado;
                                 command.CommandType = CommandType.Text;
                                 ExecutarAtualizacao(command, EXECUCAO_SIMPLES, connection);
                             }

@@ -72,8 +72,8 @@ namespace MideZo.Core.Modules.Processamentos
                 ThreadPool.GetMaxThreads(out maxThreads, out maxAsyncThreads);
                 // This re-applies the pool's current maximums. If the call reports failure,
                 // nothing is queued in this pass.
-                bool aux = ThreadPool.SetMaxThreads(maxThreads, maxAsyncThreads);
-                if (aux)
+                bool maximoThreadsDefinido = ThreadPool.SetMaxThreads(maxThreads, maxAsyncThreads);
+                if (maximoThreadsDefinido)
                 {
                     foreach (Processamento processamento in Processamentos)
                     {
@@ -133,16 +133,16 @@ namespace MideZo.Core.Modules.Processamentos
                 Console.WriteLine("Thread Prioridade ALTA: " + Thread.CurrentThread.ManagedThreadId +
                                  ", -> " + processamento.Descricao);
 
-                BaseProcessamento fabricaProc = FabricaProcessamento.TentarInstanciar(processamento.ReferenciaClasse);
+                BaseProcessamento instanciaProcessamento = FabricaProcessamento.TentarInstanciar(processamento.ReferenciaClasse);
                 // When no class matches ReferenciaClasse the job is skipped, but it is still
                 // marked processed.
-                if (fabricaProc == null) return;
+                if (instanciaProcessamento == null) return;
 
                 if (processamento.IdProcessamento == 70)
                     Processamento.ExecutarImediatamente(processamento.IdProcessamento);
 
                 processamento.SetarEmExecucao();
-                fabricaProc.Executar(processamento);
+                instanciaProcessamento.Executar(processamento);
             }
             catch (Exception)
             {
