@@ -29,9 +29,9 @@ namespace MideZo.Core.Model.WSLinear
                 }
 
                 var productValue = new ProductHeaderValue(EvneNex.Repositorio.Ini.NomeServicoMonitor);
-                var commentValue = new ProductInfoHeaderValue(productValue);
+                var productInfoValue = new ProductInfoHeaderValue(productValue);
 
-                client.DefaultRequestHeaders.UserAgent.Add(commentValue);
+                client.DefaultRequestHeaders.UserAgent.Add(productInfoValue);
 
                 response = client.GetAsync(url).Result;
 
@@ -69,9 +69,9 @@ namespace MideZo.Core.Model.WSLinear
                 }
 
                 var productValue = new ProductHeaderValue(EvneNex.Repositorio.Ini.NomeServicoMonitor);
-                var commentValue = new ProductInfoHeaderValue(productValue);
+                var productInfoValue = new ProductInfoHeaderValue(productValue);
 
-                client.DefaultRequestHeaders.UserAgent.Add(commentValue);
+                client.DefaultRequestHeaders.UserAgent.Add(productInfoValue);
 
                 response = client.PostAsync(url, new StringContent(json, Encoding.UTF8, "application/json")).Result;
 
