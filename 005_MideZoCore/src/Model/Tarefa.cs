@@ -259,7 +259,7 @@ namespace MideZo.Core.Model
                         command.CommandType = CommandType.Text;
                         command.Connection = connection;
                         if(!string.IsNullOrEmpty(command.CommandText))
-                            ExecutarAtualizacao(command, 1, connection);
+                            ExecutarAtualizacao(command, EXECUCAO_SIMPLES, connection);
                     }
                     using (IDbCommand command = connection.CreateCommand())
                     {
@@ -267,7 +267,7 @@ namespace MideZo.Core.Model
                         command.CommandType = CommandType.Text;
                         command.Connection = connection;
                         if (!string.IsNullOrEmpty(command.CommandText))
-                            ExecutarAtualizacao(command, 2, connection);
+                            ExecutarAtualizacao(command, EXECUCAO_EM_LOTE, connection);
 
                     }
                     using (IDbCommand command = connection.CreateCommand())
@@ -310,36 +310,36 @@ namespace MideZo.Core.Model
         private string ExecutarAtualizacao(IDbCommand commandExecute, int tipoExecucao, IDbConnection connection)
         {
             string jsonRetorno = "";
-            List<string> affectedRows = new List<string>();
+            List<string> comandosGerados = new List<string>();
             try
             {
                 switch (tipoExecucao)
                 {
-                    case 1:
+                    case EXECUCAO_SIMPLES:
                         if (DBHelper.ExecucaoPermitida(commandExecute.CommandText))
                             commandExecute.ExecuteNonQuery();
                         break;
 
-                    case 2:
+                    case EXECUCAO_EM_LOTE:
                         IDataReader reader = commandExecute.ExecuteReader();
                         while (reader.Read())
                         {
                             for (int i = 0; i < reader.FieldCount; i++)
                             {
-                                affectedRows.Add(reader.GetString(i));
+                                comandosGerados.Add(reader.GetString(i));
                             }
                         }
 
                         reader.Close();
                         reader = null;
 
-                        foreach (string str in affectedRows)
+                        foreach (string comandoGerado in comandosGerados)
                         {
                             using (IDbCommand command = connection.CreateCommand())
                             {
-                                command.CommandText = str;
+                                command.CommandText = comandoGerado;
                                 command.CommandType = CommandType.Text;
-                                ExecutarAtualizacao(command, 1, connection);
+                                ExecutarAtualizacao(command, EXECUCAO_SIMPLES, connection);
                             }
                         }
                         break;
@@ -366,9 +366,9 @@ namespace MideZo.Core.Model
                     + " t.tipo_execucao, periodicidade, intervalo_em_minutos "
                     + " from monitor_tarefas t "
                     + " where habilitado = 1 and (");
-                sql.Append($" (executado = {0} and periodicidade <> {PeriodicidadeConst.PROGRAMADA}) or ");
+                sql.Append($" (executado = {NAO_EXECUTADO} and periodicidade <> {PeriodicidadeConst.PROGRAMADA}) or ");
                 sql.Append($" (periodicidade not in ({PeriodicidadeConst.EXECUCAO_UNICA},{PeriodicidadeConst.PROGRAMADA}) and data_prox_execucao <= Now()) or ");
-                sql.Append($" (executado = {0} and periodicidade = {PeriodicidadeConst.PROGRAMADA} and data_prox_execucao <= Now())) ");
+                sql.Append($" (executado = {NAO_EXECUTADO} and periodicidade = {PeriodicidadeConst.PROGRAMADA} and data_prox_execucao <= Now())) ");
                 using (IDbConnection connection = DBHelper.ConexaoBD(BancoConexao.velrivel))
                 {
                     using (IDataReader dataReader = DBHelper.RecuperaReader(sql.ToString(), connection))
