@@ -29,13 +29,17 @@ namespace ZenriVan.Models.CresceVendas.V2
         };
 
         /// <summary>
-        /// Sets Data on the shared Empty instance and returns it, so all holders of Empty see the
-        /// latest date.
+        /// Returns a new empty instance with Data set to the given date; the shared Empty
+        /// instance is not changed.
         /// </summary>
         public static TotalVendas EmptyComData(DateTime data)
         {
-            Empty.Data = data;
-            return Empty;
+            return new TotalVendas()
+            {
+                Data = data,
+                Total = decimal.Zero,
+                Quantity = 0
+            };
         }
     }
 }
