@@ -27,7 +27,7 @@ namespace ZenriVan.Models
         [Column("json_resposta", TypeName = "MEDIUMTEXT")]
         public string JsonResposta { get; set; }
 
-        [Column("json_resposta")]
+        [Column("imediato")]
         public short Imediato { get; set; }
 
         /// <summary>
