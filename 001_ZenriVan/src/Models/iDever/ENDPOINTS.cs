@@ -45,7 +45,7 @@ namespace ZenriVan.Models.iDever
                     /// </summary>
                     public const string RESGATE = _BASE + "resgate";
                     public const string CONSULTAR_SALDO = _BASE + "saldo";
-                    public const string CANCELAR = _BASE + "/resgate" + "/cancelar";
+                    public const string CANCELAR = _BASE + "resgate" + "/cancelar";
                 }
             }
 

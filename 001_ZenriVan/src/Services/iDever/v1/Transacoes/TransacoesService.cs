@@ -207,7 +207,7 @@ namespace ZenriVan.Services.iDever.v1.Transacoes
             try
             {
                 var integracao = _integracaoRepository.CarregarIntegracao<IntegracaoTokenClientIdCredentials>(TipoIntegracao.IDEVER, filial);
-                var response = ExecutePost<TopResponse>(descontos, PrepararEndpointTokens("cashback//resgate/cancelar", integracao), filial).Result;
+                var response = ExecutePost<TopResponse>(descontos, PrepararEndpointTokens("cashback/resgate/cancelar", integracao), filial).Result;
 
                 if (!_repository.AtualizarTransacao(filial, id, JsonConvert.SerializeObject(response), StatusTransacao.CancelamentoCashback, cpf, !string.IsNullOrEmpty(cpf)))
                 {
