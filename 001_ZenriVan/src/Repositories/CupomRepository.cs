@@ -189,9 +189,9 @@ namespace ZenriVan.Repositories
                             CriadorTabelas.CriarLogCancelTemporaria(tabTemporariaCancelamentos, loja, dataHoraInicio, dataHoraFim, cn);
                             CriadorTabelas.CriarLogCfeTemporaria(tabTemporariaCfeSat, nomeCfeTemp, dataHoraInicio, dataHoraFim, cn);
 
-                            var sql = QueryBuscaNormal(integracao, loja,
-                                                      tabTemporariaCupons, tabTemporariaTransacoes,
-                                                      tabTemporariaCancelamentos, tabTemporariaCfeSat, cn);
+                            var sql = QueryBusca(integracao, loja,
+                                                      tabTemporariaCupons.Nome, tabTemporariaTransacoes.Nome,
+                                                      tabTemporariaCancelamentos.Nome, tabTemporariaCfeSat.Nome, apenasAutorizados, cn);
 
                             // The sales copy is already limited by date and time; this repeats the
                             // bound on the final join.
