@@ -395,7 +395,7 @@ namespace ZenriVan.Repositories
                 case string str when str.Contains("VARCHAR"):
                 default:
                     // Quotes are removed rather than escaped, so d'agua is stored as 'dagua'.
-                    return $"'{value.ToString().Replace("'", "").Replace("\"", "")}'";
+                    return $"'{value.ToString().Replace("\\", "\\\\").Replace("'", "").Replace("\"", "")}'";
             }
         }
 
