@@ -72,6 +72,8 @@ namespace ZenriVan.Repositories
             integracao.Username = reader["username"].ToString();
             integracao.Password = reader["pwd"].ToString();
             integracao.Filial = Convert.ToInt32(reader["FILIAL"]);
+            integracao.TipoIntegracao = (TipoIntegracao)Enum.Parse(typeof(TipoIntegracao), reader["NOME_INTEGRACAO"].ToString(), true);
+            integracao.Versao = reader["versao"].ToString();
             integracao.Habilitado = Convert.ToBoolean(reader["HABILITADO"]);
             return integracao;
         }
