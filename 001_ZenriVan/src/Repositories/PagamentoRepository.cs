@@ -155,13 +155,13 @@ namespace ZenriVan.Repositories
         {
             // Maps codmpsatnfce 1, 2, 3, 4, 11 and 19 to types 0, 1, 2, 3, 4 and 7, and any other
             // code to 999. The join casts both codes to unsigned so "05" equals "5". Rows of
-            // empresa 999 match as well as the store's own.
+            // empresa 999 match only when the store has no row of its own.
             string query = 
                 "SELECT lf.caixa, lf.cupom, lf.valorliq, " +
                 "case when f.codmpsatnfce = 1 then 0 when f.codmpsatnfce = 2 then 1 when f.codmpsatnfce = 3 then 2 when f.codmpsatnfce = 4 then 3 when f.codmpsatnfce = 11 then 4 when f.codmpsatnfce = 19 then 7 else 999 end as tipo_pagamento, " +
                 "lf.valorliq AS amount " +
                 $"FROM {_tabelaService.TabelaLogFin(loja, data)} lf " +
-                $"left join finalizadoras f on cast(f.codigo AS unsigned) = cast(lf.codigo AS unsigned) and (f.empresa = {loja} OR f.empresa = 999) ";
+                $"left join finalizadoras f on cast(f.codigo AS unsigned) = cast(lf.codigo AS unsigned) and (f.empresa = {loja} OR (f.empresa = 999 AND NOT EXISTS (SELECT 1 FROM finalizadoras f2 WHERE f2.empresa = {loja} AND cast(f2.codigo AS unsigned) = cast(lf.codigo AS unsigned)))) ";
             
             // TEF = NULL ou VAZIO
             if (!apenasTef)
