@@ -56,9 +56,10 @@ namespace ZenriVan.Services.CresceVendas.V2.Cargas
             }
             catch (Exception ex)
             {
-                // On error the control is set back to the date this run started from, replacing
-                // the per-receipt progress.
-                AtualizaControle(filial, ultimaDataExportada, true, "", "Ocorreu um erro inesperado ao carregar o lote: " + ex.Message + " " + ex.StackTrace);
+                // On error the control keeps the last saved progress (or the date this run started
+                // from), with the error flag set.
+                DateTime dataProgresso = _controleRepository.BuscarDataUlitimaExportacaoControle(NOME_CONTROLE, filial) ?? ultimaDataExportada;
+                AtualizaControle(filial, dataProgresso, true, "", "Ocorreu um erro inesperado ao carregar o lote: " + ex.Message + " " + ex.StackTrace);
                 return false;
             }
         }

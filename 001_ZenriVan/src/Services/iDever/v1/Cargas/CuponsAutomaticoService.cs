@@ -72,9 +72,10 @@ namespace ZenriVan.Services.iDever.v1.Cargas
             catch (Exception ex)
             {
 
-                // On any failure, the control is written back to the date this run started from,
-                // with the error flag set and the message and stack trace as the response text.
-                AtualizaControle(filial, ultimaDataExportada, true, string.Empty, "Ocorreu um erro inesperado ao carregar o lote: " + ex.Message + " " + ex.StackTrace);
+                // On any failure, the control is written back to the last saved progress (or the date
+                // this run started from), with the error flag set and the message and stack trace as the response text.
+                DateTime dataProgresso = _controleRepository.BuscarDataUlitimaExportacaoControle(NOME_CONTROLE, filial) ?? ultimaDataExportada;
+                AtualizaControle(filial, dataProgresso, true, string.Empty, "Ocorreu um erro inesperado ao carregar o lote: " + ex.Message + " " + ex.StackTrace);
 
                 return false;
             }
