@@ -53,7 +53,7 @@ namespace ZenriVan.Services.iDever.v1.Cargas
 
             try
             {
-                var response = await ExportarCupomManual(cupom, tipoExportacaoDados, filaPendentes, filaEnviados, _filaDinamicaRepository);
+                var response = await ExportarCupomManual(cupom, tipoExportacaoDados, filaPendentes, filaEnviados, _filaDinamicaRepository, false);
                 statusCode = response.Item2;
 
                 return response.Item1;
