@@ -189,9 +189,9 @@ namespace ZenriVan.Services.iDever.v1.Transacoes
             {
                 string jsonRecebido = (ex as HttpPostException)?.GenericResponse.JsonResponse ?? "";
                 _logger.LogError(ex, "Erro ao pagar Cashback iDever - " + jsonRecebido, "", true);
-                // The error is keyed by the transaction id from the service response, not by the
-                // id parameter.
-                try { _repository.ErroTransacao(filial, response!.Data.IdTransacao, rv, caixa); } catch { }
+                // The error is keyed by the transaction id from the service response when there is
+                // one, otherwise by the id parameter.
+                try { _repository.ErroTransacao(filial, response?.Data?.IdTransacao ?? id, rv, caixa); } catch { }
 
                 if (ex?.InnerException != null)
                 {
