@@ -605,6 +605,7 @@ namespace CydeRo.Forms
         public async Task<ResultadoAnaliseVendas> ExecutarPesquisaAsync(ParametrosAnaliseVendas parametros = null)
         {
             // Returns null when validation fails, before the loading window is opened.
+            Carregamento carregamento = null;
             try
             {
               // Validation reads the on-screen controls, not parametros. When parametros is passed
@@ -615,17 +616,18 @@ namespace CydeRo.Forms
                 // Opened before the service call, because the service reports progress on
                 // _carregamento's bar and label.
                 MostrarCarregando(true);
+                carregamento = _carregamento;
 
                 // Criar parâmetros
                 if (parametros == null) parametros = CriarParametrosAnalise();
                 
                 // Executar análise
-                var resultado = await _analiseVendasService.ExecutarAnaliseAsync(parametros, _carregamento.PgrWait, _carregamento.lblQtd);
+                var resultado = await _analiseVendasService.ExecutarAnaliseAsync(parametros, carregamento.PgrWait, carregamento.lblQtd);
                 
                 _ultimoResultado = resultado;
                 
                 // Atualizar DataGridView
-                AtualizarGridAnalise(resultado.Resultados, _carregamento.PgrWait, _carregamento.lblQtd);
+                AtualizarGridAnalise(resultado.Resultados, carregamento.PgrWait, carregamento.lblQtd);
                 
                 // Atualizar totalizadores
                 AtualizarTotalizadores(resultado.Totalizadores);
@@ -636,7 +638,8 @@ namespace CydeRo.Forms
             {
                 // Closes the window on success and on failure. Exceptions still propagate to the
                 // caller, which for the button is BtnPesquisar_Click.
-                MostrarCarregando(false);
+                if (carregamento == _carregamento) MostrarCarregando(false);
+                else { carregamento?.Close(); carregamento?.Dispose(); }
             }
         }
         
@@ -802,8 +805,9 @@ namespace CydeRo.Forms
         /// <param name="resultados">Resultados da análise</param>
         private void AtualizarGridAnalise(List<AnaliseVendasResultado> resultados, ProgressBar progressBar, Label lblProgress)
         {
-            // Clears the detail grid too, since its rows belong to a day of the previous result.
+            // Clears the detail grid and its records too, since they belong to a day of the previous result.
             dgvAnaliseCFeNFCeVersusRV.Rows.Clear();
+            _detalhesOriginais.Clear();
             dgvAnalisesDiaria.Rows.Clear();
             // Each row advances the bar by one. The guard below keeps Value at or below Maximum,
             // since ProgressBar throws when Value exceeds Maximum.
@@ -898,9 +902,11 @@ namespace CydeRo.Forms
         /// </summary>
         private async Task CarregarDetalheAsync(DateTime data, int codigoFilial, int caixa)
         {
+            Carregamento carregamento = null;
             try
             {
                 MostrarCarregando(true);
+                carregamento = _carregamento;
                 // Yields to the message loop so the new loading window can paint before the fetch.
                 await Task.Delay(100); // Permitir UI processar loading
 
@@ -916,19 +922,20 @@ namespace CydeRo.Forms
                 _detalhesOriginais = detalhes.ToList();
                 
                 // Resetar ProgressBar
-                _carregamento.PgrWait.Value = 0;
+                carregamento.PgrWait.Value = 0;
                 // This is the unfiltered count. AplicarFiltrosDetalhes then sets Maximum to the
                 // filtered count.
-                _carregamento.PgrWait.Maximum = detalhes.Count();
+                carregamento.PgrWait.Maximum = detalhes.Count();
                 
                 // Aplicar filtros e popular a grid
-                AplicarFiltrosDetalhes(_carregamento.PgrWait, _carregamento.lblQtd);
+                AplicarFiltrosDetalhes(carregamento.PgrWait, carregamento.lblQtd);
                 dgvAnaliseCFeNFCeVersusRV.ClearSelection();
 
             }
             finally
             {
-                MostrarCarregando(false);
+                if (carregamento == _carregamento) MostrarCarregando(false);
+                else { carregamento?.Close(); carregamento?.Dispose(); }
             }
         }
                 
@@ -1075,6 +1082,7 @@ namespace CydeRo.Forms
             // BeginInvoke needs the window handle. Before the handle exists, the click applies
             // only to the item itself, with no cascade.
             if (!clb.IsHandleCreated) return;
+            if (_atualizandoFiltroInterno) return;
             string itemName = clb.Items[e.Index].ToString();
             bool willBeChecked = (e.NewValue == CheckState.Checked);
 
@@ -1105,7 +1113,9 @@ namespace CydeRo.Forms
             {
                 clb.BeginInvoke((MethodInvoker)(() =>
                 {
+                    _atualizandoFiltroInterno = true;
                     clb.SetItemChecked(0, false);
+                    _atualizandoFiltroInterno = false;
                     clb.SetItemChecked(e.Index, willBeChecked);
                 }));
             }
