@@ -101,9 +101,11 @@ namespace CydeRo.Forms
                     Close();
                 }
             }
-            catch (Exception)
+            catch (Exception ex)
             {
                 // Erro
+                MessageBox.Show(this, ex.Message, "Relatório Integração", MessageBoxButtons.OK, MessageBoxIcon.Error);
+                Close();
             }
         }
     }
