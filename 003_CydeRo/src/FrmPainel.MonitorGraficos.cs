@@ -635,7 +635,7 @@ namespace CydeRo
                             item.Color = Color.Gold;
                             break;
                         case 5:
-                            grafWSTipos.Legends["Legend1"].CustomItems.Add(item.Color, rs["wstipo"].ToString() + " (" + Convert.ToDouble(rs["total_tipo"]).ToString() + ")");
+                            item.Color = Color.LightCoral;
                             break;
                     }
                     this.Invoke((MethodInvoker)delegate
