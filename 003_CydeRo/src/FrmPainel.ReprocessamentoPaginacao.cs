@@ -691,11 +691,11 @@ namespace CydeRo
                     switch (_parametrosIniciais.TipoPesquisa)
                     {
                         case 3:
-                            mnuPendentes_Click(sender, e);
+                            mnuPendentes_Click(this, EventArgs.Empty);
                             break;
                         case 5:
                         case 9:
-                            reprocessamentoXMLToolStripMenuItem_Click(sender, e);
+                            reprocessamentoXMLToolStripMenuItem_Click(this, EventArgs.Empty);
                             break;
                     }
                     _parametrosIniciais.Reprocessar = false;
