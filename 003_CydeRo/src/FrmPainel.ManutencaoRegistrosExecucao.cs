@@ -203,7 +203,7 @@ namespace CydeRo
                     {
 
                         CheckBox chk = ctrl as CheckBox;
-                        if (chk != null)
+                        if (chk != null && chk.Checked)
                         {
                             // Each entry is the first two characters of the checkbox text. Text
                             // shorter than two characters throws, the error is logged, and
@@ -236,7 +236,7 @@ namespace CydeRo
                     }
                     else
                     {
-                        // "0" is sent when the group holds no checkbox.
+                        // "0" is sent when no checkbox in the group is checked.
                         lista = "0";
                     }
                 }
