@@ -643,11 +643,8 @@ namespace CydeRo
 
                 foreach (DataRow dr in dt.Rows)
                 {
-                    if (cbo.Name == "cboFilial")
-                    {
-                            cboFilial.Items.Add(dr["caixa"]);
-                    }
-                    else if (cbo.Name == "cboFilialProc" && !String.IsNullOrEmpty(cboFilialProc.Text))
+                    // cboFilial's registers go to cboCaixa through CarregaCaixas, not here.
+                    if (cbo.Name == "cboFilialProc" && !String.IsNullOrEmpty(cboFilialProc.Text))
                     {
                             chkProcCaixas.Items.Add(dr["caixa"]);
                     }
