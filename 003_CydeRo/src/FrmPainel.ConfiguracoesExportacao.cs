@@ -540,16 +540,18 @@ namespace CydeRo
             catch (Exception ex)
             {
                 Util.CriarLog("Erro: " + ex.Message + " / " + ex.StackTrace, nameof(FrmPainel), nameof(LoadGrid));
+                loadGridExportationXML = false;
             }
             finally
             {
                 // For Inutilizacao_MesSalto the wait message, the loadGridExportationXML flag and
                 // the navigation box are left as they are here, because the task started above is
-                // still running.
+                // still running. For Todos the flag is cleared by ProcessPagination_Todos.
                 if (_tipoExportacaoXML != ExportacaoXML.TipoExportacaoXMLEnum.Inutilizacao_MesSalto)
                 {
                     clsGeralPainel.FecharAguarde = true;
-                    loadGridExportationXML = false;
+                    if (_tipoExportacaoXML != ExportacaoXML.TipoExportacaoXMLEnum.Todos)
+                        loadGridExportationXML = false;
                     // Page navigation is enabled only when there are more rows than qtdLinhaMax.
                     grbNavegacaoExp.Enabled = (dtPagesExp.Rows.Count > 0 && dtPagesExp.Rows.Count > qtdLinhaMax);
                 }
@@ -683,14 +685,15 @@ namespace CydeRo
                         dtPage.Rows.Add(dr);
                     }
                     // This async void method returns to LoadGrid at this await. LoadGrid's finally
-                    // then runs and clears loadGridExportationXML while rows are still being added
-                    // on the worker thread.
+                    // then runs while rows are still being added on the worker thread, so the flag
+                    // is cleared here once loading ends.
                     ret = await Task.Run(() => UpdatesGridRecordExportationXML(ExportacaoXML.TipoExportacaoXMLEnum.Todos, dtPage, ref dtgExportacaoXML));
                 }
                 else
                     ret = await Task.Run(() => UpdatesGridRecordExportationXML(ExportacaoXML.TipoExportacaoXMLEnum.Todos, dtPagesExp, ref dtgExportacaoXML));
              
                 dtgExportacaoXML.Refresh();
+                loadGridExportationXML = false;
                 // The count is padded to nine digits, so 57 rows show 000000057.
                 lblRegistrosExpInut.Text = "Registros Encontrados: " + (dtPagesExp.Rows.Count).ToString("000000000") + " ";
                 chkTodosExpInut.Enabled = (dtPagesExp.Rows.Count > 0);
@@ -698,6 +701,7 @@ namespace CydeRo
             catch (Exception ex)
             {
                 Util.CriarLog("Erro ao processar paginação: " + ex.Message + " / " + ex.StackTrace, nameof(FrmPainel), "ProcessPagination");
+                loadGridExportationXML = false;
             }
         }
 
