@@ -415,11 +415,16 @@ namespace CydeRo
                 clsGeralPainel.FecharAguarde = true;
                 Util.CriarLog("Erro: " + _ex.Message, "FrmPainel", "ExportationXML");
             }
+            finally
+            {
+                gbFiltroExportacaoXML.Enabled = true;
+            }
         }
 
         //2a ABA ajustes - envio de arquivos todos
         private void btnExportarXML2_Click(object sender, EventArgs e)
         {
+            bool exportando = false;
             try
             {
                 // A blank box means 0. Non-numeric text makes int.Parse throw, which lands in the
@@ -495,10 +500,9 @@ namespace CydeRo
 
                     // Closed before ExportationXML opens its own wait screens.
                     clsGeralPainel.FecharAguarde = true; //fechar tela de loading
-                    // ExportationXML is async void and is not awaited, so the finally below runs
-                    // as soon as it reaches its first await, re-enabling the filter while the
-                    // receipt export is still running.
-                    if (lstlacuna.Count > 0 || WSRows.Count > 0) ExportationXML(WSRows, lstlacuna);
+                    // ExportationXML is async void and is not awaited, so once it starts it closes
+                    // its own wait screens and re-enables the filter when the export finishes.
+                    if (lstlacuna.Count > 0 || WSRows.Count > 0) { exportando = true; ExportationXML(WSRows, lstlacuna); }
                     else MessageBox.Show("Não há nenhum registro para exportação.", "Exportação XML", MessageBoxButtons.OK, MessageBoxIcon.Warning);
                 }
             }
@@ -509,8 +513,11 @@ namespace CydeRo
             finally
             {
                 // FECHAR TELA DE AGUARDE PROCESSAMENTO.
-                clsGeralPainel.FecharAguarde = true;
-                gbFiltroExportacaoXML.Enabled = true;
+                if (!exportando)
+                {
+                    clsGeralPainel.FecharAguarde = true;
+                    gbFiltroExportacaoXML.Enabled = true;
+                }
             }
         }
         #endregion
