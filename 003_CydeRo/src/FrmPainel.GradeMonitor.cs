@@ -432,17 +432,11 @@ namespace CydeRo
                 dtgIntegracao.ColumnHeadersHeightSizeMode = DataGridViewColumnHeadersHeightSizeMode.DisableResizing;
                 dtgIntegracao.AllowUserToResizeRows = false;
                 dtgIntegracao.RowHeadersWidthSizeMode = DataGridViewRowHeadersWidthSizeMode.DisableResizing;
-                using (var font = new Font(DtgMonitor.DefaultCellStyle.Font.FontFamily, 8, FontStyle.Bold))
-                {
-                    DtgMonitor.Columns["cstat"].DefaultCellStyle.Font = font;
-                }
+                DtgMonitor.Columns["cstat"].DefaultCellStyle.Font = new Font(DtgMonitor.DefaultCellStyle.Font.FontFamily, 8, FontStyle.Bold);
                 dtgIntegracao.CellFormatting += new DataGridViewCellFormattingEventHandler(dtgIntegracao_CellFormatting);
 
 
-                using (var font = new Font(dtgIntegracao.DefaultCellStyle.Font.FontFamily, 8, FontStyle.Bold))
-                {
-                    dtgIntegracao.Columns["int_status"].DefaultCellStyle.Font = font;
-                }
+                dtgIntegracao.Columns["int_status"].DefaultCellStyle.Font = new Font(dtgIntegracao.DefaultCellStyle.Font.FontFamily, 8, FontStyle.Bold);
                 dtgIntegracao.CellFormatting += new DataGridViewCellFormattingEventHandler(dtgIntegracao_CellFormatting);
             }
             catch (Exception ex)
