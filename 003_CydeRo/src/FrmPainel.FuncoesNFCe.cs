@@ -21,7 +21,7 @@ namespace CydeRo
         {
                 List<DataGridViewRow> rows = new List<DataGridViewRow>();
                 //Verifica se o grid possui registro, se existir realiza as buscas, caso contrario exibe msg:
-                if (!selecionados)
+                if (!selecionados || DtgMonitor.CurrentRow == null)
                 {
                     if (DtgMonitor.CurrentRow == null)
                     {
