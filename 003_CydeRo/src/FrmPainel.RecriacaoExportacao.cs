@@ -191,6 +191,7 @@ namespace CydeRo
                         // The batch runs on a pool thread so the form keeps painting while it is
                         // awaited.
                         bool ret = await Task.Run(() => ThrRecriarXMLLote(WSRows));
+                        tTimer.Enabled = true;
 
                         // The panel is reloaded only when a grid filter is active.
                         string csql = RetornaFiltroSQLPainel();
@@ -272,7 +273,7 @@ namespace CydeRo
                                 string csql = RetornaFiltroSQLPainel();
                                 if (csql.Trim() != "")
                                 {
-                                    bool retPainel = await ProcessarPaginasXMLAsync(WSRows, dtrows, 1000);
+                                    bool retPainel = await Task.Run(() => AtualizaPainelNFCe(dtPages));
                                 }
                             }
                         }
