@@ -6,13 +6,18 @@ namespace CydeRo
         {
             object retorno = null;
             object falha = null;
-            global::CydeRo.Model.clsGeralPainel.WsProcessarPendentes(ref retorno, ref falha, "XML_PROCESSAR_PROT_GED", "", 0);
+            bool enviado = global::CydeRo.Model.clsGeralPainel.WsProcessarPendentes(ref retorno, ref falha, "XML_PROCESSAR_PROT_GED", "", 0);
             dynamic result = retorno;
 
             if (result != null && result.cStat != null)
             {
                 this.txtResult.Text = "Não foi possível executar o comando.\nRetorno: " + result.cStat + " - " + result.xMotivo;
                 global::System.Windows.Forms.MessageBox.Show("Não foi possível executar o comando.\nRetorno: " + result.cStat + " - " + result.xMotivo, "Painel CydeRo", global::System.Windows.Forms.MessageBoxButtons.OK, global::System.Windows.Forms.MessageBoxIcon.Asterisk);
+            }
+            else if (!enviado)
+            {
+                this.txtResult.Text = "Não foi possível executar o comando.";
+                global::System.Windows.Forms.MessageBox.Show("Não foi possível executar o comando.", "Painel CydeRo", global::System.Windows.Forms.MessageBoxButtons.OK, global::System.Windows.Forms.MessageBoxIcon.Error);
             }
             else
             {
