@@ -103,8 +103,7 @@ namespace CydeRo
                         DlgAbrir.FilterIndex = 1;
                         DlgAbrir.CheckFileExists = true;
                         DlgAbrir.CheckPathExists = true;
-                        DlgAbrir.ShowDialog();
-                        txtPathFile.Text = DlgAbrir.FileName;
+                        txtPathFile.Text = DlgAbrir.ShowDialog() == DialogResult.OK ? DlgAbrir.FileName : "";
                         // Processing starts only if a file name is present after the dialog.
                         if (txtPathFile.Text.Trim() != "")
                         {
@@ -198,7 +197,7 @@ namespace CydeRo
                     // Keys whose month has a fiscal closing for the branch are skipped entirely:
                     // no grid row, no output line and no batch item. The date is built as
                     // "01/MM/20YY", so parsing assumes a day-first culture.
-                    if (!Util.PossuiFechamentoFiscal(filial, Convert.ToDateTime("01/" + custring.Substring(2, 2) + "/20" + custring.Substring(4, 2)))) {
+                    if (!Util.PossuiFechamentoFiscal(filial, Convert.ToDateTime("01/" + custring.Substring(4, 2) + "/20" + custring.Substring(2, 2)))) {
                         // Branch 7 gives "Log007cfe" followed by the YYMM suffix.
                         sTabelaWSLinear = "Log" + filial.ToString("000") + "cfe" + AnoMesData;
                         if (!bFaltaLogCFe)
