@@ -112,7 +112,7 @@ namespace CydeRo
                 csql = csql + "FROM " + tabela + " lv ";
                 csql += "left outer join es1p ON es1p.es1_cod = lv.codprod ";
                 csql += "LEFT OUTER JOIN icms ON lv.tributo = icms.codpdv ";
-                csql = csql + "inner JOIN " + db + " ws ON ws.rv = lv.cupom AND ws.caixa = ws.caixa AND ws.`data` = lv.data ";
+                csql = csql + "inner JOIN " + db + " ws ON ws.rv = lv.cupom AND ws.caixa = lv.caixa AND ws.`data` = lv.data ";
                 csql = csql + "WHERE(ws.status_arq = 9 OR ws.status_arq = 3 OR ws.status_arq = 5) AND lv.data between '" + Convert.ToDateTime(dtIniTrib.Text).ToString("yyyy-MM-dd") + "' AND '" + Convert.ToDateTime(dtFimTrib.Text).ToString("yyyy-MM-dd") + "'";
                 if(txtCodProd.Text.Trim()!="")
                 {
