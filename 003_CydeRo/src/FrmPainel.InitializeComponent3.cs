@@ -54,6 +54,9 @@ namespace CydeRo
 
             // === Controles Filtros Extras Exportação XML ===
 
+            gbFiltrosExtrasExp.Controls.Add(txtNumFinExp);
+            gbFiltrosExtrasExp.Controls.Add(label85);
+            gbFiltrosExtrasExp.Controls.Add(txtNumIniExp);
             gbFiltrosExtrasExp.Controls.Add(label84);
             gbFiltrosExtrasExp.Controls.Add(txtSerieExp);
             gbFiltrosExtrasExp.Controls.Add(label83);
