@@ -121,6 +121,11 @@ namespace CydeRo
                 dados.row = dgvSender.Rows[e.RowIndex];
                 dados.Recriar = Convert.ToString(dtgSaltos["btnInutFaixa", e.RowIndex].Value).ToUpper() == "EXPORTARXML";
 
+                // Exporting needs a destination folder, chosen as on the panel's Inutilização tab.
+                if (dados.Recriar)
+                    using (FolderBrowserDialog opDir = new FolderBrowserDialog { Description = "Selecione a pasta de Destino", ShowNewFolderButton = true })
+                        if (opDir.ShowDialog(this) == DialogResult.OK) sChaves = opDir.SelectedPath;
+
                 if (dados.Recriar && !string.IsNullOrEmpty(sChaves)
                         || !dados.Recriar)
                 {
