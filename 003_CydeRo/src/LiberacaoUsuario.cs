@@ -138,6 +138,7 @@ namespace CydeRo
             if (txtSenha.Text.Equals(SenhaValidar))
             {
                 UserCode = UsuarioCodigo > 0 ? UsuarioCodigo : 9999;
+                ReasonCode = cboMotivo.Enabled && cboMotivo.SelectedIndex > -1 ? Convert.ToInt32(((ClsItemData)cboMotivo.SelectedItem).Valor) : 0;
                 return true;
             }
 
