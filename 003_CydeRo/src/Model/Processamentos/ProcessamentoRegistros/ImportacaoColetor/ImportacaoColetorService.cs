@@ -498,7 +498,7 @@ namespace CydeRo.Model.Processamentos.ProcessamentoRegistros.ImportacaoColetor
                 dados.Loja = Convert.ToInt32(row.Cells[_painel.dgImportacaoColetor.Columns["devolucaoFilial"].Index].Value);
                 dados.Data = Convert.ToDateTime(row.Cells[_painel.dgImportacaoColetor.Columns["devolucaoData"].Index].Value);
                 dados.Caixa = Convert.ToInt32(row.Cells[_painel.dgImportacaoColetor.Columns["devolucaoCaixa"].Index].Value);
-                dados.RV = Convert.ToInt64(row.Cells[_painel.dgImportacaoColetor.Columns["devolucaoRV"].Index].Value);
+                dados.RV = string.IsNullOrEmpty(Convert.ToString(row.Cells[_painel.dgImportacaoColetor.Columns["devolucaoRV"].Index].Value)) ? 0 : Convert.ToInt64(row.Cells[_painel.dgImportacaoColetor.Columns["devolucaoRV"].Index].Value);
                 dados.ValorTotal = Convert.ToDecimal(row.Cells[_painel.dgImportacaoColetor.Columns["devolucaoValorTotal"].Index].Value);
                 dadosProcessamento.Add(dados);
             }
