@@ -148,6 +148,7 @@ namespace CydeRo.Model
                         {
                             try
                             {
+                                xml.PreserveWhitespace = false;
                                 xml.Load(fi.FullName);
                                 // With PreserveWhitespace false, Load drops insignificant
                                 // whitespace. With it true, Save writes no indentation of its own,
