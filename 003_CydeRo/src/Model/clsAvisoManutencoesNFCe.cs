@@ -44,7 +44,7 @@ namespace CydeRo.Model
                 sQuery += " from " + sTabela + " me ";
                 sQuery += "left join erros_humanizados err on err.err_tipo = 2 and err.err_codigo = me.wscstat";
                 sQuery += string.Format(" where me.nfedevol = 0 and me.status_arq in (3,5,9)  and loja =  {0}", empresa);
-                sQuery += " group by me.wscstat ";
+                sQuery += " group by me.wscstat, me.status_arq ";
 
                 //TRATA DIVERGENCIAS NFCe X RV
 
@@ -58,7 +58,7 @@ namespace CydeRo.Model
                 }
 
                 // Rows are sorted by the type label, then by code.
-                sQuery += ") as x group by x.codigo order by x.tipo, x.codigo ";
+                sQuery += ") as x group by x.codtipo, x.codigo order by x.tipo, x.codigo ";
                 return sQuery;
             }
             catch (Exception ex)
