@@ -106,7 +106,7 @@ namespace CydeRo.Model
                         }
                         catch (Exception ex)
                         {
-
+                            throw;
                         }
 
                         if (RecriarCancelado && xDocumento != null)
