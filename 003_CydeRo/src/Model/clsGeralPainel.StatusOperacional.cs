@@ -80,6 +80,13 @@ namespace CydeRo.Model
             catch (Exception ex)
             {
                 Util.CriarLog("Erro: " + ex.Message, "clsGeralPainel", "THDWSLinear");
+                if (iContEnvio >= 2)
+                {
+                    bWSLive = false;
+                    iContEnvio = 0;
+                }
+                else
+                    iContEnvio++;
             }
         }
 
@@ -102,7 +109,10 @@ namespace CydeRo.Model
                 }
                 else
                 {
-                    trWS.Abort();
+                    if (timerVerificaAPI != null)
+                        timerVerificaAPI.Stop();
+                    if (trWS != null)
+                        trWS.Abort();
                     objTrRetorno = null;
                     trWS = null;
                     return true;
