@@ -125,6 +125,8 @@ namespace CydeRo.Model
                                     // Caso Ocorra algum erro a respeito da exeção retornada pela SEFAZ
                                     objRetorno = FunctionNFe.DeserializarNFe<LinearEstruturaXML.NFE.BaseNF.Servicos.ConsSitNFe.retConsSitNFe>(((dynamic)retWS).XmlRetorno);
                                 }
+                                else
+                                    throw;
                             }
                             break;
 
