@@ -35,8 +35,8 @@ namespace CydeRo.Model
             Tela.Controls.Add(FrmWait);
             FrmWait.FrmPainel = Tela;
             var screenForm = Screen.FromControl(Tela);
-            var centreX = Tela.Location.X + (screenForm.WorkingArea.Width - FrmWait.Width) / 2;
-            var centreY = Tela.Location.Y + (screenForm.WorkingArea.Height - FrmWait.Height) / 2;
+            var centreX = (Tela.ClientSize.Width - FrmWait.Width) / 2;
+            var centreY = (Tela.ClientSize.Height - FrmWait.Height) / 2;
             // Negative offsets are clamped to 0 so the overlay never starts past the top or left
             // edge.
             FrmWait.Location = new System.Drawing.Point(Math.Max(centreX, 0), Math.Max(centreY, 0));
@@ -134,8 +134,7 @@ namespace CydeRo.Model
             { }
             try
             {
-                WsProcessarPendentes(ref retorno, ref retWS, "XML_PROCESSAR_PEND_GED", data.ToString("yyyy-MM-dd"));
-                return true;
+                return WsProcessarPendentes(ref retorno, ref retWS, "XML_PROCESSAR_PEND_GED", data.ToString("yyyy-MM-dd"));
             }
             catch
             {
