@@ -29,6 +29,7 @@ namespace CydeRo
         /// page. Outside CarregaGridAsync, PosAtual is the zero-based index of the page shown.
         /// </summary>
         private DataTable dtPages;
+        private DataTable dtGrid;
         private int PosIni = 0;
         private int PosFim = 0;
         private int PosAtual = 0;
@@ -320,6 +321,9 @@ namespace CydeRo
                         // Invoke.
                         Invoke(new MethodInvoker(() =>
                         {
+                            // Rows of a page that is no longer the one shown are dropped.
+                            if (!ReferenceEquals(dt, dtGrid))
+                                return;
                             dtgDetalhe.Rows.Add(linha);
                             dtgDetalhe.Refresh();
                         }));
@@ -420,11 +424,13 @@ namespace CydeRo
                     }
                     // Rows are built on a thread-pool thread. AtualizaRegistrosGrid therefore adds
                     // each row through Invoke.
+                    dtGrid = dtPage;
                     ret = await Task.Run(() => AtualizaRegistrosGrid(dtPage));
                 }
                 else
                 {
                     // atualiza todos os dados
+                    dtGrid = dtPages;
                     ret = await Task.Run(() => AtualizaRegistrosGrid(dtPages));
                 }
 
