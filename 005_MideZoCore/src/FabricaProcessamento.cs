@@ -63,7 +63,7 @@ namespace MideZo.Core
         {
             try
             {
-                var tProcessamento = RecuperaProcessamento(fullName);
+                var tProcessamento = RecuperaProcessamentos().FirstOrDefault(p => p.FullName != null && p.FullName.Equals(fullName));
 
                 if (tProcessamento != null)
                 {
