@@ -64,13 +64,13 @@ namespace MideZo.Core.Model.Health
           int.TryParse(versaoPart[0], out parse);
           int major = parse;
 
-          int.TryParse(versaoPart[1], out parse);
+          int.TryParse(versaoPart.Length > 1 ? versaoPart[1] : null, out parse);
           int minor = parse;
 
-          int.TryParse(versaoPart[2], out parse);
+          int.TryParse(versaoPart.Length > 2 ? versaoPart[2] : null, out parse);
           int build = parse;
 
-          int.TryParse(versaoPart[3], out parse);
+          int.TryParse(versaoPart.Length > 3 ? versaoPart[3] : null, out parse);
           int revision = parse;
 
           return new VersaoApp()
