@@ -197,8 +197,9 @@ namespace MideZo.Core.Model
         }
 
         /// <summary>
-        /// Index 2 of the decrypted permissions becomes the enum value cast to char, and
-        /// service_environment gets the enum's number as text. Both are stored encrypted, and the
+        /// Index 2 of the decrypted permissions becomes '1' when the enum value is 0 and '0'
+        /// otherwise, and service_environment gets the enum's number as text. Both are stored
+        /// encrypted, and the
         /// decrypted permissions need at least three characters.
         /// </summary>
         public bool DefinirPermissoesServico(TpServiceEnvironment serviceEnvironment) {
@@ -207,7 +208,7 @@ namespace MideZo.Core.Model
                 using (IDbConnection conexao = DBHelper.ConexaoBD(BancoConexao.velrivel))
                 {
                     StringBuilder sb = new StringBuilder(CriptografiaHelper.Descriptografar(Permissions));
-                    sb[2] = (char)serviceEnvironment;
+                    sb[2] = (int)serviceEnvironment == 0 ? '1' : '0';
                     StringBuilder permissoes = sb;
 
                     var permissoesEncriptada = CriptografiaHelper.Criptografar(permissoes.ToString());
