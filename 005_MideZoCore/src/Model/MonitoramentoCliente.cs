@@ -257,7 +257,7 @@ namespace MideZo.Core.Model
 
                 var query = "select a.num_ecf as caixa, a.num_loja as filial, ver_driverdll as versao_driverDLL, ver_pdvdll as versao_pdvDLL, ver_linxtefdll as versao_linxtefDLL, ver_nfcedll as versao_nfceDLL, ver_clisitefdll as versao_clisitefDLL";
                     query += " from cadecf_dados a";
-                    query += " inner join (select distinct num_loja, num_ecf, dt_atualizacao from cadecf_dados order by num_ecf, num_loja, dt_atualizacao desc) b on a.num_loja = b.num_loja and a.num_ecf = b.num_ecf and a.dt_atualizacao = b.dt_atualizacao";
+                    query += " inner join (select num_loja, num_ecf, max(dt_atualizacao) as dt_atualizacao from cadecf_dados group by num_loja, num_ecf) b on a.num_loja = b.num_loja and a.num_ecf = b.num_ecf and a.dt_atualizacao = b.dt_atualizacao";
                     query += " group by caixa, filial";
                     query += " order by a.num_ecf, a.num_loja";
 
