@@ -30,9 +30,9 @@ namespace MideZo.Core.Model
 
                     DBHelper.ExecutaInstrucaoSQL(Sql, conn);
                     Sql = "create table " + tabelaTemp;
-                    // Only the month numbers are compared. A range across several months reads
-                    // just the first and last month tables.
-                    var filtrouTabelaMes = dataInicial.Month == dataFinal.Month;
+                    // Month and year are compared. A range across several months reads
+                    // every month table from the first to the last.
+                    var filtrouTabelaMes = dataInicial.Month == dataFinal.Month && dataInicial.Year == dataFinal.Year;
 
                     if (!filtrouTabelaMes)
                     {
@@ -46,6 +46,17 @@ namespace MideZo.Core.Model
                         Sql += string.Format(" from {0} ws", tableArqsInicial);
                         Sql += string.Format(" where ws.tipo_arq = 2 and ws.status_arq = 9 and data >= '{0}'", Helper.FormataData(dataInicial));
                         Sql += " group by ws.caixa, ws.loja";
+                        for (var mes = new DateTime(dataInicial.Year, dataInicial.Month, 1).AddMonths(1); mes < new DateTime(dataFinal.Year, dataFinal.Month, 1); mes = mes.AddMonths(1))
+                        {
+                            string tableArqsMes = string.Format("wslinear{0}{1}_arqs", mes.Month.ToString("D2"), mes.Year.ToString().Substring(2));
+                            if (!BaseModel.TabelaExiste(tableArqsMes))
+                                continue;
+                            Sql += " union all";
+                            Sql += " select ws.caixa , ws.loja ,  count(ws.num_nfce) as totalnfce, data";
+                            Sql += string.Format(" from {0} ws", tableArqsMes);
+                            Sql += " where ws.tipo_arq = 2 and ws.status_arq = 9";
+                            Sql += " group by ws.caixa, ws.loja";
+                        }
                         Sql += " union all";
                         Sql += " select ws.caixa , ws.loja ,  count(ws.num_nfce) as totalnfce, data";
                         Sql += string.Format(" from {0} ws", tableArqsFinal);
