@@ -90,6 +90,7 @@ namespace MideZo.Core.Model
 
         private static bool ComandoValido(string query)
         {
+            query = query.ToLowerInvariant();
             if (query.Contains("drop") || query.Contains("truncate") || (query.Contains("delete") && !query.Contains("where")) || (query.Contains("update") && !query.Contains("where")))
                 return false;
             return true;
@@ -129,6 +130,10 @@ namespace MideZo.Core.Model
                             }
                         }
                     }
+                }
+                else
+                {
+                    errorMsg = "Comando inválido";
                 }
             }
             catch (Exception e)
@@ -208,7 +213,7 @@ namespace MideZo.Core.Model
                         registros.Add(new Registro(campos));
                     }
 
-                    Retorno retorno = new Retorno(DBHelper.RecuperaCnpj(), registros, IdTarefa, DateTime.Now.ToString("yyyy-MM-dd hh:mm:ss"));
+                    Retorno retorno = new Retorno(DBHelper.RecuperaCnpj(), registros, IdTarefa, DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss"));
                     jsonRetorno = BaseModel.ToJson(retorno);
                 }
             }
@@ -344,7 +349,7 @@ namespace MideZo.Core.Model
                         }
                         break;
                 }
-                jsonRetorno = BaseModel.ToJson(new Retorno(DBHelper.RecuperaCnpj(), new Campo("x_executado", "true"), IdTarefa, DateTime.Now.ToString("yyyy-MM-dd hh:mm:ss")));
+                jsonRetorno = BaseModel.ToJson(new Retorno(DBHelper.RecuperaCnpj(), new Campo("x_executado", "true"), IdTarefa, DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss")));
             }
             catch (Exception e)
             {
