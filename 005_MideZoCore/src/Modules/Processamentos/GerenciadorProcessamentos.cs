@@ -18,6 +18,7 @@ namespace MideZo.Core.Modules.Processamentos
         /// job that is still running is not queued twice.
         /// </summary>
         private List<Processamento> Processamentos = new List<Processamento>();
+        private HashSet<Processamento> ProcessamentosEnfileirados = new HashSet<Processamento>();
         private Thread thProcSequencial = new Thread(ExecutarProcessamentoSequencial);
 
         public void Enfileirar()
@@ -77,6 +78,7 @@ namespace MideZo.Core.Modules.Processamentos
                 {
                     foreach (Processamento processamento in Processamentos)
                     {
+                        if (!ProcessamentosEnfileirados.Add(processamento)) continue;
                         ThreadPool.QueueUserWorkItem(ExecutarPrimario, processamento);
                     }
                 }
@@ -197,7 +199,10 @@ namespace MideZo.Core.Modules.Processamentos
                 }
 
                 foreach (var item in removerItem)
+                {
                     Processamentos.Remove(item);
+                    ProcessamentosEnfileirados.Remove(item);
+                }
             }
             catch (Exception)
             {
