@@ -207,7 +207,7 @@ namespace Pelrivio.Seguranca.Net.ClassesInternas
                 if (string.IsNullOrEmpty(ControllerRepositorio.Ini.CaminhoRel))
                 {
                     // With the default repository "C:\App\", this gives "C:\App\Relatorios\".
-                    ControllerRepositorio.Ini.CaminhoRel = ControllerRepositorio.Ini.RepositorioDLL + @"Relatorios";
+                    ControllerRepositorio.Ini.CaminhoRel = AjustaPath(ControllerRepositorio.Ini.RepositorioDLL) + @"Relatorios";
                     ControllerRepositorio.Ini.CaminhoRel = AjustaPath(ControllerRepositorio.Ini.CaminhoRel);
                     IniFile.Write("CaminhoRel", ControllerRepositorio.Ini.CaminhoRel, @"Settings");
                 }
