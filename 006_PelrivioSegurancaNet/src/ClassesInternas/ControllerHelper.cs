@@ -117,7 +117,7 @@ namespace Pelrivio.Seguranca.Net.ClassesInternas
                 {
                     using (MySqlDataReader dr = ControllerHelper.RecuperaReader(query.ToString(), conexao))
                     {
-                        retorno = dr.Read();
+                        retorno = dr != null && dr.Read();
                     }
                 }
             }
@@ -230,14 +230,14 @@ namespace Pelrivio.Seguranca.Net.ClassesInternas
                             StringBuilder query = new StringBuilder("create user '" + EscapaValor(usuario_) + "'@'" + EscapaValor(iEnd) + "' identified ");
 
                             if (ControllerRepositorio.VersaoMysql == 8)
-                                query.Append(" with mysql_native_password ");
+                                query.Append(" with mysql_native_password by ");
                             else
                             {
+                                query.Append(" by ");
                                 if (senha_.Substring(0, 1) == "*" &&
                                   senha_.Length >= 40)
                                     query.Append(" password ");
                             }
-                            query.Append(" by ");
                             query.Append("'" + EscapaValor(senha_) + "'");
 
                             var retorno = ExecutaInstrucaoSQL(query.ToString(), conexao);
@@ -393,7 +393,7 @@ namespace Pelrivio.Seguranca.Net.ClassesInternas
                 {
                     using (MySqlDataReader drSHVariables = RecuperaReader(_query, conexao))
                     {
-                        if (drSHVariables.Read())
+                        if (drSHVariables != null && drSHVariables.Read())
                             if (!drSHVariables.IsDBNull(drSHVariables.GetOrdinal("value")))
                                 resultado = drSHVariables.GetString(drSHVariables.GetOrdinal("value"));
                     }
@@ -453,7 +453,7 @@ namespace Pelrivio.Seguranca.Net.ClassesInternas
 
                     using (var drUserVelrivel = ControllerHelper.RecuperaReader(query, conexao))
                     {
-                        if (drUserVelrivel.Read())
+                        if (drUserVelrivel != null && drUserVelrivel.Read())
                         {
                             usuarioVelrivel = new UserMysql
                             {
@@ -591,7 +591,7 @@ namespace Pelrivio.Seguranca.Net.ClassesInternas
                 {
                     retorno = tabelas.Where(p => p.Column_Name.ToLower().Equals(campoTabela_)).Any();
 
-                    return retorno;
+                    if (retorno) return retorno;
                 }
                 else
                     retorno = true;
@@ -612,7 +612,7 @@ namespace Pelrivio.Seguranca.Net.ClassesInternas
             {
                 using (MySqlDataReader dr = ControllerHelper.RecuperaReader(query.ToString(), conexao))
                 {
-                    if (dr.Read())
+                    if (dr != null && dr.Read())
                     {
 						var tabela = new MShemaMySQL
 						{
@@ -730,7 +730,7 @@ namespace Pelrivio.Seguranca.Net.ClassesInternas
             {
                 using (MySqlDataReader dr = ControllerHelper.RecuperaReader(query, conexao))
                 {
-                    while (dr.Read())
+                    while (dr != null && dr.Read())
                     {
                         string result = dr.GetString(dr.GetOrdinal("database"));
                         if (result.ToLower().Equals(nomeBanco_.ToLower()))
@@ -892,6 +892,7 @@ namespace Pelrivio.Seguranca.Net.ClassesInternas
         private static MySqlConnection ConectaMysqlData(mConexao modelo_)
         {
             MySqlConnection conexao = null;
+            bool repetiu = false;
 
             while (true)
             {
@@ -911,13 +912,15 @@ namespace Pelrivio.Seguranca.Net.ClassesInternas
                 }
                 catch (Exception ex_)
                 {
-                    if (ControllerFuncoes.ExisteTextoString(ex_.Message, "The timeout period"))
+                    if (!repetiu && ControllerFuncoes.ExisteTextoString(ex_.Message, "The timeout period"))
                     {
+                        repetiu = true;
                         _pooling = 401;
                         continue;
                     }
 
-                    if (ControllerUtil.ErroAcessoBancoDados(ex_.Message)) conexao = null;
+                    if (conexao != null) conexao.Dispose();
+                    conexao = null;
 
                     string observacao = "Servidor: " + modelo_.Servidor + "|Banco: " + modelo_.NomeBanco + "|Porta: " + modelo_.PortaBanco + "|Pooling: " + _pooling.ToString();
 
