@@ -28,6 +28,7 @@ namespace RenveLio.Web.DependencyInjection
     public class ServiceCollection : IServiceCollection, ICollection<ServiceInjection>
     {
         private readonly ICollection<ServiceInjection> _services = new List<ServiceInjection>();
+        private readonly object _singletonLock = new object();
 
         private ServiceCollection()
         {
@@ -217,11 +218,14 @@ namespace RenveLio.Web.DependencyInjection
         {
             // The instance is built on the first resolve and cached on the entry, so every later
             // resolve returns the same object.
-            if (service.Instance is null)
+            lock (_singletonLock)
             {
-                service.Instance = CriarInstancia(service.Service);
+                if (service.Instance is null)
+                {
+                    service.Instance = CriarInstancia(service.Service);
+                }
+                return service.Instance;
             }
-            return service.Instance;
         }
 
         private object GetOrCreateTransient(ServiceInjection service)
