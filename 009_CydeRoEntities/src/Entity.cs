@@ -301,7 +301,7 @@ namespace CydeRo.Entities
                 
                     if (conditionToAdd || todos)
                     {
-                        if (prop.GetCustomAttribute<DatabaseGeneratedAttribute>() != null)
+                        if (!apenasChaves && prop.GetCustomAttribute<DatabaseGeneratedAttribute>() != null)
                         {
                             propValue = null;
                         }
@@ -335,6 +335,15 @@ namespace CydeRo.Entities
                 }
 
                 return criteriosBusca;
+            }
+
+            protected Dictionary<string, object> ComValoresAtuais(Dictionary<string, object> criterios)
+            {
+                foreach (PropertyInfo prop in typeof(T).GetMappedPropertiies().Where(p => criterios.ContainsKey(p.Name)))
+                {
+                    criterios[prop.Name] = prop.GetValue(this._atual);
+                }
+                return criterios;
             }
 
             protected List<string> EncontraCamposBusca()
@@ -417,13 +426,13 @@ namespace CydeRo.Entities
             private void EncontrarCamposCriteriosBusca(out Dictionary<string, object> criteriosBusca, out List<string> camposBusca)
             {
                 camposBusca = EncontraCamposBusca();
-                criteriosBusca = EncontrarValoresCampos(this._atual);
+                criteriosBusca = ComValoresAtuais(EncontrarValoresCampos(this._atual));
             }
 
             private void EncontrarCamposCriteriosBuscaPorChave(out Dictionary<string, object> criteriosBusca, out List<string> camposBusca)
             {
                 camposBusca = EncontraCamposBusca();
-                criteriosBusca = EncontrarValoresChaves(this._atual);
+                criteriosBusca = ComValoresAtuais(EncontrarValoresChaves(this._atual));
             }
 
         }
@@ -439,7 +448,7 @@ namespace CydeRo.Entities
                 // The WHERE matches every non-default field of this instance, not just keys. The
                 // SET writes only non-default fields of novo, so Atualizar cannot set a column to
                 // 0, false or null.
-                var criteriosBusca = EncontrarValoresCamposUpdate(_atual);
+                var criteriosBusca = ComValoresAtuais(EncontrarValoresCamposUpdate(_atual));
                 StringBuilder sb = new StringBuilder("UPDATE ")
                         .Append(this._nomeTabela);
 
@@ -563,6 +572,8 @@ namespace CydeRo.Entities
                 if (!obj.GetType().IsClass) return obj.Equals(another); //value type
 
                 if (obj.GetType() == typeof(string)) return ((string)obj) == ((string)another); //string
+
+                if (obj is Array) return ((Array)obj).Cast<object>().SequenceEqual(((Array)another).Cast<object>());
 
                 var result = true;
                 foreach (var property in obj.GetType().GetProperties())
