@@ -25,6 +25,7 @@ namespace CalmeNo.Model.Shipay.Autenticacao
         public String SecretKey { get; set; }
     }
 
+    [DataContract]
     class SysAuthenticationKeys
     {
         [DataMember(Name = "access_key")]

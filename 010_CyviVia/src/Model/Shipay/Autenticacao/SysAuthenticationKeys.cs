@@ -6,6 +6,7 @@ namespace CyviVia.Model.Shipay.Autenticacao
     /// <summary>
     /// Request body for pdvsysauth, built in TokenShipaySysauth.GerarNovos.
     /// </summary>
+    [DataContract]
     internal class SysAuthenticationKeys
     {
         [DataMember(Name = "access_key")]
