@@ -20,7 +20,7 @@ namespace TaltaBex.Model.GED
                 // Offline contingency files, matched on the name in any case, may hold a bare NFe.
                 // It is wrapped in nfeProc with version 4.00 and the namespace so it can
                 // deserialize.
-                if (_nomeArquivo.ToUpper().Contains("CONTOFF") && !(_strXML.Contains("<nfeProc>")))
+                if (_nomeArquivo.ToUpper().Contains("CONTOFF") && !(_strXML.Contains("<nfeProc>") || _strXML.Contains("<nfeProc ")))
                 {
                     XmlDocument _xml = new XmlDocument();
                     _xml.LoadXml("<nfeProc>" + _strXML + "</nfeProc>");
