@@ -56,6 +56,7 @@ namespace TaltaBex.Model
             {
                 // Each column name and type tag must match the table. Gravar sends every field,
                 // unlike AtualizarAtributos, which sends only set ones.
+                campos.Clear();
                 campos.Add(new Campo("caixa", this.caixa, "String"));
                 campos.Add(new Campo("num_cfe", this.num_cfe, "Integer"));
                 campos.Add(new Campo("dt_doc", this.dt_doc, "String"));
@@ -157,7 +158,7 @@ namespace TaltaBex.Model
                 if (this.bc_icms > 0)
                     campos.Add(new EvneNex.Model.Campo("bc_icms", this.bc_icms, "Decimal"));
                 if (this.rv != null)
-                    campos.Add(new EvneNex.Model.Campo("rv", this.rv, "Integer"));
+                    campos.Add(new EvneNex.Model.Campo("rv", this.rv, "String"));
                 if (this.nfe_devol > 0)
                     campos.Add(new EvneNex.Model.Campo("nfe_devol", this.nfe_devol, "Integer"));
                 if (this.vl_frete > 0)
