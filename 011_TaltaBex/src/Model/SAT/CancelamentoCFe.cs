@@ -19,7 +19,6 @@ namespace TaltaBex.Model.SAT
     /// </summary>
     public class CancelamentoCFe : IProcessamentoCancelamentoCFe
     {
-        private LogCFe logcfe = new LogCFe();
         private string nomeTabelaTemporaria = "";
 
         public bool Processar(DadosVenda _dados)
@@ -50,18 +49,17 @@ namespace TaltaBex.Model.SAT
                     return false;
                 }
 
-                // For example, store 7 with 2403 at positions 5 to 8 of chCanc gives
-                // log007cfe2403. ValidarCFe below can replace _dados.Loja, and this name keeps the
-                // earlier store.
-                _dados.NomeTabelaLogCFe = "log" + _dados.Loja.ToString("000") + "cfe" + objCFe.infCFe.chCanc.Substring(5, 4);
-                clsGeralProcXml.CriarTabelasLog(1, _dados.Loja, _dados.NomeTabelaLogCFe);
-
                 // Rejects when the issuer tax ID matches no store. On a match, _dados.Loja becomes
                 // that store.
                 if (!validacaoCFe.ValidarCFe(TipoXMLEnum.Cancelamento, _dados, objCFe))
                 {
                     return false;
                 }
+
+                // For example, store 7 with 2403 at positions 5 to 8 of chCanc gives
+                // log007cfe2403. It is built after ValidarCFe, which can replace _dados.Loja.
+                _dados.NomeTabelaLogCFe = "log" + _dados.Loja.ToString("000") + "cfe" + objCFe.infCFe.chCanc.Substring(5, 4);
+                clsGeralProcXml.CriarTabelasLog(1, _dados.Loja, _dados.NomeTabelaLogCFe);
 
                 // dados encontrados corretamente, executa o metodo de gravar o arquivo de acordo com a tabela de NFe
                 GravarLogCFe(_dados, objCFe); // Tabela Master, filha e neta
@@ -82,85 +80,42 @@ namespace TaltaBex.Model.SAT
         }
 
         /// <summary>
-        /// Public and callable outside Processar, so the else branch repeats the period check. Log
-        /// rows store the access key without its first three characters.
+        /// Public and callable outside Processar, so the period check is repeated here. Log rows
+        /// store the access key without its first three characters.
         /// </summary>
         public bool GravarLogCFe(DadosVenda _dados, CFeCanc _objCFe)
         {
-            // An empty result means no log row holds the cancelled key.
-            if (DBHelper.LerNome(_dados.NomeTabelaLogCFe, "chv_cfe = '" + _objCFe.infCFe.chCanc.Substring(3).Replace("'", "''") + "'", "num_cfe", "C", "", "", null) == "")
+            // Callers other than Processar arrive unchecked, and Substring(5, 4) below needs a
+            // four-digit period.
+            if (!PeriodoChaveValido(_objCFe.infCFe.chCanc))
             {
-                clsGeralProcXml.CriarTabelasLog(1, _dados.Loja, _dados.NomeTabelaLogCFe);
-
-                logcfe.NomeTabela = _dados.NomeTabelaLogCFe;
-                logcfe.caixa = _dados.Caixa.ToString("000");
-                logcfe.num_cfe = Convert.ToInt64(DBHelper.LerNome(_dados.NomeTabelaLogCFe, "chv_cfe = '" + _objCFe.infCFe.chCanc.Substring(3).Replace("'", "''") + "'", "num_cfe", "C", "", "", null));
-                logcfe.dt_doc = DBHelper.LerNome(_dados.NomeTabelaLogCFe, "chv_cfe = '" + _objCFe.infCFe.chCanc.Substring(3).Replace("'", "''") + "'", "dt_doc", "C", "", "", null);
-
-                if (!string.IsNullOrEmpty(logcfe.dt_doc) && Util.IsDate(logcfe.dt_doc))
-                {
-                    logcfe.dt_doc = Convert.ToDateTime(logcfe.dt_doc).ToString("yyyy-MM-dd");
-                }
-
-                logcfe.serie = _dados.Serie.ToString();
-                logcfe.cod_mod = _objCFe.infCFe.ide.mod;
-                logcfe.cod_sit = "02";
-                // This row keeps the cancellation's own key, not chCanc.
-                logcfe.chv_cfe = _objCFe.infCFe.Id.Substring(3);
-                logcfe.rv = _dados.NumeroRV.ToString("000000");
-                logcfe.vl_frete = 0;
-                logcfe.nfe_devol = Util.RetNFeDevol(_dados.Loja, logcfe.cod_sit, logcfe.chv_cfe, logcfe.dt_doc, logcfe.rv, logcfe.caixa);
-
-                // evitar dados duplicados
-                BaseModel.ExecutaQuery("delete from " + _dados.NomeTabelaLogCFe + " where caixa = '" + _dados.Caixa.ToString("000") + "' and num_cfe = " + logcfe.num_cfe.ToString() + " and dt_doc = '" + logcfe.dt_doc + "' and serie = '" + logcfe.serie + "'");
-
-                // opcional
-                Thread.Sleep(300);
-                logcfe.Gravar();
-
-                // Detail tables use the monthly name plus a suffix, such as log007cfe2403trib and
-                // log007cfe2403pis. The RTC table name comes from _dados.
-                BaseModel.ExecutaQuery("delete from " + _dados.NomeTabelaLogCFe + "trib where caixa = '" + _dados.Caixa.ToString("000") + "' and num_cfe = " + logcfe.num_cfe.ToString() + " and dt_doc = '" + logcfe.dt_doc + "' and serie = '" + Convert.ToInt32(logcfe.serie).ToString() + "'");
-                BaseModel.ExecutaQuery("delete from " + _dados.NomeTabelaLogCFe + "pis where caixa = '" + _dados.Caixa.ToString("000") + "' and num_cfe = " + logcfe.num_cfe.ToString() + " and dt_doc = '" + logcfe.dt_doc + "' and serie = '" + Convert.ToInt32(logcfe.serie).ToString() + "'");
-                BaseModel.ExecutaQuery("delete from " + _dados.NomeTabelaLogRTC + " where caixa = '" + _dados.Caixa.ToString("000") + "' and num_nfce = " + logcfe.num_cfe.ToString() + " and dt_doc = '" + logcfe.dt_doc + "' and serie = '" + Convert.ToInt32(logcfe.serie).ToString() + "'");
-
-            }
-            else
-            {
-                // Callers other than Processar arrive unchecked, and Substring(5, 4) below needs a
-                // four-digit period.
-                if (!PeriodoChaveValido(_objCFe.infCFe.chCanc))
-                {
-                    throw new ArgumentException("Chave de acesso com período inválido.", "_objCFe");
-                }
-
-                // Rebuilt because ValidarCFe may have changed _dados.Loja since Processar built
-                // the name.
-                _dados.NomeTabelaLogCFe = "log" + _dados.Loja.ToString("000") + "cfe" + _objCFe.infCFe.chCanc.Substring(5, 4);
-                clsGeralProcXml.CriarTabelasLog(1, _dados.Loja, _dados.NomeTabelaLogCFe);
-
-                List<LogCFe> lstcfe = LogCFe.LocalizarPorQuery("select * from " + _dados.NomeTabelaLogCFe + " where chv_cfe ='" + _objCFe.infCFe.chCanc.Substring(3).Replace("'", "''") + "'");
-                // Only the first matching row's keys are used. With no match, nothing is cleared
-                // before the new row is written.
-                if (lstcfe.Count > 0)
-                {
-                    // The stored dt_doc is reparsed and sent as yyyy-MM-dd, the form this class
-                    // writes dt_doc in.
-                    BaseModel.ExecutaQuery("delete from " + _dados.NomeTabelaLogCFe + "trib where caixa = '" + _dados.Caixa.ToString("000") + "' and num_cfe = " + lstcfe[0].num_cfe.ToString() + " and dt_doc = '" + string.Format("{0:yyyy-MM-dd}", Convert.ToDateTime(lstcfe[0].dt_doc)) + "' and serie = '" + Convert.ToInt32(lstcfe[0].serie).ToString() + "'");
-                    BaseModel.ExecutaQuery("delete from " + _dados.NomeTabelaLogCFe + "pis where caixa = '" + _dados.Caixa.ToString("000") + "' and num_cfe = " + lstcfe[0].num_cfe.ToString() + " and dt_doc = '" + string.Format("{0:yyyy-MM-dd}", Convert.ToDateTime(lstcfe[0].dt_doc)) + "' and serie = '" + Convert.ToInt32(lstcfe[0].serie).ToString() + "'");
-                    BaseModel.ExecutaQuery("delete from " + _dados.NomeTabelaLogRTC + " where caixa = '" + _dados.Caixa.ToString("000") + "' and num_nfce = " + lstcfe[0].num_cfe.ToString() + " and dt_doc = '" + string.Format("{0:yyyy-MM-dd}", Convert.ToDateTime(lstcfe[0].dt_doc)) + "' and serie = '" + Convert.ToInt32(lstcfe[0].serie).ToString() + "'");
-
-                    // The original row stays, with amounts zeroed and the buyer ID blanked.
-                    // cod_sit '02' makes ValidarRegistroCancelado reject a later import of that
-                    // issued receipt.
-                    BaseModel.ExecutaQuery("update " + _dados.NomeTabelaLogCFe + " set cod_sit = '02', vl_cfe = 0, vl_pis = 0, vl_cofins = 0, cnpj_cpf = '', vl_desc = 0, vl_merc = 0, vl_out_da = 0, vl_icms = 0, vl_pis_st = 0, vl_cofins_st = 0, bc_icms = 0, vl_fcp = 0, vl_frete = 0 where caixa = '" + _dados.Caixa.ToString("000") + "' and num_cfe = " + lstcfe[0].num_cfe.ToString() + " and dt_doc = '" + string.Format("{0:yyyy-MM-dd}", Convert.ToDateTime(lstcfe[0].dt_doc)) + "' and serie = '" + Convert.ToInt32(lstcfe[0].serie).ToString() + "'");
-
-                }
-
+                throw new ArgumentException("Chave de acesso com período inválido.", "_objCFe");
             }
 
-            // Both branches end here by writing a row for the cancellation itself, keyed by its
-            // own nCFe and emission date.
+            // Rebuilt because ValidarCFe may have changed _dados.Loja since Processar built
+            // the name.
+            _dados.NomeTabelaLogCFe = "log" + _dados.Loja.ToString("000") + "cfe" + _objCFe.infCFe.chCanc.Substring(5, 4);
+            clsGeralProcXml.CriarTabelasLog(1, _dados.Loja, _dados.NomeTabelaLogCFe);
+
+            List<LogCFe> lstcfe = LogCFe.LocalizarPorQuery("select * from " + _dados.NomeTabelaLogCFe + " where chv_cfe ='" + _objCFe.infCFe.chCanc.Substring(3).Replace("'", "''") + "'");
+            // Only the first matching row's keys are used. With no match, nothing is cleared
+            // before the new row is written.
+            if (lstcfe.Count > 0)
+            {
+                // The stored dt_doc is reparsed and sent as yyyy-MM-dd, the form this class
+                // writes dt_doc in.
+                BaseModel.ExecutaQuery("delete from " + _dados.NomeTabelaLogCFe + "trib where caixa = '" + _dados.Caixa.ToString("000") + "' and num_cfe = " + lstcfe[0].num_cfe.ToString() + " and dt_doc = '" + string.Format("{0:yyyy-MM-dd}", Convert.ToDateTime(lstcfe[0].dt_doc)) + "' and serie = '" + Convert.ToInt32(lstcfe[0].serie).ToString() + "'");
+                BaseModel.ExecutaQuery("delete from " + _dados.NomeTabelaLogCFe + "pis where caixa = '" + _dados.Caixa.ToString("000") + "' and num_cfe = " + lstcfe[0].num_cfe.ToString() + " and dt_doc = '" + string.Format("{0:yyyy-MM-dd}", Convert.ToDateTime(lstcfe[0].dt_doc)) + "' and serie = '" + Convert.ToInt32(lstcfe[0].serie).ToString() + "'");
+                BaseModel.ExecutaQuery("delete from " + _dados.NomeTabelaLogRTC + " where caixa = '" + _dados.Caixa.ToString("000") + "' and num_nfce = " + lstcfe[0].num_cfe.ToString() + " and dt_doc = '" + string.Format("{0:yyyy-MM-dd}", Convert.ToDateTime(lstcfe[0].dt_doc)) + "' and serie = '" + Convert.ToInt32(lstcfe[0].serie).ToString() + "'");
+
+                // The original row stays, with amounts zeroed and the buyer ID blanked.
+                // cod_sit '02' makes ValidarRegistroCancelado reject a later import of that
+                // issued receipt.
+                BaseModel.ExecutaQuery("update " + _dados.NomeTabelaLogCFe + " set cod_sit = '02', vl_cfe = 0, vl_pis = 0, vl_cofins = 0, cnpj_cpf = '', vl_desc = 0, vl_merc = 0, vl_out_da = 0, vl_icms = 0, vl_pis_st = 0, vl_cofins_st = 0, bc_icms = 0, vl_fcp = 0, vl_frete = 0 where caixa = '" + _dados.Caixa.ToString("000") + "' and num_cfe = " + lstcfe[0].num_cfe.ToString() + " and dt_doc = '" + string.Format("{0:yyyy-MM-dd}", Convert.ToDateTime(lstcfe[0].dt_doc)) + "' and serie = '" + Convert.ToInt32(lstcfe[0].serie).ToString() + "'");
+            }
+
+            // Then a row for the cancellation itself is written, keyed by its own nCFe and
+            // emission date.
             LogCFe novoLogCFe = new LogCFe();
             novoLogCFe.NomeTabela = _dados.NomeTabelaLogCFe;
             novoLogCFe.caixa = _dados.Caixa.ToString("000");

@@ -43,6 +43,10 @@ namespace TaltaBex.Model.SAT
                 return false;
             }
 
+            // The log table is named again for the store the check may have set.
+            _dados.NomeTabelaLogCFe = "log" + _dados.Loja.ToString("000") + "cfe" + _objCFe.CFe.infCFe.Id.Substring(5, 4);
+            clsGeralProcXml.CriarTabelasLog(1, _dados.Loja, _dados.NomeTabelaLogCFe);
+
             if (ValidarDataChaveAcesso_Autorizacao(_dados, _objCFe))
             {
                 return false;
