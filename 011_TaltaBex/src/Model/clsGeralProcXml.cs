@@ -23,7 +23,8 @@ namespace TaltaBex.Model
         public static int ValidarVersaoXML(string VersaoXML)
         {
             // Returns 1 only when the major version is 11 or at least 19, the text has a '_' and
-            // its last character is '1', and the first two dot-separated parts parse as integers.
+            // its last character is '1', and the first two dot-separated parts (the second one up
+            // to any '_') parse as integers.
             // Every other case, including null or malformed input, returns 0.
             int subVersion = 0;
             int Versao = 0;
@@ -40,9 +41,9 @@ namespace TaltaBex.Model
                 }
                 arrVersao = VersaoXML.Split('.');
                 Versao = Convert.ToInt32(arrVersao[0]);
-                // The result is discarded, but the call still requires a numeric second part. A
-                // version with no '.' fails here and returns 0.
-                Convert.ToInt32(arrVersao[1]);
+                // The result is discarded, but the call still requires the second part, up to any
+                // '_', to be numeric. A version with no '.' fails here and returns 0.
+                Convert.ToInt32(arrVersao[1].Split('_')[0]);
 
                 // Versions 12 to 18 always return 0, whatever the sub-version.
                 if ((Versao == 11 || Versao >= 19))
@@ -312,8 +313,8 @@ namespace TaltaBex.Model
             {
                 if ((RemoverCaracter))
                 {
-                    Texto.Replace(',', Chr(0));
-                    Texto.Replace('.', Chr(0));
+                    Texto = Texto.Replace(",", string.Empty);
+                    Texto = Texto.Replace(".", string.Empty);
 
                 }
 
