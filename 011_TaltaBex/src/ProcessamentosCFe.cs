@@ -127,8 +127,8 @@ namespace TaltaBex
                     cDadosVenda.Serie = cDadosVenda.Caixa;
                 }
 
-                // With the default empty _data this throws, and the sale is only logged.
-                cDadosVenda.DataVenda = Convert.ToDateTime(Parametros[4]);
+                // With the default empty _data the current date is used.
+                cDadosVenda.DataVenda = string.IsNullOrWhiteSpace(Parametros[4]) ? DateTime.Now : Convert.ToDateTime(Parametros[4]);
 
                 cDadosVenda.NumeroRV = Convert.ToInt64(Parametros[0]);
                 cDadosVenda.Xml = Parametros[1];
