@@ -241,8 +241,6 @@ namespace EvneNex.ConcentradorNet.Controller
                     //Deve-se ajustar o formato que o diretório é gravado no bd, a barra, dentro do sql não consegue gravar, no C# funciona normalmente.
                     diretorio.Diretorio = diretorio.Diretorio.Replace("ø", "\\");
 
-                    listaArquivos = new List<MIntegracaoArquivoItem>();
-
                     DirectoryInfo _directoryInfo = new DirectoryInfo(diretorio.Diretorio);
                     if (!_directoryInfo.Exists)
                         continue;
