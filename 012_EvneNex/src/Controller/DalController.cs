@@ -152,7 +152,8 @@ public class DalController : IDalController
                     var entidadeAtual = Activator.CreateInstance(typeof(TEntidade));
                     foreach (PropertyInfo itemX in AjustaLista(entidadeAtual))
                     {
-                        if (Type.GetTypeCode(itemX.PropertyType) == TypeCode.Object && !string.Equals(itemX.PropertyType.Name, "TimeSpan") && !itemX.PropertyType.Name.Contains("Byte[]"))
+                        if (Type.GetTypeCode(itemX.PropertyType) == TypeCode.Object && !string.Equals(itemX.PropertyType.Name, "TimeSpan") && !itemX.PropertyType.Name.Contains("Byte[]")
+                            && Nullable.GetUnderlyingType(itemX.PropertyType) == null)
                         {
                             string assembly = itemX.DeclaringType.Assembly.FullName.Split(',')[0];
                             Type tipoAux = Type.GetType($"{itemX.PropertyType.FullName}, {assembly}");
@@ -174,7 +175,7 @@ public class DalController : IDalController
                                 SetarObjeto(itX, entidadeX);
                             }
 
-                            entidadeAtual.GetType().GetProperty(itemX.PropertyType.Name)?.SetValue(entidadeAtual, entidadeX, null); ;
+                            itemX.SetValue(entidadeAtual, entidadeX, null);
 
                             entidadeX = null;
 
@@ -238,6 +239,13 @@ public class DalController : IDalController
                 if (itemX.PropertyType.IsEnum)
                 {
                     itemX.SetValue(entidadeX, valor, null);
+                    break;
+                }
+
+                Type tipoBase = Nullable.GetUnderlyingType(itemX.PropertyType);
+                if (tipoBase != null)
+                {
+                    itemX.SetValue(entidadeX, valor == null || valor is DBNull ? null : Convert.ChangeType(valor, tipoBase, CultureInfo.CurrentCulture), null);
                     break;
                 }
 
