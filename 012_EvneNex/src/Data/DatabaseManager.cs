@@ -405,6 +405,10 @@ namespace EvneNex.Data
                 // "create table `tabx` (" gives "tabx".
                 int posIni      = comando.IndexOf("table", StringComparison.Ordinal);
                 string tabela   = this.RecuperaPalavra((posIni + 6), comando).Replace("`", "");
+                if (tabela == "if")
+                {
+                    tabela = this.RecuperaPalavra((comando.IndexOf("exists", posIni, StringComparison.Ordinal) + 7), comando).Replace("`", "");
+                }
 
                 return TabelaExistente(tabela);
             }
@@ -827,8 +831,8 @@ namespace EvneNex.Data
                 // The table name may still carry a "mysql." or database prefix. The prefix picks
                 // the schema below, and the replacements at the end leave only the bare table
                 // name.
-                string tabela           = this.RecuperaPalavra((comando.IndexOf("table") + 6), comando);
-                string coluna           = this.RecuperaPalavra(posIni, comando);
+                string tabela           = this.RecuperaPalavra((comando.IndexOf("table") + 6), comando).Replace("`", "");
+                string coluna           = this.RecuperaPalavra(posIni, comando).Replace("`", "");
                 string nomeBanco        = Repositorio.Ini.NomeBanco;
                 if (comando.Contains("mysql."))
                 {
