@@ -88,7 +88,8 @@ namespace EvneNex.Data
             _tabela = tabela_;
             _conexao = conexao_;
 
-            if (_conexao == null || _conexao.State != ConnectionState.Open)
+            bool conexaoPropria = _conexao == null || _conexao.State != ConnectionState.Open;
+            if (conexaoPropria)
                 _conexao = DBHelper.ConexaoBD();
 
             if (DBHelper.TabelaExistente(_tabela))
@@ -135,14 +136,21 @@ namespace EvneNex.Data
                     if (!string.IsNullOrEmpty(moduloAuditoria_) && _hExecucao.ExecutadocomExito)
                         Auditoria(moduloAuditoria_, isIncluir ? "Inclusão" : "Alteração", historicoAuditoria_, _hExecucao.QueryExecucao.ToString()); // Saving Audit
 
-                    _listaCampos = null;
-                    _listaCamposBlob = null;
+                    _listaCampos = new List<CamposMap>();
+                    _listaCamposBlob = new List<CamposMap>();
                 }
                 catch (Exception ex)
                 {
                     DBHelper.TrataErroLog(ex, MethodBase.GetCurrentMethod()); throw;
                 }
+                finally
+                {
+                    if (conexaoPropria && _conexao != null)
+                        _conexao.Dispose();
+                }
             }
+            else if (conexaoPropria && _conexao != null)
+                _conexao.Dispose();
             return _hExecucao;
         }
 
@@ -310,12 +318,12 @@ namespace EvneNex.Data
                             switch (Type.GetTypeCode(valor_.GetType()))
                             {
                                 case TypeCode.Boolean:
-                                case TypeCode.Int16:
-                                case TypeCode.UInt16:
                                     tipodado_ = TipoDadoX.bool_;
                                     break;
 
                                 case TypeCode.SByte:
+                                case TypeCode.Int16:
+                                case TypeCode.UInt16:
                                 case TypeCode.Byte:
                                 case TypeCode.Int32:
                                 case TypeCode.UInt32:
@@ -477,7 +485,7 @@ namespace EvneNex.Data
                 aud.Add("usuario", 9999);
                 aud.Add("modulo", modulo_);
                 aud.Add("operacao", operacao_);
-                aud.Add("historico", historico_);
+                aud.Add("historico", historico_ ?? string.Empty);
                 aud.Add("csql", csql);
                 aud.Add("restaurado", "null", TipoDadoX.null_);
 
@@ -522,6 +530,8 @@ namespace EvneNex.Data
             catch (Exception ex)
             {
                 DBHelper.TrataErroLog(ex, MethodBase.GetCurrentMethod());
+                _hExecucao.Exception = ex;
+                _hExecucao.ExecutadocomExito = false;
             }
 
         }
