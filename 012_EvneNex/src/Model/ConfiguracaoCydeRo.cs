@@ -90,6 +90,10 @@ namespace EvneNex.Model
                                 }
                                 else
                                 {
+                                    if (!reader.IsDBNull(reader.GetOrdinal("PASTAPEND")))
+                                    {
+                                        this.PastaPEND = reader.GetString(reader.GetOrdinal("PASTAPEND")).Replace("\\\\", "\\");
+                                    }
                                     PastaCONT = RetornarConfiguracao_PASTACONT();
                                 }
 
