@@ -492,7 +492,7 @@ namespace EvneNex.Model
         {
             Usuario User = LocalizarPorCodigo(userId);
 
-            if (User.CodeOperator == 0)
+            if (User == null || User.CodeOperator == 0)
                 return Convert.ToInt32(StatusOperador.SemVinculo);
             else
                 if (!UserAccessCancelationSale(User.CodeOperator))
