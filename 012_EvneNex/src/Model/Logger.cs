@@ -29,6 +29,7 @@ namespace EvneNex.Model
         /// </summary>
         private string _pathLogs = clsGeralBM.RetornaDiretorioBase()+ "Logs\\"+ DateTime.Now.Year.ToString("0000") + "\\" + DateTime.Now.Month.ToString("00") + "\\" + DateTime.Now.Day.ToString("00");
         private string _tempArq = "";
+        private static readonly HashSet<string> _tempAtivos = new HashSet<string>(StringComparer.OrdinalIgnoreCase);
 
         /// <summary>
         /// Non-sequential logger: each CriarLog call goes straight to Util.CriarLog, and
@@ -77,6 +78,7 @@ namespace EvneNex.Model
             // Format ddMyhms: two-digit day, then month, year within the century, 12-hour hour,
             // minute and second, none of them padded.
             _tempArq = $"{_pathLogs}\\Temp\\" + tipoLog + DateTime.Now.ToString("ddMyhms") + ".tmp";
+            lock (_tempAtivos) _tempAtivos.Add(Path.GetFileName(_tempArq));
             // Flushes leftover temp files of this TipoLog into the daily file before this block
             // starts.
             CarregarArqTemporarios();
@@ -284,6 +286,7 @@ namespace EvneNex.Model
                     if (!fromTmp)
                     {
                         this._gravado = true;
+                        lock (_tempAtivos) _tempAtivos.Remove(Path.GetFileName(_tempArq));
                     }
 
                     // The temp file is removed only after the append; if anything above throws,
@@ -324,6 +327,7 @@ namespace EvneNex.Model
             {
                 this.GravarArquivo(false);
             }
+            lock (_tempAtivos) _tempAtivos.Remove(Path.GetFileName(_tempArq));
         }
 
         private void GravarTexto(string texto)
@@ -367,11 +371,13 @@ namespace EvneNex.Model
                 {
                     var d = new DirectoryInfo(dirTemp);
                     var Files = d.GetFileSystemInfos();
+                    string[] ativos;
+                    lock (_tempAtivos) ativos = _tempAtivos.ToArray();
                     // Contains matches any file whose name holds the TipoLog name; files are taken
                     // oldest first.
                     var filteredFiles =
                         from file in Files
-                        where file.Name.Contains(_tipoLog.ToString())
+                        where file.Name.Contains(_tipoLog.ToString()) && !ativos.Contains(file.Name, StringComparer.OrdinalIgnoreCase)
                         orderby file.CreationTime
                         select file;
 
