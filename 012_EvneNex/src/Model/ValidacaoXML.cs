@@ -327,7 +327,7 @@ namespace EvneNex.Model
 
                 }
 
-                if (_nfeProc != null)
+                if (_nfeProc != null && _nfeProc.retInutNFe != null)
                 {
                     _strXML = _xml.InnerXml;
                     return true;
@@ -394,7 +394,7 @@ namespace EvneNex.Model
 
                 }
 
-                if (_nfeProc != null)
+                if (_nfeProc != null && _nfeProc.retEnvEvento != null)
                 {
                     _strXML = _xml.InnerXml;
                     return true;
@@ -457,7 +457,7 @@ namespace EvneNex.Model
                     _nfeProc = LinearEstruturaXML.NFE.Utils.FunctionNFe.DeserializarNFe<LinearEstruturaXML.NFE.BaseNF.nfeProc>(_xml.InnerXml);
                 }
 
-                if (_nfeProc != null)
+                if (_nfeProc != null && _nfeProc.NFe != null)
                 {
                     _strXML = _xml.InnerXml;
                     return true;
