@@ -198,8 +198,17 @@ namespace EvneNex.Model
                             // signature and its authorisation protocol verify; otherwise the row
                             // falls through and the document is rebuilt from the tables.
                             string xmlNFCe = Util.RetornaStringFromBase64(rowVendas["XMLNFCE"].ToString());
-                            XMLDoc.LoadXml(xmlNFCe);
-                            if (Util.VerificarAssinaturaXML(XMLDoc, CodigoModelo.NFCe) && Util.VerificarProtocoloXML(WSStatus.Autorizacao, XMLDoc, CodigoModelo.NFCe))
+                            bool xmlBancoValido;
+                            try
+                            {
+                                XMLDoc.LoadXml(xmlNFCe);
+                                xmlBancoValido = Util.VerificarAssinaturaXML(XMLDoc, CodigoModelo.NFCe) && Util.VerificarProtocoloXML(WSStatus.Autorizacao, XMLDoc, CodigoModelo.NFCe);
+                            }
+                            catch (XmlException)
+                            {
+                                xmlBancoValido = false;
+                            }
+                            if (xmlBancoValido)
                             {
                                 Util.ValidaPath(System.IO.Path.GetDirectoryName(PathFile));
                                 Util.SalvarXML(xmlNFCe, PathFile);
@@ -226,6 +235,9 @@ namespace EvneNex.Model
                         decimal deValTotDinheiroFinais = 0, deQtdItem = 0, deValUnitItem = 0, deValBrutoItem = 0, deAliqIcmsItem = 0, deAliqIcmsStItem = 0, deTotalFrete = 0;
 
                         clsDadosDest dadosDest = new clsDadosDest();
+
+                        deTotalBaseDesoneradoIcms = 0;
+                        deTotalIcmsDesonerado = 0;
 
                         // This fills msql for the payment query below and strCSQLLogVenda for the
                         // LogVenda/LogFin check.
