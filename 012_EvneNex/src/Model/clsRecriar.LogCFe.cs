@@ -492,7 +492,7 @@ namespace EvneNex.Model
                                     // company's code further down.
                                     if (!Util.IsNumeric(drLogCliente["cg1_ibge"].ToString()) || Convert.ToDouble(drLogCliente["cg1_ibge"]) == 0)
                                     {
-                                        double.TryParse(DBHelper.LerNome("cidades", "cidade = '" + drLogCliente["cg1_cidade"].ToString() + "'", "ibge", "C").ToString().Trim(), out oDadosDest.dCodMunIBGE);
+                                        double.TryParse(DBHelper.LerNome("cidades", "cidade = '" + drLogCliente["cg1_cidade"].ToString().Replace("'", "''") + "'", "ibge", "C").ToString().Trim(), out oDadosDest.dCodMunIBGE);
                                     }
                                     else
                                     {
@@ -960,10 +960,10 @@ namespace EvneNex.Model
                                     {
                                         dAuxQtdComercial = Util.Moeda(Convert.ToDecimal(drVendaItem["quant"]), 4);
                                         dAuxValUnitComercial = Util.Moeda(Convert.ToDecimal(drVendaItem["prunit"]), 3);
-                                        // vProd is the stored total less acrescimo, because
-                                        // acrescimo is written separately as vOutro: 10.50 - 0.50
-                                        // = 10.00.
-                                        dAuxTotal = Util.Moeda(Util.FormatABNT((Convert.ToDecimal(drVendaItem["total"]) - Convert.ToDecimal(drVendaItem["acrescimo"])).ToString()), 2);
+                                        // vProd is the stored total less acrescimo and frete,
+                                        // because they are written separately as vOutro and
+                                        // vFrete: 10.50 - 0.50 = 10.00.
+                                        dAuxTotal = Util.Moeda(Util.FormatABNT((Convert.ToDecimal(drVendaItem["total"]) - Convert.ToDecimal(drVendaItem["acrescimo"]) - Convert.ToDecimal(drVendaItem["frete"])).ToString()), 2);
                                     }
                                     write.WriteElementString("qCom", DBHelper.gvgpt(dAuxQtdComercial.ToString()));
                                     write.WriteElementString("vUnCom", DBHelper.gvgpt(dAuxValUnitComercial.ToString()));
@@ -1195,7 +1195,7 @@ namespace EvneNex.Model
                                     // PIS and COFINS groups are written only when the parameter is
                                     // "1" and the item has a PIS CST. That one CST drives both
                                     // groups.
-                                    if (DBHelper.LerParametro("PDV_NFCE_GERAR_PIS_COFINS") == "1" && drVendaItem["es1_cstpis"] != null && drVendaItem["es1_cstpis"] != (object)"")
+                                    if (DBHelper.LerParametro("PDV_NFCE_GERAR_PIS_COFINS") == "1" && drVendaItem["es1_cstpis"] != null && drVendaItem["es1_cstpis"].ToString().Trim() != "")
                                     {
                                         int gauTipoTributacao = Convert.ToInt32(drVendaItem["es1_cstpis"]);
                                         // A CST outside the listed cases writes no PIS group. The
@@ -1416,10 +1416,10 @@ namespace EvneNex.Model
                             }
                             dtItens.Dispose();
 
-                            // vNF is vProd minus discounts plus vOutro, e.g. 50.00 - 3.00 + 0.30 =
-                            // 47.30. The same value is the base for vTroco in layout 4.00 and for
-                            // the received amount in infCpl.
-                            decimal despag = destot - desdesc + desacres;
+                            // vNF is vProd minus discounts plus vFrete and vOutro, e.g. 50.00 -
+                            // 3.00 + 0 + 0.30 = 47.30. The same value is the base for vTroco in
+                            // layout 4.00 and for the received amount in infCpl.
+                            decimal despag = destot - desdesc + desfrete + desacres;
                             write.WriteStartElement("total");
                             write.WriteStartElement("ICMSTot");
                             // ICMSTot values are the sums gathered over the items. Fixed zeros
