@@ -418,13 +418,13 @@ namespace EvneNex.Model
 
                 LinearEstruturaXML.NFE.BaseNF.Servicos.Inutilizacao.retInutNFe retInut = new LinearEstruturaXML.NFE.BaseNF.Servicos.Inutilizacao.retInutNFe();
                 retInut.infInut = new LinearEstruturaXML.NFE.BaseNF.Servicos.Inutilizacao.infInutRet();
-                // Id joins "ID", the UF, the record date as yyMM, the CNPJ, the mod value 65, the
+                // Id joins "ID", the UF, the record date as yy, the CNPJ, the mod value 65, the
                 // three-digit series and the number twice as nine-digit start and end. For
                 // example, series 1 and number 123 end the Id in 001000000123000000123. Nine-digit
                 // numbers fit Int32, whose limit is 2147483647.
                 string Id = "ID";
                 Id += _empresa.UF;
-                Id += Convert.ToInt32(Convert.ToDateTime(rs["data"]).ToString("yyMM")).ToString();
+                Id += Convert.ToDateTime(rs["data"]).ToString("yy");
 
                 Id += _empresa.CNPJ;
                 Id += "65";
@@ -439,7 +439,7 @@ namespace EvneNex.Model
                 retInut.infInut.cStat = 102;
                 retInut.infInut.xMotivo = "Inutilização de número homologado";
                 retInut.infInut.cUF = _empresa.UF;
-                retInut.infInut.ano = Convert.ToInt32(Convert.ToDateTime(rs["data"]).ToString("yyMM"));
+                retInut.infInut.ano = Convert.ToInt32(Convert.ToDateTime(rs["data"]).ToString("yy"));
                 retInut.infInut.CNPJ = _empresa.CNPJ;
                 retInut.infInut.mod = "65";
                 retInut.infInut.serie = Convert.ToInt32(rs["serie"]);
