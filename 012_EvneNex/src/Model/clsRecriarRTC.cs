@@ -45,7 +45,7 @@ namespace EvneNex.Model
         public static bool AplicarRTC_Autorizacao(ref string xml, WSRow wsrow, Empresa empresa, Func<string, DataRow> itemResolver = null, DataRow rsFallback = null)
         {
             bool bObter = false;
-            bool bVendaMonofasica = false;  // controla se o xml é de venda monofásica.
+            bool bVendaMonofasica = true;  // controla se o xml é de venda monofásica.
 
             try
             {
@@ -123,7 +123,9 @@ namespace EvneNex.Model
                     if (ibsExistente != null)
                     {
                         Util.CriarLog("RTC - Já existe as tags, então aceito o que foi enviado via PDV.", "clsRecriar", "AplicarRTC_Autorizacao", false, false, false, false, TipoLog.WSlinear);
-                        return true; // já tem as tags, então não precisa criar.
+                        if (!acc.CST_IBSCBS_Tot)
+                            return true; // já tem as tags, então não precisa criar.
+                        continue;
                     }
 
                     // vProd do item para cálculo do IBSCBSTot/vIBSUF/vIBSMun/vCBS (como no Python)
@@ -191,7 +193,7 @@ namespace EvneNex.Model
 
                     acc.Tot_vItem = Round2(acc.Tot_vItem + vItemJson);
 
-                    bVendaMonofasica = rates.Hab_Mono;
+                    bVendaMonofasica = bVendaMonofasica && rates.Hab_Mono;
 
                 }
 
