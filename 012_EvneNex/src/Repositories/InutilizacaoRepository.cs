@@ -140,6 +140,7 @@ namespace EvneNex.Repositories
             catch (Exception ex)
             {
                 DBHelper.TrataErroLog(ex, MethodBase.GetCurrentMethod());
+                throw;
             }
 
             return tabSaltosReais;
