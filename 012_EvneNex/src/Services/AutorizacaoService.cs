@@ -92,9 +92,9 @@ namespace EvneNex.Services
                                 Signature = $"<infNFeSupl><qrCode><![CDATA[{code}]]></qrCode></infNFeSupl>";
                                 break;
                             case "4.00":
-                                if (string.IsNullOrEmpty(urlQrcode))
+                                if (string.IsNullOrEmpty(urlChave))
                                 {
-                                    urlQrcode = RetUrl_NFCe(0, configServico.GetType().GetProperty("UF").GetValue(configServico).ToString().ToUpper(), configServico.GetType().GetProperty("TpAmb").GetValue(configServico).ToString(), configServico.GetType().GetProperty("Versao").GetValue(configServico).ToString());
+                                    urlChave = RetUrl_NFCe(0, configServico.GetType().GetProperty("UF").GetValue(configServico).ToString().ToUpper(), configServico.GetType().GetProperty("TpAmb").GetValue(configServico).ToString(), configServico.GetType().GetProperty("Versao").GetValue(configServico).ToString());
                                 }
                                 Signature = $"<infNFeSupl><qrCode><![CDATA[{code}]]></qrCode><urlChave>{urlChave}</urlChave></infNFeSupl>";
                                 break;
@@ -138,7 +138,7 @@ namespace EvneNex.Services
                 Util.CriarLog("Erro: " + ex.Message + " /" + ex.StackTrace, "EnviarSefaz2", "AutorizacaoService", false, false, false, false, TipoLog.WSlinear);
                 GetErros = ex.Message;
 
-                return true;
+                return false;
             }
         }
 
