@@ -146,12 +146,12 @@ namespace EvneNex.Services
 
                 if (string.IsNullOrEmpty(sCSC))
                 {
-                    sCSC = clsEmp.CSC;
+                    sCSC = clsEmp?.CSC;
                 }
 
                 if (string.IsNullOrEmpty(sIdtoken))
                 {
-                    sIdtoken = clsEmp.IDToken.ToString();
+                    sIdtoken = clsEmp?.IDToken.ToString();
                 }
 
                 if (string.IsNullOrEmpty(sCSC))
@@ -278,7 +278,7 @@ namespace EvneNex.Services
                 {
                     sDataEmi = StringToHex(sDataEmi);
 
-                    string strURL = "chNFe=" + sID.Substring(4) + "&nVersao=100&tpAmb=" + sTPAmb;
+                    string strURL = "chNFe=" + sID.Substring(3) + "&nVersao=100&tpAmb=" + sTPAmb;
 
                     if (!string.IsNullOrEmpty(cDest))
                         strURL = strURL + "&cDest=" + cDest;
