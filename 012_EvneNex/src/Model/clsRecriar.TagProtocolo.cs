@@ -423,7 +423,7 @@ namespace EvneNex.Model
                 // example, series 1 and number 123 end the Id in 001000000123000000123. Nine-digit
                 // numbers fit Int32, whose limit is 2147483647.
                 string Id = "ID";
-                Id += _empresa.UF;
+                Id += _empresa.UF_IBGE.ToString();
                 Id += Convert.ToDateTime(rs["data"]).ToString("yy");
 
                 Id += _empresa.CNPJ;
@@ -438,7 +438,7 @@ namespace EvneNex.Model
                 retInut.infInut.verAplic = "W-1.4.38";
                 retInut.infInut.cStat = 102;
                 retInut.infInut.xMotivo = "Inutilização de número homologado";
-                retInut.infInut.cUF = _empresa.UF;
+                retInut.infInut.cUF = _empresa.UF_IBGE.ToString();
                 retInut.infInut.ano = Convert.ToInt32(Convert.ToDateTime(rs["data"]).ToString("yy"));
                 retInut.infInut.CNPJ = _empresa.CNPJ;
                 retInut.infInut.mod = "65";

@@ -400,7 +400,7 @@ namespace EvneNex.Services
                     xmlRetorno.infInut.verAplic = "W-1.4.38";
                     xmlRetorno.infInut.cStat = 102;
                     xmlRetorno.infInut.xMotivo = "Inutilização de número homologado";
-                    xmlRetorno.infInut.cUF = clsEmp.UF;
+                    xmlRetorno.infInut.cUF = configServicoWs.CodUF;
                     // int.Parse throws FormatException on non-numeric year, series or range
                     // values. The catch turns that into false.
                     xmlRetorno.infInut.ano = int.Parse(strAno);
@@ -962,7 +962,7 @@ namespace EvneNex.Services
                                 }
                             }
                         }
-                        Util.CriarLog("Enviou dados para o Sefaz: " + retRede.cStat + " / " + retRede.xMotivo, nameof(wsAutorizacao), nameof(SefazService));
+                        Util.CriarLog("Enviou dados para o Sefaz: " + retRede?.cStat + " / " + retRede?.xMotivo, nameof(wsAutorizacao), nameof(SefazService));
 
                         if (retRede != null)
                         {
