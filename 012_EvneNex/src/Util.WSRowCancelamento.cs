@@ -21,7 +21,7 @@ namespace EvneNex
             {
                 // Without the event reply there is nothing to record, so the caller gets null, the
                 // same result as an unreadable reply.
-                if (_oEnvelopEvento.retEnvEvento == null || _oEnvelopEvento.retEnvEvento.infEvento == null)
+                if (_oEnvelopEvento.retEnvEvento == null || _oEnvelopEvento.retEnvEvento.retEvento == null || _oEnvelopEvento.retEnvEvento.retEvento[0].infEvento == null)
                 {
                     return null;
                 }
@@ -33,15 +33,15 @@ namespace EvneNex
                 {
                     nLojaNFCe = _loja,
                     nCaixa = _caixa,
-                    lNumNFCe = _oEnvelopEvento.retEnvEvento.retEvento.infEvento.chNFe.ToString().SubString(26, 8),
-                    lNRV = _oEnvelopEvento.retEnvEvento.retEvento.infEvento.chNFe.ToString().SubString(35, 8),
-                    iSerieNFCe = _oEnvelopEvento.retEnvEvento.retEvento.infEvento.chNFe.ToString().SubString(24, 3),
-                    strDataRec = Convert.ToDateTime(_oEnvelopEvento.retEnvEvento.retEvento.infEvento.dhRegEvento.ToString().SubString(0, 9)).ToString("yyyy-MM-dd")
+                    lNumNFCe = Convert.ToInt64(_oEnvelopEvento.retEnvEvento.retEvento[0].infEvento.chNFe.ToString().Substring(26, 8)),
+                    lNRV = Convert.ToInt64(_oEnvelopEvento.retEnvEvento.retEvento[0].infEvento.chNFe.ToString().Substring(35, 8)),
+                    iSerieNFCe = Convert.ToInt32(_oEnvelopEvento.retEnvEvento.retEvento[0].infEvento.chNFe.ToString().Substring(24, 3)),
+                    strDataRec = Convert.ToDateTime(_oEnvelopEvento.retEnvEvento.retEvento[0].infEvento.dhRegEvento.ToString().Substring(0, 10)).ToString("yyyy-MM-dd")
                 };
 
-                if (_oEnvelopEvento.retInutNFe.infInut.nProt != null)
+                if (_oEnvelopEvento.retEnvEvento.retEvento[0].infEvento.nProt != null)
                 {
-                    wsrow.StrProtocoloNFCe = _oEnvelopEvento.retEnvEvento.retEvento.infEvento.nProt;
+                    wsrow.StrProtocoloNFCe = _oEnvelopEvento.retEnvEvento.retEvento[0].infEvento.nProt;
                 }
 
                 return wsrow;
