@@ -342,8 +342,10 @@ namespace EvneNex
                 descricao = descricao.Replace(",", "");
                 descricao = descricao.Replace(".", "");
                 descricao = descricao.Replace("'", "");
+                descricao = descricao.Replace("\\", "\\\\");
                 csql = Util.RemoverAcentos(csql);
                 csql = csql.Replace("'", "|");
+                csql = csql.Replace("\\", "\\\\");
                 metodo = (metodo ?? "").Replace("'", "");
                 rotina = (rotina ?? "").Replace("'", "");
                 cSql = "insert into auditoria(data,hora,usuario,modulo,operacao,historico,csql,empresa,";
@@ -439,7 +441,7 @@ namespace EvneNex
             foreach (var proc in CurrentProcess)
             {
 
-                if (!String.IsNullOrEmpty(proc.MainModule.FileName))
+                if (!String.IsNullOrEmpty(NomeModuloPrincipal(proc)))
                 {
                     try
                     {
@@ -487,6 +489,19 @@ namespace EvneNex
             }
 
             return procLogs;
+        }
+
+        private static string NomeModuloPrincipal(Process proc)
+        {
+            try
+            {
+                return proc.MainModule.FileName;
+            }
+            catch (Exception Ex)
+            {
+                Util.CriarLog("Erro ao buscar caminho de LOGS do supervisor: " + Ex.Message, "Util", "EncontraCaminhoLogSUP");
+                return "";
+            }
         }
 
         /// <summary>
