@@ -95,15 +95,15 @@ namespace EvneNex
                 string strtagI = "<" + _tag + ">";
                 string strtagF = "</" + _tag + ">";
 
-                int itagI = _strXML.IndexOf(_tag, StringComparison.OrdinalIgnoreCase);
+                int itagI = _strXML.IndexOf(strtagI, StringComparison.OrdinalIgnoreCase);
                 int itagF = _strXML.IndexOf(strtagF, StringComparison.OrdinalIgnoreCase);
 
                 if (itagI < 0 || itagF < 0) { return ""; }
 
-                // The start is found by the bare tag name and then moved past "<tag>". For
-                // "<a>x</a>" and tag "a": IndexOf gives 1, plus 3-1 gives 3, and the length 4-3
+                // The start is found by "<tag>" and then moved past it. For
+                // "<a>x</a>" and tag "a": IndexOf gives 0, plus 3 gives 3, and the length 4-3
                 // gives "x". Matching ignores case.
-                int iint = itagI = itagI + (strtagI.Length - 1);
+                int iint = itagI = itagI + strtagI.Length;
 
                 return _strXML.Substring(iint, itagF - iint) ?? "";
             }
@@ -196,13 +196,13 @@ namespace EvneNex
                         strSQL = $@"SELECT t.*
                                            FROM cydero_saltos_numeracao_tmp t
                                            LEFT outer JOIN cydero_fxinut fx ON fx.Caixa = t.caixa AND fx.Serie = t.serie AND fx.Filial = t.loja AND fx.NumINI = t.inicio AND fx.NumFIM = t.final
-                                           WHERE final > -1 AND loja = {iFilialLacuna} AND fx.nProt IS null;";
+                                           WHERE final > -1 AND ({iFilialLacuna} = 0 OR loja = {iFilialLacuna}) AND fx.nProt IS null;";
                     }
                     else
                     {
                         strSQL = $@"SELECT t.*
                                            FROM cydero_saltos_numeracao_tmp t
-                                           WHERE final > -1 AND loja = {iFilialLacuna};";
+                                           WHERE final > -1 AND ({iFilialLacuna} = 0 OR loja = {iFilialLacuna});";
                     }
 
                     foreach (DataRow drSaltos in Model.BaseModel.ExecutaQueryDT(strSQL, cnt).Rows)
@@ -352,6 +352,11 @@ namespace EvneNex
                                 catch (Exception ex)
                                 {
                                     Util.CriarLog("Erro ao buscar saltos já inutilizados: " + ex.Message + " / " + ex.StackTrace, "Util", "PesquisarSaltosNumeracao");
+                                    lItemControle++;
+                                    if (lItemControle > lLimite)
+                                    {
+                                        bSaltoProcessado = true;
+                                    }
                                 }
                             }
 
