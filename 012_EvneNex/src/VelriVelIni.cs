@@ -263,8 +263,6 @@ namespace EvneNex
                                                    strCaminhoLincensa + ", verifique.");
                     }
 
-                    CaminhoRepositorio();
-
                     if (!assembly.Funcoes.ValidaVelriVelIni(strVelriVelIni))
                     {
                         break;
