@@ -235,9 +235,8 @@ namespace CyviVia.Services.Shipay
         }
 
         /// <summary>
-        /// Only 404, 403 and 500 become exceptions. 400, 401 and 402 break out of the switch, and
-        /// any other status passes untouched, so in those cases the caller still deserializes the
-        /// body as if the call had succeeded.
+        /// 400, 401, 402, 403, 404 and 500 become exceptions. Any other status passes untouched,
+        /// so the caller deserializes that body as if the call had succeeded.
         /// </summary>
         private void ValidaResponse(HttpResponseMessage response)
         {
@@ -248,7 +247,8 @@ namespace CyviVia.Services.Shipay
                 case HttpStatusCode.BadRequest:
                 case HttpStatusCode.Unauthorized:
                 case HttpStatusCode.PaymentRequired:
-                    break;
+                    response.TryGetContentValue(out HttpError erroRequisicao);
+                    throw new CalmeNo.Exceptions.Shipay.ShipayInternalException(erroRequisicao?.Message, erroRequisicao?.MessageDetail);
                 case HttpStatusCode.Forbidden:
                     throw new CalmeNo.Exceptions.Shipay.UsuarioNaoAutorizadoException();
                 case HttpStatusCode.InternalServerError:

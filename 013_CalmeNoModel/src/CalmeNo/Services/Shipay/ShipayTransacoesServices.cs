@@ -287,9 +287,8 @@ namespace CalmeNo.Services.Shipay
         /// </summary>
         private void ValidaResponse(HttpResponseMessage response)
         {
-            // Only 403, 404 and 500 raise exceptions here. Any other status, including the 400,
-            // 401 and 402 listed below and any status not listed, returns normally, so the caller
-            // goes on to deserialize that body into its success type.
+            // Only 400, 401, 402, 403, 404 and 500 raise exceptions here. Any status not listed
+            // returns normally, so the caller goes on to deserialize that body into its success type.
             switch (response.StatusCode)
             {
                 case HttpStatusCode.Forbidden:
@@ -301,12 +300,13 @@ namespace CalmeNo.Services.Shipay
                     throw new ShipayInternalException(error?.Message, error?.MessageDetail);
                 case HttpStatusCode.NotFound:
                     throw new OrderNaoEncontradaException();
-                // These codes are listed but behave the same as an unlisted status: no exception
-                // is thrown, and the body still goes on to deserialization.
+                // These codes read the error body the same way as a 500 and raise an exception,
+                // so the body never goes on to deserialization.
                 case HttpStatusCode.BadRequest:
                 case HttpStatusCode.Unauthorized:
                 case HttpStatusCode.PaymentRequired:
-                    return;
+                    response.TryGetContentValue<System.Web.Http.HttpError>(out var erroRequisicao);
+                    throw new ShipayInternalException(erroRequisicao?.Message, erroRequisicao?.MessageDetail);
             }
         }
 
