@@ -483,9 +483,9 @@ namespace LinearMonitorUI
             {
                 var serviceController = new ServiceController(LinearMonitorCommons.DB.DBHelper.RecuperaNomeServicoMonitor());
                 // The API group is usable only when the monitor service is running and the monitor
-                // is activated. Reading Status throws if the service is not installed; that
-                // exception is logged and rethrown.
-                grupoWebService.Enabled = serviceController.Status == ServiceControllerStatus.Running && MideZo.Core.Model.MonitorConfig.LinearMonitorAtivado();
+                // is activated. Status is read only when the service is installed, since reading it
+                // otherwise throws.
+                grupoWebService.Enabled = ServiceController.GetServices().Any(s => s.ServiceName == LinearMonitorCommons.DB.DBHelper.RecuperaNomeServicoMonitor()) && serviceController.Status == ServiceControllerStatus.Running && MideZo.Core.Model.MonitorConfig.LinearMonitorAtivado();
                 lblLinearMonitorAtivado.Visible = !grupoWebService.Enabled;
 
                 var wsLinear = new ConfiguracaoWSLinear();
@@ -711,7 +711,7 @@ namespace LinearMonitorUI
                     return;
                 }
 
-                int porta = txtBaseUrlWsLinear.Text.EndsWith("/") ? int.Parse(txtBaseUrlWsLinear.Text.Substring(txtBaseUrlWsLinear.Text.Length - 5, 4)) : int.Parse(txtBaseUrlWsLinear.Text.Substring(txtBaseUrlWsLinear.Text.Length - 4));
+                int porta = new Uri(txtBaseUrlWsLinear.Text).Port;
 
                 bool firewallLiberado = false;
                 // A firewall failure does not stop the start. The user is warned, and the false
