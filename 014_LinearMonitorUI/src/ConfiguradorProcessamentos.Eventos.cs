@@ -256,17 +256,20 @@ namespace LinearMonitorUI
 			{
 				ServiceController sc = new ServiceController(DBHelper.RecuperaNomeServicoMonitor());
 				sc.Stop();
-				// This waits with no timeout, so the click does not return until the service
-				// reports Stopped.
-				sc.WaitForStatus(ServiceControllerStatus.Stopped);
+				// This waits a limited time for the service to report Stopped.
+				sc.WaitForStatus(ServiceControllerStatus.Stopped, TimeSpan.FromSeconds(30));
 			}
 			catch (Exception ex)
 			{
-				// Only this HResult becomes a message. Any other exception is rethrown after the
-				// finally block closes the wait display.
+				// Only this HResult and a timeout become a message. Any other exception is rethrown
+				// after the finally block closes the wait display.
 				if (ex.HResult == -2146233079)
 				{
 					MessageBox.Show("Falha ao executar a operação, acesso negado! Entre no sistema novamente como ADMINISTRADOR e repita a operação.", "Linear Monitor", MessageBoxButtons.OK, MessageBoxIcon.Exclamation);
+				}
+				else if (ex is System.ServiceProcess.TimeoutException)
+				{
+					MessageBox.Show("O serviço não respondeu a tempo. Verifique o estado do serviço e repita a operação.", "Linear Monitor", MessageBoxButtons.OK, MessageBoxIcon.Exclamation);
 				}
 				else
 				{
@@ -291,15 +294,18 @@ namespace LinearMonitorUI
 			{
 				ServiceController sc = new ServiceController(DBHelper.RecuperaNomeServicoMonitor());
 				sc.Start();
-				// This waits with no timeout, so the click does not return until the service
-				// reports Running.
-				sc.WaitForStatus(ServiceControllerStatus.Running);
+				// This waits a limited time for the service to report Running.
+				sc.WaitForStatus(ServiceControllerStatus.Running, TimeSpan.FromSeconds(30));
 			}
 			catch (Exception ex)
 			{
 				if (ex.HResult == -2146233079)
 				{
 					MessageBox.Show("Falha ao executar a operação, acesso negado! Entre no sistema novamente como ADMINISTRADOR e repita a operação.", "Linear Monitor", MessageBoxButtons.OK, MessageBoxIcon.Exclamation);
+				}
+				else if (ex is System.ServiceProcess.TimeoutException)
+				{
+					MessageBox.Show("O serviço não respondeu a tempo. Verifique o estado do serviço e repita a operação.", "Linear Monitor", MessageBoxButtons.OK, MessageBoxIcon.Exclamation);
 				}
 				else
 				{

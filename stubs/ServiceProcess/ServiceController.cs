@@ -118,8 +118,26 @@ namespace System.ServiceProcess
                 Threading.Thread.Sleep(250);
         }
 
+        public void WaitForStatus(ServiceControllerStatus desiredStatus, TimeSpan timeout)
+        {
+            DateTime limite = DateTime.UtcNow + timeout;
+            while (Status != desiredStatus)
+            {
+                if (DateTime.UtcNow >= limite)
+                    throw new TimeoutException("Time out has expired and the operation has not been completed.");
+                Threading.Thread.Sleep(250);
+            }
+        }
+
         public void Dispose()
         {
         }
+    }
+
+    public class TimeoutException : SystemException
+    {
+        public TimeoutException() { }
+        public TimeoutException(string message) : base(message) { }
+        public TimeoutException(string message, Exception innerException) : base(message, innerException) { }
     }
 }

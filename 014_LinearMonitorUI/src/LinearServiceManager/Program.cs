@@ -51,7 +51,7 @@ namespace LinearServiceManager
                 if (sc.Status != ServiceControllerStatus.Running)
                 {
                     sc.Start();
-                    sc.WaitForStatus(ServiceControllerStatus.Running);
+                    sc.WaitForStatus(ServiceControllerStatus.Running, System.TimeSpan.FromSeconds(30));
                 }
             }
         }
