@@ -486,7 +486,10 @@ namespace LinearMonitorUI
                 outParams = service.GetMethodParameters("Change");
                 outParams["StartName"] = @".\LocalSystem";
 
-                service.InvokeMethod("Change", outParams, null);
+                ManagementBaseObject resultado = service.InvokeMethod("Change", outParams, null);
+                uint codigoRetorno = Convert.ToUInt32(resultado["ReturnValue"]);
+                if (codigoRetorno != 0)
+                    throw new InvalidOperationException(String.Format("Falha ao alterar a conta do serviço. Código de retorno: {0}", codigoRetorno));
             }
             catch (Win32Exception erro)
             {
@@ -518,9 +521,14 @@ namespace LinearMonitorUI
                 // StartName and StartPassword, and every argument passed as null is left as it is
                 // on the service.
                 using (ManagementObject service = new ManagementObject(new ManagementPath(string.Format("Win32_Service.Name='{0}'", servicoMonitor))))
-                    service.InvokeMethod("Change", new Object[] { null, null,
+                {
+                    object retorno = service.InvokeMethod("Change", new Object[] { null, null,
                             null, null, null, null, usuario, senha, null,
                             null, null});
+                    uint codigoRetorno = Convert.ToUInt32(retorno);
+                    if (codigoRetorno != 0)
+                        throw new InvalidOperationException(String.Format("Falha ao alterar a conta do serviço. Código de retorno: {0}", codigoRetorno));
+                }
             }
             catch (Exception erro)
             {
