@@ -155,6 +155,11 @@ namespace LinearMonitorUI
             }
             catch (Exception exception)
             {
+                Cursor.Current = Cursors.Default;
+                this.btnAtualizarTela.Enabled = true;
+                this.countTime = 60;
+                MessageBox.Show(exception.Message, "Linear Monitor", MessageBoxButtons.OK, MessageBoxIcon.Exclamation);
+                this.timerAtualiza.Enabled = true;
             }
         }
 
