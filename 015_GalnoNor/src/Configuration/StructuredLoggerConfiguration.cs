@@ -54,11 +54,11 @@ namespace GalnoNor.Configuration
             }
             catch
             {
-                // Fallback para caminho padrão
+                // Segue sem CNPJ
             }
 
-            // Fallback para caminho padrão
-            return @"C:\VELRIVEL\CYDERO\";
+            // Sem CNPJ disponível
+            return null;
         }
 
         /// <summary>
