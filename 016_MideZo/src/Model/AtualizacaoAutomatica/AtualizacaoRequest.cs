@@ -76,6 +76,7 @@ namespace MideZo.Model.AtualizacaoAutomatica
 
             string json = BaseModel.ToJson(ListaProjetostualizacao.LinearMonitorUpdate());
             var retorno = HttpRequest.Post(ApiURL.GetMonitorUpdateUri(), json);
+            if (string.IsNullOrEmpty(retorno)) return url;
 
             ListaProjetostualizacao dados = JsonConvert.DeserializeObject<ListaProjetostualizacao>(retorno);
             if (dados != null)
