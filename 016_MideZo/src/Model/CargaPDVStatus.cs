@@ -31,7 +31,7 @@ namespace MideZo.Model
 			// type matching the file name is used instead.
 			if (long.TryParse(controle, out long casasTemp))
 			{
-				this.Controle = Convert.ToInt32(arquivo[0].Substring(0, 10));
+				this.Controle = casasTemp;
 				Mensagem = "";
 			}
 			else
