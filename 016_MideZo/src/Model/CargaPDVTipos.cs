@@ -44,10 +44,12 @@ namespace MideZo.Model
 				case "PROPR":
 					return OPERADOR;
 				case "CLIENTES":
+				case "PRCLI":
 					return CLIENTE;
 				case "PRPROMO":
 					return PROMOCAO;
 				case "UptPDV":
+				case "UPTPDV":
 					return PDV_ATUALIZACAO;
 				case "LOGOCLIPDV":
 					return PDV_LOGO;
