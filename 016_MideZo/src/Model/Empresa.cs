@@ -217,7 +217,7 @@ namespace MideZo.Model
                     if (empresa == null)
                     {
                         StringBuilder query = new StringBuilder("select emp_codigo,emp_razao,emp_fantasia,emp_cgc from empresa where 1=1 and");
-                        if (codigo_ > 0)
+                        if (codigo_ > -1)
                             query.Append(" emp_codigo = " + codigo_.ToString());
                         else
                             query.Append(" emp_cgc = '" + (cnpj_ ?? string.Empty).Replace("\\", "\\\\").Replace("'", "''") + "'");
