@@ -57,7 +57,7 @@ namespace MideZo.Model.I2
                     ArquivoXml ArquivoXml = new ArquivoXml(arquivo, conteudo, configuracao);
                     ArquivoXml.CriarArquivo();
                 }
-                return true;
+                return response.IsSuccessStatusCode;
             }
         }
 
