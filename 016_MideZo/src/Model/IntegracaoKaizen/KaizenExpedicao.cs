@@ -68,7 +68,7 @@ namespace MideZo.Model.IntegracaoKaizen
                 new Campo("cod_expedicao", this.Codigo, "Integer"),
                 new Campo("cod_empresa", this.Cod_Empresa, "Integer"),
                 new Campo("pedido_numero", this.Pedido_Numero, "Integer"),
-                new Campo("pedido_empresa", this.Pedido_Empresa, "String"),
+                new Campo("pedido_empresa", this.Pedido_Empresa, "Integer"),
                 new Campo("finalizado", this.Finalizado, "Integer"),
                 new Campo("us_cod", this.Us_Cod, "Integer"),
                 new Campo("excluido", this.Excluido, "Integer"),
