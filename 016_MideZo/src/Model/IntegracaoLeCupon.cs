@@ -78,14 +78,14 @@ namespace MideZo.Model
                         while (dr.Read())
                         {
                             // The dates are read as strings and parsed in the current culture. The
-                            // suffixes "0Z" and "T23:59:590Z" are appended as they stand.
+                            // suffixes ".000Z" and "T23:59:59.000Z" are appended as they stand.
                             var integracao = new IntegracaoLeCupon
                             {
                                 PromotionCode = dr.GetInt32(dr.GetOrdinal("codigo")).ToString(),
                                 Description = dr.GetString(dr.GetOrdinal("descricao")),
                                 Branch = dr.GetInt32(dr.GetOrdinal("empresa")),
-                                DateStart = Helper.FormataData(DateTime.Parse(dr.GetString(dr.GetOrdinal("data_inicio"))), 2).Replace(" ", "T") + "0Z",
-                                DateFinish = Helper.FormataData(DateTime.Parse(dr.GetString(dr.GetOrdinal("data_final")))) + "T23:59:590Z",
+                                DateStart = Helper.FormataData(DateTime.Parse(dr.GetString(dr.GetOrdinal("data_inicio"))), 2).Replace(" ", "T") + ".000Z",
+                                DateFinish = Helper.FormataData(DateTime.Parse(dr.GetString(dr.GetOrdinal("data_final")))) + "T23:59:59.000Z",
                                 Token = dr.GetString(dr.GetOrdinal("token")),
                                 RequestUri = dr.GetString(dr.GetOrdinal("base_url")),
                                 Products = ProdutoLeCupom.RecuperaProdutos(dr.GetInt32(dr.GetOrdinal("codigo")), dr.GetInt32(dr.GetOrdinal("empresa"))),
@@ -118,6 +118,10 @@ namespace MideZo.Model
             client.DefaultRequestHeaders.Authorization = new AuthenticationHeaderValue("Basic", Token);
 
             var response = client.PostAsync(RequestUri, new StringContent(JsonConvert.SerializeObject(this), Encoding.UTF8, "application/json")).Result;
+            if (!response.IsSuccessStatusCode)
+            {
+                EvneNex.DB.DBHelper.TrataErroLog(new HttpRequestException($"LeCupon respondeu {(int)response.StatusCode} {response.ReasonPhrase}"), MethodInfo.GetCurrentMethod());
+            }
         }
     }
 }
