@@ -187,8 +187,8 @@ namespace MideZo.Model.Interno
         }
 
         /// <summary>
-        /// Returns null when no row has this integration id. titulo, hash_arquivo and the date and
-        /// flag columns must not be NULL, or the reader throws. cabecalho, corpo and
+        /// Returns null when no row has this integration id. titulo and the date and
+        /// flag columns must not be NULL, or the reader throws. cabecalho, corpo, hash_arquivo and
         /// hash_integridade fall back to empty strings.
         /// </summary>
         public static Anuncio RecuperaRegistro(long idIntegracao)
@@ -212,7 +212,7 @@ namespace MideZo.Model.Interno
                         Titulo = reader.GetString(reader.GetOrdinal("titulo")),
                         DataInicio = reader.GetDateTime(reader.GetOrdinal("data_inicio")),
                         DataFim = reader.GetDateTime(reader.GetOrdinal("data_fim")),
-                        Hash = reader.GetString(reader.GetOrdinal("hash_arquivo")),
+                        Hash = reader.IsDBNull(reader.GetOrdinal("hash_arquivo")) ? string.Empty : reader.GetString(reader.GetOrdinal("hash_arquivo")),
                         DataIntegracao = reader.GetDateTime(reader.GetOrdinal("data_integracao")),
                         Ativo = reader.GetBoolean(reader.GetOrdinal("ativo"))
                     }
