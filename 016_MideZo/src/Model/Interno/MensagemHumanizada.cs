@@ -128,7 +128,7 @@ namespace MideZo.Model.Interno
                     {
                         Codigo = rd.GetInt32(rd.GetOrdinal("err_codigo")),
                         Ativo = (bool)DBHelper.RecuperaCampoReader(rd, "err_ativo"),
-                        IdIntegracao = DBHelper.RecuperaCampoReader(rd, "id_integracao"),
+                        IdIntegracao = Convert.ToInt64(DBHelper.RecuperaCampoReader(rd, "id_integracao")),
                         Descricao = rd.GetString(rd.GetOrdinal("err_descricao")),
                         MySQL = (bool)DBHelper.RecuperaCampoReader(rd, "err_mysql"),
                         TipoErro = tipo,
