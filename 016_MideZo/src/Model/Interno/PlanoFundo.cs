@@ -160,8 +160,8 @@ namespace MideZo.Model.Interno
                 planoFundoNovo.camposCorrentes = planoFundoAntigo.camposCorrentes;
                 planoFundoNovo.Id = planoFundoAntigo.Id;
                 // Without a link, Hash stays null and counts as changed: the stored file is
-                // deleted and none is written. Stored Hash must not be null.
-                if ((!planoFundoNovo.FoiRemovido) && (!planoFundoAntigo.Hash.Equals(planoFundoNovo.Hash)))
+                // deleted and none is written. A null stored Hash equals only a null new Hash.
+                if ((!planoFundoNovo.FoiRemovido) && (!string.Equals(planoFundoAntigo.Hash, planoFundoNovo.Hash)))
                 {
                     planoFundoNovo.Arquivo.Excluir();
                 }
@@ -191,8 +191,8 @@ namespace MideZo.Model.Interno
         }
 
         /// <summary>
-        /// Requires non-null hash_arquivo, ativo and data_integracao. NULL dates stay at
-        /// DateTime.MinValue. CodigoSolucao is not read back.
+        /// Requires non-null ativo and data_integracao. NULL hash_arquivo stays null and NULL
+        /// dates stay at DateTime.MinValue. CodigoSolucao is not read back.
         /// </summary>
         public static PlanoFundo RecuperaRegistro(long idIntegracao)
         {
@@ -206,7 +206,7 @@ namespace MideZo.Model.Interno
                     {
                         Id = reader.GetInt64(reader.GetOrdinal("id")),
                         IdIntegracao = reader.GetInt64(reader.GetOrdinal("id_integracao")),
-                        Hash = reader.GetString(reader.GetOrdinal("hash_arquivo")),
+                        Hash = reader.IsDBNull(reader.GetOrdinal("hash_arquivo")) ? null : reader.GetString(reader.GetOrdinal("hash_arquivo")),
                         Ativo = reader.GetBoolean(reader.GetOrdinal("ativo")),
                         DataIntegracao = reader.GetDateTime(reader.GetOrdinal("data_integracao"))
                    };
