@@ -50,7 +50,7 @@ namespace MideZo.Model
                 string data = LinearMonitorCommons.Helper.FormataData(LinearMonitorCommons.Helper.DataSistema().AddDays(-carenciaDias), 0);
 
                 string query = " select lote.lot_num, lote.cg6_cod, lote.lot_deposito, lote_item.fn1_num, lote_item.lot_empresa, lote_item.fn1_empresa ";
-                query += " from lote inner join lote_item on lote.lot_num = lote_item.lot_num ";
+                query += " from lote inner join lote_item on lote.lot_num = lote_item.lot_num and lote.lot_empresa = lote_item.lot_empresa ";
                 query += " where lote_item.status = 0";
                 query += " and lote.lot_deposito <= '" + data + "'";
 
