@@ -503,9 +503,9 @@ namespace MideZo.Model.MercaFacil
                 // One payments table per branch and month. Branch 3 gives log003fin followed by
                 // the two-digit year and month.
                 sql += " from log" + p.Filial.ToString("000") + "fin" + p.Data.ToString("yyMM") + "  fin ";
-                // Codes are left-padded to two characters to match fin.codigo. Rows of empresa 99
-                // and of this branch both match.
-                sql += string.Format(" inner join finalizadoras f on lpad(f.codigo, 2,'0') = fin.codigo and f.empresa in(99,{0})", p.Filial);
+                // Codes are left-padded to two characters to match fin.codigo. The branch's own row
+                // is used, and the empresa 99 row only when the branch has none.
+                sql += string.Format(" inner join finalizadoras f on lpad(f.codigo, 2,'0') = fin.codigo and (f.empresa = {0} or (f.empresa = 99 and not exists (select 1 from finalizadoras f2 where f2.codigo = f.codigo and f2.empresa = {0})))", p.Filial);
                 sql += " where " + strWhere;
                 using (var conexao = LinearMonitorCommons.DB.DBHelper.ConexaoBD(LinearMonitorCommons.DB.DBHelper.BancoConexao.velrivel))
                 using (var reader = LinearMonitorCommons.DB.DBHelper.RecuperaReader(sql, conexao))
