@@ -167,7 +167,7 @@ namespace MideZo.Model.MercaFacil
                 {
                     using (IDataReader reader = DBHelper.RecuperaReader(query, conn))
                     {
-                        if (reader.Read())
+                        if (reader.Read() && !reader.IsDBNull(reader.GetOrdinal("data")))
                         {
                             dataUltimaExportacao = reader.GetString(reader.GetOrdinal("data"));
                         }
