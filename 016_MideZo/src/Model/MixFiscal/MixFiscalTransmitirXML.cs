@@ -398,8 +398,8 @@ namespace MideZo.Model.MixFiscal
 
         /// <summary>
         /// Posts the whole batch as a single JSON array and blocks until the response arrives. Only
-        /// an exception keeps the caller from recording the batch; a response with any status
-        /// counts as sent.
+        /// an exception keeps the caller from recording the batch; a response with an error status
+        /// throws, so it does not count as sent.
         /// </summary>
         public static void Transmitir(List<MixFiscalTransmitirXML> xmlEnvio)
         {
@@ -412,7 +412,7 @@ namespace MideZo.Model.MixFiscal
 
                 HttpClient httpClient = new HttpClient();
                 var response = httpClient.PostAsync(url, content).Result;
-                response.IsSuccessStatusCode.ToString();
+                response.EnsureSuccessStatusCode();
             }
             catch (Exception ex)
             {
