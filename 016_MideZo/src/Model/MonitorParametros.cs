@@ -86,7 +86,7 @@ namespace MideZo.Model
             var monitorParametros = RecuperaMonitorParametros();
             Id = monitorParametros.Id;
             Id = Salvar(this, "id=" + Id);
-            foreach (var l in LojasCarga)
+            foreach (var l in LojasCarga ?? new List<LojaCarga>())
             {
                 // Instances built by DataContractSerializer skip the constructor, so this sets the
                 // mapping and field lists before Gravar uses them.
