@@ -111,7 +111,7 @@ namespace MideZo.Model.POSControle
             try
             {
                 string url = ApiUrl.SmartPOSUrlAuth(config);
-                string postData = "username=" + config.Usuario + "&password=" + config.Senha;
+                string postData = "username=" + WebUtility.UrlEncode(config.Usuario) + "&password=" + WebUtility.UrlEncode(config.Senha);
 
                 HttpWebRequest http = (HttpWebRequest)HttpWebRequest.Create(url);
                 http.Method = "POST";
@@ -133,7 +133,7 @@ namespace MideZo.Model.POSControle
                         {
                             var tokenJson = JsonConvert.DeserializeObject<TokenAuth>(sr.ReadToEnd());
                             
-                            tokenAuthorization = tokenJson.tokenAuth;
+                            tokenAuthorization = tokenJson?.tokenAuth ?? "";
                         }
                     }
                 };
