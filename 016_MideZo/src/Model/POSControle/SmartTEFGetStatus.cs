@@ -318,7 +318,7 @@ namespace MideZo.Model.POSControle
             // authorizer codes.
             string tef_importacartao_tipo = EvneNex.DB.DBHelper.LerParametro("TES_IMPORTACARTAO_TIPO", true, filial);
 
-            string instituicaoSql = (instituicao ?? "").Replace("'", "''");
+            string instituicaoSql = EscapaTexto(instituicao);
 
             // When tipovencimento is 7 and dtemissao is 1, the day of the date must fall between
             // prazo and vencimento. With prazo 1 and vencimento 15, day 20 yields NULL from the
