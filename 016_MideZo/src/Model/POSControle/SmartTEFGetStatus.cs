@@ -275,7 +275,7 @@ namespace MideZo.Model.POSControle
                 // A missing token sends an empty subscription header rather than leaving the
                 // header out.
                 request_.Headers.Add("Ocp-Apim-Subscription-Key", config.Token ?? "");
-                request_.Headers.Add("Authorization", "Bearer" + auth);
+                request_.Headers.Add("Authorization", "Bearer " + auth);
 
                 byte[] byteArray_ = Encoding.UTF8.GetBytes(jsonEnvio);
                 // The length must be the UTF-8 byte count, not the character count. An accented

@@ -102,7 +102,7 @@ namespace MideZo.Model.POSControle
                 request_.Method = "POST";
                 request_.ContentType = "application/json";
                 request_.Headers.Add("Ocp-Apim-Subscription-Key", config.Token ?? "");
-                request_.Headers.Add("Authorization", "Bearer" + auth);
+                request_.Headers.Add("Authorization", "Bearer " + auth);
 
                 byte[] byteArray_ = Encoding.UTF8.GetBytes(jsonEnvio);
                 request_.ContentLength = byteArray_.Length;
