@@ -22,6 +22,9 @@ namespace MideZo.Model
         /// </summary>
         private decimal _precoCompra = 0;
 
+        // Sum of quantity times package over each loaded line; null until a load finds lines.
+        private decimal? _quantidadeTotal = null;
+
         public decimal Embalagem { get; set; }
         public decimal Quantidade { get; set; }
         public decimal QuantidadeNotaFiscal { get; set; }
@@ -55,7 +58,7 @@ namespace MideZo.Model
             {
                 // Each column is summed on its own. Lines of 2 x 12 and 3 x 6 load Quantidade 5
                 // and Embalagem 18.
-                string sql = "select SUM(cm11a.cm11_quant) as cm11_quant, SUM(cm11a.cm11_emb) as cm11_emb, SUM(cm11a.cmd_quant) as cmd_quant";
+                string sql = "select SUM(cm11a.cm11_quant) as cm11_quant, SUM(cm11a.cm11_emb) as cm11_emb, SUM(cm11a.cmd_quant) as cmd_quant, SUM(cm11a.cm11_quant * cm11a.cm11_emb) as cm11_total";
                 sql += " from cm11";
                 // Joining on both number and company keeps lines of another company's order with
                 // the same number out of the sums.
@@ -81,6 +84,10 @@ namespace MideZo.Model
                             {
                                 this.Embalagem = reader.GetDecimal(reader.GetOrdinal("cm11_emb"));
                             }
+                            if (!reader.IsDBNull(reader.GetOrdinal("cm11_total")))
+                            {
+                                this._quantidadeTotal = reader.GetDecimal(reader.GetOrdinal("cm11_total"));
+                            }
                         }
                     }
                 }
@@ -95,9 +102,9 @@ namespace MideZo.Model
 
         public decimal TotalizarQuantidadePendente()
         {
-            // Works on the summed values. Quantidade 5, Embalagem 18 and QuantidadeNotaFiscal 30
-            // give 5 * 18 - 30 = 60.
-            return (this.Quantidade * this.Embalagem) - this.QuantidadeNotaFiscal;
+            // Works on the sum of per-line products. Lines of 2 x 12 and 3 x 6 with
+            // QuantidadeNotaFiscal 30 give 24 + 18 - 30 = 12.
+            return (this._quantidadeTotal ?? (this.Quantidade * this.Embalagem)) - this.QuantidadeNotaFiscal;
         }
 
         public void SetarPrecoCompra()
