@@ -171,7 +171,7 @@ namespace MideZo.Model
                 // Adds up the rows of NomeTabela per product and company. Margin is (total - pmz)
                 // / total * 100, for example total 200 and pmz 150 give 25.
                 string comando = "select  es1_cod, es1_familia, es1_departamento, sum(quant) as quant, sum(total) as total, ";
-                comando += "es1_secao, ((sum(total) - sum(pmz)) / sum(total) * 100) as margem, sum(prcusto) as prcusto, ";
+                comando += "es1_secao, coalesce(((sum(total) - sum(pmz)) / sum(total) * 100), 0) as margem, sum(prcusto) as prcusto, ";
                 // Constant columns fill the ranking fields with defaults (rank 0, class 'A', blank
                 // group class, group rank 0) until the classification steps overwrite them.
                 comando += "sum(prcompra) as prcompra, cg2_cod, sum(pmz) as pmz, cg1_cod, cgv_cod, es1_tipo,cg9_cod, es1_empresa, 0 as es1_ranking, 'A' as es1_classe, ' ' as es1_classgrupo, 0 as es1_rankinggrupo ";
@@ -266,7 +266,7 @@ namespace MideZo.Model
                         break;
                 }
 
-                produto.ParticipacaoNoGrupoMercadologico = produto.Total * 100 / totalGrupo;
+                produto.ParticipacaoNoGrupoMercadologico = totalGrupo == 0 ? 0 : produto.Total * 100 / totalGrupo;
             }
         }
 
