@@ -179,6 +179,8 @@ namespace MideZo.Model.MercaFacil
                     ProcessarEnvioVendas(pendente, copiaEs1p);
                 }
 
+                ExcluirTabelasTemporarias(new List<string> { copiaEs1p });
+
                 return true;
             }
             catch (Exception)
@@ -399,6 +401,7 @@ namespace MideZo.Model.MercaFacil
                 {
                     Util.ExcluirCopiaTabela(name);
                 });
+                lista.Clear();
             }
             catch (Exception)
             {
@@ -422,7 +425,7 @@ namespace MideZo.Model.MercaFacil
                 sql += "(select coalesce(sum(total),0) as total from " + p.TabelaLog + " where " + strWhere + " and tipo = 1 ) as total,";
                 sql += "(select coalesce(sum(desconto),0) as totaldesconto from " + p.TabelaLog + " where " + strWhere + " and tipo = 1 ) as totaldesconto,";
                 // tipo 8 discounts in logdesconto are the ones compared to zero below.
-                sql += "(select coalesce(sum(vlr_desconto),0) as desconto from logdesconto where " + strWhere + " and tipo = 8 ) as totalDescontoMercaFacil";
+                sql += "(select coalesce(sum(vlr_desconto),0) as desconto from logdesconto where " + strWhere + " and tipo = 8 and empresa = " + p.Filial + " ) as totalDescontoMercaFacil";
                 sql += " from " + p.TabelaLog + " me where " + strWhere + " group by me.cupom, me.caixa, me.data";
                 using (var conexao = LinearMonitorCommons.DB.DBHelper.ConexaoBD(LinearMonitorCommons.DB.DBHelper.BancoConexao.velrivel))
                 using (var reader = LinearMonitorCommons.DB.DBHelper.RecuperaReader(sql, conexao))

@@ -156,6 +156,8 @@ namespace MideZo.Model.SGWeb.AppPromocao
                     ProcessarEnvioVendas(p, tabelaEs1p, cnpjEmpresa);
                 }
 
+                ExcluirTabelasTemporarias(new List<string> { tabelaEs1p });
+
                 return true;
             }
             catch (Exception ex)
@@ -304,10 +306,10 @@ namespace MideZo.Model.SGWeb.AppPromocao
                 sql += "(select coalesce(sum(quant * prunit),0) as total from " + p.TabelaLog + " where " + condicao + " and tipo = 1 ) as totalBruto,";
                 sql += "(select coalesce(sum(desconto),0) as total from " + p.TabelaLog + " where " + condicao + " and tipo = 1 ) as totalDesconto,";
                 sql += "(select coalesce(sum(acrescimo),0) as total from " + p.TabelaLog + " where " + condicao + " and tipo = 1 ) as totalAcrescimo,";
-                sql += "(select coalesce(sum(vlr_desconto),0) as desconto from logdesconto where " + condicao + " and tipo = 7 ) as totalDescontEpromo,";
-                sql += "(select coalesce(sum(vlr_desconto),0) as desconto from logdesconto where " + condicao + " and tipo <> 7 ) as totalDescontNaoEpromo,";
-                sql += "(select coalesce(count(*),0) as qtde from logdesconto where " + condicao + " and tipo = 7 ) as qtdeItensEpromo,";
-                sql += "(select coalesce(count(*),0) as qtde from logdesconto where " + condicao + ") as qtdeItensNaoEpromo";
+                sql += "(select coalesce(sum(vlr_desconto),0) as desconto from logdesconto where " + condicao + " and tipo = 7 and empresa = " + p.Filial + " ) as totalDescontEpromo,";
+                sql += "(select coalesce(sum(vlr_desconto),0) as desconto from logdesconto where " + condicao + " and tipo <> 7 and empresa = " + p.Filial + " ) as totalDescontNaoEpromo,";
+                sql += "(select coalesce(count(*),0) as qtde from logdesconto where " + condicao + " and tipo = 7 and empresa = " + p.Filial + " ) as qtdeItensEpromo,";
+                sql += "(select coalesce(count(*),0) as qtde from logdesconto where " + condicao + " and empresa = " + p.Filial + ") as qtdeItensNaoEpromo";
                 sql += " from " + p.TabelaLog + " me where " + condicao + " group by me.cupom, me.caixa, me.data";
 
                 using (IDbConnection conn = DBHelper.ConexaoBD(DBHelper.BancoConexao.velrivel))
@@ -353,9 +355,9 @@ namespace MideZo.Model.SGWeb.AppPromocao
                         while (rdr.Read())
                         {
                             ProdutoVenda prod = new ProdutoVenda();
-                            prod.descricaoVenda = rdr.GetString(rdr.GetOrdinal("es1_desc"));
+                            prod.descricaoVenda = rdr.IsDBNull(rdr.GetOrdinal("es1_desc")) ? "" : rdr.GetString(rdr.GetOrdinal("es1_desc"));
                             prod.codigoReferenciaERP = rdr.GetInt32(rdr.GetOrdinal("codprod"));
-                            prod.codigoBarras = rdr.GetString(rdr.GetOrdinal("es1_codbarra"));
+                            prod.codigoBarras = rdr.IsDBNull(rdr.GetOrdinal("es1_codbarra")) ? "" : rdr.GetString(rdr.GetOrdinal("es1_codbarra"));
                             prod.quantidade = rdr.GetDecimal(rdr.GetOrdinal("quant"));
                             prod.precoUnitario = rdr.GetDecimal(rdr.GetOrdinal("prunit"));
                             prod.totalDesconto = rdr.GetDecimal(rdr.GetOrdinal("desconto"));
@@ -585,6 +587,7 @@ namespace MideZo.Model.SGWeb.AppPromocao
                 {
                     Util.ExcluirCopiaTabela(name);
                 });
+                lista.Clear();
 
             }
             catch (Exception ex)
