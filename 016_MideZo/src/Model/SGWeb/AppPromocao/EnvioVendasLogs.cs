@@ -89,7 +89,7 @@ namespace MideZo.Model.SGWeb.AppPromocao
                 // fits the varchar(8) column. ConstruirGridEnvioVendasLogs parses this fixed
                 // layout back.
                 campos.Add(new Campo("hora_requisicao", DataHoraTransacao.TimeOfDay.ToString().Substring(0, 8), "String"));
-                Id = Salvar(this, Id == 0 ? "" : string.Format("id = {0}", Id));
+                Id = Salvar(this, IDTransaction == 0 ? "" : string.Format("id = {0}", IDTransaction));
                 
                 // After saving, IDTransaction holds the id Salvar returned.
                 IDTransaction = Id;
@@ -142,7 +142,7 @@ namespace MideZo.Model.SGWeb.AppPromocao
                 {
                     using (IDataReader reader = DBHelper.RecuperaReader(query, connection))
                     {
-                        if (reader.Read())
+                        if (reader.Read() && !reader.IsDBNull(reader.GetOrdinal("data")))
                         {
                             data = reader.GetString(reader.GetOrdinal("data"));
                         }
