@@ -187,8 +187,8 @@ namespace MideZo.Model.SGWeb.AppPromocao
                 if (string.IsNullOrEmpty(tokenBody.CodigoAcesso) && string.IsNullOrEmpty(tokenBody.SenhaAcesso))
                     return false;
 
-                if (tokenBody.CodigoAcesso.Length < 35 || tokenBody.CodigoAcesso.Contains(' ') ||
-                    tokenBody.SenhaAcesso.Length > 50 || tokenBody.SenhaAcesso.Contains(' '))
+                if ((tokenBody.CodigoAcesso?.Length ?? 0) < 35 || tokenBody.CodigoAcesso.Contains(' ') ||
+                    (tokenBody.SenhaAcesso?.Length ?? 0) > 50 || (tokenBody.SenhaAcesso?.Contains(' ') ?? false))
                     return false;
 
                 return tokenBody.UsaEpromo;
@@ -244,7 +244,8 @@ namespace MideZo.Model.SGWeb.AppPromocao
                 else
                 {
                     var respJson = DeserializeJSon<ResponseSGWeb>(response.Content.ReadAsStringAsync().Result);
-                    if (respJson.NumeroDuplicado != null)
+                    if (respJson.NumeroDuplicado != null && respJson.NumeroDuplicado.Count > 0 &&
+                        respJson.CodigoProdutoDuplicado != null && respJson.CodigoProdutoDuplicado.Count > 0)
                     {
                         if (respJson.TrataFalhaEnvioPromocaoDuplicada(this))
                         {
