@@ -276,9 +276,13 @@ namespace MideZo.Model.SGWeb.Cotacao
         {
             try
             {
+                // As for suppliers, an item that is not sent keeps the quotation queued.
+                if (this.Itens.Any(p => p.Index < 0))
+                    this.MarcadoParaExclusao = false;
+
                 using (IDbConnection conn = DBHelper.ConexaoBD())
                 {
-                    foreach (var lote in this.Itens.Where(p => p.Index >= -1).GroupBy(g => g.Index))
+                    foreach (var lote in this.Itens.Where(p => p.Index >= 0).GroupBy(g => g.Index))
                     {
                         List<CotacaoItem> itens = this.Itens.Where(p => p.Index == lote.Key).ToList();
 
@@ -307,9 +311,12 @@ namespace MideZo.Model.SGWeb.Cotacao
         {
             try
             {
+                if (this.ItensExcluir.Any(p => p.Index < 0))
+                    this.MarcadoParaExclusao = false;
+
                 using (IDbConnection conn = DBHelper.ConexaoBD())
                 {
-                    foreach (var lote in this.ItensExcluir.Where(p => p.Index >= -1).GroupBy(g => g.Index))
+                    foreach (var lote in this.ItensExcluir.Where(p => p.Index >= 0).GroupBy(g => g.Index))
                     {
                         List<CotacaoItem> itens = this.ItensExcluir.Where(p => p.Index == lote.Key).ToList();
                         
