@@ -133,6 +133,10 @@ namespace MideZo.Model.SGWeb.Cotacao
                                 {
                                     PedidoCompraItem.ExcluirDaFilaDeIntegracao();
                                 }
+                                else
+                                {
+                                    MarcadoParaExclusao = false;
+                                }
                             }
                             else
                             {
