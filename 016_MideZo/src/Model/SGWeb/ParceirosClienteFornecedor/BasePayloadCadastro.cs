@@ -2,6 +2,7 @@ using Newtonsoft.Json;
 using System;
 using System.Collections.Generic;
 using System.Data;
+using System.Linq;
 using System.Net;
 using System.Net.Http;
 using System.Runtime.Serialization;
@@ -92,10 +93,12 @@ namespace MideZo.Model.SGWeb.ParceirosClienteFornecedor
 
                 if (string.IsNullOrEmpty(MsgErro))
                 {
-                    // A known id with Apagar sends DELETE, id 0 sends POST to create, and any
-                    // other id sends PUT to update.
+                    // A known id with Apagar sends DELETE, Apagar without an id sends nothing,
+                    // id 0 sends POST to create, and any other id sends PUT to update.
                     if (Apagar && IdSistemaWeb > 0)
                         response = Http.Delete(Http.BaseUrl + $"/cadastros/parceiros/{IdSistemaWeb}");
+                    else if (Apagar)
+                        return true;
                     else if (IdSistemaWeb == 0)
                         response = Http.Post(Http.BaseUrl + "/cadastros/parceiros", Json, true);
                     else
@@ -138,9 +141,9 @@ namespace MideZo.Model.SGWeb.ParceirosClienteFornecedor
 
                 // The body is a plain JSON array of contact ids, e.g. [12, 34].
                 var json = JsonConvert.SerializeObject(listaIdContato);
-                Http.Post(Http.BaseUrl + $"/cadastros/parceiros/{idSgwebPrincipal}/contatos/incluir", json, true);
+                var resposta = Http.Post(Http.BaseUrl + $"/cadastros/parceiros/{idSgwebPrincipal}/contatos/incluir", json, true);
 
-                return true;
+                return resposta.IsSuccessStatusCode;
             }
             catch (Exception ex)
             {
@@ -227,7 +230,7 @@ namespace MideZo.Model.SGWeb.ParceirosClienteFornecedor
                             {
                                 var responsePesquisa = JsonConvert.DeserializeObject<ResponseHttpParceirosLista>(response.Content.ReadAsStringAsync().Result);
 
-                                if (IdSistemaWeb == 0)
+                                if (IdSistemaWeb == 0 && responsePesquisa.ListaDados.Lista.Any())
                                     IdSistemaWeb = responsePesquisa.ListaDados.Lista[0].Id;
                             }
                             else
