@@ -308,7 +308,7 @@ namespace MideZo.Model.SGWeb.ParceirosClienteFornecedor
                             Parceiros parceiro = new Parceiros
                             {
                                 Id = resultadoDb.GetInt32(resultadoDb.GetOrdinal("id")),
-                                TipoPessoa = resultadoDb.GetString(resultadoDb.GetOrdinal("tipopessoa"))
+                                TipoPessoa = resultadoDb.GetString(resultadoDb.GetOrdinal("tipopessoa")).ToUpper()
                             };
 
                             if (parceiro.TipoPessoa == "F")
