@@ -320,10 +320,13 @@ namespace MideZo.Model.Scanntech
                 errorResponse = wex.Response;
                 response = (System.Net.HttpWebResponse)errorResponse;
                 //Capturando o Retorno.
-                using (Stream data = response.GetResponseStream())
-                using (var reader = new StreamReader(data))
+                if (response != null)
                 {
-                    exceptionMessage = reader.ReadToEnd();
+                    using (Stream data = response.GetResponseStream())
+                    using (var reader = new StreamReader(data))
+                    {
+                        exceptionMessage = reader.ReadToEnd();
+                    }
                 }
 
                 return;
@@ -345,6 +348,10 @@ namespace MideZo.Model.Scanntech
                 // through TratarResposta. With a null response and an empty message nothing is
                 // written, and the row stays pending.
                 TratarResposta(response, exceptionMessage);
+                if (response != null)
+                {
+                    response.Close();
+                }
                 if (errorResponse != null)
                 {
                     errorResponse = null;
@@ -399,10 +406,10 @@ namespace MideZo.Model.Scanntech
                     // If no row is read, the dictionary is returned empty rather than null.
                     if (reader.Read())
                     {
-                        qtdes.Add("pendentes", reader.GetInt64(reader.GetOrdinal("pendentes")));
-                        qtdes.Add("produto_com_erros", reader.GetInt64(reader.GetOrdinal("produto")));
-                        qtdes.Add("codigo_barra_com_erros", reader.GetInt64(reader.GetOrdinal("codigo_barra")));
-                        qtdes.Add("preco_com_erros", reader.GetInt64(reader.GetOrdinal("preco")));
+                        qtdes.Add("pendentes", reader.IsDBNull(reader.GetOrdinal("pendentes")) ? 0 : reader.GetInt64(reader.GetOrdinal("pendentes")));
+                        qtdes.Add("produto_com_erros", reader.IsDBNull(reader.GetOrdinal("produto")) ? 0 : reader.GetInt64(reader.GetOrdinal("produto")));
+                        qtdes.Add("codigo_barra_com_erros", reader.IsDBNull(reader.GetOrdinal("codigo_barra")) ? 0 : reader.GetInt64(reader.GetOrdinal("codigo_barra")));
+                        qtdes.Add("preco_com_erros", reader.IsDBNull(reader.GetOrdinal("preco")) ? 0 : reader.GetInt64(reader.GetOrdinal("preco")));
                     }
                 }
             }
@@ -522,11 +529,16 @@ namespace MideZo.Model.Scanntech
             String message = "";
             try
             {
-                // Without a response, message is filled but query stays empty, so nothing is
-                // written to the table.
+                // Without a response, a non-empty message is written with code -9999. An empty
+                // message writes nothing to the table.
                 if (response == null)
                 {
                     message = exceptionMessage;
+                    if (!String.IsNullOrEmpty(message))
+                    {
+                        message = DBHelper.TrataCaracteresEspeciaisBD(message);
+                        query = String.Format("update scanntech_produto_logs set data_erro = Now(), message_erro = '{0}', codigo_erro = '{1}' ", message, "-9999");
+                    }
                 }
                 else
                 {
@@ -561,6 +573,7 @@ namespace MideZo.Model.Scanntech
                 message = ex.Message + "\n" + ex.StackTrace;
                 message = DBHelper.TrataCaracteresEspeciaisBD(message);
                 query = String.Format("update scanntech_produto_logs set data_erro = Now(), message_erro = '{0}',codigo_erro = '{1}' ", message, "-9999");
+                query += String.Format(" where id = {0}", Id);
                 EvneNex.DB.DBHelper.ExecutaInstrucaoSQL(query);
             }
         }
@@ -691,6 +704,7 @@ namespace MideZo.Model.Scanntech
                 {
                     status_ok = false;
                 }
+                response.Close();
 
             }
             catch (Exception)
