@@ -96,7 +96,7 @@ namespace MideZo.Model.Scanntech
                         if (embalagem.product_barcode != "")
                             envio.Add(embalagem);
 
-                        updates.Add($@"update scanntech_produtos set es1_qembv = {embalagem.content_quantity} 
+                        updates.Add($@"update scanntech_produtos set es1_qembv = {embalagem.content_quantity.ToString(System.Globalization.CultureInfo.InvariantCulture)} 
                         where es1_cod = {embalagem.product_id} and es1_empresa = {filial}");
 
                         // Sends in batches of 800 with a 2-second pause between them. A batch's
