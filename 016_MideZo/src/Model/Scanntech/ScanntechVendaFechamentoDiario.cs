@@ -176,12 +176,16 @@ namespace MideZo.Model.Scanntech
                 {
                     // The error body becomes the stored message, and the response is kept so its
                     // status code can go into the request log.
-                    using (var errorResponse = (HttpWebResponse)ex.Response)
+                    var errorResponse = (HttpWebResponse)ex.Response;
                     using (Stream stream = errorResponse.GetResponseStream())
                     using (StreamReader sr = new StreamReader(stream))
                     {
                         res = errorResponse;
                         msgErro = sr.ReadToEnd();
+                        if (String.IsNullOrEmpty(msgErro))
+                        {
+                            msgErro = ex.Message;
+                        }
                     }
                 }
             }
