@@ -159,7 +159,7 @@ namespace MideZo.Model.SiteMercado
             inner join st_departamento on es1p.es1_departamento = st_departamento.tab_cod
             inner join st_secao on es1p.es1_secao = st_secao.tab_cod
             inner join empresa on empresa.emp_codigo = es1.es1_empresa
-            left join es1b on(es1.es1_cod = es1b.es1_cod) and(es1.es1_empresa = es1b.es1_empresa) and(es1b.cod_finalizadora = 0) and(curdate() between es1b.es1_dtini and es1b.es1_dtfim) and(es1b.es1_empresa = 1) and(es1b.tipo = 0) and(es1b.es1b_ativo = 1)
+            left join es1b on(es1.es1_cod = es1b.es1_cod) and(es1.es1_empresa = es1b.es1_empresa) and(es1b.cod_finalizadora = 0) and(curdate() between es1b.es1_dtini and es1b.es1_dtfim) and(es1b.es1_empresa = {filial_}) and(es1b.tipo = 0) and(es1b.es1b_ativo = 1)
             where(es1.es1_empresa ={filial_}) and(es1.es1_ativo = 1) and(es1.es1_lojavirtual = 1) AND (es1.es2_qatu > 0)";
             try
             {
