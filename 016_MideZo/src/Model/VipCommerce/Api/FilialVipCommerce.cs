@@ -49,7 +49,7 @@ namespace MideZo.Model.VipCommerce.Api
                 {
                     using (IDataReader dr = EvneNex.DB.DBHelper.RecuperaReader(query, conexao))
                     {
-                        if (dr.Read())
+                        if (dr.Read() && !dr.IsDBNull(0))
                         {
                             return dr.GetString(0);
                         }
