@@ -129,11 +129,11 @@ namespace MideZo.Model.VipCommerce.Api.InfoNutricional
             try
             {
                 // One row per product, because of the GROUP BY. The sent record is matched by the
-                // nutrition record code rather than the product, and codigo_vipcommerce is 0 when
+                // nutrition record code and the product, and codigo_vipcommerce is 0 when
                 // nothing was recorded.
                 string query = "SELECT b.*, d.id, if(d.codigo_vipcommerce is null, 0, d.codigo_vipcommerce) as codigo_vipcommerce" +
                                $" FROM es1_web a INNER JOIN infnutricionais b ON a.codigo_nutri = b.codigo "+
-                               $" LEFT JOIN informacoes_nutricionais_enviados_api_vipcommerce d ON d.codigo_informacao_nutricional = b.codigo" +
+                               $" LEFT JOIN informacoes_nutricionais_enviados_api_vipcommerce d ON d.codigo_informacao_nutricional = b.codigo AND d.codigo_produto = a.es1_cod" +
                                $" WHERE a.es1_cod = {CodigoProduto}" +
                                $" GROUP BY a.es1_cod";
                 using (IDbConnection conn = DBHelper.ConexaoBD(BancoConexao.velrivel))
