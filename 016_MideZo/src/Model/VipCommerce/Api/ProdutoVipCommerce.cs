@@ -332,7 +332,7 @@ namespace MideZo.Model.VipCommerce.Api
                                                                                                                     $@"{this.CodigoVipCommerce})");
                 }
 
-                return true;
+                return response.IsSuccessStatusCode;
             }
             catch (Exception)
             {
