@@ -55,7 +55,7 @@ namespace MideZo.Model.VipCommerce.Api.Volume
                             INNER JOIN es1a b ON a.es1_cod = b.es1_cod
                             INNER JOIN es1p c ON b.es1_cod = c.es1_cod
                             INNER JOIN produtos_enviados_api_vipcommerce d ON d.codigo_produto = a.es1_cod
-                            LEFT JOIN volumes_enviados_api_vipcommerce e ON a.es1_cod = e.codigo_produto                            
+                            LEFT JOIN volumes_enviados_api_vipcommerce e ON a.es1_cod = e.codigo_produto AND e.codigo_barras = b.es1_codbarra
                             WHERE b.es1_codbarra<> c.es1_codbarra AND(e.quantidade IS NULL OR (e.quantidade<> b.es1_qtvenda))
                             GROUP BY a.es1_cod";
 
