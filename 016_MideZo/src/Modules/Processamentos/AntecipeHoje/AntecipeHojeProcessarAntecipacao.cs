@@ -201,6 +201,16 @@ namespace MideZo.Modules.Processamentos.AntecipeHoje
         }
 
         /// <summary>
+        /// Deletes every row written for a copied title number in the branch.
+        /// </summary>
+        private static void RemoverTituloCopiado(string Numero_Titulo, int Filial)
+        {
+            string lc_filtro = " where fn2_num=" + Numero_Titulo + " and fn2_empresa=" + Filial.ToString();
+            foreach (var lc_tabela in new[] { "fn2_aux", "fn2_rateio_centrocusto", "fn2_rateio_empresa", "fn2_rateio", "fn2_taxaextra", "fn2" })
+                LinearMonitorCommons.Model.BaseModel.ExecutaQuery("delete from " + lc_tabela + lc_filtro);
+        }
+
+        /// <summary>
         /// Copies the title to a new fn2 number under the anticipating bank's supplier, copies its
         /// fees and apportionments, then closes the original.
         /// </summary>
@@ -268,6 +278,12 @@ namespace MideZo.Modules.Processamentos.AntecipeHoje
 
                         LinearMonitorCommons.Model.BaseModel.ExecutaQuery(lc_SQL);
 
+                        // Until the status row is marked processed, a failure removes the copied
+                        // rows so the next run can copy the title again from scratch.
+                        bool lb_processado = false;
+                        try
+                        {
+
                         // If the insert copied nothing, the new number is absent and the else
                         // branch audits instead.
                         if (EvneNex.DB.DBHelper.LerNome("fn2", "fn2_num=" + li_num.ToString(), "fn2_num", "N", "", "", null) != "0")
@@ -317,6 +333,7 @@ namespace MideZo.Modules.Processamentos.AntecipeHoje
 
                             // (Antigo Controle_SIS 2) já processado gerando o número do novo Título.
                             TituloProcessado(Id, lc_dataFormatada, li_num.ToString());
+                            lb_processado = true;
 
                             // Atualiza o título principal dizendo que foi um titulo desdobrado.
                             lc_SQLTaxa = "update fn2 set fn2_dtbaixa=fn2_emis, CG6_COD=99 ";
@@ -341,6 +358,13 @@ namespace MideZo.Modules.Processamentos.AntecipeHoje
                             string auditoriaMsg = "Título: " + Titulo.ToString().Trim() + " - Empresa: " + Filial.ToString().Trim() + " não foi encontrado na tabela FN2";
                             var audit = new Auditoria("Antecipe Hoje - Automático", "Desdobramento", auditoriaMsg);
                             audit.Gravar();
+                        }
+                        }
+                        catch
+                        {
+                            if (!lb_processado)
+                                RemoverTituloCopiado(li_num.ToString(), Filial);
+                            throw;
                         }
                     }
                     else
