@@ -208,9 +208,8 @@ namespace MideZo.Modules.Processamentos.I2
                 Int32 qtdIterarInfinita = 0;
                 foreach (string pdfDAV in System.IO.Directory.GetFiles(config.DiretorioArquivos, "DAV_*.pdf"))
                 {
-                    // The number is parsed from the full path, so the directory part must contain
-                    // no underscore.
-                    Request.EnviarPDF(pdfDAV, Request.Entidade.dav, config, RecuperaNumeroPedidoI2("/" + pdfDAV));
+                    // The number is parsed from the file name only, so the directory part is ignored.
+                    Request.EnviarPDF(pdfDAV, Request.Entidade.dav, config, RecuperaNumeroPedidoI2("/" + Path.GetFileName(pdfDAV)));
                     qtdIterarInfinita++;
                     if (qtdIterarInfinita > QuantidadeMaxIteracoes)
                     {
