@@ -239,7 +239,8 @@ namespace MideZo.Modules.Processamentos.Importacoes
             }
             catch
             {
-                _logImportacao.FuncaoErro = System.Reflection.MethodBase.GetCurrentMethod().Name;
+                if (_logImportacao != null)
+                    _logImportacao.FuncaoErro = System.Reflection.MethodBase.GetCurrentMethod().Name;
                 throw;
             }
         }
@@ -271,7 +272,8 @@ namespace MideZo.Modules.Processamentos.Importacoes
             }
             catch
             {
-                _logImportacao.FuncaoErro = System.Reflection.MethodBase.GetCurrentMethod().Name;
+                if (_logImportacao != null)
+                    _logImportacao.FuncaoErro = System.Reflection.MethodBase.GetCurrentMethod().Name;
                 throw;
             }
 
@@ -336,9 +338,9 @@ namespace MideZo.Modules.Processamentos.Importacoes
 
                     foreach (var empresa in caminhoPorEmpresa.OrderBy(o => o.Empresa))
                     {
-                        // This query is not restricted to empresa, so every pass re-reads the path
-                        // and buyer rows of all companies.
-                        sbSql = new StringBuilder("pr_chave in('PC_CAMINHO_XML_IMPORTACAO_CCB'," +
+                        // This query is restricted to empresa, so each pass reads only the path
+                        // and buyer rows of that company.
+                        sbSql = new StringBuilder($"empresa = {empresa.Empresa} and pr_chave in('PC_CAMINHO_XML_IMPORTACAO_CCB'," +
                              "'PC_COMPRADOR_IMPORTACAO_CCB') order by empresa");
 
 
@@ -518,6 +520,7 @@ namespace MideZo.Modules.Processamentos.Importacoes
             string caminhoJaProcessado = null;
 
             string arquivoMover = null;
+            _logImportacao = null;
 
             try
             {
@@ -533,11 +536,12 @@ namespace MideZo.Modules.Processamentos.Importacoes
                     foreach (FileInfo file in dir.GetFiles("*.xml"))
                     {
 
-                        // Duplicates are detected by file name alone. Any logged path ending in
-                        // this name counts, including a failed attempt or another company's
+                        // Duplicates are detected by file name alone. Any logged path whose file
+                        // name is this name counts, including a failed attempt or another company's
                         // folder.
-                        bool processado = _helperController.RecuperaQuantidadeRegistroTabela("importacaoccb",
-                          "localarquivo like '%" + file.Name.Replace('\\', '/').Replace("'", "''") + "'") > 0;
+                        bool processado = _dalController.RecuperaListaAsync<MImportacaoCCB>("importacaoccb",
+                          "localarquivo like '%" + file.Name.Replace('\\', '/').Replace("'", "''") + "'").Result
+                          .Any(l => string.Equals(Path.GetFileName(l.LocalArquivo), file.Name, StringComparison.OrdinalIgnoreCase));
 
                         arquivoMover = file.FullName;
                         caminhoProcessado = file.DirectoryName + @"\Processados\";
@@ -613,6 +617,9 @@ namespace MideZo.Modules.Processamentos.Importacoes
 
                         }
 
+                        _logImportacao = null;
+                        arquivoMover = null;
+
 
                     }
 
@@ -625,6 +632,14 @@ namespace MideZo.Modules.Processamentos.Importacoes
             {
                 // The current file's row gets the exception message, and the file goes to
                 // NaoProcessados.
+                if (_logImportacao == null && arquivoMover != null)
+                {
+                    if (_cabecalhoXml == null)
+                        _cabecalhoXml = new MImportacaoCCBXml();
+
+                    AtualizaLog(arquivoMover);
+                }
+
                 if (_logImportacao != null)
                 {
                     _logImportacao.Erro = ex.Message;
