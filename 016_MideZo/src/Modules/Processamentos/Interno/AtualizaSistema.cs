@@ -258,6 +258,8 @@ namespace MideZo.Modules.Processamentos.Interno
                     pUpdate.StartInfo.WindowStyle = ProcessWindowStyle.Hidden;
                     pUpdate.StartInfo.Arguments = listaProdutosAtualizacao.RecuperaDadosParaAtualizacao();
                     pUpdate.Start();
+                    pUpdate.BeginOutputReadLine();
+                    pUpdate.BeginErrorReadLine();
                     pUpdate.WaitForExit();
 
                     int exitCode = pUpdate.ExitCode;
