@@ -166,9 +166,11 @@ namespace MideZo.Modules.Processamentos.Interno
                 string dirErro = Path.Combine(loja.CaminhoRX, "logerro");
                 if (!Directory.Exists(dirErro)) Directory.CreateDirectory(dirErro);
 
-                // File.Move throws if the target already exists. Its errors are swallowed so the
-                // original exception is the one rethrown.
-                File.Move(arquivo, Path.Combine(dirErro, Path.GetFileName(arquivo)));                
+                // File.Move throws if the target already exists, so a taken name gets a tick
+                // suffix. Its errors are swallowed so the original exception is the one rethrown.
+                string destino = Path.Combine(dirErro, Path.GetFileName(arquivo));
+                if (File.Exists(destino)) destino = Path.Combine(dirErro, Path.GetFileNameWithoutExtension(arquivo) + "_" + DateTime.Now.Ticks + Path.GetExtension(arquivo));
+                File.Move(arquivo, destino);
             }
             catch
             {
