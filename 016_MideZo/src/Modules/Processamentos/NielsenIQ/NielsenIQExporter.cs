@@ -151,9 +151,9 @@ namespace MideZo.Modules.Processamentos.NielsenIQ
                                 short filial = readerc.GetInt16(readerc.GetOrdinal("empresa"));
                                 if (readerc.IsDBNull(readerc.GetOrdinal("ultimoenvio")))
                                 {
-                                    // With no previous send the start falls after today, so no
-                                    // week qualifies and ultimoenvio stays null.
-                                    dataUltimoEnvio = Helper.DataSistema().Date;
+                                    // With no previous send the Sunday before the last finished
+                                    // week is used, so that week is the first one sent.
+                                    dataUltimoEnvio = Helper.DataSistema().Date.AddDays(-9);
                                 }
                                 else
                                 {
@@ -240,7 +240,7 @@ namespace MideZo.Modules.Processamentos.NielsenIQ
                 bGerouArquivo = false;
                 DateTime dataInicial, dataFinal;
                 string cmd;
-                cmd = "select repositorio, user, pass, empresa, reenvioinicio, reenviofinal from nielseniq_conf where reenvioinicio IS NOT null AND reenviofinal IS NOT null order by empresa";
+                cmd = "select repositorio, port, user, pass, empresa, reenvioinicio, reenviofinal from nielseniq_conf where reenvioinicio IS NOT null AND reenviofinal IS NOT null order by empresa";
                 using (var conn = LinearMonitorCommons.DB.DBHelper.ConexaoBD())
                 {
                     using (IDataReader readerc = LinearMonitorCommons.DB.DBHelper.RecuperaReader(cmd, conn))
@@ -250,9 +250,9 @@ namespace MideZo.Modules.Processamentos.NielsenIQ
                             bGerouArquivo = false;
                             //Recupera dados do envio anterior
                             ftpServer = Decrypt(readerc.GetString(0));
-                            // Port is not read here, so ftpPort keeps its current static value.
-                            ftpUsername = Decrypt(readerc.GetString(1));
-                            ftpPassword = Decrypt(readerc.GetString(2));
+                            ftpPort = readerc.GetInt32(1);
+                            ftpUsername = Decrypt(readerc.GetString(2));
+                            ftpPassword = Decrypt(readerc.GetString(3));
                             bool teste = UploadFile("", "");
                             if (bool.Parse(teste.ToString()) == false)
                             {
