@@ -63,6 +63,7 @@ namespace MideZo.Modules.Processamentos.Scudra
                     var listaEstoque = new List<EstoqueDiario>();
                     foreach (var data in RecuperaDatasIntegracaoEstoque())
                     {
+                        listaEstoque.Clear();
                         // The table name is "diario" plus a two-digit month and year, so 7 March
                         // 2024 gives "diario0324". A date whose table is missing is skipped unless
                         // it is today.
