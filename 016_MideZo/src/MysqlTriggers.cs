@@ -1822,7 +1822,7 @@ namespace MideZo
 		                    call proc_scudra_fornecedor(new.cg2_cod, new.cg2_nome, new.cg2_cgc);
                         else
                             call proc_scudra_fornecedor(new.cg2_cod, new.cg2_nome, new.cg2_cpf);
-                        end if";
+                        end if;";
             }
             if (!usaScudra && !usaWmsQuebec)
             {
@@ -2089,8 +2089,8 @@ namespace MideZo
                 return;
             }
             sql = @"CREATE TRIGGER `tg_cmd_update` AFTER UPDATE ON `cmd` FOR EACH ROW BEGIN
-                        " + sqlWmsQuebec + @"
                         " + sqlScudra + @"
+                        " + sqlWmsQuebec + @"
                     END";
             BaseModel.ExecutaQuery(sql, false);
         }
