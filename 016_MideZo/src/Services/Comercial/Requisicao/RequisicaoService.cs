@@ -93,8 +93,6 @@ namespace MideZo.Services.Comercial.Requisicao
                         // its history row is still written below.
                         await Mov_ComposicaoAsync(produtoId, d_ESL_EMIS, empresaId, operacao, n_ESL_QTD, origem,
                             c_ESL_ORIGEM, n_ESL_DOC, bTipoDtMov, bGiroProduto);
-                        if (bGiroProduto)
-                            Gravar_Giro(produtoId, empresaId, operacao, d_ESL_EMIS, n_ESL_QTD, origem, bTipoDtGiro);
                     }
                     else if (produto.Es1_Desmembramento == 1 && produto.Composicao.Count > 0)
                     {
@@ -114,9 +112,9 @@ namespace MideZo.Services.Comercial.Requisicao
                                 // Parts are moved directly with bQuebraJaCalculada true, so
                                 // MovimentarEstoqueAsync does not deduct each part's own loss a
                                 // second time.
-                                await Saldo_EstoqueAsync(es1c.Es1_Cod, empresaId, operacao, d_ESL_EMIS, nTotalLiqDesassembledo,
+                                await Saldo_EstoqueAsync(es1c.Es1_Item, empresaId, operacao, d_ESL_EMIS, nTotalLiqDesassembledo,
                                     origem, bSimples, bPedidoVenda, pv_QNGL);
-                                await MovimentarEstoqueAsync(es1c.Es1_Cod, empresaId, bTipoDtMov, d_ESL_EMIS, nTotalLiqDesassembledo,
+                                await MovimentarEstoqueAsync(es1c.Es1_Item, empresaId, bTipoDtMov, d_ESL_EMIS, nTotalLiqDesassembledo,
                                     n_ESL_DOC, origem, operacao, c_ESL_ORIGEM, bGiroProduto, produtoId, true, DataMovimentacao_);
                             }
                             else
@@ -291,20 +289,20 @@ namespace MideZo.Services.Comercial.Requisicao
                         _Es1_PrAtacado = (decimal)itemProduto.Es1_Pesol;
                         if (_Es1_PrAtacado == 0) _Es1_PrAtacado = 1;
 
-                        if (item.Es1_Embalagem == 1) _Es1_Rendimento = 1;
+                        decimal _Es1_RendimentoItem = item.Es1_Embalagem == 1 ? 1 : _Es1_Rendimento;
 
                         // Rendimento is the divisor, so a zero value throws DivideByZeroException,
                         // which the outer catch logs, ending the whole explosion including items
                         // still queued. For example, Es1_Quant 2, rendimento 4, parent quantity 10
                         // and QEmbv 1 give 2 / 4 * 10 * 1 = 5.
-                        decimal n_ESL_QTD_composto = item.Es1_Quant / _Es1_Rendimento;
-                        if (bDesmembramentoPercentual)
-                            n_ESL_QTD_composto = n_ESL_QTD_composto / 100;
+                        decimal n_ESL_QTD_composto = item.Es1_Quant / _Es1_RendimentoItem;
 
                         // With a loss set, the quantity is recomputed from quant plus loss. For
                         // example, (2 + 1) / 4 = 0.75, then times 10 gives 7.5.
                         if (item.Es1_Quebra > 0)
-                            n_ESL_QTD_composto = (item.Es1_Quant + item.Es1_Quebra) / _Es1_Rendimento;
+                            n_ESL_QTD_composto = (item.Es1_Quant + item.Es1_Quebra) / _Es1_RendimentoItem;
+                        if (bDesmembramentoPercentual)
+                            n_ESL_QTD_composto = n_ESL_QTD_composto / 100;
                         n_ESL_QTD_composto = n_ESL_QTD_composto * movimentar.Quant * _Es1_QEmbv;
 
                         if (item.Es1_Embalagem == 1)
@@ -351,7 +349,7 @@ namespace MideZo.Services.Comercial.Requisicao
                         }
 
                         if (bGiroProduto)
-                            Gravar_Giro(item.Es1_Cod, empresaId, c_Oper, d_ESL_EMIS, n_ESL_QTD_composto, c_Ori, false);
+                            Gravar_Giro(item.Es1_Item, empresaId, c_Oper, d_ESL_EMIS, n_ESL_QTD_composto, c_Ori, false);
                     }
                 }
             }
@@ -691,7 +689,7 @@ namespace MideZo.Services.Comercial.Requisicao
                         "UPDATE endereco_itens_saldo a JOIN endereco_itens e ON e.end_area = a.end_area AND e.end_rua = a.end_rua AND e.end_predio = a.end_predio AND e.end_nivel = a.end_nivel AND e.end_apto = a.end_apto " +
                         "JOIN endereco b ON b.end_codigo = e.end_codigo AND b.end_empresa = e.end_empresa " +
                         "SET a.quant = " + FormatarDecimalParaSql(novo_estoque_picking) + "," +
-                        $" a.saldo = {FormatarDecimalParaSql(novo_estoque_picking)} WHERE a.codigo = {produtoId} AND a.es1_empresa = {empresaId} AND b.end_caracteristica = 0",
+                        $" a.saldo = {FormatarDecimalParaSql(novo_estoque_picking)} WHERE a.es1_cod = {produtoId} AND a.es1_empresa = {empresaId} AND b.end_caracteristica = 0",
                         conn);
                 }
             }
