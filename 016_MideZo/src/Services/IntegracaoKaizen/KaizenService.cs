@@ -587,7 +587,7 @@ namespace MideZo.Services.IntegracaoKaizen
                         es1.es1_cod, 
                         '0' AS es1_alx, 
                         data_inventario AS es7_data,
-                        1 AS es7_empresa, 
+                        ki.cod_empresa AS es7_empresa, 
                         es1.es1_um, 
                         '' AS es7_doc, 
                        " + tipoPreco + @" AS es1_prunit, 
