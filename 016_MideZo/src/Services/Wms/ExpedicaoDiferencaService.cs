@@ -93,6 +93,9 @@ namespace MideZo.Services.Wms
                     //"Quantidade no Pedido"
                     if (nQtdPedido <= cQuantDif)
                     {
+                        // Passing 0 makes the constructor take the whole line quantity, because
+                        // the entire line is removed below.
+                        var dePara = new PedidoVendaComDiferenca(registro, pedidoDeVenda, 0);
                         // The entry requisition returns the whole line quantity to stock before
                         // the line is deleted.
                         if (xCustomizar5 == "SIM")
@@ -101,9 +104,9 @@ namespace MideZo.Services.Wms
                             /*-faz as saidas novamente					*/
                             await _requisicaoService.RequisicaoAsync(DateTime.Now, $"Expedição Ped. Venda (E) {registro.Pv1_Cod} DT Expedição Ped. Venda: {DateTime.Now:yyyy-MM-dd}", registro.Es1_Cod, registro.Pv1_Empresa, registro.Pv2_Um, Math.Abs(nQtdPedido), "E", "S", registro.Cg1_Cod, "PV", bVendaEfetiva, false, true, false, true, DateTime.Now, true, Convert.ToInt32(registro.Pv2_Ngl), 0, false, default, "");
 
-                            // This removes every line of this product in the order. The pv2_aux
-                            // delete below targets only this item number.
-                            _csql = $"delete from pv2 where pv1_cod = {registro.Pv1_Cod} and pv1_empresa = {registro.Pv1_Empresa} and es1_cod = {registro.Es1_Cod}";
+                            // This removes only this line of the order, like the pv2_aux delete
+                            // below.
+                            _csql = $"delete from pv2 where pv1_cod = {registro.Pv1_Cod} and pv1_empresa = {registro.Pv1_Empresa} and es1_cod = {registro.Es1_Cod} and pv2_nitem = {registro.Pv2_Nitem}";
                             BaseModel.ExecutaQuery(_csql);
                             _csql = $"delete from pv2_aux where pv1_cod = {registro.Pv1_Cod} and pv1_empresa = {registro.Pv1_Empresa} and pv2_nitem = {registro.Pv2_Nitem}";
                             BaseModel.ExecutaQuery(_csql);
@@ -120,9 +123,6 @@ namespace MideZo.Services.Wms
                         cQuantDif -= nQtdPedido;
 
                         CalcTotalPedido(registro.Pv1_Cod, registro.Pv1_Empresa, expedicaoNumero);
-                        // Passing 0 makes the constructor take the whole line quantity, because
-                        // the entire line was removed.
-                        var dePara = new PedidoVendaComDiferenca(registro, pedidoDeVenda, 0);
                         listaPedidoVendaComDiferenca.Add(dePara);
                     }
                     else if (nQtdPedido >= cQuantDif)
@@ -154,7 +154,7 @@ namespace MideZo.Services.Wms
                         // This branch only runs when the line holds more than the shortfall,
                         // because equality goes to the branch above. For example, a line of 10
                         // with 3 missing keeps 7, and its total is recomputed from the unit price.
-                        _csql = $"update pv2 set pv2_quant = {FormatarDecimalParaSql(nQuantPed2)}, pv2_totitem = round({FormatarDecimalParaSql(nQuantPed2)} * pv2_vunit,2)  where pv1_cod = {registro.Pv1_Cod} and pv1_empresa = {registro.Pv1_Empresa} and es1_cod = {registro.Es1_Cod}";
+                        _csql = $"update pv2 set pv2_quant = {FormatarDecimalParaSql(nQuantPed2)}, pv2_totitem = round({FormatarDecimalParaSql(nQuantPed2)} * pv2_vunit,2)  where pv1_cod = {registro.Pv1_Cod} and pv1_empresa = {registro.Pv1_Empresa} and es1_cod = {registro.Es1_Cod} and pv2_nitem = {registro.Pv2_Nitem}";
                         BaseModel.ExecutaQuery(_csql);
 
                         /*atualiza total do pedido */
@@ -188,7 +188,7 @@ namespace MideZo.Services.Wms
                     decimal cQuantDif = 0;
                     decimal nMargem = 0m;
 
-                    // Agrupar os registros desse grupo (Pv1_Dav = 1 ou Pv1_Prevenda = 1)
+                    // Agrupar os registros desse grupo (Pv1_Dav > 0 ou Pv1_Prevenda > 0)
                     var agrupados = listaPedidoVendaComDiferenca
                         .Where(p => p.Grupo == nGrupo)
                         .GroupBy(p => p.Es1_Cod)
@@ -481,13 +481,13 @@ namespace MideZo.Services.Wms
                 Cliente = itemPv2.Cg1_Cod;
                 Condpagto = itemPv1.Fn4_Cod;
                 Vendedor = itemPv2.Cgv_Cod;
-                // The status is looked up by order and company only, not by item number.
-                Pv2_Status = int.Parse(DBHelper.LerNome("pv2_aux", $"pv1_cod = {itemPv2.Pv1_Cod} and pv1_empresa = {itemPv2.Pv1_Empresa}", "pv2_status"));
+                // The status is looked up by order, company and item number.
+                Pv2_Status = int.Parse(DBHelper.LerNome("pv2_aux", $"pv1_cod = {itemPv2.Pv1_Cod} and pv1_empresa = {itemPv2.Pv1_Empresa} and pv2_nitem = {itemPv2.Pv2_Nitem}", "pv2_status"));
                 Pv1_Dav = itemPv1.Pv1_Dav;
                 Pv1_Prevenda = itemPv1.Pv1_Prevenda;
-                // DAV is checked before pre-sale. Only the value 1 selects group 1 or 2, and
+                // DAV is checked before pre-sale. Any value above zero selects group 1 or 2, and
                 // anything else falls into group 0.
-                Grupo = itemPv1.Pv1_Dav == 1 ? 1 : itemPv1.Pv1_Prevenda == 1 ? 2 : 0;
+                Grupo = itemPv1.Pv1_Dav > 0 ? 1 : itemPv1.Pv1_Prevenda > 0 ? 2 : 0;
                 Desconto = itemPv2.Pv2_Desconto;
                 Acrescimo = itemPv2.Pv2_Acrescimo;
 
