@@ -123,11 +123,11 @@ namespace MideZo.Services.Wms
                 }
                 else if (tipoTratamentoEstoque == 2)
                 {
-                    // The reservation always uses Data_Transferencia and passes false where the
+                    // The reservation uses the same date as the deduction and passes false where the
                     // deduction passes compoeGiro. The transfer code goes into the description so
                     // the reservation can be traced back.
                     _requisicaoService.RequisicaoAsync(
-                       infTransfPerdaProduto.Data_Transferencia,
+                       infTransfPerdaProduto.Data_Processamento ?? infTransfPerdaProduto.Data_Transferencia,
                        string.Format("Reserva Estoque Transferência/Perda Mercadoria (S) - Transf.: {0}", infTransfPerdaProduto.Cod_TransfProd),
                        infTransfPerdaProduto.CodigoInternoProduto,
                        infTransfPerdaProduto.Cod_Empresa,
