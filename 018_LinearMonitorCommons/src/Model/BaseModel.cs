@@ -175,11 +175,16 @@ namespace LinearMonitorCommons.Model {
             return true;
         }
 
+        /// <summary>
+        /// Like the other public overloads, returns true even when the command fails; the failure
+        /// is logged by the private overload.
+        /// </summary>
         public static bool ExecutaQuery(string query, IDbConnection conexao_) {
             try {
                 using (IDbCommand cmd = conexao_.CreateCommand())
                 {
-                    return ExecutaQuery(query, conexao_, cmd);
+                    ExecutaQuery(query, conexao_, cmd);
+                    return true;
                 }
             } catch (Exception) {
                 throw;
@@ -211,8 +216,7 @@ namespace LinearMonitorCommons.Model {
         /// <summary>
         /// Errors from the command are never thrown from here. Messages about objects or columns
         /// that already exist, are missing, or are duplicated count as success and are not logged,
-        /// so schema scripts can be run again. Any other failure is logged. Every path returns
-        /// true.
+        /// so schema scripts can be run again. Any other failure is logged and false is returned.
         /// </summary>
         private static bool ExecutaQuery(string query, IDbConnection conexao, IDbCommand cmd) {
             try {
@@ -240,6 +244,7 @@ namespace LinearMonitorCommons.Model {
                     return true;
                 }
                 DBHelper.TrataErroLog(ex, MethodBase.GetCurrentMethod());
+                return false;
             }
 
             return true;
@@ -255,7 +260,10 @@ namespace LinearMonitorCommons.Model {
                 {
                     using (IDataReader reader_ = DBHelper.RecuperaReader(query, conexao_))
                     {
-                        if (reader_.Read()) ret = reader_;
+                        DataTable tabela_ = new DataTable();
+                        tabela_.Load(reader_);
+                        IDataReader copia_ = tabela_.CreateDataReader();
+                        if (copia_.Read()) ret = copia_;
                     }
                 }
             } catch (Exception e) {
@@ -324,7 +332,8 @@ namespace LinearMonitorCommons.Model {
                         }
                         query += string.Format("{0}) values ({1})", campos_, valores_);
 
-                        ExecutaQuery(query, conexao_, cmd);
+                        if (!ExecutaQuery(query, conexao_, cmd))
+                            throw new DataException("Falha ao substituir registro na tabela " + NomeTabela);
                     }
                     if (IdAutoIncrement) idGerado_ = RecuperaAutoIncrementID(conexao_);
                     return idGerado_;
@@ -363,6 +372,8 @@ namespace LinearMonitorCommons.Model {
                         query += string.Format("{0}) values ({1})", campos_, valores_);
 
                         resultado_ = ExecutaQuery(query, conexao_, cmd);
+                        if (!resultado_)
+                            throw new DataException("Falha ao incluir registro na tabela " + NomeTabela);
                     }
                     // last_insert_id() is kept per connection in MySQL, so it is read on the same
                     // connection before that connection is disposed.
@@ -424,7 +435,8 @@ namespace LinearMonitorCommons.Model {
 
                             query += string.Format("{0} where {1}", campos_, condicao);
 
-                            ExecutaQuery(query, conexao_, cmd);
+                            if (!ExecutaQuery(query, conexao_, cmd))
+                                throw new DataException("Falha ao atualizar registro na tabela " + NomeTabela);
 
                         }
                         else
@@ -498,7 +510,7 @@ namespace LinearMonitorCommons.Model {
 
                     default:
                         valorFormatado = string.Format("'{0}'", campo.Valor);
-                        valorFormatado = valorFormatado.Replace("\\", "\\\\\\");
+                        valorFormatado = valorFormatado.Replace("\\", "\\\\");
                         break;
                 }
             }
