@@ -38,12 +38,13 @@ namespace DorveTo.Controllers
             try
             {
                 // Every field arrives as a string. A null field converts to 0, and non-numeric
-                // text throws and yields null. VlrPagamento is parsed with the server's current
+                // text throws, is logged and yields null. VlrPagamento is parsed with the server's current
                 // culture, so its decimal separator must match that culture.
                 return TitulosCliente.BaixaTitulos(Convert.ToInt64(Arquivo.CodigoCliente), Convert.ToDouble(Arquivo.VlrPagamento), Convert.ToInt32(Arquivo.CodFinalizadora),Arquivo.JsonTitulosBaixar,Convert.ToInt32(Arquivo.Caixa),Convert.ToInt32(Arquivo.OperadorID));
             }
-            catch(Exception)
+            catch(Exception ex)
             {
+                EvneNex.Util.CriarLog("Erro:" + ex.Message + " / " + ex.StackTrace, "TitulosClienteController", "upload");
                 return null;
             }
             
