@@ -157,8 +157,9 @@ namespace DorveTo.Controllers
                     catch (Exception ex)
                     {
                         // Failures while writing or queueing are logged here, and the request
-                        // still answers OK.
+                        // answers ERRO.
                         Util.CriarLog("Erro ao processar XML_CONT= " + ex.Message + " Linha " + ex.StackTrace + Environment.NewLine + " XML_CONT " + arq, "TransportadorController", "Upload", false, true);
+                        return "ERRO";
                     }
                 }
                 /** CONTINGÊNCIA OFFLINE*/
@@ -232,7 +233,7 @@ namespace DorveTo.Controllers
                             catch (Exception ex)
                             {
                                 // If DataXml does not parse, this throws out of the catch. The
-                                // outer catch then logs it and skips queueing.
+                                // outer catch then logs it, skips queueing and answers ERRO.
                                 string strdate = Convert.ToDateTime(Arquivo.DataXml).ToString("yyyyMM");
                                 string xarquivo = clsGeralBM.RetornaDiretorioBase() + "\\ERROS\\RecuperaXMLs\\CANC\\";
 
@@ -279,6 +280,7 @@ namespace DorveTo.Controllers
                     catch (Exception ex)
                     {
                         Util.CriarLog("Erro ao processar XML_PEND= " + ex.Message + " Linha " + ex.StackTrace + Environment.NewLine + " XML_PEND " + arq, "TransportadorController", "Upload", false, true);
+                        return "ERRO";
                     }
                 }
                 if (Arquivo.TipoArquivo == "ARQ_TRANS")
