@@ -205,6 +205,8 @@ namespace DorveTo.Model.AnaliseNFCe
                 var sSql = "select coalesce(count(distinct data),0) registros from " + nometabela;
                     sSql += " where sinalizador <> 0 and data < curdate()";
 
+                try
+                {
                 using (IDbConnection conexao = DBHelper.ConexaoBD(BancoConexao.SQL))
                 {
                     var comando = conexao.CreateCommand();
@@ -213,6 +215,11 @@ namespace DorveTo.Model.AnaliseNFCe
                     // boxed numeric type throws InvalidCastException.
                     qtdRegistros = (long)comando.ExecuteScalar();
                     return qtdRegistros;
+                }
+                }
+                finally
+                {
+                    BaseModel.ExecutaQuery("drop table if exists " + nometabela);
                 }
             }
             else
@@ -271,9 +278,9 @@ namespace DorveTo.Model.AnaliseNFCe
                 if (String.IsNullOrWhiteSpace(caixas))
                     carregarTodosCaixas = true;
 
-                if (!carregarTodosCaixas)
+                caixas = carregarTodosCaixas ? "select caixa from cadecf where " + criterio : ListaCaixasSQL(caixas);
+                if (!String.IsNullOrWhiteSpace(caixas))
                 {
-                    caixas = ListaCaixasSQL(caixas);
                     // One row per calendar day, inclusive, for each register of the branch. For
                     // example, 30 days and 4 registers give 120 rows. Register-less days keep the
                     // zero defaults.
