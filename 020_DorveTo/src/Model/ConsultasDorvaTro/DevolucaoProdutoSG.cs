@@ -1,6 +1,7 @@
 using System;
 using System.Runtime.Serialization;
 using System.Data;
+using System.Globalization;
 using EvneNex.DB;
 
 namespace DorveTo.Model.ConsultasDorvaTro
@@ -52,9 +53,9 @@ namespace DorveTo.Model.ConsultasDorvaTro
                         // and yield "". This branch always returns "".
                         var liRetorno = linhaDevProd.Split('|');
                         if (liRetorno[0] == "S") {
-                            // The date is parsed and rewritten using the current culture's format.
+                            // The date is parsed using the current culture and written as yyyy-MM-dd HH:mm:ss.
                             sql = "update devolucao_prod set status = 1 , pdv_cupom = '" + Escapar(liRetorno[1]) + "', pdv_dtcupom = '" 
-                                + Convert.ToDateTime(liRetorno[2]).ToString() + "', pdv_caixa = '" + Escapar(liRetorno[3]) + "' where codempresa = " 
+                                + Convert.ToDateTime(liRetorno[2]).ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture) + "', pdv_caixa = '" + Escapar(liRetorno[3]) + "' where codempresa = " 
                                 + nEmpLogin.ToString() + " and codigo = " + nCodDevProd.ToString();
                             ExecutaQuery(sql);
                         }
