@@ -219,6 +219,11 @@ namespace DorveTo.Model.ConsultasDorvaTro
                                 
                                 Where = "where vas_cod = " + CodigoTicket.ToString() + " and es1_cod = " + EsCod.ToString() + " and emprestimo = 1";
                             }
+                            else
+                            {
+                                csql = "update vasilhames_itens set emprestimo_efetivado = 1 , item_qtdeTrocado = item_qtde";
+                                Where = "where vas_cod = " + CodigoTicket.ToString() + " and es1_cod = " + EsCod.ToString() + " and emprestimo = 1";
+                            }
                         }
                         else
                         {
