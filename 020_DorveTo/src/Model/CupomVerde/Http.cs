@@ -76,7 +76,7 @@ namespace DorveTo.Model.CupomVerde
 
                 if (autenticar)
                 {
-                    HttpClient.DefaultRequestHeaders.Authorization = new AuthenticationHeaderValue("x-api-key", integracao.TOKEN);
+                    HttpClient.DefaultRequestHeaders.Add("x-api-key", integracao.TOKEN);
 
                 }
 
