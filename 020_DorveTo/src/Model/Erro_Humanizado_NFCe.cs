@@ -77,7 +77,7 @@ namespace DorveTo.Model
                     var erro = new Erro_Humanizado_NFCe();
                     erro.rejeicao = reader.GetInt32(reader.GetOrdinal("rejeicao"));
                     erro.contingencia = reader.GetInt32(reader.GetOrdinal("contingencia"));
-                    erro.err_descricao_view = reader.GetString(reader.GetOrdinal("err_descricao_view"));
+                    erro.err_descricao_view = reader.IsDBNull(reader.GetOrdinal("err_descricao_view")) ? null : reader.GetString(reader.GetOrdinal("err_descricao_view"));
                     erro.err_tipo = reader.GetInt32(reader.GetOrdinal("err_tipo"));
                     erro.AlimentaValoresCorrentes(reader);
                     Erros.Add(erro);

@@ -565,7 +565,7 @@ namespace DorveTo.Model
                                     else
                                     {
                                         data.Add("GerarContingencia", erro_Humanizado_PorCodigo.contingencia.ToString());
-                                        data.Add("MensagemHumanizada", erro_Humanizado_PorCodigo.err_descricao_view.ToString());
+                                        data.Add("MensagemHumanizada", erro_Humanizado_PorCodigo.err_descricao_view ?? "");
                                     }
                                 }
                                 else
