@@ -876,9 +876,9 @@ namespace DorveTo.Model
                     BaseModel.ExecutaQuery("alter table wslinear_processamento add TipoExecucao INT(1) default 0", true, true);
                     BaseModel.ExecutaQuery("alter table wslinear_processamento add CodRej INT(4) default 0", true, true);
 
-                    Util.CriarIndex("wslinear_processamento", "data, loja, tipoexec", "idx_ws12");
+                    Util.CriarIndex("wslinear_processamento", "data, loja, TipoExecucao", "idx_ws12");
                     Util.CriarIndex("wslinear_processamento", "data, loja, codrej", "idx_ws13");
-                    Util.CriarIndex("wslinear_processamento", "dhProcessamento, loja, tipoexec", "idx_ws14");
+                    Util.CriarIndex("wslinear_processamento", "dhProcessamento, loja, TipoExecucao", "idx_ws14");
                     Util.CriarIndex("wslinear_processamento", "dhProcessamento, loja, codrej", "idx_ws15");
 
                     AddVersaoDB(ref iVersaoWS);
@@ -1057,10 +1057,9 @@ namespace DorveTo.Model
                     BaseModel.ExecutaQuery("alter table wslinear0718_arqs add vlrNFCe decimal(16, 3) not null default 0;", true, true);
                     BaseModel.ExecutaQuery("alter table wslinear0818_arqs add vlrNFCe decimal(16, 3) not null default 0;", true, true);
 
-                    // This sets 6, and AddVersaoDB then adds one, so the step ends at 7 and stores
-                    // 7. Step 6 below is passed over in this run. It runs only for a database
-                    // whose stored version is already 6.
-                    iVersaoWS = 6;
+                    // This sets 5, and AddVersaoDB then adds one, so the step ends at 6 and stores
+                    // 6. Step 6 below then runs in this same run.
+                    iVersaoWS = 5;
                     AddVersaoDB(ref iVersaoWS);
                 }
 
