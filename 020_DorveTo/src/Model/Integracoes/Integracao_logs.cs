@@ -295,7 +295,7 @@ namespace DorveTo.Model.Integracoes
 
                     RegIntegracao.Gravar();
 
-                    return true;
+                    return ok;
                 }
                 catch (Exception Ex)
                 {
