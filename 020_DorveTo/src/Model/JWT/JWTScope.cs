@@ -10,11 +10,11 @@ namespace DorveTo.Model.JWT
 
         IEnumerator IEnumerable.GetEnumerator()
         {
-            return listaEscopos;
+            return listaEscopos ?? new List<Claim>().GetEnumerator();
         }
         IEnumerator<Claim> IEnumerable<Claim>.GetEnumerator()
         {
-            return listaEscopos;
+            return listaEscopos ?? new List<Claim>().GetEnumerator();
         }
     }
 }
