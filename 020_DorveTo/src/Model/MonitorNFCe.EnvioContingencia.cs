@@ -81,6 +81,8 @@ namespace DorveTo.Model
                         break;
                 }
 
+                ProcessamentosNFCe oProcessamentoPadrao = oProcessamento;
+
                 DorveTo.RenneTra.clsGED objGed = new RenneTra.clsGED();
 
                 string diretorio = "";
@@ -119,6 +121,7 @@ namespace DorveTo.Model
                         EvneNex.Util.CriarLog("Loja a ser processada: " + codigoLoja.ToString(), "MonitorNFCe", "TrEnviarContingencia");
                         oLoja = new Empresa();
                         oLoja = Empresa.LocalizarPorCodigo(codigoLoja);
+                        oProcessamento = oProcessamentoPadrao;
                         if (oLoja == null)
                         {
                             continue;
@@ -192,6 +195,7 @@ namespace DorveTo.Model
 
                         EvneNex.Util.CriarLog("Processamento de Pendentes da Loja: " + codigoLoja.ToString(), "MonitorNFCe", "TrEnviarContingencia");
                         oLoja = Empresa.LocalizarPorCodigo(codigoLoja);
+                        oProcessamento = oProcessamentoPadrao;
                         if (oLoja == null)
                         {
                             continue;
