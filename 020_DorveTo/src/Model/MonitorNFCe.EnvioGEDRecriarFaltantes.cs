@@ -496,7 +496,7 @@ namespace DorveTo.Model
                             {
                                 // A voided row whose log date differs from the date given for its
                                 // range is taken as recorded in the wrong month and deleted.
-                                if (Convert.ToDateTime(dr["data"]).ToString("yyyy-MM-dd") != Convert.ToDateTime(dr["dt_doc"]).ToString("yyyy-MM-dd"))
+                                if (dr["data"] != DBNull.Value && Convert.ToDateTime(dr["data"]).ToString("yyyy-MM-dd") != Convert.ToDateTime(dr["dt_doc"]).ToString("yyyy-MM-dd"))
                                 {
                                     strSQL = @"delete from " + tabLog + " ";
                                     strSQL = strSQL + @"where dt_doc = '" + Convert.ToDateTime(dr["dt_doc"]).ToString("yyyy-MM-dd") + @"' and ";
