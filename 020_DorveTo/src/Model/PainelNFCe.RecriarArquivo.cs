@@ -443,6 +443,7 @@ namespace DorveTo.Model
                         if (File.Exists(strPathFile))
                         {
                             pathDestino = string.Concat(strPath, "\\", Path.GetFileNameWithoutExtension(strPathFile), sufixArq);
+                            Util.ValidaPath(Path.GetDirectoryName(pathDestino));
                             File.Copy(strPathFile, pathDestino, true);
                         }
                         else
@@ -451,6 +452,7 @@ namespace DorveTo.Model
                             if (File.Exists(strPathFile))
                             {
                                 pathDestino = string.Concat(strPath, "\\", Path.GetFileNameWithoutExtension(strPathFile), sufixArq);
+                                Util.ValidaPath(Path.GetDirectoryName(pathDestino));
                                 File.Copy(strPathFile, pathDestino, true);
                             }
                             else
@@ -460,7 +462,7 @@ namespace DorveTo.Model
                                 // but still under the -DenegNFe name.
                                 WsConsultarChaveNFCe(wSRow.nCaixa, wSRow.nLojaNFCe, strChaveNFe, ref obj1, ref retornoConsulta, wSRow.lNumNFCe, wSRow.iSerieNFCe, wSRow.lNRV, wSRow.strDataRec, wSRow.idregistro, iTipo_Arq);
                                 strPathFile = strPath + "\\NFe" + strChaveNFe + "-DenegNFe.xml" + sufixArq;
-                                if (retornoConsulta != null && (Convert.ToInt16(retornoConsulta.strRetorno.cStat) == 110 || Convert.ToInt16(retornoConsulta.strRetorno.cStat) == 205 || Convert.ToInt16(retornoConsulta.strRetorno.cStat) == 301 || Convert.ToInt16(retornoConsulta.strRetorno.cStat) == 302 || Convert.ToInt16(retornoConsulta.strRetorno.cStat) == 303))
+                                if (retornoConsulta != null && retornoConsulta.strRetorno != null && (Convert.ToInt16(retornoConsulta.strRetorno.cStat) == 110 || Convert.ToInt16(retornoConsulta.strRetorno.cStat) == 205 || Convert.ToInt16(retornoConsulta.strRetorno.cStat) == 301 || Convert.ToInt16(retornoConsulta.strRetorno.cStat) == 302 || Convert.ToInt16(retornoConsulta.strRetorno.cStat) == 303))
                                 {
                                     strRetorno = retornoConsulta.RetXML;
                                 }
