@@ -43,7 +43,7 @@ namespace DorveTo.Model.Processamentos
                     csql = csql + "FROM wslinear" + procDados.datames.ToString("MM") + procDados.datames.ToString("yy") + "_arqs ws ";
                     csql = csql + "INNER JOIN cadecf on cadecf.filial = " + procDados.Loja.ToString() + " AND cadecf.caixa = ws.caixa ";
                     csql += "LEFT JOIN logcancel lcan on lcan.cupom = lpad(ws.rv,6,0) and lcan.caixa = ws.caixa and lcan.data = ws.data AND lcan.empresa = ws.loja ";
-                    csql = csql + "WHERE cadecf.tipo = 3 and ws.loja = " + procDados.Loja.ToString() + " AND ws.tipo_arq IN(2,3) and lcan.tipocancel <> 2 ";
+                    csql = csql + "WHERE cadecf.tipo = 3 and ws.loja = " + procDados.Loja.ToString() + " AND ws.tipo_arq IN(2,3) and (lcan.tipocancel IS NULL OR lcan.tipocancel <> 2) ";
                     if (procDados.filtros.csqlFiltroWS != "")
                     {
                         csql = csql + procDados.filtros.csqlFiltroWS;
