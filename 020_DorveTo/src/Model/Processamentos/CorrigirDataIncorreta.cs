@@ -49,8 +49,8 @@ namespace DorveTo.Model.Processamentos
                 csql = @"create table if not exists " + tabelatemp + " (select lc.caixa, lc.num_cfe, lc.dt_doc, lc.serie, ";
                 csql += @"lc.rv, lc.chv_cfe from " + procDados.NomeTabelaLogCfe + " lc ";
                 csql += @"inner join cadecf on cadecf.filial = " + procDados.Loja.ToString() + " and lc.caixa = cadecf.caixa ";
-                csql += @"where cadecf.tipo = 3 and dt_doc < '" + procDados.datames.ToString("yyyy-MM") + "-01' or ";
-                csql += @"dt_doc > '" + procDados.datames.ToString("yyyy-MM") + "-31'";
+                csql += @"where cadecf.tipo = 3 and (dt_doc < '" + procDados.datames.ToString("yyyy-MM") + "-01' or ";
+                csql += @"dt_doc > '" + procDados.datames.ToString("yyyy-MM") + "-31')";
                 if (!string.IsNullOrEmpty(procDados.filtros.csqlFiltroLogCFeSemData))
                 {
                     csql += procDados.filtros.csqlFiltroLogCFeSemData;
@@ -157,9 +157,9 @@ namespace DorveTo.Model.Processamentos
                 
                 csql = @"create table if not exists " + tabelatemp + " (select ws.id, ws.loja, ws.caixa, ws.num_nfce, ws.data, ws.serie, ";
                 csql += @"ws.rv, ws.chaveNFe from " + procDados.TabelaWSLinearArqs + " ws ";
-                csql += @"inner join cadecf on ws.loja = cadecf.filial and ws.caixa = cadecf.caixa ";
-                csql += @"where cadecf.tipo = 3 and ws.data < '" + procDados.datames.ToString("yyyy-MM") + "-01' or ";
-                csql += @"ws.data > '" + procDados.datames.ToString("yyyy-MM") + "-31'";
+                csql += @"inner join cadecf on ws.loja = cadecf.filial and ws.loja = " + procDados.Loja.ToString() + " and ws.caixa = cadecf.caixa ";
+                csql += @"where cadecf.tipo = 3 and (ws.data < '" + procDados.datames.ToString("yyyy-MM") + "-01' or ";
+                csql += @"ws.data > '" + procDados.datames.ToString("yyyy-MM") + "-31')";
                 if (!string.IsNullOrEmpty(procDados.filtros.csqlFiltroWSSemData))
                 {
                     csql += procDados.filtros.csqlFiltroWSSemData;
@@ -195,7 +195,7 @@ namespace DorveTo.Model.Processamentos
                                 csql += Convert.ToDateTime(dr["data"]).ToString("dd") + @"', ";
                                 csql += @"datamov = '" + procDados.datames.ToString("yyyy-MM") + "-";
                                 csql += Convert.ToDateTime(dr["data"]).ToString("dd") + @"' ";
-                                csql += @"WHERE caixa = " + dr["caixa"]?.ToString() + " and num_nfce = " + dr["num_nfce"]?.ToString() + " ";
+                                csql += @"WHERE loja = " + procDados.Loja.ToString() + " and caixa = " + dr["caixa"]?.ToString() + " and num_nfce = " + dr["num_nfce"]?.ToString() + " ";
                                 csql += @"AND data = '" + Convert.ToDateTime(dr["data"]).ToString("yyyy-MM-dd") + "' and serie = " + dr["serie"]?.ToString();
                                 BaseModel.ExecutaQuery(csql);
 
