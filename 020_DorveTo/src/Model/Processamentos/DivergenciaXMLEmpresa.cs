@@ -22,8 +22,8 @@ namespace DorveTo.Model.Processamentos
                 {
                     string csql = "";
 
-                    csql = "select lc.caixa, lc.num_cfe, lc.dt_doc, lc.serie, lc.rv from " + procDados.NomeTabelaLogCfe + " lc ";
-                    csql += "inner join cadecf on cadecf.filial = " + procDados.Loja.ToString() + " and lc.caixa = cadecf.caixa ";
+                    csql = "select distinct lc.caixa, lc.num_cfe, lc.dt_doc, lc.serie, lc.rv from " + procDados.NomeTabelaLogCfe + " lc ";
+                    csql += "inner join cadecf on lc.caixa = cadecf.caixa ";
                     csql += "where ";
                     if (procDados != null && procDados.filtros != null && !string.IsNullOrEmpty(procDados.filtros.dataInicio))
                     {
