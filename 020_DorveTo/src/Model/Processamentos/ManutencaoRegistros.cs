@@ -360,10 +360,10 @@ namespace DorveTo.Model.Processamentos
                                 continue;
                             }
                         }
-                        // Each completed pass moves one month forward. The loop ends when iDias
-                        // drops below 0 or bTrExecSinc is cleared.
-                        iDias -= 1;
                     }
+                    // Each completed pass moves one month forward. The loop ends when iDias
+                    // drops below 0 or bTrExecSinc is cleared.
+                    iDias -= 1;
 
                 } while (iDias >= 0 && MonitorNFCe.bTrExecSinc);
 
@@ -825,10 +825,10 @@ namespace DorveTo.Model.Processamentos
                         }
                         catch
                         {
-                            // A non-numeric entry in proc_habilitados makes the whole method
-                            // return. No routine then runs for this store and month, and the
-                            // fiscal-closing check and the end log are skipped too.
-                            return;
+                            // A non-numeric entry in proc_habilitados is logged and skipped. The
+                            // remaining entries are still read.
+                            _logger.CriarLog("Processamento habilitado ignorado: '" + habilitados[i] + "'", false, false, false);
+                            continue;
                         }
                     }
                 }
