@@ -329,7 +329,7 @@ namespace Linear.Tests.DorveToArquivos
                 // one has only the columns the route reads.
                 Executa("drop table if exists " + tabela);
             }
-            Assert.Equal(1, Conta("select count(*) from coletor_produto where filial = @l and es1_cod = 9671 and codbarra = '7890000009671' and quantidade = 2 and valor = 9", ("@l", loja)));
+            Assert.Equal(1, Conta("select count(*) from coletor_produto where filial = @l and es1_cod = 9671 and codbarra = '7890000009671' and quantidade = 2 and valor = 4.5", ("@l", loja)));
         }
     }
 }

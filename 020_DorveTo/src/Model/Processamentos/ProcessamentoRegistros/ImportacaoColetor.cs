@@ -130,14 +130,16 @@ namespace DorveTo.Model.Processamentos.ProcessamentoRegistros
                 foreach (DataRow row in _dt.Rows)
                 {
                     int item = Convert.ToInt32(row["item"]);
-                    ExisteItem = Convert.ToDouble(DBHelper.LerNome(_tabColetorProdutoTemp, "filial = " + _filial.ToString() + " and es1_cod = " + Convert.ToDouble(row["codprod"]).ToString() + " and CodBarra = '" + EscaparSql(row["codbusca"].ToString()) + "' and Valor = " + EvneNex.Util.FormataDecimalMysql(Convert.ToDecimal(row["total"])), "id", "N"));
+                    decimal quantItem = Convert.ToDecimal(row["quant"]);
+                    decimal valorUnitario = quantItem != 0 ? Convert.ToDecimal(row["total"]) / quantItem : Convert.ToDecimal(row["total"]);
+                    ExisteItem = Convert.ToDouble(DBHelper.LerNome(_tabColetorProdutoTemp, "filial = " + _filial.ToString() + " and es1_cod = " + Convert.ToDouble(row["codprod"]).ToString() + " and CodBarra = '" + EscaparSql(row["codbusca"].ToString()) + "' and Valor = " + EvneNex.Util.FormataDecimalMysql(valorUnitario), "id", "N"));
 
                     if (ExisteItem == 0)
                     {
                         Csql = "insert into " + _tabColetorProdutoTemp + "(Codigo,CodBarra,Quantidade,Valor,Usuario,";
                         Csql += "DataDigitacao,Filial,Importado,motivocoleta_id,es1_cod) values(";
                         Csql += codColeta.ToString() + ",'" + EscaparSql(row["codbusca"].ToString()) + "'," + EvneNex.Util.FormataDecimalMysql(Convert.ToDecimal(row["quant"])) + ",";
-                        Csql += EvneNex.Util.FormataDecimalMysql(Convert.ToDecimal(row["total"])) + ",1,'" + EvneNex.Util.FormataData(DateTime.Now, 2) + "',";
+                        Csql += EvneNex.Util.FormataDecimalMysql(valorUnitario) + ",1,'" + EvneNex.Util.FormataData(DateTime.Now, 2) + "',";
                         Csql += _filial.ToString() + ",0," + _codMotivoColeta.ToString() + "," + Convert.ToDouble(row["codprod"]).ToString() + ")";
                     }
                     else
