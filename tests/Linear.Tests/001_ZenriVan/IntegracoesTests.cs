@@ -129,6 +129,40 @@ namespace Linear.Tests.ZenriVanIntegracoes
         }
 
         [Fact]
+        public void IDever_CancelamentoCashback_PostaNaRotaDeCancelamentoDoResgate()
+        {
+            const int filial = 913;
+            var id = Guid.NewGuid().ToString();
+            using (var servidor = new ServidorLocal("{\"statusCode\":200,\"message\":\"ok\",\"data\":{\"idPessoa\":77}}"))
+            {
+                Banco.Integracao("IDEVER", filial, "1", servidor.BaseUrl, "app-1", "segredo-1");
+                var servico = Conteiner().GetInstance<IIDeverTransacoesService>();
+                servico.Identificar("12345678909", "000791", "007", filial, id);
+
+                servico.CancelamentoCashback(new IDever.CancelamentoCashbackDto { CpfCnpj = "12345678909", IdTransacao = "tr-1" }, "12345678909", "000791", "007", filial, id);
+
+                Assert.Equal("/cashback/resgate/cancelar?appid=app-1&appsecret=segredo-1", servidor.Recebidas.Last().Caminho);
+            }
+        }
+
+        [Fact]
+        public void Integracao_CarregarESalvar_MantemNomeVersaoEIdDaIntegracao()
+        {
+            const int filial = 916;
+            Banco.Executar("delete from integracao where filial = @f", ("@f", filial));
+            Banco.Integracao("CRESCEVENDAS", filial, "2", "http://127.0.0.1:18110/", "loja@teste.local", "token-cv");
+            var repositorio = Conteiner().GetInstance<ZenriVan.Interfaces.IIntegracaoRepository>();
+
+            repositorio.SalvarIntegracao(repositorio.CarregarIntegracao(ZenriVan.Enums.TipoIntegracao.CRESCEVENDAS, filial, "2"));
+
+            var linha = Assert.Single(Banco.Ler("select * from integracao where filial = @f", ("@f", filial)));
+            Banco.Executar("delete from integracao where filial = @f", ("@f", filial));
+            Assert.Equal("CRESCEVENDAS", linha["nome_integracao"]);
+            Assert.Equal("2", linha["versao"]);
+            Assert.Equal(17, Convert.ToInt32(linha["id_integracao"]));
+        }
+
+        [Fact]
         public void IDever_ConclusaoVenda_GravaCadaVoucherECadaDescontoDaVenda()
         {
             const int filial = 913;
