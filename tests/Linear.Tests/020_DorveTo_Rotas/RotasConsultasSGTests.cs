@@ -149,6 +149,20 @@ namespace Linear.Tests.DorveToRotas
             var item = Banco.Ler("select es1_cod, item_qtde, emprestimo, emprestimo_efetivado, caixa from vasilhames_itens where vas_cod = 993002").Single();
             Assert.Equal("993501:3:1:1:7", string.Join(":", item["es1_cod"], item["item_qtde"], item["emprestimo"], item["emprestimo_efetivado"], item["caixa"]));
         }
+        [Fact]
+        public void Vasilhame_DevolucaoDeTodoOEmprestimo_EfetivaOEmprestimo()
+        {
+            Banco.Executar("delete from vasilhames where vas_empresa = 820");
+            Banco.Executar("delete from vasilhames_itens where vas_cod = 820001");
+            Banco.Executar("replace into es1 (es1_cod, es1_empresa, es1_vasilhame) values (820601, 820, 820501)");
+            Banco.Executar("insert into vasilhames (vas_cod, vas_empresa, cg1_cod, vas_status) values (820001, 820, 0, 1)");
+            Banco.Executar("insert into vasilhames_itens (vas_cod, es1_cod, item_qtde, item_qtdetrocado, emprestimo, emprestimo_efetivado) values (820001, 820501, 2, 0, 1, 0)");
+
+            // both crates lent come back
+            Consulta(820, "SG_VASILHAME", "VR|" + new string(' ', 15) + "00820601 002007 00001234100725103000|820001");
+
+            Assert.Equal(1, Convert.ToInt32(Valor("select emprestimo_efetivado from vasilhames_itens where vas_cod = 820001")));
+        }
             [Fact]
         public void RecriarXmlTributacao_RefazANotaPendenteDaVendaDoLogNaPastaDaLoja()
         {
