@@ -70,5 +70,26 @@ namespace Linear.Tests.DorveToArquivos
                 Assert.Equal(1, Conta("select count(*) from log961cfe" + DateTime.Now.ToString("yyMM") + " where chv_cfe = @c and cod_sit = '09' and caixa = '001'", ("@c", chave)));
             }
         }
+
+        [Fact]
+        public void TranspFileAsJSon_NotaQueNaoPodeSerGravada_RespondeErroParaOPdvReenviar()
+        {
+            string chave = Chave(new Random().Next(100000, 999999), Cnpj96);
+            SemearLoja(null, Loja96, Cnpj96);
+            // a folder already has the file's name, so the file cannot be written
+            string destino = EvneNex.Util.GetPathPastaCONT() + "\\LJ961\\NFe" + chave + "-nfe.xml.001";
+            Directory.CreateDirectory(destino);
+            try
+            {
+                string resposta = new DorveTo.Controllers.TranspFileAsJSonController().Upload(new DorveTo.Controllers.TranspFileAsJSonController.DadosArquivo
+                { NomeArq = "NFe" + chave + "-nfe.xml", Caixa = "1", Loja = Loja96.ToString(), TipoArquivo = "XML_CONT", Conteudo = NFCe(chave) });
+
+                Assert.Equal("ERRO", resposta);
+            }
+            finally
+            {
+                Directory.Delete(destino);
+            }
+        }
     }
 }
