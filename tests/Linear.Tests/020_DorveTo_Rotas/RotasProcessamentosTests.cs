@@ -1,8 +1,10 @@
 using System;
 using System.Collections.Generic;
 using System.Linq;
+using System.Threading.Tasks;
 using DorveTo.Controllers.Processamentos.PdvLogs;
 using DorveTo.Controllers.Processamentos.ProcessamentoRegistros;
+using DorveTo.Model.Processamentos;
 using EvneNex.DB;
 using EvneNex.DTO.Processamentos.ProcessamentoRegistros;
 using Xunit;
@@ -93,6 +95,47 @@ namespace Linear.Tests.DorveToRotas
             Assert.Equal(new long[] { 77, 78 }, itens.Select(i => Convert.ToInt64(i[0])).ToArray());
             Assert.Equal(2m, Convert.ToDecimal(itens[0][1]));
             Assert.Equal("7890000000078", itens[1][2]);
+        }
+
+        [Fact]
+        public void CorrigirDataIncorreta_AcertaADataDaLoja_SemTocarNaDeOutraLoja()
+        {
+            var mes = new DateTime(2025, 7, 1);
+            string ws = new EvneNex.Entities.Vendas.wsLinear_arqs().CriarTabelaWsLinear(mes);
+            Executa("create table if not exists log820cfe2507 (caixa int, num_cfe int, dt_doc date, dt_mov date, serie int, rv int, chv_cfe varchar(44))");
+            Executa("replace into cadecf (filial, caixa, tipo) values (820, 1, 3), (821, 1, 3)");
+            Executa("delete from " + ws + " where loja in (820, 821)");
+            // both dated August in July's table: 820's key is of July, 821's of August
+            Executa("insert into " + ws + " (loja, caixa, serie, num_nfce, rv, data, datamov, chavenfe) values " +
+                    "(820, 1, 1, 5, 5, '2025-08-03', '2025-08-03', '35250782000000000082650010000000051000000051'), " +
+                    "(821, 1, 1, 6, 6, '2025-08-03', '2025-08-03', '35250882100000000082650010000000061000000061')");
+
+            new CorrigirDataIncorreta().Executar(new ProcessamentoDados { Loja = 820, datames = mes, TabelaWSLinearArqs = ws, NomeTabelaLogCfe = "log820cfe2507", filtros = new EvneNex.Model.WSFiltros() });
+
+            var datas = Linhas("select loja, data from " + ws + " where loja in (820, 821) order by loja");
+            Executa("delete from " + ws + " where loja in (820, 821)");
+            Executa("delete from wslinear_processamento where loja = 820");
+            Executa("delete from cadecf where filial in (820, 821)");
+            Executa("drop table if exists log820cfe2507");
+            Assert.Equal(new[] { "820:2025-07-03", "821:2025-08-03" }, datas.Select(d => d[0] + ":" + Convert.ToDateTime(d[1]).ToString("yyyy-MM-dd")).ToArray());
+        }
+
+        /// <summary>The request of a maintenance run, as the panel sends it.</summary>
+        public class PedidoManutencao { public EvneNex.Model.WSFiltros filtros { get; set; } public object iTipoProc { get; set; } }
+
+        [Fact]
+        public void ManutencaoRegistros_LojaQueNaoExiste_TerminaARodada()
+        {
+            Executa("delete from empresa where emp_codigo = '829'");
+            var pedido = new Dictionary<string, object> { ["dadosTX"] = new PedidoManutencao { filtros = new EvneNex.Model.WSFiltros { loja = "829" } }, ["iTipoProc"] = null };
+
+            var rodada = Task.Run(() => DorveTo.Model.MonitorNFCe.TrProcessarDivergencias_WS_LogCFe(pedido));
+            bool terminou = rodada.Wait(TimeSpan.FromSeconds(20));
+            // stops a run that would go on forever
+            DorveTo.Model.MonitorNFCe.bTrExecSinc = false;
+            rodada.Wait();
+
+            Assert.True(terminou);
         }
     }
 }
