@@ -253,6 +253,7 @@ namespace Linear.Tests.MideZoIntegracoes
                 Assert.Matches("^KZ[0-9]{6}INC$", reader.GetString(4));
                 Assert.Equal(5, Convert.ToInt32(reader.GetValue(5)));
             }
+            Assert.Equal(922, Convert.ToInt32(Valor("select es7_empresa from es7 where es1_cod = 922001")));
             Assert.Equal(1, Contar($"select count(*) from kaizen_inventario where cod_empresa = 922 and status = 1 and cod_inventario_sg = {numero}"));
         }
 
