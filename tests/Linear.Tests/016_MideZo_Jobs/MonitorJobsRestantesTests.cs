@@ -428,6 +428,8 @@ namespace Linear.Tests.MideZoJobs
             Sql("insert into es1a (es1_codbarra, es1_cod) values ('7891000942001', 942001)");
             Sql("delete from cm11 where cm11_empresa = 942");
             Sql("delete from cm11a where cm11_empresa = 942");
+            // An older file whose name only ends like this one does not make it a repeat.
+            Sql("insert into importacaoccb (datahoralog, filial, localarquivo, erro) values (now(), 942, '/ccb942/Processados/velhopedido942.xml', 'ok')");
             try
             {
                 var linha = Executar<global::MideZo.Modules.Processamentos.Importacoes.ImportacaoCCBXml>();
