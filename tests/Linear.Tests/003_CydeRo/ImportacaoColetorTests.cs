@@ -98,6 +98,53 @@ namespace Linear.Tests.CydeRoPainel
         }
 
         [Fact]
+        public void ImportacaoColetor_ExecutarEnviaTambemAVendaSemRV()
+        {
+            ComDuasVendasIncluidas(DialogResult.Yes, (painel, grid, textos) =>
+            {
+                // A sale read back from the coletor with RV 0 shows a blank RV.
+                grid.Rows[1].Cells["devolucaoRV"].Value = "";
+                using (var api = new ApiLocal((caminho, corpo) => "true"))
+                try
+                {
+                    Apoio.Executa("insert into wslinear_configuracoes (base_url, habilitado, porta_liberada_no_firewall) values (@u, 1, 1)", ("@u", api.Url + "/"));
+                    Chama(painel, "btnDevolucaoExecutar_Click", painel, EventArgs.Empty);
+                    string pedido = api.Pedido("/api/importacaocoletor/inserirdados");
+                    Assert.Contains("\"RV\":301", pedido);
+                    Assert.Contains("\"RV\":0", pedido);
+                }
+                finally
+                {
+                    Apoio.Executa("delete from wslinear_configuracoes where base_url = @u", ("@u", api.Url + "/"));
+                }
+            });
+        }
+
+        [Fact]
+        public void AvisoManutencoes_PendenteERejeitadaDoMesmoCodigoFicamEmLinhasSeparadas()
+        {
+            Apoio.Inicia();
+            var tabela = new wsLinear_arqs().CriarTabelaWsLinear(new DateTime(2025, 8, 7));
+            Apoio.Executa($"delete from {tabela} where loja = 813");
+            foreach (var (numero, status) in new[] { (41L, 3), (42L, 5) })
+                new wsLinear_arqs
+                {
+                    NomeTabela = tabela, data = "2025-08-07", datamov = "2025-08-07", hora = "10:00:00", NomeArq = "NFCe813" + numero,
+                    loja = 813, caixa = 2, serie = 1, num_nfce = numero, rv = numero, tipo_arq = 1, status_arq = status, WsCstat = 539,
+                    ChaveNFe = "3525080000000000019165813" + numero.ToString("0000000000000000000")
+                }.Gravar();
+            try
+            {
+                var linhas = EvneNex.Model.BaseModel.ExecutaQueryDT(clsAvisoManutencoesNFCe.RetornaConsultaGrid(813, "2025", 8, "")).Rows.Cast<System.Data.DataRow>();
+                Assert.Equal(new[] { "3:1", "5:1" }, linhas.Select(r => r["codtipo"] + ":" + r["qtde"]).OrderBy(t => t));
+            }
+            finally
+            {
+                Apoio.Executa($"delete from {tabela} where loja = 813");
+            }
+        }
+
+        [Fact]
         public void AvisoManutencoes_DuploCliqueAbreODetalheDaLojaMesECodigo()
         {
             Apoio.Inicia();
