@@ -76,6 +76,31 @@ namespace Linear.Tests.CydeRoEntitiesDb
         }
 
         [Fact]
+        public void CydeRoArqs_BuscaPeloIdGerado()
+        {
+            var numero = new Random().Next(100000, 999999);
+            var chave = "35990112345678000190650020" + numero.ToString("000000000");
+            using (var con = Abrir())
+            {
+                try
+                {
+                    Nota(con, chave, numero, 3).Inserir();
+                    var id = new CydeRoArqs(Mes, con) { ChaveNFe = chave }.Buscar().Single().Id;
+                    // Como a gravação do procNFe confere o registro depois de gravá-lo
+                    Assert.Equal(chave, Assert.Single(new CydeRoArqs(Mes, con) { Id = id }.Buscar()).ChaveNFe);
+                }
+                finally
+                {
+                    using (var cmd = new MySqlCommand("delete from wslinear0199_arqs where chaveNFe = @chave", con))
+                    {
+                        cmd.Parameters.AddWithValue("@chave", chave);
+                        cmd.ExecuteNonQuery();
+                    }
+                }
+            }
+        }
+
+        [Fact]
         public void CydeRoFxInut_InsereEBuscaFaixa()
         {
             var filial = new Random().Next(500, 999);
