@@ -184,11 +184,13 @@ namespace Linear.Tests.CyviVia
                 provedor.Rotas["GET /order/nao-existe"] = (404, "{}");
                 provedor.Rotas["DELETE /order/ord-1"] = (403, "{}");
                 provedor.Rotas["DELETE /order/ord-2/refund"] = (500, "{\"Message\":\"Falha no PSP\",\"MessageDetail\":\"timeout\"}");
+                provedor.Rotas["POST /order"] = (400, "{\"Message\":\"Pedido recusado\"}");
                 var servico = new ShipayTransacoesServices(9103);
 
                 Assert.IsAssignableFrom<BusinessException>(Assert.Throws<OrderNaoEncontradaException>(() => servico.BuscarPagamento("T03", 9103, "nao-existe")));
                 Assert.Throws<UsuarioNaoAutorizadoException>(() => servico.CancelarPagamento("T03", 9103, "ord-1"));
                 Assert.Throws<ShipayInternalException>(() => servico.ReembolsarValorPagamento("T03", 9103, "ord-2", 12.5m));
+                Assert.Throws<ShipayInternalException>(() => servico.RealizarPagamento("T03", 9103, Pedido()));
                 // The partial refund goes as a DELETE carrying the amount.
                 Assert.Equal("{\"amount\":12.5}", provedor.Recebidos.Single(r => r.Rota == "DELETE /order/ord-2/refund").Corpo);
             }
