@@ -1,7 +1,9 @@
 using System;
 using System.Data;
+using System.IO;
 using System.Linq;
 using EvneNex;
+using EvneNex.ConcentradorNet.Controller;
 using EvneNex.DB;
 using EvneNex.Entities.Vendas;
 using EvneNex.Model;
@@ -88,6 +90,44 @@ namespace Linear.Tests.EvneNexCore
             Assert.Equal(1, lacuna.iSerieNFCe);
             Assert.Equal(4, lacuna.lNumNFCeIni);
             Assert.Equal(5, lacuna.lNumNFCeFin);
+        }
+
+        [Fact]
+        public void ExecucaoPermitida_DropTableIfExistsOlhaATabelaNomeada()
+        {
+            Executa("create table if not exists core_drop_se_existe (id int)");
+            Assert.True(DBHelper.ExecucaoPermitida("drop table if exists core_drop_se_existe"));
+            Executa("drop table core_drop_se_existe");
+            Assert.False(DBHelper.ExecucaoPermitida("drop table if exists core_drop_se_existe"));
+        }
+
+        [Fact]
+        public void AdicionarArquivosTransmissao_JuntaOsArquivosDeTodasAsPastas()
+        {
+            var raiz = Path.Combine(Path.GetTempPath(), "integ012_" + Guid.NewGuid().ToString("N"));
+            Executa("delete from integracao_arquivos_itens where filial = 912");
+            Executa("delete from integracao_arquivos_diretorios where id_integracao_arquivos = 91201");
+            Executa("replace into integracao_arquivos (id, descricao, extensao, ativo) values (91201, 'BALANCA 912', 'txt', 1)");
+            foreach (var pasta in new[] { "a", "b" })
+            {
+                Directory.CreateDirectory(Path.Combine(raiz, pasta));
+                File.WriteAllText(Path.Combine(raiz, pasta, "balanca_" + pasta + ".txt"), "itens " + pasta);
+                Executa("insert into integracao_arquivos_diretorios (id_integracao_arquivos, filial, diretorio, tipodiretorio, extensao) values (91201, 912, @d, 1, 'txt')",
+                        ("@d", Path.Combine(raiz, pasta)));
+            }
+            try
+            {
+                var itens = new IntegracaoArquivoController().AdicionarArquivosTransmissaoparaApi(912, 91201);
+
+                Assert.Equal(new[] { "balanca_a.txt", "balanca_b.txt" }, itens.Select(i => Path.GetFileName(i.NomeArquivo)).OrderBy(n => n));
+            }
+            finally
+            {
+                Executa("delete from integracao_arquivos_itens where filial = 912");
+                Executa("delete from integracao_arquivos_diretorios where id_integracao_arquivos = 91201");
+                Executa("delete from integracao_arquivos where id = 91201");
+                Directory.Delete(raiz, true);
+            }
         }
     }
 }

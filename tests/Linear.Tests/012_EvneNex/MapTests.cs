@@ -32,5 +32,27 @@ namespace Linear.Tests.EvneNexCore
                 Assert.Equal(anexo, (byte[])leitor["arquivo"]);
             }
         }
+
+        [Fact]
+        public void Salvar_GravaNumeroCurtoComoNumero()
+        {
+            using (var conexao = DBHelper.ConexaoBD(BancoConexao.velrivel))
+            {
+                DBHelper.ExecutaInstrucaoSQL("create table if not exists core_map_curto (id int not null, qtd smallint not null default 0, primary key (id))", conexao, true);
+                DBHelper.ExecutaInstrucaoSQL("delete from core_map_curto where id = 7", conexao, true);
+            }
+
+            var map = new Map();
+            map.Add("id", 7, TipoDadoX.int_, TipoKeyX.isKey);
+            map.Add("qtd", (short)5);
+            Assert.True(map.Salvar("core_map_curto").ExecutadocomExito);
+
+            using (var conexao = DBHelper.ConexaoBD(BancoConexao.velrivel))
+            using (var leitor = DBHelper.RecuperaReader("select qtd from core_map_curto where id = 7", conexao))
+            {
+                Assert.True(leitor.Read());
+                Assert.Equal(5, System.Convert.ToInt32(leitor["qtd"]));
+            }
+        }
     }
 }
