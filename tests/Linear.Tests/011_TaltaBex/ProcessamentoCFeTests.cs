@@ -90,6 +90,26 @@ namespace Linear.Tests.TaltaBexLog
         }
 
         [Fact]
+        public void CancelamentoCFe_SemOCupomNoLog_GravaOCancelamento()
+        {
+            var cancelamento = "<CFeCanc><infCFe Id=\"CFe35251212345678000199590009000012340000161234560\" chCanc=\"CFe" + Chave.Substring(0, 44) + "\">" +
+                "<ide><cUF>35</cUF><mod>59</mod><nserieSAT>900001234</nserieSAT><nCFe>000016</nCFe><dEmi>20251210</dEmi><hEmi>102000</hEmi><numeroCaixa>003</numeroCaixa></ide>" +
+                "<emit><CNPJ>12345678000199</CNPJ></emit><total><vCFe>10.00</vCFe></total></infCFe></CFeCanc>";
+
+            new ProcessamentosCFe().Processar_CFe(cancelamento, TipoXMLEnum.Cancelamento, 4322, Loja, 3, "2025-12-10", "00", false);
+
+            Assert.Equal("02", Assert.Single(BaseModel.ExecutaQueryDT("select * from " + Tabela + " where num_cfe = 16").Rows.Cast<DataRow>())["cod_sit"].ToString());
+        }
+
+        [Fact]
+        public void AutorizacaoCFe_SemDataDaVenda_GravaOCupom()
+        {
+            new ProcessamentosCFe().Processar_CFe(Xml("12345678000199"), TipoXMLEnum.ProcCFe, 4321, Loja, 3, _assincrono: false);
+
+            Assert.Equal("00", Assert.Single(BaseModel.ExecutaQueryDT("select * from " + Tabela + " where num_cfe = 15").Rows.Cast<DataRow>())["cod_sit"].ToString());
+        }
+
+        [Fact]
         public void AutorizacaoCFe_DeCNPJQueNaoEDeLojaAlguma_NaoGrava()
         {
             new ProcessamentosCFe().Processar_CFe(Xml("99999999000191"), TipoXMLEnum.ProcCFe, 4321, Loja, 3, "2025-12-10", "00", false);
