@@ -156,6 +156,20 @@ namespace Linear.Tests.MideZo
         }
 
         [Fact]
+        public void Tarefa_DeleteSemWhereEmMaiusculas_NaoRoda()
+        {
+            // A remote task's DELETE without WHERE is refused in capitals as in lower case.
+            Sql("create table if not exists tarefa_t005 (id int)");
+            try
+            {
+                Sql("insert into tarefa_t005 values (1)");
+                new Tarefa { IdTarefa = -8140, Comando = "DELETE FROM tarefa_t005", Operacao = 2, TipoExecucao = 1 }.ExecutarComando();
+                Assert.Equal(1L, Convert.ToInt64(Valor("select count(*) from tarefa_t005")));
+            }
+            finally { Sql("drop table if exists tarefa_t005"); }
+        }
+
+        [Fact]
         public void Despachante_RodaNaPropriaPassadaOJobVencido()
         {
             // The dispatcher's pass asks help_gman's control table whether a backup is running,
