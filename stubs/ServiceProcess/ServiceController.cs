@@ -136,8 +136,6 @@ namespace System.ServiceProcess
 
     public class TimeoutException : SystemException
     {
-        public TimeoutException() { }
         public TimeoutException(string message) : base(message) { }
-        public TimeoutException(string message, Exception innerException) : base(message, innerException) { }
     }
 }
