@@ -51,9 +51,12 @@ namespace DorveTo.Model.Processamentos
                 FiltrosProcessamento.Retornar(Filtros, ref filtros, ref tpExecProcessamento);
                 tpExecProcessamento = TipoExecProcessamento.TodasECF;
                 procDados.filtros = filtros;
+                string sLojaFiltro = filtros.loja;
 
                 do
                 {
+                    filtros.loja = sLojaFiltro;
+
                     // Recomputed from today on every pass. AddMonths clamps the day, so 31 July
                     // minus 5 months gives the last day of February.
                     procDados.datames = DateTime.Today;
