@@ -38,6 +38,7 @@ namespace DorveTo.Model.Processamentos
                     int caixa;
                     double NumCfe;
                     dynamic objLogsNFCe = null;
+                    int loja = procDados.filtros != null ? Convert.ToInt32(procDados.filtros.loja) : Convert.ToInt32(procDados.Loja);
 
                     // Both MinDias and MaxDias are included. The day is padded to two digits
                     // inside datames' year and month, so i = 5 gives "<yyyy>-<MM>-05".
@@ -74,9 +75,9 @@ namespace DorveTo.Model.Processamentos
                                 //Localizar XML em LOGs Folder
                                 try
                                 {
-                                    // procDados.filtros.loja is read here and in the catch, so
-                                    // filtros must not be null for any row to be processed.
-                                    objLogsNFCe = EvneNex.Util.LocalizarXMLLOGs(Convert.ToInt32(procDados.filtros.loja), Convert.ToDateTime(rw["data"]), Convert.ToInt32(rw["caixa"]), Convert.ToInt64(rw["cupom"]), 0);
+                                    // loja comes from procDados.filtros.loja, or from procDados.Loja
+                                    // when filtros is null.
+                                    objLogsNFCe = EvneNex.Util.LocalizarXMLLOGs(loja, Convert.ToDateTime(rw["data"]), Convert.ToInt32(rw["caixa"]), Convert.ToInt64(rw["cupom"]), 0);
 
                                     if (objLogsNFCe != null && objLogsNFCe.Count > 0)
                                     {
@@ -111,16 +112,16 @@ namespace DorveTo.Model.Processamentos
                                             // already exists. The folder is deleted after each
                                             // file.
                                             fileToDelete.CopyTo(cdiretorioTemp + "\\" + nomeArq);
-                                            if (MonitorNFCe.ProcessarXMLPendenteBDMysql(new FileInfo(cdiretorioTemp + "\\" + nomeArq), Convert.ToInt32(procDados.filtros.loja), ref ccMsgRetorno))
+                                            if (MonitorNFCe.ProcessarXMLPendenteBDMysql(new FileInfo(cdiretorioTemp + "\\" + nomeArq), loja, ref ccMsgRetorno))
                                             {
                                                 // Success records id 1 with an empty message, and
                                                 // failure records id 0 with ccMsgRetorno. Both use
                                                 // type 11.
-                                                _manutencaoRegistros.InserirRegistroDivergencia(procDados, 1, Convert.ToInt32(procDados.filtros.loja), Convert.ToInt32(rw["caixa"]), caixa, Convert.ToDateTime(rw["data"]), NumCfe, rw["cupom"].ToString(), 11, "");
+                                                _manutencaoRegistros.InserirRegistroDivergencia(procDados, 1, loja, Convert.ToInt32(rw["caixa"]), caixa, Convert.ToDateTime(rw["data"]), NumCfe, rw["cupom"].ToString(), 11, "");
                                             }
                                             else
                                             {
-                                                _manutencaoRegistros.InserirRegistroDivergencia(procDados, 0, Convert.ToInt32(procDados.filtros.loja), Convert.ToInt32(rw["caixa"]), caixa, Convert.ToDateTime(rw["data"]), NumCfe, rw["cupom"].ToString(), 11, ccMsgRetorno);
+                                                _manutencaoRegistros.InserirRegistroDivergencia(procDados, 0, loja, Convert.ToInt32(rw["caixa"]), caixa, Convert.ToDateTime(rw["data"]), NumCfe, rw["cupom"].ToString(), 11, ccMsgRetorno);
                                             }
 
                                             if (Directory.Exists(cdiretorioTemp))
@@ -138,13 +139,13 @@ namespace DorveTo.Model.Processamentos
                                         else
                                             rv = $"Não foi possível Localizar o XML na pasta LOGs";
 
-                                        _manutencaoRegistros.InserirRegistroDivergencia(procDados, 0, Convert.ToInt32(procDados.filtros.loja), Convert.ToInt32(rw["caixa"]), 0, Convert.ToDateTime(rw["data"]), 0, rw["cupom"].ToString(), 11, rv);
+                                        _manutencaoRegistros.InserirRegistroDivergencia(procDados, 0, loja, Convert.ToInt32(rw["caixa"]), 0, Convert.ToDateTime(rw["data"]), 0, rw["cupom"].ToString(), 11, rv);
                                     }
                                 }
                                 catch (Exception ex)
                                 {
                                     _logger.CriarLog($"Erro ao processar registro de RV Sem Relacionamento de NFCe, csql: {csql} / {ex.Message} / {ex.StackTrace}", false, false);
-                                    _manutencaoRegistros.InserirRegistroDivergencia(procDados, 0, Convert.ToInt32(procDados.filtros.loja), Convert.ToInt32(rw["caixa"]), 0, Convert.ToDateTime(rw["data"]), 0, rw["cupom"].ToString(), 11, ex.Message);
+                                    _manutencaoRegistros.InserirRegistroDivergencia(procDados, 0, loja, Convert.ToInt32(rw["caixa"]), 0, Convert.ToDateTime(rw["data"]), 0, rw["cupom"].ToString(), 11, ex.Message);
                                     continue;
                                 }
                             }
