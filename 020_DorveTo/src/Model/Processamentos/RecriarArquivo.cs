@@ -282,9 +282,11 @@ namespace DorveTo.Model.Processamentos
 
                 try
                 {
+                    EvneNex.Model.Empresa empresa = RecriarArquivo.empresa;
                     if (empresa == null || string.IsNullOrEmpty(empresa.Emp_Codigo) || Convert.ToInt32(empresa.Emp_Codigo) != recriarAux.loja)
                     {
                         empresa = EvneNex.Model.Empresa.LocalizarPorCodigo(recriarAux.loja, false);
+                        RecriarArquivo.empresa = empresa;
                     }
 
                     if (recriarAux.status == 1 && string.IsNullOrEmpty(retArquivo))
@@ -353,7 +355,7 @@ namespace DorveTo.Model.Processamentos
                 }
                 else
                 {
-                    csql += "id_processamento = 3" +
+                    csql += "processamento_id = 3" +
                             $" AND caixa = {numero.caixa} AND loja = {numero.loja} ";
                     csql += "AND data = '" + Convert.ToDateTime(numero.data).ToString("yyyy-MM-dd") + "' AND ";
                     csql += $"num_nfce = {numero.numeroNFCe} AND rv = {numero.rv}";
