@@ -50,7 +50,7 @@ namespace DorveTo.Model.Processamentos
                         {
                             foreach (DataRow dr in dtbResultado.Rows)
                             {
-                                _manutencaoRegistros.ProcessarDivergenciaWSLogCFe(procDados, TipoProcessamento.RegistrosFaltantesLogCfe, Convert.ToInt32(procDados.filtros.loja),
+                                _manutencaoRegistros.ProcessarDivergenciaWSLogCFe(procDados, TipoProcessamento.RegistrosFaltantesLogCfe, Convert.ToInt32(procDados.Loja),
                                                                                   Convert.ToDateTime(dr["data"]), Convert.ToInt32(dr["caixa"]), Convert.ToInt32(dr["serie"]),
                                                                                   Convert.ToInt64(dr["num_nfce"]), dr["rv"].ToString(), Convert.ToDouble(dr["id"]));
                             }
