@@ -216,7 +216,7 @@ namespace DorveTo.Model.Processamentos
 
                                         // A name set in this switch replaces the one chosen from
                                         // Tipo_Arq above.
-                                        switch (arqReg.Status_Arq)
+                                        switch (Status_Arq)
                                         {
                                             case 1:
                                                 arqReg.NomeArq = "NFe" + dr["chv_cfe"].ToString() + "-procNFe." + string.Format("{0:D3}", dr["caixa"]);
