@@ -9,7 +9,7 @@ namespace DorveTo.Model.Processamentos
     /// </summary>
     public class XMLEfetivoRVCancelado
     {
-        private ManutencaoRegistros _manutencaoRegistros;
+        private ManutencaoRegistros _manutencaoRegistros = new ManutencaoRegistros();
 
         public void Executar(ProcessamentoDados procDados)
         {
