@@ -105,6 +105,10 @@ namespace DorveTo.Model.Processamentos
 
                 if (File.Exists(arqXML))
                 {
+                    // Without a prefix the file already has the destination name.
+                    if (string.IsNullOrEmpty(PrefixoArq))
+                        return true;
+
                     // Copy then delete, so if the delete fails both files remain.
                     File.Copy(arqXML, diretorioBase + "\\NFe" + _chaveAcesso + extensaoArq + _caixa.ToString("000"),true);
                     File.Delete(arqXML);
