@@ -151,6 +151,7 @@ namespace DorveTo.Model
             catch (Exception ex)
             {
                 DBHelper.TrataErroLog(ex, System.Reflection.MethodBase.GetCurrentMethod());
+                throw;
             }
 
             return produtos;
