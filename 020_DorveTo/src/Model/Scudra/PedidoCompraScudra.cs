@@ -89,7 +89,7 @@ namespace DorveTo.Model.Scudra
                     Inconsistencias.Add("Data de criação do pedido não informada.");
                 if (Deliveries.Count == 0 && (DeliveryType == "prorated" || DeliveryType == "unified"))
                     Inconsistencias.Add("Pedido rateado ou unificado e nenhuma entrega foi informada.");
-                if ((Transfers.Count == 0 || (Deliveries.Count > 0)) && DeliveryType == "transfer")
+                if ((Transfers == null || Transfers.Count == 0 || (Deliveries.Count > 0)) && DeliveryType == "transfer")
                     Inconsistencias.Add("Pedido do tipo transferência não pode ter entregas e precisa ter pelo menos uma transferência.");
                 if (FormOfPaymentId == 0)
                     Inconsistencias.Add("Condição de pagamento não informada.");
@@ -111,13 +111,15 @@ namespace DorveTo.Model.Scudra
         {
             try
             {
-                if (Deliveries.Count == 1 && DeliveryType.Contains("unified") && Transfers.Count == 0)
+                string tipoEntrega = DeliveryType ?? string.Empty;
+                int qtdTransfers = Transfers == null ? 0 : Transfers.Count;
+                if (Deliveries.Count == 1 && tipoEntrega.Contains("unified") && qtdTransfers == 0)
                     GravarPedidoCompra();
-                else if (Deliveries.Count > 0 && DeliveryType.Contains("prorated"))
+                else if (Deliveries.Count > 0 && tipoEntrega.Contains("prorated"))
                     GravarPedidoCompraRateado();
-                else if (Transfers.Count > 0 && Deliveries.Count == 1 && DeliveryType.Contains("unified"))
+                else if (qtdTransfers > 0 && Deliveries.Count == 1 && tipoEntrega.Contains("unified"))
                     GravarPedidoCompraUnificado();
-                else if (Deliveries.Count == 0 && Transfers.Count > 0 && DeliveryType.Contains("transfer"))
+                else if (Deliveries.Count == 0 && qtdTransfers > 0 && tipoEntrega.Contains("transfer"))
                     GravarPedidoCompraTransferencia();
                 else
                 {
