@@ -120,14 +120,14 @@ namespace  DorveTo.Model.Seguranca
                 while (reader.Read())
                 {
                     Log += reader.GetInt32(reader.GetOrdinal("id")).ToString();
-                    Log += reader.GetString(reader.GetOrdinal("agent"));
-                    Log += reader.GetString(reader.GetOrdinal("url"));
-                    Log += reader.GetString(reader.GetOrdinal("body"));
-                    Log += reader.GetDateTime(reader.GetOrdinal("data_hora")).ToString();
-                    Log += reader.GetString(reader.GetOrdinal("headers"));
-                    Log += reader.GetString(reader.GetOrdinal("token"));
-                    Log += reader.GetString(reader.GetOrdinal("tipo"));
-                    Log += reader.GetString(reader.GetOrdinal("metodo"));
+                    Log += Convert.ToString(reader.GetValue(reader.GetOrdinal("agent")));
+                    Log += Convert.ToString(reader.GetValue(reader.GetOrdinal("url")));
+                    Log += Convert.ToString(reader.GetValue(reader.GetOrdinal("body")));
+                    Log += Convert.ToString(reader.GetValue(reader.GetOrdinal("data_hora")));
+                    Log += Convert.ToString(reader.GetValue(reader.GetOrdinal("headers")));
+                    Log += Convert.ToString(reader.GetValue(reader.GetOrdinal("token")));
+                    Log += Convert.ToString(reader.GetValue(reader.GetOrdinal("tipo")));
+                    Log += Convert.ToString(reader.GetValue(reader.GetOrdinal("metodo")));
 
                     ultimoID = reader.GetInt32(reader.GetOrdinal("id"));
                 }
