@@ -127,7 +127,7 @@ namespace DorveTo.Model.Seguranca
             campos.Add("login", Login, Data.Map.TipoDadoX.C, Data.Map.TipoKeyX.None);
             campos.Add("senha", Senha, Data.Map.TipoDadoX.C, Data.Map.TipoKeyX.None);           
 
-            campos.Salvar("wslinear_usuarios");
+            Id = (int)campos.Salvar("wslinear_usuarios").LastId;
         }
 
         private void Atualizar()
