@@ -76,7 +76,7 @@ namespace DorveTo.Model.Services.SAT
                     _hEmi = _hEmi.Substring(0, 2) + ":" + _hEmi.Substring(2, 2) + ":" + _hEmi.Substring(4, 2);
                 #endregion
 
-                if (_doc.SelectSingleNode(@"dest") != null)
+                if (_doc.GetElementsByTagName("dest").Count > 0 && _doc.GetElementsByTagName("dest").Item(0).HasChildNodes)
                 {
                     _vCPFCNPJ = _doc.GetElementsByTagName("dest").Item(0).ChildNodes.Item(0).InnerText;
                 }
