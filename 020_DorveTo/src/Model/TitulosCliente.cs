@@ -513,8 +513,9 @@ namespace DorveTo.Model
                 Util.CriarLog("Títulos Baixados (" + codigocliente.ToString() + "): " + JsonConvert.SerializeObject(titulosbaixados));
                 return titulosbaixados;
             }
-            catch (Exception)
+            catch (Exception ex)
             {
+                DBHelper.TrataErroLog(ex, MethodBase.GetCurrentMethod());
                 return null;
             }
         }
