@@ -153,6 +153,7 @@ namespace DorveTo.Model
                 }
                 else
                 {
+                    xmlMonitor = new CydeRoArqs(RetornarDataHora(xNfce, dados), conn);
                     if (xmlMonitor != null)
                         BaseModel.ExecutaQuery("update " + xmlMonitor.NomeTabela + " set tipo_arq = " + (int)TipoArquivo.CANCEL + ", status_arq = " + (int)StatusArquivoMonitor.CANCELADO + ", nomearq = '" + ((string)arq.NomeArq ?? "").Replace("'", "''") + "' where chavenfe = '" + ((string)arq.NomeArq.Substring(3, 44)).Replace("'", "''") + "' and loja = " + Convert.ToInt32(arq.Loja) + " and caixa = " + Convert.ToInt32(arq.Caixa));
                 }
