@@ -144,15 +144,16 @@ namespace DorveTo.Model
                         " set val.gtin = 1,  val.ean_valido = 0 where es1a.gtin = 1 and (length(cast(es1a.es1_codbarra as unsigned)) not in (8,11,12,13,14))");
 
                     // Runs one check per distinct NCM/CEST pair. A result of 1 stores cest = 1,
-                    // and any other result, including 0, stores 2.
+                    // a result of 2 stores 2, and 0 leaves the default 0.
                     var dtCEST = BaseModel.ExecutaQueryDT("select es1_ncm, es1_cest from es1_validancmWS group by es1_ncm, es1_cest");
                     foreach (DataRow CEST in dtCEST.Rows)
                     {
-                        if (Valida_CEST(CEST["es1_ncm"].ToString(), CEST["es1_cest"].ToString()) == 1)
+                        int liResultadoCEST = Valida_CEST(CEST["es1_ncm"].ToString(), CEST["es1_cest"].ToString());
+                        if (liResultadoCEST == 1)
                         {
                             BaseModel.ExecutaQuery("update es1_validancmWS set cest = 1 where es1_ncm = '" + EscapeSql(CEST["es1_ncm"]?.ToString()) + "' and es1_cest = '" + EscapeSql(CEST["es1_cest"]?.ToString()) + "'");
                         }
-                        else
+                        else if (liResultadoCEST == 2)
                         {
                             BaseModel.ExecutaQuery("update es1_validancmWS set cest = 2 where es1_ncm = '" + EscapeSql(CEST["es1_ncm"]?.ToString()) + "' and es1_cest = '" + EscapeSql(CEST["es1_cest"]?.ToString()) + "'");
                         }
@@ -175,8 +176,8 @@ namespace DorveTo.Model
             int codRejeicao = 0;
             double dblcodRej;
             string DsStatus_Arq = "";
-            // The NCM/CEST/GTIN work table is built at most once per call. It uses the first store
-            // and rejection code that reach this point, and later stores reuse that same table.
+            // The NCM/CEST/GTIN work table is built at most once per store, by the first rejection
+            // code of that store that builds it.
             bool JaProcessouValid = false;
             object obj = null;
             string ProctNFe = "";
@@ -202,6 +203,7 @@ namespace DorveTo.Model
                     // Store folders must have a number after their first two characters. A
                     // non-numeric name throws out of the loop, and the whole call returns null.
                     Filial = Convert.ToInt32(dirs.Name.Substring(2));
+                    JaProcessouValid = false;
                     if (!string.IsNullOrEmpty(listaFiliais))
                     {
                         if (!clsGeral.ValidaLoja(listaFiliais, Filial))
@@ -238,7 +240,7 @@ namespace DorveTo.Model
                                                 if (JaProcessouValid == false)
                                                 {
                                                     ProcessarValidacaoNCM_CEST_GTIN(cdrejeicao.Name, Convert.ToInt32(Util.Right(dirs.Name, 3)));
-                                                    JaProcessouValid = true;
+                                                    JaProcessouValid = cdrejeicao.Name == "778" || cdrejeicao.Name == "806" || cdrejeicao.Name == "611";
                                                 }
 
                                                 Util.CriarLog("Analisar arquivos pasta: " + cdrejeicao.FullName);
