@@ -122,14 +122,14 @@ namespace DorveTo.Model
             string protCancelamento = "";
 
             // nProt is read first. If that member access throws, the protocol comes from
-            // retCancNFe.infCanc. An exception there is not caught and leaves the method.
+            // retCancNFe.infCanc when that is present.
             try
             {
                 protCancelamento = retEv.nProt;
             }
             catch (Exception)
             {
-                if (retEv.retCancNFe.infCanc != null)
+                if (retEv != null && retEv.retCancNFe != null && retEv.retCancNFe.infCanc != null)
                 {
                     protCancelamento = retEv.retCancNFe.infCanc.nProt;
                 }
@@ -142,10 +142,10 @@ namespace DorveTo.Model
             TaltaBex.Models.Processamento.Cancelamento cancelamento = new TaltaBex.Models.Processamento.Cancelamento();
             cancelamento.Loja = Convert.ToInt32(dados.Loja);
             cancelamento.ChaveNFCe = dados.ChaveNFCe;
-            cancelamento.Cstat = retEv.cStat;
+            cancelamento.Cstat = retEv != null ? retEv.cStat : 0;
 
             cancelamento.ProtCancelamento = protCancelamento;
-            cancelamento.Xmotivo = retEv.xMotivo;
+            cancelamento.Xmotivo = retEv != null ? retEv.xMotivo : null;
             cancelamento.XmlBlob = XML;
             dct.ProcessarDadosCancelamento(cancelamento);
 
