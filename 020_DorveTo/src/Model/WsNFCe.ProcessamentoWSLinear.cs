@@ -476,10 +476,11 @@ namespace DorveTo.Model
                                 switch (retAutorizacao?.cStat)
                                 {
                                     case "9016":
+                                    case "9003":
+                                        break;
                                     case "9009":
                                     case "9006":
                                     case "9013":
-                                    case "9003":
                                         retAutorizacao = null;
                                         break;
                                 }
@@ -490,9 +491,10 @@ namespace DorveTo.Model
                                     string descErroHumanizado = "";
 
                                     // If no contingency query was made during the attempt, the
-                                    // status is replaced by 9001 with a no-connection message. The
-                                    // humanized lookup below then works on that code.
-                                    if (!jaFezConsultaEmContingencia)
+                                    // status is replaced by 9001 with a no-connection message,
+                                    // except for timeouts 9016 and 9003. The humanized lookup
+                                    // below then works on that code.
+                                    if (!jaFezConsultaEmContingencia && retAutorizacao.cStat != "9016" && retAutorizacao.cStat != "9003")
                                     {
                                         retAutorizacao.cStat = "9001";
                                         retAutorizacao.xMotivo = "Contingência - Sem conexão com o servidor - Contingência";
