@@ -228,7 +228,7 @@ namespace DorveTo.Model
                             string chave;
                             string newChave = "";
                             chave = retorno.xMotivo;
-                            if(EvneNex.Util.IsNumeric(chave.Substring(90,44)))
+                            if(chave.Length >= 134 && EvneNex.Util.IsNumeric(chave.Substring(90,44)))
                             {
                                 newChave = chave.Substring(90, 44);
                             }
