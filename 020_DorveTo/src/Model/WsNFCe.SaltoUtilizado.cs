@@ -48,7 +48,7 @@ namespace DorveTo.Model
                                     nomeArq = nomeArq.Substring(0, posAnterior) + ".xml." + caixa;
                                 }
 
-                                if (!System.IO.File.Exists(arq.Directory + "\\" + nomeArq))
+                                if (!System.IO.File.Exists(pasta + "\\" + nomeArq))
                                 {
                                     System.IO.File.Copy(arq.FullName, pasta + "\\" + nomeArq);
                                 }
