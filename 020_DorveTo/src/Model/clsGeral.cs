@@ -288,20 +288,19 @@ namespace DorveTo.Model
                 {
                     if(intDias > iCarencia)
                     {
-                        // intDias and 30 are both int, so this is whole months, truncated. For 65
-                        // days, intPO is 2. Since intPO is always smaller than intDias here,
-                        // intTempo ends up equal to intPO, so the extra line below always runs
-                        // once a full month has passed.
-                        intPO = intDias / 30;
-                        intTempo = intPO % intDias;
+                        // intPO is the delay in months, with a fraction. For 65 days, intPO is
+                        // 2.1667; intTempo keeps the fraction of a month (0.1667) and intPO is
+                        // then truncated to the whole months (2).
+                        intPO = intDias / 30.0;
+                        intTempo = intPO % 1;
                         if(intTempo > 0)
                         {
                             intPO = Convert.ToInt32(Math.Floor(intPO));
                         }
                         // Compound growth over whole months, then a simple surcharge of Juros *
                         // intTempo percent on that total. Valor 100, Juros 3, 65 days: 100 *
-                        // 1.03^2 = 106.09, plus 106.09 * 6 / 100 = 6.37, gives 112.46, so 12.46 is
-                        // returned. Under 30 days the result is 0.
+                        // 1.03^2 = 106.09, plus 106.09 * 0.5 / 100 = 0.53, gives 106.62, so 6.62 is
+                        // returned. Under 30 days only the simple surcharge applies.
                         intValorJuros = Util.Moeda(Valor * Convert.ToDouble(Math.Pow(Convert.ToDouble(1 + (Juros / 100)), Convert.ToDouble(intPO))),2);
                         if(intTempo>0)
                         {
@@ -415,8 +414,8 @@ namespace DorveTo.Model
             {
                 if (RemoverCaracter)
                 {
-                    Texto.Replace(',', Util.Chr(0));
-                    Texto.Replace('.', Util.Chr(0));
+                    Texto = Texto.Replace(",", string.Empty);
+                    Texto = Texto.Replace(".", string.Empty);
                 }
 
                 if (Maiusculo)
