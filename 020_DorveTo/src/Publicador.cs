@@ -19,6 +19,7 @@ namespace DorveTo
     public class Publicador
     {
         public static IDisposable webApp;
+        private static Process processoConsultas;
 
         /// <summary>
         /// The API starts first because its port is passed to the transport module and the query
@@ -158,8 +159,9 @@ namespace DorveTo
                     CreateNoWindow = true // true = sem janela de console
                 };
 
-                // No reference to the child process is kept, so PararServico does not stop it.
+                // A reference to the child process is kept so PararServico can stop it.
                 processo.Start();
+                processoConsultas = processo;
             }
             catch (Exception ex)
             {
@@ -181,6 +183,16 @@ namespace DorveTo
                 {
                     webApp.Dispose();
                     webApp = null;
+                }
+
+                if (processoConsultas != null)
+                {
+                    if (!processoConsultas.HasExited)
+                    {
+                        processoConsultas.Kill();
+                    }
+                    processoConsultas.Dispose();
+                    processoConsultas = null;
                 }
             }
             catch (Exception ex)
