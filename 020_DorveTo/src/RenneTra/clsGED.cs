@@ -531,9 +531,8 @@ namespace DorveTo.RenneTra
                 }
 
                 TipoArquivo _tipoArquivo = Util.RetornarTipoArquivo(NomeArquivo);
-                // RetornarTipoEvento throws for any type but the four it maps,
-                // TipoArquivoSubstituta included. The throw is caught below and logged, and the
-                // file is neither sent nor deleted.
+                // RetornarTipoEvento throws for any type it does not map. The throw is caught
+                // below and logged, and the file is neither sent nor deleted.
                 TipoEventoGED _tipoEvento = RetornarTipoEvento(_tipoArquivo);
 
                 // ValidarDados may change the event type, file name and XML through ref, and may
@@ -787,7 +786,7 @@ namespace DorveTo.RenneTra
 
         }
         /// <summary>
-        /// Only these four file types map to an event. Any other type throws to the caller.
+        /// Only these file types map to an event; a substitute maps to Contingencia. Any other type throws to the caller.
         /// </summary>
         private static TipoEventoGED RetornarTipoEvento(TipoArquivo _tipoArquivo)
         {
@@ -802,6 +801,7 @@ namespace DorveTo.RenneTra
                     case TipoArquivo.TipoArquivoInutilizacao:
                         return TipoEventoGED.Inutilizacao;
                     case TipoArquivo.TipoArquivoContingencia:
+                    case TipoArquivo.TipoArquivoSubstituta:
                         return TipoEventoGED.Contingencia;
                     default:
                         throw new Exception("Tipo de evento inválido");
