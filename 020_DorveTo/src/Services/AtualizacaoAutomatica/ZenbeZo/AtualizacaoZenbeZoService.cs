@@ -41,7 +41,7 @@ namespace DorveTo.Services.AtualizacaoAutomatica.ZenbeZo
             if (modelVersao == null)
                 return null;
 
-            string path = clsGeralBM.RetornaDiretorioBase() + "\\" + ZenbeZoVersao.nomeArquivo;
+            string path = clsGeralBM.RetornaDiretorioBase() + "\\" + Guid.NewGuid().ToString("N") + "_" + ZenbeZoVersao.nomeArquivo;
 
             if (System.IO.File.Exists(path))
                 System.IO.File.Delete(path);
@@ -50,8 +50,9 @@ namespace DorveTo.Services.AtualizacaoAutomatica.ZenbeZo
             myFile.Write(modelVersao.ArquivoAtualizacao, 0, (int)modelVersao.tamanhoArquivo);
             myFile.Close();
 
-
-            return new arquivoResult(new MemoryStream(System.IO.File.ReadAllBytes(path)), _request, ZenbeZoVersao.nomeArquivo);
+            byte[] conteudo = System.IO.File.ReadAllBytes(path);
+            System.IO.File.Delete(path);
+            return new arquivoResult(new MemoryStream(conteudo), _request, ZenbeZoVersao.nomeArquivo);
         }
 
 
@@ -65,7 +66,7 @@ namespace DorveTo.Services.AtualizacaoAutomatica.ZenbeZo
                 return null;
 
 
-            string path = clsGeralBM.RetornaDiretorioBase() + "\\" + ZenbeZoVersao.nomeArquivo;
+            string path = clsGeralBM.RetornaDiretorioBase() + "\\" + Guid.NewGuid().ToString("N") + "_" + ZenbeZoVersao.nomeArquivo;
 
             if (System.IO.File.Exists(path))
                 System.IO.File.Delete(path);
@@ -74,8 +75,9 @@ namespace DorveTo.Services.AtualizacaoAutomatica.ZenbeZo
             myFile.Write(modelVersao.Arquivo, 0, modelVersao.Arquivo.Length);
             myFile.Close();
 
-
-            return new arquivoResult(new MemoryStream(System.IO.File.ReadAllBytes(path)), _request, ZenbeZoVersao.nomeArquivo);
+            byte[] conteudo = System.IO.File.ReadAllBytes(path);
+            System.IO.File.Delete(path);
+            return new arquivoResult(new MemoryStream(conteudo), _request, ZenbeZoVersao.nomeArquivo);
         }
 
       
