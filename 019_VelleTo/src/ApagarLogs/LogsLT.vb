@@ -66,7 +66,7 @@ Public Class LogsLT
                     'Apaga os arquivos com mais de (X) dias
 
                     For Each Arq In Inf.GetFiles
-                        If Arq.Name.Substring(Arq.Name.Length - 4).ToLower = ".log" Then
+                        If Arq.Name.ToLower.EndsWith(".log") Then
                             If Date.TryParse(Arq.LastWriteTime, dataItem) Then
                                 ' Compares dates only, so a file written on the limit day at any
                                 ' hour is deleted.
