@@ -175,14 +175,15 @@ Public Class ClsDAL
 
     Public Function ExecuteSQL(ByVal cSql As String, Optional ByVal strPathDb3 As String = "",
                            Optional ByVal iTipoCS As Integer = 0) As Boolean
-        Dim cmdSQL As SQLiteCommand
+        Dim cmdSQL As SQLiteCommand = Nothing
+        Dim xCN As SQLiteConnection = Nothing
         Try
             ' Here the backslash is always added and AppPath is not defaulted. Example: "C:\PDV"
             ' gives "C:\PDV\cfe.db3".
             If strPathDb3 = "" Then strPathDb3 = AppPath & "\cfe.db3"
             ' This also replaces the shared cn field. If it returns Nothing, ExecuteNonQuery
             ' throws and the method returns False.
-            Dim xCN As SQLiteConnection = Iniciar_Conexao(strPathDb3, iTipoCS)
+            xCN = Iniciar_Conexao(strPathDb3, iTipoCS)
 
             cmdSQL = New SQLiteCommand()
             cmdSQL.Connection = xCN
@@ -196,6 +197,9 @@ Public Class ClsDAL
             Return True
         Catch ex As Exception
             Return False
+        Finally
+            If cmdSQL IsNot Nothing Then cmdSQL.Dispose()
+            If xCN IsNot Nothing Then xCN.Dispose()
         End Try
     End Function
 
