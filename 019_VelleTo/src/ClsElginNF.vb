@@ -59,6 +59,7 @@ Public Class ClsElginNF
             resultado = mdlElginNF.AbreConexaoImpressora(2, "I9", strPorta, lVelocidadeImpressora)
             IniciaPortaElgin = resultado
         Catch ex As Exception
+            IniciaPortaElgin = -1
         End Try
     End Function
 
@@ -68,6 +69,7 @@ Public Class ClsElginNF
 
             FechaPortaElgin = mdlElginNF.FechaConexaoImpressora()
         Catch ex As Exception
+            FechaPortaElgin = -1
         End Try
     End Function
 
@@ -76,6 +78,7 @@ Public Class ClsElginNF
             resultado = mdlElginNF.ImpressaoTexto(strData, 0L, iTipoLetra, iExpand)
             FormataTXElgin = resultado
         Catch ex As Exception
+            FormataTXElgin = -1
         End Try
     End Function
 
@@ -163,6 +166,7 @@ Public Class ClsElginNF
             System.Threading.Thread.Sleep(100)
             FechaPortaElgin()
         Catch ex As Exception
+            Status_Gaveta = 1
         End Try
 
     End Function
