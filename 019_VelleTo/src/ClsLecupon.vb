@@ -99,7 +99,7 @@ Public Class ClsLecupon
             objJson.transactionCode = Cupom
             objJson.cpf = CPFCliente
             objJson.branch = Filial
-            objJson.dateTime = Now.ToString("yyyy-MM-ddThh:mm:ss")
+            objJson.dateTime = Now.ToString("yyyy-MM-ddTHH:mm:ss")
 
             ' vlrtotal is unit × quantity − item discount. Retroactive discounts are summed per
             ' item through the left join and group by. For example, 3 × 2.50 − 0.50 = 7.00.
@@ -116,6 +116,7 @@ Public Class ClsLecupon
             ' The query runs outside the Try, so a database error reaches the caller instead of
             ' returning False.
             objitens = clsPlugin.ExecutarSQL_CFe(strsql)
+            Try
             While objitens.Read
                 objProducts = New LstProducts()
                 objProducts.id = objitens("cod_red")
@@ -133,13 +134,15 @@ Public Class ClsLecupon
                 End If
                 objJson.products.Add(objProducts)
             End While
-            objitens.Close()
+            Finally
+                objitens.Close()
+            End Try
         Else
             objJson = New LecuponDelTransaction
             objJson.transactionCode = Cupom
             objJson.cpf = CPFCliente
             objJson.branch = Filial
-            objJson.dateTime = Now.ToString("yyyy-MM-ddThh:mm:ss")
+            objJson.dateTime = Now.ToString("yyyy-MM-ddTHH:mm:ss")
         End If
         Try
             Dim jsonData As String = JsonConvert.SerializeObject(objJson)
