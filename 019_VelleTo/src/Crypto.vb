@@ -12,7 +12,7 @@ Public Class Crypto
     Public Shared Function Encrypt(stringToEncrypt As String, key As String) As String
         DES.Key = MD5Hash(key)
         DES.Mode = CipherMode.ECB
-        Dim Buffer As Byte() = ASCIIEncoding.ASCII.GetBytes(stringToEncrypt)
+        Dim Buffer As Byte() = Encoding.UTF8.GetBytes(stringToEncrypt)
         Return Convert.ToBase64String(DES.CreateEncryptor().TransformFinalBlock(Buffer, 0, Buffer.Length))
     End Function
 
@@ -21,7 +21,7 @@ Public Class Crypto
             DES.Key = MD5Hash(key)
             DES.Mode = CipherMode.ECB
             Dim Buffer As Byte() = Convert.FromBase64String(encryptedString)
-            Return ASCIIEncoding.ASCII.GetString(DES.CreateDecryptor().TransformFinalBlock(Buffer, 0, Buffer.Length))
+            Return Encoding.UTF8.GetString(DES.CreateDecryptor().TransformFinalBlock(Buffer, 0, Buffer.Length))
         Catch ex As Exception
             mdlGeral.CriarLog("Não foi possível Acessar o Certificado. A Senha do Certificado ou o Certificado estão Incorretos. Verifique", "Crypto", "Decrytp", False, True, False)
             Return ""
