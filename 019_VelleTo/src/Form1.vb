@@ -10,7 +10,7 @@ Public Class Form1
         ' picked in the combo; the reply is written into retorno.
         clsnfe.wsStatusServico(cmbCertificado.SelectedItem, retorno, "PR", "65", "", "4.00")
 
-        MsgBox(retorno)
+        MsgBox(retorno?.cStat & " - " & retorno?.xMotivo)
     End Sub
 
     Private Sub Form1_Load(sender As Object, e As EventArgs) Handles MyBase.Load
@@ -38,12 +38,12 @@ Public Class Form1
                               False, "4.00",
                               Nothing, "")
 
-        MsgBox(retorno)
+        MsgBox(retorno?.cStat & " - " & retorno?.xMotivo)
     End Sub
 
     Private Sub Button3_Click(sender As Object, e As EventArgs) Handles Button3.Click
         Dim clsnfe3 As New clsNFCe
 
-        MsgBox(New LinearEstruturaXML.NFE.BaseNF.Servicos.RecepcaoEvento.retEnvEvento)
+        MsgBox(New LinearEstruturaXML.NFE.BaseNF.Servicos.RecepcaoEvento.retEnvEvento().xMotivo)
     End Sub
 End Class
