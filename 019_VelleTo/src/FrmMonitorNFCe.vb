@@ -75,7 +75,7 @@ Public Class FrmMonitorNFCe
             mdlGeral.CriarArquivoLog("Fim envio de arquivos", "", "", False, False, False)
             nfce = Nothing
             If trd IsNot Nothing Then
-                If trd.IsAlive Then
+                If trd.IsAlive AndAlso trd IsNot System.Threading.Thread.CurrentThread Then
                     trd.Abort()
                 End If
             End If
