@@ -283,7 +283,7 @@ Public Class FrmTitulosCliente
         ' The check column is ReadOnly, so the click toggles the value in code and then
         ' recalculates the totals.
         If e.ColumnIndex = 0 And grdTitulos.CurrentCell.ColumnIndex = 0 And bCalculando = False Then
-            If grdTitulos.Item(grdTitulos.CurrentCell.ColumnIndex, grdTitulos.CurrentCell.RowIndex).Value = True Then
+            If CBool(grdTitulos.Item(grdTitulos.CurrentCell.ColumnIndex, grdTitulos.CurrentCell.RowIndex).Value) Then
                 grdTitulos.Item(grdTitulos.CurrentCell.ColumnIndex, grdTitulos.CurrentCell.RowIndex).Value = False
             Else
                 grdTitulos.Item(grdTitulos.CurrentCell.ColumnIndex, grdTitulos.CurrentCell.RowIndex).Value = True
@@ -356,7 +356,7 @@ Public Class FrmTitulosCliente
     End Sub
     Private Sub grdTitulos_CellMouseDoubleClick(ByVal sender As Object, ByVal e As System.Windows.Forms.DataGridViewCellMouseEventArgs) Handles grdTitulos.CellMouseDoubleClick
         If e.ColumnIndex >= 0 And e.RowIndex >= 0 Then
-            If grdTitulos.Item(0, grdTitulos.CurrentCell.RowIndex).Value = True Then
+            If CBool(grdTitulos.Item(0, grdTitulos.CurrentCell.RowIndex).Value) Then
                 grdTitulos.Item(0, grdTitulos.CurrentCell.RowIndex).Value = False
             Else
                 grdTitulos.Item(0, grdTitulos.CurrentCell.RowIndex).Value = True
