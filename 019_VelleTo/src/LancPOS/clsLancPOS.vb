@@ -25,6 +25,8 @@ Public Class clsLancPOS
             Frm.Informar_ClsPluginPDV(clsPluginPDV, dataMov)
         End If
         Frm.ShowDialog()
+        Frm.Dispose()
+        Return True
     End Function
 
     Function Validar_POS_Pendentes(dataMov As String) As Boolean
@@ -209,7 +211,7 @@ Public Class clsLancPOS
                 End If
                 ' Image 0 marks rows that already have a non-zero NSU and image 1 marks rows still
                 ' empty. The cancelado column uses the same pair for status.
-                If fgVerificaNulo(row("digitado"), 0) <> 0 Then
+                If fgVerificaNulo(row("digitado"), "").ToString.Trim("0"c) <> "" Then
                     r.Cells(grd.Columns("tf").Index).Value = imgList.Images(0)
                 Else
                     r.Cells(grd.Columns("tf").Index).Value = imgList.Images(1)
@@ -221,7 +223,7 @@ Public Class clsLancPOS
                 End If
                 grd.Rows.Add(r)
             Next
-
+            Return True
         Catch ex As Exception
             CriarLog("Erro " & ex.Message & "/" & ex.StackTrace, "clsLancPOS", "Preencher_Grid_LancPOS", False, False, False)
             Return False
@@ -309,7 +311,7 @@ Public Class clsLancPOS
                 Dim r As New VelleTo.RespostaStatus.Integrador
                 'Aqui pegar NSU da transação
                 NsuSitef = ColetarDados(clsSatFiscal.TipoDados.NSU, False, False, False)
-                If NsuSitef = "" Then Return False
+                If NsuSitef.Trim("0"c) = "" Then Return False
                 ' Aqui pegar a Hora da Transação
                 cHoraTransacao = ColetarDados(clsSatFiscal.TipoDados.HoraTransacao, True, True)
                 ' TipoLancamento 2 records a treasury wallet instead of acquirer and brand, with a
@@ -375,17 +377,17 @@ Public Class clsLancPOS
                         cSql &= "nomeinstituicao,status,numcartao, nfatura,autorizatrans,ncodestab,valortef,datatrcanc,ncodredeaut,cpfcliente,id_opr,idrz,data,caixa,vlrdoacao, "
                         cSql &= "instituicaodoacao, pendente,SerialPinPad, idFilaMFe,TipoIDFIla,sessao,Cod_Carteira,seq) Values (" & id & ",'"
                         ' hora is the moment of typing in 24-hour HHmmss. datahoratr comes from
-                        ' Data formatted with hh, the 12-hour hour, so 14:05 is written as 02 and
+                        ' Data formatted with HH, the 24-hour hour, so 14:05 is written as 14 and
                         ' 05. The typed transaction hour is only passed on to RecriarTF.
-                        cSql &= Date.Now.ToString("HHmmss") & "'," & NRV & ",'" & sNsuSql & "','" & sNsuSql & "'," & gVgPt(VlrCupom, False) & ",2002,'0','POS_DIGITADO','" & Data.ToString("yyyyMMddhhmmss") & "','0',0,'"
+                        cSql &= Date.Now.ToString("HHmmss") & "'," & NRV & ",'" & sNsuSql & "','" & sNsuSql & "'," & gVgPt(VlrCupom, False) & ",2002,'0','POS_DIGITADO','" & Data.ToString("yyyyMMddHHmmss") & "','0',0,'"
                         cSql &= "','" & BinEstabelecimento & "','0','" & iParcelamento & "','','" & iStatus & "','0','0','" & sAutorizacaoSql & "',''," & gVgPt(VlrPgto, False) & ",'0','0','0','" & IDOprAtual & "','0','" & Data.ToString("yyyy-MM-dd") & "',"
                         cSql &= Caixa & ",'0','',0,''," & BinEstabelecimento & "," & IDOprNFCoupon & ",'0'," & Val(carteira.id) & "," & id_meioPgto & ")"
                     Else
                         cSql = "Replace into TEF(codigo, hora,coo,nsu,nsusitef,valor,tipotransacao,modalidade,modalidadedesc,datahoratr,autorizadora,bandeira,nome_bandeira,nsusitef,bin,parcelas, "
                         cSql &= "nomeinstituicao,status,numcartao, nfatura,autorizatrans,ncodestab,valortef,datatrcanc,ncodredeaut,cpfcliente,id_opr,idrz,data,caixa,vlrdoacao, "
                         cSql &= "instituicaodoacao, pendente,SerialPinPad, idFilaMFe,TipoIDFIla,sessao,seq) Values (" & id & ",'"
-                        cSql &= Date.Now.ToString("HHmmss") & "'," & NRV & ",'" & sNsuSql & "','" & sNsuSql & "'," & gVgPt(VlrCupom, False) & ",2002,'0','POS_DIGITADO','" & Data.ToString("yyyyMMddhhmmss") & "','0'," & Val(Bandeira.tipo) & ",'" & Bandeira.nome
-                        cSql &= "','" & BinEstabelecimento & "','0','1','" & Adquirente.DescricaoAuto & "','0','0','0','" & sAutorizacaoSql & "','" & Adquirente.Estabelecimento & "'," & gVgPt(VlrPgto, False) & ",'0','0','0','" & IDOprAtual & "','0','" & Data.ToString("yyyy-MM-dd") & "',"
+                        cSql &= Date.Now.ToString("HHmmss") & "'," & NRV & ",'" & sNsuSql & "','" & sNsuSql & "'," & gVgPt(VlrCupom, False) & ",2002,'0','POS_DIGITADO','" & Data.ToString("yyyyMMddHHmmss") & "','0'," & Val(Bandeira.tipo) & ",'" & Bandeira.nome
+                        cSql &= "','" & BinEstabelecimento & "','0','" & iParcelamento & "','" & Adquirente.DescricaoAuto & "','0','0','0','" & sAutorizacaoSql & "','" & Adquirente.Estabelecimento & "'," & gVgPt(VlrPgto, False) & ",'0','0','0','" & IDOprAtual & "','0','" & Data.ToString("yyyy-MM-dd") & "',"
                         cSql &= Caixa & ",'0','',0,''," & BinEstabelecimento & "," & IDOprNFCoupon & ",'0'," & id_meioPgto & ")"
                     End If
                 Else
@@ -393,15 +395,15 @@ Public Class clsLancPOS
                         cSql = "Insert into TEF(hora,coo,nsu,nsusitef,valor,tipotransacao,modalidade,modalidadedesc,datahoratr,autorizadora,bandeira,nome_bandeira,nsusitef,bin,parcelas, "
                         cSql &= "nomeinstituicao,status,numcartao, nfatura,autorizatrans,ncodestab,valortef,datatrcanc,ncodredeaut,cpfcliente,id_opr,idrz,data,caixa,vlrdoacao, "
                         cSql &= "instituicaodoacao, pendente,SerialPinPad, idFilaMFe,TipoIDFIla,sessao, Cod_Carteira,seq) Values ('"
-                        cSql &= Date.Now.ToString("HHmmss") & "'," & NRV & ",'" & sNsuSql & "','" & sNsuSql & "'," & gVgPt(VlrCupom, False) & ",2002,'0','POS_DIGITADO','" & Data.ToString("yyyyMMddhhmmss") & "','0',0,'"
+                        cSql &= Date.Now.ToString("HHmmss") & "'," & NRV & ",'" & sNsuSql & "','" & sNsuSql & "'," & gVgPt(VlrCupom, False) & ",2002,'0','POS_DIGITADO','" & Data.ToString("yyyyMMddHHmmss") & "','0',0,'"
                         cSql &= "','" & BinEstabelecimento & "','0','" & iParcelamento & "','','" & iStatus & "','0','0','" & sAutorizacaoSql & "',''," & gVgPt(VlrPgto, False) & ",'0','0','0','" & IDOprAtual & "','0','" & Data.ToString("yyyy-MM-dd") & "',"
                         cSql &= Caixa & ",'0','',0,''," & BinEstabelecimento & "," & IDOprNFCoupon & ",'0'," & Val(carteira.id) & "," & id_meioPgto & ")"
                     Else
                         cSql = "Insert into TEF(hora,coo,nsu,nsusitef,valor,tipotransacao,modalidade,modalidadedesc,datahoratr,autorizadora,bandeira,nome_bandeira,nsusitef,bin,parcelas, "
                         cSql &= "nomeinstituicao,status,numcartao, nfatura,autorizatrans,ncodestab,valortef,datatrcanc,ncodredeaut,cpfcliente,id_opr,idrz,data,caixa,vlrdoacao, "
                         cSql &= "instituicaodoacao, pendente,SerialPinPad, idFilaMFe,TipoIDFIla,sessao,seq) Values ('"
-                        cSql &= Date.Now.ToString("HHmmss") & "'," & NRV & ",'" & sNsuSql & "','" & sNsuSql & "'," & gVgPt(VlrCupom, False) & ",2002,'0','POS_DIGITADO','" & Data.ToString("yyyyMMddhhmmss") & "','0'," & Val(Bandeira.tipo) & ",'" & Bandeira.nome
-                        cSql &= "','" & BinEstabelecimento & "','0','1','" & Adquirente.DescricaoAuto & "','0','0','0','" & sAutorizacaoSql & "','" & Adquirente.Estabelecimento & "'," & gVgPt(VlrPgto, False) & ",'0','0','0','" & IDOprAtual & "','0','" & Data.ToString("yyyy-MM-dd") & "',"
+                        cSql &= Date.Now.ToString("HHmmss") & "'," & NRV & ",'" & sNsuSql & "','" & sNsuSql & "'," & gVgPt(VlrCupom, False) & ",2002,'0','POS_DIGITADO','" & Data.ToString("yyyyMMddHHmmss") & "','0'," & Val(Bandeira.tipo) & ",'" & Bandeira.nome
+                        cSql &= "','" & BinEstabelecimento & "','0','" & iParcelamento & "','" & Adquirente.DescricaoAuto & "','0','0','0','" & sAutorizacaoSql & "','" & Adquirente.Estabelecimento & "'," & gVgPt(VlrPgto, False) & ",'0','0','0','" & IDOprAtual & "','0','" & Data.ToString("yyyy-MM-dd") & "',"
                         cSql &= Caixa & ",'0','',0,''," & BinEstabelecimento & "," & IDOprNFCoupon & ",'0'," & id_meioPgto & ")"
                     End If
                 End If
@@ -462,12 +464,14 @@ Public Class clsLancPOS
                 F.ShowDialog()
                 ' Callers treat a Nothing dadosPOS as a cancel.
                 RetObj = F.dadosPOS
+                F.Dispose()
             Case clsSatFiscal.TipoDados.Bandeira
                 Dim F As New POS
                 F.Label1.Text = "Selecione a Bandeira"
                 F.Tipo = clsSatFiscal.TipoDados.Bandeira
                 F.ShowDialog()
                 RetObj = F.dadosPOS
+                F.Dispose()
 
             Case clsSatFiscal.TipoDados.Pedido_Site_Mercado_IFood
                 C = New Coletar
@@ -486,6 +490,7 @@ Public Class clsLancPOS
                 F.Tipo = clsSatFiscal.TipoDados.Carteira_Tesouraria
                 F.ShowDialog()
                 RetObj = F.dadosPOS
+                F.Dispose()
             Case clsSatFiscal.TipoDados.HoraTransacao
                 C = New Coletar
                 C.AceitarVazio = AceitarVazio
