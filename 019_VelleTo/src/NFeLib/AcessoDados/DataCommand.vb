@@ -44,6 +44,7 @@ Public Class DataCommand
         ' Each result column must have a public property of T with the same name. Otherwise
         ' GetProperty returns Nothing and SetValue throws.
         Dim listobjects = New List(Of T)
+        Try
         Using dr = DAL.GetDataReader(command)
             ' A Nothing reader gives an empty list, not an error.
             If Not dr Is Nothing Then
@@ -53,14 +54,16 @@ Public Class DataCommand
                     For i = 0 To dr.FieldCount - 1
                         Dim property_name = dr.GetName(i)
                         Dim typeProperty = GetType(T).GetProperty(dr.GetName(i))
-                        typeProperty.SetValue(Classobject, If(dr(i) = Nothing, Nothing, dr(i)), Nothing)
+                        typeProperty.SetValue(Classobject, If(IsDBNull(dr(i)) OrElse dr(i) = Nothing, Nothing, dr(i)), Nothing)
                     Next
                     listobjects.Add(Classobject)
                 End While
             End If
         End Using
+        Finally
         ' The command is disposed here, so callers must not reuse it afterwards.
         command.Dispose()
+        End Try
         Return listobjects
     End Function
     ''' <summary>
@@ -70,20 +73,24 @@ Public Class DataCommand
         ' Maps rows by column name like ListT and returns Nothing when no row matches.
         Dim listobjects = New List(Of T)
         Dim x = New T
+        Try
         Using dr = DAL.GetDataReader(cmd)
             If Not dr Is Nothing Then
                 While dr.Read
+                    x = New T
                     For i = 0 To dr.FieldCount - 1
                         Dim property_name = dr.GetName(i)
                         Dim value = dr(i)
                         Dim typeProperty = GetType(T).GetProperty(dr.GetName(i))
-                        typeProperty.SetValue(x, If(dr(i) = Nothing, Nothing, dr(i)), Nothing)
+                        typeProperty.SetValue(x, If(IsDBNull(dr(i)) OrElse dr(i) = Nothing, Nothing, dr(i)), Nothing)
                     Next
                     listobjects.Add(x)
                 End While
             End If
         End Using
+        Finally
         cmd.Dispose()
+        End Try
         If listobjects.Count > 0 Then
             Return listobjects(0)
         Else
