@@ -89,7 +89,6 @@ Public Class ConfigServWeb
         Catch ex As Exception
             ' Any failure is logged with message, stack and SQL, and Nothing is returned.
             CriarLog(ex.Message + vbNewLine + ex.StackTrace + vbNewLine + sql.ToString, "ConfigServWeb", "ConfigServico", False, True, False)
-            Stop
         End Try
         ' Nothing when no row matches or the query failed.
         Return ConfigServ
