@@ -35,7 +35,7 @@ Public Class Pessoa
     Public Property CEP As String
     <Field(FieldNFe:="fone")>
     Public Property TelFixo As String
-    <Field(FieldNFe:="CodPais")>
+    <Field(FieldNFe:="cPais")>
     Public Property CodPais As Integer
     <Field(FieldNFe:="xPais")>
     Public Property NomePais As String
