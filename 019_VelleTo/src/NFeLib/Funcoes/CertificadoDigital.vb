@@ -267,7 +267,11 @@ Namespace NFeLib.Funcoes
             '================================================
             '= seleciona apenas os certificados validos
             '================================================
-            Return oStore.Certificates.Find(X509FindType.FindByTimeValid, Date.Now, True).Find(X509FindType.FindByKeyUsage, X509KeyUsageFlags.DigitalSignature, True)
+            Try
+                Return oStore.Certificates.Find(X509FindType.FindByTimeValid, Date.Now, True).Find(X509FindType.FindByKeyUsage, X509KeyUsageFlags.DigitalSignature, True)
+            Finally
+                oStore.Close()
+            End Try
         End Function
 
 
