@@ -167,12 +167,12 @@ Public Class NFeImportXml
             If Linq.Enumerable.Count(parsedDoc.XPathSelectElements("nfeProc/NFe/infNFe/ide/dEmi")) > 0 Then
                 dataEmissao = Convert.ToDateTime(Linq.Enumerable.FirstOrDefault(parsedDoc.XPathSelectElements("nfeProc/NFe/infNFe/ide/dEmi")).Value)
             ElseIf (Linq.Enumerable.Count(parsedDoc.XPathSelectElements("nfeProc/NFe/infNFe/ide/dhEmi")) > 0) Then
-                    ' dhEmi is formatted as dd/MM/yyyy and converted back to Date, which drops the
-                    ' time of day. The round trip depends on the current culture's date format.
-                    dataEmissao = Format(CDate(Linq.Enumerable.FirstOrDefault(parsedDoc.XPathSelectElements("nfeProc/NFe/infNFe/ide/dhEmi")).Value), "dd/MM/yyyy")
+                    ' dhEmi is converted to Date and only its date part is kept, which drops the
+                    ' time of day.
+                    dataEmissao = CDate(Linq.Enumerable.FirstOrDefault(parsedDoc.XPathSelectElements("nfeProc/NFe/infNFe/ide/dhEmi")).Value).Date
             Else
                 ' Without dEmi or dhEmi, today's date is used.
-                dataEmissao = Format(Date.Now, "dd/MM/yyyy")
+                dataEmissao = Date.Today
             End If
             'Pegando CNPJ Emitente
             If Linq.Enumerable.Count(parsedDoc.XPathSelectElements("nfeProc/NFe/infNFe/emit/CNPJ")) > 0 Then
@@ -201,10 +201,10 @@ Public Class NFeImportXml
 
             'Gravando dados do emitente
             If Convert.ToInt32(Linq.Enumerable.Count(xmlEmitente)) > 0 Then
-                ' CRT is read from under enderEmit. If it is not found there, emitenteCrt stays
+                ' CRT is read from under emit. If it is not found there, emitenteCrt stays
                 ' "0" and the recompute below is skipped.
-                If Linq.Enumerable.Count(parsedDoc.XPathSelectElements("nfeProc/NFe/infNFe/emit/enderEmit/CRT")) > 0 Then
-                    emitenteCrt = Linq.Enumerable.FirstOrDefault(parsedDoc.XPathSelectElements("nfeProc/NFe/infNFe/emit/enderEmit/CRT")).Value
+                If Linq.Enumerable.Count(parsedDoc.XPathSelectElements("nfeProc/NFe/infNFe/emit/CRT")) > 0 Then
+                    emitenteCrt = Linq.Enumerable.FirstOrDefault(parsedDoc.XPathSelectElements("nfeProc/NFe/infNFe/emit/CRT")).Value
                 End If
                 GravarDadosEmitente(xmlEmitente)
             End If
@@ -217,7 +217,7 @@ Public Class NFeImportXml
             End If
 
             'Gravando dados do destinatário
-            If Convert.ToInt32(Linq.Enumerable.Count(xmlEmitente)) > 0 Then
+            If Convert.ToInt32(Linq.Enumerable.Count(xmlDestinatario)) > 0 Then
                 GravarDadosDestinatario(xmlDestinatario)
             End If
 
@@ -254,7 +254,7 @@ Public Class NFeImportXml
             End If
 
             'Gravando Transportes
-            If Linq.Enumerable.Count(xmlTransportadora) > 0 Then
+            If Linq.Enumerable.Count(xmlTransportadora) > 0 OrElse Linq.Enumerable.Count(xmlTransportadoraVol) > 0 Then
                 GravarDadosTransportes(xmlTransportadoraVol, xmlTransportadoraVeiculos)
             Else
                 transporte = Nothing
