@@ -105,11 +105,11 @@ Namespace NFeLib.Notas
                 ' Duplicatas tables.
                 If strCampo.Contains("Dados da NF-e") Then
 
-                    serieNF = FindElementTableSpan(dadosGerais, "Série").ToString()
-                    numNF = FindElementTableSpan(dadosGerais, "Número").ToString()
+                    serieNF = If(FindElementTableSpan(dadosGerais, "Série"), serieNF).ToString()
+                    numNF = If(FindElementTableSpan(dadosGerais, "Número"), numNF).ToString()
                     ' Parsed with the current culture, so day/month order follows the machine's
-                    ' settings. A missing label gives DateTime.MinValue.
-                    dataEmissao = Convert.ToDateTime(FindElementTableSpan(dadosGerais, "Data de Emissão"))
+                    ' settings. A missing label keeps the date read before.
+                    dataEmissao = Convert.ToDateTime(If(FindElementTableSpan(dadosGerais, "Data de Emissão"), dataEmissao))
 
                 End If
 
