@@ -318,6 +318,7 @@ Namespace NFeLib.WebService
                     ' Status shared with the worker: 0 means pending, 1 means a reply arrived, 9
                     ' means the worker failed, and 999 means the wait ran out.
                     iTipoRetTr = 0
+                    objRetornoWS = Nothing
 
                     ' The call runs on a worker thread so that the wait can be bounded here,
                     ' independently of the proxy.
@@ -408,10 +409,12 @@ Namespace NFeLib.WebService
 
             Catch ex As Exception
 
-                objRetCont.cstat = 9003
-                objRetCont.xmotivo = "Serviço fora de operação ou erro na conexão"
-                objRetCont.cUf = nfeConfig.CodUF
-                objRetCont.tpamb = nfeConfig.TpAmb
+                If objRetCont IsNot Nothing Then
+                    objRetCont.cstat = 9003
+                    objRetCont.xmotivo = "Serviço fora de operação ou erro na conexão"
+                    objRetCont.cUf = nfeConfig.CodUF
+                    objRetCont.tpamb = nfeConfig.TpAmb
+                End If
 
                 CriarArquivoLog("Erro ao tentar enviar o xml ao sefaz => " & ex.Message & " / " & ex.StackTrace, "EnviarSefaz", "DynamicWS", False, False, False)
 
@@ -493,7 +496,12 @@ Namespace NFeLib.WebService
                     Dim parameter As CompilerParameters = New CompilerParameters(New String() {"System.dll", "System.Xml.dll", "System.Web.Services.dll", "System.Data.dll"})
 
                     Dim results As CompilerResults = provider1.CompileAssemblyFromDom(parameter, unit1)
-                    assemblyWS = results
+                    If results.Errors.HasErrors Then
+                        assemblyWS = Nothing
+                        msgErros = results.Errors(0).ToString()
+                    Else
+                        assemblyWS = results
+                    End If
                 Else
                     assemblyWS = Nothing
                     msgErros = warning.ToString()
