@@ -126,7 +126,7 @@ Public Class POS
 
                     ' The display text starts with the id padded to two digits. For example, id 7
                     ' and "Caixa" give "07 - Caixa", and id 123 keeps all three digits.
-                    oLstPOS.Add(New clsItemDataPOS(CStr(dr("id")), CStr(Convert.ToInt32(dr("id")).ToString("00") + " - " & dr("descricao")), CStr(dr("serial")), CStr(dr("id_estabelecimento")), CStr(dr("cnpj")), CStr(dr("tab_desc")), CStr(dr("emp_chvintegrador")), CStr(dr("guid"))))
+                    oLstPOS.Add(New clsItemDataPOS(CStr(dr("id")), CStr(Convert.ToInt32(dr("id")).ToString("00") + " - " & dr("descricao")), CStr(dr("serial")), CStr(dr("id_estabelecimento")), dr("cnpj").ToString, CStr(dr("tab_desc")), dr("emp_chvintegrador").ToString, CStr(dr("guid"))))
 
                 End If
             Next
