@@ -128,6 +128,7 @@ Public Class RecriarArquivo
 
                     Try
                         strRetornoNFCe = ""
+                        strRetornoRV = ""
                         Dim Result As Boolean = False
                         rv = "0"
                         nf = 0
@@ -171,6 +172,8 @@ Public Class RecriarArquivo
                         Else
                             ' An unknown type is not skipped. It still goes through the file check
                             ' and is reported.
+                            Arquivo = ""
+                            TipoArq = ""
                             Reg.status = TypeStatus.retRecriar_Erro
                             Reg.situacao = "Tipo de Arquivo inválido: " & Reg.tipo_recriar & ", não será recriado."
                         End If
