@@ -170,6 +170,7 @@ Public Class clsSM
             objLogs.id_origem = "Caixa: " & Caixa.ToString & "/" & "Pedido"
             objLogs.retorno = Retorno
             objLogs.payload = "GET Pedido: " & Endpoint
+            objRetLogs = objLogs
 
             If Not IsOk Then
                 jsonserializersettings.NullValueHandling = NullValueHandling.Ignore
@@ -324,7 +325,7 @@ Public Class clsSM
                             End If
                         End If
                     Else
-                        clsPlugin.MsgBox("Pesquisar Pedido Site Mercado", "Atenção, não foi autenticar na plataforma Site Mercado." & vbCrLf & objLogin.sm_error & vbCrLf & objLogin.error_description, "Entra = Confirmar", 0, False)
+                        clsPlugin.MsgBox("Pesquisar Pedido Site Mercado", "Atenção, não foi autenticar na plataforma Site Mercado." & vbCrLf & If(objLogin Is Nothing, "", objLogin.sm_error & vbCrLf & objLogin.error_description), "Entra = Confirmar", 0, False)
                         Return False
                     End If
                 End If
@@ -438,6 +439,7 @@ Public Class clsSM
                     End Using
                 End Using
             Else
+                If ex.Response IsNot Nothing Then ex.Response.Close()
                 CriarLog("Erro: " & ex.Message, "clsSM", "EnviaRequisicao", False, False, False)
                 Retorno = ""
                 Return False
