@@ -40,7 +40,7 @@ Public Class SitefUtil
             ' returns -2 therefore runs into the timeout.
             While RetornoSitef = -2 Or Not SitefComandoExecutado
                 ' Checked before each one-second sleep, which allows 15 sleeps. After a timeout
-                ' the worker keeps running and can still overwrite the shared fields.
+                ' the worker is aborted below.
                 If Contador >= 15 Then
                     CriarLog("Timeout excedido, rotina será abortada", "SitefUtil", "ExecutarContinuaFuncaoSiTefInterativo", False, False, False)
                     RetornoSitef = -999
@@ -55,7 +55,7 @@ Public Class SitefUtil
                 CriarLog("1 segundo passou. Contagem: " & Contador, "SitefUtil", "ExecutarContinuaFuncaoSiTefInterativo", False, False, False)
             End While
 
-            If SitefComandoExecutado Then trSitef.Abort()
+            If Not SitefComandoExecutado Then trSitef.Abort()
 
         Catch ex As Exception
             CriarLog("Erro: " & ex.Message & " / " & ex.StackTrace, "SitefUtil", "ExecutarContinuaFuncaoSiTefInterativo", False, True, False)
