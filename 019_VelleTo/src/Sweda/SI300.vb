@@ -100,16 +100,13 @@ Friend Class SI300
     End Function
 
     Public Shared Sub ImprimirTexto()
-        Dim ret As Integer
+        Dim ret As Integer = SI300_iImprimirTexto("<sl>1</sl><gui></gui>", 0)
 
         If ret = 0 Then
             System.Windows.Forms.MessageBox.Show("Erro: Sem comunicação com a Impressora", "Resposta da DLL", System.Windows.Forms.MessageBoxButtons.OK, System.Windows.Forms.MessageBoxIcon.Error, System.Windows.Forms.MessageBoxDefaultButton.Button3)
         End If
         If ret = -99 Then
             System.Windows.Forms.MessageBox.Show("Parâmetro Inválido", "Resposta da DLL", System.Windows.Forms.MessageBoxButtons.OK, System.Windows.Forms.MessageBoxIcon.Information, System.Windows.Forms.MessageBoxDefaultButton.Button3)
-        End If
-        If ret = 1 Then
-            SI300_iImprimirTexto("<sl>1</sl><gui></gui>", 0)
         End If
     End Sub
 
