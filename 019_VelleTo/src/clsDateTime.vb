@@ -38,7 +38,7 @@ Public Class clsDateTime
                             CriarArquivoLog("IP NTP escolhido: " & sIP.ToString, "GetNetWorkTime", NameOf(clsDateTime), False, False, False)
                             If ipEndPoint IsNot Nothing Then
                                 ' Cria um soquete UDP
-                                Dim soquete As New Socket(AddressFamily.InterNetwork, SocketType.Dgram, ProtocolType.Udp)
+                                Using soquete As New Socket(AddressFamily.InterNetwork, SocketType.Dgram, ProtocolType.Udp)
 
                                 ' conecta no servidor
                                 soquete.Connect(ipEndPoint)
@@ -52,6 +52,7 @@ Public Class clsDateTime
                                 ' the next address.
                                 soquete.Receive(ntpData)
                                 soquete.Close()
+                                End Using
 
                                 ' Oitavo cuidados, extrair duas valores de 4-byte da resposta de NTP
                                 ' e converter a partir do formato do pacote de rede (big-endian) diretamente para o formato de host (pequena ou grande endian, dependendo da arquitetura)
