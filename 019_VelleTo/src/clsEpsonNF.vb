@@ -20,11 +20,11 @@ Public Class clsEpsonNF
             args.Add(cPortaImp)
             args.Add(CStr(bDesenv))
 
-            ' secund thread'
-            thread.Start((args))
-
             ' Reset before waiting so an earlier result cannot end the loop at once.
             iRetTrImp = 0
+
+            ' secund thread'
+            thread.Start((args))
             Dim cont As Integer
             Do While iRetTrImp = 0
                 If cont = 30 Then
