@@ -60,6 +60,7 @@ Partial Public Class clsNFCe
         Dim nCount As Integer = 0
 
         Dim tentativasCorrecao As Integer = 0
+        Dim tentativasCorrecaoXML As Integer = 0
 
 
 #Region "Variaveis"
@@ -137,6 +138,9 @@ Partial Public Class clsNFCe
                     CriarArquivoLog("strCX: " & strCX)
 
                     statusServico = ""
+                    iCStat = 0
+                    wsxMotivo = ""
+                    tentativasCorrecaoXML = 0
                     If bWsLinear = True Then 'ChamadaWsLinear??
                         ' In WsLinear mode the till number is the last three characters of the
                         ' file name, and the branch is the last three characters of the folder.
@@ -213,7 +217,7 @@ Partial Public Class clsNFCe
                                 Case "3.10"
                                     ' Left 10 takes the yyyy-mm-dd part of the date-time text.
                                     dtEmiss = Left(xmldoc.GetElementsByTagName("NFe").Item(0).ChildNodes(0).ChildNodes(0).ChildNodes(7).InnerText, 10)
-                                    strHora = Mid(xmldoc.GetElementsByTagName("NFe").Item(0).ChildNodes(0).ChildNodes(0).ChildNodes(6).InnerText, 12, 8)
+                                    strHora = Mid(xmldoc.GetElementsByTagName("NFe").Item(0).ChildNodes(0).ChildNodes(0).ChildNodes(7).InnerText, 12, 8)
                                 Case "4.00"
                                     dtEmiss = Left(xmldoc.GetElementsByTagName("NFe").Item(0).ChildNodes(0).ChildNodes(0).ChildNodes(6).InnerText, 10)
                                     strHora = Mid(xmldoc.GetElementsByTagName("NFe").Item(0).ChildNodes(0).ChildNodes(0).ChildNodes(6).InnerText, 12, 8)
@@ -306,8 +310,8 @@ MandarVenda:
                             GoTo erro
                         End If
 
-                        ' This counter is reset after every answered send. The same counter is
-                        ' raised by the correction retry and by semConexao.
+                        ' This counter is reset after every answered send. It is raised by
+                        ' semConexao.
                         tentativasCorrecao = 0
 
                         Call ValidaRetornoWS(strNFCeLayout, clsEmp, strRetorno, iCStat, wsxMotivo)
@@ -318,6 +322,9 @@ MandarVenda:
                         ' remaining files stay in the folder for the next run.
                         If (iCStat = 656) Or (iCStat = 108) Then    '656 Consumo Indevido / 108 Servico Paralisado
                             CriarArquivoLog("Identificado consumo indevido (656) ou servico paralisado (108) a tentativa de trativa de pendentes será abortada.")
+                            rsCertif = Nothing
+                            frmContingencias.Close()
+                            frmContingencias.Dispose()
                             Return False
                         End If
 
@@ -522,6 +529,7 @@ erro:
                         ' after a rejection. Only a non-empty statusServico takes this route;
                         ' otherwise control continues to the rejection handling below.
                         If statusServico <> "" Then
+                            Dim bCopiado As Boolean = False
                             Try
 
                                 wsxMotivo = statusServico 'mensagem erro conexão
@@ -534,7 +542,7 @@ erro:
 
                                 'Não verifica se o arquivo já existe no local de destino, caso exista, será SOBRESCRITO
                                 'busca arquivo na pasta principal (Processar) retornou erro
-                                If Not Dir(strPath & "\" & file.Name) = "" Then FileCopy(strPath & "\" & file.Name, strPathProcessado & "\" & file.Name)
+                                If Not Dir(strPath & "\" & file.Name) = "" Then FileCopy(strPath & "\" & file.Name, strPathProcessado & "\" & file.Name) : bCopiado = True
                                 CriarArquivoLog("Erro arquivo (" & file.Name & ") => " & iCStat & " - " & statusServico)
 
                                 If Not wsArqs Is Nothing Then
@@ -615,7 +623,7 @@ erro:
                             End Try
 
                             CriarArquivoLog("Apagar Arquivo erro [3]: " & strPath & "\" & file.Name)
-                            If Dir(strPath & "\" & file.Name) <> "" Then Kill(strPath & "\" & file.Name)
+                            If bCopiado Then Kill(strPath & "\" & file.Name)
                             Continue For
                         End If
 
@@ -676,12 +684,12 @@ erro:
 
                             ' One correction is attempted per pass, after which the file is resent
                             ' through MandarVenda.
-                            If tentativasCorrecao = 1 Then GoTo erroProc
+                            If tentativasCorrecaoXML = 1 Then GoTo erroProc
 
                             nCount = 0
 
                             strXMLNFCe = Corrir_XML(xmldoc.InnerXml, Val(iCStat), Val(strCX), clsEmp, nCount, wsArqs, Nothing, strProtEnvio)
-                            tentativasCorrecao = tentativasCorrecao + 1
+                            tentativasCorrecaoXML = tentativasCorrecaoXML + 1
 
                             If strXMLNFCe <> "" Then
                                 xmldoc.LoadXml(strXMLNFCe)
@@ -828,6 +836,7 @@ erroProc:
                         End If
 
                         If strProtocolo = "" Then
+                            Dim bCopiado As Boolean = False
 
                             Try
                                 ' Unlike the erro branch, the status is appended unpadded, for
@@ -838,6 +847,7 @@ erroProc:
                                 'Não verifica se o arquivo já existe no local de destino, caso exista, será SOBRESCRITO
                                 If Not Dir(strPath & "\" & file.Name) = "" Then
                                     FileCopy(strPath & "\" & file.Name, strPathProcessado & "\" & file.Name)
+                                    bCopiado = True
                                     Threading.Thread.Sleep(300)
                                     CriarArquivoLog("Não foi possível enviar a contingência. Arquivo movido para " & strPathProcessado)
                                 End If
@@ -919,7 +929,7 @@ erroProc:
 
                             CriarArquivoLog("Apagar Arquivo erro [4]: " & strPath & "\" & file.Name)
                             'busca arquivo na pasta principal (Processar) retornou erro
-                            If Not Dir(strPath & "\" & file.Name) = "" Then Kill(strPath & "\" & file.Name)
+                            If bCopiado Then Kill(strPath & "\" & file.Name)
 
                         Else
                             ' The file is copied before it is deleted, so the original remains if
@@ -1004,6 +1014,7 @@ proximoArquivo:
                         If Not Dir(strPath & "\" & file.Name) = "" Then Kill(strPath & "\" & file.Name)
                     End If 'Valida Arquivo
                 Catch ex As Exception
+                    Dim bCopiado As Boolean = False
                     Try
                         If bWsLinear = True Then ' Chamada WsLinear??
                             frmContingencias.lblInfo.Text = "Enviando para ARQ_INV"
@@ -1014,6 +1025,7 @@ proximoArquivo:
                         'Não verifica se o arquivo já existe no local de destino, caso exista, será SOBRESCRITO
                         If Not Dir(strPath & "\" & file.Name) = "" Then
                             FileCopy(strPath & "\" & file.Name, strPathProcessado & "\" & file.Name)
+                            bCopiado = True
                             Threading.Thread.Sleep(300)
                         End If
 
@@ -1035,14 +1047,14 @@ proximoArquivo:
                         End If
 
                     Catch exc As Exception
-                        CriarArquivoLog("Erro ao tentar gravar informações no banco retaguarda [6]: " & ex.Message & " / " & ex.StackTrace & " / csql: " & cSql, "EnviarContingencia", "clsNFCe")
+                        CriarArquivoLog("Erro ao tentar gravar informações no banco retaguarda [6]: " & exc.Message & " / " & exc.StackTrace & " / csql: " & cSql, "EnviarContingencia", "clsNFCe")
                         'Salvando o XML Original 
                         ValidaPath(AppPath & "\NFCe\PendenteProcessamento\LJ" & Format(intFilial, "000"))
                         SalvarXML(cUF, AppPath & "\NFCe\PendenteProcessamento\LJ" & Format(intFilial, "000") & "\NFe" & strProtEnvio & "-ContOff.xml." & Format(Val(strCX), "000"))
                     End Try
                     CriarArquivoLog("Apagar Arquivo erro [6]: " & strPath & "\" & file.Name)
                     'busca arquivo na pasta principal (Processar) retornou erro
-                    If Not Dir(strPath & "\" & file.Name) = "" Then Kill(strPath & "\" & file.Name)
+                    If bCopiado Then Kill(strPath & "\" & file.Name)
                 End Try
             Next
 
