@@ -147,7 +147,7 @@ Partial Public Class clsNFCe
         NovoAlertaPreco.TopMost = True
 
         NovoAlertaPreco.Show()
-
+        Return True
     End Function
 
     Public Function Teste_Stress_PLU()
