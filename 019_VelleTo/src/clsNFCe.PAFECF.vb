@@ -69,7 +69,7 @@ Public Class clsPAFECF
 
             xmlDoc.LoadXml(strXml)
 
-            Dim xmlAssinado As XmlDocument = New CertificadoDigital().Assinar(xmlDoc, "Mensagem", x509, ElementoRefURI, True)
+            Dim xmlAssinado As XmlDocument = New CertificadoDigital().Assinar(xmlDoc, TagAssinar, x509, ElementoRefURI, True)
 
             Dim strValidacao As String = ""
 
@@ -95,9 +95,10 @@ Public Class clsPAFECF
             End If
 
         Catch ex As Exception
-            ' Certificate, parse and signing failures end here. They are logged and return "", but
-            ' GetErros is left unchanged, so only schema failures carry a message.
+            ' Certificate, parse and signing failures end here. They are logged and return "", and
+            ' GetErros carries the exception message.
             CriarArquivoLog("Erro: " & ex.Message & " / " & ex.StackTrace, "", "", False, False, False)
+            GetErros = ex.Message
             Return ""
         End Try
 
