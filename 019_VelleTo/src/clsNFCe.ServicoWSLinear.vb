@@ -60,7 +60,7 @@ Partial Public Class clsNFCe
                             ' types send the raw text with empty status keys.
                             If tipoArquivo = "XML_CONT" Or tipoArquivo = "XML_PEND" Then
 
-                                If LCase(Mid(element.ToString, Len(element.ToString) - 2, 3) = "xml") And element.ToString.IndexOf("-CANC-") = -1 And element.ToString.IndexOf("-INUT-") = -1 Then
+                                If LCase(Mid(element.ToString, Len(element.ToString) - 2, 3)) = "xml" And element.ToString.IndexOf("-CANC-") = -1 And element.ToString.IndexOf("-INUT-") = -1 Then
                                     retDictionary.Add("conteudo", "<NFe>" & doc.GetElementsByTagName("NFe").Item(0).InnerXml & "</NFe>")
                                 Else
                                     retDictionary.Add("conteudo", doc.InnerXml)
@@ -99,7 +99,7 @@ Partial Public Class clsNFCe
                             End If
 
 
-                            If LCase(Mid(element.ToString, Len(element.ToString) - 2, 3) = "xml") And element.ToString.IndexOf("-CANC-") = -1 And element.ToString.IndexOf("-INUT-") = -1 Then
+                            If LCase(Mid(element.ToString, Len(element.ToString) - 2, 3)) = "xml" And element.ToString.IndexOf("-CANC-") = -1 And element.ToString.IndexOf("-INUT-") = -1 Then
 
                                 ' The layout version comes from the second attribute of the
                                 ' first child of NFe. It picks which child index, 7 for 3.10
