@@ -107,7 +107,8 @@ Partial Public Class clsNFCe
             Return processarWS(objParams, objRetorno, "", strRetXml, Nothing, Nothing)
 
         Catch ex As Exception
-            ' Failures here return False without writing a log.
+            ' Failures here are logged and return False.
+            Call CriarArquivoLog(ex.Message, NameOf(ConsultarChaveNFCeWSLinear), NameOf(clsNFCe), False, False, False)
             Return False
         End Try
 
