@@ -332,6 +332,7 @@ Partial Public Class clsNFCe
                                     wsArqs.ExecutaQuery(cSql)
 
                                 Catch ex As Exception
+                                    CriarArquivoLog("Erro ao salvar arquivo de Inutilizacao: " & ex.Message & " / " & ex.StackTrace, "", "", False, False, False)
                                 End Try
 
                                 If objProcessarXML IsNot Nothing Then
@@ -448,12 +449,14 @@ Partial Public Class clsNFCe
                                         CriarArquivoLog("Erro ao processar cStat 102 " & strChaveNFCNov & " em " & objArquivo & " Erro: " & ex.Message & " / " & ex.StackTrace, "", "", False, False, False)
                                     End Try
 
+                                    If wsArqs IsNot Nothing Then
                                     strImgXML = clsPlugin.ReadFileByteArray(pathStorageWS & "\Inutilizados\NFe" & objRetProt.InfInut.nprot & "-InutNFe.xml." & Format(CLng(strCX), "000"))
 
                                     cSql = "update wslinear" & Mid(strChaveNFCNov, 5, 2) & Mid(strChaveNFCNov, 3, 2) & "_arqs set "
                                     cSql += "XMLNFCE_INUT ='" & strImgXML & "' "
                                     cSql = cSql & " where chaveNFe = '" & strChaveNFCNov & "'"
                                     wsArqs.ExecutaQuery(cSql)
+                                    End If
 
                                     If objProcessarXML IsNot Nothing Then
                                         Dim nNfeProc As Long
@@ -466,6 +469,8 @@ Partial Public Class clsNFCe
                                     If objRenneTra IsNot Nothing Then
                                         Call objRenneTra.GED_ProcessarEnvio("NFe" & objRetProt.InfInut.nprot & "-InutNFe.xml." & Format(CLng(strCX), "000"), strXMLRetorno, strEmpresa, objTpEnv)
                                     End If
+
+                                    Exit While
 
                                 End If
 
