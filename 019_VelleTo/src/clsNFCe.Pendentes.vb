@@ -106,6 +106,7 @@ LogSFT_WSLinear:
                     idGEDArq = Nothing
                     xmlCancNfce = ""
                     xmlProcNFCe = ""
+                    id_Ged = ""
 
                     objFile = objFiles.GetValue(i)
                     If bWSLinear Then
@@ -142,7 +143,7 @@ LogSFT_WSLinear:
                         Try
                             XMLDoc.Load(strPath & "\" & objFile.Name)
                         Catch ex As Exception
-                            caminhoPendente = strPath & "\ERROS\" & Format(Date.Now.Date, "MM-yyyy") & "\Dia-" & Format(Date.Now.Date, "00") & "\ARQ_INV"
+                            caminhoPendente = strPath & "\ERROS\" & Format(Date.Now.Date, "MM-yyyy") & "\Dia-" & Format(Date.Now.Day, "00") & "\ARQ_INV"
 
                             ValidaPath(caminhoPendente)
                             If Dir(strPath & "\" & objFile.Name, vbNormal) <> "" Then
@@ -288,7 +289,7 @@ LogSFT_WSLinear:
 
                         Catch ex As Exception
                             CriarLog("Erro ao tentar validar o arquivo (CANC ou INUT pendentes) :  " & objFile.Name, "", "", False, False, False)
-                            caminhoPendente = strPath & "\ARQ_INVALIDO\" & Format(Date.Now.Date, "MM-yyyy") & "\Dia-" & Format(Date.Now.Date, "00") & "\000"
+                            caminhoPendente = strPath & "\ARQ_INVALIDO\" & Format(Date.Now.Date, "MM-yyyy") & "\Dia-" & Format(Date.Now.Day, "00") & "\000"
                             ValidaPath(caminhoPendente)
                             If Dir(strPath & "\" & objFile.Name, vbNormal) <> "" Then
                                 FileCopy(strPath & "\" & objFile.Name, caminhoPendente & "\" & objFile.Name)
@@ -370,7 +371,7 @@ LogSFT_WSLinear:
                                 ' was still there to move.
                                 If wsArqs.NFeDevol <> 0 Then
                                     CriarArquivoLog("A NFCe " & cNFe & " já está cancelada pela NFe " & wsArqs.NFeDevol, "", "", False, False, False)
-                                    caminhoPendente = strPath & "\CANCELADOS_NFE\" & Format(Date.Now.Date, "MM-yyyy") & "\Dia-" & Format(Date.Now.Date, "00") & "\000"
+                                    caminhoPendente = strPath & "\CANCELADOS_NFE\" & Format(Date.Now.Date, "MM-yyyy") & "\Dia-" & Format(Date.Now.Day, "00") & "\000"
                                     ValidaPath(caminhoPendente)
                                     If Dir(strPath & "\" & objFile.Name, vbNormal) <> "" Then
                                         FileCopy(strPath & "\" & objFile.Name, caminhoPendente & "\" & objFile.Name)
@@ -421,7 +422,7 @@ LogSFT_WSLinear:
 
                                     wsArqs.serie = strevento.serie
 
-                                    wsArqs.vlrNFCe = gVgPt(vbTotalNFCe, True)
+                                    wsArqs.vlrNFCe = strevento.vlrNFCe
 
                                     wsArqs.check_Rx = 1
                                 End If
@@ -552,6 +553,8 @@ LogSFT_WSLinear:
                                     ' yet reached stay in the folder for a later run.
                                     If strRetorno.cStat = 656 Or strRetorno.cStat = 108 Then
                                         CriarArquivoLog("Identificado consumo indevido (656) ou servico paralisado (108) tentativa de trativa de pendentes será abortada.", "", "", False, False, False)
+                                        objFrmContingencias.Close()
+                                        objFrmContingencias.Dispose()
                                         Return False
                                     End If
                                 Catch ex As Exception
@@ -623,14 +626,14 @@ LogSFT_WSLinear:
                                         End If
 
                                         Try
-                                            caminhoPendente = strPath & "\Rejeicao_canc\" & Format(data_Original, "MM-yyyy") & "\Dia-" & Format(data_Original, "00") & "\" & objEvento.cStat
+                                            caminhoPendente = strPath & "\Rejeicao_canc\" & Format(data_Original, "MM-yyyy") & "\Dia-" & Format(data_Original, "dd") & "\" & objEvento.cStat
                                             ValidaPath(caminhoPendente)
                                             FileCopy(strPath & "\" & objFile.Name, caminhoPendente & "\" & objFile.Name)
                                         Catch ex As Exception
                                             CriarArquivoLog("Erro ao copiar para pasta Rejeicao_canc: " &
                                             ex.Message & " / " & ex.StackTrace, "", "", False, False, False)
 
-                                            caminhoPendente = strPath & "\ARQ_INVALIDO\" & Format(Date.Now.Date, "MM-yyyy") & "\Dia-" & Format(Date.Now.Date, "00") & "\000"
+                                            caminhoPendente = strPath & "\ARQ_INVALIDO\" & Format(Date.Now.Date, "MM-yyyy") & "\Dia-" & Format(Date.Now.Day, "00") & "\000"
                                             ValidaPath(caminhoPendente)
                                             If Dir(strPath & "\" & objFile.Name, vbNormal) <> "" Then
                                                 FileCopy(strPath & "\" & objFile.Name, caminhoPendente & "\" & objFile.Name)
@@ -701,7 +704,7 @@ LogSFT_WSLinear:
                                         CriarArquivoLog("Erro ao atualizar arquivo de Cancelamento: " &
                                        ex.Message & " / " & ex.StackTrace, "", "", False, False, False)
 
-                                        caminhoPendente = strPath & "\ARQ_INVALIDO\" & Format(Date.Now.Date, "MM-yyyy") & "\Dia-" & Format(Date.Now.Date, "00") & "\000"
+                                        caminhoPendente = strPath & "\ARQ_INVALIDO\" & Format(Date.Now.Date, "MM-yyyy") & "\Dia-" & Format(Date.Now.Day, "00") & "\000"
                                         ValidaPath(caminhoPendente)
                                         If Dir(strPath & "\" & objFile.Name, vbNormal) <> "" Then
                                             FileCopy(strPath & "\" & objFile.Name, caminhoPendente & "\" & objFile.Name)
@@ -793,7 +796,7 @@ LogSFT_WSLinear:
                                     If objProcessarXML IsNot Nothing Then
                                         ' Processa a Resposta do WebService da SEFAZ
                                         ' Converte parametro de codigo da empresa (bug anterior ao PDV Client)
-                                        vbNFCeProtocolo = Convert.ToInt64(strRetorno.protNFe.infProt.chNFe.Substring(35, 8))
+                                        vbNFCeProtocolo = Convert.ToInt64(cNFe.Substring(35, 8))
                                         objProcessarXML.Processar_NFCe(strRetXML, 0, vbNFCeProtocolo, Convert.ToInt32(clsEmp.emp_codigo), Convert.ToInt32(strCX), data_Original)
                                     End If
 
@@ -833,7 +836,7 @@ LogSFT_WSLinear:
                                             ' The file is copied to a folder named after the
                                             ' rejection code. The original is removed only after
                                             ' the whole authorized branch has finished.
-                                            caminhoPendente = strPath & "\Rejeicao_canc\" & Format(data_Original, "MM-yyyy") & "\Dia-" & Format(data_Original, "00") & "\" & strRetorno.cstat
+                                            caminhoPendente = strPath & "\Rejeicao_canc\" & Format(data_Original, "MM-yyyy") & "\Dia-" & Format(data_Original, "dd") & "\" & strRetorno.cstat
                                             ValidaPath(caminhoPendente)
                                             FileCopy(strPath & "\" & objFile.Name, caminhoPendente & "\" & objFile.Name)
                                         Catch ex As Exception
@@ -841,7 +844,7 @@ LogSFT_WSLinear:
                                             CriarArquivoLog("Erro ao copiar para pasta Rejeicao_canc: " &
                                             ex.Message & " / " & ex.StackTrace, "", "", False, False, False)
 
-                                            caminhoPendente = strPath & "\ARQ_INVALIDO\" & Format(Date.Now.Date, "MM-yyyy") & "\Dia-" & Format(Date.Now.Date, "00") & "\000"
+                                            caminhoPendente = strPath & "\ARQ_INVALIDO\" & Format(Date.Now.Date, "MM-yyyy") & "\Dia-" & Format(Date.Now.Day, "00") & "\000"
                                             ValidaPath(caminhoPendente)
                                             If Dir(strPath & "\" & objFile.Name, vbNormal) <> "" Then
                                                 FileCopy(strPath & "\" & objFile.Name, caminhoPendente & "\" & objFile.Name)
@@ -865,7 +868,7 @@ LogSFT_WSLinear:
                                         CriarArquivoLog("Erro ao atualizar arquivo de Cancelamento: " &
                                     ex.Message & " / " & ex.StackTrace, "", "", False, False, False)
 
-                                        caminhoPendente = strPath & "\ARQ_INVALIDO\" & Format(Date.Now.Date, "MM-yyyy") & "\Dia-" & Format(Date.Now.Date, "00") & "\000"
+                                        caminhoPendente = strPath & "\ARQ_INVALIDO\" & Format(Date.Now.Date, "MM-yyyy") & "\Dia-" & Format(Date.Now.Day, "00") & "\000"
                                         ValidaPath(caminhoPendente)
                                         If Dir(strPath & "\" & objFile.Name, vbNormal) <> "" Then
                                             FileCopy(strPath & "\" & objFile.Name, caminhoPendente & "\" & objFile.Name)
@@ -1040,8 +1043,8 @@ LogSFT_WSLinear:
                                         CriarArquivoLog("Denegado - Erro ao tentar gravar informações no banco retaguarda [12]: " &
                                        ex.Message & " / " & ex.StackTrace & " / csql: " & cSql, "ResolverPendentes", "clsNFCe", False, False, False)
 
-                                        ValidaPath(strPath & "\NFCe\PendenteProcessamento\LJ" & Format(iFilial, "000"))
-                                        SalvarXML(strRetXML, strPath & "\NFCe\PendenteProcessamento\LJ" & Format(iFilial, "000") & "\NFe" & cNFe & "-Pendente.xml." & Format(Val(strCX), "000"))
+                                        ValidaPath(AppPath & "\NFCe\PendenteProcessamento\LJ" & Format(iFilial, "000"))
+                                        SalvarXML(strRetXML, AppPath & "\NFCe\PendenteProcessamento\LJ" & Format(iFilial, "000") & "\NFe" & cNFe & "-Pendente.xml." & Format(Val(strCX), "000"))
                                     End Try
 
                                     If objProcessarXML IsNot Nothing Then
@@ -1104,7 +1107,7 @@ LogSFT_WSLinear:
                             strVersao)
                                             Catch ex As Exception
                                                 CriarLog("Erro ao tentar inutilizar o arquivo pendente:  " & objFile.Name & " / Erro: " & ex.Message & " / " & ex.StackTrace, "", "", False, False, False)
-                                                caminhoPendente = strPath & "\ARQ_INVALIDO\" & Format(Date.Now.Date, "MM-yyyy") & "\Dia-" & Format(Date.Now.Date, "00") & "\000"
+                                                caminhoPendente = strPath & "\ARQ_INVALIDO\" & Format(Date.Now.Date, "MM-yyyy") & "\Dia-" & Format(Date.Now.Day, "00") & "\000"
                                                 ValidaPath(caminhoPendente)
 
                                                 If Dir(strPath & "\" & objFile.Name, vbNormal) <> "" Then
@@ -1122,12 +1125,14 @@ LogSFT_WSLinear:
                                                 ' and leaves the remaining files untouched.
                                                 If strRetorno.InfInut.cstat = 656 Or strRetorno.InfInut.cstat = 108 Then
                                                     CriarArquivoLog("Identificado consumo indevido (656) ou servico paralisado (108) a tentativa de trativa de pendentes será abortada.", "", "", False, False, False)
+                                                    objFrmContingencias.Close()
+                                                    objFrmContingencias.Dispose()
                                                     Return False
                                                 End If
 
                                             Catch ex As Exception
                                                 CriarArquivoLog("Erro ao realizar leitura do cStat de Inutilizacao: " & ex.Message, "", "", False, False, False)
-                                                caminhoPendente = strPath & "\ARQ_INVALIDO\" & Format(Date.Now.Date, "MM-yyyy") & "\Dia-" & Format(Date.Now.Date, "00") & "\000"
+                                                caminhoPendente = strPath & "\ARQ_INVALIDO\" & Format(Date.Now.Date, "MM-yyyy") & "\Dia-" & Format(Date.Now.Day, "00") & "\000"
                                                 ValidaPath(caminhoPendente)
                                                 If Dir(strPath & "\" & objFile.Name, vbNormal) <> "" Then
                                                     FileCopy(strPath & "\" & objFile.Name, caminhoPendente & "\" & objFile.Name)
@@ -1199,7 +1204,7 @@ LogSFT_WSLinear:
                                                     CriarArquivoLog("Erro ao atualizar arquivo de Inutilizacao: " &
                                                      ex.Message & " / " & ex.StackTrace, "", "", False, False, False)
 
-                                                    caminhoPendente = strPath & "\ARQ_INVALIDO\" & Format(Date.Now.Date, "MM-yyyy") & "\Dia-" & Format(Date.Now.Date, "00") & "\000"
+                                                    caminhoPendente = strPath & "\ARQ_INVALIDO\" & Format(Date.Now.Date, "MM-yyyy") & "\Dia-" & Format(Date.Now.Day, "00") & "\000"
                                                     ValidaPath(caminhoPendente)
                                                     If Dir(strPath & "\" & objFile.Name, vbNormal) <> "" Then
                                                         FileCopy(strPath & "\" & objFile.Name, caminhoPendente & "\" & objFile.Name)
@@ -1266,6 +1271,7 @@ LogSFT_WSLinear:
                                                     ' cStat 102.
                                                     strRetXML = Me.objXmlToStrXml(strRetorno)
 
+                                                    If wsArqs IsNot Nothing Then
                                                     wsArqs.check_rx = 1
                                                     wsArqs.status_arq = 4
                                                     wsArqs.WsNProt_trans = strRetorno.infInut.nProt
@@ -1287,9 +1293,10 @@ LogSFT_WSLinear:
                                                             SalvarXML(strRetXML, AppPath & "\NFCe\PendenteProcessamento\LJ" & Format(iFilial, "000") & "\NFe" & cNFe & "-CANC-Pendente.xml." & Format(Val(strCX), "000"))
                                                         End If
                                                     End If
+                                                    End If
                                                 Catch ex As Exception
                                                     CriarArquivoLog("Erro ao processar cStat 563 " & objFile.Name & " em " & caminhoPendente & " Erro: " & ex.Message & " / " & ex.StackTrace, "", "", False, False, False)
-                                                    caminhoPendente = strPath & "\ARQ_INVALIDO\" & Format(Date.Now.Date, "MM-yyyy") & "\Dia-" & Format(Date.Now.Date, "00") & "\000"
+                                                    caminhoPendente = strPath & "\ARQ_INVALIDO\" & Format(Date.Now.Date, "MM-yyyy") & "\Dia-" & Format(Date.Now.Day, "00") & "\000"
                                                     ValidaPath(caminhoPendente)
                                                     If Dir(strPath & "\" & objFile.Name, vbNormal) <> "" Then
                                                         FileCopy(strPath & "\" & objFile.Name, caminhoPendente & "\" & objFile.Name)
@@ -1331,7 +1338,7 @@ LogSFT_WSLinear:
                                                 Catch ex As Exception
                                                     CriarArquivoLog("Erro ao salvar arquivo de Inutilizacao: " &
                                                      ex.Message & " / " & ex.StackTrace, "", "", False, False, False)
-                                                    caminhoPendente = strPath & "\ARQ_INVALIDO\" & Format(Date.Now.Date, "MM-yyyy") & "\Dia-" & Format(Date.Now.Date, "00") & "\000"
+                                                    caminhoPendente = strPath & "\ARQ_INVALIDO\" & Format(Date.Now.Date, "MM-yyyy") & "\Dia-" & Format(Date.Now.Day, "00") & "\000"
                                                     ValidaPath(caminhoPendente)
                                                     If Dir(strPath & "\" & objFile.Name, vbNormal) <> "" Then
                                                         FileCopy(strPath & "\" & objFile.Name, caminhoPendente & "\" & objFile.Name)
@@ -1371,14 +1378,14 @@ LogSFT_WSLinear:
                                                         ' The file is copied to Rejeicao_inut under its
                                                         ' rejection code, and the original is deleted
                                                         ' further down.
-                                                        caminhoPendente = strPath & "\Rejeicao_inut\" & Format(data_Original, "MM-yyyy") & "\Dia-" & Format(data_Original, "00") & "\" & strRetorno.InfInut.cstat
+                                                        caminhoPendente = strPath & "\Rejeicao_inut\" & Format(data_Original, "MM-yyyy") & "\Dia-" & Format(data_Original, "dd") & "\" & strRetorno.InfInut.cstat
                                                         ValidaPath(caminhoPendente)
                                                         FileCopy(strPath & "\" & objFile.Name, caminhoPendente & "\" & objFile.Name)
                                                     Catch ex As Exception
                                                         CriarArquivoLog("Erro ao copiar para pasta Rejeicao_inut: " &
                                                         ex.Message & " / " & ex.StackTrace, "", "", False, False, False)
 
-                                                        caminhoPendente = strPath & "\ARQ_INVALIDO\" & Format(Date.Now.Date, "MM-yyyy") & "\Dia-" & Format(Date.Now.Date, "00") & "\000"
+                                                        caminhoPendente = strPath & "\ARQ_INVALIDO\" & Format(Date.Now.Date, "MM-yyyy") & "\Dia-" & Format(Date.Now.Day, "00") & "\000"
                                                         ValidaPath(caminhoPendente)
                                                         If Dir(strPath & "\" & objFile.Name, vbNormal) <> "" Then
                                                             FileCopy(strPath & "\" & objFile.Name, caminhoPendente & "\" & objFile.Name)
@@ -1397,7 +1404,7 @@ LogSFT_WSLinear:
                                                 Catch ex As Exception
                                                     CriarArquivoLog("Erro ao atualizar arquivo de Inutilizacao: " &
                                                      ex.Message & " / " & ex.StackTrace, "", "", False, False, False)
-                                                    caminhoPendente = strPath & "\ARQ_INVALIDO\" & Format(Date.Now.Date, "MM-yyyy") & "\Dia-" & Format(Date.Now.Date, "00") & "\000"
+                                                    caminhoPendente = strPath & "\ARQ_INVALIDO\" & Format(Date.Now.Date, "MM-yyyy") & "\Dia-" & Format(Date.Now.Day, "00") & "\000"
                                                     ValidaPath(caminhoPendente)
 
                                                     If Dir(strPath & "\" & objFile.Name, vbNormal) <> "" Then
@@ -1415,7 +1422,7 @@ LogSFT_WSLinear:
 
                                     Catch ex As Exception
                                         CriarArquivoLog("Erro na rotina de inutilização de arquivos pendentes. Erro: " & ex.Message & " / " & ex.StackTrace, "", "", False, False, False)
-                                        caminhoPendente = strPath & "\ARQ_INVALIDO\" & Format(Date.Now.Date, "MM-yyyy") & "\Dia-" & Format(Date.Now.Date, "00") & "\000"
+                                        caminhoPendente = strPath & "\ARQ_INVALIDO\" & Format(Date.Now.Date, "MM-yyyy") & "\Dia-" & Format(Date.Now.Day, "00") & "\000"
                                         ValidaPath(caminhoPendente)
                                         If Dir(strPath & "\" & objFile.Name, vbNormal) <> "" Then
                                             FileCopy(strPath & "\" & objFile.Name, caminhoPendente & "\" & objFile.Name)
@@ -1444,7 +1451,7 @@ LogSFT_WSLinear:
                     CriarArquivoLog("Erro ao processar arquivo Pendente: " &
                         ex.Message & " / " & ex.StackTrace, "", "", False, False, False)
 
-                    caminhoPendente = strPath & "\ARQ_INVALIDO\" & Format(Date.Now.Date, "MM-yyyy") & "\Dia-" & Format(Date.Now.Date, "00") & "\000"
+                    caminhoPendente = strPath & "\ARQ_INVALIDO\" & Format(Date.Now.Date, "MM-yyyy") & "\Dia-" & Format(Date.Now.Day, "00") & "\000"
                     ValidaPath(caminhoPendente)
                     If Dir(strPath & "\" & objFile.Name, vbNormal) <> "" Then
                         FileCopy(strPath & "\" & objFile.Name, caminhoPendente & "\" & objFile.Name)
