@@ -100,7 +100,7 @@ Partial Public Class clsNFCe
                 ' wrapped in procInutNFe.
                 strRetXml = inutNFe.xmlAssinado.InnerXml & mdlGeral.RemoveXMLDeclaration(strRetXml)
 
-                Dim preStrXml As String = "<procInutNFe versao=""2.00"" xmlns=" & Chr(34) & "http://www.portalfiscal.inf.br/nfe" & Chr(34) & ">"
+                Dim preStrXml As String = "<procInutNFe versao=""" & strLayoutNFCe & """ xmlns=" & Chr(34) & "http://www.portalfiscal.inf.br/nfe" & Chr(34) & ">"
                 preStrXml = preStrXml & strRetXml & "</procInutNFe>"
 
                 ' Removes any declaration left inside the wrapper, which would make the XML
