@@ -74,6 +74,8 @@ Public Class clsTitulosCliente
             clsWsPDV = Nothing
             CriarLog("Erro: " & ex.Message & " - " & ex.StackTrace, "clsTitulosCliente", "ConsultaTitulosCLiente", False, False, False)
             ConsultaTitulosCliente = False
+        Finally
+            frmTitulos.Dispose()
         End Try
     End Function
 
