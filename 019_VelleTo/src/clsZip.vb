@@ -51,8 +51,9 @@ Public Class clsZip
     Public Function descompactaArquivo(ByVal arquivoOrigem As String, ByVal arquivoDestino As String) As Boolean
 
         Try
-            Dim em As New SevenZip.SevenZipExtractor(arquivoOrigem)
-            em.ExtractArchive(arquivoDestino)
+            Using em As New SevenZip.SevenZipExtractor(arquivoOrigem)
+                em.ExtractArchive(arquivoDestino)
+            End Using
             Return True
         Catch ex As Exception
             MsgBox(ex.Message)
