@@ -33,7 +33,7 @@ Public Class clsEpromo
     ''' </summary>
     Public Function ListaEPromo(ByVal NomeIntegracao As String, ByVal CnpjEmpresa As String, ByVal iFilial As Integer, ByVal Caixa As Integer, ByVal CPFConsumidor As String, ByVal Token As String, ByVal urlBase As String, ByRef oCol As Object, ByRef RetornoPromo As Object) As Boolean
         Dim oDal As New ClsDAL
-        Dim rCEstoq_Promo As SQLite.SQLiteDataReader
+        Dim rCEstoq_Promo As SQLite.SQLiteDataReader = Nothing
         Dim RetIntegracao As Boolean
         Dim Promocao_rede As Boolean
         Dim oCmd As SQLite.SQLiteCommand = Nothing
@@ -47,7 +47,7 @@ Public Class clsEpromo
         Dim json As String
         Dim objLogIntegracao As New Integracao.Integracao_Logs
         Dim jsonSettings As New JsonSerializerSettings
-        Dim sqlPlu As SQLite.SQLiteConnection
+        Dim sqlPlu As SQLite.SQLiteConnection = Nothing
         Dim iProduto As Integer = 0
         Dim dValor, dPerc, dPercCalc As Double
         Dim DescVarejo, DescPromocional As Double
@@ -207,6 +207,7 @@ Public Class clsEpromo
                                 rCEstoq_Promo.Close()
                             Catch ex As Exception
                                 mdlGeral.CriarLog("Um erro foi encontrado ao processar o item (" + objEpromo.id + "): " + ex.Message + " / " + ex.StackTrace, "", "", False, False, False)
+                                If rCEstoq_Promo IsNot Nothing AndAlso Not rCEstoq_Promo.IsClosed Then rCEstoq_Promo.Close()
                             End Try
                         Next
                     Next
@@ -218,6 +219,7 @@ Public Class clsEpromo
             ListaEPromo = True
         Catch ex As Exception
             mdlGeral.CriarLog("Erro ao tentar conectar ao e-Promo: " + ex.Message + " / " + ex.StackTrace, "", "", False, False, False)
+            If sqlPlu IsNot Nothing Then oDal.Fechar_Conexao(sqlPlu)
             ListaEPromo = False
         End Try
     End Function
@@ -571,7 +573,7 @@ Public Class clsEpromo
             End If
 
             TimeOutWS = 20000
-            request.Timeout = TimeOutWS * 1000
+            request.Timeout = TimeOutWS
             Dim requestStream As Stream
 
             Select Case UCase(method)
@@ -688,9 +690,9 @@ Public Class clsEpromo
             ' or empty product list.
             Try
                 mdlGeral.cSql = "select i.nitem, i.nome_s, 	i.cod_red, i.codigo, i.quantidade, i.vlrunitario, (i.vlrunitario * i.quantidade) as total, i.cancelado, i.desconto, "
-                mdlGeral.cSql = mdlGeral.cSql + "(select sum(vlrdesc) from itensdescretro where nitem = i.nitem and nrv = i.nrv and caixa = i.caixa and codprod = i.cod_red) as totaldesconto, "
+                mdlGeral.cSql = mdlGeral.cSql + "(select sum(vlrdesc) from itensdescretro where nitem = i.nitem and nrv = i.nrv and caixa = i.caixa and codprod = i.cod_red and data = i.data) as totaldesconto, "
                 ' The count becomes descontoExclusivo, where any nonzero value means True.
-                mdlGeral.cSql = mdlGeral.cSql + "(select cast(count(nitem) as int) from itensdescretro where nrv = i.nrv and caixa = i.caixa and codprod = i.cod_red and tipodesc=7 and nitem = i.nitem) as temepromo "
+                mdlGeral.cSql = mdlGeral.cSql + "(select cast(count(nitem) as int) from itensdescretro where nrv = i.nrv and caixa = i.caixa and codprod = i.cod_red and tipodesc=7 and nitem = i.nitem and data = i.data) as temepromo "
                 mdlGeral.cSql = mdlGeral.cSql + "From itenscfe i "
                 mdlGeral.cSql = mdlGeral.cSql & "where i.nrv = " & NRV & " and i.caixa = " & Caixa & " and data = '" & DataMov.ToString("yyyy-MM-dd") & "'"
 
@@ -803,6 +805,7 @@ Public Class clsEpromo
                         aToken = objRetToken.content.token
                     End If
                     NumStatusCode = 0
+                    id_Logs = mdlGeral.fgVerificaNulo(drRow1("id_logs"), 0)
                     ' With an empty token the sale is not sent and its status stays 0.
                     If Not aToken = "" Then
                         Dim RetEnvio As Boolean = Epromo_EnviarVenda(NomeIntegracao, aToken, urlBase, drRow1("NRV").ToString, drRow1("Caixa").ToString, cnpjEmpresa, Filial, objRetEprLogs, NumStatusCode, drRow1("data"), drRow1("id_logs"))
@@ -811,13 +814,13 @@ Public Class clsEpromo
                         End If
                         If RetEnvio Then
                             'Update integration status as 1 when the sale was sent.
-                            mdlGeral.cSql = "update integracao set status = 1, id_logs = " & id_Logs & " where nrv = " & drRow1("NRV").ToString & " and caixa = " & drRow1("Caixa").ToString
+                            mdlGeral.cSql = "update integracao set status = 1, id_logs = " & id_Logs & " where nrv = " & drRow1("NRV").ToString & " and caixa = " & drRow1("Caixa").ToString & " and date(data) = '" & CDate(drRow1("data")).ToString("yyyy-MM-dd") & "'"
                         Else
                             ' On failure the HTTP status code is stored as the status, which takes
                             ' the row out of the status = 0 pending set. A failure that produced
                             ' no HTTP code writes 0, because of the reset above, so that sale is
                             ' retried on the next run.
-                            mdlGeral.cSql = "update integracao set status = " & NumStatusCode & " , id_logs = " & id_Logs & " where nrv = " & drRow1("NRV").ToString & " and caixa = " & drRow1("Caixa").ToString
+                            mdlGeral.cSql = "update integracao set status = " & NumStatusCode & " , id_logs = " & id_Logs & " where nrv = " & drRow1("NRV").ToString & " and caixa = " & drRow1("Caixa").ToString & " and date(data) = '" & CDate(drRow1("data")).ToString("yyyy-MM-dd") & "'"
                         End If
                         oDal.ExecuteSQL(mdlGeral.cSql, mdlGeral.AppPath + "\cfe.db3", 0)
                     End If
