@@ -100,7 +100,7 @@ Module mdlEpsonNF
 
     ''' <summary>
     ''' Prints a SAT sale or cancellation receipt and reports the outcome through iRetTrImp: 1 once
-    ''' printing has run, 9 when the port does not open or anything throws. The Object parameter
+    ''' printing has succeeded, 9 when the port does not open, the print call fails or anything throws. The Object parameter
     ''' matches the ParameterizedThreadStart signature.
     ''' </summary>
     Public Sub ImprimirXMLSATEpson(ByVal Parametros As Object)
@@ -134,18 +134,22 @@ Module mdlEpsonNF
                 iRetTrImp = 9
                 Exit Sub
             End If
+            Dim iRet As Integer
             If Not bCancel Then
                 ' The library reads the receipt from the temp file just written, so the write must
                 ' finish before this call.
-                EPSON_SAT_Imprimir(AppPath & "\satImptemp.xml", "C")
+                iRet = EPSON_SAT_Imprimir(AppPath & "\satImptemp.xml", "C")
             Else
                 ' An empty string goes in as the sale QR code. The receipt flag is sent to the
                 ' library as "S" or "N".
-                EPSON_SAT_Imprimir_Cancelamento(AppPath & "\satImptemp.xml", "", IIf(recibo, "S", "N"))
+                iRet = EPSON_SAT_Imprimir_Cancelamento(AppPath & "\satImptemp.xml", "", IIf(recibo, "S", "N"))
             End If
             FechaPorta()
-            ' Reached whether or not the print call reported an error. Its return value is not
-            ' read.
+            ' The print call's return value decides the status: 1 from the library means success.
+            If iRet <> 1 Then
+                iRetTrImp = 9
+                Exit Sub
+            End If
             iRetTrImp = 1
         Catch ex As Exception
             ' Any exception, including one from the DLL load or the file write, ends here.
