@@ -50,6 +50,18 @@ namespace Linear.Tests.DorveToApi
         }
 
         [Fact]
+        public void UsuarioWebService_NovoUsuarioGravaAsPermissoesNoSeuId()
+        {
+            Executa("delete from wslinear_usuarios where login = 'novo_020'");
+            var usuario = new UsuarioWebService { Login = "novo_020", Senha = "senha020" };
+            usuario.PermissoesUsuario.Add(DorveTo.Seguranca.Permissoes.Scudra);
+            usuario.Gravar();
+            long gravadas = Conta("select count(*) from wslinear_usuario_permissoes p join wslinear_usuarios u on u.id = p.id_usuario where u.login = 'novo_020' and p.codigo_permissao = 3");
+            usuario.Excluir();
+            Assert.Equal(1, gravadas);
+        }
+
+        [Fact]
         public void UrlsNFCe_ListaAsUrlsDeConsultaCadastradas()
         {
             Executa("replace into urls_nfce (estado, ambiente, url_qrcode, url_consulta) values ('ZZ', 9, @q, @c)",
@@ -109,5 +121,6 @@ namespace Linear.Tests.DorveToApi
             Assert.Equal(HttpStatusCode.OK, excluido.StatusCode);
             Assert.Equal(0, Conta("select count(*) from cm11 where cm11_num = @n", ("@n", numero)) + Conta("select count(*) from cm11a where cm11_num = @n", ("@n", numero)));
         }
+
     }
 }
