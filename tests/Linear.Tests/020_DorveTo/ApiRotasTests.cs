@@ -62,6 +62,17 @@ namespace Linear.Tests.DorveToApi
         }
 
         [Fact]
+        public void LogServidor_LinhaSemCorpo_NaoEscondeAsSeguintes()
+        {
+            Executa("delete from wslinear_log where tipo = 'Teste020'");
+            Executa("insert into wslinear_log (agent, url, body, data_hora, tipo, metodo) values ('pdv', '/api/Ping', null, now(), 'Teste020', 'GET'), ('pdv', '/api/Vendas', '{}', now(), 'Teste020', 'POST')");
+            int ultimoId = 0;
+            string log = new LogServidor().Todos("Teste020", ref ultimoId);
+            Executa("delete from wslinear_log where tipo = 'Teste020'");
+            Assert.Contains("/api/Vendas", log);
+        }
+
+        [Fact]
         public void UrlsNFCe_ListaAsUrlsDeConsultaCadastradas()
         {
             Executa("replace into urls_nfce (estado, ambiente, url_qrcode, url_consulta) values ('ZZ', 9, @q, @c)",
