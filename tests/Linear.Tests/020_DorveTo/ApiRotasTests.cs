@@ -133,5 +133,33 @@ namespace Linear.Tests.DorveToApi
             Assert.Equal(0, Conta("select count(*) from cm11 where cm11_num = @n", ("@n", numero)) + Conta("select count(*) from cm11a where cm11_num = @n", ("@n", numero)));
         }
 
+        [Fact]
+        public void Scudra_PedidoSemTransferencias_EGravado_ESemTipoDeEntrega_ERecusado()
+        {
+            PedidoCompraScudra Pedido(string tipo, List<Transfer> transferencias) => new PedidoCompraScudra
+            {
+                BillingDate = "2025-07-10", BuyerId = 3, CreatedOn = "2025-07-10T09:00:00", FormOfPaymentId = 2, SupplierId = 44,
+                DeliveryType = tipo, Transfers = transferencias, ItemUnitPriceMap = new List<ItemUnitPriceMap> { new ItemUnitPriceMap { Sku = 1001, UnitPrice = 2.5m } },
+                Deliveries = new List<Delivery> { new Delivery { OrderId = 931002, RecipientId = 1, Items = new List<Item> { new Item { Sku = 1001, Quant = 4 } } } }
+            };
+            var cultura = System.Threading.Thread.CurrentThread.CurrentCulture;
+            System.Threading.Thread.CurrentThread.CurrentCulture = new System.Globalization.CultureInfo("pt-BR");
+            HttpResponseMessage gravado, semTipo;
+            try
+            {
+                gravado = Controlador(new OperacaoController()).Put(Pedido("unified", null)).ExecuteAsync(default).Result;
+                semTipo = Controlador(new OperacaoController()).Put(Pedido(null, new List<Transfer>())).ExecuteAsync(default).Result;
+            }
+            finally
+            {
+                System.Threading.Thread.CurrentThread.CurrentCulture = cultura;
+                Executa("delete from cm11a where cm11_num = 931002");
+                Executa("delete from cm11 where cm11_num = 931002");
+            }
+
+            Assert.Equal(HttpStatusCode.Created, gravado.StatusCode);
+            Assert.Equal(HttpStatusCode.BadRequest, semTipo.StatusCode);
+            Assert.Contains("tipo de pedido", semTipo.Content.ReadAsStringAsync().Result);
+        }
     }
 }
