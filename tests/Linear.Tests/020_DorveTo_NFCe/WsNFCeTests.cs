@@ -294,6 +294,20 @@ namespace Linear.Tests.DorveToNFCe
         }
 
         [Fact]
+        public void PendenteProcessamento_NotaSalvaSemPrefixo_ContinuaNaPasta()
+        {
+            const string chave = "13250793930001000193650010000099311000099319";
+            string arquivo = EvneNex.Util.RetornarDiretorioPendenteProcessamento(Loja) + "\\NFe" + chave + "-procNFe.xml.009";
+            DorveTo.Model.Processamentos.XMLPendenteBDMysql.SalvarNFCePendenteProcessamento(EvneNex.Model.TipoArquivo.XML_NORMAL, "<nfeProc/>", Loja, 9, chave);
+            try
+            {
+                Assert.True(DorveTo.Model.Processamentos.XMLPendenteBDMysql.RenomearNFCePendenteProcessamentoInsert(EvneNex.Model.TipoArquivo.XML_NORMAL, Loja, 9, chave));
+                Assert.Contains("nfeProc", File.ReadAllText(arquivo));
+            }
+            finally { File.Delete(arquivo); }
+        }
+
+        [Fact]
         public void Inutilizacao_DeFaixa_EnviaOPedidoAssinado_EDevolveAFaixaHomologada()
         {
             int ini = new Random().Next(100000, 899999);
