@@ -111,6 +111,18 @@ namespace Linear.Tests.DorveToArquivos
         }
 
         [Fact]
+        public void RecriarArquivo_RetornoSemId_GravaASituacaoNoPedido()
+        {
+            Executa("delete from wslinear_processamento where loja = 964 and caixa = 9");
+            Executa("insert into wslinear_processamento (status, loja, caixa, data, processamento_id, num_nfce, rv) values (2, 964, 9, '2025-07-10', 3, 4401, 55)");
+            new RecriarArquivoController().upload(new DorveTo.DTO.Processamentos.ProcessamentoRegistros.RecriarArquivosDto { TipoArquivo = "RECRIARARQUIVO_PROCESSAR",
+                stringJson = "{\"loja\":964,\"caixa\":9,\"numeroNFCe\":4401,\"rv\":55,\"data\":\"2025-07-10\",\"status\":0,\"situacao\":\"Sem XML no caixa\"}" });
+            long gravado = Conta("select count(*) from wslinear_processamento where loja = 964 and caixa = 9 and status = 0 and situacao = 'Sem XML no caixa'");
+            Executa("delete from wslinear_processamento where loja = 964 and caixa = 9");
+            Assert.Equal(1, gravado);
+        }
+
+        [Fact]
         public void Contingencia539_AchaANumeracaoRejeitada_ERemoveAPedidoDoPdv()
         {
             const int loja = 965;
