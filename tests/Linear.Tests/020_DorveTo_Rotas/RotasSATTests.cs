@@ -37,7 +37,7 @@ namespace Linear.Tests.DorveToRotas
                 var dto = new WsSATDto
                 {
                     TipoArquivo = EvneNex.Model.TipoArquivo.NFCe, Loja = Loja, Caixa = 4, NumeroCFe = 21, NumeroRV = 777,
-                    DataVenda = new DateTime(2025, 7, 10), ChaveAcesso = Chave, XMLEfetivo = Xml("<total><vCFe>12.34</vCFe></total>")
+                    DataVenda = new DateTime(2025, 7, 10), ChaveAcesso = Chave, XMLEfetivo = Xml("<dest><CPF>12345678909</CPF></dest><total><vCFe>12.34</vCFe></total>")
                 };
                 var aceito = new ReceberXMLSATController().Post(dto);
                 dto.XMLEfetivo = Xml("");
@@ -68,6 +68,7 @@ namespace Linear.Tests.DorveToRotas
             Assert.Equal(4, Convert.ToInt32(linha["serie"]));   // no series sent: the checkout's number
             Assert.Equal(59, Convert.ToInt32(linha["cod_mod"]));
             Assert.Equal("10:15:00", linha["hora"].ToString());
+            Assert.Equal("12345678909", linha["cpfcnpj"].ToString());   // the buyer named in dest
         }
     }
 }
