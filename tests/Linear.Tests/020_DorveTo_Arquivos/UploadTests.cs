@@ -91,5 +91,25 @@ namespace Linear.Tests.DorveToArquivos
                 Directory.Delete(destino);
             }
         }
+
+        [Fact]
+        public void Pendente_DeCancelamento_MarcaANotaDoMesComoCancelada()
+        {
+            string chave = Chave(new Random().Next(100000, 999999), Cnpj96);
+            string tabela = "wslinear" + DateTime.Now.ToString("MMyy") + "_arqs";
+            new EvneNex.Entities.Vendas.wsLinear_arqs().CriarTabelaWsLinear(DateTime.Now);
+            Executa("insert into " + tabela + " (loja, caixa, chavenfe, tipo_arq, status_arq) values (@l, 1, @c, 1, 1)", ("@l", Loja96), ("@c", chave));
+            try
+            {
+                new DorveTo.Model.Transportador().Processar_Pendente(new DorveTo.Controllers.TranspFileAsJSonController.DadosArquivo
+                { NomeArq = "NFe" + chave + "-CANC-Pendente.xml", Caixa = "1", Loja = Loja96.ToString(), TipoArquivo = "XML_PEND", Conteudo = NFCe(chave) });
+
+                Assert.Equal(1, Conta("select count(*) from " + tabela + " where chavenfe = @c and tipo_arq = 2 and status_arq = 2", ("@c", chave)));
+            }
+            finally
+            {
+                Executa("delete from " + tabela + " where chavenfe = @c", ("@c", chave));
+            }
+        }
     }
 }
