@@ -3,6 +3,7 @@ using System.Collections.Generic;
 using System.IO;
 using System.Net;
 using System.Net.Http;
+using System.Reflection;
 using System.Text;
 using System.Threading;
 using EvneNex.DB;
@@ -305,6 +306,66 @@ namespace Linear.Tests.DorveToNFCe
                 Assert.Contains("nfeProc", File.ReadAllText(arquivo));
             }
             finally { File.Delete(arquivo); }
+        }
+
+        [Fact]
+        public void Cancelamento_SemEventoNoRetorno_GravaOCancelamentoNoArquivoDoMes()
+        {
+            NaCulturaDaLoja(() =>
+            {
+                string chave = Chave(new Random().Next(100000, 999999));
+                string tabela = "wslinear" + DateTime.Now.ToString("MMyy") + "_arqs";
+                new EvneNex.Entities.Vendas.wsLinear_arqs().CriarTabelaWsLinear(DateTime.Now);
+                Executa("insert into " + tabela + " (loja, caixa, chavenfe, status_arq) values (@l, 1, @c, 1)", ("@l", Loja), ("@c", chave));
+                try
+                {
+                    // what the cancellation queues for its thread when the authority's answer carries no event
+                    var dados = new Dictionary<string, object> { ["RetXML"] = "", ["StrRetorno"] = null, ["StrXmlEnvio"] = "", ["StrRetEv"] = null, ["TipoProc"] = 3, ["Loja"] = Loja,
+                        ["RV"] = 0L, ["iTipoArq"] = 1, ["UsuarioCancelamento"] = "0", ["MotivoCancelamento"] = "0",
+                        ["DadosTX"] = new DorveTo.Controllers.WsNFCeController.DadosTX { Loja = Loja.ToString(), Caixa = "001", ChaveNFCe = chave } };
+                    typeof(DorveTo.Model.WsNFCe).GetMethod("ThProcXML_Canc", BindingFlags.NonPublic | BindingFlags.Instance).Invoke(new DorveTo.Model.WsNFCe(), new object[] { dados });
+
+                    Assert.Equal(1, Conta("select count(*) from " + tabela + " where chavenfe = @c and status_arq = 2", ("@c", chave)));
+                }
+                finally
+                {
+                    Executa("delete from " + tabela + " where chavenfe = @c", ("@c", chave));
+                }
+            });
+        }
+
+        [Fact]
+        public void ConsultaChave_Rejeicao613ComMotivoCurto_CorrigeAChaveNoArquivoEnoLog()
+        {
+            string chave = Chave(new Random().Next(100000, 999999));
+            string nova = chave.Substring(0, 34) + "9" + chave.Substring(35, 8);
+            nova += EvneNex.Util.Calcula_DV(nova);
+            string tabela = "wslinear" + DateTime.Now.ToString("MMyy") + "_arqs";
+            string logCfe = "log093cfe" + DateTime.Now.ToString("yyMM");
+            new EvneNex.Entities.Vendas.wsLinear_arqs().CriarTabelaWsLinear(DateTime.Now);
+            TaltaBex.Model.clsGeralProcXml.CriarTabelasLog(1, Loja, logCfe);
+            Executa("insert into " + tabela + " (loja, chavenfe, status_arq) values (@l, @c, 5)", ("@l", Loja), ("@c", chave));
+            Executa("insert into " + logCfe + " (num_cfe, caixa, serie, chv_cfe, cod_sit) values (1, '001', '1', @c, '00')", ("@c", chave));
+            try
+            {
+                using (var sefaz = new SefazLocal(p =>
+                    "<retConsSitNFe versao=\"4.00\" xmlns=\"http://www.portalfiscal.inf.br/nfe\"><tpAmb>2</tpAmb><verAplic>AM4.00</verAplic><cStat>613</cStat>" +
+                    "<xMotivo>Rejeicao: Chave de Acesso difere da existente em BD</xMotivo><cUF>13</cUF><dhRecbto>2025-07-10T10:00:00-04:00</dhRecbto><chNFe>" + chave + "</chNFe></retConsSitNFe>"))
+                {
+                    SemearLoja(sefaz.Url);
+                    int porta = PortaLivre();
+                    using (WebApp.Start<DorveTo.Startup>(new StartOptions { Urls = { $"http://127.0.0.1:{porta}/" } }))
+                        Enviar(porta, new { Loja = Loja.ToString(), Caixa = "001", TipoArquivo = "XML_CONSULTACHAVE", ChaveNFCe = chave });
+                }
+
+                Assert.Equal(1, Conta("select count(*) from " + tabela + " where chavenfe = @c", ("@c", nova)));
+                Assert.Equal(1, Conta("select count(*) from " + logCfe + " where chv_cfe = @c", ("@c", nova)));
+            }
+            finally
+            {
+                Executa("delete from " + tabela + " where chavenfe in (@c, @n)", ("@c", chave), ("@n", nova));
+                Executa("delete from " + logCfe + " where chv_cfe in (@c, @n)", ("@c", chave), ("@n", nova));
+            }
         }
 
         [Fact]
