@@ -146,6 +146,28 @@ namespace Linear.Tests.DorveToRotas
         }
 
         [Fact]
+        public void TitulosCliente_JurosCompostos_CobramOsMesesInteirosEOsDiasQueSobram()
+        {
+            Executa("delete from fn1 where cg1_cod = 920003");
+            Executa("insert into fn1 (fn1_num, fn1_empresa, cg1_cod, fn1_doc, fn1_tipo, fn1_parc, fn1_emissao, fn1_venc, fn1_vencreal, fn1_valor) values " +
+                    "(9200031, 1, 920003, 'DOC-J', '1', 1, '2025-01-01', @v, @v, 100)", ("@v", DateTime.Today.AddDays(-65)));
+            foreach (var p in new[] { ("FIN_JUROS", "SIM"), ("FIN_VALORJUROS_RECEBER", "3"), ("FIN_TIPO_JUROS", "3"), ("FIN_CARENCIA", "0") })
+                Executa("replace into parametro (empresa, pr_chave, pr_valor) values (9999, @k, @v)", ("@k", p.Item1), ("@v", p.Item2));
+            try
+            {
+                var titulos = Controlador(new TitulosClienteController()).Get(920003L);
+
+                // 65 days at 3% a month: 100 * 1.03^2 = 106.09, plus 3% of it over 5/30 of a month
+                Assert.Equal(6.62, Assert.Single(titulos).taxa);
+            }
+            finally
+            {
+                Executa("delete from parametro where empresa = 9999 and pr_chave in ('FIN_JUROS','FIN_VALORJUROS_RECEBER','FIN_TIPO_JUROS','FIN_CARENCIA')");
+                Executa("delete from fn1 where cg1_cod = 920003");
+            }
+        }
+
+        [Fact]
         public void TitulosCliente_PagamentoQuitaOPrimeiroEDesdobraOQueOValorNaoCobre()
         {
             Executa("delete from fn1 where cg1_cod = 920002");
