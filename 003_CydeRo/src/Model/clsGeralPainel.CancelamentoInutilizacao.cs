@@ -155,10 +155,9 @@ namespace CydeRo.Model
                                     strXMLNFCe = strXMLNFCe.Substring(0, index) + ".xml." + caixa;
                                 }
 
-                                // A file is skipped when a file with the renamed name already
-                                // exists beside the source, so the copy only happens when no
-                                // renamed file is there.
-                                if (!File.Exists($"{xmlStorage.Directory}\\{strXMLNFCe}"))
+                                // A file is skipped when a file with the renamed name is
+                                // already in the pending folder.
+                                if (!File.Exists($"{pathDestino}\\{strXMLNFCe}"))
                                     File.Copy(xmlStorage.FullName, $"{pathDestino}\\{strXMLNFCe}");
 
                                 bOK = true;
