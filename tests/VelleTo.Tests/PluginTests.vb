@@ -54,4 +54,19 @@ Public Class PluginTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub LogsLT_apaga_os_logs_antigos_com_um_arquivo_de_nome_curto_na_pasta()
+        Using pasta As New PastaPDV()
+            Dim logs = Path.Combine(pasta.Caminho, "lt2", "LOG")
+            Directory.CreateDirectory(logs)
+            File.WriteAllText(Path.Combine(logs, "a.b"), "")
+            Dim velho = Path.Combine(logs, "velho.log")
+            File.WriteAllText(velho, "")
+            File.SetLastWriteTime(velho, Now.AddDays(-30))
+
+            Assert.True(New ApagarLogs.LogsLT().DeleteFiles(New Dictionary(Of String, String) From {{"caminho", pasta.Caminho}, {"diasLogs", "7"}}))
+            Assert.False(File.Exists(velho))
+        End Using
+    End Sub
+
 End Class
