@@ -69,4 +69,9 @@ Public Class PluginTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub Crypto_devolve_o_texto_acentuado_que_cifrou()
+        Assert.Equal("Senha Ção", Crypto.Decrypt(Crypto.Encrypt("Senha Ção", "chave"), "chave"))
+    End Sub
+
 End Class
