@@ -37,4 +37,18 @@ Public Class LancPOSTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub Preencher_Grid_LancPOS_preenche_a_linha_de_nsu_com_letras_e_responde_True()
+        Using frm As New FrmPagamentosPOS()
+            Dim dt As New DataTable
+            For Each c In {"nrv", "caixa", "data", "vlrmp", "nomefin", "digitado", "codigo", "autorizatrans", "status", "id", "parcelas"}
+                dt.Columns.Add(c)
+            Next
+            dt.Rows.Add(57, 7, "2025-08-10", 50, "CARTAO POS", "0000000000AB12", 1, "123", 0, 1, 3)
+
+            Assert.True(LancPOS.clsLancPOS.Preencher_Grid_LancPOS(frm.grdPOS, dt, frm.imgList))
+            Assert.Equal("0000000000AB12", frm.grdPOS.Rows(0).Cells("nsu").Value)
+        End Using
+    End Sub
+
 End Class
