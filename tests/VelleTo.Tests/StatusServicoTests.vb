@@ -62,4 +62,20 @@ Public Class StatusServicoTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub DataCommand_Find_devolve_a_primeira_linha_com_coluna_nula_na_seguinte()
+        Using pasta As New PastaPDV()
+            CriarBaseNFe(pasta.Caminho, "http://localhost:18300/ws/NFeStatusServico4.asmx")
+            Using cn As New SQLiteConnection("Data Source=" & Path.Combine(pasta.Caminho, "nfe.db3") & ";Version=3;")
+                cn.Open()
+                Call New SQLiteCommand("INSERT INTO SefazWSUrls (Id, Servico) VALUES (2, 'NfeStatusServico')", cn).ExecuteNonQuery()
+            End Using
+
+            Dim url = NFeLib.AcessoDados.DataCommand.Find(Of NFeLib.Classes.SefazWSUrls)(NFeLib.AcessoDados.DAL.ObjectCommand("select Id, Url from SefazWSUrls order by Id"))
+
+            Assert.Equal(1L, url.Id)
+            Assert.Equal("http://localhost:18300/ws/NFeStatusServico4.asmx", url.Url)
+        End Using
+    End Sub
+
 End Class
