@@ -125,6 +125,37 @@ Public Class AutorizacaoTests
         End Using
     End Sub
 
+    ''' <summary>The service object the monitor hands in: every send is answered with rejection 502.</summary>
+    Public Class SefazRejeita
+        Public Envios As Integer
+        Public Function wsAutorizacao(xml As String, ByRef retorno As Object, uf As String, ByRef retXml As String, ByRef erros As String, modelo As String, emp As Object, tag As String, qr As Boolean, soAssinar As Boolean, layout As String) As Boolean
+            Envios += 1
+            If Envios > 5 Then Throw New InvalidOperationException("reenvio sem fim")
+            retorno = New With {.cStat = "502", .xMotivo = "Rejeicao: Erro na Chave de Acesso"}
+            Return True
+        End Function
+    End Class
+
+    <Fact>
+    Public Sub EnviarContingencia_corrige_a_chave_uma_vez_e_arquiva_a_nota_ainda_rejeitada()
+        Using pasta As New PastaPDV()
+            VelleTo.mdlGeral.ExecutaSQL("CREATE TABLE dados_nfce (chavenfe TEXT, chavenfe_cont TEXT, protocolo TEXT, qtdrej INTEGER)")
+            Dim contingencia = Path.Combine(pasta.Caminho, "nfce", "contingencia")
+            Directory.CreateDirectory(contingencia)
+            File.WriteAllText(Path.Combine(contingencia, "NFCe0057.xml.001"), XmlNFCe)
+            Dim sefaz As New SefazRejeita
+            Dim envio = Threading.Tasks.Task.Run(Function()
+                                                     Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("pt-BR")
+                                                     Return New VelleTo.clsNFCe(sefaz).EnviarContingencia(contingencia, False, New Empresa, "1")
+                                                 End Function)
+
+            ' The corrected note is sent once more; a second rejection files it instead of looping.
+            Assert.True(envio.Wait(30000))
+            Assert.Equal(2, sefaz.Envios)
+            Assert.True(File.Exists(Path.Combine(contingencia, "ERROS", Format(Date.Now.Date, "MM-yyyy"), "Dia-" & Format(Date.Now.Day, "00"), "502", "NFCe0057.xml.001")))
+        End Using
+    End Sub
+
     <Fact>
     Public Sub Corrir_XML_539_refaz_a_chave_e_assina_com_o_qrcode()
         Using pasta As New PastaPDV(), servidor As New ServidorLocal(Sefaz("NFeConsultaProtocolo4", "<retConsSitNFe versao=""4.00""><tpAmb>2</tpAmb><cStat>100</cStat><xMotivo>Autorizado o uso da NF-e</xMotivo><chNFe>" & Chave & "</chNFe>" & ProtNFe & "</retConsSitNFe>"))
