@@ -22,4 +22,19 @@ Public Class ContingenciaTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub EnviarContingencia_mantem_a_nota_que_nao_pode_ser_copiada_para_a_pasta_de_erros()
+        Using pasta As New PastaPDV()
+            Dim contingencia = Path.Combine(pasta.Caminho, "nfce", "contingencia")
+            Directory.CreateDirectory(contingencia)
+            ' A file where the ERROS folder would go: the copy to the error folder fails.
+            File.WriteAllText(Path.Combine(contingencia, "ERROS"), "")
+            File.WriteAllText(Path.Combine(contingencia, "NFCe0003.xml.001"), "")
+
+            Assert.True(New clsNFCe().EnviarContingencia(pasta.Caminho & "\nfce\contingencia", False))
+
+            Assert.True(File.Exists(Path.Combine(contingencia, "NFCe0003.xml.001")))
+        End Using
+    End Sub
+
 End Class
