@@ -51,4 +51,21 @@ Public Class LancPOSTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub POS_do_pinpad_e_escolhido_mesmo_sem_empresa_da_filial()
+        Using pasta As New PastaPDV()
+            Executar(Path.Combine(pasta.Caminho, "plu.db3"),
+                "CREATE TABLE cad_pos (id INTEGER, descricao TEXT, filial INTEGER, serial TEXT, cod_autorizadora INTEGER)",
+                "CREATE TABLE autorizadoras (id_autorizadora INTEGER, tab_desc TEXT, id_estabelecimento TEXT, guid TEXT)",
+                "CREATE TABLE empresa (emp_codigo INTEGER, cnpj TEXT, emp_chvintegrador TEXT)",
+                "INSERT INTO cad_pos VALUES (7, 'POS BALCAO', 3, 'SN123', 1)",
+                "INSERT INTO autorizadoras VALUES (1, 'REDE', '1001', 'G1')")
+            Using pos As New VelleTo.POS With {.SerialPINPAD = "SN123"}
+                pos.Show()
+
+                Assert.True(pos.bConfirmar)
+            End Using
+        End Using
+    End Sub
+
 End Class
