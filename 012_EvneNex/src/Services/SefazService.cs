@@ -419,7 +419,7 @@ namespace EvneNex.Services
                     strRetXml = inutilizacaoNFe.xmlAssinado.InnerXml + VelleTo.mdlGeral.RemoveXMLDeclaration((strRetXml))?.ToString();
 
 
-                    string stringSalva = "<procInutNFe versao=\"2.00\" xmlns=\"http://www.portalfiscal.inf.br/nfe\">";
+                    string stringSalva = "<procInutNFe versao=\"" + strLayoutNFCe + "\" xmlns=\"http://www.portalfiscal.inf.br/nfe\">";
                     stringSalva = stringSalva + strRetXml + "</procInutNFe>";
                     // Only this exact declaration spelling is removed; any other casing or quoting
                     // stays in the string.
