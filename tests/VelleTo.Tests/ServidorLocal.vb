@@ -7,8 +7,8 @@ Imports System.Threading.Tasks
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>
-''' An HTTP listener on 127.0.0.1 (free port) answering every request with a fixed body; it
-''' keeps the method, path and body of the requests it got.
+''' An HTTP listener on 127.0.0.1 (the given port, else a free one) answering every request with
+''' a fixed body; it keeps the method, path and body of the requests it got.
 ''' </summary>
 Public Class ServidorLocal
     Implements IDisposable
@@ -17,11 +17,13 @@ Public Class ServidorLocal
     Public ReadOnly Property Endereco As String
     Public ReadOnly Property Pedidos As New List(Of Tuple(Of String, String, String))
 
-    Public Sub New(resposta As String)
-        Dim tcp As New TcpListener(IPAddress.Loopback, 0)
-        tcp.Start()
-        Dim porta = CType(tcp.LocalEndpoint, IPEndPoint).Port
-        tcp.Stop()
+    Public Sub New(resposta As String, Optional porta As Integer = 0)
+        If porta = 0 Then
+            Dim tcp As New TcpListener(IPAddress.Loopback, 0)
+            tcp.Start()
+            porta = CType(tcp.LocalEndpoint, IPEndPoint).Port
+            tcp.Stop()
+        End If
         Endereco = "http://127.0.0.1:" & porta
         _listener.Prefixes.Add(Endereco & "/")
         _listener.Start()
