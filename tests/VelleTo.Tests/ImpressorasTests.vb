@@ -52,4 +52,18 @@ Public Class ImpressorasTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub Epson_devolve_9_quando_a_impressora_nao_imprime()
+        Using pasta As New PastaPDV()
+            ' The printer's file is a folder here, so the library's print call fails.
+            Directory.CreateDirectory(Path.Combine(pasta.Caminho, "Epson.txt"))
+            Environment.SetEnvironmentVariable("IMPRESSORA_NF_DIR", pasta.Caminho)
+            Try
+                Assert.Equal(9, CInt(CreateObject("VelleTo.clsEpsonNF").ImprimirXMLSat("<CFe><infCFe/></CFe>", False, "USB", False)))
+            Finally
+                Environment.SetEnvironmentVariable("IMPRESSORA_NF_DIR", Nothing)
+            End Try
+        End Using
+    End Sub
+
 End Class
