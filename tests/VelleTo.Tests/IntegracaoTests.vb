@@ -42,4 +42,46 @@ Public Class IntegracaoTests
         End Using
     End Sub
 
+    ' The sale of coupon 57, register 1, on 2024-01-15: one item with a discount that day, and the
+    ' same coupon and register used on 2024-01-14.
+    Private Shared Sub CriarVendaEpromo(pasta As PastaPDV)
+        Dim dal As New ClsDAL()
+        For Each comando In {
+            "CREATE TABLE itenscfe (nrv INT, caixa INT, data TEXT, hora TEXT, opr INT, nitem INT, nome_s TEXT, cod_red INT, codigo TEXT, quantidade REAL, vlrunitario REAL, cancelado INT, desconto REAL, vlracrescimo REAL)",
+            "CREATE TABLE itensdescretro (nrv INT, caixa INT, data TEXT, nitem INT, codprod INT, vlrdesc REAL, tipodesc INT, aplicar_desc INT)",
+            "CREATE TABLE integracao (nrv INT, caixa INT, data TEXT, status INT, id_logs INT, tipo_integracao TEXT, cpfconsumidor TEXT)",
+            "INSERT INTO itenscfe VALUES (57, 1, '2024-01-15', '2024-01-15 10:30:00', 3, 1, 'ARROZ', 1001, '789', 1, 10, 0, 0, 0)",
+            "INSERT INTO itensdescretro VALUES (57, 1, '2024-01-15', 1, 1001, 1, 7, 1), (57, 1, '2024-01-14', 1, 1001, 5, 7, 1)",
+            "INSERT INTO integracao VALUES (57, 1, '2024-01-15', 0, 77, 'EPROMO', ''), (57, 1, '2024-01-14', 0, 0, 'EPROMO', '')"}
+            Assert.True(dal.ExecuteSQL(comando, Path.Combine(pasta.Caminho, "cfe.db3")))
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub GerarVendaEpromo_soma_so_os_descontos_do_dia_da_venda()
+        Using pasta As New PastaPDV()
+            CriarVendaEpromo(pasta)
+
+            Dim venda = New ePromo.clsEpromo().GerarVendaEpromo(57, 1, "12345678000190", #2024-01-15#)
+
+            Assert.Equal(1D, venda.produtos(0).totalDesconto)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Epromo_EnviarVenda_Pendente_marca_so_a_venda_enviada_e_guarda_o_seu_log()
+        Using pasta As New PastaPDV(), servidor As New ServidorLocal("{""content"":{""token"":""T1""}}", 18501)
+            CriarVendaEpromo(pasta)
+            Dim dal As New ClsDAL()
+            dal.ExecuteSQL("CREATE TABLE integracao (nome_integracao TEXT, habilitado INT, base_url TEXT, username TEXT, pwd TEXT)", Path.Combine(pasta.Caminho, "plu.db3"))
+            dal.ExecuteSQL("INSERT INTO integracao VALUES ('EPROMO', 1, '" & servidor.Endereco & "', 'usr', 'pwd')", Path.Combine(pasta.Caminho, "plu.db3"))
+
+            Call New ePromo.clsEpromo().Epromo_EnviarVenda_Pendente(New Dictionary(Of String, String) From {{"cnpjempresa", "12345678000190"}, {"filial", "1"}, {"NomeIntegracao", "EPROMO"}})
+
+            Assert.Equal(1, servidor.Pedidos.Where(Function(p) p.Item2 = "/vendas/pdv-etl").Count)
+            Dim linhas = dal.ExecutaQueryDT("select data, status, id_logs from integracao order by data").Rows
+            Assert.Equal({"2024-01-14 0 0", "2024-01-15 1 77"}, linhas.Cast(Of Data.DataRow).Select(Function(r) String.Join(" ", r.ItemArray)))
+        End Using
+    End Sub
+
 End Class
