@@ -199,4 +199,31 @@ Public Class AutorizacaoTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub wsInutNFCe_guarda_o_procInutNFe_na_versao_do_leiaute()
+        Using pasta As New PastaPDV(), servidor As New ServidorLocal(Sefaz("NFeInutilizacao4", "<retInutNFe versao=""4.00""><infInut><tpAmb>2</tpAmb><cStat>102</cStat><xMotivo>Inutilizacao de numero homologado</xMotivo>" &
+                "<cUF>41</cUF><ano>24</ano><CNPJ>12345678000190</CNPJ><mod>65</mod><serie>1</serie><nNFIni>57</nNFIni><nNFFin>57</nNFFin><nProt>141240000000099</nProt></infInut></retInutNFe>"), 18503)
+            StatusServicoTests.CriarBaseNFe(pasta.Caminho, servidor.Endereco & "/ws/NFeInutilizacao4.asmx", "NfeInutilizacao")
+            CriarCertificado(pasta.Caminho)
+            Dim nfce As Object = CreateObject("VelleTo.clsNFCe")
+            nfce.TipoAmbiente = "2"
+            nfce.TimeOutTransmissao = "5"
+            Dim retorno As LinearEstruturaXML.NFE.BaseNF.Servicos.Inutilizacao.retInutNFe = Nothing, xml As String = ""
+
+            Assert.True(nfce.wsInutNFCe(New Empresa, retorno, "65", "1", "24", "57", "57", xml), xml)
+
+            Assert.StartsWith("<procInutNFe versao=""4.00""", xml)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub clsPAFECF_assina_o_elemento_pedido()
+        Using pasta As New PastaPDV()
+            CriarCertificado(pasta.Caminho)
+            Dim erros As String = ""
+
+            Assert.Contains("<SignatureValue>", New VelleTo.clsPAFECF().AssinarValidar("<Estoque><Produto>ARROZ</Produto></Estoque>", erros, New Empresa, 2, "Estoque"))
+        End Using
+    End Sub
+
 End Class
