@@ -41,7 +41,7 @@ Public Class AutorizacaoTests
         "</retEnviNFe></nfeResultMsg></soap:Body></soap:Envelope>"
 
     ' The company's A1 certificate beside the till (file.pfx, empty password), made with openssl.
-    Private Shared Sub CriarCertificado(pasta As String, Optional extensao As String = "")
+    Friend Shared Sub CriarCertificado(pasta As String, Optional extensao As String = "")
         Dim openssl = Process.Start(New ProcessStartInfo("sh",
             "-c ""openssl req -x509 -newkey rsa:2048 -nodes -days 365 -subj '/CN=MERCADO EXEMPLO:12345678000190' " & extensao & " -keyout k.pem -out c.pem 2>/dev/null" &
             " && openssl pkcs12 -export -keypbe PBE-SHA1-3DES -certpbe PBE-SHA1-3DES -macalg sha1 -passout pass: -inkey k.pem -in c.pem -out file.pfx""") With {
@@ -70,7 +70,7 @@ Public Class AutorizacaoTests
         End Using
     End Sub
 
-    Private Shared Function Sefaz(servico As String, corpo As String) As String
+    Friend Shared Function Sefaz(servico As String, corpo As String) As String
         Return "<soap:Envelope xmlns:soap=""http://www.w3.org/2003/05/soap-envelope""><soap:Body><nfeResultMsg xmlns=""http://www.portalfiscal.inf.br/nfe/wsdl/" & servico & """>" &
                corpo.Insert(corpo.IndexOf(">"), " xmlns=""http://www.portalfiscal.inf.br/nfe""") & "</nfeResultMsg></soap:Body></soap:Envelope>"
     End Function

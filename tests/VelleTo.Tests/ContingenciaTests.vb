@@ -62,4 +62,40 @@ Public Class ContingenciaTests
         End Using
     End Sub
 
+    ''' <summary>The back office's processor of replies, called late-bound; counts the receipts it gets.</summary>
+    Public Class ProcessarXML
+        Public Chamadas As Integer
+        Public Sub Processar_NFCe(xml As String, tipo As Integer, nNF As Long, empresa As Integer, caixa As Integer, dataMov As String)
+            Chamadas += 1
+        End Sub
+    End Class
+
+    Public Class EmpresaLoja
+        Inherits AutorizacaoTests.Empresa
+        Public emp_codigo As Integer = 1
+    End Class
+
+    <Fact>
+    Public Sub ResolverPendentesChave_inutiliza_e_processa_o_numero_uma_vez()
+        Const Chave As String = "41240112345678000190650010000000571123456785"
+        Using pasta As New PastaPDV(),
+              consulta As New ServidorLocal(AutorizacaoTests.Sefaz("NFeConsultaProtocolo4", "<retConsSitNFe versao=""4.00""><tpAmb>2</tpAmb><cStat>562</cStat><xMotivo>Rejeicao: Codigo numerico difere</xMotivo><cUF>41</cUF><chNFe>" & Chave & "</chNFe></retConsSitNFe>"), 18504),
+              inutilizacao As New ServidorLocal(AutorizacaoTests.Sefaz("NFeInutilizacao4", "<retInutNFe versao=""4.00""><infInut><tpAmb>2</tpAmb><cStat>102</cStat><xMotivo>Inutilizacao de numero homologado</xMotivo>" &
+                "<cUF>41</cUF><ano>24</ano><CNPJ>12345678000190</CNPJ><mod>65</mod><serie>1</serie><nNFIni>57</nNFIni><nNFFin>57</nNFFin><nProt>141240000000099</nProt></infInut></retInutNFe>"), 18505)
+            StatusServicoTests.CriarBaseNFe(pasta.Caminho, inutilizacao.Endereco & "/ws/NFeInutilizacao4.asmx", "NfeInutilizacao")
+            Using cn As New Data.SQLite.SQLiteConnection("Data Source=" & Path.Combine(pasta.Caminho, "nfe.db3") & ";Version=3;")
+                cn.Open()
+                Call New Data.SQLite.SQLiteCommand("INSERT INTO SefazWSUrls VALUES (2, 'NfeConsultaProtocolo', '4.00', '" & consulta.Endereco & "/ws/NFeConsultaProtocolo4.asmx', 'PR', '2', '65', 'NFeConsultaProtocolo4', '', '', '')", cn).ExecuteNonQuery()
+            End Using
+            AutorizacaoTests.CriarCertificado(pasta.Caminho)
+            Dim nfce As New clsNFCe() With {.TipoAmbiente = "2", .TimeOutTransmissao = "5"}
+            Dim processador As New ProcessarXML
+
+            Assert.True(nfce.ResolverPendentesChave(New Dictionary(Of String, String) From {{"caixa", "1"}, {"serie", "1"}, {"NumNFCe", "57"}, {"tipoconsulta", "1"}, {"chaveNFCe", Chave}},
+                                                    New EmpresaLoja, objProcessarXML:=processador))
+
+            Assert.Equal(1, processador.Chamadas)
+        End Using
+    End Sub
+
 End Class
