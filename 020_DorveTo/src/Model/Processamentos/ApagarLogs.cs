@@ -83,7 +83,7 @@ namespace DorveTo.Model.Processamentos
 
                         foreach (System.IO.FileInfo file in dir.GetFiles())
                         {
-                            if (file.Name.Substring(file.Name.Length - 4).ToLower() != ".log" && file.Name.Substring(file.Name.Length - 4).ToLower() != ".zip")
+                            if (!file.Name.ToLower().EndsWith(".log") && !file.Name.ToLower().EndsWith(".zip"))
                                 continue;
                             var vdatalog = file.Name.Replace(" ", "").Replace(".log", "").Replace(".zip", "");
                             vdatalog = vdatalog.Length > 10 ? vdatalog.Substring(vdatalog.Length - 10) : vdatalog;
