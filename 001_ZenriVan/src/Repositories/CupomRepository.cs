@@ -248,8 +248,8 @@ namespace ZenriVan.Repositories
         public void RecuperaIntervaloPendentes(out DateTime dataInicio, out DateTime dataFim, string nomeFila)
         {
             var sql = "select min(data) as dtInicio, max(data) as dtFim from " + nomeFila + ";";
-            using (var cn2 = DBHelper.ConexaoBD())
-            using (var reader = DBHelper.RecuperaReader(sql, cn2))
+            using (var cn = DBHelper.ConexaoBD())
+            using (var reader = DBHelper.RecuperaReader(sql, cn))
             {
                 if (reader.Read())
                 {
