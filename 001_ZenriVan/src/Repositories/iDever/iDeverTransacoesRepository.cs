@@ -76,7 +76,7 @@ namespace ZenriVan.Repositories.iDever
         public bool AtualizarTransacaoCancelamento(int loja, string id, string jsonResponse, TipoCancelamento tipo)
         {
             // Cancellation always records status 6, whatever status the transaction held before.
-            return _transacoesRepository.AtualizarTransacaoCancelamento(loja, id, DateTime.Now, jsonResponse, 6, tipo);
+            return _transacoesRepository.AtualizarTransacaoCancelamento(loja, id, DateTime.Now, jsonResponse, (int)StatusTransacao.Cancelado, tipo);
         }
 
         public bool ProcessarCupomDigital(ConclusaoVendaDto conclusao, string id, int loja)
