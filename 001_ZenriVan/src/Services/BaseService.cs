@@ -127,7 +127,7 @@ namespace ZenriVan.Services
 
                 // The body is read for every status, so error responses are logged and passed on
                 // as well.
-                var requestStatus = await response.Content.ReadAsStringAsync();
+                var responseJson = await response.Content.ReadAsStringAsync();
 
                 // log registro
                 StructuredLogger.LogEstruturado(
@@ -139,10 +139,10 @@ namespace ZenriVan.Services
                     operation: "ExecutePostInternal",
                     metodoHttp: "POST",
                     tempoRespostaMs: 0,
-                    extraInfo: new { TipoIntegracao = _tipoIntegracao.ToString(), Response = requestStatus, HttpStatusCode = response.StatusCode }
+                    extraInfo: new { TipoIntegracao = _tipoIntegracao.ToString(), Response = responseJson, HttpStatusCode = response.StatusCode }
                 );
 
-                return new RequestResponse(requestStatus, response.StatusCode, response.IsSuccessStatusCode);
+                return new RequestResponse(responseJson, response.StatusCode, response.IsSuccessStatusCode);
             }
             catch (HttpRequestException ex)
             {
@@ -222,7 +222,7 @@ namespace ZenriVan.Services
                 );
 
                 var response = httpClient.GetAsync(endPoint).Result;
-                var requestStatus = await response.Content.ReadAsStringAsync();
+                var responseJson = await response.Content.ReadAsStringAsync();
 
                 // log registro
                 StructuredLogger.LogEstruturado(
@@ -236,10 +236,10 @@ namespace ZenriVan.Services
                     tempoRespostaMs: response.RequestMessage?.Headers.Date?
                         .Subtract(DateTime.UtcNow)
                         .TotalMilliseconds is double delta ? (int?)delta : null,
-                    extraInfo: new { TipoIntegracao = _tipoIntegracao.ToString(), Response = requestStatus, HttpStatusCode = response.StatusCode }
+                    extraInfo: new { TipoIntegracao = _tipoIntegracao.ToString(), Response = responseJson, HttpStatusCode = response.StatusCode }
                 );
 
-                return new RequestResponse(requestStatus, response.StatusCode, response.IsSuccessStatusCode);
+                return new RequestResponse(responseJson, response.StatusCode, response.IsSuccessStatusCode);
             }
             catch (HttpRequestException ex)
             {
@@ -286,11 +286,11 @@ namespace ZenriVan.Services
         /// </summary>
         private HttpClient CarregarHttpClient(int filial)
         {
-            var connection = _integracaoRepository.CarregarIntegracao<T>(_tipoIntegracao, filial, _versao);
+            var integracao = _integracaoRepository.CarregarIntegracao<T>(_tipoIntegracao, filial, _versao);
             var httpClient = new HttpClient();
-            httpClient.BaseAddress = new Uri(connection.BaseUrl);
+            httpClient.BaseAddress = new Uri(integracao.BaseUrl);
             // Runs after BaseAddress is set, so the hook sees a fully built client.
-            _authorization?.Invoke(httpClient, connection);
+            _authorization?.Invoke(httpClient, integracao);
             return httpClient;
         }
     }
