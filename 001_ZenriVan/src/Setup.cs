@@ -68,7 +68,7 @@ namespace ZenriVan
 
         private static MapperConfiguration CarregaConfiguracaoMapper(Container container)
         {
-            var mapper = new MapperConfiguration(cfg =>
+            var configuracao = new MapperConfiguration(cfg =>
             {
                 // AutoMapper creates resolvers and converters through the container, so those
                 // types must be resolvable by it.
@@ -81,9 +81,9 @@ namespace ZenriVan
 
             // Throws if any profile leaves a destination member unmapped. A profile mistake
             // therefore fails at startup, not during mapping.
-            mapper.AssertConfigurationIsValid();
+            configuracao.AssertConfigurationIsValid();
 
-            return mapper;
+            return configuracao;
         }
 
         /// <summary>
