@@ -95,8 +95,7 @@ namespace ZenriVan.Services.Mercafacil
         private async Task<OKResponse> PostCoupon(CupomDto cupom)
         {
             // Caixa is sent as the pdv-code header.
-            var okResponse = await ExecutePost<OKResponse>(cupom, "api/v2/coupons", cupom.Caixa);
-            return okResponse;
+            return await ExecutePost<OKResponse>(cupom, "api/v2/coupons", cupom.Caixa);
         }
     }
 }

@@ -101,8 +101,7 @@ namespace ZenriVan.Services.Mercafacil
 
         private async Task<OKResponse> PostCoupon(CupomDto cupom)
         {
-            var okResponse = await ExecutePost<OKResponse>(cupom, "api/v2/coupons", cupom.Caixa);
-            return okResponse;
+            return await ExecutePost<OKResponse>(cupom, "api/v2/coupons", cupom.Caixa);
         }
     }
 }

@@ -91,8 +91,7 @@ namespace ZenriVan.Services.Mercafacil
         /// </summary>
         public async Task<MensageriaResponse> MessageTransaction(MensageriaRequest request, int loja, string versaoPdv, string caixa)
         {
-            var responseObj = await ExecutePost<MensageriaResponse>(request, "api/v2.2/transaction/message", request.Id, versaoPdv,caixa);
-            return responseObj;
+            return await ExecutePost<MensageriaResponse>(request, "api/v2.2/transaction/message", request.Id, versaoPdv,caixa);
         }
 
         public async Task<OKResponse> ConfirmTransaction(int loja, string versaoPdv, string id,string cpf, bool identificar)

@@ -23,8 +23,7 @@ namespace ZenriVan.Services.SmartTEF
         {
             try
             {
-                var resultado = _smartTefRepository.ConcluirTransacao(transacao);
-                return resultado;
+                return _smartTefRepository.ConcluirTransacao(transacao);
             }
             catch (Exception ex)
             {
@@ -41,8 +40,7 @@ namespace ZenriVan.Services.SmartTEF
         {
             try
             {
-                var resultado = _smartTefRepository.CancelarTransacao(transacao);
-                return resultado;
+                return _smartTefRepository.CancelarTransacao(transacao);
             }
             catch (Exception ex)
             {
