@@ -45,16 +45,16 @@ namespace RenveLio.Web.DependencyInjection
 
         private void InjectFields(Type type)
         {
-            var propriedades = type.GetFields(BindingFlags.DeclaredOnly | BindingFlags.Public | BindingFlags.NonPublic | BindingFlags.Instance);
-            foreach (var propriedade in propriedades)
+            var campos = type.GetFields(BindingFlags.DeclaredOnly | BindingFlags.Public | BindingFlags.NonPublic | BindingFlags.Instance);
+            foreach (var campo in campos)
             {
                 // Only private fields are skipped; public, protected and internal fields are
                 // filled.
-                if (!propriedade.IsPrivate)
+                if (!campo.IsPrivate)
                 {
-                    if (propriedade.GetCustomAttribute<NotDependencyAttribute>() is null)
+                    if (campo.GetCustomAttribute<NotDependencyAttribute>() is null)
                     {
-                        propriedade.SetValue(this, ResolverComReflection(propriedade.FieldType));
+                        campo.SetValue(this, ResolverComReflection(campo.FieldType));
                     }
                 }
             }
