@@ -66,8 +66,7 @@ namespace RenveLio.Web.DependencyInjection
             // only known through reflection.
             var methodInfo = typeof(ServiceCollection).GetMethod(nameof(ServiceCollection.Resolve));
             var nMethod = methodInfo.MakeGenericMethod(type);
-            var result = nMethod.Invoke(_services, null);
-            return result;
+            return nMethod.Invoke(_services, null);
         }
     }
 }
