@@ -28,7 +28,7 @@ namespace CyteDor.Consumer.MercaFacil
                 var pathLegacy = System.IO.Path.Combine(raizDisco, "PDVBeltaro\\PDVCore\\Legacy");
                 var pathLegacyInterno = System.IO.Path.Combine(raizDisco, @"Projetos\PDVBeltaro\PDVCore\Legacy");
                 var estaCasaOuEmpresa = System.IO.Directory.Exists(pathLegacy) || System.IO.Directory.Exists(pathLegacyInterno);
-                var primeiraVez = true;
+                var comunicacaoValida = true;
                 var contadorConexao = 0;
                 dynamic mercaFacilCore;
 
@@ -37,7 +37,7 @@ namespace CyteDor.Consumer.MercaFacil
                     // The first pass skips reconfiguration only when a legacy folder exists and
                     // Conexao is 0. Any retry pass, or a caller passing a positive attempt count,
                     // always starts it.
-                    if (!estaCasaOuEmpresa || !primeiraVez || Conexao > 0)
+                    if (!estaCasaOuEmpresa || !comunicacaoValida || Conexao > 0)
                     {
                         Util.CriarLog($"MercaFacil Inicia ReConfiguração ConfigurarInicializacaoInterop", "", "", TipoLog: TipoLog.CyteDor);
                         // Started without waiting, so this method does not observe when the
@@ -53,8 +53,8 @@ namespace CyteDor.Consumer.MercaFacil
                     // below.
                     var typeMercaFacil = Microsoft.VisualBasic.Interaction.CreateObject("ZenbeZo.Core.ZenriVanWrapper.MercaFacilTransacoesServiceWrapper").GetType();
                     mercaFacilCore = Activator.CreateInstance(typeMercaFacil);
-                    primeiraVez = mercaFacilCore.ValidaComunicacao();                    
-                } while (!primeiraVez && contadorConexao == 1);
+                    comunicacaoValida = mercaFacilCore.ValidaComunicacao();                    
+                } while (!comunicacaoValida && contadorConexao == 1);
                 // True comes back whatever ValidaComunicacao returned; false comes back only when
                 // an exception is thrown.
                 return true;
