@@ -20,8 +20,7 @@ internal class ConfiguracaoIniProvider : IConfiguracaoProvider, ISettingsProvide
 
     public ConfiguracaoPdv ObterConfiguracao()
     {
-        var iniFile = GetIniFile();
-        return iniFile.GetFile<ConfiguracaoPdv>();
+        return GetIniFile().GetFile<ConfiguracaoPdv>();
     }
 
 
@@ -31,7 +30,6 @@ internal class ConfiguracaoIniProvider : IConfiguracaoProvider, ISettingsProvide
     /// </summary>
     PdvSettings ISettingsProvider.ObterConfiguracao()
     {
-        var iniFile = GetIniFile();
-        return iniFile.GetFile<PdvSettings>();
+        return GetIniFile().GetFile<PdvSettings>();
     }
 }
