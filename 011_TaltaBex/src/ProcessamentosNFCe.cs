@@ -344,7 +344,7 @@ namespace TaltaBex
                 var data_mov = Parametros[4];
                 var tipoxml = Convert.ToInt32(Parametros[5]);
                 var cod_sit = Parametros[6];
-                string cfe02;
+                string verProc;
                 TipoXML tp = TipoXML.protNFe;
                 string nomeLogCfe = "";
                 TaltaBex.Model.LogCFe logcfe = null;
@@ -576,7 +576,7 @@ namespace TaltaBex
                             {
                             }
 
-                            cfe02 = objnfeProc.NFe.infNFe.ide.verProc.ToString();
+                            verProc = objnfeProc.NFe.infNFe.ide.verProc.ToString();
                             bDF = true;
 
                             // infNFe.Id is "NFe" followed by the 44-digit key. Offset 5 therefore
@@ -693,7 +693,7 @@ namespace TaltaBex
                                     // The barcode-to-code lookups run only when ValidarVersaoXML
                                     // returns 0 for the emitter's verProc. Otherwise cProd is used
                                     // directly as the internal product code.
-                                    if (TaltaBex.Model.clsGeralProcXml.ValidarVersaoXML(cfe02) == 0)
+                                    if (TaltaBex.Model.clsGeralProcXml.ValidarVersaoXML(verProc) == 0)
                                     {
                                         // Without a GTIN (blank or exactly "SEM GTIN"), cProd
                                         // itself is looked up. The direction of the lookup depends
