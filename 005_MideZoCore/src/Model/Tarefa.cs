@@ -165,7 +165,7 @@ namespace MideZo.Core.Model
                 string query = string.Format("update monitor_tarefas set data_execucao ='{0}',", Helper.FormataData(DateTime.Now));
                 if (string.IsNullOrEmpty(errorMsg))
                 {
-                    query += string.Format("erro_executacao = '', retornado = 0,");
+                    query += string.Format("erro_executacao = '', retornado = {0},", RETORNO_PENDENTE);
                     query += string.Format("executado = {0}, msg_retorno = '{1}'", EXECUCAO_COM_SUCESSO, msgRetorno);
                     if (Periodicidade != PeriodicidadeConst.EXECUCAO_UNICA && Periodicidade != PeriodicidadeConst.PROGRAMADA)
                     {
