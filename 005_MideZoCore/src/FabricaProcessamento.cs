@@ -50,9 +50,7 @@ namespace MideZo.Core
 
         public static List<BaseProcessamento> ListarProcessamentos()
         {
-            var processamentos = InstanciaProcessamentos().Values.ToList();
-
-            return processamentos;
+            return InstanciaProcessamentos().Values.ToList();
         }
 
         /// <summary>
@@ -67,9 +65,7 @@ namespace MideZo.Core
 
                 if (tProcessamento != null)
                 {
-                    var instanciaProcessamento = (BaseProcessamento)Activator.CreateInstance(tProcessamento);
-
-                    return instanciaProcessamento;
+                    return (BaseProcessamento)Activator.CreateInstance(tProcessamento);
                 }
 
                 return null;

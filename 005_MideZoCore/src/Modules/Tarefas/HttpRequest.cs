@@ -154,8 +154,7 @@ namespace MideZo.Core.Modules.Tarefas {
 
                 // Enviamos a resposta pegando o HTTP Status.
                 using (StreamReader streamReader = new StreamReader(httpResponse.GetResponseStream())) {
-                    string result = await streamReader.ReadToEndAsync();
-                    return result;
+                    return await streamReader.ReadToEndAsync();
                 }
             }
             catch {
