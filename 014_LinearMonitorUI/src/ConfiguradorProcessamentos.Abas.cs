@@ -206,8 +206,8 @@ namespace LinearMonitorUI
                 var row = new DataGridViewRow();
 
                 row.CreateCells(gridInformacoes);
-                row.Cells[0].Value = "Serviço";
-                row.Cells[1].Value = LinearMonitorCommons.DB.DBHelper.RecuperaNomeServicoMonitor();
+                row.Cells[(int)ColGridInfo.Atributo].Value = "Serviço";
+                row.Cells[(int)ColGridInfo.Valor].Value = LinearMonitorCommons.DB.DBHelper.RecuperaNomeServicoMonitor();
 
                 gridInformacoes.Rows.Add(row);
 
@@ -215,8 +215,8 @@ namespace LinearMonitorUI
                 row = new DataGridViewRow();
 
                 row.CreateCells(gridInformacoes);
-                row.Cells[0].Value = "Versão";
-                row.Cells[1].Value = MideZo.Util.VersaoAtualMideZo(false);
+                row.Cells[(int)ColGridInfo.Atributo].Value = "Versão";
+                row.Cells[(int)ColGridInfo.Valor].Value = MideZo.Util.VersaoAtualMideZo(false);
 
                 gridInformacoes.Rows.Add(row);
 
@@ -224,8 +224,8 @@ namespace LinearMonitorUI
                 row = new DataGridViewRow();
 
                 row.CreateCells(gridInformacoes);
-                row.Cells[0].Value = "Local de execução";
-                row.Cells[1].Value = string.Format("{0}LinearMonitor.exe", AppDomain.CurrentDomain.BaseDirectory);
+                row.Cells[(int)ColGridInfo.Atributo].Value = "Local de execução";
+                row.Cells[(int)ColGridInfo.Valor].Value = string.Format("{0}LinearMonitor.exe", AppDomain.CurrentDomain.BaseDirectory);
 
                 gridInformacoes.Rows.Add(row);
 
@@ -233,17 +233,17 @@ namespace LinearMonitorUI
                 row = new DataGridViewRow();
 
                 row.CreateCells(gridInformacoes);
-                row.Cells[0].Value = "Sistema Atualizado";
-                row.Cells[1].Value = "Conectando no Servidor de Atualização...";
+                row.Cells[(int)ColGridInfo.Atributo].Value = "Sistema Atualizado";
+                row.Cells[(int)ColGridInfo.Valor].Value = "Conectando no Servidor de Atualização...";
 
                 gridInformacoes.Rows.Add(row);
 
                 // The await returns control to the message loop, so this row may update after the
                 // method's caller has moved on. The "Processamentos Habilitados" row is added only
                 // once the check completes.
-                row.Cells[1].Value = await MideZo.Util.VersaoMideZoAtualizada();
+                row.Cells[(int)ColGridInfo.Valor].Value = await MideZo.Util.VersaoMideZoAtualizada();
 
-                if (row.Cells[1].Value.ToString() != "Sim")
+                if (row.Cells[(int)ColGridInfo.Valor].Value.ToString() != "Sim")
                 {
                     row.DefaultCellStyle.BackColor = Color.Red;
                 }
@@ -251,9 +251,9 @@ namespace LinearMonitorUI
                 row = new DataGridViewRow();
 
                 row.CreateCells(gridInformacoes);
-                row.Cells[0].Value = "Processamentos Habilitados";
+                row.Cells[(int)ColGridInfo.Atributo].Value = "Processamentos Habilitados";
                 // Zero-padded to four digits, so 7 is shown as "0007".
-                row.Cells[1].Value = MideZo.Util.TotalProcessamentosHabilitados().ToString("D4");
+                row.Cells[(int)ColGridInfo.Valor].Value = MideZo.Util.TotalProcessamentosHabilitados().ToString("D4");
 
                 gridInformacoes.Rows.Add(row);
             }
@@ -388,31 +388,31 @@ namespace LinearMonitorUI
                     var row = new DataGridViewRow();
 
                     row.CreateCells(gridDetalhesWsLinear);
-                    row.Cells[0].Value = "Web Service";
-                    row.Cells[1].Value = "DorveTo";
+                    row.Cells[(int)ColGridWsLinear.Atributo].Value = "Web Service";
+                    row.Cells[(int)ColGridWsLinear.Valor].Value = "DorveTo";
                     gridDetalhesWsLinear.Rows.Add(row);
 
                     row = new DataGridViewRow();
                     row.CreateCells(gridDetalhesWsLinear);
-                    row.Cells[0].Value = "Versão";
-                    row.Cells[1].Value = wsLinear.VersaoApp;
+                    row.Cells[(int)ColGridWsLinear.Atributo].Value = "Versão";
+                    row.Cells[(int)ColGridWsLinear.Valor].Value = wsLinear.VersaoApp;
                     gridDetalhesWsLinear.Rows.Add(row);
 
                     row = new DataGridViewRow();
                     row.CreateCells(gridDetalhesWsLinear);
-                    row.Cells[0].Value = "Diretório de Execução";
-                    row.Cells[1].Value = GerenciadorDalroNor.DiretorioArquivoApi;
+                    row.Cells[(int)ColGridWsLinear.Atributo].Value = "Diretório de Execução";
+                    row.Cells[(int)ColGridWsLinear.Valor].Value = GerenciadorDalroNor.DiretorioArquivoApi;
                     gridDetalhesWsLinear.Rows.Add(row);
 
                     row = new DataGridViewRow();
                     row.CreateCells(gridDetalhesWsLinear);
-                    row.Cells[0].Value = "Sistema Atualizado";
-                    row.Cells[1].Value = "Conectando no Servidor de Atualização...";
+                    row.Cells[(int)ColGridWsLinear.Atributo].Value = "Sistema Atualizado";
+                    row.Cells[(int)ColGridWsLinear.Valor].Value = "Conectando no Servidor de Atualização...";
                     gridDetalhesWsLinear.Rows.Add(row);
 
-                    row.Cells[1].Value = await MideZo.Util.VersaoMideZoAtualizada();
+                    row.Cells[(int)ColGridWsLinear.Valor].Value = await MideZo.Util.VersaoMideZoAtualizada();
 
-                    if (row.Cells[1].Value.ToString() != "Sim")
+                    if (row.Cells[(int)ColGridWsLinear.Valor].Value.ToString() != "Sim")
                     {
                         row.DefaultCellStyle.BackColor = Color.Red;
                     }

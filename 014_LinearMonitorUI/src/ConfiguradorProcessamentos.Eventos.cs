@@ -507,9 +507,9 @@ namespace LinearMonitorUI
 							{
 								// int.Parse throws if a cell in the first column is empty or
 								// non-numeric, and that exception is rethrown.
-								if (int.Parse(row.Cells[0].Value.ToString()) == int.Parse(strCodigoProcess))
+								if (int.Parse(row.Cells[(int)ColGridProc.Codigo].Value.ToString()) == int.Parse(strCodigoProcess))
 								{
-									gridProcessamentos.CurrentCell = row.Cells[0];
+									gridProcessamentos.CurrentCell = row.Cells[(int)ColGridProc.Codigo];
 									gridProcessamentos.CurrentCell.Selected = true;
 									CarregaCamposConfig(gridProcessamentos.CurrentRow.Index);
 									return;

@@ -246,12 +246,12 @@ namespace LinearMonitorUI
                     linha.CreateCells(this.gridProcessamentos);
                     // The id is padded to six digits, so 42 shows as "000042". Ids above 999999
                     // print in full.
-                    linha.Cells[0].Value = string.Format("{0:000000}", processo.IdProcessamento);
-                    linha.Cells[1].Value = processo.Descricao;
+                    linha.Cells[(int)ColGridProc.Codigo].Value = string.Format("{0:000000}", processo.IdProcessamento);
+                    linha.Cells[(int)ColGridProc.Descricao].Value = processo.Descricao;
                     // Any time part of the stored date is dropped before HoraExecucao is added. A
                     // date at 00:00 plus 14:30 gives that date at 14:30, formatted in the current
                     // culture.
-                    linha.Cells[2].Value = (processo.DataProximaExecucao.Date + processo.HoraExecucao).ToString();
+                    linha.Cells[(int)ColGridProc.Data].Value = (processo.DataProximaExecucao.Date + processo.HoraExecucao).ToString();
                     // The Processamento is kept on the row so CarregaCamposConfig and
                     // AtualizarLinhaGrid can read it back.
                     linha.Tag = processo;
@@ -628,11 +628,11 @@ namespace LinearMonitorUI
             try
             {
                 // txtCodigo already holds the six-digit text written by CarregaCamposConfig.
-                gridProcessamentos.Rows[numeroLinha].Cells[0].Value = String.Format("{0:000000}", txtCodigo.Text);
-                gridProcessamentos.Rows[numeroLinha].Cells[1].Value = txtDescricao.Text;
+                gridProcessamentos.Rows[numeroLinha].Cells[(int)ColGridProc.Codigo].Value = String.Format("{0:000000}", txtCodigo.Text);
+                gridProcessamentos.Rows[numeroLinha].Cells[(int)ColGridProc.Descricao].Value = txtDescricao.Text;
                 // Unlike CarregarGrid, this stores a DateTime rather than a string, so the cell's
                 // formatting decides how it is shown.
-                gridProcessamentos.Rows[numeroLinha].Cells[2].Value = txtDataProximaExecucao.Value.Date + txtHoraProximaExecucao.Value.TimeOfDay;
+                gridProcessamentos.Rows[numeroLinha].Cells[(int)ColGridProc.Data].Value = txtDataProximaExecucao.Value.Date + txtHoraProximaExecucao.Value.TimeOfDay;
 
                 Processamento processamento = ((Processamento)gridProcessamentos.Rows[numeroLinha].Tag);
                 processamento.HoraExecucao = this.txtHoraProximaExecucao.Value.TimeOfDay;
