@@ -34,7 +34,7 @@ namespace TaltaBex.Model.GED
                 }
                 // The monthly table comes from the emission date: "wslinear" plus two-digit month
                 // and two-digit year plus "_arqs".
-                string _tabela = "wslinear" + "" + "" + Convert.ToDateTime(_XML.NFe.infNFe.ide.dhEmi).ToString("MMyy") + "_arqs";
+                string _tabela = "wslinear" + Convert.ToDateTime(_XML.NFe.infNFe.ide.dhEmi).ToString("MMyy") + "_arqs";
                 string _chave = _XML.NFe.infNFe.Id;
                 // Ids carry an "NFe" prefix that the chavenfe column lacks. An Id shorter than
                 // three characters throws here.
@@ -143,7 +143,7 @@ namespace TaltaBex.Model.GED
                     _XML = FunctionNFe.DeserializarNFe<procEventoNFe>(_xmlDoc.InnerXml);
                 }
                 // The table follows the event date.
-                string _tabela = "wslinear" + "" + "" + Convert.ToDateTime(_XML.evento.infEvento.dhEvento).ToString("MMyy") + "_arqs";
+                string _tabela = "wslinear" + Convert.ToDateTime(_XML.evento.infEvento.dhEvento).ToString("MMyy") + "_arqs";
                 string _chave = _XML.evento.infEvento.chNFe;
                 if (_chave.Substring(0, 3).ToLower() == "nfe")
                 {
