@@ -277,7 +277,7 @@ namespace EvneNex.Model
                                     // updates. The file is still written with the new key either
                                     // way.
                                     csql = "update cydero" + Convert.ToDateTime(sDataInicio).ToString("MM") + Convert.ToDateTime(sDataInicio).ToString("yy") + "_arqs ";
-                                    csql += "set chaveNFe = '" + chv_nfce + "' where loja = " + sLoja.ToString() + " and caixa = " + drDestaque["caixa"].ToString() + " and data = '" + Convert.ToDateTime(drDestaque["dt_doc"]).ToString("yyyy-MM-dd") + "' and num_nfce = " + drDestaque["num_cfe"].ToString() + " and rv = " + drDestaque["rv"].ToString() + " and serie = " + drDestaque["serie"].ToString() + "";
+                                    csql += "set chaveNFe = '" + chv_nfce + "' where loja = " + sLoja + " and caixa = " + drDestaque["caixa"].ToString() + " and data = '" + Convert.ToDateTime(drDestaque["dt_doc"]).ToString("yyyy-MM-dd") + "' and num_nfce = " + drDestaque["num_cfe"].ToString() + " and rv = " + drDestaque["rv"].ToString() + " and serie = " + drDestaque["serie"].ToString() + "";
                                     BaseModel.ExecutaQuery(csql, true, true);
                                     // The cfe log name puts the year before the month
                                     // (logNNNcfeYYMM), the reverse of the cydero and venda

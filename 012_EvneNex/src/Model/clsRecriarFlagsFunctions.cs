@@ -543,7 +543,7 @@ namespace EvneNex.Model
                     }
 
                     // An empty indPag is written as 0 so that the element is never empty.
-                    if (tmp2.ToString() == "") tmp2 = "0";
+                    if (tmp2 == "") tmp2 = "0";
 
                     rsTef = null;
                     // Code 90 becomes 99 only when rsTmp has a positive valorliq, and rsTmp is a

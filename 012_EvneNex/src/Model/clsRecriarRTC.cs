@@ -279,7 +279,7 @@ namespace EvneNex.Model
                         // Regra: o primeiro caractere de CST e ClassTrib devem ser iguais
                         if (cstTrim.Substring(0, 1) != cClassTribTrim.Substring(0, 1))
                         {
-                            Util.CriarLog($"RTC - validação de cadastro falhou: cProd {_cProd}: divergência entre início do CST ({cstTrim.ToString()}) e ClassTrib ({cClassTribTrim.ToString()}) {strComplementoLog}", "clsRecriar", "ValidarCadastroItensRTC", false, false, false, false, TipoLog.WSlinear);
+                            Util.CriarLog($"RTC - validação de cadastro falhou: cProd {_cProd}: divergência entre início do CST ({cstTrim}) e ClassTrib ({cClassTribTrim}) {strComplementoLog}", "clsRecriar", "ValidarCadastroItensRTC", false, false, false, false, TipoLog.WSlinear);
                             return false;
                         }
 

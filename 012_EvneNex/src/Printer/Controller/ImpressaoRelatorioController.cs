@@ -54,7 +54,7 @@ namespace EvneNex.Printer.Controller
                 string[] instShadows = registros.Split(new char[] { '|' });
                 using (IDbConnection db = _helperController.ConexaoBD(BancoConexao.velrivel))
                 {
-                    foreach (string insert in instShadows.Where(p => !string.IsNullOrWhiteSpace(p.ToString())))
+                    foreach (string insert in instShadows.Where(p => !string.IsNullOrWhiteSpace(p)))
                     {
                         _helperController.ExecutaInstrucaoSQL(insert, db);
                     }
