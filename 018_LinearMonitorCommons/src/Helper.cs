@@ -461,8 +461,7 @@ namespace LinearMonitorCommons
             {
                 // BitConverter yields "AB-CD-..". Dashes are removed and the result lowercased,
                 // giving 64 hex characters that compare as plain strings.
-                string hash = BitConverter.ToString(sha256.ComputeHash(inputStream)).Replace("-", string.Empty).ToLower();
-                return hash;
+                return BitConverter.ToString(sha256.ComputeHash(inputStream)).Replace("-", string.Empty).ToLower();
             }
         }
 
