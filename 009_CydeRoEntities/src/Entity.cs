@@ -99,9 +99,9 @@ namespace CydeRo.Entities
         /// </summary>
         public void Inserir()
         {
-            string atualizarSql = _insertConstrutor.ConstruirInsert(out var parametros);
+            string inserirSql = _insertConstrutor.ConstruirInsert(out var parametros);
 
-            ExecutarQuery(atualizarSql, parametros);
+            ExecutarQuery(inserirSql, parametros);
         }
 
         public void InserirOuAtualizarDiferencas()

@@ -66,18 +66,18 @@ namespace EvneNex.Model
         /// </summary>
         private bool ValidaLogVendaLogFin(string sLoja, string sCriterio, DataRow rs)
         {
-            decimal decTotalVenda = new decimal();
             decimal decTotalFin = new decimal();
+            decimal decTotalVenda = new decimal();
             bool bResultado = false;
             decimal rsVlrTotal = new decimal();
             try
             {
-                string a = "log" + sLoja.PadLeft(3, '0') + "venda"
+                string tabelaLogVenda = "log" + sLoja.PadLeft(3, '0') + "venda"
                     + Convert.ToDateTime(rs["data"]).ToString("MM")
                     + Convert.ToDateTime(rs["data"]).ToString("yy")
                     + " lv ";
 
-                string c = "log" + sLoja.PadLeft(3, '0') + "fin"
+                string tabelaLogFin = "log" + sLoja.PadLeft(3, '0') + "fin"
                     + Convert.ToDateTime(rs["data"]).ToString("yy")
                     + Convert.ToDateTime(rs["data"]).ToString("MM")
                     + " lv ";
@@ -86,13 +86,13 @@ namespace EvneNex.Model
                 // and the fin table suffix is year then month.
                 string strCriterioVenda = sCriterio.Replace("where", "");
                 strCriterioVenda = strCriterioVenda.Replace("lv.data <=", "lv.data =");
-                decTotalVenda = Util.Moeda(Convert.ToDecimal(EvneNex.DB.DBHelper.LerNome(c, strCriterioVenda + " and lv.tipo = 3", "sum(lv.valorliq)", "N", "vlrLiquido", "", null)), 2);
-                decTotalFin = Util.Moeda(Convert.ToDecimal(EvneNex.DB.DBHelper.LerNome(a, strCriterioVenda + " and lv.tipo = 1", "sum(lv.total - lv.desconto)", "N", "vlrLiquido", "", null)), 2);
-                if (decTotalFin <= 0)
+                decTotalFin = Util.Moeda(Convert.ToDecimal(EvneNex.DB.DBHelper.LerNome(tabelaLogFin, strCriterioVenda + " and lv.tipo = 3", "sum(lv.valorliq)", "N", "vlrLiquido", "", null)), 2);
+                decTotalVenda = Util.Moeda(Convert.ToDecimal(EvneNex.DB.DBHelper.LerNome(tabelaLogVenda, strCriterioVenda + " and lv.tipo = 1", "sum(lv.total - lv.desconto)", "N", "vlrLiquido", "", null)), 2);
+                if (decTotalVenda <= 0)
                 {
                     return false;
                 }
-                rsVlrTotal = decTotalVenda - decTotalFin;
+                rsVlrTotal = decTotalFin - decTotalVenda;
 
                 if (rsVlrTotal < 0)
                 {
