@@ -103,9 +103,9 @@ namespace EvneNex
                 // The start is found by "<tag>" and then moved past it. For
                 // "<a>x</a>" and tag "a": IndexOf gives 0, plus 3 gives 3, and the length 4-3
                 // gives "x". Matching ignores case.
-                int iint = itagI = itagI + strtagI.Length;
+                int inicioConteudo = itagI = itagI + strtagI.Length;
 
-                return _strXML.Substring(iint, itagF - iint) ?? "";
+                return _strXML.Substring(inicioConteudo, itagF - inicioConteudo) ?? "";
             }
             catch (Exception ex)
             {
@@ -220,12 +220,12 @@ namespace EvneNex
                         long iIni = Convert.ToInt32(drSaltos["final"]);
                         long iF = Convert.ToInt32(drSaltos["inicio"]);
 
-                        int iver = 0;
+                        int indiceBloco = 0;
 
                         // Gaps over 1000 numbers are cut into blocks. For a gap of 1..2500 the
                         // passes give 1..1001, 1002..2001 and 2002..2500. iIni holds the gap end
                         // and iF the running block end; item.lNumNFCeIni stays at the gap start,
-                        // so each later block starts at start + 1000*iver + 1.
+                        // so each later block starts at start + 1000*indiceBloco + 1.
                         while (Finalizar)
                         {
                             Model.WSLacuna ws = new Model.WSLacuna();
@@ -235,14 +235,14 @@ namespace EvneNex
                             ws.nLojaNFCe = item.nLojaNFCe;
 
 
-                            if (iver == 0)
+                            if (indiceBloco == 0)
                             {
                                 ws.lNumNFCeIni = item.lNumNFCeIni;
                                 ws.lNumNFCeFin = item.lNumNFCeFin;
                             }
                             else
                             {
-                                ws.lNumNFCeIni = item.lNumNFCeIni + ((1000 * iver) + 1);
+                                ws.lNumNFCeIni = item.lNumNFCeIni + ((1000 * indiceBloco) + 1);
                             }
 
 
@@ -362,7 +362,7 @@ namespace EvneNex
 
                             if (ApenasJaInutilizados && bSaltoProcessado)
                             {
-                                iver++;
+                                indiceBloco++;
                                 continue;
                             }
 
@@ -414,7 +414,7 @@ namespace EvneNex
                                 dtretorno.Add(ws);
                             }
 
-                            iver++;
+                            indiceBloco++;
                         }
                     }
                 }

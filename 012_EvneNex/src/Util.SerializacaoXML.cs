@@ -618,9 +618,9 @@ namespace EvneNex
 
                 XmlDocument doc = new XmlDocument();
 
-                foreach (dynamic wsrow1 in WSCons)
+                foreach (dynamic itemConsulta in WSCons)
                 {
-                    WSRow WSRow = (WSRow)wsrow1;
+                    WSRow WSRow = (WSRow)itemConsulta;
 
                     // Each row is read from its own monthly table, named by the MMyy of
                     // strDataRec; a date in month 03 of a year ending in 24 reads
@@ -637,7 +637,7 @@ namespace EvneNex
 
                     // Executando a Query                    
                     DataTable dtArqs = BaseModel.ExecutaQueryDT(sql);
-                    foreach (DataRow drow2 in dtArqs.Rows)
+                    foreach (DataRow drArq in dtArqs.Rows)
                     {
                         FileParameter fP = new FileParameter();
 
@@ -664,10 +664,10 @@ namespace EvneNex
                         // DataRow lookups ignore case, so the upper-case names match the
                         // lower-case columns in the select. Rows whose column is empty are skipped
                         // without failing the call.
-                        if (!(string.IsNullOrEmpty(drow2[campoXMLBanco].ToString())))
+                        if (!(string.IsNullOrEmpty(drArq[campoXMLBanco].ToString())))
                         {
                             // Retornando o conteúdo do XML
-                            sXML = RetornaStringFromBase64(drow2[campoXMLBanco].ToString());
+                            sXML = RetornaStringFromBase64(drArq[campoXMLBanco].ToString());
                             if (!string.IsNullOrEmpty(sXML))
                             {
                                 // Verificando se no .XML recuperado, tem o protocolo e assinatura
@@ -716,7 +716,7 @@ namespace EvneNex
                                 // Verificando se tem o XML de cancelamento
                                 if (WSRow.nStatus == (int)WSStatus.Cancelamento && !apenasXMLCancelado)
                                 {
-                                    sXML = RetornaStringFromBase64(drow2["XMLNFCE"].ToString());
+                                    sXML = RetornaStringFromBase64(drArq["XMLNFCE"].ToString());
                                     // Verificando se no .XML recuperado, tem o protocolo e assinatura                                    
                                     if (!string.IsNullOrEmpty(sXML))
                                     {

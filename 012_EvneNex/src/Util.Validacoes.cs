@@ -548,18 +548,18 @@ namespace EvneNex
                 if (String.IsNullOrEmpty(strXML))
                     return "";
 
-                var xmlDoc1 = new XmlDocument();
-                xmlDoc1.LoadXml(strXML);
+                var xmlDoc = new XmlDocument();
+                xmlDoc.LoadXml(strXML);
                 // Remove the xml declaration
                 // node, if it exists
-                foreach (XmlNode node in xmlDoc1)
+                foreach (XmlNode node in xmlDoc)
                 {
                     if (node.NodeType == XmlNodeType.XmlDeclaration)
                     {
-                        xmlDoc1.RemoveChild(node);
+                        xmlDoc.RemoveChild(node);
                     }
                 }
-                return xmlDoc1.InnerXml;
+                return xmlDoc.InnerXml;
             }
             catch (Exception ex)
             {

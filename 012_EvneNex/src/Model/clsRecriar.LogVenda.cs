@@ -59,7 +59,7 @@ namespace EvneNex.Model
             string msql;
             string strCSQLLogVenda;
             string sDestinatario = "";
-            string strCSQL2 = "";
+            string tabProdTemp = "";
             strErros = "";
 
             // Any object passed in is replaced. Failures report through cStat and xMotivo, set
@@ -383,17 +383,17 @@ namespace EvneNex.Model
 
                             #endregion
                             #region "Detalhamento"
-                            Filtros_Detalhamento(sLoja, out msql, out strCSQLLogVenda, out strCSQL2, out boolPrecificacao
+                            Filtros_Detalhamento(sLoja, out msql, out strCSQLLogVenda, out tabProdTemp, out boolPrecificacao
                                                 , rowVendas, sData, TemDelivery);
 
-                            // This statement fills the work table named in strCSQL2 for this sale.
+                            // This statement fills the work table named in tabProdTemp for this sale.
                             // The pause gives it a second before the select reads it back. Every
                             // exit path after this point drops that table again.
                             BaseModel.ExecutaQuery(msql);
                             Thread.Sleep(1000);
 
                             Util.CriarLog("RV: " + sRV + " / NF: " + sNF + " inserindo registro de produtos csql = " + msql, "clsRecriar", "RecriarXMLMYSQL", false, false, false, false, TipoLog.WSlinear);
-                            msql = "select * from " + strCSQL2;
+                            msql = "select * from " + tabProdTemp;
                             objItens = BaseModel.ExecutaQueryDT(msql);
                             //Itens da nota fiscal
                             if (objItens != null && objItens.Rows.Count > 0)
@@ -512,7 +512,7 @@ namespace EvneNex.Model
                                 }
                                 // When a sale has no items, the work table, the open writer and
                                 // the temporary file are all cleaned up before returning false.
-                                msql = "drop table if exists " + strCSQL2;
+                                msql = "drop table if exists " + tabProdTemp;
                                 BaseModel.ExecutaQuery(msql);
                                 if (bMSG == true)
                                     MessageBox.Show(strErros);
@@ -593,7 +593,7 @@ namespace EvneNex.Model
                                 // When a sale has no payment rows, the same cleanup runs with
                                 // status 9021, and the writer is disposed before the temporary
                                 // file is deleted.
-                                msql = "drop table if exists " + strCSQL2;
+                                msql = "drop table if exists " + tabProdTemp;
                                 BaseModel.ExecutaQuery(msql);
                                 if (bMSG == true)
                                     MessageBox.Show(strErros);
@@ -680,7 +680,7 @@ namespace EvneNex.Model
                         System.GC.WaitForPendingFinalizers();
                         System.IO.File.Delete(sNomeArqTemp);
                     }
-                    msql = "drop table if exists " + strCSQL2;
+                    msql = "drop table if exists " + tabProdTemp;
                     BaseModel.ExecutaQuery(msql);
                     return true;
 
@@ -706,7 +706,7 @@ namespace EvneNex.Model
                         System.GC.WaitForPendingFinalizers();
                         System.IO.File.Delete(sNomeArqTemp);
                     }
-                    msql = "drop table if exists " + strCSQL2;
+                    msql = "drop table if exists " + tabProdTemp;
                     BaseModel.ExecutaQuery(msql);
                     if (bMSG == true)
                         MessageBox.Show("Ocorreu uma falha ao recriar arquivo: " + ex.Message);

@@ -117,9 +117,9 @@ namespace EvneNex.Entities.Vendas
         {
             try
             {
-                var xmlRpViewer = XDocument.Parse(xXml);
+                var documentoXml = XDocument.Parse(xXml);
 
-                var doc = from desc in xmlRpViewer.Root.Descendants(xTag) select desc;
+                var doc = from desc in documentoXml.Root.Descendants(xTag) select desc;
 
                 foreach (XElement desc in doc)
                 {

@@ -803,7 +803,7 @@ namespace EvneNex.Entities.Vendas
             string pathImagensServer = "";
             string arqNomeCupom = "";
             byte[] imagem = null;
-            string imagemVar2 = "";
+            string imagemBase64 = "";
             try
             {
                 // The result only reflects whether a pending-cancellation record exists. When it
@@ -845,13 +845,13 @@ namespace EvneNex.Entities.Vendas
                             Util.CriarLog("Erro:Não encontrado arquivo para reprocessar na pasta de logs - " + arqNomeCupom, "wsLinear_arqs.cs", "wsLinear_VerificaXMLAutorizado");
                             return true;
                         }
-                        imagemVar2 = Convert.ToBase64String(imagem);
+                        imagemBase64 = Convert.ToBase64String(imagem);
                         // The file bytes are stored as Base64, not as raw XML text, so anything
                         // reading xmlnfce from these rows must decode it. Base64 output holds only
                         // letters, digits, '+', '/' and '=', so it needs no quote escaping. The
                         // empty-XML condition is repeated so that an XML written after the count
                         // check is not overwritten.
-                        BaseModel.ExecutaQuery("update wslinear" + Convert.ToDateTime(data).ToString("MMyy") + "_arqs set xmlnfce = '" + imagemVar2 + "' where chaveNFe = '" + EscaparSql(chaveNFe) + "' AND (xmlnfce  IS NULL OR xmlnfce  = '')");
+                        BaseModel.ExecutaQuery("update wslinear" + Convert.ToDateTime(data).ToString("MMyy") + "_arqs set xmlnfce = '" + imagemBase64 + "' where chaveNFe = '" + EscaparSql(chaveNFe) + "' AND (xmlnfce  IS NULL OR xmlnfce  = '')");
                         return true;
                     }
                 }

@@ -51,10 +51,10 @@ namespace EvneNex.Printer.Controller
             }
             try
             {
-                string[] instShadows = registros.Split(new char[] { '|' });
+                string[] instrucoes = registros.Split(new char[] { '|' });
                 using (IDbConnection db = _helperController.ConexaoBD(BancoConexao.velrivel))
                 {
-                    foreach (string insert in instShadows.Where(p => !string.IsNullOrWhiteSpace(p)))
+                    foreach (string insert in instrucoes.Where(p => !string.IsNullOrWhiteSpace(p)))
                     {
                         _helperController.ExecutaInstrucaoSQL(insert, db);
                     }
