@@ -31,8 +31,8 @@ namespace EvneNex.Model
             string sDadosNomeCFOP = "";
             string sIndPag = "";
             DataTable dtClientes;
-            DataTable dtTeste;
-            DataTable dtAnpTestes;
+            DataTable dtLogCFe;
+            DataTable dtLogTef;
             DataTable dtItens;
             DataRow drLogCliente = null;
             int iTamanhoDescricao = 0;
@@ -121,20 +121,20 @@ namespace EvneNex.Model
                     // is later overwritten as the payment code.
                     Filtros_LogCFe(sLoja, sCaixa, sSerie, sNF, sRV, sDataInicio, sDataFinal, ID, out csql, out sDadosGTIN);
                     Util.CriarLog("RV: " + sRV + " / NF: " + sNF + " iniciando recriação csql = " + csql, "clsRecriar", "RecriarXMLMYSQL", false, false, false, false, TipoLog.WSlinear);
-                    dtTeste = BaseModel.ExecutaQueryDT(csql);
+                    dtLogCFe = BaseModel.ExecutaQueryDT(csql);
                     emp = Empresa.LocalizarPorCodigo(Convert.ToInt32(sLoja));
                     // The UF list only gates the desoneration tests; emp is checked for null
                     // before any use of it.
                     bool reducaobase = emp != null && new string[] { "GO", "DF", "SC", "ES" }.Contains(emp.UF.ToString());
-                    if (dtTeste != null && dtTeste.Rows.Count == 0)
+                    if (dtLogCFe != null && dtLogCFe.Rows.Count == 0)
                     {
                         // 9014 when the selection query returns no rows.
                         objRetorno.cStat = 9014;
                         objRetorno.xMotivo = "Recriar XML - Sem registro na tabela do CydeRo ou com inconsistencia";
                         strErros = objRetorno.xMotivo;
-                        if (dtTeste != null)
+                        if (dtLogCFe != null)
                         {
-                            dtTeste.Dispose();
+                            dtLogCFe.Dispose();
                         }
                         if (bMSG)
                         {
@@ -159,7 +159,7 @@ namespace EvneNex.Model
                     }
                     // Each row is one document. chv_nfce is overwritten per row, so on return it
                     // holds the key of the last row reached.
-                    foreach (DataRow drDestaque in dtTeste.Rows)
+                    foreach (DataRow drDestaque in dtLogCFe.Rows)
                     {
                         // Per-document accumulators for the total group and infCpl, reset for
                         // every row.
@@ -1394,9 +1394,9 @@ namespace EvneNex.Model
                                 {
                                     dtClientes.Dispose();
                                 }
-                                if (dtTeste != null)
+                                if (dtLogCFe != null)
                                 {
-                                    dtTeste.Dispose();
+                                    dtLogCFe.Dispose();
                                 }
                                 csql = "drop table if exists " + sTabelaDados;
                                 BaseModel.ExecutaQuery(csql);
@@ -1552,8 +1552,8 @@ namespace EvneNex.Model
                                                     // row's value with two places.
                                                     csql = "select lt.nsusitef, lt.bandeira, lt.autorizadora, lt.cod_estabelecimento from logtef" + Convert.ToDateTime(drDestaque["dt_doc"]).ToString("yy") + Convert.ToDateTime(drDestaque["dt_doc"]).ToString("MM") + " lt ";
                                                     csql = csql + sDadosCPROD;
-                                                    dtAnpTestes = BaseModel.ExecutaQueryDT(csql);
-                                                    if (dtAnpTestes.Rows.Count==0)
+                                                    dtLogTef = BaseModel.ExecutaQueryDT(csql);
+                                                    if (dtLogTef.Rows.Count==0)
                                                     {
                                                         sDadosGTIN = "99";
                                                     }
@@ -1612,8 +1612,8 @@ namespace EvneNex.Model
                                                     sDadosCPROD = sDadosCPROD + " AND lt.valor = " + DBHelper.gvgpt(Util.Moeda(Convert.ToDecimal(dr2["valor"]), 2).ToString()) + "";
                                                     csql = "select lt.nsusitef, lt.bandeira, lt.autorizadora, lt.cod_estabelecimento from logtef" + Convert.ToDateTime(drDestaque["dt_doc"]).ToString("yy") + Convert.ToDateTime(drDestaque["dt_doc"]).ToString("MM") + " lt ";
                                                     csql = csql + sDadosCPROD;
-                                                    dtAnpTestes = BaseModel.ExecutaQueryDT(csql);
-                                                    if (dtAnpTestes.Rows.Count == 0)
+                                                    dtLogTef = BaseModel.ExecutaQueryDT(csql);
+                                                    if (dtLogTef.Rows.Count == 0)
                                                     {
                                                         sDadosGTIN = "99";
                                                     }
@@ -1676,9 +1676,9 @@ namespace EvneNex.Model
                                 {
                                     dtClientes.Dispose();
                                 }
-                                if (dtTeste != null)
+                                if (dtLogCFe != null)
                                 {
-                                    dtTeste.Dispose();
+                                    dtLogCFe.Dispose();
                                 }
                                 csql = "drop table if exists " + sTabelaDados;
                                 BaseModel.ExecutaQuery(csql);
@@ -1830,8 +1830,8 @@ namespace EvneNex.Model
                             Util.CriarLog("RV: " + sRV + " / NF: " + sNF + " recriado com sucesso, arquivo: " + PathFile + " xml: " + xmlRecriar.InnerXml, "clsRecriar", "RecriarXMLMYSQL", false, false, false, false, TipoLog.WSlinear);
                         }
                     }
-                    if (dtTeste != null) {
-                        dtTeste.Dispose();
+                    if (dtLogCFe != null) {
+                        dtLogCFe.Dispose();
                     }
                     if (bMSG)
                     {

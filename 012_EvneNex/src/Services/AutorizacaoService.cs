@@ -106,8 +106,8 @@ namespace EvneNex.Services
                         XmlNode nosNFe = nXmlDoc.ImportNode(xmlQRcode.DocumentElement, true);
                         nXmlDoc.DocumentElement.AppendChild(nosNFe);
 
-                        XmlNode idnoRemovido = nXmlDoc.GetElementsByTagName("infNFe").Item(0);
-                        nXmlDoc.DocumentElement.InsertAfter(nosNFe, idnoRemovido);
+                        XmlNode noInfNFe = nXmlDoc.GetElementsByTagName("infNFe").Item(0);
+                        nXmlDoc.DocumentElement.InsertAfter(nosNFe, noInfNFe);
                         xmlDoc.LoadXml(nXmlDoc.InnerXml);
 
 
