@@ -393,17 +393,17 @@ namespace EvneNex.Model
             }
         }
 
-        private bool Pagamento(string sVersaoLayout, ref string tmp, ref string tmp2, DataTable dtTmp, ref DataRow rsTef, DataRow rsTmp, ref string csql, ref string sCriterio, DataRow rs, decimal cVNF, ref decimal vTroco, ref decimal vDescSub, ref decimal cTotalPag, ref decimal VPagamento, System.Xml.XmlTextWriter writer, ref DataTable dtTef, decimal VlrDivergencia = 0)
+        private bool Pagamento(string sVersaoLayout, ref string tmp, ref string sIndPag, DataTable dtTmp, ref DataRow rsTef, DataRow rsTmp, ref string csql, ref string sCriterio, DataRow rs, decimal cVNF, ref decimal vTroco, ref decimal vDescSub, ref decimal cTotalPag, ref decimal VPagamento, System.Xml.XmlTextWriter writer, ref DataTable dtTef, decimal VlrDivergencia = 0)
         {
             try
             {
                 if (sVersaoLayout == "4.00")
                 {
-                    Pagamento_Layout400(ref tmp, ref tmp2, dtTmp, ref rsTef, rsTmp, ref csql, ref sCriterio, rs, cVNF, ref vTroco, ref vDescSub, writer, ref dtTef, ref cTotalPag, VlrDivergencia);
+                    Pagamento_Layout400(ref tmp, ref sIndPag, dtTmp, ref rsTef, rsTmp, ref csql, ref sCriterio, rs, cVNF, ref vTroco, ref vDescSub, writer, ref dtTef, ref cTotalPag, VlrDivergencia);
                 }
                 else
                 {
-                    Pagamento_Layout400(ref tmp, ref tmp2, dtTmp, ref rsTef, rsTmp, ref csql, ref sCriterio, rs, cVNF, ref vTroco, ref vDescSub, writer, ref dtTef, ref cTotalPag, VlrDivergencia);
+                    Pagamento_Layout400(ref tmp, ref sIndPag, dtTmp, ref rsTef, rsTmp, ref csql, ref sCriterio, rs, cVNF, ref vTroco, ref vDescSub, writer, ref dtTef, ref cTotalPag, VlrDivergencia);
                 }
                 return true;
             }
@@ -516,7 +516,7 @@ namespace EvneNex.Model
         /// tmp is cleared once before the loop rather than for each row. cTotalPag is reset here,
         /// and every vPag is added to it.
         /// </summary>
-        private bool Pagamento_Layout400(ref string tmp, ref string tmp2, DataTable dtTmp, ref DataRow rsTef, DataRow rsTmp, ref string csql, ref string sCriterio, DataRow rs, decimal cVNF, ref decimal vTroco, ref decimal vDescSub, System.Xml.XmlTextWriter writer, ref DataTable dtTef, ref decimal cTotalPag, decimal vlrDivergencia = 0)
+        private bool Pagamento_Layout400(ref string tmp, ref string sIndPag, DataTable dtTmp, ref DataRow rsTef, DataRow rsTmp, ref string csql, ref string sCriterio, DataRow rs, decimal cVNF, ref decimal vTroco, ref decimal vDescSub, System.Xml.XmlTextWriter writer, ref DataTable dtTef, ref decimal cTotalPag, decimal vlrDivergencia = 0)
         {
             decimal cVPag = new decimal();
             string tmpDesc = "";
@@ -531,7 +531,7 @@ namespace EvneNex.Model
                     {
                         Util.CriarLog("Meio de pagamento identificado para finalizadora código(" + rsTemp["codigo"].ToString() + "): " + tmp, "clsRecriar", "Pagamento_Layout400", false, false, false, false, TipoLog.WSlinear);
                         tmp = rsTemp3["codMPSATNFCe"].ToString();
-                        tmp2 = rsTemp3["indpag"].ToString();
+                        sIndPag = rsTemp3["indpag"].ToString();
                         tmpDesc = Convert.ToString(Util.VerficaNulo(rsTemp3["descpag"].ToString(), "C"));
                     }
 
@@ -539,11 +539,11 @@ namespace EvneNex.Model
                     {
                         Util.CriarLog("Meio de pagamento inválido: " + tmp, "clsRecriar", "Pagamento_Layout400", false, false, false, false, TipoLog.WSlinear);
                         tmp = EvneNex.DB.DBHelper.LerNome("finalizadoras", "codigo = " + rsTemp["codigo"].ToString(), "codMPSATNFCe", "C", "", "", null).ToString();
-                        tmp2 = EvneNex.DB.DBHelper.LerNome("finalizadoras", "codigo = " + rsTemp["codigo"].ToString(), "indpag", "C", "", "", null).ToString();
+                        sIndPag = EvneNex.DB.DBHelper.LerNome("finalizadoras", "codigo = " + rsTemp["codigo"].ToString(), "indpag", "C", "", "", null).ToString();
                     }
 
                     // An empty indPag is written as 0 so that the element is never empty.
-                    if (tmp2 == "") tmp2 = "0";
+                    if (sIndPag == "") sIndPag = "0";
 
                     rsTef = null;
                     // Code 90 becomes 99 only when rsTmp has a positive valorliq, and rsTmp is a
@@ -580,7 +580,7 @@ namespace EvneNex.Model
                     }
 
                     writer.WriteStartElement("detPag");
-                    writer.WriteElementString("indPag", tmp2);
+                    writer.WriteElementString("indPag", sIndPag);
                     // Codes are left-padded to two digits, so 3 is written as 03. xPag is written
                     // only for code 99 and only when the finalizadora has a description.
                     writer.WriteElementString("tPag", tmp.PadLeft(2, '0'));
