@@ -176,11 +176,10 @@ Public Class clsMeliuz
                 controller.status = 0
             Else
                 controller.status = 1
-                'LVEL-1279 - Não é preciso gravar o payload caso o envio tenha sido bem-sucedido.
+                'Não é preciso gravar o payload caso o envio tenha sido bem-sucedido.
                 controller.payload = ""
             End If
 
-            'LVEL-2939 - bug: Extrutura de seleção que verifica os status antes de gravar logs das integrações de integração não estava correta da forma esperana
             If (controller.status = 0 And controller.retorno <> "") Or (controller.status = 1 And controller.id > 0) Then
                 controller.Gravar_Log(objRetLogs)
             End If

@@ -290,7 +290,7 @@ Namespace NFeLib.WebService
                     ' This must match the Soap12 protocol the proxy was imported with.
                     SetPropertyValue(objEnvioSefaz, "SoapVersion", Protocols.SoapProtocolVersion.Soap12)
 
-                    '#30880 - Versão 4.00 não utiliza mais a tag cabecMsg
+                    ' Versão 4.00 não utiliza mais a tag cabecMsg
                     If VersaoLayoutNFCe = "4.00" Then
                         cabecMsg = False
                     End If
@@ -373,7 +373,7 @@ Namespace NFeLib.WebService
                                 Return Funcoes.FuncoesNFe.DeserializarNFe(Of T)(nodeRetorno.OuterXml)
                             Catch o As Exception
 
-                                ' #31382 Tratamento de serialização para rejeições de bloqueio
+                                ' Tratamento de serialização para rejeições de bloqueio
                                 Dim TmpRetLote As LinearEstruturaXML.NFE.BaseNF.Servicos.Autorizacao.retConsReciNFe = Funcoes.FuncoesNFe.DeserializarNFe(Of LinearEstruturaXML.NFE.BaseNF.Servicos.Autorizacao.retConsReciNFe)(nodeRetorno.OuterXml)
                                 Dim TmpRetEnv As LinearEstruturaXML.NFE.BaseNF.Servicos.Autorizacao.retEnviNFe = New LinearEstruturaXML.NFE.BaseNF.Servicos.Autorizacao.retEnviNFe() With {.cStat = CStr(TmpRetLote.cStat), .xMotivo = TmpRetLote.xMotivo}
                                 Return Funcoes.FuncoesNFe.DeserializarNFe(Of T)(Funcoes.FuncoesNFe.Serializar(TmpRetEnv, Nothing).InnerXml)
