@@ -367,7 +367,7 @@ Public Class POS
     End Sub
 
     Private Sub SelectlistBoxItemFromKey(ByRef lBox As ListBox, ByVal k As Integer)
-        k = Format(Convert.ToInt32(k), "00")
+        k = Format(k, "00")
         Dim i As Int32 = lBox.FindString(k)
         If i > -1 Then
 

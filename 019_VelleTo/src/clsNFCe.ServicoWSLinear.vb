@@ -53,7 +53,7 @@ Partial Public Class clsNFCe
                             retDictionary.Add("NomeArq", Path.GetFileName(element))
                             ' Loja is zero-padded to three digits, for example 7 becomes
                             ' "007". Caixa is sent unpadded here.
-                            retDictionary.Add("loja", Format(Loja, "000").ToString)
+                            retDictionary.Add("loja", Format(Loja, "000"))
                             retDictionary.Add("caixa", caixa)
                             retDictionary.Add("TipoArquivo", tipoArquivo)
                             ' Only contingency and pending XML are parsed into fields. Other
@@ -367,7 +367,7 @@ Partial Public Class clsNFCe
             Dim values As New Dictionary(Of String, String)
             values.Add("XMLEnvio", "")
             ' Caixa is zero-padded to three digits, for example 5 becomes "005".
-            values.Add("Caixa", Format(caixa, "000").ToString)
+            values.Add("Caixa", Format(caixa, "000"))
             values.Add("Loja", Loja)
             values.Add("XMLTagLinear", "")
             values.Add("TipoArquivo", "XML_INUTILIZARNFCE")
@@ -395,7 +395,7 @@ Partial Public Class clsNFCe
         Try
             Dim values As New Dictionary(Of String, String)
             values.Add("XMLEnvio", "")
-            values.Add("Caixa", Format(caixa, "000").ToString)
+            values.Add("Caixa", Format(caixa, "000"))
             values.Add("Loja", Loja)
             values.Add("XMLTagLinear", "")
             values.Add("TipoArquivo", "XML_STATUSWS")
@@ -423,7 +423,7 @@ Partial Public Class clsNFCe
             Dim hostAddress As String = LeINI("wslinear", "hostaddress", "", "")
             Dim values As New Dictionary(Of String, String)
             values.Add("XMLEnvio", strXMLEnvio)
-            values.Add("Caixa", Format(caixa, "000").ToString)
+            values.Add("Caixa", Format(caixa, "000"))
             values.Add("Loja", Loja)
             values.Add("XMLTagLinear", "")
             values.Add("TipoArquivo", "XML_ASSINARVALIDAR")

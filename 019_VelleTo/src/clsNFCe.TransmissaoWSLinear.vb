@@ -16,7 +16,7 @@ Partial Public Class clsNFCe
             objParams.Add("XMLEnvio", strXMLEnvio)
             ' Pads the register number to three digits, e.g. 7 becomes "007"; values above 999
             ' keep all their digits.
-            objParams.Add("Caixa", Format(caixa, "000").ToString)
+            objParams.Add("Caixa", Format(caixa, "000"))
             objParams.Add("Loja", Loja)
             objParams.Add("XMLTagLinear", strXMLTagLinear)
             ' TipoArquivo selects the operation, so every request sends the same key set and fills
@@ -56,7 +56,7 @@ Partial Public Class clsNFCe
             Dim objParams As New Dictionary(Of String, String)
 
             objParams.Add("XMLEnvio", "")
-            objParams.Add("Caixa", Format(caixa, "000").ToString)
+            objParams.Add("Caixa", Format(caixa, "000"))
             objParams.Add("Loja", Loja)
             objParams.Add("XMLTagLinear", "")
             objParams.Add("TipoArquivo", "XML_CANCELARNFCE")
@@ -89,7 +89,7 @@ Partial Public Class clsNFCe
         Try
 
             objParams.Add("XMLEnvio", "")
-            objParams.Add("Caixa", Format(caixa, "000").ToString)
+            objParams.Add("Caixa", Format(caixa, "000"))
             objParams.Add("Loja", Loja)
             objParams.Add("XMLTagLinear", "")
             objParams.Add("TipoArquivo", "XML_CONSULTACHAVE")

@@ -282,7 +282,7 @@ Partial Public Class clsPlugin
             Dim reader As SQLiteDataReader = cmd.ExecuteReader()
             If reader.FieldCount <> 0 And reader.HasRows Then
                 reader.Read()
-                sHabFunc = CType(reader("pr_valor"), Object).ToString()
+                sHabFunc = reader("pr_valor").ToString()
             End If
             db = Nothing
             reader = Nothing

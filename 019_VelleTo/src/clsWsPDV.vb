@@ -96,7 +96,7 @@ Public Class clsWsPDV
 
             ' The reply is expected to be the same list shape that was sent; its idPDV values
             ' drive the update in the worker thread.
-            Dim lstRetorno As List(Of RetornosWS.retLogErro) = JsonConvert.DeserializeObject(Of List(Of RetornosWS.retLogErro))(jsonRet.ToString())
+            Dim lstRetorno As List(Of RetornosWS.retLogErro) = JsonConvert.DeserializeObject(Of List(Of RetornosWS.retLogErro))(jsonRet)
             strRetorno = lstRetorno
 
             Return True
@@ -250,7 +250,7 @@ Public Class clsWsPDV
             strParam &= "&password={1}"
 
             ' The register number is zero-padded to three digits: 7 becomes "007".
-            data.Add("Caixa", Format(caixa, "000").ToString())
+            data.Add("Caixa", Format(caixa, "000"))
             data.Add("Loja", Loja)
             data.Add("TipoArquivo", "INTEGRACAO_BONDS")
             ' IpCaixa carries the action name here, and processarConsultasSG reads it to pick the
@@ -280,7 +280,7 @@ Public Class clsWsPDV
             strParam &= "&transactionId=" & strTransacionalID
             strParam &= "&price=" & strPrice
 
-            data.Add("Caixa", Format(caixa, "000").ToString())
+            data.Add("Caixa", Format(caixa, "000"))
             data.Add("Loja", loja)
             data.Add("TipoArquivo", "INTEGRACAO_BONDS")
             data.Add("IpCaixa", "registerPurchase")
@@ -307,7 +307,7 @@ Public Class clsWsPDV
             ' strIDCupons is used only by the reversal, as bondsTransactionId.
             strParam &= "&bondsTransactionId=" & strIDCupons
 
-            data.Add("Caixa", Format(caixa, "000").ToString())
+            data.Add("Caixa", Format(caixa, "000"))
             data.Add("Loja", loja)
             data.Add("TipoArquivo", "INTEGRACAO_BONDS")
             data.Add("IpCaixa", "registerReversal")
@@ -360,7 +360,7 @@ Public Class clsWsPDV
             ParametroConsulta = TipoConsulta & "|" & linhaVasilhame & "|" & CodigoTicket
 
             Dim data As New Dictionary(Of String, String)
-            data.Add("Caixa", Format(Caixa, "000").ToString())
+            data.Add("Caixa", Format(Caixa, "000"))
             data.Add("Loja", Loja)
             data.Add("TipoArquivo", "SG_VASILHAME")
             data.Add("IpCaixa", "")
@@ -566,7 +566,7 @@ Public Class clsWsPDV
                 Dim data As New Dictionary(Of String, String)
                 trWS = New Threading.Thread(AddressOf THDWsLinear)
 
-                data.Add("Caixa", Format(caixa, "000").ToString())
+                data.Add("Caixa", Format(caixa, "000"))
                 data.Add("Loja", Loja)
                 data.Add("TipoArquivo", "WS_STATUSOPERACIONAL")
                 data.Add("IpCaixa", IpCaixa)
@@ -632,7 +632,7 @@ Public Class clsWsPDV
             Dim urlServer As String = LeINI("wslinear", "hostaddress", "", "")
 
             Dim data As New Dictionary(Of String, String)
-            data.Add("Caixa", Format(caixa, "000").ToString())
+            data.Add("Caixa", Format(caixa, "000"))
             data.Add("Loja", Loja)
             data.Add("TipoArquivo", "WS_DATAHORA")
             data.Add("IpCaixa", "")
@@ -674,35 +674,35 @@ Public Class clsWsPDV
             ' False even when the server answered, so every new request type needs its own branch.
             Select Case data("TipoArquivo")
                 Case "SG_BAIXATITULOS"
-                    Dim objRetorno1 As List(Of RetornosWS.retWSTitulosCliente) = JsonConvert.DeserializeObject(Of List(Of RetornosWS.retWSTitulosCliente))(jsonRet.ToString())
+                    Dim objRetorno1 As List(Of RetornosWS.retWSTitulosCliente) = JsonConvert.DeserializeObject(Of List(Of RetornosWS.retWSTitulosCliente))(jsonRet)
                     objRetorno = objRetorno1
                     Return True
                 Case "SG_VASILHAME"
-                    Dim objRetorno1 As RetornosWS.retWSControleVasilhame = JsonConvert.DeserializeObject(Of RetornosWS.retWSControleVasilhame)(jsonRet.ToString())
+                    Dim objRetorno1 As RetornosWS.retWSControleVasilhame = JsonConvert.DeserializeObject(Of RetornosWS.retWSControleVasilhame)(jsonRet)
                     objRetorno = objRetorno1
                     Return True
                 Case "SG_FIDELIDADE_CONSULTARESGATE"
-                    Dim objRetorno1 As RetornosWS.retWSFidelConsultaResgate = JsonConvert.DeserializeObject(Of RetornosWS.retWSFidelConsultaResgate)(jsonRet.ToString())
+                    Dim objRetorno1 As RetornosWS.retWSFidelConsultaResgate = JsonConvert.DeserializeObject(Of RetornosWS.retWSFidelConsultaResgate)(jsonRet)
                     objRetorno = objRetorno1
                     Return True
                 Case "SG_FIDELIDADE_BAIXARESGATE"
-                    Dim objRetorno1 As RetornosWS.retWSFidelConsultaResgate = JsonConvert.DeserializeObject(Of RetornosWS.retWSFidelConsultaResgate)(jsonRet.ToString())
+                    Dim objRetorno1 As RetornosWS.retWSFidelConsultaResgate = JsonConvert.DeserializeObject(Of RetornosWS.retWSFidelConsultaResgate)(jsonRet)
                     objRetorno = objRetorno1
                     Return True
                 Case "SG_FIDELIDADE_ESTORNORESGATE"
-                    Dim objRetorno1 As RetornosWS.retWSFidelConsultaResgate = JsonConvert.DeserializeObject(Of RetornosWS.retWSFidelConsultaResgate)(jsonRet.ToString())
+                    Dim objRetorno1 As RetornosWS.retWSFidelConsultaResgate = JsonConvert.DeserializeObject(Of RetornosWS.retWSFidelConsultaResgate)(jsonRet)
                     objRetorno = objRetorno1
                     Return True
                 Case "SG_FIDELIDADE_EXTRATO"
-                    Dim objRetorno1 As RetornosWS.retWSFidelExtrato = JsonConvert.DeserializeObject(Of RetornosWS.retWSFidelExtrato)(jsonRet.ToString())
+                    Dim objRetorno1 As RetornosWS.retWSFidelExtrato = JsonConvert.DeserializeObject(Of RetornosWS.retWSFidelExtrato)(jsonRet)
                     objRetorno = objRetorno1
                     Return True
                 Case "WS_DATAHORA"
-                    Dim objRetorno1 As RetornosWS.retWSDataHora = JsonConvert.DeserializeObject(Of RetornosWS.retWSDataHora)(jsonRet.ToString())
+                    Dim objRetorno1 As RetornosWS.retWSDataHora = JsonConvert.DeserializeObject(Of RetornosWS.retWSDataHora)(jsonRet)
                     objRetorno = objRetorno1
                     Return True
                 Case "WS_STATUSOPERACIONAL"
-                    Dim objRetorno1 As RetornosWS.retWSConsultaStatusOperarcional = JsonConvert.DeserializeObject(Of RetornosWS.retWSConsultaStatusOperarcional)(jsonRet.ToString())
+                    Dim objRetorno1 As RetornosWS.retWSConsultaStatusOperarcional = JsonConvert.DeserializeObject(Of RetornosWS.retWSConsultaStatusOperarcional)(jsonRet)
                     objRetorno = objRetorno1
                     Return True
                 Case "INTEGRACAO_BONDS"
@@ -711,13 +711,13 @@ Public Class clsWsPDV
                     ' For INTEGRACAO_BONDS the action name carried in IpCaixa picks the type. Any
                     ' other action leaves objRetorno Nothing and still returns True.
                     If data("IpCaixa") = "getToken" Then
-                        objTmp = JsonConvert.DeserializeObject(Of RetornosWS.retBondsToken)(jsonRet.ToString())
+                        objTmp = JsonConvert.DeserializeObject(Of RetornosWS.retBondsToken)(jsonRet)
 
                     ElseIf data("IpCaixa") = "registerPurchase" Then
-                        objTmp = JsonConvert.DeserializeObject(Of RetornosWS.retResultTransacion_id)(jsonRet.ToString())
+                        objTmp = JsonConvert.DeserializeObject(Of RetornosWS.retResultTransacion_id)(jsonRet)
 
                     ElseIf data("IpCaixa") = "registerReversal" Then
-                        objTmp = JsonConvert.DeserializeObject(Of RetornosWS.retBondsReversal)(jsonRet.ToString())
+                        objTmp = JsonConvert.DeserializeObject(Of RetornosWS.retBondsReversal)(jsonRet)
 
                     End If
 
@@ -726,30 +726,30 @@ Public Class clsWsPDV
 
                 Case "CONTINGENCIA539_DADOSREMOVER"
 
-                    Dim retorno As RetornosWS.ret539DadosRemover = JsonConvert.DeserializeObject(Of RetornosWS.ret539DadosRemover)(jsonRet.ToString())
+                    Dim retorno As RetornosWS.ret539DadosRemover = JsonConvert.DeserializeObject(Of RetornosWS.ret539DadosRemover)(jsonRet)
                     objRetorno = retorno
                     Return True
                 Case "CONTINGENCIA539_RETORNARDADOS"
 
-                    Dim objRetorno1 As List(Of RetornosWS.ret539Dados) = JsonConvert.DeserializeObject(Of List(Of RetornosWS.ret539Dados))(jsonRet.ToString())
+                    Dim objRetorno1 As List(Of RetornosWS.ret539Dados) = JsonConvert.DeserializeObject(Of List(Of RetornosWS.ret539Dados))(jsonRet)
                     objRetorno = objRetorno1
                     Return True
 
                 Case "CONTINGENCIA539_PROCESSARDADOS"
 
-                    Dim objRetorno1 As RetornosWS.ret539DadosRemover = JsonConvert.DeserializeObject(Of RetornosWS.ret539DadosRemover)(jsonRet.ToString())
+                    Dim objRetorno1 As RetornosWS.ret539DadosRemover = JsonConvert.DeserializeObject(Of RetornosWS.ret539DadosRemover)(jsonRet)
                     objRetorno = objRetorno1
                     Return True
 
                 Case "RECRIARARQUIVO_PROCESSAR"
 
-                    Dim objRetorno1 As RetornosWS.retRecriarArquivoDados = JsonConvert.DeserializeObject(Of RetornosWS.retRecriarArquivoDados)(jsonRet.ToString())
+                    Dim objRetorno1 As RetornosWS.retRecriarArquivoDados = JsonConvert.DeserializeObject(Of RetornosWS.retRecriarArquivoDados)(jsonRet)
                     objRetorno = objRetorno1
                     Return True
 
                 Case "RECRIARARQUIVO_FINALIZAR"
 
-                    Dim objRetorno1 As RetornosWS.retRecriarArquivoDados = JsonConvert.DeserializeObject(Of RetornosWS.retRecriarArquivoDados)(jsonRet.ToString())
+                    Dim objRetorno1 As RetornosWS.retRecriarArquivoDados = JsonConvert.DeserializeObject(Of RetornosWS.retRecriarArquivoDados)(jsonRet)
                     objRetorno = objRetorno1
                     Return True
 
@@ -977,7 +977,6 @@ Public Class clsWsPDV
 
             Dim jsonRet As String
             jsonRet = SendRequest(Get_Uri, DataBc, "application/json", "GET", "", 0)
-            jsonRet.ToString()
 
             ' An empty reply yields Nothing while the method still returns True.
             objRetWS = JsonConvert.DeserializeObject(Of List(Of RetornosWS.ret539Dados))(jsonRet.ToString())
@@ -1005,7 +1004,6 @@ Public Class clsWsPDV
 
             Dim jsonRet As String
             jsonRet = SendRequest(Get_Uri, DataBc, "application/json", "GET", "", 0)
-            jsonRet.ToString()
 
             objRetWS = JsonConvert.DeserializeObject(Of List(Of RetornosWS.ret539Dados))(jsonRet.ToString())
             Return True
@@ -1059,7 +1057,6 @@ Public Class clsWsPDV
 
             Dim jsonRet As String
             jsonRet = SendRequest(Get_Uri, DataBc, "application/json", "GET", "", 0)
-            jsonRet.ToString()
 
             objRetWS = JsonConvert.DeserializeObject(Of List(Of RetornosWS.retRecriarArquivoDados))(jsonRet.ToString())
             Return True

@@ -412,7 +412,7 @@ ByVal FileSystemNameSize As Integer) As Long
 
                 Dim Body As String = New StreamReader(ResponseStream).ReadToEnd()
                 ResponseStream.Close()
-                Retorno = Body.ToString
+                Retorno = Body
                 Try
                     CriarLog("Retorno Requisição Logs: " & hwresponse.StatusCode & " - " & hwresponse.StatusDescription)
                 Catch ex As Exception

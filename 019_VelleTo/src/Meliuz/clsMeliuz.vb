@@ -258,7 +258,7 @@ Public Class clsMeliuz
                 Sreader = New StreamReader(Contents)
                 StringContent = Sreader.ReadToEnd()
                 Contents.Close()
-                Retorno = StringContent.ToString
+                Retorno = StringContent
 
                 Try
                     CriarLog("Retorno Requisição Méliuz: " & Response.StatusCode & " - " & Response.StatusDescription, "", "", False, False, False)

@@ -503,7 +503,7 @@ Public Class clsEpromo
                 Dim responseReader1 As New StreamReader(responseStream)
                 Dim Retorno1 = responseReader1.ReadToEnd
                 responseStream.Close()
-                Retorno = Retorno1.ToString
+                Retorno = Retorno1
                 Try
                     mdlGeral.CriarLog("Retorno Requisição e-Promo: " + CType(webResponse.StatusCode, String) + " - " + webResponse.StatusDescription, "", "", False, False, False)
                 Catch ex As Exception
