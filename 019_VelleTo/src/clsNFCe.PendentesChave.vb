@@ -126,14 +126,12 @@ Partial Public Class clsNFCe
                         Dim chaveConsulta As String = ""
 
                         Dim nNumero As Integer
-                        Dim strChaveNonEngine As String
 
 
                         If bWSLinear Then
                             nSerieConsulta = Convert.ToInt32(strChaveNFCNov.Substring(0, 2))
 
-                            strChaveNonEngine = GerarChaveNFe(nSerieConsulta, clsEmp.cnpj, 65, strSERIE, intNumNFCe + 1, 9, nNumNFEVal, nNumero, DateTime.Now.Day.ToString("00") & "/" & strChaveNFCNov.Substring(4, 2) & "/" & strChaveNFCNov.Substring(2, 2))
-                            chaveConsulta = strChaveNonEngine
+                            chaveConsulta = GerarChaveNFe(nSerieConsulta, clsEmp.cnpj, 65, strSERIE, intNumNFCe + 1, 9, nNumNFEVal, nNumero, DateTime.Now.Day.ToString("00") & "/" & strChaveNFCNov.Substring(4, 2) & "/" & strChaveNFCNov.Substring(2, 2))
 
                             CriarLog("Chave para cancelamento por substituição: " & chaveConsulta, "", "", False, False, False)
 

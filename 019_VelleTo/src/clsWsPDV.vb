@@ -674,36 +674,28 @@ Public Class clsWsPDV
             ' False even when the server answered, so every new request type needs its own branch.
             Select Case data("TipoArquivo")
                 Case "SG_BAIXATITULOS"
-                    Dim objRetorno1 As List(Of RetornosWS.retWSTitulosCliente) = JsonConvert.DeserializeObject(Of List(Of RetornosWS.retWSTitulosCliente))(jsonRet)
-                    objRetorno = objRetorno1
+                    objRetorno = JsonConvert.DeserializeObject(Of List(Of RetornosWS.retWSTitulosCliente))(jsonRet)
                     Return True
                 Case "SG_VASILHAME"
-                    Dim objRetorno1 As RetornosWS.retWSControleVasilhame = JsonConvert.DeserializeObject(Of RetornosWS.retWSControleVasilhame)(jsonRet)
-                    objRetorno = objRetorno1
+                    objRetorno = JsonConvert.DeserializeObject(Of RetornosWS.retWSControleVasilhame)(jsonRet)
                     Return True
                 Case "SG_FIDELIDADE_CONSULTARESGATE"
-                    Dim objRetorno1 As RetornosWS.retWSFidelConsultaResgate = JsonConvert.DeserializeObject(Of RetornosWS.retWSFidelConsultaResgate)(jsonRet)
-                    objRetorno = objRetorno1
+                    objRetorno = JsonConvert.DeserializeObject(Of RetornosWS.retWSFidelConsultaResgate)(jsonRet)
                     Return True
                 Case "SG_FIDELIDADE_BAIXARESGATE"
-                    Dim objRetorno1 As RetornosWS.retWSFidelConsultaResgate = JsonConvert.DeserializeObject(Of RetornosWS.retWSFidelConsultaResgate)(jsonRet)
-                    objRetorno = objRetorno1
+                    objRetorno = JsonConvert.DeserializeObject(Of RetornosWS.retWSFidelConsultaResgate)(jsonRet)
                     Return True
                 Case "SG_FIDELIDADE_ESTORNORESGATE"
-                    Dim objRetorno1 As RetornosWS.retWSFidelConsultaResgate = JsonConvert.DeserializeObject(Of RetornosWS.retWSFidelConsultaResgate)(jsonRet)
-                    objRetorno = objRetorno1
+                    objRetorno = JsonConvert.DeserializeObject(Of RetornosWS.retWSFidelConsultaResgate)(jsonRet)
                     Return True
                 Case "SG_FIDELIDADE_EXTRATO"
-                    Dim objRetorno1 As RetornosWS.retWSFidelExtrato = JsonConvert.DeserializeObject(Of RetornosWS.retWSFidelExtrato)(jsonRet)
-                    objRetorno = objRetorno1
+                    objRetorno = JsonConvert.DeserializeObject(Of RetornosWS.retWSFidelExtrato)(jsonRet)
                     Return True
                 Case "WS_DATAHORA"
-                    Dim objRetorno1 As RetornosWS.retWSDataHora = JsonConvert.DeserializeObject(Of RetornosWS.retWSDataHora)(jsonRet)
-                    objRetorno = objRetorno1
+                    objRetorno = JsonConvert.DeserializeObject(Of RetornosWS.retWSDataHora)(jsonRet)
                     Return True
                 Case "WS_STATUSOPERACIONAL"
-                    Dim objRetorno1 As RetornosWS.retWSConsultaStatusOperarcional = JsonConvert.DeserializeObject(Of RetornosWS.retWSConsultaStatusOperarcional)(jsonRet)
-                    objRetorno = objRetorno1
+                    objRetorno = JsonConvert.DeserializeObject(Of RetornosWS.retWSConsultaStatusOperarcional)(jsonRet)
                     Return True
                 Case "INTEGRACAO_BONDS"
 
@@ -726,31 +718,26 @@ Public Class clsWsPDV
 
                 Case "CONTINGENCIA539_DADOSREMOVER"
 
-                    Dim retorno As RetornosWS.ret539DadosRemover = JsonConvert.DeserializeObject(Of RetornosWS.ret539DadosRemover)(jsonRet)
-                    objRetorno = retorno
+                    objRetorno = JsonConvert.DeserializeObject(Of RetornosWS.ret539DadosRemover)(jsonRet)
                     Return True
                 Case "CONTINGENCIA539_RETORNARDADOS"
 
-                    Dim objRetorno1 As List(Of RetornosWS.ret539Dados) = JsonConvert.DeserializeObject(Of List(Of RetornosWS.ret539Dados))(jsonRet)
-                    objRetorno = objRetorno1
+                    objRetorno = JsonConvert.DeserializeObject(Of List(Of RetornosWS.ret539Dados))(jsonRet)
                     Return True
 
                 Case "CONTINGENCIA539_PROCESSARDADOS"
 
-                    Dim objRetorno1 As RetornosWS.ret539DadosRemover = JsonConvert.DeserializeObject(Of RetornosWS.ret539DadosRemover)(jsonRet)
-                    objRetorno = objRetorno1
+                    objRetorno = JsonConvert.DeserializeObject(Of RetornosWS.ret539DadosRemover)(jsonRet)
                     Return True
 
                 Case "RECRIARARQUIVO_PROCESSAR"
 
-                    Dim objRetorno1 As RetornosWS.retRecriarArquivoDados = JsonConvert.DeserializeObject(Of RetornosWS.retRecriarArquivoDados)(jsonRet)
-                    objRetorno = objRetorno1
+                    objRetorno = JsonConvert.DeserializeObject(Of RetornosWS.retRecriarArquivoDados)(jsonRet)
                     Return True
 
                 Case "RECRIARARQUIVO_FINALIZAR"
 
-                    Dim objRetorno1 As RetornosWS.retRecriarArquivoDados = JsonConvert.DeserializeObject(Of RetornosWS.retRecriarArquivoDados)(jsonRet)
-                    objRetorno = objRetorno1
+                    objRetorno = JsonConvert.DeserializeObject(Of RetornosWS.retRecriarArquivoDados)(jsonRet)
                     Return True
 
             End Select

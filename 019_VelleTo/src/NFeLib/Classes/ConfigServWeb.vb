@@ -75,7 +75,6 @@ Public Class ConfigServWeb
             ' ModNF must match exactly.
             sql.Append("And W.Servico = @servico COLLATE NOCASE")
 
-            Dim Sqll = sql.ToString
             Dim cmd = New SQLiteCommand()
             cmd.CommandText = sql.ToString
             Dim param = New SQLiteParameter("@UF", UF)

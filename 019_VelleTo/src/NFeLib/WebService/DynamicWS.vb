@@ -115,8 +115,7 @@ Namespace NFeLib.WebService
 #Region "Webservice RetAutorizacao"
         Public Function NFeRetAutorizacao(ByVal xmlDoc As XmlDocument) As LinearEstruturaXML.NFE.BaseNF.Servicos.Autorizacao.retConsReciNFe Implements IWebService.NFeRetAutorizacao
             Try
-                Dim retorno As LinearEstruturaXML.NFE.BaseNF.Servicos.Autorizacao.retConsReciNFe = EnviarSefaz(Of LinearEstruturaXML.NFE.BaseNF.Servicos.Autorizacao.retConsReciNFe)(xmlDoc)
-                Return retorno
+                Return EnviarSefaz(Of LinearEstruturaXML.NFE.BaseNF.Servicos.Autorizacao.retConsReciNFe)(xmlDoc)
             Catch ex As Exception
                 msgErros = ex.Message
                 Return Nothing
@@ -127,8 +126,7 @@ Namespace NFeLib.WebService
 #Region "Webservice ConsultaProtocolo"
         Public Function NFeConsultaProtocolo(xmlDoc As XmlDocument) As LinearEstruturaXML.NFE.BaseNF.Servicos.ConsSitNFe.retConsSitNFe Implements IWebService.NFeConsultaProtocolo
             Try
-                Dim retorno As LinearEstruturaXML.NFE.BaseNF.Servicos.ConsSitNFe.retConsSitNFe = EnviarSefaz(Of LinearEstruturaXML.NFE.BaseNF.Servicos.ConsSitNFe.retConsSitNFe)(xmlDoc)
-                Return retorno
+                Return EnviarSefaz(Of LinearEstruturaXML.NFE.BaseNF.Servicos.ConsSitNFe.retConsSitNFe)(xmlDoc)
             Catch ex As Exception
                 msgErros = ex.Message
                 Return Nothing
@@ -139,8 +137,7 @@ Namespace NFeLib.WebService
 #Region "Webservice RecepcaoEvento"
         Public Function RecepcaoEvento(xmlDoc As XmlDocument) As LinearEstruturaXML.NFE.BaseNF.Servicos.RecepcaoEvento.retEnvEvento Implements IWebService.RecepcaoEvento
             Try
-                Dim retorno As LinearEstruturaXML.NFE.BaseNF.Servicos.RecepcaoEvento.retEnvEvento = EnviarSefaz(Of LinearEstruturaXML.NFE.BaseNF.Servicos.RecepcaoEvento.retEnvEvento)(xmlDoc)
-                Return retorno
+                Return EnviarSefaz(Of LinearEstruturaXML.NFE.BaseNF.Servicos.RecepcaoEvento.retEnvEvento)(xmlDoc)
             Catch ex As Exception
                 msgErros = ex.Message
                 Return Nothing
@@ -156,8 +153,7 @@ Namespace NFeLib.WebService
         ''' <returns>LinearEstruturaXML.NFE.BaseNF.Servicos.Inutilizacao.retInutNFe</returns>
         Public Function NFeInutilizacao(xmlDoc As XmlDocument) As LinearEstruturaXML.NFE.BaseNF.Servicos.Inutilizacao.retInutNFe Implements IWebService.NFeInutilizacao
             Try
-                Dim retorno As LinearEstruturaXML.NFE.BaseNF.Servicos.Inutilizacao.retInutNFe = EnviarSefaz(Of LinearEstruturaXML.NFE.BaseNF.Servicos.Inutilizacao.retInutNFe)(xmlDoc)
-                Return retorno
+                Return EnviarSefaz(Of LinearEstruturaXML.NFE.BaseNF.Servicos.Inutilizacao.retInutNFe)(xmlDoc)
             Catch ex As Exception
                 msgErros = ex.Message
                 Return Nothing
@@ -173,8 +169,7 @@ Namespace NFeLib.WebService
         ''' <returns>LinearEstruturaXML.NFE.BaseNF.Servicos.Status.retConsStatServ</returns>
         Public Function NFeStatusServico(xmlDoc As XmlDocument) As LinearEstruturaXML.NFE.BaseNF.Servicos.Status.retConsStatServ Implements IWebService.NFeStatusServico
             Try
-                Dim retorno As LinearEstruturaXML.NFE.BaseNF.Servicos.Status.retConsStatServ = EnviarSefaz(Of LinearEstruturaXML.NFE.BaseNF.Servicos.Status.retConsStatServ)(xmlDoc)
-                Return retorno
+                Return EnviarSefaz(Of LinearEstruturaXML.NFE.BaseNF.Servicos.Status.retConsStatServ)(xmlDoc)
             Catch ex As Exception
                 msgErros = ex.Message
                 Return Nothing
@@ -190,8 +185,7 @@ Namespace NFeLib.WebService
         ''' <returns>LinearEstruturaXML.NFE.BaseNF.Servicos.DownloadNFe.retDownloadNFe</returns>
         Public Function NFeDownloadNF(xmlDoc As XmlDocument) As LinearEstruturaXML.NFE.BaseNF.Servicos.DownloadNFe.retDownloadNFe Implements IWebService.NFeDownloadNF
             Try
-                Dim retorno As LinearEstruturaXML.NFE.BaseNF.Servicos.DownloadNFe.retDownloadNFe = EnviarSefaz(Of LinearEstruturaXML.NFE.BaseNF.Servicos.DownloadNFe.retDownloadNFe)(xmlDoc)
-                Return retorno
+                Return EnviarSefaz(Of LinearEstruturaXML.NFE.BaseNF.Servicos.DownloadNFe.retDownloadNFe)(xmlDoc)
             Catch ex As Exception
                 msgErros = ex.Message
                 Return Nothing
@@ -209,8 +203,7 @@ Namespace NFeLib.WebService
             Try
                 ' DistribuicaoDFe always sends without the nfeCabecMsg header, whatever the layout
                 ' version.
-                Dim retorno As LinearEstruturaXML.NFE.BaseNF.Servicos.DistribuicaoDFe.retDistDFeInt = EnviarSefaz(Of LinearEstruturaXML.NFE.BaseNF.Servicos.DistribuicaoDFe.retDistDFeInt)(xmlDoc, True, False)
-                Return retorno
+                Return EnviarSefaz(Of LinearEstruturaXML.NFE.BaseNF.Servicos.DistribuicaoDFe.retDistDFeInt)(xmlDoc, True, False)
             Catch ex As Exception
                 msgErros = ex.Message
                 Return Nothing
@@ -227,8 +220,7 @@ Namespace NFeLib.WebService
         ''' <returns>LinearEstruturaXML.NFE.BaseNF.Servicos.ConsultaCadastro.retConsCad</returns>
         Public Function NFeConsultaCadastro(xmlDoc As XmlDocument) As LinearEstruturaXML.NFE.BaseNF.Servicos.ConsultaCadastro.retConsCad Implements IWebService.NFeConsultaCadastro
             Try
-                Dim retorno As LinearEstruturaXML.NFE.BaseNF.Servicos.ConsultaCadastro.retConsCad = EnviarSefaz(Of LinearEstruturaXML.NFE.BaseNF.Servicos.ConsultaCadastro.retConsCad)(xmlDoc)
-                Return retorno
+                Return EnviarSefaz(Of LinearEstruturaXML.NFE.BaseNF.Servicos.ConsultaCadastro.retConsCad)(xmlDoc)
             Catch ex As Exception
                 msgErros = ex.Message
                 Return Nothing
