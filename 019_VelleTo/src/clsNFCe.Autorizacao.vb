@@ -180,7 +180,7 @@ Retorno_Inicio:
             If Not _sefazServiceBanco Is Nothing Then
                 urlChave = _sefazServiceBanco.GetUrl(0, clsEmp.uf)
             Else
-                urlChave = New clsPlugin().RetUrl_NFCe(0, UCase(clsEmp.uf), proxy.TpAmb, strLayoutNFCe)
+                urlChave = New clsPlugin().RetUrl_NFCe(RetORgaoAmbiente.CONSULTA, UCase(clsEmp.uf), proxy.TpAmb, strLayoutNFCe)
             End If
 
             If oAutorizacao.EnviarSefaz2(bGerarQrCodeXML, proxy, respXml, bSoAssinarXML, urlQrcode, urlChave) Then

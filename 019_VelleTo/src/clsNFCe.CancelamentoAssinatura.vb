@@ -308,8 +308,8 @@ Partial Public Class clsNFCe
                     urlCsc = CObj(_sefazServiceBanco).GetUrl(0, UCase(clsEmp.UF))
                     urlChave = CObj(_sefazServiceBanco).GetUrl(1, UCase(clsEmp.UF))
                 Else
-                    urlCsc = plug.RetUrl_NFCe(0, UCase(clsEmp.UF), 1, cVersao)
-                    urlChave = plug.RetUrl_NFCe(1, UCase(clsEmp.UF), 1, cVersao)
+                    urlCsc = plug.RetUrl_NFCe(RetORgaoAmbiente.CONSULTA, UCase(clsEmp.UF), 1, cVersao)
+                    urlChave = plug.RetUrl_NFCe(RetORgaoAmbiente.SEFAZ, UCase(clsEmp.UF), 1, cVersao)
                 End If
 
                 QRCode = mdlGeral.GerarEndQRCode(signedDocXml.InnerXml, digestvalue, cVersao, clsEmp.CSC, clsEmp.IdToken, urlChave)

@@ -1332,7 +1332,7 @@ Calcula_DV_err:
                 QrCode = cAux & sCSC
                 QrCode = getSHA1Hash(QrCode)
                 If urlQrcode = "" Then
-                    urlCompleta = oPlugin.RetUrl_NFCe(1, UCase(uf), pAmbiente, sVersaoLayout)
+                    urlCompleta = oPlugin.RetUrl_NFCe(NFeLib.Funcoes.RetORgaoAmbiente.SEFAZ, UCase(uf), pAmbiente, sVersaoLayout)
                 Else
                     urlCompleta = urlQrcode
                 End If
@@ -1356,7 +1356,7 @@ Calcula_DV_err:
                 cAux &= "&cIdToken=" & Format(Val(sIdtoken), "000000")
                 QrCode = cAux & sCSC
                 QrCode = getSHA1Hash(QrCode)
-                urlCompleta = IIf(urlQrcode = "", oPlugin.RetUrl_NFCe(1, UCase(uf), pAmbiente, sVersaoLayout), urlQrcode)
+                urlCompleta = IIf(urlQrcode = "", oPlugin.RetUrl_NFCe(NFeLib.Funcoes.RetORgaoAmbiente.SEFAZ, UCase(uf), pAmbiente, sVersaoLayout), urlQrcode)
                 urlCompleta &=
                     cAux & "&cHashQRCode=" & QrCode
             End If
