@@ -21,7 +21,7 @@ Public Class Form1
     End Sub
 
     Private Sub Button2_Click(sender As Object, e As EventArgs) Handles Button2.Click
-        Dim clsnfe2 As New clsNFCe
+        Dim clsnfe As New clsNFCe
         Dim docXML As New System.Xml.XmlDocument
         Dim retorno As New LinearEstruturaXML.NFE.BaseNF.Servicos.Autorizacao.retEnviNFe
 
@@ -29,7 +29,7 @@ Public Class Form1
         docXML.Load("C:\Projetos\PDVBeltaro_RC\NFCe\EnvioXMlNFCe\21-10-2015\NFCe000074.xml")
 
 
-        clsnfe2.wsAutorizacao(docXML.InnerXml,
+        clsnfe.wsAutorizacao(docXML.InnerXml,
                               retorno, "PR",
                               "65", Nothing, "",
                               "",
@@ -42,7 +42,7 @@ Public Class Form1
     End Sub
 
     Private Sub Button3_Click(sender As Object, e As EventArgs) Handles Button3.Click
-        Dim clsnfe3 As New clsNFCe
+        Dim clsnfe As New clsNFCe
 
         MsgBox(New LinearEstruturaXML.NFE.BaseNF.Servicos.RecepcaoEvento.retEnvEvento().xMotivo)
     End Sub

@@ -76,8 +76,8 @@ Partial Public Class clsNFCe
             End If
 
 
-            Dim objRetorno1 As New retEnviNFe
-            Dim objRetorno2 As New retConsReciNFe
+            Dim objRetEnvio As New retEnviNFe
+            Dim objRetRecibo As New retConsReciNFe
 
             Dim stmRetorno As New MemoryStream()
             Dim docProcNFe As New XmlDocument
@@ -112,25 +112,25 @@ Partial Public Class clsNFCe
             AutorizacaoAssincro.ConfigServicoWs = ConfigNFeServ
             GeraLog("VelleTo", "wsAutAssincrono: " & vCert.ToString, "clsNFCe", "wsAutAssincrono", False, True, False, False)
             If AutorizacaoAssincro.EnviarSefaz2(bGerarQrCodeXML, ConfigNFeServ, "", False, "", "") Then
-                objRetorno1 = AutorizacaoAssincro.RetornoSefaz
-                GeraLog("VelleTo", "Enviou dados para o Sefaz ASS: " & objRetorno1.cStat & " / " & objRetorno1.xMotivo, "clsNFCe", "wsAutAssincrono", False, True, False, False)
+                objRetEnvio = AutorizacaoAssincro.RetornoSefaz
+                GeraLog("VelleTo", "Enviou dados para o Sefaz ASS: " & objRetEnvio.cStat & " / " & objRetEnvio.xMotivo, "clsNFCe", "wsAutAssincrono", False, True, False, False)
 
                 ' strRetorno keeps the send response even when the later receipt query fails.
-                strRetorno = objRetorno1
+                strRetorno = objRetEnvio
 
-                If ValidacStatAut(objRetorno1.cStat) Then
+                If ValidacStatAut(objRetEnvio.cStat) Then
 
                     ' A single receipt query follows a fixed 4-second pause and is not repeated.
                     Threading.Thread.Sleep(4000)
 
                     ConfigNFeServ = NFeLib.Classes.ConfigServWeb.ConfigServico(strUF, strModelo, TipoServico.NFeRetAutorizacao)
-                    Dim RetornoAssincro As New NFeLib.Processos.NFeRetAutorizacao(objRetorno1.infRec.nRec)
+                    Dim RetornoAssincro As New NFeLib.Processos.NFeRetAutorizacao(objRetEnvio.infRec.nRec)
                     RetornoAssincro.CertDigital = vCert
                     RetornoAssincro.ConfigServico = ConfigNFeServ
                     GeraLog("VelleTo", "wsAutAssincrono: " & vCert.ToString, "clsNFCe", "wsAutAssincrono", False, True, False, False)
                     If RetornoAssincro.EnviarSefaz Then
 
-                        objRetorno2 = RetornoAssincro.RetornoSefaz
+                        objRetRecibo = RetornoAssincro.RetornoSefaz
 
                         ' Children are appended in a fixed order: the sent NFe, its protNFe, then
                         ' the optional xmlTagLinear element.
@@ -143,10 +143,10 @@ Partial Public Class clsNFCe
                         node = docProcNFe.ImportNode(doc.DocumentElement, True)
                         docProcNFe.DocumentElement.AppendChild(node)
 
-                        docProtocolo = NFeLib.Funcoes.FuncoesNFe.Serializar(objRetorno2.protNFe, Nothing)
-                        ' The Id uses nProt from the send response (objRetorno1), not from the
+                        docProtocolo = NFeLib.Funcoes.FuncoesNFe.Serializar(objRetRecibo.protNFe, Nothing)
+                        ' The Id uses nProt from the send response (objRetEnvio), not from the
                         ' receipt query.
-                        docProtocolo("protNFe")("infProt").SetAttribute("Id", "NFe" & objRetorno1.protNFe.infProt.nProt)
+                        docProtocolo("protNFe")("infProt").SetAttribute("Id", "NFe" & objRetEnvio.protNFe.infProt.nProt)
 
 
                         node = docProcNFe.ImportNode(docProtocolo.DocumentElement, True)
@@ -174,9 +174,9 @@ Partial Public Class clsNFCe
                         Return False
                     End If
                 Else
-                    objRetorno1 = AutorizacaoAssincro.RetornoSefaz
+                    objRetEnvio = AutorizacaoAssincro.RetornoSefaz
 
-                    docProtocolo = NFeLib.Funcoes.FuncoesNFe.Serializar(objRetorno1.protNFe, Nothing)
+                    docProtocolo = NFeLib.Funcoes.FuncoesNFe.Serializar(objRetEnvio.protNFe, Nothing)
                     strRetXml = docProtocolo.InnerXml
                     Return False
                 End If

@@ -141,7 +141,7 @@ Namespace NFeLib.Funcoes
             Dim oX509Certificado As New X509Certificate2
             Dim oStore As X509Store
             Dim oStoreCollection As X509Certificate2Collection
-            Dim oStoreCollection2 As X509Certificate2Collection
+            Dim oCertificadosValidos As X509Certificate2Collection
             Dim CERTIFICADO As X509Certificate2Collection = Nothing
 
             ok = True
@@ -159,12 +159,12 @@ Namespace NFeLib.Funcoes
                 '================================================
                 '= seleciona apenas os certificados validos
                 '================================================
-                oStoreCollection2 = oStore.Certificates.Find(X509FindType.FindByTimeValid, DateTime.Now, True)
+                oCertificadosValidos = oStore.Certificates.Find(X509FindType.FindByTimeValid, DateTime.Now, True)
                 '========================================================================================
                 '= seleciona apenas os certificados que pode ser usados para assinar digitalmente e 
                 'não nega repudio
                 '=========================================================================================
-                oStoreCollection = oStoreCollection2.Find(X509FindType.FindByKeyUsage, X509KeyUsageFlags.DigitalSignature, True)
+                oStoreCollection = oCertificadosValidos.Find(X509FindType.FindByKeyUsage, X509KeyUsageFlags.DigitalSignature, True)
 
                 ' An empty serial opens a selection dialog, so this path needs an interactive
                 ' desktop session.
