@@ -301,18 +301,18 @@ Partial Public Class clsNFCe
                 digestvalue = mdlGeral.GerarDigestValueXML(docXml.GetElementsByTagName("NFe").Item(0).InnerXml)
 
                 Dim plug As New clsPlugin
-                Dim urlCsc As String = ""
-                Dim urlChave As String = ""
+                Dim urlConsulta As String = ""
+                Dim urlQrCode As String = ""
                 Dim QRCode As String = ""
                 If Not _sefazServiceBanco Is Nothing Then
-                    urlCsc = CObj(_sefazServiceBanco).GetUrl(0, UCase(clsEmp.UF))
-                    urlChave = CObj(_sefazServiceBanco).GetUrl(1, UCase(clsEmp.UF))
+                    urlConsulta = CObj(_sefazServiceBanco).GetUrl(0, UCase(clsEmp.UF))
+                    urlQrCode = CObj(_sefazServiceBanco).GetUrl(1, UCase(clsEmp.UF))
                 Else
-                    urlCsc = plug.RetUrl_NFCe(RetORgaoAmbiente.CONSULTA, UCase(clsEmp.UF), 1, cVersao)
-                    urlChave = plug.RetUrl_NFCe(RetORgaoAmbiente.SEFAZ, UCase(clsEmp.UF), 1, cVersao)
+                    urlConsulta = plug.RetUrl_NFCe(RetORgaoAmbiente.CONSULTA, UCase(clsEmp.UF), 1, cVersao)
+                    urlQrCode = plug.RetUrl_NFCe(RetORgaoAmbiente.SEFAZ, UCase(clsEmp.UF), 1, cVersao)
                 End If
 
-                QRCode = mdlGeral.GerarEndQRCode(signedDocXml.InnerXml, digestvalue, cVersao, clsEmp.CSC, clsEmp.IdToken, urlChave)
+                QRCode = mdlGeral.GerarEndQRCode(signedDocXml.InnerXml, digestvalue, cVersao, clsEmp.CSC, clsEmp.IdToken, urlQrCode)
 
                 Dim newDoc As New System.Xml.XmlDocument
 
@@ -321,7 +321,7 @@ Partial Public Class clsNFCe
                     ' CDATA keeps the & characters in the QR code URL from needing to be escaped.
                     mdlGeral.cAux = "<infNFeSupl><qrCode><![CDATA[" & QRCode & "]]></qrCode></infNFeSupl>"
                 ElseIf cVersao = "4.00" Then
-                    mdlGeral.cAux = "<infNFeSupl><qrCode><![CDATA[" & QRCode & "]]></qrCode><urlChave>" & urlCsc & "</urlChave></infNFeSupl>"
+                    mdlGeral.cAux = "<infNFeSupl><qrCode><![CDATA[" & QRCode & "]]></qrCode><urlChave>" & urlConsulta & "</urlChave></infNFeSupl>"
                 End If
 
                 newDoc.LoadXml(mdlGeral.cAux)
