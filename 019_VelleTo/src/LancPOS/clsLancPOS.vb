@@ -147,11 +147,11 @@ Public Class clsLancPOS
                 Return Nothing
             End If
             ' 2. Transformar em "29,30,31" para usar no SQL
-            Dim idsFormatado2 As String = String.Join(",", codifs)
+            Dim idsFormatados As String = String.Join(",", codifs)
             cSql = "select rp.data, rp.nrv, rp.caixa, sum(rp.vlrtitulo)as vlrmp, rp.codfin, rp.nomefin, rp.id, tef.nsu as digitado, tef.codigo, tef.autorizatrans, tef.parcelas, tef.status "
             cSql += "from recebimentos_prazo rp "
             cSql += "left outer join TEF on coo = rp.nrv and rp.id = tef.seq "
-            cSql += "where codfin IN (" & idsFormatado2 & ") And "
+            cSql += "where codfin IN (" & idsFormatados & ") And "
             Select Case filtro
                 Case 0 ' ******* Todos
                     ' Unlike the CFe query, TEF rows are matched here by sale number only, so any
@@ -349,15 +349,15 @@ Public Class clsLancPOS
                 ' id.
                 id_meioPgto = id_mp
 
-                Dim qtdParcPOS2 As String = ""
+                Dim qtdParcCarteira As String = ""
                 If carteira IsNot Nothing Then
-                    qtdParcPOS2 = (Pl.LerNomePDV("carteiras_tesouraria", "Cod_Carteira =" & Val(carteira.id), "parcelas_TEF", "C", nomeArquivoPLU, ""))
+                    qtdParcCarteira = (Pl.LerNomePDV("carteiras_tesouraria", "Cod_Carteira =" & Val(carteira.id), "parcelas_TEF", "C", nomeArquivoPLU, ""))
                 End If
 
 
                 ' The wallet's parcelas_TEF pre-fills the installment prompt. Without a wallet, or
                 ' with a value of 0 or less, 1 is offered.
-                qtdParcPOS = If(Val(qtdParcPOS2) > 0, qtdParcPOS2, "1")
+                qtdParcPOS = If(Val(qtdParcCarteira) > 0, qtdParcCarteira, "1")
 
                 Dim qtdParc As Object = ColetarDados(clsSatFiscal.TipoDados.Parcelamento, , , ,(qtdParcPOS))
                 ' Pegar Parcelamento
