@@ -274,7 +274,7 @@ Public Class clsMeliuz
                 ' Only 200, 202 and 204 count as success; any other status, 201 included, returns
                 ' False. HttpWebRequest raises WebException for error statuses, so those are
                 ' handled in the Catch below.
-                If Response.StatusCode = 200 Or Response.StatusCode = 204 Or Response.StatusCode = 202 Then
+                If Response.StatusCode = System.Net.HttpStatusCode.OK Or Response.StatusCode = System.Net.HttpStatusCode.NoContent Or Response.StatusCode = System.Net.HttpStatusCode.Accepted Then
                     Return True
                 Else
                     Return False
