@@ -32,7 +32,7 @@ namespace DorveTo.Model
             string sufixArq = "";
             string strAux = "";
             object obj = null;
-            object obj1 = null;
+            object xmlRetornoConsulta = null;
             clsRecriar _clsRecriar = new clsRecriar();
             string strRetorno = "";
             try
@@ -204,8 +204,8 @@ namespace DorveTo.Model
                                     // the tax authority by its key. Both out values are cleared
                                     // first so stale results are not read.
                                     retornoConsulta = null;
-                                    obj1 = null;
-                                    WsConsultarChaveNFCe(wSRow.nCaixa, wSRow.nLojaNFCe, strChaveNFe, ref obj1, ref retornoConsulta, wSRow.lNumNFCe, wSRow.iSerieNFCe, wSRow.lNRV, wSRow.strDataRec, wSRow.idregistro, iTipo_Arq);
+                                    xmlRetornoConsulta = null;
+                                    WsConsultarChaveNFCe(wSRow.nCaixa, wSRow.nLojaNFCe, strChaveNFe, ref xmlRetornoConsulta, ref retornoConsulta, wSRow.lNumNFCe, wSRow.iSerieNFCe, wSRow.lNRV, wSRow.strDataRec, wSRow.idregistro, iTipo_Arq);
                                     if (retornoConsulta != null && retornoConsulta.strRetorno != null)
                                     {
                                         // A response with 100 or 150 stores the full returned XML
@@ -299,7 +299,7 @@ namespace DorveTo.Model
                                     // the event XML. Otherwise the authority is queried again.
                                     if (retornoConsulta == null || string.IsNullOrEmpty(retornoConsulta.strXmlRetEv))
                                     {
-                                        WsConsultarChaveNFCe(wSRow.nCaixa, wSRow.nLojaNFCe, strChaveNFe, ref obj1, ref retornoConsulta, wSRow.lNumNFCe, wSRow.iSerieNFCe, wSRow.lNRV, wSRow.strDataRec, wSRow.idregistro, iTipo_Arq);
+                                        WsConsultarChaveNFCe(wSRow.nCaixa, wSRow.nLojaNFCe, strChaveNFe, ref xmlRetornoConsulta, ref retornoConsulta, wSRow.lNumNFCe, wSRow.iSerieNFCe, wSRow.lNRV, wSRow.strDataRec, wSRow.idregistro, iTipo_Arq);
                                     }
 
                                     // Without event XML nothing is written, pathDestino is left as
@@ -460,7 +460,7 @@ namespace DorveTo.Model
                                 // The query result is used only when it carries one of the denial
                                 // codes. Anything else rebuilds the file without protocol content,
                                 // but still under the -DenegNFe name.
-                                WsConsultarChaveNFCe(wSRow.nCaixa, wSRow.nLojaNFCe, strChaveNFe, ref obj1, ref retornoConsulta, wSRow.lNumNFCe, wSRow.iSerieNFCe, wSRow.lNRV, wSRow.strDataRec, wSRow.idregistro, iTipo_Arq);
+                                WsConsultarChaveNFCe(wSRow.nCaixa, wSRow.nLojaNFCe, strChaveNFe, ref xmlRetornoConsulta, ref retornoConsulta, wSRow.lNumNFCe, wSRow.iSerieNFCe, wSRow.lNRV, wSRow.strDataRec, wSRow.idregistro, iTipo_Arq);
                                 strPathFile = strPath + "\\NFe" + strChaveNFe + "-DenegNFe.xml" + sufixArq;
                                 if (retornoConsulta != null && retornoConsulta.strRetorno != null && (Convert.ToInt16(retornoConsulta.strRetorno.cStat) == 110 || Convert.ToInt16(retornoConsulta.strRetorno.cStat) == 205 || Convert.ToInt16(retornoConsulta.strRetorno.cStat) == 301 || Convert.ToInt16(retornoConsulta.strRetorno.cStat) == 302 || Convert.ToInt16(retornoConsulta.strRetorno.cStat) == 303))
                                 {
