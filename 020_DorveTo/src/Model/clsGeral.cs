@@ -184,17 +184,17 @@ namespace DorveTo.Model
             {
                 double nRetorno = 0;
                 double nPerc = 0;
-                bool teste = false;
+                bool tituloNaoInformado = false;
 
                 if (fn1_num == -1 && fn1_parcela == -1)
                 {
-                    teste = true;
+                    tituloNaoInformado = true;
                 }
 
                 // When both fn1 identifiers are -1 the database check is skipped. Otherwise the
                 // instalment must still be open (no fn1_dtbaixa, cg6_cod not -1) or the result is
                 // 0.
-                if (teste || (Convert.ToInt64(DBHelper.LerNome("fn1",
+                if (tituloNaoInformado || (Convert.ToInt64(DBHelper.LerNome("fn1",
                     "fn1_num= " + fn1_num.ToString() + " and fn1_parc= " + fn1_parcela.ToString() + " and fn1_dtbaixa is null and cg6_cod <> -1 ",
                     "fn1_num", "N", "", "", null)) > 0))
                 {
