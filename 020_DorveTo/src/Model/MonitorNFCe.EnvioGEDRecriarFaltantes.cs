@@ -113,11 +113,11 @@ namespace DorveTo.Model
                                 if (File.Exists(spath + @"\" + sFileNamefull))
                                 {
                                     XmlDocument arqND = new XmlDocument();
-                                    string ded;
+                                    string conteudoXml;
 
                                     arqND.Load(spath + @"\" + sFileNamefull);
-                                    ded = arqND.InnerXml;
-                                    ged.GED_ProcessarEnvio(sFileNamefull, ded, Convert.ToInt32(r["Loja"]), ref retornoGED, true, r["chaveNfe"].ToString(), spath + @"\" + sFileNamefull);
+                                    conteudoXml = arqND.InnerXml;
+                                    ged.GED_ProcessarEnvio(sFileNamefull, conteudoXml, Convert.ToInt32(r["Loja"]), ref retornoGED, true, r["chaveNfe"].ToString(), spath + @"\" + sFileNamefull);
                                 }
                                 else
                                 {
@@ -138,11 +138,11 @@ namespace DorveTo.Model
                                 if (File.Exists(spath + @"\" + sFileNamefull))
                                 {
                                     XmlDocument arqND = new XmlDocument();
-                                    string ded;
+                                    string conteudoXml;
 
                                     arqND.Load(spath + @"\" + sFileNamefull);
-                                    ded = arqND.InnerXml;
-                                    ged.GED_ProcessarEnvio(sFileNamefull, ded, Convert.ToInt32(r["Loja"]), ref retornoGED, false, "", spath + @"\" + sFileNamefull);
+                                    conteudoXml = arqND.InnerXml;
+                                    ged.GED_ProcessarEnvio(sFileNamefull, conteudoXml, Convert.ToInt32(r["Loja"]), ref retornoGED, false, "", spath + @"\" + sFileNamefull);
                                 }
                                 else
                                 {
@@ -160,11 +160,11 @@ namespace DorveTo.Model
                                 if (File.Exists(spath + @"\" + sFileNamefull))
                                 {
                                     XmlDocument arqND = new XmlDocument();
-                                    string ded;
+                                    string conteudoXml;
 
                                     arqND.Load(spath + @"\" + sFileNamefull);
-                                    ded = arqND.InnerXml;
-                                    ged.GED_ProcessarEnvio(sFileNamefull, ded, Convert.ToInt32(r["Loja"]), ref retornoGED, false, "", spath + @"\" + sFileNamefull);
+                                    conteudoXml = arqND.InnerXml;
+                                    ged.GED_ProcessarEnvio(sFileNamefull, conteudoXml, Convert.ToInt32(r["Loja"]), ref retornoGED, false, "", spath + @"\" + sFileNamefull);
                                 }
                                 else
                                 {
