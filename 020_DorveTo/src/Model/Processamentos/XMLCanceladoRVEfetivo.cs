@@ -86,11 +86,11 @@ namespace DorveTo.Model.Processamentos
                     // Gives one row per sale (date, register, coupon).
                     csql += " GROUP BY DATA,caixa,cupom HAVING QTD = 1";
 
-                    DataTable dtFGX = EvneNex.Model.BaseModel.ExecutaQueryDT(csql);
+                    DataTable dtVendas = EvneNex.Model.BaseModel.ExecutaQueryDT(csql);
 
-                    if (dtFGX != null && dtFGX.Rows.Count > 0)
+                    if (dtVendas != null && dtVendas.Rows.Count > 0)
                     {
-                        foreach (DataRow rw in dtFGX.Rows)
+                        foreach (DataRow rw in dtVendas.Rows)
                         {
                             try
                             {
@@ -105,9 +105,9 @@ namespace DorveTo.Model.Processamentos
 
                                 // A result of zero is read as no settled financial entry for the
                                 // sale.
-                                double dFGX = Convert.ToDouble(EvneNex.DB.DBHelper.LerNome("fn1", csql, "fn1_num"));
+                                double numTituloBaixado = Convert.ToDouble(EvneNex.DB.DBHelper.LerNome("fn1", csql, "fn1_num"));
 
-                                if (dFGX == 0)
+                                if (numTituloBaixado == 0)
                                 {
                                     // No settled entry: ProcessarDivergenciaWSLogCFe handles the
                                     // divergence and receives the WSArqs id.
@@ -121,7 +121,7 @@ namespace DorveTo.Model.Processamentos
                                     // for correction.
                                     _manutencaoRegistros.InserirRegistroDivergencia(procDados, 0, Convert.ToInt32(procDados.filtros.loja), Convert.ToInt32(rw["caixa"]),
                                                                                                     Convert.ToInt32(rw["serie"]), Convert.ToDateTime(rw["data"]), Convert.ToInt64(rw["num_nfce"]), rw["cupom"].ToString(), (int)EvneNex.Model.TipoProcessamento.XMLCanceladoRVEfetivo,
-                                                                                                    "Registro já baixado no financeiro, fn1_num: " + dFGX.ToString(), Convert.ToDouble(rw["id"]));
+                                                                                                    "Registro já baixado no financeiro, fn1_num: " + numTituloBaixado.ToString(), Convert.ToDouble(rw["id"]));
                                 }
                             }
                             catch (Exception ex)
@@ -134,7 +134,7 @@ namespace DorveTo.Model.Processamentos
                             }
                         }
 
-                        dtFGX.Dispose();
+                        dtVendas.Dispose();
                     }
                     else
                     {
@@ -188,11 +188,11 @@ namespace DorveTo.Model.Processamentos
                     // below.
                     csql += " GROUP BY DATA,caixa,cupom";
 
-                    DataTable dtFGX = EvneNex.Model.BaseModel.ExecutaQueryDT(csql);
+                    DataTable dtVendas = EvneNex.Model.BaseModel.ExecutaQueryDT(csql);
 
-                    if (dtFGX != null && dtFGX.Rows.Count > 0)
+                    if (dtVendas != null && dtVendas.Rows.Count > 0)
                     {
-                        foreach (DataRow rw in dtFGX.Rows)
+                        foreach (DataRow rw in dtVendas.Rows)
                         {
                             try
                             {
@@ -240,7 +240,7 @@ namespace DorveTo.Model.Processamentos
                             }
                         }
 
-                        dtFGX.Dispose();
+                        dtVendas.Dispose();
                     }
                     else
                     {

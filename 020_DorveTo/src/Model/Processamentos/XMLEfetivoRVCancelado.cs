@@ -56,11 +56,11 @@ namespace DorveTo.Model.Processamentos
                         csql += " AND lf.data = '" + procDados.datames.ToString("yyyy-MM") + "-" + String.Format("{0:00}", iDia) + "'";
                     }
                     csql += " GROUP BY DATA,caixa,cupom HAVING QTD = 1";
-                    DataTable dtFGX = EvneNex.Model.BaseModel.ExecutaQueryDT(csql);
+                    DataTable dtVendas = EvneNex.Model.BaseModel.ExecutaQueryDT(csql);
 
-                    if (dtFGX != null && dtFGX.Rows.Count > 0)
+                    if (dtVendas != null && dtVendas.Rows.Count > 0)
                     {
-                        foreach (DataRow rw in dtFGX.Rows)
+                        foreach (DataRow rw in dtVendas.Rows)
                         {
                             try
                             {
@@ -74,9 +74,9 @@ namespace DorveTo.Model.Processamentos
                                 csql += "fn1_dtbaixa IS NOT null";
 
                                 // Zero is read as no settled fn1 entry.
-                                double dFGX = Convert.ToDouble(EvneNex.DB.DBHelper.LerNome("fn1", csql, "fn1_num"));
+                                double numTituloBaixado = Convert.ToDouble(EvneNex.DB.DBHelper.LerNome("fn1", csql, "fn1_num"));
 
-                                if (dFGX == 0)
+                                if (numTituloBaixado == 0)
                                 {
                                     // Not settled: handed to ProcessarDivergenciaWSLogCFe together
                                     // with the WSArqs id.
@@ -89,7 +89,7 @@ namespace DorveTo.Model.Processamentos
                                     // description for manual follow-up.
                                     _manutencaoRegistros.InserirRegistroDivergencia(procDados, 0, Convert.ToInt32(procDados.filtros.loja), Convert.ToInt32(rw["caixa"]), 
                                         Convert.ToInt32(rw["serie"]), Convert.ToDateTime(rw["data"]), Convert.ToInt64(rw["num_nfce"]), rw["cupom"].ToString(), (int)EvneNex.Model.TipoProcessamento.XMLEfetivoRVCancelado, 
-                                        "Registro já baixado no financeiro, fn1_num: " + dFGX.ToString(), Convert.ToDouble(rw["id"]));
+                                        "Registro já baixado no financeiro, fn1_num: " + numTituloBaixado.ToString(), Convert.ToDouble(rw["id"]));
                                 }
                             }
                             catch (Exception ex)
@@ -102,7 +102,7 @@ namespace DorveTo.Model.Processamentos
                             }
                         }
 
-                        dtFGX.Dispose();
+                        dtVendas.Dispose();
                     }
                     else
                     {
@@ -153,11 +153,11 @@ namespace DorveTo.Model.Processamentos
                     // one below.
                     csql += " GROUP BY DATA,caixa,cupom";
 
-                    DataTable dtFGX = EvneNex.Model.BaseModel.ExecutaQueryDT(csql);
+                    DataTable dtVendas = EvneNex.Model.BaseModel.ExecutaQueryDT(csql);
 
-                    if (dtFGX != null && dtFGX.Rows.Count > 0)
+                    if (dtVendas != null && dtVendas.Rows.Count > 0)
                     {
-                        foreach (DataRow rw in dtFGX.Rows)
+                        foreach (DataRow rw in dtVendas.Rows)
                         {
                             try
                             {
@@ -199,7 +199,7 @@ namespace DorveTo.Model.Processamentos
                             }
                         }
 
-                        dtFGX.Dispose();
+                        dtVendas.Dispose();
                     }
                     else
                     {
