@@ -18,7 +18,7 @@ namespace DorveTo.Model
     {
         #region --> Classe de Execução das Threads
 
-        private static Thread t;
+        private static Thread tContingencia;
         private static Thread tGED;
         private static Thread tProtGED;
         private static Thread tRej526;
@@ -159,9 +159,9 @@ namespace DorveTo.Model
         {
             try
             {
-                // If the thread was never created, t is null and the exception is logged as an
-                // inactive thread.
-                t.Abort();
+                // If the thread was never created, tContingencia is null and the exception is
+                // logged as an inactive thread.
+                tContingencia.Abort();
             }
             catch (Exception)
             {
@@ -195,17 +195,17 @@ namespace DorveTo.Model
                     Util.CriarLog("Iniciando Processamento de Contingências e Pendencias", "MonitorNFCe", "WSEnviarContingencia");
                     // Any earlier thread is aborted before the field is replaced, so only one
                     // contingency thread stays referenced.
-                    if (t != null)
+                    if (tContingencia != null)
                     {
-                        t.Abort();
+                        tContingencia.Abort();
                     }
-                    t = new Thread(TrEnviarContingencia);
+                    tContingencia = new Thread(TrEnviarContingencia);
                     // As a background thread, it does not keep the service process alive on
                     // shutdown.
-                    t.IsBackground = true;
-                    t.Priority = ThreadPriority.Lowest;
+                    tContingencia.IsBackground = true;
+                    tContingencia.Priority = ThreadPriority.Lowest;
                     Util.CriarLog("Iniciando Thread Contingencias e Pendentes", "MonitorNFCe", "WSEnviarContingencia");
-                    t.Start(dicParametros);
+                    tContingencia.Start(dicParametros);
                 }
                 else
                 {
