@@ -49,7 +49,7 @@ namespace DorveTo.Model
             int iTipoAmbiente = Convert.ToInt32(DBHelper.LerNome("parametro", "pr_chave = 'PDV_NFCE_TIPO_AMBIENTE'", "pr_valor", "N"));
             clsRecriar Rec = new clsRecriar();
             LinearEstruturaXML.NFE.BaseNF.Informacoes.infNFe InfNFe = new LinearEstruturaXML.NFE.BaseNF.Informacoes.infNFe();
-            XmlDocument XmlNFCe3 = new XmlDocument();
+            XmlDocument XmlNFCe = new XmlDocument();
             object ZipCN = null;
             string XMLCN = "";
             string sChaveNFe = "";
@@ -97,10 +97,10 @@ namespace DorveTo.Model
                         // Only contingency files are loaded back and processed as Pending. Other
                         // types are just written to disk.
                         if (nota.iTipoArq == 2) {
-                            XmlNFCe3.Load(sFile);
-                            ProcessamentosNFCe ProcessaNFCe3 = new ProcessamentosNFCe();
+                            XmlNFCe.Load(sFile);
+                            ProcessamentosNFCe ProcessaNFCe = new ProcessamentosNFCe();
 
-                            ProcessaNFCe3.Processar_NFCe(RemoveXMLDeclaration(XmlNFCe3.InnerXml), ProcessamentosNFCe.TipoXML.Pendente, nota.lNRV, Convert.ToInt32(nota.nLojaNFCe), Convert.ToInt32(nota.nCaixa), nota.strDataRec, "00", true);
+                            ProcessaNFCe.Processar_NFCe(RemoveXMLDeclaration(XmlNFCe.InnerXml), ProcessamentosNFCe.TipoXML.Pendente, nota.lNRV, Convert.ToInt32(nota.nLojaNFCe), Convert.ToInt32(nota.nCaixa), nota.strDataRec, "00", true);
                         }
                     }
                 }
