@@ -107,7 +107,7 @@ namespace DorveTo.Model
             // The last four characters (e.g. ".007") are dropped before taking the name. The
             // extension is re-added only if the name does not already end with it.
             ObjFile.FileName = clsGeral.ExtraiNome(StrPathFile.Substring(0, StrPathFile.Length - 4));
-            if (EvneNex.Util.Right(ObjFile.FileName, 4) != ExtensaoCaixa.ToString())
+            if (EvneNex.Util.Right(ObjFile.FileName, 4) != ExtensaoCaixa)
                 ObjFile.FileName += ExtensaoCaixa;
             ObjFile.ContentType = "application/octet-stream";
             ObjFilesReturn.Add(ObjFile);

@@ -159,7 +159,7 @@ namespace DorveTo.Model
                     // below.
                     try
                     {
-                        Util.CriarLog(string.Format("{0}", (object)ObjetoTexto(Arquivo)), "Transportador", "Processar_Contingencia", false, true);
+                        Util.CriarLog(string.Format("{0}", ObjetoTexto(Arquivo)), "Transportador", "Processar_Contingencia", false, true);
                     }
                     catch (Exception)
                     {
