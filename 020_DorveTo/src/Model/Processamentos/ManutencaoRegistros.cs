@@ -82,13 +82,13 @@ namespace DorveTo.Model.Processamentos
                         {
                             InserirRegistroDivergencia(procDados, 1, Convert.ToInt32(rs["Loja"]), Convert.ToInt32(rs["caixa"]),
                                 Convert.ToInt32(rs["serie"]), Convert.ToDateTime(rs["data"]),
-                                Convert.ToInt64(rs["num_nfce"]), rs["rv"].ToString(), TipoProc == 0 ? 4 : TipoProc, "", Convert.ToDouble(rs["id"]));
+                                Convert.ToInt64(rs["num_nfce"]), rs["rv"].ToString(), TipoProc == 0 ? (int)TipoProcessamento.Contingencia : TipoProc, "", Convert.ToDouble(rs["id"]));
                         }
                         else
                         {
                             InserirRegistroDivergencia(procDados, 0, Convert.ToInt32(rs["Loja"]), Convert.ToInt32(rs["caixa"]),
                                 Convert.ToInt32(rs["serie"]), Convert.ToDateTime(rs["data"]),
-                                Convert.ToInt64(rs["num_nfce"]), rs["rv"].ToString(), TipoProc == 0 ? 4 : TipoProc, "Não foi possível recriar o arquivo, verifique se o RV foi processado nas logs", Convert.ToDouble(rs["id"]));
+                                Convert.ToInt64(rs["num_nfce"]), rs["rv"].ToString(), TipoProc == 0 ? (int)TipoProcessamento.Contingencia : TipoProc, "Não foi possível recriar o arquivo, verifique se o RV foi processado nas logs", Convert.ToDouble(rs["id"]));
                         }
 
                         break;
@@ -110,13 +110,13 @@ namespace DorveTo.Model.Processamentos
                         {
                             InserirRegistroDivergencia(procDados, 1, Convert.ToInt32(rs["Loja"]), Convert.ToInt32(rs["caixa"]),
                                 Convert.ToInt32(rs["serie"]), Convert.ToDateTime(rs["data"]),
-                                Convert.ToInt64(rs["num_nfce"]), rs["rv"].ToString(), TipoProc == 0 ? 5 : TipoProc, "", Convert.ToDouble(rs["id"]));
+                                Convert.ToInt64(rs["num_nfce"]), rs["rv"].ToString(), TipoProc == 0 ? (int)TipoProcessamento.Pendentes : TipoProc, "", Convert.ToDouble(rs["id"]));
                         }
                         else
                         {
                             InserirRegistroDivergencia(procDados, 0, Convert.ToInt32(rs["Loja"]), Convert.ToInt32(rs["caixa"]),
                                 Convert.ToInt32(rs["serie"]), Convert.ToDateTime(rs["data"]),
-                                Convert.ToInt64(rs["num_nfce"]), rs["rv"].ToString(), TipoProc == 0 ? 5 : TipoProc,
+                                Convert.ToInt64(rs["num_nfce"]), rs["rv"].ToString(), TipoProc == 0 ? (int)TipoProcessamento.Pendentes : TipoProc,
                                 "Não foi possível recriar o arquivo, verifique se o RV foi processado nas logs", Convert.ToDouble(rs["id"]));
                         }
                         break;

@@ -134,7 +134,7 @@ namespace DorveTo.Model.Processamentos
                                         if (clsGeralBM.Validar_CodRejeicaoNaoPermiteProcessar(codRejeicao))
                                         {
                                             _manutencaoRegistros.InserirRegistroDivergencia(procDados, idWSLinear: 0, loja: Convert.ToInt32(rw["Loja"]), caixa: Convert.ToInt32(rw["caixa"]),
-                                           serie: Convert.ToInt32(rw["serie"]), data: Convert.ToDateTime(rw["data"]), cupomFiscal: Convert.ToInt64(rw["num_nfce"]), rv: rw["rv"].ToString(), tipo: 9,
+                                           serie: Convert.ToInt32(rw["serie"]), data: Convert.ToDateTime(rw["data"]), cupomFiscal: Convert.ToInt64(rw["num_nfce"]), rv: rw["rv"].ToString(), tipo: (int)TipoProcessamento.RegStatusRejeitado,
                                            motivo: $"Código de Rejeição {codRejeicao} não permite processamento", vlrFin: 0);
                                             // A continue inside the try skips the temporary-file
                                             // cleanup and the pause. These rows have not called
@@ -148,7 +148,7 @@ namespace DorveTo.Model.Processamentos
                                         {
                                             EvneNex.Util.CriarLog($"Consumo indevido = true para cstat {codRejeicao} - Cancelando Processamento", nomeClasse: "RegStatusRejeitado", "Executar");
                                             _manutencaoRegistros.InserirRegistroDivergencia(procDados, idWSLinear: 0, loja: Convert.ToInt32(rw["Loja"]), caixa: Convert.ToInt32(rw["caixa"]),
-                                           serie: Convert.ToInt32(rw["serie"]), data: Convert.ToDateTime(rw["data"]), cupomFiscal: Convert.ToInt64(rw["num_nfce"]), rv: rw["rv"].ToString(), tipo: 9,
+                                           serie: Convert.ToInt32(rw["serie"]), data: Convert.ToDateTime(rw["data"]), cupomFiscal: Convert.ToInt64(rw["num_nfce"]), rv: rw["rv"].ToString(), tipo: (int)TipoProcessamento.RegStatusRejeitado,
                                            motivo: $"Código de Rejeição {codRejeicao} pode causar consumo indevido", vlrFin: 0);
                                             continue;
                                         }
@@ -156,7 +156,7 @@ namespace DorveTo.Model.Processamentos
                                         if (TrataErrosContingencia.Validar_CodRejeicao(rejeicao) == false)
                                         {
                                             _manutencaoRegistros.InserirRegistroDivergencia(procDados, idWSLinear: 0, loja: Convert.ToInt32(rw["Loja"]), caixa: Convert.ToInt32(rw["caixa"]),
-                                            serie: Convert.ToInt32(rw["serie"]), data: Convert.ToDateTime(rw["data"]), cupomFiscal: Convert.ToInt64(rw["num_nfce"]), rv: rw["rv"].ToString(), tipo: 9,
+                                            serie: Convert.ToInt32(rw["serie"]), data: Convert.ToDateTime(rw["data"]), cupomFiscal: Convert.ToInt64(rw["num_nfce"]), rv: rw["rv"].ToString(), tipo: (int)TipoProcessamento.RegStatusRejeitado,
                                             motivo: "Rejeição não permite tratamento automático, processe o arquivo manualmente.", vlrFin: 0);
                                             continue;
                                         }
@@ -169,7 +169,7 @@ namespace DorveTo.Model.Processamentos
                                             if (!rejeicao.In(0, 203, 217, 230, 464, 611, 778, 781, 806, 884, 960, 999, 9001, 9003, 9005, 9006, 9007, 9008, 9009, 9010, 9011, 9012, 9013, 9014, 9015, 9016, 9017, 9018, 9019, 9020, 9021, 9022, 9999) && QtdRej > clsGeral.QtdMaxRejeicoes)
                                             {
                                                 _manutencaoRegistros.InserirRegistroDivergencia(procDados, idWSLinear: 0, loja: Convert.ToInt32(rw["Loja"]), caixa: Convert.ToInt32(rw["caixa"]),
-                                                serie: Convert.ToInt32(rw["serie"]), data: Convert.ToDateTime(rw["data"]), cupomFiscal: Convert.ToInt64(rw["num_nfce"]), rv: rw["rv"].ToString(), tipo: 9,
+                                                serie: Convert.ToInt32(rw["serie"]), data: Convert.ToDateTime(rw["data"]), cupomFiscal: Convert.ToInt64(rw["num_nfce"]), rv: rw["rv"].ToString(), tipo: (int)TipoProcessamento.RegStatusRejeitado,
                                                 motivo: "Número máximo de rejeições atingido, processe o arquivo manualmente.", vlrFin: 0);
                                                 continue;
                                             }
@@ -177,14 +177,14 @@ namespace DorveTo.Model.Processamentos
                                         else if (rejeicao == 539 && QtdRej >= 1)
                                         {
                                             _manutencaoRegistros.InserirRegistroDivergencia(procDados, idWSLinear: 0, loja: Convert.ToInt32(rw["Loja"]), caixa: Convert.ToInt32(rw["caixa"]),
-                                            serie: Convert.ToInt32(rw["serie"]), data: Convert.ToDateTime(rw["data"]), cupomFiscal: Convert.ToInt64(rw["num_nfce"]), rv: rw["rv"].ToString(), tipo: 9,
+                                            serie: Convert.ToInt32(rw["serie"]), data: Convert.ToDateTime(rw["data"]), cupomFiscal: Convert.ToInt64(rw["num_nfce"]), rv: rw["rv"].ToString(), tipo: (int)TipoProcessamento.RegStatusRejeitado,
                                             motivo: "Rejeição 539 já ocorreu 3 vezes. Processamento encerrado para evitar consumo indevido (erro 656).", vlrFin: 0);
                                             continue;
                                         }
                                         else if (rejeicao < 999 && rejeicao != 0 && QtdRej > clsGeral.QtdMaxRejeicoes)
                                         {
                                             _manutencaoRegistros.InserirRegistroDivergencia(procDados, idWSLinear: 0, loja: Convert.ToInt32(rw["Loja"]), caixa: Convert.ToInt32(rw["caixa"]),
-                                            serie: Convert.ToInt32(rw["serie"]), data: Convert.ToDateTime(rw["data"]), cupomFiscal: Convert.ToInt64(rw["num_nfce"]), rv: rw["rv"].ToString(), tipo: 9,
+                                            serie: Convert.ToInt32(rw["serie"]), data: Convert.ToDateTime(rw["data"]), cupomFiscal: Convert.ToInt64(rw["num_nfce"]), rv: rw["rv"].ToString(), tipo: (int)TipoProcessamento.RegStatusRejeitado,
                                             motivo: "Número máximo de rejeições atingido, processe o arquivo manualmente.", vlrFin: 0);
                                             continue;
                                         }
@@ -219,26 +219,26 @@ namespace DorveTo.Model.Processamentos
                                                 if (ProcessamentosNFCe.ValidarTotaisNFCe(xdocTemp.FirstChild.InnerXml))
                                                 {
                                                     _logger.CriarLog($"Contingencia/Pendente com status rejeitado {rw["loja"]} Data {rw["data"]}, dados: caixa = {rw["caixa"]} and serie = {rw["serie"]} and num_cfe = {rw["num_nfce"]}", false, false);
-                                                    _manutencaoRegistros.RecriarContPend(procDados, tpArq, rw, 9);
+                                                    _manutencaoRegistros.RecriarContPend(procDados, tpArq, rw, (int)TipoProcessamento.RegStatusRejeitado);
                                                 }
                                                 else
                                                 {
                                                     _manutencaoRegistros.InserirRegistroDivergencia(procDados, idWSLinear: 0, loja: Convert.ToInt32(rw["Loja"]), caixa: Convert.ToInt32(rw["caixa"]),
-                                               serie: Convert.ToInt32(rw["serie"]), data: Convert.ToDateTime(rw["data"]), cupomFiscal: Convert.ToInt64(rw["num_nfce"]), rv: rw["rv"].ToString(), tipo: 9,
+                                               serie: Convert.ToInt32(rw["serie"]), data: Convert.ToDateTime(rw["data"]), cupomFiscal: Convert.ToInt64(rw["num_nfce"]), rv: rw["rv"].ToString(), tipo: (int)TipoProcessamento.RegStatusRejeitado,
                                                motivo: "Não foi possível recriar o arquivo, há divergência nos valores de totalização.", vlrFin: 0);
                                                 }
                                             }
                                             else
                                             {
                                                 _manutencaoRegistros.InserirRegistroDivergencia(procDados, idWSLinear: 0, loja: Convert.ToInt32(rw["Loja"]), caixa: Convert.ToInt32(rw["caixa"]),
-                                           serie: Convert.ToInt32(rw["serie"]), data: Convert.ToDateTime(rw["data"]), cupomFiscal: Convert.ToInt64(rw["num_nfce"]), rv: rw["rv"].ToString(), tipo: 9,
+                                           serie: Convert.ToInt32(rw["serie"]), data: Convert.ToDateTime(rw["data"]), cupomFiscal: Convert.ToInt64(rw["num_nfce"]), rv: rw["rv"].ToString(), tipo: (int)TipoProcessamento.RegStatusRejeitado,
                                            motivo: "Existem itens com NCM/CEST/GTIN inválido. Não será possível processar o registro", vlrFin: 0);
                                             }
                                         }
                                         else
                                         {
                                             _manutencaoRegistros.InserirRegistroDivergencia(procDados, idWSLinear: 0, loja: Convert.ToInt32(rw["Loja"]), caixa: Convert.ToInt32(rw["caixa"]),
-                                       serie: Convert.ToInt32(rw["serie"]), data: Convert.ToDateTime(rw["data"]), cupomFiscal: Convert.ToInt64(rw["num_nfce"]), rv: rw["rv"].ToString(), tipo: 9,
+                                       serie: Convert.ToInt32(rw["serie"]), data: Convert.ToDateTime(rw["data"]), cupomFiscal: Convert.ToInt64(rw["num_nfce"]), rv: rw["rv"].ToString(), tipo: (int)TipoProcessamento.RegStatusRejeitado,
                                        motivo: "Não foi possível recriar o arquivo, verifique se existe o registro nas tabelas de venda.", vlrFin: 0);
 
                                         }
