@@ -217,8 +217,7 @@ namespace DorveTo.RenneTra
                 {
                     srrQuery += " limit " + limit;
                 }
-                List<Integracao> Lst = LocalizarPorQuery(srrQuery);
-                return Lst;
+                return LocalizarPorQuery(srrQuery);
             }
             catch (Exception ex)
             {

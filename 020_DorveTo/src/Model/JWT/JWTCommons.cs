@@ -68,8 +68,7 @@ namespace DorveTo.Model.JWT
             try
             {
                 var u = jti.First(claim => claim.Type == "_usr");
-                var convert = JsonConvert.DeserializeObject<JWTUser>(u.Value);
-                return convert;
+                return JsonConvert.DeserializeObject<JWTUser>(u.Value);
             }
             catch (Exception)
             {
