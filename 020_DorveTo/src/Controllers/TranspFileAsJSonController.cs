@@ -211,8 +211,8 @@ namespace DorveTo.Controllers
                                 // Number and series come from fixed positions in the name: 9
                                 // characters from index 28 and 8 from index 38. The name therefore
                                 // needs at least 46 characters.
-                                string xnserie = Arquivo.NomeArq.Substring(38, 8).ToString();
-                                string xnnfce = Arquivo.NomeArq.Substring(28, 9).ToString();
+                                string xnserie = Arquivo.NomeArq.Substring(38, 8);
+                                string xnnfce = Arquivo.NomeArq.Substring(28, 9);
                                 CancPend.ExtrairXml(Arquivo.Conteudo, "CHAVENFCE", ref RecibosXML);
 
                                 // Receives the current time, not DataXml, and runs before Inserir.

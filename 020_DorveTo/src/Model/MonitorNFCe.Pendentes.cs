@@ -294,7 +294,7 @@ namespace DorveTo.Model
 
                                         Util.CriarLog("Enviando arquivo " + item.FullName, "MonitorNFCe", "TrProcessarGEDPendente", false, false, false, false, TipoLog.GED);
                                         RenneTra.clsGED ged = new RenneTra.clsGED();
-                                        ged.GED_ProcessarEnvio(item.Name.ToString(), conteudo, loja, ref ocExec, false, "", item.FullName);
+                                        ged.GED_ProcessarEnvio(item.Name, conteudo, loja, ref ocExec, false, "", item.FullName);
                                         // Sends are spaced 3 seconds apart, so 100 files take at
                                         // least 300 seconds.
                                         Thread.Sleep(3000);

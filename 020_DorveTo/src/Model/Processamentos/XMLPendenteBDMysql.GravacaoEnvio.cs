@@ -38,7 +38,7 @@ namespace DorveTo.Model.Processamentos
                 
                 // Sends both the bare file name and the full path, tagged as an NFCe document.
                 GED_Linear.GED_ProcessarEnvio(
-                    arquivo.Name.ToString(),
+                    arquivo.Name,
                     StrXmlEnvio,
                     Loja,
                     ref StrXmlEnvio2,

@@ -84,7 +84,7 @@ namespace DorveTo.Model.Processamentos
                         {
                             try
                             {
-                                if (Util.Left(file.Name.ToString(), 5) == "Temp_")
+                                if (Util.Left(file.Name, 5) == "Temp_")
                                 {
                                     // Names starting with "Temp_" carry the 14-digit CNPJ five
                                     // characters later than normal names: index 14 instead of 9,
@@ -116,7 +116,7 @@ namespace DorveTo.Model.Processamentos
                                 bConecta = false;
 
                                 // *** Necessário para não deixar em loop temporários (Inexistente/DB Conectado)
-                                if (Util.Left(file.Name.ToString(), 5) == "Temp_")
+                                if (Util.Left(file.Name, 5) == "Temp_")
                                 {
                                     // A temp file is only retried once it is at least 59 minutes
                                     // old. Younger ones leave bProc false and stay where they are
