@@ -28,7 +28,7 @@ namespace MideZo.Model.MercaFacil
             {
                 var json = JsonConvert.SerializeObject(RecuperaOperadores(integracao.Filial));
                 // All operators go in one request.
-                HttpResponseMessage restResponse = Http.Post(Http.BaseUrl + "v1/operators", json, integracao.Filial);
+                HttpResponseMessage restResponse = Http.Post(Http.BaseUrl + EndPoint.OPERADOR, json, integracao.Filial);
                 LogHttp.RegistrarLogEnvio(restResponse, json, LogHttp.IntegracaoMercaFacil.Operador);
             }
             return true;

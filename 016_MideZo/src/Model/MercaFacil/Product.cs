@@ -86,7 +86,7 @@ namespace MideZo.Model.MercaFacil
             {
                 var produtoMercaFacil = RecuperaProdutos(integracao.Filial);
                 var json = JsonConvert.SerializeObject(produtoMercaFacil);
-                var response = Http.Post(Http.BaseUrl + "v1/products", json, integracao.Filial);
+                var response = Http.Post(Http.BaseUrl + EndPoint.PRODUTO, json, integracao.Filial);
                 LogHttp.RegistrarLogEnvio(response, json, LogHttp.IntegracaoMercaFacil.Produto);
             }
             return true;

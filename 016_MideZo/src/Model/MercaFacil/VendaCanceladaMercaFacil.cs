@@ -70,7 +70,7 @@ namespace MideZo.Model.MercaFacil
 
                 if (p.Cancelamento && coupon != null)
                 {
-                    var url = integracao.BaseUrl + "v1/coupons-cancellation";
+                    var url = integracao.BaseUrl + EndPoint.VENDACANCELADA;
                     var json = JsonConvert.SerializeObject(coupon);
                     var response = Http.Post(url, json, p.Filial);
                     LogHttp.RegistrarLogEnvio(response, json, LogHttp.IntegracaoMercaFacil.VendaCancelada);

@@ -199,7 +199,7 @@ namespace MideZo.Model.MercaFacil
                 var venda = GerarVenda(p, copiaEs1p);
                 if (venda != null)
                 {
-                    var url = integracaoMercaFacil.BaseUrl + "v1/coupons";
+                    var url = integracaoMercaFacil.BaseUrl + EndPoint.VENDAREALIZADA;
                     var dados = JsonConvert.SerializeObject(venda);
                     var resposta = Http.Post(url, dados, p.Filial);
 
@@ -257,7 +257,7 @@ namespace MideZo.Model.MercaFacil
                 {
                     i++;
                     cuponsToString = Util.CompressJSON(JsonConvert.SerializeObject(list));
-                    var url = integracaoMercaFacil.BaseUrl + "v1/coupons-list";
+                    var url = integracaoMercaFacil.BaseUrl + EndPoint.VENDAREALIZADALISTA;
                     // All batches are posted under the first receipt's branch, so the list must
                     // hold one branch only.
                     var resposta = Http.Post(url, cuponsToString, pendentes[0].Filial);

@@ -213,7 +213,7 @@ namespace MideZo.Model.SiteMercado
         {
             try
             {
-                HttpResponseMessage response = Http.Post($"{Http.BaseUrl}{"api/v1/produtointegracao"}", json, true);
+                HttpResponseMessage response = Http.Post($"{Http.BaseUrl}{EndPoint.PRODUTO}", json, true);
 
                 LogHttp.EscreverLogRequisicao(json,response);
 
@@ -288,7 +288,7 @@ namespace MideZo.Model.SiteMercado
             try
             {
                 //Recuperar loja cadastrada
-                HttpResponseMessage response = Http.Get($"{Http.BaseUrl}{"api/v1/loja"}");
+                HttpResponseMessage response = Http.Get($"{Http.BaseUrl}{EndPoint.LOJA}");
                 List<Loja> lojas = Newtonsoft.Json.JsonConvert.DeserializeObject<List<Loja>>(response.Content.ReadAsStringAsync().Result);
                 lojas = lojas.Where(x => x.Cnpj == cnpj).ToList();
 

@@ -45,7 +45,7 @@ namespace MideZo.Model.SGWeb.Autenticacao
 
         static bool ObterNovo(TokenBody tokenBody)
         {
-            var url = $"{Http.BaseUrl}{"/seguranca/autenticacao/token-api"}";
+            var url = $"{Http.BaseUrl}{EndPoint.TOKEN}";
             var json = JsonConvert.SerializeObject(tokenBody);
 
             try

@@ -169,7 +169,7 @@ namespace MideZo.Model.SGWeb.Cotacao
             try
             {
                 var response = Http.Post(
-                    String.Format($"{Http.BaseUrl}" + "/terceiros/cotacoes-etl/empresas/{0}/cotacoes/{1}/pedidos", Empresa.ObterCnpj(pedidoCompra.CotacaoEmpresa), pedidoCompra.CotacaoCodigo),
+                    String.Format($"{Http.BaseUrl}" + EndPoint.POST_PEDIDO_COMPRA, Empresa.ObterCnpj(pedidoCompra.CotacaoEmpresa), pedidoCompra.CotacaoCodigo),
                     JsonConvert.SerializeObject(this), true
                 );
               
@@ -208,7 +208,7 @@ namespace MideZo.Model.SGWeb.Cotacao
             try
             {
                  var response = Http.Delete(
-                     String.Format($"{Http.BaseUrl}" + "/terceiros/cotacoes-etl/empresas/{0}/cotacoes/{1}/pedidos/{2}", Empresa.ObterCnpj(cotacao.CotacaoEmpresa), cotacao.CotacaoCodigo, Numero)
+                     String.Format($"{Http.BaseUrl}" + EndPoint.DELETE_PEDIDO_COMPRA, Empresa.ObterCnpj(cotacao.CotacaoEmpresa), cotacao.CotacaoCodigo, Numero)
                  );
 
                 var message = response.Content.ReadAsStringAsync().Result;

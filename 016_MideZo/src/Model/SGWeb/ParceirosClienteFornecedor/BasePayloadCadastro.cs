@@ -100,7 +100,7 @@ namespace MideZo.Model.SGWeb.ParceirosClienteFornecedor
                     else if (Apagar)
                         return true;
                     else if (IdSistemaWeb == 0)
-                        response = Http.Post(Http.BaseUrl + "/cadastros/parceiros", Json, true);
+                        response = Http.Post(Http.BaseUrl + EndPoint.POST_PARCEIROS, Json, true);
                     else
                         response = Http.Put(Http.BaseUrl + $"/cadastros/parceiros/{IdSistemaWeb}", Json);
                 }
@@ -202,7 +202,7 @@ namespace MideZo.Model.SGWeb.ParceirosClienteFornecedor
 
                 string json = JsonConvert.SerializeObject(pesquisa);
 
-                var response = Http.Post(Http.BaseUrl + "/cadastros/parceiros/pesquisa", json, true);
+                var response = Http.Post(Http.BaseUrl + EndPoint.POST_PARCEIROS_PESQUISA, json, true);
 
                 return GravarRegistroEnviado(response, true);
             }

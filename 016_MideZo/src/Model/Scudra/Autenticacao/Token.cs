@@ -36,7 +36,7 @@ namespace MideZo.Model.Scudra.Autenticacao
         {
             try
             {
-                var response = Http.Post(string.Format("{0}{1}", Http.BaseUrl, "v1/auth"), JsonConvert.SerializeObject(tokenBody));
+                var response = Http.Post(string.Format("{0}{1}", Http.BaseUrl, EndPoint.TOKEN), JsonConvert.SerializeObject(tokenBody));
 
                 if (response.StatusCode == System.Net.HttpStatusCode.Unauthorized || response.StatusCode == System.Net.HttpStatusCode.BadRequest)
                     throw new Exception("Ocorreu uma falha na autenticação da conexão com a Scudra. Por favor, verifique os dados de login em Utilitários> Integrações> Scudra.");

@@ -48,7 +48,7 @@ namespace MideZo.Model.SiteMercado.Autenticacao
         {
             try
             {
-                HttpResponseMessage response = Http.Post($"{Http.BaseUrl}{"api/v1/oauth/token"}", JsonConvert.SerializeObject(tokenBody));
+                HttpResponseMessage response = Http.Post($"{Http.BaseUrl}{EndPoint.TOKEN}", JsonConvert.SerializeObject(tokenBody));
 
                 if (response.StatusCode == System.Net.HttpStatusCode.Unauthorized || response.StatusCode == System.Net.HttpStatusCode.BadRequest)
                 {
