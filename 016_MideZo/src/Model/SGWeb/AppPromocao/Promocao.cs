@@ -75,7 +75,7 @@ namespace MideZo.Model.SGWeb.AppPromocao
                 var lista = new List<Promocao>();
                 var query = "select id, entidade, promocao_codigo, promocao_empresa, json, operacao, possui_erro, mensagem_erro, data_hora_integracao, data_hora_erro";
                 query += " from promocao_app_sgweb";
-                query += $" where (possui_erro = 0 or http_codigo_retorno in ({"401,408,502,503,504"})) and liberado_para_integracao = 1";
+                query += $" where (possui_erro = 0 or http_codigo_retorno in ({Http.CODIGOS_FALHA_CONEXAO})) and liberado_para_integracao = 1";
                 query += " order by id";
 
                 using (IDbConnection connection = DBHelper.ConexaoBD())

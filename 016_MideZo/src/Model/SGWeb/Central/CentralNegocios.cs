@@ -237,7 +237,7 @@ namespace MideZo.Model.SGWeb.Central
                             // or when its last error status is 401, 408, 502, 503 or 504. Entries
                             // with any other error are skipped, which keeps the header queued.
                             if (associado.PossuiErro &&
-                            "401,408,502,503,504".Split(',').Contains(associado.HttpCodigoRetorno.ToString()) ||
+                            Http.CODIGOS_FALHA_CONEXAO.Split(',').Contains(associado.HttpCodigoRetorno.ToString()) ||
                             !associado.PossuiErro)
                             {
                                 if (associado.Integrar())
@@ -264,7 +264,7 @@ namespace MideZo.Model.SGWeb.Central
                         foreach (var item in Itens)
                         {
                             if (item.PossuiErro && 
-                                "401,408,502,503,504".Split(',').Contains(item.HttpCodigoRetorno.ToString()) ||
+                                Http.CODIGOS_FALHA_CONEXAO.Split(',').Contains(item.HttpCodigoRetorno.ToString()) ||
                                 !item.PossuiErro)
                             {
                                 if (item.Integrar())

@@ -177,7 +177,7 @@ namespace MideZo.Model.SGWeb.Cotacao
                             // 502, 503 or 504, get a batch number. Other failed rows get -1 and
                             // use no batch slot. Example: 45 eligible rows give batches 0 (20
                             // rows), 1 (20) and 2 (5).
-                            if ((item.PossuiErro && "401,408,502,503,504".Split(',').Contains(item.HttpCodigoRetorno.ToString())) || !item.PossuiErro)
+                            if ((item.PossuiErro && Http.CODIGOS_FALHA_CONEXAO.Split(',').Contains(item.HttpCodigoRetorno.ToString())) || !item.PossuiErro)
                             {
                                 item.Index = index;
 
@@ -241,7 +241,7 @@ namespace MideZo.Model.SGWeb.Cotacao
                             item.PossuiErro = dr.GetInt32(dr.GetOrdinal("possui_erro")) == 1;
                             item.HttpCodigoRetorno = dr.GetInt32(dr.GetOrdinal("http_codigo_retorno"));
 
-                            if ((item.PossuiErro && "401,408,502,503,504".Split(',').Contains(item.HttpCodigoRetorno.ToString())) || !item.PossuiErro)
+                            if ((item.PossuiErro && Http.CODIGOS_FALHA_CONEXAO.Split(',').Contains(item.HttpCodigoRetorno.ToString())) || !item.PossuiErro)
                             {
                                 item.Index = index;
                                 
@@ -360,7 +360,7 @@ namespace MideZo.Model.SGWeb.Cotacao
                             {
                                 // Same retry rule as for items. A supplier whose last error was
                                 // any other code is not sent and keeps the quotation queued.
-                                if ((fornecedor.PossuiErro && "401,408,502,503,504".Split(',').Contains(fornecedor.HttpCodigoRetorno.ToString())) || !fornecedor.PossuiErro)
+                                if ((fornecedor.PossuiErro && Http.CODIGOS_FALHA_CONEXAO.Split(',').Contains(fornecedor.HttpCodigoRetorno.ToString())) || !fornecedor.PossuiErro)
                                 {
                                     if (fornecedor.Integrar())
                                     {

@@ -222,7 +222,7 @@ namespace MideZo.Model.SGWeb.Cotacao
                 // 502, 503 or 504; those statuses are retried. Rows that failed with any other
                 // status stay queued but are not picked up again. Single quotes in entidade are
                 // doubled. Rows with operacao 0 or empty json are skipped.
-                instrucaoSql += $" where (possui_erro = 0 or http_codigo_retorno in ({"401,408,502,503,504"})) and entidade = '{entidade?.Replace("'", "''")}' and operacao > 0 and json <> ''";
+                instrucaoSql += $" where (possui_erro = 0 or http_codigo_retorno in ({Http.CODIGOS_FALHA_CONEXAO})) and entidade = '{entidade?.Replace("'", "''")}' and operacao > 0 and json <> ''";
                 // Ordering by id keeps the queue processed in insertion order.
                 instrucaoSql += " order by id";
 

@@ -127,7 +127,7 @@ namespace MideZo.Model.SGWeb.Cotacao
                     case (Int32)Acao.Editar:
                         if (ExportarSGWeb(pedidoCompra))
                         {
-                            if ((PedidoCompraItem.PossuiErro && "401,408,502,503,504".Split(',').Contains(PedidoCompraItem.HttpCodigoRetorno.ToString())) || !PedidoCompraItem.PossuiErro)
+                            if ((PedidoCompraItem.PossuiErro && Http.CODIGOS_FALHA_CONEXAO.Split(',').Contains(PedidoCompraItem.HttpCodigoRetorno.ToString())) || !PedidoCompraItem.PossuiErro)
                             {
                                 if (PedidoCompraItem.Integrar())
                                 {
