@@ -100,7 +100,7 @@ namespace MideZo.Modules.Processamentos.I2
                 // A pattern ending in a three-letter extension also matches longer extensions that
                 // start with those letters. An exception from any type skips the remaining types
                 // and configurations.
-                foreach (string xmlCliente in System.IO.Directory.GetFiles(config.DiretorioArquivos, "CLIENTES*.xml"))
+                foreach (string xmlCliente in System.IO.Directory.GetFiles(config.DiretorioArquivos, TipoArquivoI2.CLIENTE))
                 {
                     Request.EnviarArquivo(xmlCliente, Request.Entidade.cliente, config);
                     qtdIterarInfinita++;
@@ -121,7 +121,7 @@ namespace MideZo.Modules.Processamentos.I2
             try
             {
                 Int32 qtdIterarInfinita = 0;
-                foreach (string xmlDescontos in System.IO.Directory.GetFiles(config.DiretorioArquivos, "REGRASPRECOS*.xml"))
+                foreach (string xmlDescontos in System.IO.Directory.GetFiles(config.DiretorioArquivos, TipoArquivoI2.DESCONTO))
                 {
                     Request.EnviarArquivo(xmlDescontos, Request.Entidade.desconto, config);
                     qtdIterarInfinita++;
@@ -143,7 +143,7 @@ namespace MideZo.Modules.Processamentos.I2
             try
             {
                 Int32 qtdIterarInfinita = 0;
-                foreach (string xmlProduto in System.IO.Directory.GetFiles(config.DiretorioArquivos, "PRODUTOS*.xml"))
+                foreach (string xmlProduto in System.IO.Directory.GetFiles(config.DiretorioArquivos, TipoArquivoI2.PRODUTO))
                 {
                     Request.EnviarArquivo(xmlProduto, Request.Entidade.produto, config);
                     qtdIterarInfinita++;
@@ -164,7 +164,7 @@ namespace MideZo.Modules.Processamentos.I2
             try
             {
                 Int32 qtdIterarInfinita = 0;
-                foreach (string xmlProduto in System.IO.Directory.GetFiles(config.DiretorioArquivos, "CLASSIF_MERCADOLOGICA*.xml"))
+                foreach (string xmlProduto in System.IO.Directory.GetFiles(config.DiretorioArquivos, TipoArquivoI2.CATEGORIA))
                 {
                     Request.EnviarArquivo(xmlProduto, Request.Entidade.categoria, config);
                     qtdIterarInfinita++;
@@ -185,7 +185,7 @@ namespace MideZo.Modules.Processamentos.I2
             try
             {
                 Int32 qtdIterarInfinita = 0;
-                foreach (string xmlRetorno in System.IO.Directory.GetFiles(config.DiretorioArquivos, "RETORNO*.xml"))
+                foreach (string xmlRetorno in System.IO.Directory.GetFiles(config.DiretorioArquivos, TipoArquivoI2.RETORNO))
                 {
                     Request.EnviarArquivo(xmlRetorno, Request.Entidade.retorno, config);
                     qtdIterarInfinita++;
@@ -206,7 +206,7 @@ namespace MideZo.Modules.Processamentos.I2
             try
             {
                 Int32 qtdIterarInfinita = 0;
-                foreach (string pdfDAV in System.IO.Directory.GetFiles(config.DiretorioArquivos, "DAV_*.pdf"))
+                foreach (string pdfDAV in System.IO.Directory.GetFiles(config.DiretorioArquivos, TipoArquivoI2.PEDIDO))
                 {
                     // The number is parsed from the file name only, so the directory part is ignored.
                     Request.EnviarPDF(pdfDAV, Request.Entidade.dav, config, RecuperaNumeroPedidoI2("/" + Path.GetFileName(pdfDAV)));
