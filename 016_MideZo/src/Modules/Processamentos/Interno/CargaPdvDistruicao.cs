@@ -86,7 +86,7 @@ namespace MideZo.Modules.Processamentos.Interno
                     {
                         // The strings "servidor" and "concentrador" are compared exactly, case
                         // included. A machine that doesn't match returns true having done nothing.
-                        if ((MaquinaServidor && monitorParametros.DistribuidorCargas == "servidor") || (monitorParametros.MaquinaConcentrador && monitorParametros.DistribuidorCargas == "concentrador"))
+                        if ((MaquinaServidor && monitorParametros.DistribuidorCargas == ProcessadorCargas.SERVIDOR) || (monitorParametros.MaquinaConcentrador && monitorParametros.DistribuidorCargas == ProcessadorCargas.CONCENTRADOR))
                         {
                             foreach (LojaCarga loja in monitorParametros.LojasCarga)
                             {

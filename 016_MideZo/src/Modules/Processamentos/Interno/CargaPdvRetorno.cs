@@ -93,8 +93,8 @@ namespace MideZo.Modules.Processamentos.Interno
                     // The comparison is case-sensitive.
                     if (LinearMonitorCommons.Helper.MaquinaServidor() || param.MaquinaConcentrador)
                     {
-                        if ((LinearMonitorCommons.Helper.MaquinaServidor() && param.LeitorRetornoCargas == "servidor") ||
-                            (param.MaquinaConcentrador && param.LeitorRetornoCargas == "concentrador"))
+                        if ((LinearMonitorCommons.Helper.MaquinaServidor() && param.LeitorRetornoCargas == ProcessadorCargas.SERVIDOR) ||
+                            (param.MaquinaConcentrador && param.LeitorRetornoCargas == ProcessadorCargas.CONCENTRADOR))
                         {
                             foreach (var loja in param.LojasCarga)
                             {
