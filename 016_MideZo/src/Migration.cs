@@ -198,36 +198,36 @@ namespace MideZo
 
             // Each ALTER is queued only when DBHelper.ExecucaoPermitida accepts that exact text,
             // so the checked and executed statements stay identical.
-            if (DBHelper.ExecucaoPermitida("alter table help_gman add column customer_id varchar(14) null"))
+            if (DBHelper.ExecucaoPermitida(Scripts.SQL_HELPGMAN_CUSTOMER_ID))
             {
-                queriesPendentes.Add("alter table help_gman add column customer_id varchar(14) null");
+                queriesPendentes.Add(Scripts.SQL_HELPGMAN_CUSTOMER_ID);
             }
 
-            if (DBHelper.ExecucaoPermitida("alter table help_gman add column serverkey_type int(5) not null default 0"))
+            if (DBHelper.ExecucaoPermitida(Scripts.SQL_HELPGMAN_SERVERKEY_TYPE))
             {
-                queriesPendentes.Add("alter table help_gman add column serverkey_type int(5) not null default 0");
+                queriesPendentes.Add(Scripts.SQL_HELPGMAN_SERVERKEY_TYPE);
             }
 
-            if (DBHelper.ExecucaoPermitida("alter table help_gman add column health_check_started_at datetime default null"))
+            if (DBHelper.ExecucaoPermitida(Scripts.SQL_HELPGMAN_HEALTH_CHECK_STARTED_AT))
             {
-                queriesPendentes.Add("alter table help_gman add column health_check_started_at datetime default null");
+                queriesPendentes.Add(Scripts.SQL_HELPGMAN_HEALTH_CHECK_STARTED_AT);
             }
 
-            if (DBHelper.ExecucaoPermitida("alter table help_gman add column health_check_enabled smallint(1) not null default 0"))
+            if (DBHelper.ExecucaoPermitida(Scripts.SQL_HELPGMAN_HEALTH_CHECK_ENABLED))
             {
-                queriesPendentes.Add("alter table help_gman add column health_check_enabled smallint(1) not null default 0");
+                queriesPendentes.Add(Scripts.SQL_HELPGMAN_HEALTH_CHECK_ENABLED);
             }
 
-            if (DBHelper.ExecucaoPermitida("alter table help_gman add column version varchar(50) not null default 0"))
+            if (DBHelper.ExecucaoPermitida(Scripts.SQL_HELPGMAN_VERSION))
             {
-                queriesPendentes.Add("alter table help_gman add column version varchar(50) not null default 0");
+                queriesPendentes.Add(Scripts.SQL_HELPGMAN_VERSION);
             }
 
-            if (DBHelper.ExecucaoPermitida("alter table help_gman add column service_environment varchar(50) not null default ''"))
+            if (DBHelper.ExecucaoPermitida(Scripts.SQL_HELPGMAN_SERVICE_ENVIRONMENT))
             {
                 var updtEnvironment = "update help_gman set service_environment = '" + env + "' where customer_id = '" + DBHelper.RecuperaCnpj() + "'";
 
-                queriesPendentes.Add("alter table help_gman add column service_environment varchar(50) not null default ''");
+                queriesPendentes.Add(Scripts.SQL_HELPGMAN_SERVICE_ENVIRONMENT);
                 // Queued right after the ALTER, so the column exists when the update runs. Only
                 // rows whose customer_id equals RecuperaCnpj() change.
                 queriesPendentes.Add(updtEnvironment);
