@@ -48,7 +48,7 @@ namespace MideZo.Model.Interno
 
             #endregion
 
-            throw new MonitorException(mensagem.ToString(), MonitorExceptionEnum.Types.Alerta, -987654321);
+            throw new MonitorException(mensagem.ToString(), MonitorExceptionEnum.Types.Alerta, Util.NumeroErroParametroDesconfigurado);
         }
 
         /// <summary>

@@ -168,7 +168,7 @@ namespace MideZo.Model.SGWeb.AppPromocao
                 return true;
             }
             throw new MonitorException("{\"mensagem\": \"Dados para login na integração com o Linear App não configurados.\"}",
-                                        MonitorExceptionEnum.Types.Alerta, -987651234);
+                                        MonitorExceptionEnum.Types.Alerta, Util.NumeroErroDadosIntegracaoDesconfigurado);
 
         }
 

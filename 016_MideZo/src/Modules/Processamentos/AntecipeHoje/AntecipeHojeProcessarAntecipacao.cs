@@ -56,7 +56,7 @@ namespace MideZo.Modules.Processamentos.AntecipeHoje
                 // Any parameter value other than 1 throws. The catch below records that as a
                 // failure of the run instead of skipping silently.
                 if (Helper.RecuperarParametro<int>("INTEGRACAO_ANTECIPEHOJE_HABILITADO") != 1)
-                    throw new MonitorException("Antecipe Hoje - Automático", MonitorExceptionEnum.Types.Alerta, -987654321);
+                    throw new MonitorException("Antecipe Hoje - Automático", MonitorExceptionEnum.Types.Alerta, Util.NumeroErroParametroDesconfigurado);
 
                 // Processar either returns true or throws, so Atualiza runs only after every row
                 // was read without an exception.

@@ -78,7 +78,7 @@ namespace MideZo.Modules.Processamentos.Concilia
                 }
                 else
                 {
-                    throw new MonitorException("Parâmetro CTRL_CARTOES_PROCESSADORAVAN diferente de 4", MonitorExceptionEnum.Types.Erro, -987654321);
+                    throw new MonitorException("Parâmetro CTRL_CARTOES_PROCESSADORAVAN diferente de 4", MonitorExceptionEnum.Types.Erro, Util.NumeroErroParametroDesconfigurado);
                 }
             }
             catch (Exception)

@@ -61,7 +61,7 @@ namespace MideZo.Modules.Processamentos.Concilia
                 }
 
                 // Reached for every parameter value except 4, without creating the component.
-                throw new MonitorException("Parâmetro CTRL_CARTOES_PROCESSADORAVAN diferente de 4", MonitorExceptionEnum.Types.Erro, -987654321);
+                throw new MonitorException("Parâmetro CTRL_CARTOES_PROCESSADORAVAN diferente de 4", MonitorExceptionEnum.Types.Erro, Util.NumeroErroParametroDesconfigurado);
 
             }
             catch (Exception)

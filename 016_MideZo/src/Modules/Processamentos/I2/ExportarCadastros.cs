@@ -82,7 +82,7 @@ namespace MideZo.Modules.Processamentos.I2
                 else
                 {
                     // Any nonzero value ends the run before any file is sent.
-                    throw new MonitorException("Parâmetro ECOMMERCE_COMPACTAR_ARQUIVO diferente de 0", MonitorExceptionEnum.Types.Alerta, -987654321);
+                    throw new MonitorException("Parâmetro ECOMMERCE_COMPACTAR_ARQUIVO diferente de 0", MonitorExceptionEnum.Types.Alerta, Util.NumeroErroParametroDesconfigurado);
                 }
             }
             catch (Exception)

@@ -44,7 +44,7 @@ namespace MideZo.Modules.Processamentos.Interno
                     Auditoria.ApagarRegistros(quantidadeDatas);
                 }
                 else
-                    throw new MonitorException("Tabela auditoria não existe.", MonitorExceptionEnum.Types.Info, -987654321);
+                    throw new MonitorException("Tabela auditoria não existe.", MonitorExceptionEnum.Types.Info, Util.NumeroErroParametroDesconfigurado);
                 #endregion [ ApagarAuditoriaAntiga ]
             }
             catch (Exception)

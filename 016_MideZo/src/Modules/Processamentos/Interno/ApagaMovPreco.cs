@@ -44,7 +44,7 @@ namespace MideZo.Modules.Processamentos.Interno
                     MovPreco.ApagarRegistros(quantidadeDatas);
                 }
                 else
-                    throw new MonitorException("Tabela movpreco não existe.", MonitorExceptionEnum.Types.Info, -987654321);
+                    throw new MonitorException("Tabela movpreco não existe.", MonitorExceptionEnum.Types.Info, Util.NumeroErroParametroDesconfigurado);
                 #endregion [ ApagarMovPrecoAntiga ]
             }
             catch (Exception)

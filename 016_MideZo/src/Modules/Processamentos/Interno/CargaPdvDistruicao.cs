@@ -58,7 +58,7 @@ namespace MideZo.Modules.Processamentos.Interno
             {
                 // Errors with these HResult codes are not logged but still register a failure.
                 // -987654321 is the code Processar passes when EXP_TIPO is 1 or 4.
-                if (ex.HResult != -987654321 && ex.HResult != -159951357)
+                if (ex.HResult != Util.NumeroErroParametroDesconfigurado && ex.HResult != Util.PidExistente)
                 {
                     TrataErro.EscreverLog("Deu erro no processo de Distruibuicao de CARGA PDV \r\n" + ex.Message + "\r\n" + ex.StackTrace + "");
                 }
@@ -77,7 +77,7 @@ namespace MideZo.Modules.Processamentos.Interno
                     // Only the values 1 and 4 are rejected; any other value goes on, not just 2 or
                     // 3.
                     if (Helper.RecuperarParametro<int>("EXP_TIPO") == 1 || Helper.RecuperarParametro<int>("EXP_TIPO") == 4)
-                        throw new MonitorException("Parâmetro EXP_TIPO diferente de 2 ou 3", MonitorExceptionEnum.Types.Alerta, -987654321);
+                        throw new MonitorException("Parâmetro EXP_TIPO diferente de 2 ou 3", MonitorExceptionEnum.Types.Alerta, Util.NumeroErroParametroDesconfigurado);
 
                     MonitorParametros monitorParametros = MonitorParametros.Carregar();
                     bool MaquinaServidor = Helper.MaquinaServidor();

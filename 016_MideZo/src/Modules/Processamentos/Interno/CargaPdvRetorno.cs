@@ -66,7 +66,7 @@ namespace MideZo.Modules.Processamentos.Interno
             {
                 // -987654321 is the code Processar throws when EXP_TIPO is 1 or 4. That expected
                 // case is still recorded as a failure, but it is not logged.
-                if (e.HResult != -987654321  && e.HResult != -159951357)
+                if (e.HResult != Util.NumeroErroParametroDesconfigurado  && e.HResult != Util.PidExistente)
                 {
                     // Ignora erro de Processamento nao esta configurado para rodar em caso EXP_TIPO = 2 ou 3
                     TrataErro.EscreverLog("Erro no processo de Leitura do retorno de CARGA PDV " + e.Message + "\r\n" + e.StackTrace);
@@ -82,7 +82,7 @@ namespace MideZo.Modules.Processamentos.Interno
                 if (LinearMonitorCommons.Helper.RecuperarParametro<int>("EXP_TIPO") == 1 || 
                     LinearMonitorCommons.Helper.RecuperarParametro<int>("EXP_TIPO") == 4)
                 {
-                    throw new LinearMonitorCommons.MonitorException("Parâmetro EXP_TIPO diferente de 2 ou 3", LinearMonitorCommons.MonitorExceptionEnum.Types.Erro, -987654321);
+                    throw new LinearMonitorCommons.MonitorException("Parâmetro EXP_TIPO diferente de 2 ou 3", LinearMonitorCommons.MonitorExceptionEnum.Types.Erro, Util.NumeroErroParametroDesconfigurado);
                 }
                 else
                 {

@@ -81,7 +81,7 @@ namespace MideZo.Modules.Processamentos.Interno
                     }
                 }
                 else
-                    throw new MonitorException("Tabela NCM Agendados não existe.", MonitorExceptionEnum.Types.Info, -987654321);
+                    throw new MonitorException("Tabela NCM Agendados não existe.", MonitorExceptionEnum.Types.Info, Util.NumeroErroParametroDesconfigurado);
                 #endregion [ AtualizaNCMAgendados ]
             }
             catch (Exception)

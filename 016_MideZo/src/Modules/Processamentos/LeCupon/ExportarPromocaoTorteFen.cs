@@ -61,7 +61,7 @@ namespace MideZo.Modules.Processamentos.LeCupon
                     {
                         // This is thrown inside the using, so the lock file is already gone when
                         // the failure is recorded.
-                        throw new MonitorException("Token não configurado ou desabilitado.", MonitorExceptionEnum.Types.Alerta, -987654321);
+                        throw new MonitorException("Token não configurado ou desabilitado.", MonitorExceptionEnum.Types.Alerta, Util.NumeroErroParametroDesconfigurado);
                     }
                 }
             }

@@ -60,7 +60,7 @@ namespace MideZo.Modules.Processamentos.MixFiscal
             {
                 //OBS: Antes de processar, verificar se o servico esta habilitado no banco
                 if (EvneNex.DB.DBHelper.LerNome("integracaomixfiscal", "id > 0", "envioxml", "C", "", "", null) == "0")
-                    throw new MonitorException("Integração MixFiscal - Envio XML não habilitada", MonitorExceptionEnum.Types.Alerta, -987654321);
+                    throw new MonitorException("Integração MixFiscal - Envio XML não habilitada", MonitorExceptionEnum.Types.Alerta, Util.NumeroErroParametroDesconfigurado);
 
                 if (this.Processar())
                 {

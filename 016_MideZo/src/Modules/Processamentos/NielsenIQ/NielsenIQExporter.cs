@@ -99,7 +99,7 @@ namespace MideZo.Modules.Processamentos.NielsenIQ
 
                 if (empresas == "0" || empresas == "")
                 {
-                    throw new MonitorException("NielIQ - Nenhuma empresa habilitada (nielseniq_conf)", MonitorExceptionEnum.Types.Alerta, -987654321);
+                    throw new MonitorException("NielIQ - Nenhuma empresa habilitada (nielseniq_conf)", MonitorExceptionEnum.Types.Alerta, Util.NumeroErroParametroDesconfigurado);
                 }
 
                 // Atualiza is reached only when Processar returns true. A run on any day but
@@ -146,7 +146,7 @@ namespace MideZo.Modules.Processamentos.NielsenIQ
                                 bool teste = UploadFile("", "");
                                 if (bool.Parse(teste.ToString()) == false)
                                 {
-                                    throw new MonitorException("FTP inacessível para envio do arquivo", MonitorExceptionEnum.Types.Alerta, -987654321);
+                                    throw new MonitorException("FTP inacessível para envio do arquivo", MonitorExceptionEnum.Types.Alerta, Util.NumeroErroParametroDesconfigurado);
                                 }
                                 short filial = readerc.GetInt16(readerc.GetOrdinal("empresa"));
                                 if (readerc.IsDBNull(readerc.GetOrdinal("ultimoenvio")))
@@ -219,7 +219,7 @@ namespace MideZo.Modules.Processamentos.NielsenIQ
                 }
                 else
                 {
-                    throw new MonitorException("Regra de negócio - Envio a partir de terça-feira. Dia atual " + ((int)Helper.DataSistema().Date.DayOfWeek).ToString(), MonitorExceptionEnum.Types.Alerta, -987654321);
+                    throw new MonitorException("Regra de negócio - Envio a partir de terça-feira. Dia atual " + ((int)Helper.DataSistema().Date.DayOfWeek).ToString(), MonitorExceptionEnum.Types.Alerta, Util.NumeroErroParametroDesconfigurado);
                 }
             }
             catch (Exception ex)
@@ -256,7 +256,7 @@ namespace MideZo.Modules.Processamentos.NielsenIQ
                             bool teste = UploadFile("", "");
                             if (bool.Parse(teste.ToString()) == false)
                             {
-                                throw new MonitorException("FTP inacessível para envio do arquivo", MonitorExceptionEnum.Types.Alerta, -987654321);
+                                throw new MonitorException("FTP inacessível para envio do arquivo", MonitorExceptionEnum.Types.Alerta, Util.NumeroErroParametroDesconfigurado);
                             }
 
                             short filial = readerc.GetInt16(readerc.GetOrdinal("empresa"));

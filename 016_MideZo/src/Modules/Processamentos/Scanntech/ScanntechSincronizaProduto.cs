@@ -41,7 +41,7 @@ namespace MideZo.Modules.Processamentos.Scanntech
                     // instead of counting the run as successful.
                     if (scanntechHabilitado == 0)
                     {
-                        throw new MonitorException(string.Format("Parâmetro SCANNTECH_HABILITADO = {0}", scanntechHabilitado), MonitorExceptionEnum.Types.Erro, -987654321);
+                        throw new MonitorException(string.Format("Parâmetro SCANNTECH_HABILITADO = {0}", scanntechHabilitado), MonitorExceptionEnum.Types.Erro, Util.NumeroErroParametroDesconfigurado);
                     }
 
                     if (Processar())

@@ -52,7 +52,7 @@ namespace MideZo.Modules.Processamentos.Scanntech
                 int scanntechHabilitado = LinearMonitorCommons.Helper.RecuperarParametro<int>("SCANNTECH_HABILITADO");
                 if (scanntechHabilitado == 0)
                 {
-                    throw new MonitorException(string.Format("Parâmetro SCANNTECH_HABILITADO = {0}", scanntechHabilitado), MonitorExceptionEnum.Types.Erro, -987654321);
+                    throw new MonitorException(string.Format("Parâmetro SCANNTECH_HABILITADO = {0}", scanntechHabilitado), MonitorExceptionEnum.Types.Erro, Util.NumeroErroParametroDesconfigurado);
                 }
 
                 if (Processar())

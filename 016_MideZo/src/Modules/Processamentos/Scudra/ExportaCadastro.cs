@@ -72,7 +72,7 @@ namespace MideZo.Modules.Processamentos.Scudra
                 {
                     throw new MonitorException(
                         "{\"mensagem\": \"Dados para login na integração com a SCUDRA não configurados.\"}",
-                        MonitorExceptionEnum.Types.Alerta, -987651234);
+                        MonitorExceptionEnum.Types.Alerta, Util.NumeroErroDadosIntegracaoDesconfigurado);
                 }
             }
             catch (Exception)

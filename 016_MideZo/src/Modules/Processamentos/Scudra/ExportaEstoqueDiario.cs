@@ -113,7 +113,7 @@ namespace MideZo.Modules.Processamentos.Scudra
                 {
                     throw new LinearMonitorCommons.MonitorException(
                         "{\"mensagem\": \"Dados para login na integração com a SCUDRA não configurados.\"}",
-                        LinearMonitorCommons.MonitorExceptionEnum.Types.Alerta, -987651234);
+                        LinearMonitorCommons.MonitorExceptionEnum.Types.Alerta, Util.NumeroErroDadosIntegracaoDesconfigurado);
                 }
             }
             catch (Exception)

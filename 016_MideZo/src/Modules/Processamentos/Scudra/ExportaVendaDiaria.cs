@@ -48,7 +48,7 @@ namespace MideZo.Modules.Processamentos.Scudra
                     EnviarVendas(datas);
                 }
                 else
-                    throw new MonitorException(@"{""mensagem"": ""Dados para login na integração com a SCUDRA não configurados.""}", MonitorExceptionEnum.Types.Erro, -987651234);
+                    throw new MonitorException(@"{""mensagem"": ""Dados para login na integração com a SCUDRA não configurados.""}", MonitorExceptionEnum.Types.Erro, Util.NumeroErroDadosIntegracaoDesconfigurado);
             }
             catch (Exception)
             {

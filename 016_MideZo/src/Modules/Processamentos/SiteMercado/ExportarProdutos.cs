@@ -72,7 +72,7 @@ namespace MideZo.Modules.Processamentos.SiteMercado
 				{
 					throw new MonitorException(@"{""mensagem"": ""Dados para login na integração com o Site Mercado não configurados.""}",
 						MonitorExceptionEnum.Types.Alerta,
-						-987651234);
+						Util.NumeroErroDadosIntegracaoDesconfigurado);
 				}
 			}
 			catch

@@ -79,7 +79,7 @@ namespace MideZo.Modules.Processamentos.SGWeb.AppPromocao
                 {
                     throw new MonitorException(
             "{\"mensagem\": \"Dados para login na integração com o Linear App não configurados.\"}",
-            MonitorExceptionEnum.Types.Alerta, -987651234);
+            MonitorExceptionEnum.Types.Alerta, Util.NumeroErroDadosIntegracaoDesconfigurado);
                 }
             }
             catch

@@ -68,7 +68,7 @@ namespace MideZo.Modules.Processamentos.SGWeb.Central
                 {
                     throw new MonitorException(
                     "{\"mensagem\": \"Dados para login na integração com o ErpLinear não configurados.\"}",
-                    MonitorExceptionEnum.Types.Alerta, -987651234);
+                    MonitorExceptionEnum.Types.Alerta, Util.NumeroErroDadosIntegracaoDesconfigurado);
                 }
 
             }

@@ -78,14 +78,14 @@ namespace MideZo.Modules.Processamentos.SGWeb.CotacaoWeb
                         {
                             throw new MonitorException(@"{""mensagem"": ""Dados para login na integração com o ErpLinear não configurados.""}",
                                    MonitorExceptionEnum.Types.Alerta,
-                                   -987651234);
+                                   Util.NumeroErroDadosIntegracaoDesconfigurado);
                         }
                     }
                     else
                     {
                         throw new MonitorException(@"Parâmetro COTACAO_DIGITACAO_WEB = 0",
                                     MonitorExceptionEnum.Types.Alerta,
-                                    -987654321);
+                                    Util.NumeroErroParametroDesconfigurado);
                     }
                 }
             }

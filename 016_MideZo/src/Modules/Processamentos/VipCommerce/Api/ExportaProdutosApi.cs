@@ -164,7 +164,7 @@ namespace MideZo.Modules.Processamentos.VipCommerce.Api
 				{
 					throw new LinearMonitorCommons.MonitorException("Não existe configuração para a API VipCommerce em Utilitários> Integrações> Cadastro de Configuração.",
 						LinearMonitorCommons.MonitorExceptionEnum.Types.Alerta,
-						-987654321);
+						Util.NumeroErroParametroDesconfigurado);
 				}
 			}
 			catch (Exception)
