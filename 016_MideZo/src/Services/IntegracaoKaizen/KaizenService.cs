@@ -739,7 +739,7 @@ namespace MideZo.Services.IntegracaoKaizen
             // The match is inventory code, barcode and status 0. If several pending rows share the
             // same inventory and barcode, the first insert marks them all, and they all get that
             // insert's es7_num as cod_inventario_sg.
-            BaseModel.ExecutaQuery("UPDATE kaizen_inventario ki SET ki.status = 1, ki.data_processamento = NOW(), ki.cod_inventario_sg = " + LimpaValor((object)codInvSG) + " WHERE ki.status = 0 and ki.cod_inventario = " + codInventario.ToString() + " and ki.codigo_barra = " + LimpaValor(codBarras));
+            BaseModel.ExecutaQuery("UPDATE kaizen_inventario ki SET ki.status = 1, ki.data_processamento = NOW(), ki.cod_inventario_sg = " + LimpaValor(codInvSG) + " WHERE ki.status = 0 and ki.cod_inventario = " + codInventario.ToString() + " and ki.codigo_barra = " + LimpaValor(codBarras));
         }
 
         private static string LimpaValor(object valor)

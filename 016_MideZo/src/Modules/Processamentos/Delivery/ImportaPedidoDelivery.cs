@@ -13,8 +13,8 @@ namespace MideZo.Modules.Processamentos.Delivery
     /// </summary>
     public abstract class App
     {
-        public const byte IPAO = (byte)0;
-        public const byte SUPERON = (byte)1;
+        public const byte IPAO = 0;
+        public const byte SUPERON = 1;
 
         protected App()
         {
@@ -60,7 +60,7 @@ namespace MideZo.Modules.Processamentos.Delivery
             {
                 // When the platform is disabled, the job throws instead of returning false, so it
                 // shows as a failure.
-                if (IntegracaoDelivery.Habilitado((byte)App.IPAO))
+                if (IntegracaoDelivery.Habilitado(App.IPAO))
                 {
                     // The plugin is loaded by path from the application base directory, so the DLL
                     // must sit beside the executable.
@@ -124,7 +124,7 @@ namespace MideZo.Modules.Processamentos.Delivery
             {
                 // Same flow as the IPão job, with platform code 1 and the SuperOn Communication
                 // type.
-                if (IntegracaoDelivery.Habilitado((byte)App.SUPERON))
+                if (IntegracaoDelivery.Habilitado(App.SUPERON))
                 {
                     var assemblyDll = Assembly.LoadFrom(string.Format("{0}LinearIntegraDelivery.dll", AppDomain.CurrentDomain.BaseDirectory));
                     Type type = assemblyDll.GetType("LinearIntegraDelivery.SuperOn.Communication", true);
