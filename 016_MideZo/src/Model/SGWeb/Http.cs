@@ -210,7 +210,7 @@ namespace MideZo.Model.SGWeb
             {
                 foreach (var item in headers)
                 {
-                    client.DefaultRequestHeaders.Add(item.Key.ToString(), item.Value.ToString());
+                    client.DefaultRequestHeaders.Add(item.Key, item.Value.ToString());
                 }
 
                 Token.Recuperar();

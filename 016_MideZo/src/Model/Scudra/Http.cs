@@ -142,7 +142,7 @@ namespace MideZo.Model.Scudra
             {
                 foreach (KeyValuePair<string, object> item in headers)
                 {
-                    httpClient.DefaultRequestHeaders.Add(item.Key.ToString(), item.Value.ToString());
+                    httpClient.DefaultRequestHeaders.Add(item.Key, item.Value.ToString());
                 }
 
                 if (autenticar)

@@ -145,7 +145,7 @@ namespace MideZo.Model.SGWeb.Cotacao
                     String observacaoTratada = "";
                     if (Observacao != null)
                     {
-                        observacaoTratada = Observacao.ToString().Trim().Replace("'", "");
+                        observacaoTratada = Observacao.Trim().Replace("'", "");
                     }
 
                     String sqlCotacaoForn = "update cotacao_forn " +

@@ -177,7 +177,7 @@ namespace MideZo.Modules.Processamentos.Importacoes
                     switch (element1.Name.ToString())
                     {
                         case "CNPJ":
-                            string cnpj = element1.Value.ToString();
+                            string cnpj = element1.Value;
 
                             // The supplier code is looked up in cg2 by CNPJ. Single quotes are
                             // doubled for the SQL literal.
@@ -185,7 +185,7 @@ namespace MideZo.Modules.Processamentos.Importacoes
                             qtdInfo++;
                             break;
                         case "IDEMPRESA":
-                            string filial = element1.Value.ToString().Trim();
+                            string filial = element1.Value.Trim();
 
                             // A blank IDEMPRESA becomes filial 0 instead of a conversion error.
                             if (string.IsNullOrEmpty(filial))
@@ -196,7 +196,7 @@ namespace MideZo.Modules.Processamentos.Importacoes
                             qtdInfo++;
                             break;
                         case "cPed":
-                            this._cabecalhoXml.NumeroPedido = element1.Value.ToString();
+                            this._cabecalhoXml.NumeroPedido = element1.Value;
                             qtdInfo++;
                             break;
                         case "dEmit":
@@ -205,7 +205,7 @@ namespace MideZo.Modules.Processamentos.Importacoes
                             qtdInfo++;
                             break;
                         case "cPagto":
-                            this._cabecalhoXml.CondicaoPagamento = element1.Value.ToString();
+                            this._cabecalhoXml.CondicaoPagamento = element1.Value;
                             qtdInfo++;
                             break;
                     }
