@@ -143,8 +143,8 @@ namespace MideZo.Modules.Processamentos.NielsenIQ
                                 // Connection probe with empty paths: it connects and disconnects
                                 // without uploading. A connection error throws out of the loop,
                                 // and the remaining stores wait for a later run.
-                                bool teste = UploadFile("", "");
-                                if (bool.Parse(teste.ToString()) == false)
+                                bool ftpAcessivel = UploadFile("", "");
+                                if (bool.Parse(ftpAcessivel.ToString()) == false)
                                 {
                                     throw new MonitorException("FTP inacessível para envio do arquivo", MonitorExceptionEnum.Types.Alerta, Util.NumeroErroParametroDesconfigurado);
                                 }
@@ -253,8 +253,8 @@ namespace MideZo.Modules.Processamentos.NielsenIQ
                             ftpPort = readerc.GetInt32(1);
                             ftpUsername = Decrypt(readerc.GetString(2));
                             ftpPassword = Decrypt(readerc.GetString(3));
-                            bool teste = UploadFile("", "");
-                            if (bool.Parse(teste.ToString()) == false)
+                            bool ftpAcessivel = UploadFile("", "");
+                            if (bool.Parse(ftpAcessivel.ToString()) == false)
                             {
                                 throw new MonitorException("FTP inacessível para envio do arquivo", MonitorExceptionEnum.Types.Alerta, Util.NumeroErroParametroDesconfigurado);
                             }
