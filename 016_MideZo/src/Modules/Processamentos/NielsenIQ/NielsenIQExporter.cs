@@ -144,7 +144,7 @@ namespace MideZo.Modules.Processamentos.NielsenIQ
                                 // without uploading. A connection error throws out of the loop,
                                 // and the remaining stores wait for a later run.
                                 bool ftpAcessivel = UploadFile("", "");
-                                if (bool.Parse(ftpAcessivel.ToString()) == false)
+                                if (ftpAcessivel == false)
                                 {
                                     throw new MonitorException("FTP inacessível para envio do arquivo", MonitorExceptionEnum.Types.Alerta, Util.NumeroErroParametroDesconfigurado);
                                 }
@@ -254,7 +254,7 @@ namespace MideZo.Modules.Processamentos.NielsenIQ
                             ftpUsername = Decrypt(readerc.GetString(2));
                             ftpPassword = Decrypt(readerc.GetString(3));
                             bool ftpAcessivel = UploadFile("", "");
-                            if (bool.Parse(ftpAcessivel.ToString()) == false)
+                            if (ftpAcessivel == false)
                             {
                                 throw new MonitorException("FTP inacessível para envio do arquivo", MonitorExceptionEnum.Types.Alerta, Util.NumeroErroParametroDesconfigurado);
                             }
