@@ -338,8 +338,7 @@ namespace MideZo
                             // The third dotted part becomes Revision and Build is always 0.
                             // Example: "3.12.45" gives 3.12.0.45; missing parts count as 0, so
                             // "0" gives 0.0.0.0. No row returns null.
-                            Version v = new Version(int.Parse(arVersao[0]), int.Parse(arVersao[1]),  0, int.Parse(arVersao[2]));
-                            return v;
+                            return new Version(int.Parse(arVersao[0]), int.Parse(arVersao[1]),  0, int.Parse(arVersao[2]));
                         }
                         else
                         {

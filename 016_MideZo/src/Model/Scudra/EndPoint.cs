@@ -26,9 +26,7 @@ namespace MideZo.Model.Scudra
                     {
                         // Column 1 is the version and column 0 the end point, trimmed and
                         // lowercased. For example, versao 2 and " Produtos " give "v2/produtos".
-                        string url = $"v{data.GetInt32(1)}/{data.GetString(0).Trim().ToLower()}";
-
-                        return url;
+                        return $"v{data.GetInt32(1)}/{data.GetString(0).Trim().ToLower()}";
                     }
                     else
                     {

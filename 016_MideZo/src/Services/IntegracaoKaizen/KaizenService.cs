@@ -323,8 +323,7 @@ namespace MideZo.Services.IntegracaoKaizen
             _filtroController.Clear();
             _filtroController.Tabela("es1");
             _filtroController.Where($"es1_cod = {es1_cod} and es1_empresa = {es1_empresa}");
-            MProdutoES1 es1 = _dalController.RecuperaObjeto<MProdutoES1>(_filtroController);
-            return es1;
+            return _dalController.RecuperaObjeto<MProdutoES1>(_filtroController);
         }
 
         #endregion

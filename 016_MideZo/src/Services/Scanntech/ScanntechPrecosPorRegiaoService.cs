@@ -110,9 +110,7 @@ namespace MideZo.Services.Scanntech
                 {
                     string responseContent = await response.Content.ReadAsStringAsync();
 
-                    var marketsResponse = JsonSerializer.Deserialize<List<MScanntechMarketResponseDTO>>(responseContent);
-
-                    return marketsResponse;
+                    return JsonSerializer.Deserialize<List<MScanntechMarketResponseDTO>>(responseContent);
                 }
                 else
                 {

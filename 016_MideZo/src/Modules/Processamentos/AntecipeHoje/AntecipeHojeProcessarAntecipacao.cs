@@ -153,9 +153,7 @@ namespace MideZo.Modules.Processamentos.AntecipeHoje
         /// </summary>
         private static string RetornaDataHora()
         {
-            var  lc_data_hora = DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss");
-            
-            return lc_data_hora;
+            return DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss");
         }
         
         /// <summary>

@@ -70,9 +70,7 @@ namespace MideZo.Modules.Processamentos.IntegracaoKaizen
         /// </summary>
         public override bool Processar()
         {
-            bool result = _kaizenService.ProcessarKaizenTransfPerda();
-           
-            return result;
+            return _kaizenService.ProcessarKaizenTransfPerda();
         }
     }
 }
