@@ -599,21 +599,21 @@ namespace MideZo.Model.Scanntech
 
                     if (_totalFinalizadoras != venda.Total)
                     {
-                        decimal _temp = venda.Total;
+                        decimal valorRestante = venda.Total;
 
                         foreach (ScanntechVendaPagamento p in venda.Pagamentos)
                         {
-                            if (_temp < p.Total)
+                            if (valorRestante < p.Total)
                             {
-                                p.Total = _temp;
+                                p.Total = valorRestante;
                             }
-                            else if (_temp > p.Total)
+                            else if (valorRestante > p.Total)
                             {
-                                LinearMonitorCommons.Helper.EscreverLogScanntech("Divergencia entre Cupom e Finalizadora - Valores Cupom: " + _temp.ToString() + " Finalizadora: " + p.Total.ToString() +
+                                LinearMonitorCommons.Helper.EscreverLogScanntech("Divergencia entre Cupom e Finalizadora - Valores Cupom: " + valorRestante.ToString() + " Finalizadora: " + p.Total.ToString() +
                                                                                      " - Data:" + venda.DataVenda.ToString() + " - Cupom:" + venda.NumeroCupom + " - Caixa: " + venda.Caixa + " - Loja: " + venda.Loja, "DIVERGENCIA");
-                                p.Total = _temp;
+                                p.Total = valorRestante;
                             }
-                            _temp -= p.Total;
+                            valorRestante -= p.Total;
                         }
                     }
                     venda.Pagamentos = venda.Pagamentos.Where(p => p.Total > 0).ToList();

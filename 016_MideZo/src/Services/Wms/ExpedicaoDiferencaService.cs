@@ -62,10 +62,10 @@ namespace MideZo.Services.Wms
 
             int pdFaturaEstoqueReserva = Helper.RecuperarParametro<int>("PD_FATURA_ESTOQUE_RESERVA");
             int pdFaturaEstoqueReservaAuto = Helper.RecuperarParametro<int>("PD_FATURA_ESTOQUE_RESERVA_AUTO");
-            var pdVendaEfetiva1 = Helper.RecuperarParametro<string>("PD_VENDA_EFETIVA", expedicaoEmpresa);
+            var pdVendaEfetiva = Helper.RecuperarParametro<string>("PD_VENDA_EFETIVA", expedicaoEmpresa);
             bool bVendaEfetiva = false;
             // Only the exact text "SIM" turns the effective-sale flag on.
-            if (pdVendaEfetiva1 == "SIM")
+            if (pdVendaEfetiva == "SIM")
                 bVendaEfetiva = true;
 
             /*Atualizar os pedidos com as diferenças (exempedido) */
@@ -128,7 +128,7 @@ namespace MideZo.Services.Wms
                     else if (nQtdPedido >= cQuantDif)
                     {
                         /*-atualiza quantidade no pedido				*/
-                        var nQuantPed2 = nQtdPedido - cQuantDif;
+                        var nQuantPed = nQtdPedido - cQuantDif;
 
                         if (xCustomizar5 == "SIM")
                         {
@@ -154,7 +154,7 @@ namespace MideZo.Services.Wms
                         // This branch only runs when the line holds more than the shortfall,
                         // because equality goes to the branch above. For example, a line of 10
                         // with 3 missing keeps 7, and its total is recomputed from the unit price.
-                        _csql = $"update pv2 set pv2_quant = {FormatarDecimalParaSql(nQuantPed2)}, pv2_totitem = round({FormatarDecimalParaSql(nQuantPed2)} * pv2_vunit,2)  where pv1_cod = {registro.Pv1_Cod} and pv1_empresa = {registro.Pv1_Empresa} and es1_cod = {registro.Es1_Cod} and pv2_nitem = {registro.Pv2_Nitem}";
+                        _csql = $"update pv2 set pv2_quant = {FormatarDecimalParaSql(nQuantPed)}, pv2_totitem = round({FormatarDecimalParaSql(nQuantPed)} * pv2_vunit,2)  where pv1_cod = {registro.Pv1_Cod} and pv1_empresa = {registro.Pv1_Empresa} and es1_cod = {registro.Es1_Cod} and pv2_nitem = {registro.Pv2_Nitem}";
                         BaseModel.ExecutaQuery(_csql);
 
                         /*atualiza total do pedido */

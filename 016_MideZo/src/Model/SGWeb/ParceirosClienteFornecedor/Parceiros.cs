@@ -332,7 +332,7 @@ namespace MideZo.Model.SGWeb.ParceirosClienteFornecedor
                     }
                 }
 
-                using (var conLocal1 = DBHelper.ConexaoBD(BancoConexao.velrivel))
+                using (var conLocal = DBHelper.ConexaoBD(BancoConexao.velrivel))
                 {
                     foreach (var item in dados)
                     {
@@ -371,11 +371,11 @@ namespace MideZo.Model.SGWeb.ParceirosClienteFornecedor
                             // document text taken from the database. Backslashes and single quotes
                             // are therefore doubled.
                             msgerro = msgerro.Replace("\\", "\\\\").Replace("'", "''");
-                            DBHelper.ExecutaInstrucaoSQL($"update {tabela} set msgerro = '{msgerro}' where id = {item.Id}", conLocal1);
+                            DBHelper.ExecutaInstrucaoSQL($"update {tabela} set msgerro = '{msgerro}' where id = {item.Id}", conLocal);
                         }
                     }
 
-                    DBHelper.ExecutaInstrucaoSQL($"update {tabela} set msgerro = 'O parceiro está inativo no sistema' where ativo = 0", conLocal1);
+                    DBHelper.ExecutaInstrucaoSQL($"update {tabela} set msgerro = 'O parceiro está inativo no sistema' where ativo = 0", conLocal);
                 }
 
                 dados = null;

@@ -577,14 +577,14 @@ namespace MideZo.Modules.Processamentos.NielsenIQ
                 }
                 else
                 {
-                    int dayOfWeek1 = (int)dataInicial.DayOfWeek;
+                    int dayOfWeek = (int)dataInicial.DayOfWeek;
                     
-                    if (dayOfWeek1 == 0)
+                    if (dayOfWeek == 0)
                     {
-                        dayOfWeek1 = 7;
+                        dayOfWeek = 7;
                     }
 
-                    DateTime dataIni = dataInicial.AddDays(dayOfWeek1 * -1);
+                    DateTime dataIni = dataInicial.AddDays(dayOfWeek * -1);
                     if (ultEnvio < dataIni)
                     {
                         dataInicial = dataIni.AddDays(-7);

@@ -57,13 +57,13 @@ namespace MideZo.Modules.Processamentos.SGWeb.Central
                         // This is kept outside the loop so the SerializationException handler can
                         // log the entry being read.
                         id = fila.Id;
-                        var central2 = fila.Json.DeserializeJSon<CentralNegocios>();
+                        var centralFila = fila.Json.DeserializeJSon<CentralNegocios>();
 
                         // Associates and items are loaded from the queue entry before Integrar is
                         // called.
-                        central2.CarregarAssociados(fila);
-                        central2.CarregarItens(fila);
-                        central2.Integrar(fila);
+                        centralFila.CarregarAssociados(fila);
+                        centralFila.CarregarItens(fila);
+                        centralFila.Integrar(fila);
 
                     }
                     
