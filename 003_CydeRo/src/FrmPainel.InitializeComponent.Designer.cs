@@ -1134,11 +1134,11 @@ namespace CydeRo {
             this.mnuCancelNFCe.Text = "Cancelar";
             this.mnuCancelNFCe.ToolTipText = "Somente para arquivos autorizados em até 30 min ou arquivos pendentes autorizados" +
     " dentro do prazo de cancelamento por substituição(168h)";
-            this.InitializeComponentPart2();
-            this.InitializeComponentPart3();
-            this.InitializeComponentPart4();
-            this.InitializeComponentPart5();
-            this.InitializeComponentPart6();
+            this.InitializeMonitorAndGapTabs();
+            this.InitializeExportChartAndIntegrationTabs();
+            this.InitializeRecordMaintenanceTab();
+            this.InitializeUtilityAndConfigurationTabs();
+            this.InitializeTransporterAndTestTabs();
             }
     }
 }

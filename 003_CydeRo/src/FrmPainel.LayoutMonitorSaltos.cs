@@ -8,7 +8,7 @@ namespace CydeRo
         /// Abas principais (tbPages, tabGerente), filtros do monitor NFC-e, menus de ações,
         /// Inutilização e Exportação.
         /// </summary>
-        private void InitializeComponentPart2()
+        private void InitializeMonitorAndGapTabs()
         {
             // 
             // tbPages

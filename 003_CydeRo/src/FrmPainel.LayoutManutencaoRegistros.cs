@@ -33,7 +33,7 @@ namespace CydeRo
         /// overlap at nearly one spot in panelProc, so visibility picks the panel shown;
         /// rbProcRegistros starts checked.
         /// </summary>
-        void InitializeComponentPart4()
+        void InitializeRecordMaintenanceTab()
         {
             System.ComponentModel.ComponentResourceManager resources = new System.ComponentModel.ComponentResourceManager(typeof(FrmPainel));
             System.Windows.Forms.DataGridViewCellStyle dataGridViewCellStyle3 = new System.Windows.Forms.DataGridViewCellStyle();

@@ -20,7 +20,7 @@ namespace CydeRo
         /// Sets up the last controls and the form's events, then resumes layout and ends
         /// initialization of every container, with the form itself last.
         /// </summary>
-        private void InitializeComponentPart6()
+        private void InitializeTransporterAndTestTabs()
         {
             System.ComponentModel.ComponentResourceManager resources = new System.ComponentModel.ComponentResourceManager(typeof(FrmPainel));
             System.Windows.Forms.DataGridViewCellStyle dataGridViewCellStyle5 = new System.Windows.Forms.DataGridViewCellStyle();

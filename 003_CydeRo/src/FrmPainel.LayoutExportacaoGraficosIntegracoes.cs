@@ -11,7 +11,7 @@ namespace CydeRo
         /// <summary>
         /// Lays out export, chart and integration views; chart tables start hidden.
         /// </summary>
-        void InitializeComponentPart3()
+        void InitializeExportChartAndIntegrationTabs()
         {
             System.ComponentModel.ComponentResourceManager resources = new System.ComponentModel.ComponentResourceManager(typeof(FrmPainel));
             DataGridViewCellStyle dataGridViewCellStyle1 = new DataGridViewCellStyle();

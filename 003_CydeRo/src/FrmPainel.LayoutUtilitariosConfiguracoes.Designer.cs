@@ -2,7 +2,7 @@ namespace CydeRo
 {
     public partial class FrmPainel : System.Windows.Forms.Form
     {
-        private void InitializeComponentPart5()
+        private void InitializeUtilityAndConfigurationTabs()
         {
             System.Windows.Forms.DataGridViewCellStyle dataGridViewCellStyle37 = new System.Windows.Forms.DataGridViewCellStyle();
             System.Windows.Forms.DataGridViewCellStyle dataGridViewCellStyle38 = new System.Windows.Forms.DataGridViewCellStyle();
