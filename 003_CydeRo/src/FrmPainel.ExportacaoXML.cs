@@ -88,11 +88,11 @@ namespace CydeRo
                 _linha.Cells[_dtgExportacaoXML.Columns["ExpNFCeFinal" + _tipoGRID].Index].Value = _lacuna.lNumNFCeFin.ToString("000000000");
                 _linha.Cells[_dtgExportacaoXML.Columns["ExpModelo" + _tipoGRID].Index].Value = "65";
                 _linha.Cells[_dtgExportacaoXML.Columns["ExpProtocolo" + _tipoGRID].Index].Value = _lacuna.protocolo.ToString();
-                _linha.Cells[_dtgExportacaoXML.Columns["ExpChave" + _tipoGRID].Index].Value = Convert.ToString(_lacuna.chaveNFe);
+                _linha.Cells[_dtgExportacaoXML.Columns["ExpChave" + _tipoGRID].Index].Value = _lacuna.chaveNFe;
                 // "2" marks a range row. btnExportarXML2_Click uses the same value of exptipodados
                 // to build WSLacuna entries, and 1 for receipts.
-                _linha.Cells[_dtgExportacaoXML.Columns["ExpTipoDados" + _tipoGRID].Index].Value = Convert.ToString("2");
-                _linha.Cells[_dtgExportacaoXML.Columns["ExpTipoArq" + _tipoGRID].Index].Value = Convert.ToString("");
+                _linha.Cells[_dtgExportacaoXML.Columns["ExpTipoDados" + _tipoGRID].Index].Value = "2";
+                _linha.Cells[_dtgExportacaoXML.Columns["ExpTipoArq" + _tipoGRID].Index].Value = "";
                 _linha.Cells[_dtgExportacaoXML.Columns["ExpCstat" + _tipoGRID].Index].Value = Convert.ToString(_lacuna.cStat);
                 _linha.Cells[_dtgExportacaoXML.Columns["ExpId" + _tipoGRID].Index].Value = "";
                 // A range carries a single protocol, so both protocol columns show it.

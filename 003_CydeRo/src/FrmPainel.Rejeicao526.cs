@@ -18,8 +18,8 @@ namespace CydeRo
         /// </summary>
         private void btnProc526_Click(object sender, EventArgs e)
         {
-            object xRet = (object)null;
-            object xMotivo = (object)null;
+            object xRet = null;
+            object xMotivo = null;
             if (59 == _validaEmpCFe)
             {
                 MessageBox.Show("Acesso não permitido para empresas emissoras de CFe.", "Processamento Rejeição 526", MessageBoxButtons.OK, MessageBoxIcon.Exclamation);
