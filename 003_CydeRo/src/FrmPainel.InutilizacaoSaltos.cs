@@ -284,7 +284,7 @@ namespace CydeRo
                 oInutilizacao.Data = DateTime.Now;
                 oInutilizacao.Data = DateTime.Now;
 
-                var teste = await _wsProcessosService.InitWsEnvioNFe();
+                await _wsProcessosService.InitWsEnvioNFe();
 
                 var result = await _wsProcessosService.InutilizarFaixaAsync(oInutilizacao);
 

@@ -278,8 +278,7 @@ namespace CydeRo.Model
         public static ConfigWSLinear CarregarConfigWS()
         {
             var SService = new EvneNex.Services.ConfiguracaoService();
-            var configWS = SService.CarregarConfiguracaoWS();
-            return configWS;
+            return SService.CarregarConfiguracaoWS();
         }
 
         /// <summary>Envia parâmetros e XML que serão processados no WSLinear</summary>

@@ -47,8 +47,7 @@ namespace ConsomeWS.Services.GED
             //converte string response para Object dinâmico
             JObject jObject = Newtonsoft.Json.JsonConvert.DeserializeObject<JObject>(response);
             // The cast throws if the response has no pendentesGED field.
-            var PendentesGED = (long)jObject["pendentesGED"];
-            return PendentesGED;
+            return (long)jObject["pendentesGED"];
         }
 
         private string[] EncontraArquivosEmSincronizacao(int filial)
