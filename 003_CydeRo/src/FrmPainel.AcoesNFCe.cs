@@ -312,11 +312,11 @@ namespace CydeRo
             InutilizarNumeracao(nCaixa, nLojaNFCe, iSerieNFCe, lNumNFCe, lNumNFCe, ref retorno, ref retWS);
         }
 
-        private void InutilizarNumeracao(int nCaixa, int nLojaNFCe, int iSerieNFCe, long lNumNFCe, long lNumNFCX, ref object retornoX, ref object retWSX, string MotivoInutilizacao = "")
+        private void InutilizarNumeracao(int nCaixa, int nLojaNFCe, int iSerieNFCe, long lNumNFCe, long lNumNFCeFin, ref object retorno, ref object retWS, string MotivoInutilizacao = "")
         {
             try
             {
-                if (MessageBox.Show(this, "Confirma a Inutilização da Numeração Inicial " + lNumNFCe + " , Numeração Final " + lNumNFCX +
+                if (MessageBox.Show(this, "Confirma a Inutilização da Numeração Inicial " + lNumNFCe + " , Numeração Final " + lNumNFCeFin +
                     ", da Filial " + nLojaNFCe + ", Caixa " + nCaixa + " e Serie " + iSerieNFCe + "?", "Inutilizar", MessageBoxButtons.YesNo, MessageBoxIcon.Question) == DialogResult.Yes)
                 {
                     clsGeralPainel.MensagemAguarde(this, "Aguarde, Inutilizando...", 0);
@@ -336,7 +336,7 @@ namespace CydeRo
                         Loja = nLojaNFCe,
                         SerieNFCe = iSerieNFCe.ToString(),
                         NumINI = lNumNFCe,
-                        NumFIM = lNumNFCX,
+                        NumFIM = lNumNFCeFin,
                         Data = DateTime.Now,
                         MotivoInut = MotivoInutilizacao
                     };

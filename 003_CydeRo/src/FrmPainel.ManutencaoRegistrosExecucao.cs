@@ -39,8 +39,8 @@ namespace CydeRo
 
             try
             {
-                dynamic dynamicValue = null;
-                object dynamicValue2 = null;
+                dynamic retorno = null;
+                object retWS = null;
                 string sVersaoPdv = "";
 
                 // filtros lives across runs, so the till list is emptied first and only tills
@@ -154,7 +154,7 @@ namespace CydeRo
 
                 // The service reply comes back through the two ref arguments, not through a return
                 // value.
-                clsGeralPainel.WsProcessarManutencaoRegistros(this.filtros, ref dynamicValue, ref dynamicValue2, tipoManutencao, TipoExecProcessamento.Automatico);
+                clsGeralPainel.WsProcessarManutencaoRegistros(this.filtros, ref retorno, ref retWS, tipoManutencao, TipoExecProcessamento.Automatico);
 
 
                 // The wait message is closed before any result dialog is shown.
@@ -162,10 +162,10 @@ namespace CydeRo
 
                 // A reply that carries cStat counts as a refusal, and xMotivo is read with it. A
                 // null reply counts as success.
-                if ((dynamicValue != null) && (dynamicValue.cStat != null))
+                if ((retorno != null) && (retorno.cStat != null))
                 {
                     this.ManutencaoRegistros_AtualizarMonitoramento(TipoStatusProcessamento.NaoExecutado, tipoManutencao);
-                    MessageBox.Show("Não foi possível executar o comando.\nRetorno: "+ dynamicValue.cStat + " - " + dynamicValue.xMotivo, "Painel CydeRo", MessageBoxButtons.OK, MessageBoxIcon.Asterisk);
+                    MessageBox.Show("Não foi possível executar o comando.\nRetorno: "+ retorno.cStat + " - " + retorno.xMotivo, "Painel CydeRo", MessageBoxButtons.OK, MessageBoxIcon.Asterisk);
                 }
                 else
                 {

@@ -39,8 +39,8 @@ namespace CydeRo
                 string chave = "";
                 string sql = "";
                 string tabelavenda = "";
-                string strTrilogLog = "";
-                string trinologOficial = "";
+                string tributoNovo = "";
+                string tributoAtual = "";
                 long prod = 0;
 
                 bool bexec = false;
@@ -76,27 +76,27 @@ namespace CydeRo
                         // A row with an empty new code is skipped by the test below and runs no
                         // update.
                         if(row.Cells["tributo"].Value != null) 
-                            strTrilogLog = Util.Left(row.Cells["tributo"].Value.ToString(), 3);
+                            tributoNovo = Util.Left(row.Cells["tributo"].Value.ToString(), 3);
                         else
-                            strTrilogLog = "";
+                            tributoNovo = "";
                         // Only the first three characters of the new and the logged code are used.
-                        trinologOficial = Util.Left(row.Cells["tributolog"].Value.ToString(), 3);
+                        tributoAtual = Util.Left(row.Cells["tributolog"].Value.ToString(), 3);
 
                         prod = Convert.ToInt64(row.Cells["codprod"].Value);
 
-                        if (strTrilogLog.Trim() != "")
+                        if (tributoNovo.Trim() != "")
                         {
                             sql = "UPDATE " + tabelavenda + " AS lv ";
                             //pegando os cupons que estão com os arquivos OK que estão no servidor WS
                             sql = sql + "left outer JOIN " + tabelaws + " ws ON ws.rv = lv.cupom AND ws.caixa = lv.caixa AND ws.`data` = lv.data ";
                             // Backslashes and single quotes are doubled so that the code is read
                             // as text inside the MySQL literal.
-                            sql = sql + "SET tributo = '" + strTrilogLog.Replace("\\", "\\\\").Replace("'", "''") + "' ";
+                            sql = sql + "SET tributo = '" + tributoNovo.Replace("\\", "\\\\").Replace("'", "''") + "' ";
                             // Only lines still holding the old code are changed. A sale with no
                             // matching row in the files table gets a null status from the left
                             // join and fails the status test, so only sales whose file status is
                             // 9, 3 or 5 are updated.
-                            sql = sql + "WHERE lv.codprod = " + prod.ToString() + " and lv.tributo = '" + trinologOficial.Replace("\\", "\\\\").Replace("'", "''") + "' AND(ws.status_arq = 9 OR ws.status_arq = 3 OR ws.status_arq = 5) AND lv.data between '" + Convert.ToDateTime(dtIniTrib.Text).ToString("yyyy-MM-dd") + "' AND '" + Convert.ToDateTime(dtFimTrib.Text).ToString("yyyy-MM-dd") + "'";
+                            sql = sql + "WHERE lv.codprod = " + prod.ToString() + " and lv.tributo = '" + tributoAtual.Replace("\\", "\\\\").Replace("'", "''") + "' AND(ws.status_arq = 9 OR ws.status_arq = 3 OR ws.status_arq = 5) AND lv.data between '" + Convert.ToDateTime(dtIniTrib.Text).ToString("yyyy-MM-dd") + "' AND '" + Convert.ToDateTime(dtFimTrib.Text).ToString("yyyy-MM-dd") + "'";
                             BaseModel.ExecutaQuery(sql);
 
                             bexec = true;

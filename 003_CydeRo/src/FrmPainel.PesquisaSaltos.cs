@@ -21,7 +21,7 @@ namespace CydeRo
             try
             {
 				dynamic Retorno = null;
-				dynamic Retorno2 = null;
+				dynamic RetornoWS = null;
 
                 txtResult.Text = "";
                 string sMsg = "";
@@ -39,7 +39,7 @@ namespace CydeRo
 							sLojas += Convert.ToInt32(l.ToString().Substring(0,3)).ToString();
 						}
 					}
-                    clsGeralPainel.WsProcessarCont_Pend(ref Retorno, ref Retorno2, sLojas);
+                    clsGeralPainel.WsProcessarCont_Pend(ref Retorno, ref RetornoWS, sLojas);
                     // A reply carrying cStat means the command failed. A null reply or a null
                     // cStat counts as sent.
                     if (Retorno != null && Retorno.cStat != null)

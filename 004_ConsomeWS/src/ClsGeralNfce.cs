@@ -52,22 +52,22 @@ namespace ConsomeWS
         /// </summary>
         public string InutilizarSaltos(dynamic info)
         {
-            var resps = new List<string>();
+            var campos = new List<string>();
             string respInut = "";
             int i = 0;
             foreach (dynamic v in info)
             {
                 i++;
                 string vals = v.ToString();
-                resps = vals.Split('|').ToList();
+                campos = vals.Split('|').ToList();
 
                 var lacuna = new WSLacuna
                 {
-                    nLojaNFCe = Convert.ToInt32(resps[0]),
-                    nCaixa = Convert.ToInt32(resps[1]),
-                    iSerieNFCe = Convert.ToInt32(resps[2]),
-                    lNumNFCeIni = Convert.ToInt64(resps[3]),
-                    lNumNFCeFin = Convert.ToInt64(resps[4]),
+                    nLojaNFCe = Convert.ToInt32(campos[0]),
+                    nCaixa = Convert.ToInt32(campos[1]),
+                    iSerieNFCe = Convert.ToInt32(campos[2]),
+                    lNumNFCeIni = Convert.ToInt64(campos[3]),
+                    lNumNFCeFin = Convert.ToInt64(campos[4]),
                     Recriar = false,
                     Inutilizado = false
                 };

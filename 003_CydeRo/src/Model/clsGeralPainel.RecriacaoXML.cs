@@ -114,7 +114,7 @@ namespace CydeRo.Model
                 string strArquivo = "";
                 string strRetorno = "";
 
-                bool Teste = false;
+                bool xmlAutorizadoAdicionado = false;
 
                 // One XmlDocument is reused, so each LoadXml or Load replaces what an earlier item
                 // loaded.
@@ -256,14 +256,14 @@ namespace CydeRo.Model
                                             Item.FileName = strArquivo;
 
                                             ((dynamic)objRetorno).Add(Item);
-                                            Teste = true;
+                                            xmlAutorizadoAdicionado = true;
                                         }
                                     }
 
-                                    // Teste is declared once for the whole call, so after one
+                                    // xmlAutorizadoAdicionado is declared once for the whole call, so after one
                                     // cancelled item gets a valid stored authorized XML, later
                                     // cancelled items skip the rebuild below.
-                                    if (!Teste)
+                                    if (!xmlAutorizadoAdicionado)
                                     {
                                         // Only non-59 models are rebuilt. For model 59, strRetorno
                                         // is only a file path if an earlier item set it. If it is

@@ -277,8 +277,8 @@ namespace CydeRo.Model
         //carrega a config do WsLinear
         public static ConfigWSLinear CarregarConfigWS()
         {
-            var SService = new EvneNex.Services.ConfiguracaoService();
-            return SService.CarregarConfiguracaoWS();
+            var configuracaoService = new EvneNex.Services.ConfiguracaoService();
+            return configuracaoService.CarregarConfiguracaoWS();
         }
 
         /// <summary>Envia parâmetros e XML que serão processados no WSLinear</summary>

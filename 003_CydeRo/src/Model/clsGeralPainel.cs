@@ -377,7 +377,7 @@ namespace CydeRo.Model
         {
             try
             {
-                object ol = null;
+                object objRetorno = null;
                 object roRetorno = null;
                 Dictionary<string, string> rodic = new Dictionary<string, string>();
                 // The keys are the fixed set the query expects. Store, till and IP hold
@@ -388,11 +388,11 @@ namespace CydeRo.Model
                 rodic.Add("IpCaixa", ".0.0.0.0");
                 rodic.Add("ParametroConsulta", "");
 
-                processarConsutlasSG(rodic, ref ol, ref roRetorno, "ConsultasSG", "");
+                processarConsutlasSG(rodic, ref objRetorno, ref roRetorno, "ConsultasSG", "");
 
                 // Any failure, including a result without a Log member, makes the method return
                 // "".
-                return ((dynamic)ol).Log;
+                return ((dynamic)objRetorno).Log;
             }
             catch (Exception)
             {
