@@ -304,20 +304,17 @@ namespace ConsomeWS
 
         public void ProcessarContingencias(string strdata, int Filial)
         {
-            var nfceStatus = TipoStatusNFCe.Contingências;
-            ProcessarNFCe(strdata, Filial, nfceStatus);
+            ProcessarNFCe(strdata, Filial, TipoStatusNFCe.Contingências);
         }
 
         public void ProcessarRejeicoes(string strdata, int Filial)
         {
-            var nfceStatus = TipoStatusNFCe.Rejeições;
-            ProcessarNFCe(strdata, Filial, nfceStatus);
+            ProcessarNFCe(strdata, Filial, TipoStatusNFCe.Rejeições);
         }
 
         public void ProcessarPendentes(string strdata, int Filial)
         {
-            var nfceStatus = TipoStatusNFCe.Pendentes;
-            ProcessarNFCe(strdata, Filial, nfceStatus);
+            ProcessarNFCe(strdata, Filial, TipoStatusNFCe.Pendentes);
         }
 
         /// <summary>
