@@ -157,7 +157,7 @@ namespace CydeRo
                 string csql = "";
                 string sTabelaWSLinear = "";
                 string AnoMesData = "";
-                string AnoMesRV = "";
+                string cnpj = "";
                 int filial = 0;
                 int nSerie = 0;
                 long num_nfce = 0;
@@ -189,11 +189,11 @@ namespace CydeRo
                     // The contingency document is expected to be the next number: pending 1500 is
                     // matched against num_cfe 1501.
                     nfce_cont = num_nfce + 1;
-                    AnoMesRV = custring.Substring(6, 14); //pegando CNPJ aqui para não criar outra variável pra isso
+                    cnpj = custring.Substring(6, 14);
                     bLogCFe = false;
                     // The branch is resolved from the CNPJ taken from characters 6 to 19. Quotes
                     // are doubled before it goes into the filter.
-                    filial = Convert.ToInt32(DBHelper.LerNome("empresa", "emp_cgc ='" + AnoMesRV.Replace("'", "''") + "'", "emp_codigo"));
+                    filial = Convert.ToInt32(DBHelper.LerNome("empresa", "emp_cgc ='" + cnpj.Replace("'", "''") + "'", "emp_codigo"));
                     // Keys whose month has a fiscal closing for the branch are skipped entirely:
                     // no grid row, no output line and no batch item. The date is built as
                     // "01/MM/20YY", so parsing assumes a day-first culture.
