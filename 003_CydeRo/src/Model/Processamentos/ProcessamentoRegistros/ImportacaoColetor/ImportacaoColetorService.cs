@@ -466,10 +466,10 @@ namespace CydeRo.Model.Processamentos.ProcessamentoRegistros.ImportacaoColetor
                 List<DadosImportacaoColetorDto> dadosProcessamento = CarregarDadosProcessamento();
                 if (dadosProcessamento == null) return false;
 
-                Dictionary<string, List<DadosImportacaoColetorDto>> json2 = new Dictionary<string, List<DadosImportacaoColetorDto>>();
-                json2.Add("dadosImportacaoColetor", dadosProcessamento);
+                Dictionary<string, List<DadosImportacaoColetorDto>> corpoRequisicao = new Dictionary<string, List<DadosImportacaoColetorDto>>();
+                corpoRequisicao.Add("dadosImportacaoColetor", dadosProcessamento);
 
-                var jsonResult = JsonConvert.SerializeObject(json2);
+                var jsonResult = JsonConvert.SerializeObject(corpoRequisicao);
                 var buffer = System.Text.Encoding.UTF8.GetBytes(jsonResult);
                 // The screen is switched to the running state before the request so the filters
                 // stay locked during the call.
