@@ -1,4 +1,4 @@
--- 009_CydeRoEntities: faixas de inutilização (CydeRoFxInut). As tabelas mensais cyderoMMyy_arqs
+-- CydeRoEntities: faixas de inutilização (CydeRoFxInut). As tabelas mensais cyderoMMyy_arqs
 -- (CydeRoArqs) são criadas pelo programa quando o mês começa.
 CREATE TABLE IF NOT EXISTS cydero_fxinut (
   id INT(10) NOT NULL AUTO_INCREMENT,
@@ -15,7 +15,7 @@ CREATE TABLE IF NOT EXISTS cydero_fxinut (
   INDEX IDX_O1 (id, Serie, Caixa, Data)
 );
 
--- 001_ZenriVan: cadastro das integrações (IntegracaoRepository, Integracao<T>; também lido pelo
+-- ZenriVan: cadastro das integrações (IntegracaoRepository, Integracao<T>; também lido pelo
 -- monitor). As filas, controles e logs de transação de cada integração são criados pelo
 -- próprio ZenriVan (CREATE TABLE IF NOT EXISTS) na primeira vez em que são usados.
 CREATE TABLE IF NOT EXISTS integracao (

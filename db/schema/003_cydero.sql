@@ -1,4 +1,4 @@
--- 003_CydeRo (painel NFC-e): tabelas que o painel lê e que nenhum outro passo cria.
+-- CydeRo (painel NFC-e): tabelas que o painel lê e que nenhum outro passo cria.
 -- As tabelas do serviço WSLinear (wslinearMMyy_arqs, wslinear_fxinut, integracao_logs, ...)
 -- são criadas pelo próprio serviço (Estrutura) ou por 012/020.
 

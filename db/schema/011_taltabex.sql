@@ -1,4 +1,4 @@
--- 011_TaltaBex: what the NFC-e / CF-e SAT log processing reads beyond 012_core.sql (empresa, es1a,
+-- TaltaBex: what the NFC-e / CF-e SAT log processing reads beyond 012_core.sql (empresa, es1a,
 -- icms, st_piscofins and the rest of es1 are there). The monthly log tables (log{loja}cfe{yyMM},
 -- ...trib, ...pis, ...rtc) are created by the code (clsGeralProcXml.CriarTabelasLog).
 -- This file loads before 012_core.sql: es1 is created here when missing, 012 adds its columns.

@@ -1,4 +1,4 @@
--- 014_LinearMonitorUI: tables its screens read that no lower schema file creates.
+-- LinearMonitorUI: tables its screens read that no lower schema file creates.
 -- Columns as the monitor's migrations (016 Scripts.cs) create them.
 CREATE TABLE IF NOT EXISTS scanntech_venda_logs (
   id int NOT NULL AUTO_INCREMENT PRIMARY KEY,

@@ -1,4 +1,4 @@
--- 016_MideZo monitor service: its own tables (final shape of what Migration/Scripts build; the
+-- MideZo monitor service: its own tables (final shape of what Migration/Scripts build; the
 -- scripts that add these columns again count as done) and the ERP tables its jobs read.
 CREATE TABLE IF NOT EXISTS monitor_processamentos (
   id_processamento int(10) NOT NULL DEFAULT 0,

@@ -1,4 +1,4 @@
--- 020_DorveTo (WSLinear API): the tables its start (Estrutura, run from versao_wslinear = 0)
+-- DorveTo (WSLinear API): the tables its start (Estrutura, run from versao_wslinear = 0)
 -- builds, in their final shape, and the ERP tables its start and routes read. Estrutura's own
 -- CREATE/ALTER statements then find them in place (their errors are ignored by design).
 

@@ -1,4 +1,4 @@
--- 020_DorveTo routes (after 020_dorveto.sql): ERP tables the PDV query routes read.
+-- DorveTo routes (after 020_dorveto.sql): ERP tables the PDV query routes read.
 -- Columns as the code reads them. logerro is created by the code (012).
 
 -- receivables (api/TitulosCliente)

@@ -1,4 +1,4 @@
--- 020_DorveTo routes (after 021_dorveto_rotas.sql): tables and columns of the number range,
+-- DorveTo routes (after 021_dorveto_rotas.sql): tables and columns of the number range,
 -- remote release, biometrics and SGR routes, as the code reads them.
 
 -- NFC-e number ranges per checkout (api/Consulta, api/ConsutaSGFaixaRV); status 0 reserved, 1 in use, 2 finished

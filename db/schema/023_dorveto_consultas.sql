@@ -1,4 +1,4 @@
--- 020_DorveTo: ERP tables read and written by the PDV queries of api/ConsultasSG
+-- DorveTo: ERP tables read and written by the PDV queries of api/ConsultasSG
 -- (SG_VALIDARDADOSPDV, SG_DEVOLUCAO, SG_VASILHAME), columns as the code reads them.
 
 -- coupons of the checkouts (the RV check of SG_VALIDARDADOSPDV reads the last one)

@@ -1,4 +1,4 @@
--- 016_MideZo monitor, integration jobs (Site Mercado, SGWeb, Scudra, Scanntech, Kaizen, Cartaz...):
+-- MideZo monitor, integration jobs (Site Mercado, SGWeb, Scudra, Scanntech, Kaizen, Cartaz...):
 -- the ERP and queue tables they read, as the jobs read them. Loaded after 016_monitor.sql.
 
 -- Site Mercado (ExportarProdutos): product queue and the product's classification tables.

@@ -1,4 +1,4 @@
--- 016_MideZo monitor, the remaining integration groups (Kaizen transfer/loss and shipment
+-- MideZo monitor, the remaining integration groups (Kaizen transfer/loss and shipment
 -- differences, ...): the tables their jobs read and write.
 
 -- Stock transfer/loss header and items (written by TransferenciaPerdaService).

@@ -1,4 +1,4 @@
--- 016_MideZo: tables the remaining monitor jobs write that nothing else creates.
+-- MideZo: tables the remaining monitor jobs write that nothing else creates.
 -- Demander (job 78): salesman licences per branch, written by LicencaDemander.Gravar.
 CREATE TABLE IF NOT EXISTS control_sallesman (
   id_branch INT NOT NULL,

@@ -1,4 +1,4 @@
--- 016_MideZo, NielsenIQ export (job 122): the stores' settings (SFTP host, user and password as
+-- MideZo, NielsenIQ export (job 122): the stores' settings (SFTP host, user and password as
 -- the job's Encrypt gives them, the re-send range) and the per-day send status, in the shape the
 -- job's CriarEstrutura leaves them, so a store can be set up before the job's first run.
 CREATE TABLE IF NOT EXISTS `nielseniq_conf` (

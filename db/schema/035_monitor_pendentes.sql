@@ -1,4 +1,4 @@
--- 016_MideZo: tables and columns the remaining monitor jobs read and write (TEF institutions,
+-- MideZo: tables and columns the remaining monitor jobs read and write (TEF institutions,
 -- card wallets, cheques, scheduled NCM changes, Scanntech promotions, AntecipeHoje split).
 -- TEF institutions (job 106 registers the month's TEF log institutions; job 133 looks up the card
 -- wallet by institution, brand and authorizer codes).

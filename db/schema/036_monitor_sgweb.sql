@@ -1,4 +1,4 @@
--- 016_MideZo: tables and columns the SGWeb purchasing jobs (quotations 48-50, business centre
+-- MideZo: tables and columns the SGWeb purchasing jobs (quotations 48-50, business centre
 -- 52-54, partners 94) and the customer block job 10 read and write.
 
 -- Quotation queue (filled by the ERP): one row per quotation, supplier, item, order or status

@@ -1,4 +1,4 @@
--- 016_MideZo / 001_ZenriVan: what the MercaFacil and Scanntech jobs read beyond the earlier files.
+-- MideZo / ZenriVan: what the MercaFacil and Scanntech jobs read beyond the earlier files.
 -- Unit of sale of each barcode (MercaFacil products, job 89) and whether the barcode is active
 -- (Scanntech stock, job 115: barcodes and packagings).
 ALTER TABLE es1a

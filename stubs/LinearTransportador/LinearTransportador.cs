@@ -1,6 +1,6 @@
 // Stand-in for LinearTransportador (the maker's file transporter between server and PDVs, started
 // as LinearTransportadorStarter.exe), which is not in the repo. A plain stand-in that lets the
-// callers run (020_DorveTo's LinearTransportadorService and Startup, 003_CydeRo's panel): it keeps
+// callers run (DorveTo's LinearTransportadorService and Startup, CydeRo's panel): it keeps
 // what it was started with and runs no transport, and for the panel's remote-screen starter only
 // records the host asked for (no remote screen is shown).
 using System;

@@ -1,5 +1,5 @@
 // Stand-in for WMI (System.Management), which Mono leaves unimplemented. Written from the callers
-// in 014_LinearMonitorUI and 005_MideZoCore (CoreHelper). It serves:
+// in LinearMonitorUI and MideZoCore (CoreHelper). It serves:
 // - Win32_Service, from the service keys of Mono's registry (HKLM\SYSTEM\CurrentControlSet\
 //   Services\<name>, account in ObjectName as on Windows), and its Change method, of which the
 //   service account (StartName) is kept;

@@ -1,6 +1,6 @@
 // Stand-in for Microsoft.Owin.Hosting and Microsoft.Owin.Host.HttpListener (Katana): starts an
 // OWIN application from its startup class and serves it over System.Net.HttpListener.
-// Written from the callers in 020_DorveTo (Publicador: StartOptions, WebApp.Start<Startup>).
+// Written from the callers in DorveTo (Publicador: StartOptions, WebApp.Start<Startup>).
 using System;
 using System.Collections.Generic;
 using System.IO;

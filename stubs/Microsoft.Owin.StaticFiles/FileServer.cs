@@ -1,6 +1,6 @@
 // Stand-in for Microsoft.Owin.StaticFiles (Katana): serves files of a folder (by default the
 // current directory) for GET and HEAD, with the content type taken from the file's extension.
-// Written from the callers in 020_DorveTo (Startup.ConfigurarViews).
+// Written from the callers in DorveTo (Startup.ConfigurarViews).
 using System;
 using System.Collections.Generic;
 using System.IO;

@@ -1,5 +1,5 @@
 // Stand-in for Microsoft.Owin (Katana): the application builder that chains OWIN middlewares.
-// Written from the callers in 020_DorveTo (Use<T>, middlewares built with their next component).
+// Written from the callers in DorveTo (Use<T>, middlewares built with their next component).
 using System;
 using System.Collections.Generic;
 using System.IO;

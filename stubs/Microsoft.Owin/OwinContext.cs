@@ -1,6 +1,6 @@
 // Stand-in for Microsoft.Owin (Katana): typed views of the OWIN environment dictionary
 // (context, request, response, headers, path and query string). Written from the callers in
-// 020_DorveTo's middlewares.
+// DorveTo's middlewares.
 using System;
 using System.Collections.Generic;
 using System.IO;

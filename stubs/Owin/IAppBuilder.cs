@@ -1,5 +1,5 @@
 // Stand-in for Owin.dll (package Owin): the application builder interface that OWIN startup
-// classes receive. Written from the callers in 020_DorveTo.
+// classes receive. Written from the callers in DorveTo.
 using System;
 using System.Collections.Generic;
 

@@ -1,5 +1,5 @@
 // Stand-in for System.ServiceProcess.ServiceController (Windows service control manager), which
-// Mono leaves unimplemented. Written from the callers in 014_LinearMonitorUI. A service is the
+// Mono leaves unimplemented. Written from the callers in LinearMonitorUI. A service is the
 // key HKLM\SYSTEM\CurrentControlSet\Services\<name> of Mono's registry holding ImagePath (as on
 // Windows); starting it runs that program and keeps its process id in the key, stopping it ends
 // that process.

@@ -1,5 +1,5 @@
 // Stand-in for SimpleInjector.Integration.WebApi (served only as 3.2.2, built for SimpleInjector 3,
-// which fails to load against 5.5.1): the two members 020_DorveTo's Startup calls, registering the
+// which fails to load against 5.5.1): the two members DorveTo's Startup calls, registering the
 // Web API controllers in a SimpleInjector 5 container and letting Web API resolve through it.
 using System;
 using System.Collections.Generic;

@@ -1,5 +1,5 @@
 // Stand-in for Swashbuckle.Core (Swagger for ASP.NET Web API): a plain stand-in that keeps the
-// calls of 020_DorveTo's Startup (EnableSwagger/EnableSwaggerUi) and the SwaggerResponse
+// calls of DorveTo's Startup (EnableSwagger/EnableSwaggerUi) and the SwaggerResponse
 // annotations of its controllers. It records the settings and publishes no document.
 using System;
 using System.Collections.Generic;

@@ -1,7 +1,7 @@
 // Stand-in for System.Web.Http.Owin (package Microsoft.AspNet.WebApi.Owin): runs ASP.NET Web API
 // as an OWIN middleware. Each OWIN request becomes an HttpRequestMessage handed to Web API's own
 // HttpServer; a request that no route matches goes on to the next middleware.
-// Written from the callers in 020_DorveTo (Startup: app.UseWebApi(config)).
+// Written from the callers in DorveTo (Startup: app.UseWebApi(config)).
 using System;
 using System.Collections.Generic;
 using System.IO;
