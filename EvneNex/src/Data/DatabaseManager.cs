@@ -238,7 +238,7 @@ namespace EvneNex.Data
             // This lets SQL text use @user variables. Without it, MySql.Data treats every @name as
             // a command parameter and fails when one is not supplied.
             retorno.AllowUserVariables = true;
-            retorno.SslMode = MySqlSslMode.None;
+            retorno.SslMode = MySqlSslMode.Preferred;
             retorno.AllowPublicKeyRetrieval = true;
             retorno.MinimumPoolSize = 0;
             retorno.MaximumPoolSize = 500;
