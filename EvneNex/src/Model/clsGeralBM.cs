@@ -129,6 +129,9 @@ namespace EvneNex.Model
 
         }
 
+        [ThreadStatic]
+        private static bool logandoDiretorioBase;
+
         /// <summary>
         /// Retorna o diretorio base a qual foi instalada a cyderonet.
         /// </summary>
@@ -151,8 +154,15 @@ namespace EvneNex.Model
             catch (Exception ex)
             {
                 diretorioBase = AppDomain.CurrentDomain.BaseDirectory;
-                CriarLog("Não foi possível retornar diretório base - Erro: " +
-                    ex.Message + " / " + ex.StackTrace, "clsGeralBM", "RetornaDiretorioBase");
+                // CriarLog asks for this directory again; that inner call takes the fallback
+                // without logging, so a lasting failure cannot recurse.
+                if (!logandoDiretorioBase)
+                {
+                    logandoDiretorioBase = true;
+                    CriarLog("Não foi possível retornar diretório base - Erro: " +
+                        ex.Message + " / " + ex.StackTrace, "clsGeralBM", "RetornaDiretorioBase");
+                    logandoDiretorioBase = false;
+                }
             }
             return diretorioBase;
         }
