@@ -713,7 +713,7 @@ namespace EvneNex
                     else
                     {
                         subC = subC + " AND YEAR(DATA) = " + datames.ToString("yyyy") + " AND MONTH(DATA) = " + datames.ToString("MM");
-                        dataSaltoFinal = dataSaltoFinal + " AND YEAR(DATA) = " + datames.ToString("yyyy") + " AND MONTH(DATA) = " + datames.ToString("MM");
+                        dataSaltoFinal = " Where YEAR(DATA) = " + datames.ToString("yyyy") + " AND MONTH(DATA) = " + datames.ToString("MM");
                     }
 
                     if (ExibeProt)

@@ -93,6 +93,29 @@ namespace Linear.Tests.EvneNexCore
         }
 
         [Fact]
+        public void PesquisarSaltosNumeracaoOld_TodasAsLojasSemProtocoloAchaLacuna()
+        {
+            var tabela = new wsLinear_arqs().CriarTabelaWsLinear(new DateTime(2025, 4, 15));
+            Executa($"delete from {tabela} where loja = 93");
+            foreach (var numero in new long[] { 1, 2, 3, 6, 7 })
+            {
+                var arq = Registro(tabela, 93, numero, Chave("2504", 93, numero));
+                arq.data = "2025-04-15";
+                arq.caixa = 93;
+                arq.Gravar();
+            }
+
+            // Store 0 searches every store of the month.
+            var lacunas = Util.PesquisarSaltosNumeracao_old(tabela, 0, false, new DateTime(2025, 4, 1));
+
+            var lacuna = Assert.Single(lacunas, l => l.nCaixa == 93);
+            Assert.Equal(93, lacuna.nLojaNFCe);
+            Assert.Equal(4, lacuna.lNumNFCeIni);
+            Assert.Equal(5, lacuna.lNumNFCeFin);
+            Executa($"delete from {tabela} where loja = 93");
+        }
+
+        [Fact]
         public void ExecucaoPermitida_DropTableIfExistsOlhaATabelaNomeada()
         {
             Executa("create table if not exists core_drop_se_existe (id int)");
