@@ -116,6 +116,17 @@ namespace Linear.Tests.EvneNexCore
         }
 
         [Fact]
+        public void CancelamentoPendente_CriaATabelaDoMesEGravaOCancelamento()
+        {
+            var cancPend = new wsLinear_CancPend();
+            Executa("drop table if exists wsLinear0525_CancPend");
+
+            Assert.Equal("wsLinear0525_CancPend", cancPend.CriarTabelaWsLinearCancPend(new DateTime(2025, 5, 15)));
+            Assert.True(cancPend.Inserir(1, 94, "2025-05-15", "10", "10", Chave("2505", 94, 10)));
+            Executa("drop table wsLinear0525_CancPend");
+        }
+
+        [Fact]
         public void ExecucaoPermitida_DropTableIfExistsOlhaATabelaNomeada()
         {
             Executa("create table if not exists core_drop_se_existe (id int)");

@@ -24,7 +24,7 @@ namespace EvneNex.Entities.Vendas
                 if (_DataVenda.Year < 2000) { _DataVenda = DateTime.Now;}
                 // The create statement runs only when this lookup yields 0. "if not exists" keeps
                 // it from failing when the table exists but has no rows.
-                if (Convert.ToInt32(DBHelper.LerNome(tabelaName, "id > 0 limit 1", "id")) == 0)
+                if (Convert.ToInt32(DBHelper.LerNome(tabelaName, "id > 0 limit 1", "id", "N")) == 0)
                 {
 
                     cSQL = "CREATE TABLE if not exists " + tabelaName + " (";
