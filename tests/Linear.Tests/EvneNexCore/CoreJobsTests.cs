@@ -127,6 +127,14 @@ namespace Linear.Tests.EvneNexCore
         }
 
         [Fact]
+        public void CancelamentoPendente_DataNaoInformadaCriaATabelaDoMesAtual()
+        {
+            var tabela = new wsLinear_CancPend().CriarTabelaWsLinearCancPend(default(DateTime));
+
+            Assert.Equal("wsLinear" + DateTime.Now.ToString("MMyy") + "_CancPend", tabela);
+        }
+
+        [Fact]
         public void ExecucaoPermitida_DropTableIfExistsOlhaATabelaNomeada()
         {
             Executa("create table if not exists core_drop_se_existe (id int)");

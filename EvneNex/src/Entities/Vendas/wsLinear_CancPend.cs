@@ -13,15 +13,15 @@ namespace EvneNex.Entities.Vendas
         /// </summary>
         public string CriarTabelaWsLinearCancPend(DateTime _DataVenda)
         {
+            if (_DataVenda.Year < 2000) { _DataVenda = DateTime.Now;}
             // The month and two-digit year of the sale pick the monthly table; month 3 of 2024
-            // gives "wsLinear0324_CancPend".
+            // gives "wsLinear0324_CancPend". An unset or pre-2000 date takes the current month.
             string tabelaName = "wsLinear" + _DataVenda.ToString("MMyy") + "_CancPend";
 
             string cSQL = "";
 
             try
             {
-                if (_DataVenda.Year < 2000) { _DataVenda = DateTime.Now;}
                 // The create statement runs only when this lookup yields 0. "if not exists" keeps
                 // it from failing when the table exists but has no rows.
                 if (Convert.ToInt32(DBHelper.LerNome(tabelaName, "id > 0 limit 1", "id", "N")) == 0)
