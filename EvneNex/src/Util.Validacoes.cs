@@ -747,7 +747,7 @@ namespace EvneNex
                         foreach (DataRow dtlegenda in Serie.Rows)
                         {
                             ////busca conforme subtituição acima a numeração inicial e final nfce do xml emitido
-                            wQuery = "select serie, caixa, loja, num_nfce from " + NomeTabela + " ws Where serie = " + dtlegenda["serie"] + " and caixa = " + dtlegenda["caixa"] + subC + " ORDER BY num_nfce";
+                            wQuery = "select serie, caixa, loja, num_nfce from " + NomeTabela + " ws Where serie = " + dtlegenda["serie"] + " and caixa = " + dtlegenda["caixa"] + " and loja = " + dtlegenda["loja"] + subC + " ORDER BY num_nfce";
                             DataTable dtNumerosEmitidos = BaseModel.ExecutaQueryDT(wQuery, bd);
 
                             ////se exitir algo executa salto

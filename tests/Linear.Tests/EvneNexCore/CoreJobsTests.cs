@@ -96,14 +96,16 @@ namespace Linear.Tests.EvneNexCore
         public void PesquisarSaltosNumeracaoOld_TodasAsLojasSemProtocoloAchaLacuna()
         {
             var tabela = new wsLinear_arqs().CriarTabelaWsLinear(new DateTime(2025, 4, 15));
-            Executa($"delete from {tabela} where loja = 93");
-            foreach (var numero in new long[] { 1, 2, 3, 6, 7 })
-            {
-                var arq = Registro(tabela, 93, numero, Chave("2504", 93, numero));
-                arq.data = "2025-04-15";
-                arq.caixa = 93;
-                arq.Gravar();
-            }
+            Executa($"delete from {tabela} where loja in (93, 95)");
+            // Stores 93 and 95 share till 93 and series 1; only store 93 skips 4 and 5.
+            foreach (var (loja, numeros) in new[] { (93, new long[] { 1, 2, 3, 6, 7 }), (95, new long[] { 1, 2, 3, 4, 5, 6, 7 }) })
+                foreach (var numero in numeros)
+                {
+                    var arq = Registro(tabela, loja, numero, Chave("2504", loja, numero));
+                    arq.data = "2025-04-15";
+                    arq.caixa = 93;
+                    arq.Gravar();
+                }
 
             // Store 0 searches every store of the month.
             var lacunas = Util.PesquisarSaltosNumeracao_old(tabela, 0, false, new DateTime(2025, 4, 1));
@@ -112,7 +114,7 @@ namespace Linear.Tests.EvneNexCore
             Assert.Equal(93, lacuna.nLojaNFCe);
             Assert.Equal(4, lacuna.lNumNFCeIni);
             Assert.Equal(5, lacuna.lNumNFCeFin);
-            Executa($"delete from {tabela} where loja = 93");
+            Executa($"delete from {tabela} where loja in (93, 95)");
         }
 
         [Fact]
