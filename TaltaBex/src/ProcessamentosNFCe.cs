@@ -959,9 +959,9 @@ namespace TaltaBex
                             logcfe.chv_cfe = objnfeProc.infNFe.Id.Substring(3);
                             logcfe.caixa = Caixa.ToString("000");
                             logcfe.num_cfe = Convert.ToInt64(objnfeProc.infNFe.ide.nNF);
-                            // Contingency takes the date from ide.dEmi, where the other branches
-                            // use dhEmi.
-                            logcfe.dt_doc = string.Format("{0:yyyy-MM-dd}", Convert.ToDateTime(objnfeProc.infNFe.ide.dEmi));
+                            // Contingency takes the date from ide.dhEmi like the other branches,
+                            // and from the older dEmi only when dhEmi is absent.
+                            logcfe.dt_doc = string.Format("{0:yyyy-MM-dd}", Convert.ToDateTime(objnfeProc.infNFe.ide.dhEmi ?? objnfeProc.infNFe.ide.dEmi));
                             // dt_mov is set only when data_mov is given.
                             if (data_mov.Trim() != "")
                             {
