@@ -1093,8 +1093,9 @@ namespace TaltaBex
 
                         // A zero here means the header row for this key has no matching pis and
                         // trib rows (the inner joins need all three). The row is then counted as
-                        // an incomplete write and the document is retried.
-                        if (Convert.ToInt32(EvneNex.DB.DBHelper.LerNome("(SELECT COALESCE(cfe.num_cfe, 0) AS num_cfe FROM " + nomeLogCfe + " cfe inner JOIN " + nomeLogCfe + "pis pis ON cfe.num_cfe = pis.num_cfe inner JOIN " + nomeLogCfe + "trib trib ON cfe.num_cfe = trib.num_cfe where cfe.chv_cfe = '" + EscaparSql(logcfe.chv_cfe) + "' LIMIT 1) AS num_cfe", "1=1", "num_cfe", "N", "", "", conn)) == 0)
+                        // an incomplete write and the document is retried. Only an authorisation
+                        // writes those rows; the other kinds are not checked.
+                        if (tp == TipoXML.protNFe && Convert.ToInt32(EvneNex.DB.DBHelper.LerNome("(SELECT COALESCE(cfe.num_cfe, 0) AS num_cfe FROM " + nomeLogCfe + " cfe inner JOIN " + nomeLogCfe + "pis pis ON cfe.num_cfe = pis.num_cfe inner JOIN " + nomeLogCfe + "trib trib ON cfe.num_cfe = trib.num_cfe where cfe.chv_cfe = '" + EscaparSql(logcfe.chv_cfe) + "' LIMIT 1) AS num_cfe", "1=1", "num_cfe", "N", "", "", conn)) == 0)
                         {
                             if (nTentativas < 4)
                             {

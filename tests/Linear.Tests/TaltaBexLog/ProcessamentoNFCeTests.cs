@@ -1,6 +1,7 @@
 using System;
 using System.Data;
 using System.Globalization;
+using System.IO;
 using System.Linq;
 using EvneNex.Model;
 using TaltaBex;
@@ -57,6 +58,21 @@ namespace Linear.Tests.TaltaBexLog
             Assert.Equal(10m, Convert.ToDecimal(linha["vl_cfe"]));
             Assert.Equal(1.8m, Convert.ToDecimal(linha["vl_icms"]));
             Assert.Equal("5102", Assert.Single(BaseModel.ExecutaQueryDT("select * from " + Tabela + "trib where num_cfe = 123").Rows.Cast<DataRow>())["cfop"].ToString());
+        }
+
+        [Fact]
+        public void ContingenciaNFCe_GravaACapaDaNotaComADataDeEmissaoSemDeixarPendencia()
+        {
+            var nfe = Xml.Substring(Xml.IndexOf("<NFe>"), Xml.IndexOf("<protNFe") - Xml.IndexOf("<NFe>")).Replace("<NFe>", "<NFe xmlns=\"http://www.portalfiscal.inf.br/nfe\">");
+            var pendente = clsGeralBM.RetornaDiretorioBase() + "NFCe\\PendenteProcessamento\\LJ" + Loja + "\\NFe" + Chave + "-ContOff.xml.004";
+            if (File.Exists(pendente)) File.Delete(pendente);
+
+            Assert.True(new ProcessamentosNFCe().Processar_NFCe(nfe, ProcessamentosNFCe.TipoXML.NFCeDeAlguemContingencia, 5679, Loja, 4, "2025-12-10", "09", false));
+
+            var linha = Assert.Single(BaseModel.ExecutaQueryDT("select * from " + Tabela + " where num_cfe = 123").Rows.Cast<DataRow>());
+            Assert.Equal("09", linha["cod_sit"].ToString());
+            Assert.Equal(new DateTime(2025, 12, 10), Convert.ToDateTime(linha["dt_doc"]));
+            Assert.False(File.Exists(pendente));
         }
     }
 }
