@@ -180,7 +180,7 @@ namespace TaltaBex
                             // Valida CEST
                             else if (CodRejeicao == 806)
                             {
-                                if (Convert.ToInt64(dr["cest"]) == 1 && Convert.ToInt64(dr["cest"]) == 2) flag = false;
+                                if (Convert.ToInt64(dr["cest"]) == 1 || Convert.ToInt64(dr["cest"]) == 2) flag = false;
                             }
                             // Valida EAN
                             else if (CodRejeicao == 611)

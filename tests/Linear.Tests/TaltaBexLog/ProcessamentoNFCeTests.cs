@@ -74,5 +74,20 @@ namespace Linear.Tests.TaltaBexLog
             Assert.Equal(new DateTime(2025, 12, 10), Convert.ToDateTime(linha["dt_doc"]));
             Assert.False(File.Exists(pendente));
         }
+
+        [Fact]
+        public void ValidacaoRejeicao806_ReprovaProdutoComCestInvalido()
+        {
+            BaseModel.ExecutaQuery("create table if not exists es1_validancmWS (es1_cod int(11) not null default 0, es1_empresa int(11) not null default 0, ncm int(1) not null default 0, cest int(1) not null default 0, gtin int(1) not null default 0, ean_valido int(1) not null default 0, primary key (es1_cod, es1_empresa))");
+            BaseModel.ExecutaQuery("replace into es1_validancmWS (es1_cod, es1_empresa, cest) values (9120001, " + Loja + ", 1)");
+            try
+            {
+                Assert.False(new ProcessamentosNFCe().ValidarXML_NCM_CEST_GTIN(806, Xml, Loja));
+            }
+            finally
+            {
+                BaseModel.ExecutaQuery("delete from es1_validancmWS where es1_cod = 9120001 and es1_empresa = " + Loja);
+            }
+        }
     }
 }
