@@ -107,6 +107,22 @@ namespace Linear.Tests.ZenriVanIntegracoes
         }
 
         [Fact]
+        public async Task Mercafacil_ConfirmTransactionCancelled_TransacaoIniciadaNoMesAnterior_CancelaNaTabelaDoMesDela()
+        {
+            const int filial = 908;
+            var id = Guid.NewGuid();
+            var mesAnterior = DateTime.Today.AddMonths(-1);
+            Banco.Integracao("MERCAFACIL", filial, "2.2", "http://127.0.0.1:18110/", "", "token-mf");
+            Assert.True(new ZenriVan.Repositories.Mercafacil.MercafacilTransacoesRepository().GravarId(id, "007", "000458", mesAnterior, filial));
+            new ZenriVan.Repositories.TransacoesRepository(ZenriVan.Enums.TipoIntegracao.MERCAFACIL).CriarTransacao(new ZenriVan.Models.Transacao { Id = id.ToString(), Rv = "000458", Caixa = "007", Loja = filial, Data = mesAnterior, Status = 3, DataRequisicao = mesAnterior });
+
+            await new MercaFacilTransacoesService(filial).ConfirmTransactionCancelled(filial, id.ToString(), ZenriVan.Enums.TipoCancelamento.Normal);
+
+            var linha = Assert.Single(Banco.Ler($"select * from log{filial:000}mercafacil{mesAnterior:yyMM} where id = @id", ("@id", id.ToString())));
+            Assert.Equal((int)ZenriVan.Enums.Mercafacil.StatusTransacao.Cancel, Convert.ToInt32(linha["status"]));
+        }
+
+        [Fact]
         public void IDever_Identificar_ConsultaPessoaComCredenciaisNaUrlEGravaTransacao()
         {
             const int filial = 913;

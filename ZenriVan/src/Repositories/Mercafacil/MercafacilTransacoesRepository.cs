@@ -23,12 +23,27 @@ namespace ZenriVan.Repositories.Mercafacil
         }
 
         /// <summary>
-        /// The table is chosen from the current clock on every call, not from the transaction's own
-        /// date.
+        /// The table is chosen from the date GravarId recorded for the transaction, so a step taken
+        /// after midnight or a month end still reaches its row. An id with no recorded date, or a
+        /// failed lookup, takes the current clock.
         /// </summary>
-        private string NomeTabela(int loja)
+        private string NomeTabela(int loja, string transacaoId)
         {
-            return this._transacoesRepository.TabelaLogTransacao(loja, DateTime.Now);
+            var data = DateTime.Now;
+            try
+            {
+                using (var conexao = DBHelper.ConexaoBD())
+                using (var comando = conexao.CreateCommand())
+                {
+                    comando.CommandText = $"select data from {_tabelaService.TabelaMercafacilTransacoesIds()} where id = @id";
+                    comando.Parameters.Add(new MySqlParameter("@id", transacaoId));
+                    if (comando.ExecuteScalar() is DateTime registrada) data = registrada;
+                }
+            }
+            catch (Exception)
+            {
+            }
+            return this._transacoesRepository.TabelaLogTransacao(loja, data);
         }
 
         /// <summary>
@@ -38,7 +53,7 @@ namespace ZenriVan.Repositories.Mercafacil
         {
             try
             {
-                var query = $"select caixa from {NomeTabela(loja)} where id = '{Escapar(transacaoId)}'";
+                var query = $"select caixa from {NomeTabela(loja, transacaoId)} where id = '{Escapar(transacaoId)}'";
 
                 using (var conexao = DBHelper.ConexaoBD())
                 {
@@ -69,7 +84,7 @@ namespace ZenriVan.Repositories.Mercafacil
         {
             try
             {
-                var query = $"select status from {NomeTabela(loja)} where id = '{Escapar(transacaoId)}'";
+                var query = $"select status from {NomeTabela(loja, transacaoId)} where id = '{Escapar(transacaoId)}'";
 
                 using (var conexao = DBHelper.ConexaoBD())
                 {
@@ -99,7 +114,7 @@ namespace ZenriVan.Repositories.Mercafacil
         {
             try
             {
-                var query = $"select id from {NomeTabela(loja)} where id = '{Escapar(transacaoId)}'";
+                var query = $"select id from {NomeTabela(loja, transacaoId)} where id = '{Escapar(transacaoId)}'";
 
                 using (var conexao = DBHelper.ConexaoBD())
                 {
@@ -150,7 +165,7 @@ namespace ZenriVan.Repositories.Mercafacil
             if (TransacaoExiste(id, loja))
                 return true;
 
-            return BaseModel.ExecutaQuery("INSERT INTO `" + NomeTabela(loja) + "` (`id`, `loja`, `data`,`rv`, `caixa`, `status`, `json_retorno`, `possui_erro`, `data_requisicao`, `hora_requisicao`) " + 
+            return BaseModel.ExecutaQuery("INSERT INTO `" + NomeTabela(loja, id) + "` (`id`, `loja`, `data`,`rv`, `caixa`, `status`, `json_retorno`, `possui_erro`, `data_requisicao`, `hora_requisicao`) " + 
                 $"VALUES ('{Escapar(id)}', {loja}, '{data:yyyy/MM/dd}','{Escapar(rv)}' ,'{Escapar(caixa)}' , {0}, '{Escapar(json)}', 0, '{data:yyyy/MM/dd}', '{data:HH:mm:ss}');");
         }
 
@@ -162,7 +177,7 @@ namespace ZenriVan.Repositories.Mercafacil
             var json = JsonConvert.SerializeObject(response);
             var data = DateTime.Now;
 
-            return BaseModel.ExecutaQuery($"UPDATE `{NomeTabela(loja)}` SET status =  {(int)status}, json_retorno = '{Escapar(json)}', data_requisicao = '{data:yyyy/MM/dd}', hora_requisicao = '{data:HH:mm:ss}', cpf = '{Escapar(cpf)}', identificar = {Convert.ToInt16(identificar)} where id = '{Escapar(id)}'");
+            return BaseModel.ExecutaQuery($"UPDATE `{NomeTabela(loja, id)}` SET status =  {(int)status}, json_retorno = '{Escapar(json)}', data_requisicao = '{data:yyyy/MM/dd}', hora_requisicao = '{data:HH:mm:ss}', cpf = '{Escapar(cpf)}', identificar = {Convert.ToInt16(identificar)} where id = '{Escapar(id)}'");
         }
 
         public bool AtualizarTransacaoCancelamento(int loja, string id, object response, TipoCancelamento tipoCancelamento)
@@ -171,12 +186,12 @@ namespace ZenriVan.Repositories.Mercafacil
             var json = response != null ? JsonConvert.SerializeObject(response) : null;
             var data = DateTime.Now;
 
-            return BaseModel.ExecutaQuery($"UPDATE `{NomeTabela(loja)}` SET status =  {(int)StatusTransacao.Cancel}, json_retorno = '{Escapar(json ?? "")}', data_requisicao = '{data:yyyy/MM/dd}', hora_requisicao = '{data:HH:mm:ss}', tipo_cancelamento = {(int)tipoCancelamento} where id = '{Escapar(id)}'"); 
+            return BaseModel.ExecutaQuery($"UPDATE `{NomeTabela(loja, id)}` SET status =  {(int)StatusTransacao.Cancel}, json_retorno = '{Escapar(json ?? "")}', data_requisicao = '{data:yyyy/MM/dd}', hora_requisicao = '{data:HH:mm:ss}', tipo_cancelamento = {(int)tipoCancelamento} where id = '{Escapar(id)}'"); 
         }
 
         public bool ErroTransacao(int loja, string id)
         {
-            return BaseModel.ExecutaQuery("UPDATE `" + NomeTabela(loja) + $"` SET possui_erro = 1 where id = '{Escapar(id)}'", true, true);
+            return BaseModel.ExecutaQuery("UPDATE `" + NomeTabela(loja, id) + $"` SET possui_erro = 1 where id = '{Escapar(id)}'", true, true);
         }
 
         private static string Escapar(string valor) => valor == null ? null : MySqlHelper.EscapeString(valor);
