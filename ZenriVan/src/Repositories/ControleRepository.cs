@@ -102,8 +102,9 @@ namespace ZenriVan.Repositories
 
         /// <summary>
         /// Runs the action until one call returns without throwing and returns its result.
-        /// primeiroCatchAction is called only for the first exception. A maxTentativas of zero or
-        /// less runs nothing and returns false.
+        /// primeiroCatchAction is called only for the first exception. When every call throws, the
+        /// last exception is rethrown if estouraErroMaxTentativas is true, and false is returned
+        /// otherwise. A maxTentativas of zero or less runs nothing and returns false.
         /// </summary>
         public bool Tentativas(int maxTentativas, Func<bool> action, Action<Exception> primeiroCatchAction, bool estouraErroMaxTentativas = true)
         {
@@ -120,7 +121,7 @@ namespace ZenriVan.Repositories
                     {
                         primeiroCatchAction?.Invoke(ex);
                     }
-                    else if (falhas >= maxTentativas && estouraErroMaxTentativas)
+                    if (falhas + 1 >= maxTentativas && estouraErroMaxTentativas)
                     {
                         throw;
                     }

@@ -123,6 +123,16 @@ namespace Linear.Tests.ZenriVanIntegracoes
         }
 
         [Fact]
+        public void Controle_Tentativas_TodasFalham_RelancaOErroDaUltima()
+        {
+            var chamadas = 0;
+
+            var erro = Assert.Throws<InvalidOperationException>(() => new ZenriVan.Repositories.ControleRepository().Tentativas(3, () => throw new InvalidOperationException("falha " + ++chamadas), null));
+
+            Assert.Equal("falha 3", erro.Message);
+        }
+
+        [Fact]
         public void IDever_Identificar_ConsultaPessoaComCredenciaisNaUrlEGravaTransacao()
         {
             const int filial = 913;
