@@ -11,13 +11,18 @@ namespace MideZo.Modules.Processamentos.Interno
         public static string Chave { get; set; }
         public static string ChaveParaAtualizacao { get; set; }
 
+        // The storage server's service account comes from MIDEZO_XML_USUARIO/MIDEZO_XML_SENHA;
+        // unset, the account the module always used.
+        private static string Usuario => Environment.GetEnvironmentVariable("MIDEZO_XML_USUARIO") ?? "app_service";
+        private static string Senha => Environment.GetEnvironmentVariable("MIDEZO_XML_SENHA") ?? "YOUR_PASSWORD";
+
         public static bool Recuperar()
         {
             try
             {
                 if (Chave == null)
                 {
-                    var oauth = RecuperarOauth("http://203.0.113.10/core/oauth/access_token?grant_type=password&username=app_service&password=YOUR_PASSWORD");
+                    var oauth = RecuperarOauth("http://203.0.113.10/core/oauth/access_token?grant_type=password&username=" + Uri.EscapeDataString(Usuario) + "&password=" + Uri.EscapeDataString(Senha));
                     Chave = oauth.AccessToken;
                     ChaveParaAtualizacao = oauth.RefreshToken;
                     HoraInicioValidade = DateTime.Now;
@@ -75,7 +80,7 @@ namespace MideZo.Modules.Processamentos.Interno
             {
                 return LinearMonitorCommons.Model.BaseModel.DeserializeJSon<MideZo.Model.Oauth>(
                 MideZo.Modules.Tarefas.HttpRequest.Post(url,
-                "{\"username\" : \"app_service\", \"password\" : \"YOUR_PASSWORD\"}",
+                Newtonsoft.Json.JsonConvert.SerializeObject(new { username = Usuario, password = Senha }),
                 MideZo.Modules.Tarefas.HttpRequest.LinearXmlHeaders(null)));
             }
             catch (Exception)
