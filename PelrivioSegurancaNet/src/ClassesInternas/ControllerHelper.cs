@@ -865,7 +865,7 @@ namespace Pelrivio.Seguranca.Net.ClassesInternas
                 ConnectionStringMysql.ConnectionTimeout = 99999;
 
             ConnectionStringMysql.AllowUserVariables = true;
-            ConnectionStringMysql.SslMode = MySqlSslMode.None;
+            ConnectionStringMysql.SslMode = MySqlSslMode.Preferred;
             ConnectionStringMysql.Pooling = true;
             ConnectionStringMysql.MinimumPoolSize = 0;
             ConnectionStringMysql.MaximumPoolSize = 200;
