@@ -152,7 +152,7 @@ namespace MideZo
             try
             {
 
-                return Helper.RecuperarParametro<int>("PCP_HABILITADO' AND pr_valor = 1 AND pr_desc <> '") == 1;
+                return DBHelper.LerNome("parametro", "pr_chave = 'PCP_HABILITADO' AND pr_valor = 1 and controle = 0", "pr_valor", "N") == "1";
             }
             catch (Exception)
             {

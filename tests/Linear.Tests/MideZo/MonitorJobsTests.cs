@@ -218,6 +218,24 @@ namespace Linear.Tests.MideZo
         }
 
         [Fact]
+        public void TriggerEs1Update_ComPcpHabilitado_LevaOBlocoDoCalendarioPcp()
+        {
+            // With PCP_HABILITADO = 1 the es1 update trigger gets the block that clears the
+            // production calendar of a product made inactive.
+            Parametro("PCP_HABILITADO", "1");
+            try
+            {
+                global::MideZo.MysqlTriggers.CriarTriggerEs1Update();
+                Assert.Contains("pcp_calendario_itens", Convert.ToString(Valor("select action_statement from information_schema.triggers where trigger_schema = database() and trigger_name = 'tg_es1_update'")));
+            }
+            finally
+            {
+                BaseModel.ExecutaQuery("delete from parametro where pr_chave = 'PCP_HABILITADO'");
+                global::MideZo.MysqlTriggers.CriarTriggerEs1Update();
+            }
+        }
+
+        [Fact]
         public void DeliveryIPao_AtualizaPedidosPelaBibliotecaDaPastaSoComAIntegracaoAtiva()
         {
             // Delivery job 31 loads LinearIntegraDelivery.dll from its own folder and asks it to
