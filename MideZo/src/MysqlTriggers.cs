@@ -2444,7 +2444,7 @@ namespace MideZo
         {
             try
             {
-                BaseModel.ExecutaQuery(@"CREATE TABLE `sm_view_usuarios` (US_COD VARCHAR(10) NOT NULL, US_NOME VARCHAR(50) NULL, US_SIGLA VARCHAR(3) NULL, empresa BIGINT(20) NULL,senha VARCHAR(32) NOT NULL) ENGINE = " + Ini.Engine + @";
+                BaseModel.ExecutaQuery(@"CREATE TABLE IF NOT EXISTS `sm_view_usuarios` (US_COD VARCHAR(10) NOT NULL, US_NOME VARCHAR(50) NULL, US_SIGLA VARCHAR(3) NULL, empresa BIGINT(20) NULL,senha VARCHAR(32) NOT NULL) ENGINE = " + Ini.Engine + @";
                 DROP VIEW IF EXISTS `sm_view_usuarios`;
                 DROP TABLE IF EXISTS `sm_view_usuarios`;
                 CREATE ALGORITHM = UNDEFINED DEFINER =`adminlinear`@`localhost` SQL SECURITY DEFINER VIEW `sm_view_usuarios` AS SELECT e.emp_codigo AS US_COD,  LEFT(e.emp_fantasia, 30) AS US_NOME, e.emp_codigo AS empresa, LEFT(e.emp_cgc, 5) AS senha, e.emp_email email from empresa e ORDER BY e.emp_codigo LIMIT 1; ", true);
