@@ -321,6 +321,13 @@ namespace CydeRo.Model
                     // The lookup throws KeyNotFoundException when TipoArquivo is missing. The call
                     // is then logged and reported as false.
                     var strTipoArquivo = data["TipoArquivo"];
+                    // Only the status reply is read back; the other types leave both results as
+                    // they were.
+                    if (Convert.ToString(strTipoArquivo) == "WS_STATUSOPERACIONAL")
+                    {
+                        retWS = Newtonsoft.Json.JsonConvert.DeserializeObject<retWSConsultaStatusOperarcional>(strRetorno);
+                        objRetorno = retWS;
+                    }
                     return true;
                 }
                 catch (Exception ex)

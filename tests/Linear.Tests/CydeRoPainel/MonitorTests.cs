@@ -1,4 +1,5 @@
 using System;
+using System.Collections.Generic;
 using System.Diagnostics;
 using System.IO;
 using System.Linq;
@@ -150,6 +151,29 @@ namespace Linear.Tests.CydeRoPainel
             {
                 servico.Close();
                 BaseModel.ExecutaQueryDT("delete from wslinear_configuracoes where base_url = '" + url + "'");
+            }
+        }
+
+        [Fact]
+        public void StatusOperacional_AplicaAContingenciaQueOServicoInforma()
+        {
+            Assert.True(DBHelper.CarregaConfiguracoes());
+            var geral = new clsGeralPainel();
+            using (var api = new ApiLocal((caminho, corpo) => Newtonsoft.Json.JsonConvert.SerializeObject(new Dictionary<string, object> {
+                       ["status"] = "OK", ["internet"] = "false", ["VersaoVelleTo"] = "", ["CONTPEND_EXEC"] = false,
+                       ["CONTAUTO_HABILITADO"] = true, ["CONTAUTO_TIME"] = "2025-08-19 10:30:00", ["PossuiRestricao"] = false, ["CONTAUTOPDV_TIME"] = "" })))
+            try
+            {
+                geral.THDWsLinear(null, null);
+                Assert.Contains("\"TipoArquivo\":\"WS_STATUSOPERACIONAL\"", api.Pedido("/api/ConsultasSG/upload"));
+                Assert.True(clsGeralPainel.Cont_Forcar_Temporario);
+                Assert.Equal(new DateTime(2025, 8, 19, 10, 30, 0), clsGeralPainel.Cont_TempororizadorContingencia);
+                Assert.True(geral.bWSLive);
+            }
+            finally
+            {
+                clsGeralPainel.Cont_Forcar_Temporario = false;
+                clsGeralPainel.iContEnvio = 0;
             }
         }
 
