@@ -239,7 +239,7 @@ namespace CydeRo
                 try
                 {
                     string[] vet = sVersao.Split('.');
-                    double versao = Convert.ToDouble(Convert.ToInt32(vet[0]).ToString("00") + Convert.ToInt32(vet[1]).ToString("00") + Convert.ToInt32(vet[3]).ToString("00"));
+                    double versao = Convert.ToDouble(Convert.ToInt32(vet[0]).ToString("00") + Convert.ToInt32(vet[1]).ToString("00") + Convert.ToInt32(vet[vet.Length - 1]).ToString("00"));
                     if (versao < 200501)
                     {
                         MessageBox.Show(this, "A versão do caixa " + caixa.nCaixa.ToString("000") + " está desatualizada e não possui a implementação de recriar arquivos.\nVersão do caixa: " + Convert.ToInt32(vet[0]).ToString("00") + "." + Convert.ToInt32(vet[1]).ToString("00") + "." + Convert.ToInt32(vet[2]).ToString("00") + "\nVersão mínima:   20.05.01\nSerá necessário providenciar a atualização do PDV para continuar.", "WSLinear Painel", MessageBoxButtons.OK, MessageBoxIcon.Information);

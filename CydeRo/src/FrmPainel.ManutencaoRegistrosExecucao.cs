@@ -81,7 +81,7 @@ namespace CydeRo
                             double versao =
                             System.Convert.ToDouble(System.Convert.ToInt32(sVersao[0]).ToString("00") +
                             System.Convert.ToInt32(sVersao[1]).ToString("00") +
-                            System.Convert.ToInt32(sVersao[3]).ToString("00"));
+                            System.Convert.ToInt32(sVersao[sVersao.Length - 1]).ToString("00"));
 
                             if (versao < 200501)
                             {

@@ -54,17 +54,17 @@ namespace CydeRo
                             }
 
                             var versaoPDVApenasNumeros = versaoPDV.Split('.');
-                            // If the version has fewer than four parts or a non-numeric part, the
+                            // If the version has fewer than two parts or a non-numeric part, the
                             // catch below swallows the exception. The row then continues without
                             // either the version check or the active-register check.
                             try
                             {
-                                // The first, second and fourth dot-separated parts are each padded
+                                // The first, second and last dot-separated parts are each padded
                                 // to two digits and joined into one number. For example, parts 20,
                                 // 5 and 1 give 200501, which is the minimum accepted.
                                 if (Convert.ToDouble((Convert.ToInt32(versaoPDVApenasNumeros[0]).ToString("00") +
                                         Convert.ToInt32(versaoPDVApenasNumeros[1]).ToString("00") +
-                                        Convert.ToInt32(versaoPDVApenasNumeros[3]).ToString("00"))) < 200501)
+                                        Convert.ToInt32(versaoPDVApenasNumeros[versaoPDVApenasNumeros.Length - 1]).ToString("00"))) < 200501)
                                 {
                                     MessageBox.Show(this, "A versão do caixa " + Convert.ToInt32(row.Cells["Caixa"].Value.ToString()).ToString("000") +
                                         " está desatualizada e não possui a implementação de recriar arquivos.\n" +

@@ -417,7 +417,43 @@ namespace Linear.Tests.CydeRoPainel
                 }
             }
         }
-    
+
+        [Fact]
+        public void Utilitarios_RecriarArquivosRecusaOCaixaDeVersaoAnteriorA200501()
+        {
+            // Caixa 9 da loja 962 ativo, com o driver na versão 20.04.01, que ainda não recria arquivos.
+            Assert.True(DBHelper.CarregaConfiguracoes());
+            BaseModel.ExecutaQueryDT("insert ignore into empresa (emp_codigo, emp_uf) values ('962', 'SP')");
+            BaseModel.ExecutaQueryDT("replace into cadecf (filial, caixa, tipo, ecf_cessado) values (962, 9, 3, 0)");
+            BaseModel.ExecutaQueryDT("replace into wslinear_cxlive (caixa, loja, datahora, IpCaixa, ver_driverdll) values (9, 962, now(), '127.0.0.9', '20.04.01')");
+            using (var api = new ApiLocal((caminho, corpo) => "null"))
+            using (var painel = new FrmPainel())
+            {
+                painel.Show();
+                Application.DoEvents();
+                try
+                {
+                    Controle<RadioButton>(painel, "rbRecArquivos").Checked = true;
+                    var filial = Controle<ComboBox>(painel, "cboFilialProc");
+                    filial.SelectedItem = filial.Items.Cast<object>().First(i => i.ToString() == "962");
+                    var caixas = Controle<CheckedListBox>(painel, "chkProcCaixas");
+                    caixas.SetItemChecked(caixas.Items.IndexOf(caixas.Items.Cast<object>().First(c => c.ToString() == "9")), true);
+                    Controle<ComboBox>(painel, "cboRecTipoArquivo").SelectedIndex = 0;
+                    Controle<CheckBox>(painel, "chkRecIntervalo").Checked = false;
+
+                    using (Linear.Tests.LinearMonitorUITests.Apoio.RespondeMensagens(DialogResult.OK))
+                        Assert.False((bool)typeof(FrmPainel).GetMethod("ManutencaoRegistros_Executar", BindingFlags.Instance | BindingFlags.NonPublic).Invoke(painel, null));
+                    Assert.Null(api.Pedido("RECRIARARQUIVO_INSERIR"));
+                }
+                finally
+                {
+                    clsGeralPainel.timerVerificaAPI?.Stop();
+                    painel.Close();
+                    BaseModel.ExecutaQueryDT("delete from wslinear_cxlive where loja = 962");
+                    BaseModel.ExecutaQueryDT("delete from cadecf where filial = 962");
+                }
+            }
+        }
 
         [Fact]
         public void ImportacaoColetor_ListaORVSemCFeEntreDoisCFeSeguidosERecusaOJaColetado()
