@@ -95,7 +95,7 @@ namespace CydeRo.Entities
                     Registry.SetValue(key, "iFirstWeekOfYear", ((int)dateFormat.CalendarWeekRule).ToString());
                     Registry.SetValue(key, "iNegCurr", numberFormat.CurrencyNegativePattern.ToString());
                     Registry.SetValue(key, "iNegNumber", numberFormat.NumberNegativePattern.ToString());
-                    Registry.SetValue(key, "iPaperSize", numberFormat.CurrencyNegativePattern.ToString());
+                    Registry.SetValue(key, "iPaperSize", region.IsMetric ? "9" : "1");
                     Registry.SetValue(key, "iTime", dateFormat.LongTimePattern.Contains("H") ? "1" : "0");
                     Registry.SetValue(key, "LocaleName", target.Name);
                     Registry.SetValue(key, "s1159", dateFormat.AMDesignator);

@@ -101,6 +101,26 @@ namespace Linear.Tests.CydeRoEntitiesDb
         }
 
         [Fact]
+        public void RegionalWindowsOptions_GravaOTamanhoDePapelDaRegiao()
+        {
+            var cultura = System.Threading.Thread.CurrentThread.CurrentCulture;
+            try
+            {
+                // Os Estados Unidos usam o papel Carta (1); o Brasil, o A4 (9).
+                System.Threading.Thread.CurrentThread.CurrentCulture = new System.Globalization.CultureInfo("pt-BR");
+                Assert.True(CydeRoArqs.RegionalWindowsOptions("en-US"));
+                Assert.Equal("1", Microsoft.Win32.Registry.GetValue(@"HKEY_CURRENT_USER\Control Panel\International", "iPaperSize", null));
+            }
+            finally
+            {
+                // Volta a configuração regional que o programa grava: pt-BR.
+                System.Threading.Thread.CurrentThread.CurrentCulture = new System.Globalization.CultureInfo("en-US");
+                CydeRoArqs.RegionalWindowsOptions();
+                System.Threading.Thread.CurrentThread.CurrentCulture = cultura;
+            }
+        }
+
+        [Fact]
         public void CydeRoFxInut_InsereEBuscaFaixa()
         {
             var filial = new Random().Next(500, 999);
