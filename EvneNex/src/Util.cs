@@ -255,7 +255,7 @@ namespace EvneNex
                     Microsoft.Win32.Registry.SetValue(strLocal, "iFirstWeekOfYear", ((System.Int32)datetimeFormat.CalendarWeekRule).ToString());
                     Microsoft.Win32.Registry.SetValue(strLocal, "iNegCurr", numFormat.CurrencyNegativePattern.ToString());
                     Microsoft.Win32.Registry.SetValue(strLocal, "iNegNumber", numFormat.NumberNegativePattern.ToString());
-                    Microsoft.Win32.Registry.SetValue(strLocal, "iPaperSize", numFormat.CurrencyNegativePattern.ToString());
+                    Microsoft.Win32.Registry.SetValue(strLocal, "iPaperSize", reginfo.IsMetric ? "9" : "1");
                     Microsoft.Win32.Registry.SetValue(strLocal, "iTime", numFormat.NumberNegativePattern.ToString());
 
                     Microsoft.Win32.Registry.SetValue(strLocal, "LocaleName", ciNew.Name);
