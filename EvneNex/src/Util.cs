@@ -256,7 +256,7 @@ namespace EvneNex
                     Microsoft.Win32.Registry.SetValue(strLocal, "iNegCurr", numFormat.CurrencyNegativePattern.ToString());
                     Microsoft.Win32.Registry.SetValue(strLocal, "iNegNumber", numFormat.NumberNegativePattern.ToString());
                     Microsoft.Win32.Registry.SetValue(strLocal, "iPaperSize", reginfo.IsMetric ? "9" : "1");
-                    Microsoft.Win32.Registry.SetValue(strLocal, "iTime", numFormat.NumberNegativePattern.ToString());
+                    Microsoft.Win32.Registry.SetValue(strLocal, "iTime", datetimeFormat.LongTimePattern.Contains("H") ? "1" : "0");
 
                     Microsoft.Win32.Registry.SetValue(strLocal, "LocaleName", ciNew.Name);
                     Microsoft.Win32.Registry.SetValue(strLocal, "s1159", datetimeFormat.AMDesignator.ToString());
