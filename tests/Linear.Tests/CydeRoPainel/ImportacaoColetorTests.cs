@@ -169,7 +169,7 @@ namespace Linear.Tests.CydeRoPainel
                 detalhe.Tick += (s, e) =>
                 {
                     var janela = Application.OpenForms.OfType<frmDetalheManutencao>().FirstOrDefault();
-                    if (janela == null || (Controle<DataGridView>(janela, "dtgDetalhe").Rows.Count == 0 && ++espera < 50)) return;
+                    if (janela == null || (Controle<DataGridView>(janela, "dtgDetalhe").Rows.Count < 2 && ++espera < 50)) return;
                     filial = Controle<ComboBox>(janela, "cboFilial").Text;
                     mes = Controle<ComboBox>(janela, "cboPeriodo").Text;
                     tipo = Controle<ComboBox>(janela, "cboTipo").Text;
