@@ -16,7 +16,7 @@ namespace CalmeNo.Model.Shipay.Autenticacao
 {
     /// <summary>
     /// Single system-level token pair kept in row id 1 of shipay_sysauth_tokens, shared across
-    /// terminals, with no expiry tracked.
+    /// terminals. The row holds no expiry, so the time left is tracked in memory only.
     /// </summary>
     class TokenShipaySysauth : IToken
     {
@@ -40,6 +40,7 @@ namespace CalmeNo.Model.Shipay.Autenticacao
         #region Métodos Públicos
         public String Chave { get; private set; }
         private String ChaveRefresh { get; set; }
+        private DateTime DataHoraFimValidade { get; set; }
         #endregion
 
         #region Métodos Privados
@@ -76,12 +77,12 @@ namespace CalmeNo.Model.Shipay.Autenticacao
         }
 
         /// <summary>
-        /// Fetches only when a token is missing, and reuses a stored pair regardless of its age.
-        /// Always returns true.
+        /// Fetches when a token is missing or its time is up. A pair loaded from the row is of
+        /// unknown age, so it is replaced on the first call. Always returns true.
         /// </summary>
         public bool Recuperar()
         {
-            if (string.IsNullOrEmpty(Chave) || string.IsNullOrEmpty(ChaveRefresh))
+            if (string.IsNullOrEmpty(Chave) || string.IsNullOrEmpty(ChaveRefresh) || DateTime.Now >= DataHoraFimValidade)
             {
                 GerarNovos();
             }
@@ -110,6 +111,13 @@ namespace CalmeNo.Model.Shipay.Autenticacao
 
             Chave = tokens.AccessToken;
             ChaveRefresh = tokens.RefreshToken;
+
+            // Same lifetime as the register's pair: shipay_configuracoes, set up with 200 minutes
+            // as TokenShipayAuth does when it is missing.
+            BaseModel.ExecutaQueryCfe("CREATE TABLE IF NOT EXISTS `shipay_configuracoes` (`id` INT(11) NOT NULL, `timeot_refresh_minutos` INT(11) NOT NULL, PRIMARY KEY (`id`))", true);
+            BaseModel.ExecutaQueryCfe("INSERT OR IGNORE INTO `shipay_configuracoes` (`id`, `timeot_refresh_minutos`) VALUES(1, 200)", true);
+            foreach (DataRow row in BaseModel.ExecutaQueryDTCfe("select timeot_refresh_minutos from shipay_configuracoes where id = 1").Rows)
+                DataHoraFimValidade = DateTime.Now.AddMinutes(Convert.ToInt32(row["timeot_refresh_minutos"]));
 
             Atualizar();
         }
