@@ -716,8 +716,10 @@ namespace CalmeNo.Model.ITI
                 // datafim. Passing the same date twice queries exactly one day. Anything after
                 // 23:59:59.000, such as 23:59:59.500, falls outside. Because these are UTC days,
                 // for a store behind UTC the late local evening of datafim is not included. The
-                // values are appended without URL-encoding.
+                // values are appended without URL-encoding. An empty status lists every status.
                 endPoint += ("?from_data_hora=" + dataini + "T00:00:00.000Z&to_data_hora=" + datafim + "T23:59:59.000Z");
+                if (!String.IsNullOrEmpty(status))
+                    endPoint += ("&status=" + status);
 
                 var retorno = _http.Get(endPoint, headers, true);
 
