@@ -22,8 +22,8 @@ namespace GalnoNor.Configuration
 
         public static string GetCnpj()
         {
-            if(!string.IsNullOrEmpty(LogBasePath)) {
-                return LogBasePath;
+            if(!string.IsNullOrEmpty(GalnoNor.Services.StructuredLogger.Cnpj)) {
+                return GalnoNor.Services.StructuredLogger.Cnpj;
             }
             
             try
