@@ -207,7 +207,7 @@ namespace LinearMonitorCommons
                     }
 
                     System.Diagnostics.Process proc = new System.Diagnostics.Process();
-                    argumentos = string.Format("/s {0}", caminhoDll);
+                    argumentos = string.Format("/s \"{0}\"", caminhoDll);
 
                     // regsvr32 /s registers silently. "runas" with UseShellExecute requests
                     // elevation, and WaitForExit keeps the RegAsm step from starting before this
@@ -231,7 +231,7 @@ namespace LinearMonitorCommons
                     // RegAsm is taken from the .NET 4 folder under Framework, not Framework64.
                     // /codebase records the DLL's path in the registry.
                     string caminhoRegAsm = Environment.GetEnvironmentVariable("SystemRoot") + @"\Microsoft.NET\Framework\v4.0.30319\RegAsm.exe";
-                    argumentos = caminhoDll + " /codebase";
+                    argumentos = "\"" + caminhoDll + "\" /codebase";
 
                     System.Diagnostics.Process proc1 = new System.Diagnostics.Process
                     {
