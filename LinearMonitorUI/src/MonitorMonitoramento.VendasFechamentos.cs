@@ -1,5 +1,6 @@
 using System;
 using System.Collections.Generic;
+using System.Globalization;
 using System.Linq;
 using System.Windows.Forms;
 using MideZo.Model;
@@ -179,15 +180,13 @@ namespace LinearMonitorUI
                         {
                             int idEmpresa = Convert.ToInt32(item);
                             precoVenda = Util.FormataValorDecimal(Produto.RecuperarPrecoVenda(codigoProduto, idEmpresa), 3);
-                            // ToString uses the current culture, so the number is normalised to a
-                            // dot decimal for the SQL text: dots are dropped first, then the comma
-                            // becomes the dot. Example: "1.234,567" becomes "1234.567". Swapping
-                            // the two Replace calls would remove the decimal point.
-                            BaseModel.ExecutaQuery(string.Format("call scanntech_sp_produto_preco({0}, {1}, {2}, null);", codigoProduto, idEmpresa, precoVenda.ToString().Replace(".", "").Replace(",", ".")), connection);
+                            // The SQL text takes the price with a dot decimal whatever the machine's
+                            // culture: 1234,567 on a pt-BR machine is written 1234.567.
+                            BaseModel.ExecutaQuery(string.Format("call scanntech_sp_produto_preco({0}, {1}, {2}, null);", codigoProduto, idEmpresa, Convert.ToString(precoVenda, CultureInfo.InvariantCulture)), connection);
                         }
                     }
                     else
-                        BaseModel.ExecutaQuery(string.Format("call scanntech_sp_produto_preco({0}, {1}, {2}, null);", codigoProduto, empresas[0], precoVenda.ToString().Replace(".", "").Replace(",", ".")), connection);
+                        BaseModel.ExecutaQuery(string.Format("call scanntech_sp_produto_preco({0}, {1}, {2}, null);", codigoProduto, empresas[0], Convert.ToString(precoVenda, CultureInfo.InvariantCulture)), connection);
                 }
             }
             catch (Exception)
