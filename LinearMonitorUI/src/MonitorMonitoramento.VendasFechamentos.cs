@@ -432,8 +432,8 @@ namespace LinearMonitorUI
                     gridFechamentoDiarioErro.Rows.Add();
                     DataGridViewRow row = gridFechamentoDiarioErro.Rows[gridFechamentoDiarioErro.Rows.Count - 1];
                     // The date is written as dd/MM/yyyy text.
-                    // gridFechamentoDiarioErro_SelectionChanged parses it back with the current
-                    // culture, so that culture must read day first.
+                    // gridFechamentoDiarioErro_SelectionChanged parses it back with the same
+                    // pattern and culture, so the day is read first on any machine.
                     row.Cells[(int)ColGridFechamentoDiarioErro.DataVenda].Value = fechamento.Data.ToString("dd/MM/yyyy");
                     row.Cells[(int)ColGridFechamentoDiarioErro.Caixa].Value = fechamento.Caixa;
                     // The branch is padded to three digits, e.g. 7 becomes "007". The padded text
@@ -635,7 +635,7 @@ namespace LinearMonitorUI
 
                 if (gridFechamentoDiarioErro.CurrentRow != null && gridFechamentoDiarioErro.CurrentRow.Cells[(int)ColGridFechamentoDiarioErro.DataVenda].Value != null)
                 {
-                    DateTime data = Convert.ToDateTime(gridFechamentoDiarioErro.CurrentRow.Cells[(int)ColGridFechamentoDiarioErro.DataVenda].Value);
+                    DateTime data = DateTime.ParseExact((string)gridFechamentoDiarioErro.CurrentRow.Cells[(int)ColGridFechamentoDiarioErro.DataVenda].Value, "dd/MM/yyyy", CultureInfo.CurrentCulture);
                     string caixa = (string)gridFechamentoDiarioErro.CurrentRow.Cells[(int)ColGridFechamentoDiarioErro.Caixa].Value;
                     string loja = (string)gridFechamentoDiarioErro.CurrentRow.Cells[(int)ColGridFechamentoDiarioErro.Empresa].Value;
 
