@@ -426,6 +426,8 @@ namespace MideZo.Model.Scanntech
 
                 foreach (var loja in locaisAtivos)
                 {
+                    // a tabela temporária guarda só as vendas da loja corrente
+                    EvneNex.DB.DBHelper.ExecutaInstrucaoSQL("delete from " + tabtemporaria);
 
                     foreach (var m in mesAno)
                     {
@@ -480,7 +482,7 @@ namespace MideZo.Model.Scanntech
         private static List<string> ExtrairMesesAno(DateTime dataInicial, DateTime dataFinal)
         {
             var datas = new List<string>();
-            for (var data = dataInicial; data <= dataFinal; data = data.AddMonths(1))
+            for (var data = new DateTime(dataInicial.Year, dataInicial.Month, 1); data <= dataFinal; data = data.AddMonths(1))
             {
                 datas.Add(string.Format("{0:00}", data.Month) + data.Year.ToString().Substring(2, 2));
             }
