@@ -197,10 +197,11 @@ namespace MideZo
             Scripts.CriaTabelaControleMonitor();
 
             // Each ALTER is queued only when DBHelper.ExecucaoPermitida accepts that exact text,
-            // so the checked and executed statements stay identical.
+            // so the checked and executed statements stay identical. customer_id is added at once,
+            // since the customer_id fix and the lookups below read it before the queue runs.
             if (DBHelper.ExecucaoPermitida(Scripts.SQL_HELPGMAN_CUSTOMER_ID))
             {
-                queriesPendentes.Add(Scripts.SQL_HELPGMAN_CUSTOMER_ID);
+                ExecutarQueriesPendentes(new List<string> { Scripts.SQL_HELPGMAN_CUSTOMER_ID });
             }
 
             if (DBHelper.ExecucaoPermitida(Scripts.SQL_HELPGMAN_SERVERKEY_TYPE))
