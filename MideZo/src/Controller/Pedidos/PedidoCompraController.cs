@@ -84,7 +84,7 @@ namespace MideZo.Controller.Pedidos
                 _mapController.Add("cm11_dtfat", pedido.Cm11_DtFat, TipoDadoX.string_, TipoKeyX.isNormal);
                 _mapController.Add("cm11_desconto", pedido.Cm11_Desconto, TipoDadoX.string_, TipoKeyX.isNormal);
                 _mapController.Add("cm11_data", pedido.Cm11_Data, TipoDadoX.string_, TipoKeyX.isNormal);
-                _mapController.Add("cm11_total", total, TipoDadoX.string_, TipoKeyX.isNormal);
+                _mapController.Add("cm11_total", ativo && pedido.Cm11_Bonificacao ? pedido.Cm11_Total : total, TipoDadoX.string_, TipoKeyX.isNormal);
                 _mapController.Add("cm11_controle", pedido.Cm11_Controle, TipoDadoX.string_, TipoKeyX.isNormal);
                 _mapController.Add("cm11_obs", pedido.Cm11_Obs, TipoDadoX.string_, TipoKeyX.isNormal);
                 _mapController.Add("cm11_usuarioinclusao", 9999, TipoDadoX.string_, TipoKeyX.isNormal);

@@ -1,0 +1,48 @@
+using System;
+using System.Collections.Generic;
+using global::MideZo.Models.Comercial;
+using Xunit;
+using static Linear.Tests.MideZo.MonitorTestes;
+
+namespace Linear.Tests.MideZoJobs
+{
+    /// <summary>
+    /// The purchase order save the CCB import (job 116) goes through, on orders of its own.
+    /// </summary>
+    [Collection("MideZo monitor")]
+    public class PedidoCompraSalvarTests
+    {
+        public PedidoCompraSalvarTests()
+        {
+            Iniciar();
+        }
+
+        [Fact]
+        public void Salvar_PedidoBonificadoComZerarBonificacao_GravaOTotalZerado()
+        {
+            // With PC_ZERARBONIFICACAO = SIM a bonus order is stored with a zero total, not the
+            // sum of its lines (3 x 4 = 12).
+            var restaurar = Parametro("PC_ZERARBONIFICACAO", "SIM");
+            Sql("delete from es1 where es1_cod = 812001");
+            Sql("insert into es1 (es1_cod, es1_empresa, es1_ativo, es1_um) values (812001, 812, 1, 'UN')");
+            Sql("delete from cm11 where cm11_empresa = 812");
+            try
+            {
+                new global::MideZo.Controller.Pedidos.PedidoCompraController().Salvar(new MPedidoCompra
+                {
+                    Cm11_Empresa = 812, Cg2_Cod = 812, Cg9_Cod = 812, Fn4_Cod = 812, Cm11_Controle = 1, Cm11_Bonificacao = true, Cm11_Obs = "BONIFICACAO 812",
+                    Cm11_Data = DateTime.Now, Cm11_DtEntrega = DateTime.Now, Cm11_DtFat = DateTime.Now,
+                    MItensPedidoCompra = new List<MPedidoCompraItens> { new MPedidoCompraItens { Es1_Cod = 812001, Cm11_Item = 1, Cm11_Quant = 3, Cm11_PrCompra = 4 } }
+                });
+                Assert.Equal(0m, Convert.ToDecimal(Valor("select cm11_total from cm11 where cm11_empresa = 812")));
+            }
+            finally
+            {
+                restaurar();
+                Sql("delete from cm11 where cm11_empresa = 812");
+                Sql("delete from cm11a where cm11_empresa = 812");
+                Sql("delete from es1 where es1_cod = 812001");
+            }
+        }
+    }
+}
