@@ -12,15 +12,11 @@ namespace MideZo.Model.Scanntech
 
         public ScanntechPrecoRegiao(string tabelaTemporaria = "")
         {
-            // criar uma cópia da tabela scanntech_preco_regiao para ser utilizado como temporário para gravações em lote
+            // grava na cópia temporária de scanntech_precos_regiao informada (gravações em lote)
 
             if (!string.IsNullOrWhiteSpace(tabelaTemporaria))
             {
-                NomeTabela = Util.CriarCopiaTabela(
-                    "scanntech_precos_regiao",
-                    "id_regiao_loja, barcode, description, price_avg, price_median, price_min, price_max, price_mode, quantity_avg, data_processamento",
-                    "1 = 1",
-                    "id_regiao_loja, barcode, description, price_avg, price_median, price_min, price_max, price_mode, quantity_avg, data_processamento LIMIT 0");
+                NomeTabela = tabelaTemporaria;
             }
             else
             {
