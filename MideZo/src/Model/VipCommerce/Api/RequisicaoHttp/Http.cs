@@ -68,8 +68,8 @@ namespace MideZo.Model.VipCommerce.Api.RequisicaoHttp
             }
         }
         /// <summary>
-        /// A transport failure (HttpRequestException) surfaces as HttpResponseException. No log row
-        /// is written in that case.
+        /// A transport failure (HttpRequestException) leaves no response, so it is rethrown as it
+        /// came. No log row is written in that case.
         /// </summary>
         public static HttpResponseMessage Get(string url)
         {
@@ -88,7 +88,7 @@ namespace MideZo.Model.VipCommerce.Api.RequisicaoHttp
                 // A GET has no body, so the log stores an empty request.
                 LogHttp.EscreverLogRequisicao("", response);
             }
-            catch (HttpRequestException)
+            catch (HttpRequestException) when (response != null)
             { 
                 throw new HttpResponseException(response);
             }
