@@ -105,13 +105,13 @@ Partial Public Class clsNFCe
             ElseIf icStat = 878 Then
                 Dim endereco As Object
 
-                'resgata o endereço atual, no local correto pois após a primeira tentativa de envio, o XML foi alterado 
-                'pegando o sufixo apenas
-                endereco = xmlDoc.GetElementsByTagName("NFe").Item(0).ChildNodes.Item(1).ChildNodes.Item(3).ChildNodes.Item(5).InnerText
+                ' The emitter's state (enderEmit/UF) picks the consultation address; after the
+                ' first send NFe holds infNFe, infNFeSupl (qrCode, urlChave) and Signature.
+                endereco = xmlDoc.GetElementsByTagName("enderEmit").Item(0)("UF").InnerText
 
 
-                'pega o retorno da authbeckend para substituir no XML
-                xmlDoc.GetElementsByTagName("NFe").Item(1).ChildNodes.Item(1).InnerText = _sefazServiceBanco.GetUrl(0, endereco)
+                ' The service's address for that state replaces urlChave in infNFeSupl.
+                xmlDoc.GetElementsByTagName("NFe").Item(0).ChildNodes.Item(1).ChildNodes.Item(1).InnerText = _sefazServiceBanco.GetUrl(0, endereco)
 
                 iRetError = 1
 
