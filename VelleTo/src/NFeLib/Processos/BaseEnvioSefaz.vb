@@ -272,7 +272,7 @@ Namespace NFeLib.Processos
             Catch ex As Exception
                 mdlGeral.GeraLog("VelleTo", "Erro: " & ex.Message & " /" & ex.StackTrace, "NFeAutorizacao", "EnviarSefaz2", False, False, False, True)
                 Me.GetErros = ex.Message
-                EnviarSefaz2 = True
+                EnviarSefaz2 = False
             End Try
         End Function
         Private Sub ProcEnvioSefaz()
