@@ -462,9 +462,9 @@ Public NotInheritable Class Extension
     End Function
 
     ''' <summary>
-    ''' Mid is 1-based and the loop starts at Length - 1, so the last character is left out of the
-    ''' sum. Weight 2 falls on the next-to-last character and alternates with 1 leftward. Left and
-    ''' Right here bind to this class's helpers, not the runtime functions.
+    ''' Mid is 1-based and the loop starts at Length, so weight 2 falls on the last character and
+    ''' alternates with 1 leftward. Left and Right here bind to this class's helpers, not the
+    ''' runtime functions.
     ''' </summary>
     Public Shared Function CalculoDV10(ByVal strNumero As String) As String
         Dim strCalculoDV As String = Nothing
@@ -479,7 +479,7 @@ Public NotInheritable Class Extension
         End If
         ' multiplicador...
         intMultiplicador = 2
-        lngDividendo = strNumero.Length - 1
+        lngDividendo = strNumero.Length
         While lngDividendo >= 1
             intMulti = CInt(Mid(strNumero, lngDividendo, 1)) * intMultiplicador
             'Verifica se resultado do multiplicador é maior que 9
