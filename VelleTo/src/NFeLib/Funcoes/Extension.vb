@@ -500,13 +500,13 @@ Public NotInheritable Class Extension
         If intTotal < 10 Then
             intDezena = 10
         Else
-            ' The next ten comes from the leading digit of the total, e.g. 37 gives 40 and check
-            ' digit 3.
-            intDezena = 10 * (CInt(Left(CStr(intTotal), 1)) + 1)
+            ' The next ten above the total, e.g. 37 gives 40 and check digit 3.
+            intDezena = 10 * (intTotal \ 10 + 1)
         End If
         ' Resto...
         intResto = intDezena - intTotal
-        If intResto = 0 Then
+        ' A total that is a multiple of ten gives check digit 0.
+        If intResto = 10 Then
             strCalculoDV = "0"
         Else
             strCalculoDV = intResto.ToString()
