@@ -119,7 +119,7 @@ Namespace NFeLib.Processos
                                     resNFe.CNPJ = docNFe.SelectSingleNode("n:nfeProc/n:NFe/n:infNFe/n:emit/n:CNPJ", ns2).InnerText
                                     resNFe.cSitConf = String.Empty
                                     resNFe.cSitNFe = "1"
-                                    resNFe.dEmi = Format(docNFe.SelectSingleNode("n:nfeProc/n:protNFe/n:infProt/n:dhRecbto", ns2).InnerText, "dd/MM/yyyy")
+                                    resNFe.dEmi = Format(CDate(docNFe.SelectSingleNode("n:nfeProc/n:protNFe/n:infProt/n:dhRecbto", ns2).InnerText), "dd/MM/yyyy")
                                     resNFe.dhRecbto = CDate(docNFe.SelectSingleNode("n:nfeProc/n:protNFe/n:infProt/n:dhRecbto", ns2).InnerText)
                                     resNFe.digVal = docNFe.SelectSingleNode("n:nfeProc/n:protNFe/n:infProt/n:digVal", ns2).InnerText
                                     resNFe.IE = If(docNFe.SelectSingleNode("n:nfeProc/n:NFe/n:infNFe/n:emit/n:IE", ns2).InnerText, String.Empty)
