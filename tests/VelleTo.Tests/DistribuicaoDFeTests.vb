@@ -11,12 +11,14 @@ Public Class DistribuicaoDFeTests
     Public Class SefazDistribuicao
         Implements VelleTo.NFeLib.WebService.IWebService
         Private Paginas As Integer
+        Public Shared NSUPedido As String
 
         Public Sub New(config As ConfigServWeb, certificado As X509Certificate2)
         End Sub
 
         Public Function NFeDistribuicaoDFe(xmlDoc As XmlDocument) As DistribuicaoDFe.retDistDFeInt Implements VelleTo.NFeLib.WebService.IWebService.NFeDistribuicaoDFe
             Paginas += 1
+            If Paginas = 1 Then NSUPedido = xmlDoc.GetElementsByTagName("ultNSU")(0).InnerText
             If Paginas > 1 Then Return New DistribuicaoDFe.retDistDFeInt With {.cStat = "137"}
             Dim nota = "<nfeProc versao=""4.00"" xmlns=""http://www.portalfiscal.inf.br/nfe""><NFe><infNFe><ide><tpNF>1</tpNF></ide><emit><CNPJ>12345678000190</CNPJ><xNome>FORNECEDOR</xNome><IE>1234567890</IE></emit>" &
                 "<total><ICMSTot><vNF>1500</vNF></ICMSTot></total></infNFe></NFe><protNFe><infProt><chNFe>41240112345678000190550010000000571123456785</chNFe><dhRecbto>2024-01-15T12:00:00-03:00</dhRecbto><digVal>AAAA</digVal></infProt></protNFe></nfeProc>"
@@ -61,17 +63,30 @@ Public Class DistribuicaoDFeTests
         End Function
     End Class
 
+    Private Shared Function Distribuicao(pasta As PastaPDV, ultimoNSU As String) As VelleTo.NFeLib.Processos.NFeDistribuicaoDFe
+        AutorizacaoTests.CriarCertificado(pasta.Caminho)
+        Return New VelleTo.NFeLib.Processos.NFeDistribuicaoDFe(ultimoNSU, "12345678000190", "41") With {
+            .CertDigital = New X509Certificate2(Path.Combine(pasta.Caminho, "file.pfx"), ""),
+            .ConfigServico = New ConfigServWeb With {.Versao = "1.01", .TpAmb = "2", .IWebService = GetType(SefazDistribuicao).AssemblyQualifiedName}}
+    End Function
+
     <Fact>
     Public Sub EnviarSefaz_da_nota_completa_a_data_de_emissao_em_dia_mes_ano()
         Using pasta As New PastaPDV()
-            AutorizacaoTests.CriarCertificado(pasta.Caminho)
-            Dim distribuicao As New VelleTo.NFeLib.Processos.NFeDistribuicaoDFe("0", "12345678000190", "41") With {
-                .CertDigital = New X509Certificate2(Path.Combine(pasta.Caminho, "file.pfx"), ""),
-                .ConfigServico = New ConfigServWeb With {.Versao = "1.01", .TpAmb = "2", .IWebService = GetType(SefazDistribuicao).AssemblyQualifiedName}}
+            Dim envio = Distribuicao(pasta, "0")
 
-            distribuicao.EnviarSefaz()
+            envio.EnviarSefaz()
 
-            Assert.Equal("15/01/2024", distribuicao.RetornoSefaz.Single().dEmi)
+            Assert.Equal("15/01/2024", envio.RetornoSefaz.Single().dEmi)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub EnviarSefaz_pede_a_partir_do_ultimo_nsu_consultado()
+        Using pasta As New PastaPDV()
+            Distribuicao(pasta, "42").EnviarSefaz()
+
+            Assert.Equal("000000000000042", SefazDistribuicao.NSUPedido)
         End Using
     End Sub
 

@@ -72,7 +72,7 @@ Namespace NFeLib.Processos
                 ' This stays "0" when no page answers 138.
                 UltimoNSURetSefaz = "0"
 
-                Dim xmlDoc As XmlDocument = FuncoesNFe.Serializar(New LinearEstruturaXML.NFE.BaseNF.Servicos.DistribuicaoDFe.distDFeInt() With {.versao = ConfigServico.Versao, .tpAmb = ConfigServico.TpAmb, .cUFAutor = codUFEmpresa, .CNPJ = cnpjEmpresa, .distNSU = New LinearEstruturaXML.NFE.BaseNF.Servicos.DistribuicaoDFe.distNSU() With {.ultNSU = Format(ultimoNSUCons, "000000000000000")}}, Nothing)
+                Dim xmlDoc As XmlDocument = FuncoesNFe.Serializar(New LinearEstruturaXML.NFE.BaseNF.Servicos.DistribuicaoDFe.distDFeInt() With {.versao = ConfigServico.Versao, .tpAmb = ConfigServico.TpAmb, .cUFAutor = codUFEmpresa, .CNPJ = cnpjEmpresa, .distNSU = New LinearEstruturaXML.NFE.BaseNF.Servicos.DistribuicaoDFe.distNSU() With {.ultNSU = Format(CLng(ultimoNSUCons), "000000000000000")}}, Nothing)
                 Dim ns As New XmlNamespaceManager(xmlDoc.NameTable)
                 ns.AddNamespace("n", "http://www.portalfiscal.inf.br/nfe")
 
