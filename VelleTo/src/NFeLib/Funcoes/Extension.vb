@@ -351,7 +351,7 @@ Public NotInheritable Class Extension
         soma = res.Sum()
 
         If soma Mod 10 <> 0 AndAlso soma > 10 Then
-            resultado = soma / 10 + 1
+            resultado = soma \ 10 + 1
 
         ElseIf soma < 10 Then
             resultado = 1
