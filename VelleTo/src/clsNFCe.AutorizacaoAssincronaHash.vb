@@ -33,7 +33,7 @@ Partial Public Class clsNFCe
     Public Function wsAutAssincrono(ByRef strXml As String, ByRef strRetorno As retEnviNFe,
                                       ByVal strUF As String, Optional ByVal strModelo As String = "65",
                                       Optional ByVal clsEmp As Object = Nothing,
-                                      Optional ByVal strRetXml As String = "", Optional ByRef strErros As String = "", Optional ByVal xmlTagLinear As String = "", Optional bGerarQrCodeXML As Boolean = False) As Boolean
+                                      Optional ByRef strRetXml As String = "", Optional ByRef strErros As String = "", Optional ByVal xmlTagLinear As String = "", Optional bGerarQrCodeXML As Boolean = False) As Boolean
         Try
 
             Dim strNomeCertificado As String

@@ -75,10 +75,10 @@ Public Class AutorizacaoTests
                corpo.Insert(corpo.IndexOf(">"), " xmlns=""http://www.portalfiscal.inf.br/nfe""") & "</nfeResultMsg></soap:Body></soap:Envelope>"
     End Function
 
-    Private Const ProtNFe As String = "<protNFe versao=""4.00""><infProt><tpAmb>2</tpAmb><chNFe>" & Chave & "</chNFe><dhRecbto>2024-01-15T10:30:05-03:00</dhRecbto>" &
+    Friend Const ProtNFe As String = "<protNFe versao=""4.00""><infProt><tpAmb>2</tpAmb><chNFe>" & Chave & "</chNFe><dhRecbto>2024-01-15T10:30:05-03:00</dhRecbto>" &
         "<nProt>141240000000057</nProt><cStat>100</cStat><xMotivo>Autorizado o uso da NF-e</xMotivo></infProt></protNFe>"
 
-    Private Shared Function ClasseNFCe(pasta As PastaPDV) As Object
+    Friend Shared Function ClasseNFCe(pasta As PastaPDV) As Object
         CriarCertificado(pasta.Caminho)
         Dim nfce As Object = CreateObject("VelleTo.clsNFCe")
         nfce.DefinirParamWS(2, 5000)
