@@ -327,6 +327,7 @@ LogSFT_WSLinear:
                             End If
                         End If
 
+ConsultarChave:
                         ' The reply is cleared so that a failed query cannot leave the previous
                         ' file's reply to be read as this file's.
                         strRetorno = Nothing
@@ -1001,13 +1002,12 @@ LogSFT_WSLinear:
                                     ' change digits the old check digit covered.
                                     cNFe = Mid(cNFe, 1, 43) & Calcula_DV(Mid(cNFe, 1, 43))
                                     intQtyTentativas += 1
-                                    ' This jump restarts the whole pass, not just this file: the
-                                    ' directory is listed again and the loop begins at the first
-                                    ' file, with strRetorno and objEvento rebuilt.
+                                    ' This jump queries this same file again with the corrected
+                                    ' key, without reading the file back.
                                     ' intQtyTentativas is never reset inside the loop, so the run
                                     ' allows at most two such retries in total, shared by every
                                     ' file.
-                                    GoTo LogSFT_WSLinear
+                                    GoTo ConsultarChave
                                 ElseIf cStat = 110 Or cStat = 205 Or cStat = 301 Or cStat = 302 Or cStat = 303 Or cStat = 305 Or cStat = 358 Then
                                     'NFCe Denegada pela SEFAZ
                                     strRetXML = clsPlugin.GerarXMLDenegado("<NFe>" & XMLDoc.GetElementsByTagName("NFe").Item(0).InnerXml & "</NFe>" & strRetXML, strVersao)
