@@ -226,7 +226,7 @@ Partial Public Class clsPlugin
             Return "0"
         End If
         If Invert Then
-            gVgPt = Replace(Replace(sEntrada, ",", Chr(0)), ".", ",")
+            gVgPt = Replace(Replace(Replace(sEntrada, ",", Chr(0)), ".", ","), Chr(0), ".")
         Else
             gVgPt = Replace(sEntrada, ".", "")
             gVgPt = Replace(gVgPt, ",", ".")
