@@ -93,7 +93,8 @@ namespace EvneNex.Services
                 }
                 else if (icStat == 878)
                 {
-                    cc = xmlDoc.GetElementsByTagName("NFe")[0].ChildNodes[1].ChildNodes[3].ChildNodes[5].InnerText;
+                    // The emitter's state; after the first send NFe also holds infNFeSupl and Signature.
+                    cc = xmlDoc.GetElementsByTagName("enderEmit")[0]["UF"].InnerText;
                     iRetorno = 1;
                 }
             }
