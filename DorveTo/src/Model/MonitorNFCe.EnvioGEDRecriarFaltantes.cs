@@ -49,23 +49,24 @@ namespace DorveTo.Model
         private static string ValidaSefazContinuaProcessamento()
         {
             iquantFalhaSefaz++;
-            dultimaFalhaSefaz = DateTime.Now;
-            // dultimaFalhaSefaz was set to now just above, so on the third counted failure this
-            // branch sets bFinalizaProcSefaz and resets the count.
+            // dultimaFalhaSefaz still holds the previous failure here (it is set to now at the
+            // end), so a third counted failure within 1.5 minutes of the previous one sets
+            // bFinalizaProcSefaz, and one more than 1.5 minutes after it resets the count.
             if (iquantFalhaSefaz >= 3)
             {
-                if (dultimaFalhaSefaz < DateTime.Now.AddMinutes(1.5))
+                if (dultimaFalhaSefaz > DateTime.Now.AddMinutes(-1.5))
                 {
                     bFinalizaProcSefaz = true;
                     iquantFalhaSefaz = 0;
                     return "Encerrar SEFAZ sem comunicação";
                 }
             }
-            if (dultimaFalhaSefaz > DateTime.Now.AddMinutes(1.5))
+            if (dultimaFalhaSefaz < DateTime.Now.AddMinutes(-1.5))
             {
                 bFinalizaProcSefaz = false;
                 iquantFalhaSefaz = 0;
             }
+            dultimaFalhaSefaz = DateTime.Now;
             return "";
         }
 

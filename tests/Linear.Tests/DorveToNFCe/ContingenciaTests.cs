@@ -1,5 +1,6 @@
 using System;
 using System.IO;
+using System.Reflection;
 using Microsoft.Owin.Hosting;
 using Xunit;
 using static Linear.Tests.DorveToNFCe.WsNFCeTests;
@@ -62,6 +63,17 @@ namespace Linear.Tests.DorveToNFCe
                 }
         
             });
+        }
+
+        [Fact]
+        public void Recriar_TerceiraFalhaDaSefazHorasDepoisDaAnterior_NaoEncerraOProcessamento()
+        {
+            const BindingFlags estatico = BindingFlags.NonPublic | BindingFlags.Static;
+            var monitor = typeof(DorveTo.Model.MonitorNFCe);
+            monitor.GetField("iquantFalhaSefaz", estatico).SetValue(null, 2);
+            monitor.GetField("dultimaFalhaSefaz", estatico).SetValue(null, DateTime.Now.AddHours(-3));
+
+            Assert.Equal("", monitor.GetMethod("ValidaSefazContinuaProcessamento", estatico).Invoke(null, null));
         }
 
         [Fact]
