@@ -140,37 +140,36 @@ namespace DorveTo.RenneTra
                 {
                     this.campos.Add(new Campo("PWD", this.PWD, "String"));
                 }
-                // From here on, only an empty string leaves the column unchanged. A null value is
-                // still added.
-                if (this.TOKEN != "")
+                // From here on, a null value or an empty string leaves the column unchanged.
+                if (!string.IsNullOrEmpty(this.TOKEN))
                 {
                     this.campos.Add(new Campo("TOKEN", this.TOKEN, "String"));
                 }
-                if (this.OBSERVACAO != "")
+                if (!string.IsNullOrEmpty(this.OBSERVACAO))
                 {
                     this.campos.Add(new Campo("OBSERVACAO", this.OBSERVACAO, "String"));
                 }
-                if (this.base_url != "")
+                if (!string.IsNullOrEmpty(this.base_url))
                 {
                     this.campos.Add(new Campo("base_url", this.base_url, "String"));
                 }
 
-                if (this.alias != "")
+                if (!string.IsNullOrEmpty(this.alias))
                 {
                     this.campos.Add(new Campo("alias", this.alias, "String"));
                 }
 
-                if (this.cnpjMatriz != "")
+                if (!string.IsNullOrEmpty(this.cnpjMatriz))
                 {
                     this.campos.Add(new Campo("cnpjMatriz", this.cnpjMatriz, "String"));
                 }
 
-                if (this.client_id != "")
+                if (!string.IsNullOrEmpty(this.client_id))
                 {
                     this.campos.Add(new Campo("client_id", this.client_id, "String"));
                 }
 
-                if (this.client_secret != "")
+                if (!string.IsNullOrEmpty(this.client_secret))
                 {
                     this.campos.Add(new Campo("client_secret", this.client_secret, "String"));
                 }

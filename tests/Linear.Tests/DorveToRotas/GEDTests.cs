@@ -70,6 +70,26 @@ namespace Linear.Tests.DorveToRotas
         }
 
         [Fact]
+        public void Integracao_AtualizarAtributosSemUrl_MantemAUrlGravada()
+        {
+            Integracao(811, "http://127.0.0.1:18111/");
+            try
+            {
+                var integracao = DorveTo.RenneTra.Integracao.LocalizarPorNome("RENNETRA", 811);
+                integracao.Id = integracao.ID;
+                integracao.base_url = null;
+                integracao.client_id = "cliente-811";
+
+                Assert.True(integracao.AtualizarAtributos(integracao, "id = " + integracao.ID));
+                Assert.Equal("http://127.0.0.1:18111/", DorveTo.RenneTra.Integracao.LocalizarPorNome("RENNETRA", 811).base_url);
+            }
+            finally
+            {
+                Banco.Executar("delete from integracao where nome_integracao = 'RENNETRA' and filial = 811");
+            }
+        }
+
+        [Fact]
         public void GED_Protocolos_GuardaAFalhaDeUmaNota_EConsultaAsSeguintes()
         {
             string tabela = new EvneNex.Entities.Vendas.wsLinear_arqs().CriarTabelaWsLinear(DateTime.Now);
