@@ -51,8 +51,11 @@ namespace CydeRo
                         }
                     }));
 
-                    // Reset for each row so one row's file flag never carries into the next.
+                    // Reset for each row so one row's file flag and service replies never carry
+                    // into the next.
                     nTipoArqNFCe = 0;
+                    RetConsultarNFCe = null;
+                    RetCancelarNFCe = null;
                     nLojaNFCe = Convert.ToInt32(row.Cells["Filial"].Value.ToString());
                     nCaixaNFCe = Convert.ToInt32(row.Cells["Caixa"].Value.ToString());
                     lNRV = Convert.ToInt32(row.Cells["RV"].Value.ToString());

@@ -214,6 +214,64 @@ namespace Linear.Tests.CydeRoPainel
         }
 
         [Fact]
+        public void AcaoCancelar_NotaCujaRespostaNaoSeLeNaoHerdaOCancelamentoDaNotaAnterior()
+        {
+            // Two ticked notes: store 963's (10h) is cancelled; the reply for store 964's (11h) has an empty XmlRetorno.
+            Apoio.Executa("replace into usuario (us_cod, us_nome, us_sigla, us_senha, operador, ativo) values (95301, 'TESTE 953', 'T953', @s, 95301, 1)", ("@s", "¨©xy"));
+            Apoio.Executa("replace into operador (numero, nome, permissao) values (95301, 'TESTE 953', '0000001')");
+            Apoio.Executa("replace into st_motivocancelamentopdv (tab_cod, tab_desc) values (953, 'TESTE 953 DESISTENCIA')");
+            Assert.True(DBHelper.CarregaConfiguracoes());
+            string tabela = new wsLinear_arqs().CriarTabelaWsLinear(DiaDasAcoes);
+            Apoio.Executa($"delete from {tabela} where loja = 963");
+            Apoio.Executa("insert ignore into empresa (emp_codigo, emp_uf) values ('963', 'SP')");
+            new wsLinear_arqs
+            {
+                NomeTabela = tabela, data = "2025-08-19", datamov = "2025-08-19", hora = "10:00:00", NomeArq = "NFCe" + ChaveDaLoja(963, 62), loja = 963, caixa = 9, serie = 1,
+                num_nfce = 62, rv = 62, tipo_arq = 1, status_arq = 1, WsCstat = 100, WsNProt_trans = "135250000009631", ChaveNFe = ChaveDaLoja(963, 62)
+            }.Gravar();
+            foreach (var (loja, cupom) in new[] { (963, 62), (964, 63) })
+            {
+                string venda = EvneNex.Services.NomesTabelaService.TabelaLogVenda(loja, DiaDasAcoes);
+                Apoio.Executa($"create table if not exists {venda} (cupom int, caixa int, loja int, data date)");
+                Apoio.Executa($"delete from {venda} where loja = {loja}");
+                Apoio.Executa($"insert into {venda} values ({cupom}, 9, {loja}, '2025-08-19')");
+            }
+            string evento = "<retEnvEvento versao=\"1.00\"><idLote>1</idLote><cStat>128</cStat><xMotivo>Lote processado</xMotivo><retEvento versao=\"1.00\">" +
+                            "<infEvento><cStat>135</cStat><xMotivo>Evento registrado</xMotivo></infEvento></retEvento></retEnvEvento>";
+            var textos = new List<string>();
+            try
+            {
+                using (var api = new ApiLocal((caminho, corpo) => Newtonsoft.Json.JsonConvert.SerializeObject(new { RetXML = "", XmlRetorno = corpo.Contains(ChaveDaLoja(963, 62)) ? evento : "" })))
+                    ComANotaMarcada(964, 63, (painel, linha) =>
+                    {
+                        Controle<DataGridView>(painel, "DtgMonitor").Rows.Cast<DataGridViewRow>().Single(r => Convert.ToString(r.Cells["Filial"].Value) == "963").Cells["Selecionados"].Value = true;
+                        using (GuardaMensagens(textos, DialogResult.Yes))
+                        using (QuandoAbrir<LiberacaoUsuario>(liberacao =>
+                        {
+                            var usuario = Controle<ComboBox>(liberacao, "cboUsuario");
+                            usuario.SelectedItem = usuario.Items.Cast<object>().First(i => i.ToString().StartsWith("TESTE 953"));
+                            var motivo = Controle<ComboBox>(liberacao, "cboMotivo");
+                            motivo.SelectedItem = motivo.Items.Cast<object>().First(i => i.ToString() == "TESTE 953 DESISTENCIA");
+                            Controle<TextBox>(liberacao, "txtSenha").Text = "ab12";
+                            Controle<Button>(liberacao, "btnConfirmar").PerformClick();
+                        }))
+                        {
+                            Acoes(painel, "cancelarToolStripMenuItem");
+                            Assert.True(Espera(() => api.Pedido(ChaveDaLoja(964, 63)) != null));
+                            Assert.True(Espera(() => painel.Enabled && painel.Controls.Cast<Control>().All(c => c.Enabled)));
+                        }
+                        Assert.NotNull(api.Pedido(ChaveDaLoja(963, 62)));
+                    }, protocolo: "135250000009641");
+            }
+            finally
+            {
+                foreach (int loja in new[] { 963, 964 })
+                    Apoio.Executa($"delete from {EvneNex.Services.NomesTabelaService.TabelaLogVenda(loja, DiaDasAcoes)} where loja = {loja}");
+            }
+            Assert.DoesNotContain(textos, t => t.Contains(ChaveDaLoja(964, 63) + ") foi cancelada"));
+        }
+
+        [Fact]
         public void AcaoResolverPendente_PedeAoServicoAVerificacaoDaChavePendente()
         {
             using (var api = new ApiLocal((caminho, corpo) => "null"))
