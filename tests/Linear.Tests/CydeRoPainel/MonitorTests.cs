@@ -178,6 +178,15 @@ namespace Linear.Tests.CydeRoPainel
         }
 
         [Fact]
+        public void StatusOperacional_PararDesligaAConsultaPeriodica()
+        {
+            var geral = new clsGeralPainel();
+            Assert.True(geral.THDWsLinearStatusOperacional(1, 999, "", 0, true));
+            Assert.True(geral.THDWsLinearStatusOperacional(1, 999, "", 0, false));
+            Assert.False(clsGeralPainel.timerVerificaAPI.Enabled);
+        }
+
+        [Fact]
         public void CaixasAtivos_ListaOsCaixasQueFalaramNoUltimoMinuto()
         {
             Assert.True(DBHelper.CarregaConfiguracoes());
