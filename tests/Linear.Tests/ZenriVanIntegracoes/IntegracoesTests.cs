@@ -2,6 +2,7 @@ using System;
 using System.Collections.Generic;
 using System.IO;
 using System.Linq;
+using System.Reflection;
 using System.Threading.Tasks;
 using Newtonsoft.Json.Linq;
 using RenveLio.Logging;
@@ -130,6 +131,22 @@ namespace Linear.Tests.ZenriVanIntegracoes
             var erro = Assert.Throws<InvalidOperationException>(() => new ZenriVan.Repositories.ControleRepository().Tentativas(3, () => throw new InvalidOperationException("falha " + ++chamadas), null));
 
             Assert.Equal("falha 3", erro.Message);
+        }
+
+        [Fact]
+        public void Mercafacil_BuscarUltimaDataPeriodo_MesFinalSemVendas_DevolveAUltimaVendaDoMesAnterior()
+        {
+            const int filial = 909;
+            var venda = DateTime.Today.AddMonths(-1).AddHours(10);
+            var tabelas = new[] { $"log{filial}venda{venda:MMyy}", $"log{filial}venda{DateTime.Today:MMyy}" };
+            foreach (var t in tabelas) Banco.Executar($"create table {t} (loja int, data date, hora varchar(8), tipo int)");
+            try
+            {
+                Banco.Executar($"insert into {tabelas[0]} values ({filial}, @d, '10:00:00', 1)", ("@d", venda.Date));
+                var metodo = typeof(ZenriVan.Models.Mercafacil.CupomDto).GetMethod("BuscarUltimaDataPeriodo", BindingFlags.NonPublic | BindingFlags.Static);
+                Assert.Equal(venda, (DateTime?)metodo.Invoke(null, new object[] { filial, venda.AddDays(-1), DateTime.Now, true }));
+            }
+            finally { foreach (var t in tabelas) Banco.Executar($"drop table {t}"); }
         }
 
         [Fact]

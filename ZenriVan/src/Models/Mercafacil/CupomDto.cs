@@ -71,7 +71,7 @@ namespace ZenriVan.Models.Mercafacil
         /// <summary>
         /// Queries one sale-log table per month in the period for the branch. Each month's result
         /// replaces the one before it, so the returned value comes from the last month whose table
-        /// exists. Null when nothing is found.
+        /// has a matching sale. Null when nothing is found.
         /// </summary>
         internal static DateTime? BuscarUltimaDataPeriodo(int filial, DateTime dataInicio, DateTime dataFim, bool retroativo)
         {
@@ -112,8 +112,8 @@ namespace ZenriVan.Models.Mercafacil
 
                         objData = cmd.ExecuteScalar();
 
-                        // MAX over no matching rows returns DBNull, which becomes null.
-                        ultimaDataConsiderada = objData == DBNull.Value ? null : objData as DateTime?;
+                        // MAX over no matching rows returns DBNull, which keeps the previous result.
+                        ultimaDataConsiderada = objData == DBNull.Value ? ultimaDataConsiderada : objData as DateTime?;
                     }
                 }
             }
