@@ -92,7 +92,7 @@ namespace ZenriVan.Repositories
         {
             return new Controle()
             {
-                DataUltimaExportacao = (DateTime)reader["data_ultima_exportacao"],
+                DataUltimaExportacao = reader["data_ultima_exportacao"] as DateTime? ?? DateTime.MinValue,
                 Filial = (int)reader["filial"],
                 JsonEnvio = reader["json_envio"].ToString(),
                 JsonResposta = reader["json_resposta"].ToString(),

@@ -134,6 +134,16 @@ namespace Linear.Tests.ZenriVanIntegracoes
         }
 
         [Fact]
+        public void Controle_BuscarControle_DataDeExportacaoNula_DevolveOControle()
+        {
+            var repositorio = new ZenriVan.Repositories.ControleRepository();
+            repositorio.CriarControle("zenrivan_teste_controle");
+            Banco.Executar("replace into zenrivan_teste_controle (filial, possui_erro) values (909, 1)");
+            try { Assert.True(repositorio.BuscarControle("zenrivan_teste_controle", 909).PossuiErro); }
+            finally { Banco.Executar("drop table zenrivan_teste_controle"); }
+        }
+
+        [Fact]
         public void Mercafacil_BuscarUltimaDataPeriodo_MesFinalSemVendas_DevolveAUltimaVendaDoMesAnterior()
         {
             const int filial = 909;
