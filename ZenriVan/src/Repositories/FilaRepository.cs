@@ -58,7 +58,7 @@ namespace ZenriVan.Repositories
             {
                 nameof(Int64) => "BIGINT",
                 nameof(Int32) => "INT",
-                nameof(Decimal) => "DECIMAL",
+                nameof(Decimal) => "DECIMAL(16,4)",
                 nameof(DateTime) => "DATETIME",
                 nameof(Boolean) => "SMALLINT(1)",
                 _ => "VARCHAR(100)",
@@ -378,8 +378,8 @@ namespace ZenriVan.Repositories
                 return "null";
 
             // The cases are tested top to bottom. The first INT test also matches SMALLINT and
-            // BIGINT, which are written with ToString(). DECIMAL falls through to the quoted
-            // default.
+            // BIGINT, which are written with ToString(). DECIMAL is written with the invariant
+            // decimal point.
             switch (dataType.ToUpper())
             {
                 case string str when str.EndsWith("DATE"):
@@ -392,6 +392,8 @@ namespace ZenriVan.Repositories
                     return $"{Convert.ToInt16(value)}";
                 case string str when str.Contains("INT") || str.Contains("BIGINT"):
                     return $"{value}";
+                case string str when str.StartsWith("DECIMAL"):
+                    return Convert.ToDecimal(value).ToString(System.Globalization.CultureInfo.InvariantCulture);
                 case string str when str.Contains("VARCHAR"):
                 default:
                     // Quotes are removed rather than escaped, so d'agua is stored as 'dagua'.

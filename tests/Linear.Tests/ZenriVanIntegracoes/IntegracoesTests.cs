@@ -1,8 +1,10 @@
 using System;
 using System.Collections.Generic;
+using System.Globalization;
 using System.IO;
 using System.Linq;
 using System.Reflection;
+using System.Threading;
 using System.Threading.Tasks;
 using Newtonsoft.Json.Linq;
 using RenveLio.Logging;
@@ -141,6 +143,23 @@ namespace Linear.Tests.ZenriVanIntegracoes
             Banco.Executar("replace into zenrivan_teste_controle (filial, possui_erro) values (909, 1)");
             try { Assert.True(repositorio.BuscarControle("zenrivan_teste_controle", 909).PossuiErro); }
             finally { Banco.Executar("drop table zenrivan_teste_controle"); }
+        }
+
+        public class FilaValor { public int Loja { get; set; } public decimal Valor { get; set; } }
+
+        [Fact]
+        public void Fila_InserirItemFila_ValorComCentavos_GravaOsCentavos()
+        {
+            var cultura = Thread.CurrentThread.CurrentCulture;
+            var fila = new ZenriVan.Repositories.FilaRepository<FilaValor>();
+            var nome = fila.CriarFila(ZenriVan.Enums.TipoFila.pendentes, ZenriVan.Enums.TipoIntegracao.IDEVER, "testevalor");
+            try
+            {
+                Thread.CurrentThread.CurrentCulture = new CultureInfo("pt-BR");
+                fila.InserirItemFila(nome, new FilaValor { Loja = 909, Valor = 15.90m }, "", "");
+                Assert.Equal(15.90m, Convert.ToDecimal(Assert.Single(Banco.Ler($"select valor from {nome}"))["valor"]));
+            }
+            finally { Thread.CurrentThread.CurrentCulture = cultura; fila.ApagarFila(nome); }
         }
 
         [Fact]
