@@ -179,6 +179,19 @@ namespace Linear.Tests.ZenriVanIntegracoes
         }
 
         [Fact]
+        public void Mercafacil_InserirCanceladoFilaEnviados_GravaNaFilaDeEnviadosDoMes()
+        {
+            var cancelamento = new ZenriVan.Models.Mercafacil.Cancelamento { Coupon = $"LJ909DT{DateTime.Today:yyyy-MM-dd}CX7RV{new Random().Next(100000, 999999)}", DataHora = DateTime.Today };
+            var tipo = typeof(ZenriVan.Models.Mercafacil.Cancelamento).Assembly.GetType("ZenriVan.Repositories.Mercafacil.MercafacilCargasRepository");
+
+            tipo.GetMethod("InserirCanceladoFilaEnviados").Invoke(Activator.CreateInstance(tipo, true), new object[] { cancelamento, 909 });
+
+            var pendentes = Banco.Executar("delete from mercafacil_cancelamentos_pendentes where coupon = @c", ("@c", cancelamento.Coupon));
+            Assert.Equal(1, Banco.Executar($"delete from mercafacil{DateTime.Today:MMyy}_cancelamentos_enviados where coupon = @c", ("@c", cancelamento.Coupon)));
+            Assert.Equal(0, pendentes);
+        }
+
+        [Fact]
         public void IDever_Identificar_ConsultaPessoaComCredenciaisNaUrlEGravaTransacao()
         {
             const int filial = 913;

@@ -124,10 +124,10 @@ namespace ZenriVan.Repositories.Mercafacil
 
         public void InserirCanceladoFilaEnviados(Cancelamento cancelamento, int filial)
         {
-            DBHelper.ExecutaInstrucaoSQL(QueryInserirCancelamentosFila(
-                _tabelaService.TabelaMercafacilCancelamentosPendentes(),
-                cancelamento.Coupon,
-                filial));
+            // The sent queue is the month's dynamic queue that MercaFacilCargasCancelamentosService
+            // writes a sent cancellation to.
+            var repositorio = new FilaDinamicaRepository<Cancelamento>(cancelamento.DataHora);
+            repositorio.InserirItemFila(repositorio.CriarFila(TipoFila.enviados, TipoIntegracao.MERCAFACIL, "cancelamentos"), cancelamento, "", "");
         }
 
         public void InserirCanceladoFilaPendentesComErro(Cancelamento cancelamento, int filial, string jsonEnvio, string jsonResposta)
