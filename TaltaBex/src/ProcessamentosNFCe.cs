@@ -162,6 +162,8 @@ namespace TaltaBex
                     else if (!(double.TryParse(EvneNex.DB.DBHelper.LerNome("es1a", "es1_codbarra = '" + EscaparSql(item.prod.cEAN) + "'", "es1_cod", "C"), out cCodPro) && cCodPro!= 0))
                     {
                         double.TryParse(EvneNex.DB.DBHelper.LerNome("es1a", "abs(es1_codbarra) = '" + Convert.ToInt64(item.prod.cEAN) + "'", "es1_cod", "C"), out cCodPro);
+                        if (cCodPro == 0)
+                            cCodPro = Convert.ToInt64(item.prod.cProd);
                     }
 
 
@@ -759,6 +761,8 @@ namespace TaltaBex
                                                 lRetFunc = double.TryParse(EvneNex.DB.DBHelper.LerNome("es1a", "es1_codbarra = '" + EscaparSql(EvneNex.Util.Right(item.prod.cEAN, 13)) + "'", "es1_cod", "C", "", "", conn), out cCodPro);
                                             if (!lRetFunc || cCodPro == 0)
                                                 double.TryParse(EvneNex.DB.DBHelper.LerNome("es1a", "abs(es1_codbarra) = '" + Convert.ToInt64(item.prod.cEAN) + "'", "es1_cod", "C", "", "", conn), out cCodPro);
+                                            if (cCodPro == 0)
+                                                cCodPro = Convert.ToInt64(item.prod.cProd);
 
 
                                         }

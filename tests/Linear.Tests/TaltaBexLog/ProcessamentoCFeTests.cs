@@ -72,6 +72,17 @@ namespace Linear.Tests.TaltaBexLog
         }
 
         [Fact]
+        public void AutorizacaoCFe_ItemComCodigoDeBarrasNaoCadastrado_CalculaOPisPeloCodigoDoProduto()
+        {
+            var xml = Xml("12345678000199").Replace("\"0.08\"", "\"0.07\"").Replace("<cProd>7891000100103", "<cProd>9110001").Replace("<cEAN>7891000100103", "<cEAN>7891000999911");
+            Executa("delete from es1a where es1_codbarra = '7891000999911'");
+
+            Assert.True(new ProcessamentosCFe().Processar_CFe(xml, TipoXMLEnum.ProcCFe, 4321, Loja, 3, "2025-12-10", "00", false));
+
+            Assert.Equal(0.17m, Convert.ToDecimal(Assert.Single(BaseModel.ExecutaQueryDT("select * from " + Tabela + " where num_cfe = 15").Rows.Cast<DataRow>())["vl_pis"]));
+        }
+
+        [Fact]
         public void CancelamentoCFe_ZeraOCupomCancelado_ApagaSeusTributos_EGravaOCancelamento()
         {
             new ProcessamentosCFe().Processar_CFe(Xml("12345678000199"), TipoXMLEnum.ProcCFe, 4321, Loja, 3, "2025-12-10", "00", false);

@@ -61,6 +61,17 @@ namespace Linear.Tests.TaltaBexLog
         }
 
         [Fact]
+        public void AutorizacaoNFCe_ItemComCodigoDeBarrasNaoCadastrado_GravaOTributoPeloCodigoDoProduto()
+        {
+            var xml = Xml.Replace("<cProd>7891000100912", "<cProd>9120001").Replace("<cEAN>7891000100912", "<cEAN>7891000999912");
+            BaseModel.ExecutaQuery("delete from es1a where es1_codbarra = '7891000999912'");
+
+            Assert.True(new ProcessamentosNFCe().Processar_NFCe(xml, ProcessamentosNFCe.TipoXML.NFCe, 5678, Loja, 4, "2025-12-10", "00", false));
+
+            Assert.Equal("5102", Assert.Single(BaseModel.ExecutaQueryDT("select * from " + Tabela + "trib where num_cfe = 123").Rows.Cast<DataRow>())["cfop"].ToString());
+        }
+
+        [Fact]
         public void ContingenciaNFCe_GravaACapaDaNotaComADataDeEmissaoSemDeixarPendencia()
         {
             var nfe = Xml.Substring(Xml.IndexOf("<NFe>"), Xml.IndexOf("<protNFe") - Xml.IndexOf("<NFe>")).Replace("<NFe>", "<NFe xmlns=\"http://www.portalfiscal.inf.br/nfe\">");
@@ -83,6 +94,21 @@ namespace Linear.Tests.TaltaBexLog
             try
             {
                 Assert.False(new ProcessamentosNFCe().ValidarXML_NCM_CEST_GTIN(806, Xml, Loja));
+            }
+            finally
+            {
+                BaseModel.ExecutaQuery("delete from es1_validancmWS where es1_cod = 9120001 and es1_empresa = " + Loja);
+            }
+        }
+
+        [Fact]
+        public void ValidacaoRejeicao806_ItemComCodigoDeBarrasNaoCadastrado_ValidaPeloCodigoDoProduto()
+        {
+            BaseModel.ExecutaQuery("create table if not exists es1_validancmWS (es1_cod int(11) not null default 0, es1_empresa int(11) not null default 0, ncm int(1) not null default 0, cest int(1) not null default 0, gtin int(1) not null default 0, ean_valido int(1) not null default 0, primary key (es1_cod, es1_empresa))");
+            BaseModel.ExecutaQuery("replace into es1_validancmWS (es1_cod, es1_empresa, cest) values (9120001, " + Loja + ", 1)");
+            try
+            {
+                Assert.False(new ProcessamentosNFCe().ValidarXML_NCM_CEST_GTIN(806, Xml.Replace("<cProd>7891000100912", "<cProd>9120001").Replace("<cEAN>7891000100912", "<cEAN>7891000999912"), Loja));
             }
             finally
             {

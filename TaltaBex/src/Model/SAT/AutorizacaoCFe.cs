@@ -367,6 +367,8 @@ namespace TaltaBex.Model.SAT
                         isConvertido = double.TryParse(DBHelper.LerNome("es1a", "es1_codbarra = '" + EscaparSql(Util.Right(detalhe.prod.cEAN, 13)) + "'", "es1_cod"), out _codProduto);
                     if (!isConvertido || _codProduto == 0)
                         double.TryParse(DBHelper.LerNome("es1a", "abs(es1_codbarra) = '" + Convert.ToInt64(detalhe.prod.cEAN).ToString() + "'", "es1_cod"), out _codProduto);
+                    if (_codProduto == 0)
+                        _codProduto = Convert.ToInt64(detalhe.prod.cProd);
                 }
             }
             else
