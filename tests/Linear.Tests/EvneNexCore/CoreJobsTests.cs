@@ -71,6 +71,14 @@ namespace Linear.Tests.EvneNexCore
         }
 
         [Fact]
+        public void RegistroDeArquivos_DataNaoInformadaCriaATabelaDoMesAtual()
+        {
+            var tabela = new wsLinear_arqs().CriarTabelaWsLinear(default(DateTime));
+
+            Assert.Equal("wslinear" + DateTime.Now.ToString("MMyy") + "_arqs", tabela);
+        }
+
+        [Fact]
         public void PesquisarSaltosNumeracao_AchaLacunaNaoInutilizada()
         {
             var tabela = new wsLinear_arqs().CriarTabelaWsLinear(new DateTime(2025, 7, 15));

@@ -129,14 +129,14 @@ namespace EvneNex.Entities.Vendas
         /// <returns></returns>
         public string CriarTabelaWsLinear(DateTime _DataVenda)
         {
-            // Example: a sale on 20/06/2020 gives "wslinear0620_arqs".
+            if (_DataVenda.Year < 2000)
+                _DataVenda = DateTime.Now;
+            // Example: a sale on 20/06/2020 gives "wslinear0620_arqs". An unset or pre-2000 date
+            // takes the current month.
             string wsLinear_Arqs = "wslinear" + _DataVenda.ToString("MMyy") + "_arqs";
             string csql = "";
             try
             {
-                if (_DataVenda.Year < 2000)
-                    _DataVenda = DateTime.Now;
-
                 // CREATE runs only when the lookup gives 0. Because of "if not exists", an
                 // existing but empty table is left as it is.
                 if (Convert.ToInt32(DBHelper.LerNome(wsLinear_Arqs, "id > 0 limit 1", "id", "N")) == 0)
