@@ -608,7 +608,7 @@ namespace EvneNex
                         // If the value cannot be parsed, valorFinal stays 0 and the search moves
                         // on to the previous month.
                         Int64.TryParse(DBHelper.LerNome("log" + string.Format("{0:D3}", iFilial) + "cfe" + dtReferencia.ToString("yyMM"), "serie = '" + iSerie.ToString() + "' and caixa = " + string.Format("{0:D3}", iCaixa), "max(num_cfe) as numero"), out valorFinal);
-                        if (valorFinal > 0 && lFaixaFinal > valorFinal && iContador >= 4)
+                        if (valorFinal > 0 && lFaixaFinal > valorFinal)
                         {
                             localizado = true;
                             sErro = "Atenção a numeração final (" + lFaixaFinal.ToString() + ") está maior que ";

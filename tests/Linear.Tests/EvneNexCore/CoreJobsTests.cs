@@ -2,12 +2,14 @@ using System;
 using System.Data;
 using System.IO;
 using System.Linq;
+using System.Windows.Forms;
 using EvneNex;
 using EvneNex.ConcentradorNet.Controller;
 using EvneNex.DB;
 using EvneNex.Entities.Vendas;
 using EvneNex.Model;
 using EvneNex.Services;
+using Linear.Tests.LinearMonitorUITests;
 using Xunit;
 using static Linear.Tests.DorveToNFCe.WsNFCeTests;
 
@@ -123,6 +125,27 @@ namespace Linear.Tests.EvneNexCore
             Assert.Equal(4, lacuna.lNumNFCeIni);
             Assert.Equal(5, lacuna.lNumNFCeFin);
             Executa($"delete from {tabela} where loja in (93, 95)");
+        }
+
+        [Fact]
+        public void ValidaFaixaNumeracao_FimAlemDoMaiorVendidoOfereceOMaiorVendido()
+        {
+            // Till 1 of store 96 sold up to CF-e 100 this month; the range asked for ends at 120.
+            var logCfe = "log096cfe" + DateTime.Now.ToString("yyMM");
+            Executa($"create table if not exists {logCfe} (caixa varchar(3), serie varchar(3), num_cfe int)");
+            Executa($"delete from {logCfe}");
+            Executa($"insert into {logCfe} values ('001', '1', 100)");
+            long fim = 120;
+            try
+            {
+                using (Apoio.RespondeMensagens(DialogResult.Yes))
+                    Assert.True(Util.ValidaFaixaNumeracao(96, 1, 1, 95, ref fim));
+                Assert.Equal(100, fim);
+            }
+            finally
+            {
+                Executa($"drop table {logCfe}");
+            }
         }
 
         [Fact]
