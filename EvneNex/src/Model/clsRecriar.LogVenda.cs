@@ -213,10 +213,9 @@ namespace EvneNex.Model
                                 Util.ValidaPath(System.IO.Path.GetDirectoryName(PathFile));
                                 Util.SalvarXML(xmlNFCe, PathFile);
                                 Util.CriarLog("RV: " + sRV + " / NF: " + sNF + " xml banco: " + xmlNFCe, "clsRecriar", "RecriarXMLMYSQL", false, false, false, false, TipoLog.WSlinear);
-                                objdtVendas.Dispose();
-                                // The first sale row with a valid stored copy ends the whole call,
-                                // and any later rows are not processed.
-                                return true;
+                                // A sale row with a valid stored copy needs no rebuild, and the
+                                // later rows are processed.
+                                continue;
                             }
                         }
 
@@ -673,7 +672,10 @@ namespace EvneNex.Model
 
                     Util.CriarLog("RV: " + sRV + " / NF: " + sNF + " foi recriado com sucesso!");
 
-                    Util.ValidaPath(System.IO.Path.GetDirectoryName(sNomeArqTemp));
+                    // Without a rebuilt row (only stored copies) there is no temporary file or
+                    // work table.
+                    if (!string.IsNullOrEmpty(sNomeArqTemp))
+                        Util.ValidaPath(System.IO.Path.GetDirectoryName(sNomeArqTemp));
                     if (System.IO.File.Exists(sNomeArqTemp))
                     {
                         System.GC.Collect();
@@ -681,7 +683,8 @@ namespace EvneNex.Model
                         System.IO.File.Delete(sNomeArqTemp);
                     }
                     msql = "drop table if exists " + tabProdTemp;
-                    BaseModel.ExecutaQuery(msql);
+                    if (!string.IsNullOrEmpty(tabProdTemp))
+                        BaseModel.ExecutaQuery(msql);
                     return true;
 
                 }

@@ -18,10 +18,12 @@ namespace Linear.Tests.EvneNexCore
                 DBHelper.ExecutaInstrucaoSQL(sql, conexao, true);
         }
 
-        [Fact]
-        public void RecriarXMLMYSQL_MontaNFCeDaVendaDoLog()
+        /// <summary>
+        /// Store 93 sold 2 x product 1001 (R$ 5,00) on register 1, sale 123, NFC-e 500 of series 1;
+        /// the month table lists the rows of antes and then NFC-e 500. Returns NFC-e 500's key.
+        /// </summary>
+        private static string Semeia(params wsLinear_arqs[] antes)
         {
-            // Store 93 sold 2 x product 1001 (R$ 5,00) on register 1, sale 123, NFC-e 500 of series 1.
             Sql("replace into empresa (emp_codigo, emp_razao, emp_fantasia, emp_cgc, emp_inscestadual, emp_endereco, emp_numero, emp_bairro, emp_cidade, emp_cidadeibge, emp_cep, emp_uf, emp_ufibge, emp_csc, emp_idtoken, emp_regime) " +
                 "values ('93', 'LOJA TESTE 93 LTDA', 'LOJA 93', '11222333000181', '111222333444', 'RUA A', '10', 'CENTRO', 'SAO PAULO', '3550308', '01001000', 'SP', 35, 'CSC93', 1, 1)");
             Sql("replace into es1 (es1_cod, es1_empresa, es1_ncm, es1_um, es1_tributacao, es1_icmsent) values (1001, 93, '22021000', 'UN', 1, 1)");
@@ -43,12 +45,25 @@ namespace Linear.Tests.EvneNexCore
             var chave = "3525071122233300018165001000000500" + "1" + "00000123";
             chave += Util.Calcula_DV(chave).ToString();
             Sql($"delete from {tabela} where loja = 93");
+            // Rebuilt without the deleted rows' gaps, the table lists its rows in the order they are recorded.
+            Sql("optimize table " + tabela);
+            foreach (var arq in antes)
+            {
+                arq.NomeTabela = tabela;
+                arq.Gravar();
+            }
             new wsLinear_arqs
             {
                 NomeTabela = tabela, data = "2025-07-10", datamov = "2025-07-10", hora = "10:15:00", NomeArq = "NFCe" + chave,
                 loja = 93, caixa = 1, serie = 1, num_nfce = 500, rv = 123, tipo_arq = 1, status_arq = 1, WsCstat = 100, ChaveNFe = chave, VlrNFCe = 10,
             }.Gravar();
+            return chave;
+        }
 
+        [Fact]
+        public void RecriarXMLMYSQL_MontaNFCeDaVendaDoLog()
+        {
+            var chave = Semeia();
             var arquivo = Path.Combine(Path.GetTempPath(), "recriar012_" + Guid.NewGuid().ToString("N"), chave + "-nfce.xml");
             object retorno = null;
             string erros = "";
@@ -79,6 +94,37 @@ namespace Linear.Tests.EvneNexCore
                 System.Threading.Thread.CurrentThread.CurrentCulture = cultura;
                 if (Directory.Exists(Path.GetDirectoryName(arquivo)))
                     Directory.Delete(Path.GetDirectoryName(arquivo), true);
+            }
+        }
+
+        [Fact]
+        public void RecriarXMLMYSQL_DiaComCopiaGuardadaValidaRecriaAsVendasSeguintes()
+        {
+            // NFC-e 499 of the day keeps a signed and authorized copy in the table; NFC-e 500 has none.
+            var guardado = "<nfeProc versao=\"4.00\" xmlns=\"http://www.portalfiscal.inf.br/nfe\"><NFe><infNFe versao=\"4.00\" Id=\"NFe499\" /><Signature xmlns=\"http://www.w3.org/2000/09/xmldsig#\" /></NFe>" +
+                "<protNFe versao=\"4.00\"><infProt><chNFe>499</chNFe><nProt>135250000000499</nProt><cStat>100</cStat></infProt></protNFe></nfeProc>";
+            var chave = Semeia(new wsLinear_arqs
+            {
+                data = "2025-07-10", datamov = "2025-07-10", hora = "10:00:00", NomeArq = "NFCe499", loja = 93, caixa = 1, serie = 1, num_nfce = 499, rv = 122,
+                tipo_arq = 1, status_arq = 1, WsCstat = 100, ChaveNFe = "499", XMLNFCE = Convert.ToBase64String(System.Text.Encoding.UTF8.GetBytes(guardado)),
+            });
+            var pasta = Path.Combine(Path.GetTempPath(), "recriar012_" + Guid.NewGuid().ToString("N"));
+            object retorno = null;
+            string erros = "", chaveRecriada = "";
+            var cultura = System.Threading.Thread.CurrentThread.CurrentCulture;
+            System.Threading.Thread.CurrentThread.CurrentCulture = new System.Globalization.CultureInfo("pt-BR");
+            try
+            {
+                Assert.True(new clsRecriar().RecriarXMLMYSQL(ref chaveRecriada, ref retorno, ref erros, "93", "1", "1", "", "", false,
+                    "2025-07-10", "2025-07-10", "4.00", 1, Path.Combine(pasta, "dia.xml")), erros);
+
+                Assert.Equal(chave, chaveRecriada);
+            }
+            finally
+            {
+                System.Threading.Thread.CurrentThread.CurrentCulture = cultura;
+                if (Directory.Exists(pasta))
+                    Directory.Delete(pasta, true);
             }
         }
     }
