@@ -44,5 +44,30 @@ namespace Linear.Tests.MideZoJobs
                 Sql("delete from es1 where es1_cod = 812001");
             }
         }
+
+        [Fact]
+        public void Salvar_PedidoExistenteSemItens_RecusaSemApagarOPedidoGravado()
+        {
+            // Saving a stored order again with no items is refused, and the stored order and its
+            // items stay as they were.
+            Sql("delete from cm11 where cm11_empresa = 813");
+            Sql("delete from cm11a where cm11_empresa = 813");
+            Sql("insert into cm11 (cm11_num, cm11_empresa) values (813, 813)");
+            Sql("insert into cm11a (cm11_num, cm11_empresa, cm11_item, es1_cod) values (813, 813, 1, 813001)");
+            try
+            {
+                Assert.ThrowsAny<Exception>(() => new global::MideZo.Controller.Pedidos.PedidoCompraController().Salvar(new MPedidoCompra
+                {
+                    Cm11_Num = 813, Cm11_Empresa = 813, MItensPedidoCompra = new List<MPedidoCompraItens>()
+                }));
+                Assert.Equal(1L, Convert.ToInt64(Valor("select count(*) from cm11 where cm11_num = 813 and cm11_empresa = 813")));
+                Assert.Equal(1L, Convert.ToInt64(Valor("select count(*) from cm11a where cm11_num = 813 and cm11_empresa = 813")));
+            }
+            finally
+            {
+                Sql("delete from cm11 where cm11_empresa = 813");
+                Sql("delete from cm11a where cm11_empresa = 813");
+            }
+        }
     }
 }

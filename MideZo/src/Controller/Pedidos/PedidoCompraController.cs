@@ -13,7 +13,8 @@ namespace MideZo.Controller.Pedidos
 {
     /// <summary>
     /// Saves a purchase order header (cm11) and its items (cm11a), then recalculates the order's
-    /// pricing. On any failure the order is removed and the exception rethrown.
+    /// pricing. An order with no items is refused as it is; on any later failure the order is
+    /// removed and the exception rethrown.
     /// </summary>
     public class PedidoCompraController : IPedidoCompraController
     {
@@ -35,15 +36,14 @@ namespace MideZo.Controller.Pedidos
             // This is read before the try block, so a failure here never runs the cleanup delete.
             // The flag is on only when the parameter is exactly "SIM".
             var ativo = _dbHelperController.LerParametro("PC_ZERARBONIFICACAO", false, 9999) == "SIM" ? true : false;
+            // An order with no items is rejected before any number is assigned or any row is
+            // written, and outside the try block, so a stored order is not deleted.
+            if (pedido.MItensPedidoCompra == null || !pedido.MItensPedidoCompra.Any())
+            {
+                throw new Exception("Não existe nenhum produto no pedido, o mesmo nao sera gerado.");
+            }
             try
             {
-                // An order with no items is rejected before any number is assigned or any row is
-                // written.
-                if (pedido.MItensPedidoCompra == null || !pedido.MItensPedidoCompra.Any())
-                {
-                    throw new Exception("Não existe nenhum produto no pedido, o mesmo nao sera gerado.");
-                }
-
                 // A zero number means a new order, which gets the next code within its company.
                 if (pedido.Cm11_Num == 0)
                 {
