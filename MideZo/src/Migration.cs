@@ -335,10 +335,12 @@ namespace MideZo
             }
 
             // Atua como um teste se o registro existir no banco de repositório.
-            if (!PossuiRegistroHelpGmanMySql())
+            // When the table was missing, the CREATE above already copies db1's row for the CNPJ,
+            // so the insert is queued only if db1 has none.
+            if (!PossuiRegistroHelpGmanMySql() && (queriesPendentes.Count == 0 || !PossuiRegistroHelpGman()))
             {
-                // Checked before any queued query runs, so when the table was missing this is also
-                // true and the insert is queued after the CREATE.
+                // Checked before any queued query runs, so a missing table reads as no row here
+                // and the insert is queued after the CREATE.
                 var env = CriptografiaHelper.Criptografar("0");
 
                 // Se o db1 = db2, poderei inserir um registro.
