@@ -546,7 +546,7 @@ namespace Linear.Tests.MideZoJobs
                     Assert.Equal("username=pos937&password=senha937", login.Corpo);
                     var envio = api.Recebidas.Single(r => r.Caminho.EndsWith("/v3/smart-tef/newItem"));
                     Assert.Contains("tk937", envio.Autorizacao);
-                    Assert.Contains("7123", envio.Corpo);
+                    Assert.Contains("7000123", envio.Corpo);
                     Assert.Equal(1, Convert.ToInt32(Valor("select status from smarttef_vendas where filial = 937")));
                     Assert.Equal("tk937", Valor("select auth from smarttef_auth where filial = 937"));
                 }
@@ -555,6 +555,34 @@ namespace Linear.Tests.MideZoJobs
                     Sql("delete from integracao where filial = 937");
                     Sql("delete from smarttef_auth where filial = 937");
                     Sql("delete from smarttef_vendas where filial = 937");
+                }
+            }
+        }
+
+        [Fact]
+        public void SmartTef_CaixaECupomQueSeEmendamIguais_EnviaCobrancasDistintas()
+        {
+            // Register 1 receipt 21 and register 12 receipt 1 are two charges, not both "121".
+            using (var api = new ServidorLocal(c => c.EndsWith("auth/token") ? "{\"jwt\":\"tk9385\"}" : "{\"ok\":true}"))
+            {
+                Sql("delete from integracao where filial = 9385");
+                Sql($"insert into integracao (dtimplantacao, nome_integracao, filial, id_integracao, base_url, habilitado, username, pwd, token) values (curdate(), 'SMARTTEF', 9385, 20, '{api.BaseUrl.TrimEnd('/')}', 1, 'pos9385', 'senha9385', 'chave9385')");
+                Sql("delete from smarttef_auth where filial = 9385");
+                Sql("delete from smarttef_vendas where filial = 9385");
+                Sql("insert into smarttef_vendas (cupom, data, caixa, filial, valor, status) values ('21', curdate(), '1', 9385, 1, 0), ('1', curdate(), '12', 9385, 2, 0)");
+                try
+                {
+                    var linha = Executar<global::MideZo.Modules.Processamentos.POSControle.SmartTEF>();
+                    Assert.False(linha.PossuiErro, linha.MensagemErro);
+                    var ids = api.Recebidas.Where(r => r.Caminho.EndsWith("/v3/smart-tef/newItem"))
+                        .Select(r => Newtonsoft.Json.Linq.JObject.Parse(r.Corpo)["IDCobranca"].ToString()).ToList();
+                    Assert.Equal(2, ids.Distinct().Count());
+                }
+                finally
+                {
+                    Sql("delete from integracao where filial = 9385");
+                    Sql("delete from smarttef_auth where filial = 9385");
+                    Sql("delete from smarttef_vendas where filial = 9385");
                 }
             }
         }
@@ -581,7 +609,7 @@ namespace Linear.Tests.MideZoJobs
                     Assert.False(linha.PossuiErro, linha.MensagemErro);
 
                     var consulta = api.Recebidas.Single(r => r.Caminho.EndsWith("/v3/smart-tef/get-status"));
-                    Assert.Contains("8946", consulta.Corpo);
+                    Assert.Contains("8000946", consulta.Corpo);
                     Assert.Equal(25.5m, Convert.ToDecimal(Valor($"select valor from smarttef_vendas_pagamentos where id = {id} and teftipo = 'DINHEIRO'")));
                     Assert.Equal(2, Convert.ToInt32(Valor("select status from smarttef_vendas where filial = 946")));
                 }

@@ -63,8 +63,8 @@ namespace MideZo.Model.POSControle
 
                                 Consulta consulta = new Consulta();
                                 // This must build the same id that NewItem sent. Caixa digits come
-                                // first, then cupom digits: caixa 3 and cupom 1234 give "31234".
-                                consulta.IDCobranca = caixa.ToString() + cupom.ToString();
+                                // first, then the cupom's six digits: caixa 3 and cupom 1234 give "3001234".
+                                consulta.IDCobranca = caixa.ToString() + cupom.ToString("000000");
 
                                 string responseFromServer = ConsultarStatus(auth, consulta);
                                 string pagamentos = "";

@@ -49,9 +49,9 @@ namespace MideZo.Model.POSControle
                             jsonEnvio jsonEnvio = new jsonEnvio();
                             jsonEnvio.NumSerialPOS = "";
 
-                            // This must match the id GetStatus queries. Caixa 3 and cupom 1234
-                            // give 31234.
-                            string IDCobranca = caixa.ToString() + cupom.ToString();
+                            // This must match the id GetStatus queries. The cupom takes its six
+                            // digits, so caixa 3 and cupom 1234 give 3001234.
+                            string IDCobranca = caixa.ToString() + cupom.ToString("000000");
 
                             jsonEnvio.IDCobranca = Convert.ToInt64(IDCobranca);
                             jsonEnvio.IDPagamento = "";
