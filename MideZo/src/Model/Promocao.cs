@@ -117,9 +117,9 @@ namespace MideZo.Model
 
             // A gap of at least 2 between the quantity to take and the quantity to pay forces tipo
             // 4 with scanntech_tipo "0". Take 3 pay 1 gives 3 - 1 = 2, so tipo 4; take 3 pay 2
-            // gives 1, so the mapped Tipo is kept. With QtdePagar 0, any condition quantity of 2
-            // or more also gives tipo 4.
-            if (this.QuantidadeCondicao - this.QtdePagar >= 2)
+            // gives 1, so the mapped Tipo is kept. With QtdePagar 0 (none sent) the mapped Tipo is
+            // kept too, as the items take that type's values.
+            if (this.QuantidadeCondicao - this.QtdePagar >= 2 && this.QtdePagar != 0)
             {
                 campos.Add(new Campo("tipo", 4, TipoDadoCampo.Inteiro));
                 campos.Add(new Campo("scanntech_tipo", "0"));

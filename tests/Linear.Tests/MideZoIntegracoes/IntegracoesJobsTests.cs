@@ -6,6 +6,7 @@ using MideZo.Core;
 using MideZo.Core.Model;
 using Xunit;
 using Linear.Tests.ZenriVanIntegracoes;
+using MideZo.Model.Scanntech;
 using static Linear.Tests.MideZo.MonitorTestes;
 
 namespace Linear.Tests.MideZoIntegracoes
@@ -175,6 +176,34 @@ namespace Linear.Tests.MideZoIntegracoes
                     Sql("delete from scanntech_config");
                     Sql("delete from promocao where empresa = 965");
                 }
+            }
+        }
+
+        [Fact]
+        public void Scanntech_PromocaoDescontoFixoLevandoDois_GuardaOProprioTipo()
+        {
+            // A fixed-discount promotion whose condition takes 2 units, with no quantity to pay,
+            // keeps its own type (1, DESCUENTO_FIJO) as its items do, not the take-pay tipo 4.
+            Sql("replace into es1p (es1_cod, es1_desc, es1_codbarra) values (9675, 'PROMO 9675', '7891000009675')");
+            Sql("replace into es1a (es1_cod, es1_codbarra) values (9675, '7891000009675')");
+            Sql("delete from promocao where empresa = 9675");
+            try
+            {
+                var condicao = new ScanntechPromocaoItem { Quantidade = 2, Produtos = new System.Collections.Generic.List<ScanntechPromocaoProduto> { new ScanntechPromocaoProduto { CodigoBarra = "7891000009675" } } };
+                new global::MideZo.Model.Promocao(new ScanntechPromocao
+                {
+                    EmpresaCodigo = 9675, IdPromocao = 9675, Descricao = "LEVE 2", Tipo = "DESCUENTO_FIJO", InicioVigencia = "2026-01-01", FimVigencia = "2026-12-31",
+                    Detalhes = new ScanntechPromocaoDetalhes { Desconto = 5, Condicoes = new ListaItems { items = new System.Collections.Generic.List<ScanntechPromocaoItem> { condicao } } }
+                }).Gravar();
+                Assert.Equal("1 DESCUENTO_FIJO", Valor("select concat(tipo, ' ', scanntech_tipo) from promocao where empresa = 9675"));
+            }
+            finally
+            {
+                Sql("delete from promocao where empresa = 9675");
+                Sql("delete from promocao_itens where empresa = 9675");
+                Sql("delete from auditoria where empresa = 9675");
+                Sql("delete from es1a where es1_cod = 9675");
+                Sql("delete from es1p where es1_cod = 9675");
             }
         }
 
