@@ -591,7 +591,8 @@ namespace Linear.Tests.MideZoJobs
         public void SmartTefConsultaRecebimentos_GravaOPagamentoDaCobrancaPagaEFechaAVenda()
         {
             // Job 133: each sale already sent (status 1) is asked for by register + receipt; a
-            // paid charge (21) has its payments written and the sale closes (2).
+            // paid charge (21) has its payments written and the sale closes (2). The sale's id is
+            // past 32767, as in a store that has used SmartTEF for a while.
             string pagamentos = "[{\\\"NameBase\\\":\\\"Dinheiro\\\",\\\"TEFNSUHost\\\":\\\"NSU946\\\",\\\"TEFDataHora\\\":\\\"" + DateTime.Today.ToString("yyyy-MM-dd") + "T10:00:00\\\",\\\"TEFAutorizacao\\\":\\\"AUT946\\\",\\\"PaidAmount\\\":\\\"25.50\\\"}]";
             using (var api = new ServidorLocal(c => c.EndsWith("auth/token") ? "{\"jwt\":\"tk946\"}"
                 : "{\"ResponseCode\":\"200\",\"Data\":{\"ComandaStatus\":\"21\",\"Pagamentos\":\"" + pagamentos + "\"}}"))
@@ -600,7 +601,7 @@ namespace Linear.Tests.MideZoJobs
                 Sql($"insert into integracao (dtimplantacao, nome_integracao, filial, id_integracao, base_url, habilitado, username, pwd, token) values (curdate(), 'SMARTTEF', 946, 20, '{api.BaseUrl.TrimEnd('/')}', 1, 'pos946', 'senha946', 'chave946')");
                 Sql("delete from smarttef_auth where filial = 946");
                 Sql("delete from smarttef_vendas where filial = 946");
-                Sql("insert into smarttef_vendas (cupom, data, caixa, filial, valor, status, operador) values ('946', curdate(), '8', 946, 25.5, 1, '5')");
+                Sql("insert into smarttef_vendas (id, cupom, data, caixa, filial, valor, status, operador) values (40946, '946', curdate(), '8', 946, 25.5, 1, '5')");
                 LogTefDoMes();
                 var id = Convert.ToInt32(Valor("select id from smarttef_vendas where filial = 946"));
                 try
@@ -619,6 +620,7 @@ namespace Linear.Tests.MideZoJobs
                     Sql("delete from smarttef_auth where filial = 946");
                     Sql("delete from smarttef_vendas where filial = 946");
                     Sql($"delete from smarttef_vendas_pagamentos where id = {id}");
+                    Sql("alter table smarttef_vendas auto_increment = 1");
                 }
             }
         }

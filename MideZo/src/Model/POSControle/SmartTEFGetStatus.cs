@@ -49,7 +49,7 @@ namespace MideZo.Model.POSControle
                             string tabelaLog = $"logtef{dtEmissao_:yyMM}";
                             if (LinearMonitorCommons.DB.DBHelper.TabelaExistente(tabelaLog, null))
                             {
-                                int id = dr.GetInt16(dr.GetOrdinal("id"));
+                                int id = dr.GetInt32(dr.GetOrdinal("id"));
                                 int cupom = dr.GetInt32(dr.GetOrdinal("cupom"));
                                 int caixa = dr.GetInt16(dr.GetOrdinal("caixa"));
                                 string operador = dr.GetString(dr.GetOrdinal("operador"));
