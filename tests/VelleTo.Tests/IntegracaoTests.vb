@@ -42,6 +42,40 @@ Public Class IntegracaoTests
         End Using
     End Sub
 
+    ' The Meliuz report of 2024-01-15 sent by till 1: sale 560 of till 1 (paid 8 in cash) and sale
+    ' 570 of till 2 (paid 10 in cash), one item each; returns the report's body.
+    Private Shared Function EnviarRelatorioMeliuz() As String
+        Using pasta As New PastaPDV(), servidor As New ServidorLocal("")
+            Dim dal As New ClsDAL()
+            For Each comando In {
+                "CREATE TABLE integracao (nrv INT, caixa INT, data TEXT, tel_consumidor TEXT, serie INT)",
+                "CREATE TABLE dados_nfce (caixa INT, nrv INT, num_nfce INT, serie INT, data TEXT, hora TEXT, nfce_cancelada INT, operador INT)",
+                "CREATE TABLE itenscfe (nrv INT, caixa INT, serie INT, data TEXT, codigo TEXT, cod_red INT, nome_s TEXT, quantidade REAL, UN TEXT, vlrunitario REAL, desconto REAL, descretro REAL, cancelado INT, statuscupom INT)",
+                "CREATE TABLE mpcfe (nrv INT, caixa INT, serie INT, data TEXT, codmp INT, vlrmp REAL, vlr_troco REAL, codautorizacao TEXT, tipofin INT, descsub REAL, acrsub REAL)",
+                "CREATE TABLE tef (coo INT, caixa INT, valortef REAL, autorizatrans TEXT, bin TEXT, parcelas INT)",
+                "CREATE TABLE operador (id INT, cod_interno INT)",
+                "INSERT INTO integracao VALUES (56, 1, '2024-01-15', '41999990001', 1), (57, 2, '2024-01-15', '41999990000', 1)",
+                "INSERT INTO dados_nfce VALUES (1, 56, 560, 1, '2024-01-15', '2024-01-15 10:20:00', 0, 3), (2, 57, 570, 1, '2024-01-15', '2024-01-15 10:30:00', 0, 3)",
+                "INSERT INTO operador VALUES (3, 30)",
+                "INSERT INTO mpcfe VALUES (56, 1, 1, '2024-01-15', 1, 8, 0, '', 1, 0, 0), (57, 2, 1, '2024-01-15', 1, 10, 0, '', 1, 0, 0)",
+                "INSERT INTO itenscfe VALUES (56, 1, 1, '2024-01-15', '788', 1000, 'FEIJAO', 1, 'UN', 8, 0, 0, 0, 0), (57, 2, 1, '2024-01-15', '789', 1001, 'ARROZ', 1, 'UN', 10, 0, 0, 0, 0)"}
+                Assert.True(dal.ExecuteSQL(comando, Path.Combine(pasta.Caminho, "cfe.db3")))
+            Next
+            dal.ExecuteSQL("CREATE TABLE produtos (codred INT, es1_familia INT, es1_departamento INT, es1_secao INT)", Path.Combine(pasta.Caminho, "plu.db3"))
+            For Each tabela In {"st_familia", "st_departamento", "st_secao"}
+                dal.ExecuteSQL("CREATE TABLE " & tabela & " (tab_cod INT, tab_desc TEXT)", Path.Combine(pasta.Caminho, "plu.db3"))
+            Next
+
+            Assert.True(New Meliuz.clsMeliuz().Meliuz_EnviarRelatorio("T", servidor.Endereco, 1, "12345678000190", "98765432000110", "2024-01-15"))
+            Return servidor.Pedidos.Single().Item3
+        End Using
+    End Function
+
+    <Fact>
+    Public Sub Meliuz_EnviarRelatorio_gera_cada_venda_com_o_caixa_da_sua_linha()
+        Assert.Contains("|12345678000190|2|570""", EnviarRelatorioMeliuz())
+    End Sub
+
     ' The sale of coupon 57, register 1, on 2024-01-15: one item with a discount that day, and the
     ' same coupon and register used on 2024-01-14.
     Private Shared Sub CriarVendaEpromo(pasta As PastaPDV)

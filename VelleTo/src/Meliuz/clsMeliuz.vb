@@ -29,14 +29,14 @@ Public Class clsMeliuz
 
         Try
             ' Quotes in DataVenda are doubled before it is embedded in SQL. Every integracao row
-            ' for the date is included, whatever its status.
-            cSql = "select nrv,tel_consumidor, serie from integracao where data = '" & Replace(DataVenda, "'", "''") & "' order by nrv, data"
+            ' for the date is included, whatever its status or till; each sale is rebuilt with its own till.
+            cSql = "select nrv, caixa,tel_consumidor, serie from integracao where data = '" & Replace(DataVenda, "'", "''") & "' order by nrv, data"
             Dim dtVendasPendentes As DataTable = myDAL.ExecutaQueryDT(cSql, "")
 
             For Each dr As DataRow In dtVendasPendentes.Rows
 
                 'Gerando arquivo de Transação
-                objPost = GerarVendaMeliuz(dr("nrv"), Caixa, cnpjEmpresa, CNPJParceiro, DataVenda, dr("tel_consumidor"), dr("serie"))
+                objPost = GerarVendaMeliuz(dr("nrv"), dr("caixa"), cnpjEmpresa, CNPJParceiro, DataVenda, dr("tel_consumidor"), dr("serie"))
 
                 If cTransactions <> "" Then
                     cTransactions = cTransactions & vbCrLf
