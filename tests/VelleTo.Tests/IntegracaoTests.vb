@@ -76,6 +76,11 @@ Public Class IntegracaoTests
         Assert.Contains("|12345678000190|2|570""", EnviarRelatorioMeliuz())
     End Sub
 
+    <Fact>
+    Public Sub Meliuz_EnviarRelatorio_da_a_cada_venda_so_os_seus_pagamentos()
+        Assert.Contains("""money:10"";""789:", EnviarRelatorioMeliuz())
+    End Sub
+
     ' The sale of coupon 57, register 1, on 2024-01-15: one item with a discount that day, and the
     ' same coupon and register used on 2024-01-14.
     Private Shared Sub CriarVendaEpromo(pasta As PastaPDV)

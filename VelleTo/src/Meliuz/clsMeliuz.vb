@@ -93,6 +93,8 @@ Public Class clsMeliuz
                 Next
 
                 cTransactions = cTransactions & """" & cMPs & """"
+                ' Emptied again, so the next sale's payments do not start with these products.
+                cMPs = ""
 
                 contadorLinhas = contadorLinhas + 1
 
