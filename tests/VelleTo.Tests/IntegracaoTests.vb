@@ -81,6 +81,11 @@ Public Class IntegracaoTests
         Assert.Contains("""money:10"";""789:", EnviarRelatorioMeliuz())
     End Sub
 
+    <Fact>
+    Public Sub Meliuz_EnviarRelatorio_fecha_as_aspas_da_hora_do_cabecalho()
+        Assert.Contains("Z"";""2024-01-15"";", EnviarRelatorioMeliuz())
+    End Sub
+
     ' The sale of coupon 57, register 1, on 2024-01-15: one item with a discount that day, and the
     ' same coupon and register used on 2024-01-14.
     Private Shared Sub CriarVendaEpromo(pasta As PastaPDV)

@@ -104,7 +104,7 @@ Public Class clsMeliuz
             cTransactions = cTransactions & vbCrLf
             ' Caixa.ToString("000") pads to three digits (7 becomes "007"). The "zz" format writes
             ' the local UTC offset in hours with its sign.
-            cMPs = """H"";" & """" & contadorLinhas.ToString & """;" & """" & gVgPt(ValorTotal.ToString, False) & """;" & """" & CNPJParceiro & """;" & """" & cnpjEmpresa & """;" & """" & Caixa.ToString("000") & """;" & """" & DateTime.Now.ToUniversalTime.ToString("yyyy-MM-ddTHH:mm:ss") & "Z" & ";" & """" & Convert.ToDateTime(DataVenda).ToString("yyyy-MM-dd") & """;" & """" & DateTime.Now.ToString("zz") & """;" & """1""" & vbCrLf
+            cMPs = """H"";" & """" & contadorLinhas.ToString & """;" & """" & gVgPt(ValorTotal.ToString, False) & """;" & """" & CNPJParceiro & """;" & """" & cnpjEmpresa & """;" & """" & Caixa.ToString("000") & """;" & """" & DateTime.Now.ToUniversalTime.ToString("yyyy-MM-ddTHH:mm:ss") & "Z"";" & """" & Convert.ToDateTime(DataVenda).ToString("yyyy-MM-dd") & """;" & """" & DateTime.Now.ToString("zz") & """;" & """1""" & vbCrLf
 
             Message = "" & """" & "T" & """" & ";"
 
