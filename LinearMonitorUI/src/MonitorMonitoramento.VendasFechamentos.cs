@@ -405,8 +405,12 @@ namespace LinearMonitorUI
                     }
                 }
 
-                // Reloads the same grid with no filter and the error situation.
-                CarregaVendas(grid, string.Empty, ScanntechVenda.Situacoes.ComErros);
+                // Reloads the same grid with the error situation: the sales grid with no filter, the
+                // daily-closing grid with the selected closing's filter, as selecting it does.
+                if (grid == gridVendaErros)
+                    CarregaVendas(grid, string.Empty, ScanntechVenda.Situacoes.ComErros);
+                else
+                    gridFechamentoDiarioErro_SelectionChanged(gridFechamentoDiarioErro, EventArgs.Empty);
                 MessageBox.Show("As vendas foram adicionadas na Fila de Integração.", "DorvaTro", MessageBoxButtons.OK, MessageBoxIcon.Asterisk);
             }
             catch (Exception)
