@@ -61,6 +61,8 @@ namespace LinearMonitorUI
             this.lblQtdeVendasErros = new System.Windows.Forms.Label();
             this.btnVendaErroSelecao = new System.Windows.Forms.Button();
             this.btnVendaErroReenviar = new System.Windows.Forms.Button();
+            this.btnVendaErroSelecaoFechamentos = new System.Windows.Forms.Button();
+            this.btnVendaErroReenviarFechamento = new System.Windows.Forms.Button();
             this.menuStripVenda = new System.Windows.Forms.ContextMenuStrip(this.components);
             this.mnuVendaErroMarcarTodos = new System.Windows.Forms.ToolStripMenuItem();
             this.mnuVendaErroDesmarcarTodos = new System.Windows.Forms.ToolStripMenuItem();
@@ -292,7 +294,11 @@ namespace LinearMonitorUI
             this.tabControl2.SetBounds(8, 468, 760, 100); this.tabControl2.Name = "tabControl2";
             this.tabControl2.Controls.AddRange(new System.Windows.Forms.Control[] { this.tabPage1, this.tabPage2 });
             this.lblQtdeVendasFechamento.SetBounds(4, 4, 180, 20); this.lblQtdeVendasFechamento.Name = "lblQtdeVendasFechamento";
-            this.panel4.SetBounds(776, 468, 192, 100); this.panel4.Name = "panel4"; this.panel4.Controls.Add(this.lblQtdeVendasFechamento);
+            this.btnVendaErroSelecaoFechamentos.SetBounds(4, 30, 184, 26); this.btnVendaErroSelecaoFechamentos.Name = "btnVendaErroSelecaoFechamentos"; this.btnVendaErroSelecaoFechamentos.Text = "Seleção";
+            this.btnVendaErroSelecaoFechamentos.Click += new System.EventHandler(this.btnVendaErroSelecao_Click);
+            this.btnVendaErroReenviarFechamento.SetBounds(4, 62, 184, 26); this.btnVendaErroReenviarFechamento.Name = "btnVendaErroReenviarFechamento"; this.btnVendaErroReenviarFechamento.Text = "Forçar Reenvio";
+            this.btnVendaErroReenviarFechamento.Click += new System.EventHandler(this.btnVendaErroReenviar_Click);
+            this.panel4.SetBounds(776, 468, 192, 100); this.panel4.Name = "panel4"; this.panel4.Controls.AddRange(new System.Windows.Forms.Control[] { this.lblQtdeVendasFechamento, this.btnVendaErroSelecaoFechamentos, this.btnVendaErroReenviarFechamento });
             this.tabFechamentosDiarios.Controls.AddRange(new System.Windows.Forms.Control[] { this.tabControl1, this.toolStrip1, this.tabControl3, this.tabControl2, this.panel4 });
             //
             // Monitoramento: column 7 holds the error text and column 8 copies it

@@ -1,7 +1,6 @@
 using System;
 using System.Globalization;
 using System.Linq;
-using System.Reflection;
 using System.Threading;
 using System.Windows.Forms;
 using LinearMonitorUI;
@@ -66,8 +65,7 @@ namespace Linear.Tests.LinearMonitorUITests
                     fechamentos.CurrentCell = fechamentos.Rows.Cast<DataGridViewRow>().Single(r => (string)r.Cells[3].Value == "917" && (string)r.Cells[2].Value == "001").Cells[1];
                     var vendas = Controle<DataGridView>(tela, "gridVendasErroFechamentoDiario");
                     vendas.Rows.Cast<DataGridViewRow>().Single(r => (string)r.Cells[1].Value == "170001").Cells[0].Value = true;
-                    // The closing tab's resend button: any sender other than the sales tab's one.
-                    typeof(MonitorMonitoramento).GetMethod("btnVendaErroReenviar_Click", BindingFlags.Instance | BindingFlags.NonPublic).Invoke(tela, new object[] { new Button(), EventArgs.Empty });
+                    Controle<Button>(tela, "btnVendaErroReenviarFechamento").PerformClick();
                     Assert.DoesNotContain(vendas.Rows.Cast<DataGridViewRow>(), r => (string)r.Cells[1].Value == "170002");
                 }
             }
