@@ -186,7 +186,7 @@ namespace Linear.Tests.ZenriVanIntegracoes
 
             tipo.GetMethod("InserirCanceladoFilaEnviados").Invoke(Activator.CreateInstance(tipo, true), new object[] { cancelamento, 909 });
 
-            var pendentes = Banco.Executar("delete from mercafacil_cancelamentos_pendentes where coupon = @c", ("@c", cancelamento.Coupon));
+            var pendentes = Banco.Executar($"delete from {new ZenriVan.Services.NomesTabelaService().TabelaMercafacilCancelamentosPendentes()} where coupon = @c", ("@c", cancelamento.Coupon));
             Assert.Equal(1, Banco.Executar($"delete from mercafacil{DateTime.Today:MMyy}_cancelamentos_enviados where coupon = @c", ("@c", cancelamento.Coupon)));
             Assert.Equal(0, pendentes);
         }
