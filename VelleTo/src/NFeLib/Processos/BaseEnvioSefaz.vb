@@ -223,8 +223,8 @@ Namespace NFeLib.Processos
                             Case "3.10"
                                 cAux = "<infNFeSupl><qrCode><![CDATA[" & strQRCodeLink & "]]></qrCode></infNFeSupl>"
                             Case "4.00"
-                                If urlQrcode = "" Then
-                                    urlQrcode = cpl.RetUrl_NFCe(RetORgaoAmbiente.SEFAZ, UCase(configServico.UF), configServico.TpAmb, configServico.Versao)
+                                If urlChave = "" Then
+                                    urlChave = cpl.RetUrl_NFCe(RetORgaoAmbiente.CONSULTA, UCase(configServico.UF), configServico.TpAmb, configServico.Versao)
                                 End If
                                 cAux = "<infNFeSupl><qrCode><![CDATA[" & strQRCodeLink & "]]></qrCode><urlChave>" & urlChave & "</urlChave></infNFeSupl>"
                         End Select
