@@ -21,7 +21,7 @@ Public Class DistribuicaoDFeTests
             If Paginas = 1 Then NSUPedido = xmlDoc.GetElementsByTagName("ultNSU")(0).InnerText
             If Paginas > 1 Then Return New DistribuicaoDFe.retDistDFeInt With {.cStat = "137"}
             Dim nota = "<nfeProc versao=""4.00"" xmlns=""http://www.portalfiscal.inf.br/nfe""><NFe><infNFe><ide><tpNF>1</tpNF></ide><emit><CNPJ>12345678000190</CNPJ><xNome>FORNECEDOR</xNome><IE>1234567890</IE></emit>" &
-                "<total><ICMSTot><vNF>1500</vNF></ICMSTot></total></infNFe></NFe><protNFe><infProt><chNFe>41240112345678000190550010000000571123456785</chNFe><dhRecbto>2024-01-15T12:00:00-03:00</dhRecbto><digVal>AAAA</digVal></infProt></protNFe></nfeProc>"
+                "<total><ICMSTot><vNF>1500.75</vNF></ICMSTot></total></infNFe></NFe><protNFe><infProt><chNFe>41240112345678000190550010000000571123456785</chNFe><dhRecbto>2024-01-15T12:00:00-03:00</dhRecbto><digVal>AAAA</digVal></infProt></protNFe></nfeProc>"
             Dim gz As New MemoryStream
             Using z As New GZipStream(gz, CompressionMode.Compress, True)
                 Dim bytes = Text.Encoding.UTF8.GetBytes(nota)
@@ -78,6 +78,22 @@ Public Class DistribuicaoDFeTests
             envio.EnviarSefaz()
 
             Assert.Equal("15/01/2024", envio.RetornoSefaz.Single().dEmi)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub EnviarSefaz_le_o_valor_da_nota_com_ponto_decimal_em_qualquer_cultura()
+        Using pasta As New PastaPDV()
+            Dim envio = Distribuicao(pasta, "0")
+            Dim cultura = Threading.Thread.CurrentThread.CurrentCulture
+            Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("en-US")
+            Try
+                envio.EnviarSefaz()
+            Finally
+                Threading.Thread.CurrentThread.CurrentCulture = cultura
+            End Try
+
+            Assert.Equal(1500.75D, envio.RetornoSefaz.Single().vNF)
         End Using
     End Sub
 

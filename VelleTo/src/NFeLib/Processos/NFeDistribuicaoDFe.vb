@@ -125,10 +125,9 @@ Namespace NFeLib.Processos
                                     resNFe.IE = If(docNFe.SelectSingleNode("n:nfeProc/n:NFe/n:infNFe/n:emit/n:IE", ns2).InnerText, String.Empty)
                                     resNFe.NSU = doc.NSU
                                     resNFe.tpNF = docNFe.SelectSingleNode("n:nfeProc/n:NFe/n:infNFe/n:ide/n:tpNF", ns2).InnerText
-                                    ' This turns the XML's dot decimal separator into a comma
-                                    ' before CDec, for example "1500.75" becomes "1500,75". CDec
-                                    ' parses with the current culture.
-                                    resNFe.vNF = CDec(docNFe.SelectSingleNode("n:nfeProc/n:NFe/n:infNFe/n:total/n:ICMSTot/n:vNF", ns2).InnerText.Replace(".", ","))
+                                    ' The XML writes vNF with a dot decimal separator in any
+                                    ' culture, for example "1500.75".
+                                    resNFe.vNF = Decimal.Parse(docNFe.SelectSingleNode("n:nfeProc/n:NFe/n:infNFe/n:total/n:ICMSTot/n:vNF", ns2).InnerText, Globalization.CultureInfo.InvariantCulture)
                                     resNFe.xNome = docNFe.SelectSingleNode("n:nfeProc/n:NFe/n:infNFe/n:emit/n:xNome", ns2).InnerText
                                     MyBase.RetornoSefaz.Add(resNFe)
                                 End If
