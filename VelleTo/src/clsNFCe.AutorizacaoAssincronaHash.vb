@@ -144,9 +144,8 @@ Partial Public Class clsNFCe
                         docProcNFe.DocumentElement.AppendChild(node)
 
                         docProtocolo = NFeLib.Funcoes.FuncoesNFe.Serializar(objRetRecibo.protNFe, Nothing)
-                        ' The Id uses nProt from the send response (objRetEnvio), not from the
-                        ' receipt query.
-                        docProtocolo("protNFe")("infProt").SetAttribute("Id", "NFe" & objRetEnvio.protNFe.infProt.nProt)
+                        ' The Id uses nProt from the receipt query, whose protNFe this is.
+                        docProtocolo("protNFe")("infProt").SetAttribute("Id", "NFe" & objRetRecibo.protNFe.infProt.nProt)
 
 
                         node = docProcNFe.ImportNode(docProtocolo.DocumentElement, True)

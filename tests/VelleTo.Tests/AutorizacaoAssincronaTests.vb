@@ -18,6 +18,7 @@ Public Class AutorizacaoAssincronaTests
 
             Assert.StartsWith("<nfeProc", retXml)
             Assert.Contains("<nProt>141240000000057</nProt>", retXml)
+            Assert.Contains("Id=""NFe141240000000057""", retXml)
         End Using
     End Sub
 
