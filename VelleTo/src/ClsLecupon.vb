@@ -79,8 +79,8 @@ Public Class ClsLecupon
 
     ''' <summary>
     ''' "POST" sends the sale with its items; any other method sends only the header fields. It
-    ''' returns True only when the reply is neither empty nor "null". RetLecupon is set only when an
-    ''' exception is caught.
+    ''' returns True only when the reply is neither empty, "null" nor an error. RetLecupon is set
+    ''' only when an exception is caught.
     ''' </summary>
     Public Function Lecupon_RegistrarVenda(Cupom As Int64, Filial As Int32, ByRef RetLecupon As String,
                                            Optional Metodo As String = "POST", Optional ByRef RetornoWS As String = "",
@@ -165,8 +165,8 @@ Public Class ClsLecupon
             objgravar_log.id_origem = lCaixa.ToString
             objgravar_log.retorno = RetornoWS
 
-            ' The request body is kept in the log only when the reply is empty or "null".
-            If retorno = "" Or retorno = "null" Then
+            ' The request body is kept in the log only when the reply is empty, "null" or an error.
+            If retorno = "" Or retorno = "null" Or Left(retorno, 5) = "Erro:" Then
                 objSerialize.NullValueHandling = NullValueHandling.Ignore
                 objgravar_log.payload = jsonData
             Else
@@ -176,7 +176,7 @@ Public Class ClsLecupon
             ' The log outcome does not affect the return value.
             objgravar_log.Gravar_Log(objRetorno_Log)
 
-            If retorno = "" Or retorno = "null" Then
+            If retorno = "" Or retorno = "null" Or Left(retorno, 5) = "Erro:" Then
                 Return False
             Else
                 Return True

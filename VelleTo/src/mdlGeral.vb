@@ -372,6 +372,7 @@ ByVal FileSystemNameSize As Integer) As Long
         Catch ex As Exception
             CriarLog("Erro WRequest: " & ex.Message, "mdlGeral", "WRequest")
             cResultado = "Erro: " & ex.Message
+            Return cResultado
         End Try
     End Function
     ''' <summary>

@@ -39,4 +39,21 @@ Public Class WsPDVTests
         End Using
     End Sub
 
+    ''' <summary>With the WSLinear server down, the remote release query hands back the request's error.</summary>
+    <Fact>
+    Public Sub Liberacao_remota_sem_servidor_devolve_o_erro_da_requisicao()
+        Using pasta As New PastaPDV()
+            Dim tcp As New TcpListener(IPAddress.Loopback, 0)
+            tcp.Start()
+            Dim porta = CType(tcp.LocalEndpoint, IPEndPoint).Port
+            tcp.Stop()
+            pasta.EscreverIni("[wslinear]" & vbCrLf & "hostaddress=http://127.0.0.1:" & porta & vbCrLf)
+            Dim ws As Object = CreateObject("VelleTo.clsWsPDV")
+            Dim objRet As Object = Nothing, retorno As String = "", usuario As String = ""
+
+            Assert.True(ws.WsLinearLiberacaoRemotaConsultar(objRet, retorno, usuario, 9711, 2, "2025-07-10 10:00:00", 55))
+            Assert.StartsWith("Erro: ", retorno)
+        End Using
+    End Sub
+
 End Class
