@@ -104,7 +104,7 @@ Public Class clsPrinterIDNF
     Public Function FormataTX(Texto As String, TpoLtra As Integer, Italic As Integer, Sublin As Integer, Expand As Integer, Enfat As Integer) As Integer
         Try
             ' Returns 1 when the module call does not throw and 0 when it does.
-            mdlPrinterIDNF.FormataTX(Texto, Italic, Sublin, Expand, Enfat, -1)
+            mdlPrinterIDNF.FormataTX(Texto, TpoLtra, Italic, Sublin, Expand, Enfat)
             Return 1
         Catch ex As Exception
             Return 0

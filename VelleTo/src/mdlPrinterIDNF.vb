@@ -39,7 +39,7 @@ Public Module mdlPrinterIDNF
         Return If(ImpressoraVirtual.ImprimirQRCode(Modelo, dados), 1, 0)
     End Function
 
-    Public Function FormataTX(Texto As String, Italic As Integer, Sublin As Integer, Expand As Integer, Enfat As Integer, Reservado As Integer) As Integer
+    Public Function FormataTX(Texto As String, TpoLtra As Integer, Italic As Integer, Sublin As Integer, Expand As Integer, Enfat As Integer) As Integer
         Return ImprimirTexto(Texto)
     End Function
 
