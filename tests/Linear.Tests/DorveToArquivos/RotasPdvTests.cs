@@ -185,6 +185,34 @@ namespace Linear.Tests.DorveToArquivos
             }
         }
 
+        [Fact]
+        public void Contingencia539_PeriodoDeDoisMeses_ListaOsPrimeirosDiasDoSegundoMes()
+        {
+            DateTime anterior = DateTime.Now.AddMonths(-1);
+            string inicio = anterior.ToString("yyyy-MM") + "-28", primeiroDia = DateTime.Now.ToString("yyyy-MM") + "-01";
+            string tabela = new EvneNex.Entities.Vendas.wsLinear_arqs().CriarTabelaWsLinear(DateTime.Now);
+            Executa("delete from " + new EvneNex.Entities.Vendas.wsLinear_arqs().CriarTabelaWsLinear(anterior) + " where loja = 9721");
+            string[] fins = { "log9721fin" + anterior.ToString("yyMM"), "log9721fin" + DateTime.Now.ToString("yyMM") };
+            foreach (string fin in fins)
+                Executa("create table if not exists " + fin + " (empresa int NOT NULL DEFAULT 0, caixa int NOT NULL DEFAULT 0, cupom int NOT NULL DEFAULT 0, data date NULL)");
+            Executa("delete from " + tabela + " where loja = 9721");
+            Executa("insert into " + tabela + " (loja, caixa, serie, num_nfce, rv, data, status_arq, wscstat, chavenfe) values (9721, 1, 1, 97211, 11, @d, 5, 539, '9721-1')", ("@d", primeiroDia));
+
+            try
+            {
+                using (Host(out int porta))
+                {
+                    var achados = JArray.Parse(Get(porta, $"api/Contingencia539?filial=9721&caixa=1&dataInicial={inicio}&dataFinal={DateTime.Now:yyyy-MM-dd}"));
+                    Assert.Equal(97211, Valor(achados.Single(), "numeroNFCeAnterior"));
+                }
+            }
+            finally
+            {
+                foreach (string fin in fins)
+                    Executa("drop table if exists " + fin);
+            }
+        }
+
         /// <summary>
         /// The one mail an SMTP client sends to 127.0.0.1:587 (where the package mail goes), after
         /// STARTTLS with a certificate made here; null when none arrived.

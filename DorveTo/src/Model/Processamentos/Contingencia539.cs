@@ -71,9 +71,9 @@ namespace DorveTo.Model.Processamentos
                     csql += "(select count(*) from " + logfinTb + " lf where lf.cupom = ws.rv and ";
                     csql += "lf.caixa = ws.caixa and lf.data = ws.data and lf.empresa = ws.loja) as nRegistrosLogFin ";
                     csql += "from " + wslinearTb + " ws ";
-                    // The upper bound is always the overall end date, not the end of the month
+                    // The bounds are always the overall start and end dates, not the month
                     // being scanned.
-                    csql += "where ws.caixa = " + caixa.ToString() + " and ws.loja = " + filial.ToString() + " and ws.data between '" + dataBase.ToString("yyyy-MM-dd") + "' and '" + dtFim2.ToString("yyyy-MM-dd") + "' ";
+                    csql += "where ws.caixa = " + caixa.ToString() + " and ws.loja = " + filial.ToString() + " and ws.data between '" + dtIni.ToString("yyyy-MM-dd") + "' and '" + dtFim2.ToString("yyyy-MM-dd") + "' ";
                     // Only rows with status_arq 5 and WsCstat 206, 539 or 897 are candidates.
                     csql += "and ws.status_arq = 5 and ws.wscstat in(206,539,897) group by ws.id ";
                     csql += "HAVING count(nRegistrosLogFin) >= 1";
