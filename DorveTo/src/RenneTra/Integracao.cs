@@ -79,6 +79,9 @@ namespace DorveTo.RenneTra
             try
             {
 
+                // Cleared so that columns added by an earlier call on this object are not sent
+                // again.
+                this.campos.Clear();
                 this.campos.Add(new Campo("ID", this.ID, "Integer"));
                 this.campos.Add(new Campo("HABILITADO", this.HABILITADO, "Integer"));
                 this.campos.Add(new Campo("FILIAL", this.FILIAL, "Integer"));

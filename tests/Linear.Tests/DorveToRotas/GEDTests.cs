@@ -90,6 +90,25 @@ namespace Linear.Tests.DorveToRotas
         }
 
         [Fact]
+        public void Integracao_GravarDuasVezes_GuardaOSegundoToken()
+        {
+            Banco.Executar("delete from integracao where nome_integracao = 'RENNETRA' and filial = 9722");
+            try
+            {
+                var integracao = new DorveTo.RenneTra.Integracao { FILIAL = 9722, NOME_INTEGRACAO = "RENNETRA", TOKEN = "token-1" };
+                integracao.Gravar(true);
+                integracao.TOKEN = "token-2";
+                integracao.Gravar(true);
+
+                Assert.Equal("token-2", DorveTo.RenneTra.Integracao.LocalizarPorNome("RENNETRA", 9722).TOKEN);
+            }
+            finally
+            {
+                Banco.Executar("delete from integracao where nome_integracao = 'RENNETRA' and filial = 9722");
+            }
+        }
+
+        [Fact]
         public void GED_Protocolos_GuardaAFalhaDeUmaNota_EConsultaAsSeguintes()
         {
             string tabela = new EvneNex.Entities.Vendas.wsLinear_arqs().CriarTabelaWsLinear(DateTime.Now);
