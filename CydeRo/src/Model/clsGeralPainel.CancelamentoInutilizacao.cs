@@ -234,7 +234,8 @@ namespace CydeRo.Model
                 }
                 else
                 {
-                    mes = (DateTime.Now.Month - 1);
+                    mes = now.AddMonths(-1).Month;
+                    year = now.AddMonths(-1).Year;
                 }
 
                 int mesEscolhido = mes;
@@ -261,7 +262,7 @@ namespace CydeRo.Model
                 {
                     // The report always uses the month before the current one, regardless of
                     // mesAno.
-                    DataSet ds = clsWSNFCe.GetFechamentoSalto(3, Convert.ToDateTime(year.ToString() + "-" + (DateTime.Now.Month - 1).ToString("d2") + "-01"), pathStorage);
+                    DataSet ds = clsWSNFCe.GetFechamentoSalto(3, Convert.ToDateTime(year.ToString() + "-" + now.AddMonths(-1).Month.ToString("d2") + "-01"), pathStorage);
                     // This overwrites any earlier report copy in the application's Report folder.
                     System.IO.File.Copy(pathStorage + "\\FechamentoSalto.xlsx", System.Windows.Forms.Application.StartupPath + "\\Report\\FechamentoSalto.xlsx", true);
                     ds.WriteXml(pathStorage + "\\FechamentoSalto.xml");

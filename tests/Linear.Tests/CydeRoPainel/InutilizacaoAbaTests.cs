@@ -58,6 +58,34 @@ namespace Linear.Tests.CydeRoPainel
             }
         }
 
+        [Fact]
+        public void ExportacaoSaltos_InutilizarSaltoSemMesGravaOFechamentoDoMesAnterior()
+        {
+            // The XML export passes no month: the month before today's is gone through (in January,
+            // December of the year before) and its closing is written to the chosen folder.
+            Apoio.Inicia();
+            string pasta = System.IO.Path.Combine(System.IO.Path.GetTempPath(), "cydero-9731-" + Guid.NewGuid().ToString("N"));
+            using (var painel = new FrmPainel())
+            {
+                painel.Show();
+                Application.DoEvents();
+                using (new ContextoDaTela(painel))
+                try
+                {
+                    clsGeralPainel.MensagemAguarde(painel, "Aguarde, Exportando Inutilizações...", 1);
+                    clsGeralPainel.InutilizarSalto(new EvneNex.Model.WSLacuna { nLojaNFCe = 9731, nCaixa = 1, iSerieNFCe = 1 }, false, pasta, false, Controle<DataGridView>(painel, "dtgSaltos"), painel);
+                    Assert.True(Espera(() => clsGeralPainel.FecharAguarde, 60));
+                    Assert.True(System.IO.File.Exists(System.IO.Path.Combine(pasta, "FechamentoSalto.xml")));
+                }
+                finally
+                {
+                    clsGeralPainel.FecharAguarde = true;
+                    clsGeralPainel.timerVerificaAPI?.Stop();
+                    painel.Close();
+                }
+            }
+        }
+
         /// <summary>
         /// Answers each message box the screen opens with resposta and keeps its text in textos,
         /// until disposed.
