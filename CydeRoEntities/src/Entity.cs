@@ -407,7 +407,11 @@ namespace CydeRo.Entities
                 sb.Append(String.Join(",", camposBusca));
                 sb.Append(" FROM ");
                 sb.Append(this._nomeTabela);
-                this.ConstruirWhere(ref sb, criteriosBusca, out parametros);
+                // With no field holding a value there is no criterion, so every row is read.
+                if (criteriosBusca.Count > 0)
+                    this.ConstruirWhere(ref sb, criteriosBusca, out parametros);
+                else
+                    parametros = new Dictionary<string, object>();
                 return sb.ToString();
             }
 

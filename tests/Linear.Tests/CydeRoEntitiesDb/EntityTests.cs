@@ -101,6 +101,32 @@ namespace Linear.Tests.CydeRoEntitiesDb
         }
 
         [Fact]
+        public void CydeRoArqs_BuscaSemCriterioLeATabelaDoMes()
+        {
+            var numero = new Random().Next(100000, 999999);
+            var chave = "35990112345678000190650030" + numero.ToString("000000000");
+            using (var con = Abrir())
+            {
+                try
+                {
+                    var nota = Nota(con, chave, numero, 3);
+                    nota.Loja = 9741;
+                    nota.Inserir();
+                    // Nenhum campo preenchido: nenhum critério, todas as notas da tabela do mês
+                    Assert.Contains(new CydeRoArqs(Mes, con).Buscar(), a => a.ChaveNFe == chave);
+                }
+                finally
+                {
+                    using (var cmd = new MySqlCommand("delete from wslinear0199_arqs where chaveNFe = @chave", con))
+                    {
+                        cmd.Parameters.AddWithValue("@chave", chave);
+                        cmd.ExecuteNonQuery();
+                    }
+                }
+            }
+        }
+
+        [Fact]
         public void RegionalWindowsOptions_GravaOTamanhoDePapelDaRegiao()
         {
             var cultura = System.Threading.Thread.CurrentThread.CurrentCulture;
