@@ -25,7 +25,7 @@ Module Program
 
         Dim plugin As Object = CreateObject("VelleTo.clsPlugin")
         Console.WriteLine("LerNomePDV(PDV_NOME) = " & plugin.LerNomePDV("parametro", "pr_chave = 'PDV_NOME'", "pr_valor", "C", "cfe.db3"))
-        Console.WriteLine("FormatABNT(1234.5) = " & plugin.FormatABNT("1234.5"))
+        Console.WriteLine("FormatABNT(1234,5) = " & plugin.FormatABNT("1234,5"))
         Console.WriteLine("Base64Encode(VelleTo) = " & plugin.Base64Encode("VelleTo"))
 
         ' An NFC-e receipt on the Bematech printer (a stand-in: the text goes to impressora/Bematech.txt).
